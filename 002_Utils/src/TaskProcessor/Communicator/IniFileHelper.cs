@@ -1,0 +1,16 @@
+using Utils;
+
+namespace TaskProcessor.Communicator
+{
+    public static class IniFileHelper
+    {
+        public static void RemoveSecurityInfo(this IniFile ini)
+        {
+            // A null section removes these credential entries from every section.
+            ini.RemoveEntries(null, "Password","KeyFilePassword", "ClientId", "ClientSecretValue", "TenantId", "SrcPwd", "DstPwd");
+        }
+    }
+
+
+
+}

@@ -1,0 +1,11 @@
+namespace Const
+{
+    /// <summary>
+    /// default(EMergeType) is mrAppend, since it is the zero member.
+    /// </summary>
+    public enum EMergeType
+    {
+        mrAppend = 0,
+        mrPrepend = 1
+    };
+}

@@ -1,0 +1,61 @@
+namespace Const
+{
+    ///<summary>PipelinePixelType defines all of the know pipeline pixel types.</summary>
+    public enum EPixelType : uint
+    {
+        /// <summary>
+        /// Every member, including PT_Unknown, is nonzero, so default(EPixelType) is 0 and matches
+        /// no named member. Check for that before casting back.
+        /// </summary>
+        PT_INDEXED_1 = 33620225,
+        PT_INDEXED_2 = 33620226,
+        PT_INDEXED_3 = 33620227,
+        PT_INDEXED_4 = 33620228,
+        PT_INDEXED_5 = 33620229,
+        PT_INDEXED_6 = 33620230,
+        PT_INDEXED_7 = 33620231,
+        PT_INDEXED_8 = 33620232,
+        PT_MONO = 16843009,
+        PT_GRAY_2 = 16843010,
+        PT_GRAY_3 = 16843011,
+        PT_GRAY_4 = 16843012,
+        PT_GRAY_5 = 16843013,
+        PT_GRAY_6 = 16843014,
+        PT_GRAY_7 = 16843015,
+        PT_GRAY_8 = 16843016,
+        PT_GRAYA_16 = 2164326920,
+        PT_GRAY_12 = 16843020,
+        PT_GRAY_16 = 16843024,
+        PT_GRAYA_32 = 2164326928,
+        PT_GRAY_32F = 16974112,
+        PT_GRAYA_64F = 2164458016,
+        PT_YCbCr_24 = 100729608,
+        PT_YCbCr_36 = 100729612,
+        PT_YCbCrK_32 = 117507080,
+        PT_YCbCrA_32 = 2248213512,
+        PT_YCbCrK_48 = 117507084,
+        PT_YCbCr_96F = 100860704,
+        PT_YCbCrA_128F = 2248344608,
+        PT_RGB_24 = 50397960,
+        PT_RGBX_32 = 1124140040,
+        PT_RGB_36 = 50397964,
+        PT_RGB_48 = 50397968,
+        PT_RGBA_16 = 2197881860,
+        PT_RGBA_32 = 2197881864,
+        PT_RGBA_48 = 2197881868,
+        PT_RGBA_64 = 2197881872,
+        PT_RGB_48H = 50529040,
+        PT_RGBA_64H = 2198012944,
+        PT_RGB_96F = 50529056,
+        PT_RGBA_128F = 2198012960,
+        PT_CMY_24 = 67175176,
+        PT_CMYA_32 = 2214659080,
+        PT_CMY_48 = 67175184,
+        PT_CMYA_64 = 2214659088,
+        PT_CMYK_32 = 83952648,
+        PT_CMYKA_40 = 2231436552,
+        PT_CMYK_64 = 83952656,
+        PT_CMYKA_80 = 2231436560,
+        PT_Unknown = 1073676288,
+    }
+}

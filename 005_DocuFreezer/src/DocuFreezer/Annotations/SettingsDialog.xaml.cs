@@ -1,0 +1,980 @@
+using System;
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.Diagnostics;
+using System.Linq;
+using System.Windows;
+using System.Windows.Controls;
+using DocuFreezer.Expressions;
+using DocuFreezer.Mocks;
+using DocuFreezer.Properties;
+using TaskProcessor.Communicator;
+using Utils;
+using Utils.Controls;
+using Utils.Localization;
+using Utils.Styles;
+using MessageBox = Utils.Controls.RichMsgBox;
+
+namespace DocuFreezer.Annotations
+{
+    /// <summary>
+    /// Interaction logic for SettingsDialog.xaml
+    /// </summary>
+    public partial class ProcessAdapterAnnotation : INotifyPropertyChanged
+    {
+        private Status valueService;
+        private IniFile _InfoService;
+        private IniFile m_CollectionService;
+        private FileType m_BridgeService;
+
+        public event PropertyChangedEventHandler PropertyChanged;
+
+        protected virtual void OnPropertyChanged(string ident)
+        {
+            PropertyChangedEventHandler propertyChanged = PropertyChanged;
+
+            if (propertyChanged != null)
+            {
+                propertyChanged(this, new PropertyChangedEventArgs(ident));
+            }
+        }
+
+        /// <summary>
+        /// All eight output format combos bind to this one property, so a choice in any panel
+        /// updates the others and swaps the visible panel.
+        /// </summary>
+        public string SelectedDocumentType
+        {
+            get { return m_BridgeService.FileType2String(); }
+            set
+            {
+                FileType selectedDocumentType = value.String2DocumentType();
+                // Panels are switched only on a real change of type.
+                if (m_BridgeService != selectedDocumentType)
+                {
+                    m_BridgeService = selectedDocumentType;
+                    OnPropertyChanged("SelectedDocumentType");
+                    DeleteProccesor();
+                }
+            }
+        }
+
+        private readonly Dictionary<string, object> m_ConnectionService = new Dictionary<string, object>();
+
+        private readonly Dictionary<string, object> m_UtilsService = new Dictionary<string, object>();
+        #region User Interface
+        public ProcessAdapterAnnotation()
+        {
+            (Application.Current as WrapperService).PostSingleton(this, WindowChrome_Style.WindowKind.Dialog);
+            InitializeComponent();
+
+            Title = string.Format(T._("{0} Settings"), "DocuFreezer");
+            Width = Settings.Default.SettingsDialogWidth;
+            Height = Settings.Default.SettingsDialogHeight;
+            // A stored index outside the tab range is clamped, e.g. 7 becomes 3 with four tabs.
+            Tab_cnt.SelectedIndex = Settings.Default.SettingsDialogTabIndex.Clamp<int>(0, Tab_cnt.Items.Count - 1);
+
+            valueService = Application.Current.MainWindow as Status;
+
+            #region Initializing comboboxes
+
+            DocXSelectedDocumentType_cbx.AddProccesor();
+            JpgSelectedDocumentType_cbx.AddProccesor();
+            PdfSelectedDocumentType_cbx.AddProccesor();
+            PngSelectedDocumentType_cbx.AddProccesor();
+            TifSelectedDocumentType_cbx.AddProccesor();
+            TextSelectedDocumentType_cbx.AddProccesor();
+            XpsSelectedDocumentType_cbx.AddProccesor();
+
+            #endregion
+
+            // Only these languages are offered, each keyed by its enum name.
+            OCRLanguage[] languages = new[]
+                                          {
+                                              OCRLanguage.Chinese, OCRLanguage.Japanese, OCRLanguage.English, OCRLanguage.French,
+                                              OCRLanguage.German, OCRLanguage.Italian, OCRLanguage.Protuguese, OCRLanguage.Spanish,
+                                              OCRLanguage.Turkish
+                                          };
+            foreach (OCRLanguage ocrLanguage in languages)
+            {
+                m_ConnectionService.Add(
+                    Enum.GetName(typeof(OCRLanguage), ocrLanguage), ocrLanguage);
+            }
+            PdfOCRLanguage_cbx.ItemsSource = TextOCRLanguage_cbx.ItemsSource = m_ConnectionService;
+            PdfOCRLanguage_cbx.SelectedItems = TextOCRLanguage_cbx.SelectedItems = m_UtilsService;
+        
+        }
+
+        private void ConnectProccesor(object sender, RoutedEventArgs e)
+        {
+            try
+            {
+                valueService.product.MoveProccesor();
+                // m_CollectionService is the working set every tab edits; _InfoService holds the
+                // defaults that Reset to default loads from.
+                m_CollectionService = valueService.product.Clone();
+                _InfoService = valueService.product.PopProccesor(valueService);
+                CustomizeSingleton();
+                // The tab handler is attached only after the first load, so the remembered tab
+                // index set in the constructor does not save a tab that was never loaded.
+                Tab_cnt.SelectionChanged += VerifySingleton;
+            }
+            catch (Exception exc)
+            {
+                MessageBox.Show(string.Format("Settings dialog failed\n{0}", exc),
+                                "Alert", RichMsgBox.ButtonKind.OK, MessageBoxImage.Error, null);
+                // Setting DialogResult closes a dialog opened with ShowDialog.
+                DialogResult = false;
+            }
+        }
+
+        private void ForgotProccesor(object sender, CancelEventArgs e)
+        {
+            Settings.Default.SettingsDialogWidth = Width;
+            Settings.Default.SettingsDialogHeight = Height;
+            // -1 means no tab is selected and is not remembered.
+            if (Tab_cnt.SelectedIndex != -1)
+            {
+                Settings.Default.SettingsDialogTabIndex = Tab_cnt.SelectedIndex;
+            }
+        }
+
+        private void PrepareProccesor(object sender, RoutedEventArgs e)
+        {
+            if (!valueService.activation.RevertSystem())
+            {
+                valueService._Params = true;
+                valueService.StopService();
+            }
+
+            // Other tabs were written to the working set when the user left them; only the visible
+            // tab still holds values in its controls.
+            SetSingleton(Tab_cnt.SelectedIndex);
+            valueService.SearchStatus(m_CollectionService.ToString());
+            valueService.product.Save();
+            valueService.DisableService();
+            valueService.StopStatus();
+            ((Communicator)valueService._Task).refreshExecutorSettings = true;
+            DialogResult = true;
+            Close();
+        }
+
+        // ReSharper disable PossibleNullReferenceException
+        private void DeleteProccesor()
+        {
+            #region Hiding all panels
+            Grid jpg = Jpg_grd;
+            Grid pdf = Pdf_grd;
+            Grid png = Png_grd;
+            Grid tiff = Tif_grd;
+            Grid text = Txt_grd;
+            Grid xps = Xps_grd;
+            Grid docX = DocX_grd;
+            AnotherFormat_grd.Visibility = Visibility.Hidden;
+            docX.Visibility = Visibility.Hidden;
+            xps.Visibility = Visibility.Hidden;
+            text.Visibility = Visibility.Hidden;
+            tiff.Visibility = Visibility.Hidden;
+            png.Visibility = Visibility.Hidden;
+            pdf.Visibility = Visibility.Hidden;
+            jpg.Visibility = Visibility.Hidden;
+            #endregion
+
+            // Types without a panel of their own show the generic one.
+            switch (m_BridgeService)
+            {
+                case FileType.PDF:
+                    pdf.Visibility = Visibility.Visible;
+                    break;
+                case FileType.Jpeg:
+                    jpg.Visibility = Visibility.Visible;
+                    break;
+                case FileType.PNG:
+                    png.Visibility = Visibility.Visible;
+                    break;
+                case FileType.TIFF:
+                    tiff.Visibility = Visibility.Visible;
+                    break;
+                case FileType.DOCX:
+                    docX.Visibility = Visibility.Visible;
+                    break;
+                case FileType.TXT:
+                    text.Visibility = Visibility.Visible;
+                    break;
+                case FileType.XPS:
+                    xps.Visibility = Visibility.Visible;
+                    break;
+                default:
+                    AnotherFormat_grd.Visibility = Visibility.Visible;
+                    break;
+            }
+        }
+
+        private void InvokeProccesor(ComboBox reference, MultipageType ord, int dicPtr)
+        {
+            switch (ord)
+            {
+                case MultipageType.Split:
+                    reference.SelectedValue = "split";
+                    break;
+                case MultipageType.Append:
+                    // A stored InsertTo of -1 shows as append and any other value as prepend,
+                    // which ReadProccesor then writes back as 0. Example: MultipageType Append
+                    // with InsertTo 5 opens as prepend and is saved with InsertTo 0.
+                    reference.SelectedValue = dicPtr == -1 ? "append" : "prepend";
+                    break;
+                default:
+                    reference.SelectedValue = "asis";
+                    break;
+            }
+        }
+
+        /// <summary>
+        /// Inverse of InvokeProccesor. Append and prepend are both stored as MultipageType.Append
+        /// and differ only in InsertTo (-1 for append, 0 for prepend). No selection reads as asis.
+        /// </summary>
+        private void ReadProccesor(ComboBox res, out MultipageType caller, out int proc)
+        {
+            proc = -1;
+            switch (res.GetStringBySelectedTag("asis"))
+            {
+                case "asis":
+                    caller = MultipageType.AsIs;
+                    break;
+                case "split":
+                    caller = MultipageType.Split;
+                    break;
+                case "append":
+                    caller = MultipageType.Append;
+                    break;
+                case "prepend":
+                    caller = MultipageType.Append;
+                    proc = 0;
+                    break;
+                default:
+                    caller = MultipageType.AsIs;
+                    break;
+            }
+        }
+
+        private bool RevertProccesor()
+        {
+            // A missing key reads as 0, which is neither Overwrite nor Skip only if those enum
+            // values are not 0.
+            ExistingFileMode existingState = (ExistingFileMode)m_CollectionService.GetInt("Convert", "ExistingFileActions", 0);
+            return (existingState == ExistingFileMode.Overwrite || existingState == ExistingFileMode.Skip);
+        }
+
+        private void CompareSingleton(object sender, SelectionChangedEventArgs e)
+        {
+            ComboBox listInfo = (ComboBox)sender;
+            if (listInfo != null && listInfo.SelectedValue != null)
+            {
+                // Only the append choice, in either multipage box, is weighed against the
+                // Overwrite/Skip mode.
+                if (RevertProccesor() && (PdfMultipage_cbx.GetStringBySelectedTag("?") == "append" || TiffMultipage_cbx.GetStringBySelectedTag("?") == "append"))
+                {
+                    if (MessageBox.Result.OK !=
+                        MessageBox.Show(
+                            T._(
+                                "Merging files feature will not work if \"Overwrite\"/\"Skip\" option is selected. Please click OK to unselect \"Overwrite\"/\"Skip\" or Cancel to return \"Multipage\" feature to the previous value."),
+                            T._("Confirm"), MessageBox.ButtonKind.OKCancel, MessageBoxImage.Warning, null))
+                    {
+                        // Putting the previous item back raises this handler again for the same
+                        // box.
+                        listInfo.SelectedItem = e.RemovedItems[0];
+                        return;
+                    }
+                    // Accepting writes 0, the value a missing key reads as, into the working set
+                    // only; nothing reaches the settings file before OK.
+                    m_CollectionService.SetInt("Convert", "ExistingFileActions", 0);
+                }
+                if (listInfo == PdfMultipage_cbx)
+                {
+                    // Indexes 2 and 3 are append and prepend in the XAML item order, the only
+                    // modes that use a combined file name. Reordering the items changes what this
+                    // test enables.
+                    PdfCombineFile_edt.IsEnabled = listInfo.SelectedIndex > 1;
+                }
+                else
+                {
+                    TiffCombineFile_edt.IsEnabled = listInfo.SelectedIndex > 1;
+                }
+            }
+        }
+
+        /// <summary>
+        /// Keeps TIFF colour space and compression compatible. Going by the item labels, tags 2, 3
+        /// and 4 are the CCITT modes and pair only with black and white, and tag 7 (JPEG) never
+        /// does; -1, 1, 5 and 8 go with any colour space. A colour change moves the compression to
+        /// 8; a compression change moves the colour. The resulting pair is valid, so the handler
+        /// call raised by that assignment changes nothing more. Example: RGB8 with Fax 4 chosen
+        /// switches the colour to BW1.
+        /// </summary>
+        private void MapSingleton(object sender, SelectionChangedEventArgs e)
+        {
+            ComboBox listInfo = (ComboBox)sender;
+            if (listInfo == null)
+            {
+                return;
+            }
+
+            // With no colour selected RGB8 is assumed, which counts as not black and white.
+            PixelType selectedPixelType = ViewSingleton(TiffColorspace_cbx, PixelType.RGB8);
+            int compression = TiffCompression_cbx.GetIntBySelectedTag();
+
+            if (listInfo == TiffColorspace_cbx)
+            {
+                if ((selectedPixelType == PixelType.BW1 && compression == 7) ||
+                    (selectedPixelType != PixelType.BW1 && (compression == 2 || compression == 3 || compression == 4)))
+                {
+                    TiffCompression_cbx.SelectedValue = 8;
+                }
+            }
+            else
+            {
+                if (selectedPixelType != PixelType.BW1 && (compression == 2 || compression == 3 || compression == 4))
+                {
+                    TiffColorspace_cbx.SelectedValue = PixelType.BW1;
+                }
+                else if (selectedPixelType == PixelType.BW1 && compression == 7)
+                {
+                    TiffColorspace_cbx.SelectedValue = PixelType.RGB8;
+                }
+            }
+        }
+
+        /// <summary>
+        /// Fills in a missing name, base part or extension with Combined or "." + counter. Examples
+        /// with counter "pdf": an empty name gives Combined.pdf, and report gives report.pdf.
+        /// </summary>
+        private bool CancelSingleton(ref string asset, string counter)
+        {
+            bool valid = true;
+
+            if (asset.IsNullOrEmpty())
+            {
+                asset = "Combined." + counter;
+                valid = false;
+            }
+            string directoryName = LongPath.GetFileNameWithoutExtension(asset);
+            if (directoryName.IsNullOrEmpty())
+            {
+                directoryName = "Combined";
+                valid = false;
+            }
+
+            string extension = LongPath.GetExtension(asset);
+            if (extension.IsNullOrEmpty())
+            {
+                extension = "." + counter;
+                valid = false;
+            }
+            if (!valid)
+            {
+                asset = directoryName + extension;
+            }
+            // True means the name was rewritten, not that the input was valid.
+            return !valid;
+        }
+
+        private PixelType ViewSingleton(ComboBox setup, PixelType token)
+        {
+            try
+            {
+                // Any failure reading the selection, no selection, or a tag that is not a
+                // PixelType returns the fallback.
+                ComboBoxItem item = (ComboBoxItem)setup.SelectedItem;
+                if (item != null && item.Tag is PixelType)
+                {
+                    return (PixelType)item.Tag;
+                }
+            }
+            catch
+            {
+            }
+            return token;
+        }
+
+        private void ReflectSingleton()
+        {
+            Grid jpg = Jpg_grd;
+            Grid pdf = Pdf_grd;
+            Grid png = Png_grd;
+            Grid tiff = Tif_grd;
+            Grid text = Txt_grd;
+            Grid xps = Xps_grd;
+            Grid docX = DocX_grd;
+            AnotherFormat_grd.Visibility = Visibility.Hidden;
+            docX.Visibility = Visibility.Hidden;
+            xps.Visibility = Visibility.Hidden;
+            text.Visibility = Visibility.Hidden;
+            tiff.Visibility = Visibility.Hidden;
+            png.Visibility = Visibility.Hidden;
+            pdf.Visibility = Visibility.Hidden;
+            jpg.Visibility = Visibility.Hidden;
+            // Setting an impossible type first makes the setter see a change even when the stored
+            // format equals the current one, so DeleteProccesor always runs and shows a panel
+            // again after all of them were hidden above.
+            m_BridgeService = (FileType)(-1);
+            SelectedDocumentType =
+                m_CollectionService.GetFileType(
+                    "Convert", "OutFormat", ((TaskInvoker)valueService._Task).fileInfo).FileType2String();
+
+            #region Jpeg
+            string section = "OutFormat_Jpeg";
+            JpegColorspace_cbx.SelectedValue = (PixelType)m_CollectionService.GetUInt(section, "PixelType", (uint)PixelType.ARGB8);
+            JpegQuality_spn.Value = m_CollectionService.GetInt(section, "Quality", 85);
+            #endregion
+
+            #region PdfA
+            section = "OutFormat_Pdf";
+            InvokeProccesor(PdfMultipage_cbx, (MultipageType)m_CollectionService.GetInt(section, "MultipageType", (int)MultipageType.AsIs),
+                      m_CollectionService.GetInt(section, "InsertTo", -1));
+            PdfCombineFile_edt.Text = m_CollectionService.GetString(section, "CombineFile", "Combined.pdf");
+            MakePdfA_cbx.IsChecked = m_CollectionService.GetBool(section, "PdfA", false);
+            PdfOcr_cbx.IsChecked = m_CollectionService.GetBool(section, "Ocr", false);
+            #endregion
+
+            #region PNG
+            section = "OutFormat_Png";
+            PngColorspace_cbx.SelectedValue = (PixelType)m_CollectionService.GetUInt(section, "PixelType", (uint)PixelType.RGB8);
+            #endregion
+
+            #region Text
+            section = "OutFormat_Text";
+            TextOcr_cbx.IsChecked = m_CollectionService.GetBool(section, "Ocr", false);
+            #endregion
+
+            #region TIFF
+            section = "OutFormat_Tiff";
+            TiffColorspace_cbx.SelectedValue = (PixelType)m_CollectionService.GetUInt(section, "PixelType", (uint)PixelType.RGB8);
+            // -1 selects the Auto item.
+            TiffCompression_cbx.SelectedValue = m_CollectionService.GetInt(section, "Compression", -1);
+            InvokeProccesor(TiffMultipage_cbx, (MultipageType)m_CollectionService.GetInt(section, "MultipageType", (int)MultipageType.AsIs),
+                      m_CollectionService.GetInt(section, "InsertTo", -1));
+            TiffCombineFile_edt.Text = m_CollectionService.GetString(section, "CombineFile", "Combined.tif");
+            #endregion
+
+            List<int> languageIds = m_CollectionService.GetIntList("Convert", "OcrLanguages");
+            List<OCRLanguage> list = languageIds == null ? null : languageIds.Cast<OCRLanguage>().ToList();
+            // m_UtilsService is the SelectedItems of both OCR combos, so it is refilled in place
+            // and both are refreshed; PDF and text share one language choice.
+            m_UtilsService.Clear();
+            if (list != null)
+            {
+                // SpanishInverted is never shown here; saving adds it back whenever English is
+                // selected.
+                foreach (OCRLanguage language in from language in list
+                                                 where language != OCRLanguage.SpanishInverted
+                                                 select language)
+                {
+                    m_UtilsService.Add(
+                        Enum.GetName(typeof(OCRLanguage), language), language);
+                }
+            }
+            // A missing or empty list falls back to Chinese.
+            if (m_UtilsService.IsNullOrEmpty())
+            {
+                m_UtilsService.Add(Enum.GetName(typeof(OCRLanguage), OCRLanguage.Chinese), OCRLanguage.Chinese);
+            }
+
+            PdfOCRLanguage_cbx.Refresh();
+            TextOCRLanguage_cbx.Refresh();
+
+            #region General
+
+            string pageRange = m_CollectionService.GetString("General", "PageRange", "all");
+            // Any value other than the literal all is a custom range and is shown in the text box.
+            AllPages_rbt.IsChecked = (pageRange == "all");
+            PageRange_rbt.IsChecked = AllPages_rbt.IsChecked == false;
+            PageRange_edt.Text = (pageRange == "all") ? String.Empty : pageRange;
+
+            #endregion
+
+            // An empty property name tells WPF bindings that every property changed.
+            OnPropertyChanged("");
+        }
+
+        private void DisableSingleton(IniFile value)
+        {
+            value.SetFileType("Convert", "OutFormat", ((TaskInvoker)valueService._Task).fileInfo, m_BridgeService);
+
+            #region Jpeg
+            string section = "OutFormat_Jpeg";
+            value.SetUInt(section, "PixelType", (uint)ViewSingleton(JpegColorspace_cbx, PixelType.ARGB8));
+            // The cast drops any fraction, e.g. 85.7 is stored as 85.
+            value.SetInt(section, "Quality", (int)JpegQuality_spn.Value);
+            #endregion
+
+            #region PdfA
+
+            section = "OutFormat_Pdf";
+            MultipageType multipageTypePdf;
+            int insertToPdf;
+            ReadProccesor(PdfMultipage_cbx, out multipageTypePdf, out insertToPdf);
+            value.SetInt(section, "MultipageType", (int)multipageTypePdf);
+            value.SetInt(section, "InsertTo", insertToPdf);
+            string combileFilePdf = PdfCombineFile_edt.Text;
+            CancelSingleton(ref combileFilePdf, "pdf");
+            value.SetString(section, "CombineFile", combileFilePdf);
+            value.SetBool(section, "PdfA", false);
+            value.SetBool(section, "Ocr", PdfOcr_cbx.IsChecked ?? false);
+            #endregion
+
+            #region PNG
+            section = "OutFormat_Png";
+            value.SetUInt(section, "PixelType", (uint)ViewSingleton(PngColorspace_cbx, PixelType.ARGB8));
+            #endregion
+
+            #region Text
+            section = "OutFormat_Text";
+            value.SetBool(section, "Ocr", TextOcr_cbx.IsChecked ?? false);
+            #endregion
+
+            #region TIFF
+
+            section = "OutFormat_Tiff";
+            value.SetUInt(section, "PixelType", (uint)ViewSingleton(TiffColorspace_cbx, PixelType.RGB8));
+            value.SetInt(section, "Compression", TiffCompression_cbx.GetIntBySelectedTag());
+            MultipageType multipageTypeTiff;
+            int insertToTiff;
+            ReadProccesor(TiffMultipage_cbx, out multipageTypeTiff, out insertToTiff);
+            value.SetInt(section, "MultipageType", (int)multipageTypeTiff);
+            value.SetInt(section, "InsertTo", insertToTiff);
+            string combileFileTiff = TiffCombineFile_edt.Text;
+            CancelSingleton(ref combileFileTiff, "tif");
+            value.SetString(section, "CombineFile", combileFileTiff);
+
+            #endregion
+
+            #region OCR
+
+
+            List<OCRLanguage> languages = new List<OCRLanguage>();
+            foreach (OCRLanguage item in m_UtilsService.Values)
+            {
+                languages.Add(item);
+            }
+
+            // Mirror of the load filter: English brings SpanishInverted with it, and an empty
+            // choice is saved as Chinese, the same default loading uses.
+            if (languages.Contains(OCRLanguage.English))
+            {
+                languages.Add(OCRLanguage.SpanishInverted);
+            }
+
+            else if (languages.IsNullOrEmpty())
+            {
+                languages.Add(OCRLanguage.Chinese);
+            }
+
+            value.RemoveEntry("Convert", "OcrLanguages");
+            value.SetIntList("Convert", "OcrLanguages", languages.Cast<int>().ToList());
+            #endregion
+
+            #region General
+
+            // An undetermined radio state counts as all pages, and a custom range that is blank
+            // after trimming is saved as all.
+            if (AllPages_rbt.IsChecked ?? true)
+            {
+                value.SetString("General", "PageRange", "all");
+            }
+            else
+            {
+                value.SetString("General", "PageRange",
+                                PageRange_edt.Text.Trim().IsEmpty() ? "all" : PageRange_edt.Text.Trim());
+            }
+
+            #endregion
+        }
+
+        private PropertyItemList RemoveSingleton(in IniFile from)
+        {
+            return valueService.product.RunProccesor(from);
+        }
+
+        private void CustomizeSingleton()
+        {
+            switch (Tab_cnt.SelectedIndex)
+            {
+                case 0:
+                    ReflectSingleton();
+                    break;
+                case 1:
+                    T.Enabled = false;
+                    Advanced_pg.FromList(RemoveSingleton(in m_CollectionService));
+                    T.Enabled = true;
+                    break;
+                case 2:
+                    FileExtensionAliases_pg.FromList(ResetSingleton(in m_CollectionService));
+                    break;
+                case 3:
+                    EditOper_pg.FromList(AssetSingleton(in m_CollectionService));
+                    break;
+            }
+        }
+
+        private void SetSingleton(int lastX)
+        {
+            switch (lastX)
+            {
+                case 0:
+                    DisableSingleton(m_CollectionService);
+                    break;
+                case 1:
+                    Advanced_pg.ToIni(m_CollectionService);
+                    break;
+                case 2:
+                    FileExtensionAliases_pg.ToIni(m_CollectionService);
+                    break;
+                case 3:
+                    EditOper_pg.ToIni(m_CollectionService);
+                    break;
+            }
+        }
+        #endregion
+
+        #region Control Editions
+
+        // Tab switch
+        private void VerifySingleton(object sender, SelectionChangedEventArgs e)
+        {
+            // Into TabItem Controls
+            if ((e.Source is TabControl) && e.RemovedItems.Count > 0)
+            {
+                // SelectionChanged is a routed event, so combo boxes inside the tabs raise it here
+                // too; the Source check above keeps those from saving and reloading a tab. The tab
+                // being left is written to the working set before the newly selected tab is loaded
+                // from it, so every tab sees the others' edits.
+                TabItem clone = e.RemovedItems[0] as TabItem;
+                if (clone != null)
+                {
+                    SetSingleton(PushSingleton(clone));
+                    CustomizeSingleton();
+                }
+            }
+        }
+
+        private void DefineSingleton(object sender, RoutedEventArgs e)
+        {
+            if (MessageBox.Result.Yes ==
+                MessageBox.Show(T._("All settings will be set to default.\nClick \"Yes\" to proceed."), T._("Warning"),
+                                MessageBox.ButtonKind.YesNo, MessageBoxImage.Warning, null))
+            {
+                // The working set is replaced from the defaults; only the current tab reloads now,
+                // and other tabs load from it when next selected.
+                m_CollectionService = _InfoService.Clone();
+                CustomizeSingleton();
+            }
+        }
+
+        // Help
+        private void CountSingleton(object sender, RoutedEventArgs e)
+        {
+            Process.Start((Application.Current as WrapperService).SetupSingleton("help"));
+        }
+
+        /// <summary>
+        /// The indexes must match the cases in CustomizeSingleton and SetSingleton and the tab
+        /// order in the XAML; an unknown name maps to the Common tab.
+        /// </summary>
+        private int PushSingleton(TabItem asset)
+        {
+            switch (asset.Name)
+            {
+                case "Common_tab":
+                    return 0;
+                case "Advanced_tab":
+                    return 1;
+                case "FileExtensionAliases_tab":
+                    return 2;
+                case "EditOper_tab":
+                    return 3;
+                default:
+                    return 0;
+            }
+        }
+
+        internal static PropertyItemList ResetSingleton(in IniFile from)
+        {
+            PropertyItemList itemList = new PropertyItemList();
+            Dictionary<string, List<string>> extensionAliases = new Dictionary<string, List<string>>();
+
+            #region read dupl extension names
+            var names = from.EnumNames("General", "AddExt_");
+            if (!names.IsNullOrEmpty())
+            {
+                foreach (string name in names)
+                {
+                    List<string> aliases = from.GetStringList("General", name);
+                    // The length test skips a key that is just the 7-character prefix, and empty
+                    // alias lists are ignored. Example: AddExt_JPG is stored under jpg.
+                    if (!aliases.IsNullOrEmpty() && name.Length > 7)
+                    { // Remove 'AddExt_'
+                        extensionAliases[name.Substring(7).ToLowerInvariant()] = aliases;
+                    }
+                }
+            }
+            #endregion
+
+            Dictionary<string, List<string>> fileExtensionAliases = Communicator.GetDefault_FileExtensionAliases();
+            #region enum default extensions
+            // Every known extension gets a row, in alphabetical order, whether or not it has
+            // aliases.
+            foreach (string fileExtension in Utils.FilesInfo.EnumAllExtensions().OrderBy(x => x))
+            {
+                string caption = fileExtension.ToUpperInvariant();
+                // An extension without stored aliases gets a row with no value and no default
+                // text.
+                if (!extensionAliases.ContainsKey(fileExtension))
+                {
+                    itemList.AddTextEditorPicker("File extension aliases", "General", "AddExt_" + fileExtension, caption, null, "");
+                    continue;
+                }
+
+                string defaultText = string.Empty;
+                foreach (KeyValuePair<string, List<string>> pair in fileExtensionAliases)
+                {
+                    if (fileExtension == pair.Key)
+                    {
+                        List<string> defaults = pair.Value;
+                        defaultText = PropertyItemList.List2QuotedText(ref defaults);
+                        break;
+                    }
+                }
+                itemList.AddTextEditorPicker("File extension aliases", "General", "AddExt_" + fileExtension, caption,
+                                             extensionAliases[fileExtension], defaultText);
+            }
+            #endregion
+            return itemList;
+        }
+
+        #region itemlist
+
+        private void FindSingleton(object sender, RoutedEventArgs e)
+        {
+            Button buttonTag = sender as Button;
+            if (buttonTag != null)
+            {
+                // A left click opens the button's context menu below it, the same menu a right
+                // click opens.
+                buttonTag.ContextMenu.Placement = System.Windows.Controls.Primitives.PlacementMode.Bottom;
+                buttonTag.ContextMenu.PlacementTarget = buttonTag;
+                buttonTag.ContextMenu.IsOpen = true;
+            }
+        }
+
+        private void FillSingleton()
+        {
+            List<string> editOperItemsList = m_CollectionService.EnumSections("EditOper_");
+            if (editOperItemsList != null)
+            {
+                editOperItemsList.ForEach(CreateSingleton);
+            }
+        }
+
+        #region Add
+        private void InstantiateSingleton(ProcId value)
+        {
+            // Removing every EditOper_ section and writing the grid back makes the ini match the
+            // grid's current rows and edits before renumbering.
+            FillSingleton();
+
+            EditOper_pg.ToIni(m_CollectionService);
+
+            int num = 1;
+            List<string> editOperItemsList = m_CollectionService.EnumSections("EditOper_");
+            if (editOperItemsList != null)
+            {
+                editOperItemsList.Sort();
+                for (int i = 0; i < editOperItemsList.Count; i++)
+                {
+                    // Section names have the form EditOper_<n>_<ProcId>, and only the text after
+                    // the second underscore is kept. Example: EditOper_3_PageRotate that sorts
+                    // first becomes EditOper_1_PageRotate.
+                    string sectionName = editOperItemsList[i].Substring(editOperItemsList[i].IndexOfNth("_", 2) + 1);
+                    m_CollectionService.RenameSection(editOperItemsList[i],
+                                                "EditOper_" + (i + 1) + "_" + sectionName);
+                }
+                // The new operation takes the next number so it sorts last; with no sections it
+                // gets 1.
+                num = editOperItemsList.Count + 1;
+            }
+
+            switch (value)
+            {
+                case ProcId.PageAutoRotate:
+                    Tp_AutoRotatePages autoRotatePages = new Tp_AutoRotatePages();
+                    autoRotatePages.Set(m_CollectionService,
+                         "EditOper_" + num + "_" + ProcId.PageAutoRotate, "");
+                    break;
+                case ProcId.AddTextWatermark:
+                    Tp_TextWatermark textWatermark = new Tp_TextWatermark();
+                    textWatermark.forPrinting = false;
+                    textWatermark.Set(m_CollectionService,
+                        "EditOper_" + num + "_" + ProcId.AddTextWatermark, "");
+                    break;
+                case ProcId.AddImageWatermark:
+                    Tp_ImageWatermark imageWatermark = new Tp_ImageWatermark();
+                    imageWatermark.Set(m_CollectionService,
+                        "EditOper_" + num + "_" + ProcId.AddImageWatermark, "");
+                    break;
+                case ProcId.PageRotate:
+                    Tp_RotatePages rotatePages = new Tp_RotatePages();
+                    rotatePages.Set(m_CollectionService,
+                        "EditOper_" + num + "_" + ProcId.PageRotate, "");
+                    break;
+            }
+            EditOper_pg.FromList(AssetSingleton(in m_CollectionService));
+            EditOper_pg.SelectLastRow();
+        }
+
+        private void RateSingleton(object sender, RoutedEventArgs e)
+        {
+            InstantiateSingleton(ProcId.AddTextWatermark);
+        }
+
+        private void CheckSingleton(object sender, RoutedEventArgs e)
+        {
+            InstantiateSingleton(ProcId.AddImageWatermark);
+        }
+
+        private void VisitSingleton(object sender, RoutedEventArgs e)
+        {
+            InstantiateSingleton(ProcId.PageAutoRotate);
+        }
+
+        private void InterruptSingleton(object sender, RoutedEventArgs e)
+        {
+            InstantiateSingleton(ProcId.PageRotate);
+        } 
+        #endregion
+
+        private void GetSingleton(object sender, RoutedEventArgs e)
+        {
+            ItemBase itemTag;
+            if (EditOper_pg.TryDeleteSelectedRow(out itemTag))
+            {
+                // The section goes only when the grid actually removed the row; the gap in
+                // numbering stays until the next add or move renumbers.
+                m_CollectionService.RemoveSection(itemTag.Section);
+            }
+        }
+
+        private void CloneSingleton(object sender, RoutedEventArgs e)
+        {
+            ItemBase itemTag;
+            List<ItemBase> list;
+            if (EditOper_pg.TryGetSelectedRow(out itemTag, out list))
+            {
+                int index = list.IndexOf(itemTag);
+                // Excludes both the top row and an item not in the list (-1).
+                if (index > 0)
+                {
+                    list.Remove(itemTag);
+                    list.Insert(index - 1, itemTag);
+                    EditOper_pg.FromList(list);
+                    EditOper_pg.SelectRow(itemTag);
+                    AwakeSingleton(list);
+                }
+            }
+        }
+
+        private void CalculateSingleton(object sender, RoutedEventArgs e)
+        {
+            ItemBase itemTag;
+            List<ItemBase> list;
+            if (EditOper_pg.TryGetSelectedRow(out itemTag, out list))
+            {
+                int index = list.IndexOf(itemTag);
+                // Excludes both the last row and an item not in the list (-1).
+                if (index != -1 && index < list.Count - 1)
+                {
+                    list.Remove(itemTag);
+                    list.Insert(index + 1, itemTag);
+                    EditOper_pg.FromList(list);
+                    EditOper_pg.SelectRow(itemTag);
+                    AwakeSingleton(list);
+                }
+            }
+        }
+
+        private void AwakeSingleton(List<ItemBase> instance)
+        {
+            // Old sections are removed first so renamed entries leave no stale sections behind;
+            // sections are then numbered from 1 by list position. Example: moving the third item
+            // up renames EditOper_3_PageRotate to EditOper_2_PageRotate.
+            FillSingleton();
+            for (int i = 0; i < instance.Count; i++)
+            {
+                string name = instance[i].Section.Substring(instance[i].Section.IndexOfNth("_", 2) + 1);
+                instance[i].Section = "EditOper_" + (i + 1) + "_" + name;
+            }
+            EditOper_pg.ToIni(m_CollectionService);
+        }
+
+        internal static PropertyItemList AssetSingleton(in IniFile from)
+        {
+            PropertyItemList value = new PropertyItemList();
+
+            var list2 = from.EnumSections("EditOper_");
+            // No EditOper_ sections gives an empty list.
+            if (list2 == null)
+            {
+                return value;
+            }
+            // The sorted section names set the row order in the grid.
+            list2.Sort();
+            foreach (string current in list2)
+            {
+                try
+                {
+                    string processName = current.Substring(current.IndexOfNth("_", 2) + 1);
+                    // An unknown process name adds no row, and a failure reading one operation
+                    // drops only that row.
+                    switch (processName)
+                    {
+                        case "AddImageWatermark":
+                            Tp_ImageWatermark imageWatermark =
+                                Tp_ImageWatermark.FromIni(from, current, "");
+                            value.AddImageWatermarkPicker("", current, "", T._("Image watermark"),
+                                                          imageWatermark);
+                            break;
+                        case "AddTextWatermark":
+                            Tp_TextWatermark textWatermark =
+                                Tp_TextWatermark.FromIni(from, current, "");
+                            value.AddTextWatermarkPicker("", current, "", T._("Text watermark"),
+                                                         textWatermark);
+                            break;
+                        case "PageAutoRotate":
+                            value.AddCustomDialogPicker("", current, "", T._("Auto rotate pages"),
+                                                        new AutoRotatePages_CustomDialogData
+                                                        (in from, current));
+                            break;
+                        case "PageRotate":
+                            value.AddCustomDialogPicker("", current, "", T._("Rotate pages"),
+                                                        new RotatePages_CustomDialogData(in from, current));
+                            break;
+                    }
+                }
+                catch
+                {
+                }
+            }
+            return value;
+        }
+        #endregion
+
+        #region DIRECT METHODES
+
+        private void CreateSingleton(string item)
+        {
+            m_CollectionService.RemoveSection(item);
+        }
+
+        #endregion
+        #endregion
+    }
+}

@@ -1,0 +1,1315 @@
+using System;
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Windows;
+using System.Windows.Controls;
+using System.Windows.Data;
+using System.Windows.Documents;
+using System.Windows.Input;
+using System.Windows.Media;
+using System.Windows.Threading;
+using DocuFreezer.Database;
+using DocuFreezer.Lists;
+using TaskProcessor.Communicator;
+using Utils;
+
+namespace DocuFreezer.Expressions
+{
+    /// <summary>
+    /// Interaction logic for MainWindow.xaml
+    /// </summary>
+    public partial class Status
+    {
+        /// <summary>
+        /// Default order and width of the file list columns
+        /// </summary>
+        private string service;
+
+        /// <summary>
+        /// Mouse position at the press. It is the origin for the drag threshold and the adorner
+        /// offset.
+        /// </summary>
+        private Point singleton;
+        private List<DragAdorner> system;
+        private AdornerLayer model;
+        private bool m_Merchant;
+
+        /// <summary>
+        /// Featured-product entries. container indexes the one shown.
+        /// </summary>
+        private List<RepositoryExceptionMock> _Object;
+        private int container;
+
+        private DateTime _Adapter;
+        /// <summary>
+        /// True while the loading panel is shown. It also makes the loader update the file counter
+        /// text.
+        /// </summary>
+        private bool m_Exception;
+        /// <summary>
+        /// Header that shows a sort arrow. Non-null means the view is sorted.
+        /// </summary>
+        private GridViewColumnHeader order;
+
+        private DispatcherTimer m_Info;
+
+        /// <summary>
+        /// Zero-based index of the item being converted, used in the status bar.
+        /// </summary>
+        private int m_Collection;
+
+        /// <summary>
+        /// _Utils keeps the list across sessions (last.flist). _Ref turns off the missing-file
+        /// check, and _Repository turns off the password prompt. Both are reset at every run.
+        /// </summary>
+        internal bool _Utils;
+        internal bool _Ref;
+        internal bool _Repository;
+
+        private volatile PointTrackingMode @base;
+
+        private string _Database, m_Publisher, mapper, _Descriptor, annotation, wrapper;
+
+        private int _Pool;
+
+        /// <summary>
+        /// True when not activated.
+        /// </summary>
+        internal bool _Params;
+        private volatile bool _Invocation;
+
+        public int GlobalCounterOk
+        {
+            get { return _Pool; }
+            set { _Pool = value; }
+        }
+
+        public string AddDocuments_Folder
+        {
+            get { return mapper; }
+            set { mapper = value; }
+        }
+
+        public string AddFolders_Folder
+        {
+            get { return _Descriptor; }
+            set { _Descriptor = value; }
+        }
+
+        public string LoadFileList_Folder
+        {
+            get { return annotation; }
+            set { annotation = value; }
+        }
+
+        public string SaveFileList_Folder
+        {
+            get { return wrapper; }
+            set { wrapper = value; }
+        }
+
+        public string CustomFileTypesFilter
+        {
+            get { return m_Resolver; }
+            set { m_Resolver = value; }
+        }
+
+        public string StartStopBtnProperty
+        {
+            get { return m_Publisher; }
+            set { m_Publisher = value; }
+        }
+
+        /// <summary>
+        /// The trailing slash is removed so "folder + \\ + name" has one separator. Example:
+        /// "D:\Out\" is stored as "D:\Out".
+        /// </summary>
+        public string OutFolder
+        {
+            get { return _Database; }
+            set
+            {
+                if (_Database != value)
+                {
+                    _Database = Func.RemoveTrailingSlash(value);
+                    OnPropertyChanged("OutFolder");
+                }
+            }
+        }
+
+
+        #region ViewMenu submenu
+
+        /// <summary>
+        /// Comma-separated string of Header.Tag=Width pairs
+        /// </summary>
+        string ColumnsOrder
+        {
+            // Returns "Tag=Width" pairs for shown columns in display order, e.g.
+            // "Status=80,Index=50,Name=200". PostStatus reads it before any restore, so the first
+            // call snapshots the XAML columns.
+            get
+            {
+                var view = FileList.View as GridView;
+
+                // remember all columns before any of them is hidden
+                if (m_Comparator.IsEmpty())
+                {
+                    foreach (GridViewColumn column in view.Columns)
+                    {
+                        m_Comparator[(string) ((GridViewColumnHeader) column.Header).Tag] =
+                            new Tuple<GridViewColumn, double>(column, column.Width);
+                    }
+                }
+
+
+                string columnString = "";
+                foreach (GridViewColumn column in view.Columns)
+                {
+                    columnString += string.Format("{0}={1}", (string) ((GridViewColumnHeader) column.Header).Tag, column.Width);
+                    if (column != view.Columns.Last()) columnString += ",";
+                }
+                return columnString;
+            }
+
+            // Rebuilds the shown columns from the string. Pairs that are malformed, have an
+            // unknown tag, or have a width that does not parse as Int32 are skipped. Columns
+            // missing from the string stay hidden. Null or empty leaves the columns as they are.
+            set
+            {
+                if (value.IsNullOrEmpty())
+                    return;
+
+                var view = FileList.View as GridView;
+                view.Columns.Clear();
+
+                foreach (var item in value.Split(new[] { ',' }))
+                {
+                    var list = item.Split(new[] {'='});
+                    int width;
+                    if (list.Length == 2 && Int32.TryParse(list[1], out width) && m_Comparator.ContainsKey(list[0]))
+                    {
+                        m_Comparator[list[0]].Item1.Width = width;
+                        view.Columns.Add(m_Comparator[list[0]].Item1);
+                    }
+                }
+            }
+        }
+
+        private sealed class RefComparator
+        {
+            public string _RepositoryComparator;
+            
+            internal bool PushMerchant(GridViewColumn x)
+            {
+                return (string) ((GridViewColumnHeader)x.Header).Tag == _RepositoryComparator;
+            }
+        }
+
+        /// <summary>
+        /// True when a column with that Tag is shown. It is false when the view is not a GridView.
+        /// </summary>
+        private bool CompareStatus(string config)
+        {
+            RefComparator context = new RefComparator();
+            context._RepositoryComparator = config;
+            
+            GridView view = FileList.View as GridView;
+
+            if (view == null) return false;
+
+            return view.Columns.Any(context.PushMerchant);
+        }
+
+        private sealed class CodeObjectStub
+        {
+            public string m_DefinitionComparator;
+            
+            internal bool ResetMerchant(GridViewColumn x)
+            {
+                return (string) ((GridViewColumnHeader)x.Header).Tag == m_DefinitionComparator;
+            }
+        }
+
+        /// <summary>
+        /// Toggles a column. A re-added column goes to the end at its default width. Unknown tags
+        /// are ignored.
+        /// </summary>
+        private void MapStatus(string reference)
+        {
+            CodeObjectStub context = new CodeObjectStub();
+            context.m_DefinitionComparator = reference;
+
+            if (!m_Comparator.ContainsKey(context.m_DefinitionComparator)) return;
+            var view = FileList.View as GridView;
+            if (CompareStatus(context.m_DefinitionComparator))
+            {
+                var c = view.Columns.First(context.ResetMerchant);
+                view.Columns.Remove(c);
+            }
+
+            else
+            {
+                m_Comparator[context.m_DefinitionComparator].Item1.Width = m_Comparator[context.m_DefinitionComparator].Item2;
+                view.Columns.Add(m_Comparator[context.m_DefinitionComparator].Item1);
+            }
+
+            // Example: "Date" raises "IsDateColumnVisible".
+            OnPropertyChanged("Is" + context.m_DefinitionComparator + "ColumnVisible");
+        }
+        /// <summary>
+        /// Binded to submenu item IsChecked propery
+        /// </summary>
+        public bool IsDateColumnVisible
+        {
+            // The setters act only on a real change, because MapStatus flips the column rather
+            // than setting it.
+            get { return CompareStatus("Date"); }
+            set { if (value != CompareStatus("Date")) MapStatus("Date"); }
+        }
+
+        public bool IsTypeColumnVisible
+        {
+            get { return CompareStatus("Type"); }
+            set { if (value != CompareStatus("Type")) MapStatus("Type"); }
+        }
+
+        public bool IsSizeColumnVisible
+        {
+            get { return CompareStatus("Size"); }
+            set { if (value != CompareStatus("Size")) MapStatus("Size"); }
+        }
+
+        public bool IsPathColumnVisible
+        {
+            get { return CompareStatus("Path"); }
+            set { if (value != CompareStatus("Path")) MapStatus("Path"); }
+        }
+
+        public bool IsMailDeliveryTimeVisible
+        {
+            get { return CompareStatus("MailDeliveryTime"); }
+            set { if (value != CompareStatus("MailDeliveryTime")) MapStatus("MailDeliveryTime"); }
+        }
+
+        #endregion
+
+        #region File List context menu
+
+        /// <summary>
+        /// Reset columns. The defaults were captured at start-up from XAML, and the mail delivery
+        /// time column ends up hidden.
+        /// </summary>
+        private void CancelStatus(object sender, RoutedEventArgs e)
+        {
+            ColumnsOrder = service;    // default values
+
+            OnPropertyChanged("IsDateColumnVisible");
+            OnPropertyChanged("IsTypeColumnVisible");
+            OnPropertyChanged("IsSizeColumnVisible");
+            OnPropertyChanged("IsPathColumnVisible");
+            
+            IsMailDeliveryTimeVisible = false;
+            OnPropertyChanged("IsMailDeliveryTimeVisible");
+        }
+
+        private void ViewStatus(object sender, ExecutedRoutedEventArgs e)
+        {
+            
+        }
+
+        /// <summary>
+        /// Enables menu items before the menu opens. "Open containing folder" needs exactly one
+        /// selected item.
+        /// </summary>
+        private void ReflectStatus(object sender, ContextMenuEventArgs e)
+        {
+            bool oneItemSelected = FileList.SelectedItems.Count == 1;
+
+            Open_mnu.IsEnabled = FileList.SelectedItems.Count > 0;
+            Convert_mnu.IsEnabled = FileList.SelectedItems.Count > 0;
+            RemoveSelectedItems_mnu.IsEnabled = FileList.SelectedItems.Count > 0;
+            RemoveConvertedItems_mnu.IsEnabled = FileList.HasItems;
+            ClearList_mnu.IsEnabled = FileList.HasItems;
+            OpenContainingFolder_mnu.IsEnabled = oneItemSelected;
+        }
+
+        /// <summary>
+        /// Opens the item with its shell association. An archive item is first extracted to the
+        /// temp folder using the known passwords; a failed extraction opens nothing.
+        /// </summary>
+        private void DisableStatus(ConsumerFilterExpression item)
+        {
+            if (String.IsNullOrEmpty(item.Archive))
+            {
+                Process.Start(new ProcessStartInfo(item.ConcatProccesor()));
+            }
+
+            else
+            {
+                string tempPath;
+                if (global::Utils.Archive.ExtractFileToTemp(item.Archive,
+                                                      item.ConcatProccesor(),
+                                                      _Task.TempFolderPath,
+                                                      out tempPath,
+                                                      new global::Utils.Archive.ExtractFileParam
+                                                          {
+                                                              srcPwd = _Task.srcPwd
+                                                          })
+                    == ERetcode.OK)
+                {
+                    Process.Start(new ProcessStartInfo(tempPath));
+                }
+            }
+        }
+
+        private void RemoveStatus(object sender, RoutedEventArgs e)
+        {
+            ConsumerFilterExpression item = FileList.SelectedItem as ConsumerFilterExpression;
+            if (item != null)
+            {
+                DisableStatus(item);
+            }
+        }
+
+        private void CustomizeStatus(object sender, RoutedEventArgs e)
+        {
+            RunStatus(true);
+        }
+         
+        private void SetStatus(object sender, RoutedEventArgs e)
+        {
+            ExcludeStatus();
+        }
+
+        private void VerifyStatus(object sender, RoutedEventArgs e)
+        {
+            CreateStatus();
+        }
+
+        private void DefineStatus(object sender, RoutedEventArgs e)
+        {
+            ConcatStatus();
+        }
+
+        /// <summary>
+        /// For an archive item the archive file is shown.
+        /// </summary>
+        private void CountStatus(object sender, RoutedEventArgs e)
+        {
+            ConsumerFilterExpression item = FileList.SelectedItem as ConsumerFilterExpression;
+            if (item != null)
+            {
+                if (String.IsNullOrEmpty(item.Archive))
+                    Win32.ExploreFile(this.GetWindowHandle(), item.ConcatProccesor());
+                else
+                    Win32.ExploreFile(this.GetWindowHandle(), item.Archive);
+            }
+        }
+
+        /// <summary>
+        /// Any failure while opening a double-clicked item is ignored.
+        /// </summary>
+        private void PushStatus(object sender, MouseButtonEventArgs e)
+        {
+            try
+            {
+                var listBoxItem = Func.FindVisualAncestor<ListViewItem>((DependencyObject) e.OriginalSource);
+                if (listBoxItem != null)
+                {
+                    var task = FileList.ItemContainerGenerator.ItemFromContainer(listBoxItem) as ConsumerFilterExpression;
+                    if (task != null)
+                    {
+                        DisableStatus(task);
+                    }
+                }
+            }
+            catch
+            {
+            }
+        }
+
+        private void AssetStatus()
+        {
+            OnPropertyChanged("");
+        }
+
+        /// <summary>
+        /// The selection is copied first because SelectedItems shrinks as items leave. Unbinding
+        /// keeps the view from updating after every removal.
+        /// </summary>
+        private void ExcludeStatus()
+        {
+            List<ConsumerFilterExpression> selected = FileList.SelectedItems.Cast<ConsumerFilterExpression>().ToList();
+
+            FileList.DataContext = null;
+            selected.ForEach(FlushService);
+            FileList.DataContext = prototype;
+
+            FileList.Items.Refresh();
+            AssetStatus();
+        }
+
+        /// <summary>
+        /// Completed items are collected first because removing while enumerating the collection
+        /// would break the enumeration.
+        /// </summary>
+        private void CreateStatus()
+        {
+            var converted = new List<ConsumerFilterExpression>();
+            converted.AddRange(prototype.Where(item => item.m_Proc == ConsumerFilterExpression.Status.Completed));
+
+            if (converted.Count > 0)
+            {
+                foreach (var item in converted)
+                {
+                    prototype.Remove(item);
+                }
+
+                FileList.Items.Refresh();
+                AssetStatus();
+            }
+        }
+
+        /// <summary>
+        /// Deletes files flagged m_Instance, which are temp copies such as mail drops. It runs on
+        /// close when the list is not kept.
+        /// </summary>
+        private void OrderStatus()
+        {
+            // Delete temporary files (e.g. dropped from mail client)
+            foreach (ConsumerFilterExpression item in prototype)
+            {
+                if (item.m_Instance)
+                    Func.DeleteFile(item.ConcatProccesor());
+            }
+        }
+
+        #endregion
+
+        #region Drag-n-Drop list items
+
+        /// <summary>
+        /// A press on an item arms a drag. A press on a selected item while several are selected
+        /// switches to Multiple mode so the press does not collapse the selection; the next press
+        /// restores Extended.
+        /// </summary>
+        private void ResetStatus(object sender, MouseButtonEventArgs e)
+        {
+            if (FileList.SelectionMode != SelectionMode.Extended)
+                FileList.SelectionMode = SelectionMode.Extended;
+
+            var listBoxItem = Func.FindVisualAncestor<ListViewItem>((DependencyObject) e.OriginalSource);
+            if (listBoxItem != null)
+            {
+                m_Proccesor = SyntaxWalkerDepth.Leading;
+                singleton = e.GetPosition(null);
+                if (listBoxItem.IsSelected && FileList.SelectedItems.Count > 1)
+                {
+                    // add next selected items to drag object
+                    FileList.SelectionMode = SelectionMode.Multiple;
+                    return;
+                }
+            }
+
+            else
+            {
+                // Header clicks keep the selection. A click on empty space clears it.
+                var columnHeader = Func.FindVisualAncestor<GridViewColumnHeader>((DependencyObject) e.OriginalSource);
+                if (columnHeader != null) return;
+                FileList.UnselectAll(); // clear selection if clicked on empty space
+            }
+        }
+
+        private void FindStatus(object sender, MouseEventArgs e)
+        {
+            m_Proccesor = SyntaxWalkerDepth.Start;
+        }
+
+        /// <summary>
+        /// A drag starts only while armed and after the pointer moves past the system drag
+        /// distance.
+        /// </summary>
+        private void FillStatus(object sender, MouseEventArgs e)
+        {
+            if (m_Proccesor != SyntaxWalkerDepth.Leading)
+                return;
+
+            if (e.LeftButton == MouseButtonState.Pressed)
+            {
+                Point point = e.GetPosition(null);
+
+                if (Math.Abs(point.X - singleton.X) > SystemParameters.MinimumHorizontalDragDistance ||
+                    Math.Abs(point.Y - singleton.Y) > SystemParameters.MinimumVerticalDragDistance)
+                {
+                    this.InstantiateStatus<ConsumerFilterExpression>(e);
+                }
+            }
+        }
+
+        /// <summary>
+        /// Dragged items are ordered by display position. With a sort active, the sorted order
+        /// becomes the real list order, the selection is restored, and no drag starts this time.
+        /// Otherwise DoDragDrop blocks until the drop, and handlers and adorners are removed
+        /// afterwards.
+        /// </summary>
+        private void InstantiateStatus<T>(MouseEventArgs instance)
+        {
+            var listBoxItem = Func.FindVisualAncestor<ListViewItem>((DependencyObject) instance.OriginalSource);
+            if (listBoxItem == null)
+                return;
+            listBoxItem.IsSelected = true;
+
+            List<ConsumerFilterExpression> list = FileList.SelectedItems.Cast<ConsumerFilterExpression>().OrderBy(CollectService<T>).ToList();
+
+            if (IncludeStatus())
+            {
+                ConnectStatus();
+
+                FileList.SelectedItems.Clear();
+                foreach (var item in list)
+                {
+                    FileList.SelectedItems.Add(item);
+                }
+                return;
+            }
+
+            else
+            {
+                SortStatus(list);
+
+                FileList.PreviewDragOver += GetStatus;
+                FileList.DragLeave += new DragEventHandler(InterruptStatus);
+                FileList.DragEnter += new DragEventHandler(CheckStatus);
+
+                // RateStatus recognises the custom "dndFormat" as a reorder within the list.
+                var data = new DataObject("dndFormat", list);
+                DragDrop.DoDragDrop(FileList, data, DragDropEffects.Move);
+
+                FileList.PreviewDragOver -= GetStatus;
+                // Removal works with new delegates because delegates compare equal by target and
+                // method.
+                FileList.DragLeave -= new DragEventHandler(InterruptStatus);
+                FileList.DragEnter -= new DragEventHandler(CheckStatus);
+
+                for (int i = 0; i < system.Count; i++)
+                {
+                    model.Remove(system[i]);
+                    system[i] = null;
+                }
+                system.Clear();
+            }
+
+            // The sorted branch returns earlier; mouse up resets the state then.
+            m_Proccesor = SyntaxWalkerDepth.Start;
+        }
+
+        /// <summary>
+        /// Drop handler. Sources are tried in order: virtual files from a mail client, files from
+        /// the shell, then reorder within the list.
+        /// </summary>
+        private void RateStatus(object sender, DragEventArgs e)
+        {
+            if (e.Data.GetDataPresent("FileGroupDescriptor"))
+            {
+                try
+                {
+                    IteratorContainerList dataObject = new IteratorContainerList(e.Data);
+                    string[] filegroupDescriptor = (string[]) dataObject.GetData("FileGroupDescriptorW");
+                    MemoryStream[] fileContents = (MemoryStream[]) dataObject.GetData("FileContents");
+
+                    // The default expands to the user's Downloads\DocuFreezer folder.
+                    string temp_folder_for_temp_file = ForgotStatus(m_Reponse);
+                    if (!Func.CreateFolder(temp_folder_for_temp_file))
+                    {
+                        return;
+                    }
+
+                    var list = new List<Dictionaries.Authentication>();
+
+                    for (int i = 0; i < filegroupDescriptor.Length; i++)
+                    {
+                        string filegroupDescriptor1 = filegroupDescriptor[i];
+                        // Descriptor names and content streams are paired by index.
+                        MemoryStream fileContents1 = fileContents[i];
+
+                        string filename = Func.MakeFilenameUnique(LongPath.Combine(temp_folder_for_temp_file, filegroupDescriptor1));
+                        using (var fs = File.Create(filename))
+                        {
+                            fileContents1.WriteTo(fs);
+                            fs.Close();
+                        }
+
+                        // _Message marks the copy as temporary, so OrderStatus deletes it on close
+                        // when the list is not kept.
+                        var res = new Dictionaries.Authentication
+                                      {
+                                          stub = filename, _Message = true
+                                      };
+
+                        // Delivery time is read only while its column is shown.
+                        if (IsMailDeliveryTimeVisible)
+                        {
+                            FileType mailFileType;
+                            if (_Task.fileInfo.GetFileType(filename, out mailFileType) == ERetcode.OK && mailFileType == FileType.Msg || mailFileType == FileType.Eml)
+                            {
+                                res.m_Error = PrintStatus(filename);
+                            }
+                        }
+
+                        list.Add(res);
+                    }
+
+                    if (list.IsEmpty())
+                    {
+                        return;
+                    }
+
+                    int added = RestartStatus(TransferEncoding.DraggableList, list);
+                    if (added > 0)
+                    {
+                        PushService();
+                        ((IXLogger) m_Reader).Info(String.Format("DnD-Outlook:Loaded {0} file(s) to the list", added));
+                    }
+                }
+
+                catch
+                {
+                }
+                // A failing mail drop is ignored, and the other formats are not tried.
+                return;
+            }
+
+
+            if (e.Data.GetDataPresent(DataFormats.FileDrop))
+            {
+                string[] dragdropFilenames = (string[]) e.Data.GetData(DataFormats.FileDrop);
+
+                // required to build file list (eliminating logging paths length changes between runs)
+                var lst = new List<string>();
+                foreach (var t in dragdropFilenames)
+                {
+                    lst.Add(Win32.GetLongPathName(t));
+                }
+
+                if (lst.IsEmpty()) return;
+
+                m_Reader.PatchProccesor("Drag-n-Drop files recieved\n");
+
+                int offs = 0;
+                try
+                {
+                    // All dropped items share the first item's folder length as root offset. On
+                    // failure it stays 0.
+                    offs = LongPath.GetDirectoryName(dragdropFilenames[0]).Length;
+                }
+                catch
+                {
+                }
+                int added = RestartStatus(TransferEncoding.DraggableList, lst, null, offs);
+                if (added > 0)
+                {
+                    FileList.DataContext = prototype;
+                    FileList.ScrollIntoView(FileList.Items[FileList.Items.Count - 1]);
+                    ChangeService(PointTrackingMode.Idle);
+                }
+            }
+
+
+            else if (e.Data.GetDataPresent("dndFormat"))
+            {
+                // Each dragged item is removed and reinserted at the target row's current index. A
+                // drop outside any row moves the items to the end.
+                var cfes = e.Data.GetData("dndFormat") as List<ConsumerFilterExpression>;
+
+                var listBoxItem = Func.FindVisualAncestor<ListViewItem>((DependencyObject) e.OriginalSource);
+
+                foreach (var search in cfes)
+                {
+                    if (listBoxItem != null)
+                    {
+                        var dest = FileList.ItemContainerGenerator.ItemFromContainer(listBoxItem);
+
+                        int destinationIndex = FileList.Items.IndexOf(dest);
+                        // Targets no longer in the list are skipped.
+                        if (destinationIndex < 0) continue;
+                        prototype.Remove(search);
+                        prototype.Insert(destinationIndex, search);
+                    }
+
+                    else
+                    {
+                        prototype.Remove(search);
+                        prototype.Add(search);
+                    }
+                }
+
+                FileList.SelectedItems.Clear();
+                foreach (var item1 in cfes)
+                {
+                    FileList.SelectedItems.Add(item1);
+                }
+
+                // WPF 3.0 does not refresh list grid values
+                FileList.Items.Refresh();
+            }
+        }
+
+        /// <summary>
+        /// Highlights the row under the pointer unless it is one of the dragged rows. The old
+        /// background is kept in Tag for InterruptStatus.
+        /// </summary>
+        private void CheckStatus(object sender, DragEventArgs e)
+        {
+            if (!e.Data.GetDataPresent("dndFormat") || sender == e.Source)
+            {
+                e.Effects = DragDropEffects.None;
+            }
+
+            var listBoxItem = Func.FindVisualAncestor<ListViewItem>((DependencyObject) e.OriginalSource);
+            if (listBoxItem != null)
+            {
+                var item = listBoxItem.Content as ConsumerFilterExpression;
+                if (item != null)
+                {
+                    var cfes = e.Data.GetData("dndFormat") as List<ConsumerFilterExpression>;
+                    if (cfes != null && !cfes.Contains(item))
+                    {
+                        listBoxItem.Tag = listBoxItem.Background;
+                        listBoxItem.Background = new SolidColorBrush(Func.ToColor(4288208379u));
+                    }
+                }
+            }
+        }
+
+        /// <summary>
+        /// One translucent adorner per dragged row that has a container. Rows without a container
+        /// get none.
+        /// </summary>
+        private void SortStatus(List<ConsumerFilterExpression> param)
+        {
+            if (model == null)
+            {
+                model = AdornerLayer.GetAdornerLayer(FileList);
+            }
+
+            if (system == null)
+            {
+                system = new List<DragAdorner>();
+            }
+
+            foreach (ConsumerFilterExpression item in param)
+            {
+                var itemContainer = FileList.ItemContainerGenerator.ContainerFromItem(item) as ListViewItem;
+                if (itemContainer != null)
+                {
+                    DragAdorner simpleDragAdorner = new DragAdorner(itemContainer, itemContainer.RenderSize, new VisualBrush(itemContainer))
+                        {
+                            Opacity = 0.65
+                        };
+
+                    model.Add(simpleDragAdorner);
+                    system.Add(simpleDragAdorner);
+                }
+            }
+        }
+
+        /// <summary>
+        /// Cancels the drag once the pointer has left the list.
+        /// </summary>
+        private void VisitStatus(object sender, QueryContinueDragEventArgs e)
+        {
+            if (m_Merchant)
+            {
+                e.Action = DragAction.Cancel;
+                e.Handled = true;
+            }
+        }
+
+        /// <summary>
+        /// Leaving the list's content bounds sets m_Merchant. The row highlight is undone using the
+        /// brush saved in Tag.
+        /// </summary>
+        private void InterruptStatus(object sender, DragEventArgs e)
+        {
+            if (e.OriginalSource == FileList)
+            {
+                Point point = e.GetPosition(FileList);
+
+                var test = VisualTreeHelper.GetContentBounds(FileList);
+                if (!test.Contains(point))
+                {
+                    m_Merchant = true;
+                    e.Handled = true;
+                }
+            }
+
+            // Unhighlight item
+            var listBoxItem = Func.FindVisualAncestor<ListViewItem>((DependencyObject) e.OriginalSource);
+            if (listBoxItem != null)
+            {
+                var item = listBoxItem.Content as ConsumerFilterExpression;
+                if (item != null)
+                {
+                    var cfes = e.Data.GetData("dndFormat") as List<ConsumerFilterExpression>;
+                    if (cfes != null && !cfes.Contains(item))
+                    {
+                        if (listBoxItem.Tag != null) listBoxItem.Background = listBoxItem.Tag as Brush;
+                    }
+                }
+            }
+        }
+
+        /// <summary>
+        /// Adorners follow the pointer. Top is pointer Y minus press Y plus 1.3 rows. Example:
+        /// press at 200, pointer at 260, 20 px row gives 60 + 26 = 86.
+        /// </summary>
+        private void GetStatus(object sender, DragEventArgs e)
+        {
+            foreach (DragAdorner adorner in system)
+            {
+                adorner.OffsetLeft = e.GetPosition(FileList).X;
+                adorner.OffsetTop = e.GetPosition(this).Y - singleton.Y + adorner.AdornedElement.RenderSize.Height*1.3;
+            }
+        }
+
+        #endregion
+
+        #region Version check
+
+        private void CloneStatus()
+        {
+            FeaturedProductPanel.Visibility = Visibility.Collapsed;
+        }
+
+        /// <summary>
+        /// Opens the link of the current entry only when the index is in range.
+        /// </summary>
+        private void CalculateStatus(object sender, MouseButtonEventArgs e)
+        {
+            if (_Object != null && (container < _Object.Count))
+            {
+                Process.Start(value.EnableSingleton(_Object[container].m_DecoratorService));
+            }
+        }
+
+        private void AwakeStatus(object sender, RoutedEventArgs e)
+        {
+            FeaturedProductPanel.Visibility = Visibility.Collapsed;
+        }
+
+        #endregion
+
+        /// <summary>
+        /// Entry with a registry check. m_ProcService is true when the value exists under
+        /// CurrentUser, else under LocalMachine. Any registry error gives false.
+        /// </summary>
+        private class RepositoryExceptionMock
+        {
+            public string _AdvisorService;
+            public string text;
+
+            public string m_DecoratorService;
+            public bool m_ProcService;
+
+            public RepositoryExceptionMock(string def, string counter, string state)
+            {
+                InitializerComparator context;
+                context.itemComparator = counter;
+                context.accountComparator = state;
+
+                _AdvisorService = def;
+                try
+                {
+                    m_ProcService = DefineMerchant(Microsoft.Win32.RegistryHive.CurrentUser, ref context);
+                    if (!m_ProcService)
+                        m_ProcService = DefineMerchant(Microsoft.Win32.RegistryHive.LocalMachine, ref context);
+                }
+
+                catch
+                {
+                    m_ProcService = false;
+                }
+            }
+            
+            private static bool DefineMerchant(Microsoft.Win32.RegistryHive param, ref InitializerComparator selection)
+            {
+                return Win32.RegGetValue_32_64(param, selection.itemComparator, selection.accountComparator, null) != null;
+            }
+
+            private struct InitializerComparator
+            {
+                public string itemComparator;
+
+                public string accountComparator;
+            }
+        }
+
+        /// <summary>
+        /// Counters for one load. serviceComparator counts attempts and comparatorComparator counts
+        /// added files. The others count errors, duplicates, mask refusals, non-documents,
+        /// unsupported or missing apps, unsupported archive items and files not found.
+        /// </summary>
+        public class StatusComparator
+        {
+            public int serviceComparator = 0;
+            public int comparatorComparator = 0;
+            public int proccesorComparator = 0;
+            public int singletonComparator = 0;
+            public int _SystemComparator = 0;
+            public int m_ModelComparator = 0;
+            public int _MerchantComparator = 0;
+            public int objectComparator = 0;
+            public int m_ContainerComparator = 0;
+            public bool _AdapterComparator = false;
+            public List<string> _FilterComparator = new List<string>();
+            public List<Tuple<string, string>> exceptionComparator = new List<Tuple<string, string>>();
+            public List<string> _ValueComparator = new List<string>();
+            public List<string> m_PrototypeComparator = new List<string>();
+            public List<string> infoComparator = new List<string>();
+            public List<Tuple<string, AppId>> m_CollectionComparator = new List<Tuple<string, AppId>>();
+            public HashSet<string> _ConnectionComparator = new HashSet<string>();
+            public HashSet<string> m_UtilsComparator = new HashSet<string>();
+            public HashSet<Tuple<string, AppId>> bridgeComparator = new HashSet<Tuple<string, AppId>>();
+            
+            /// <summary>
+            /// The sets remove duplicate extensions; their contents are copied into lists for the
+            /// report.
+            /// </summary>
+            public void CountMerchant()
+            {
+                _ValueComparator = _ConnectionComparator.ToList();
+                infoComparator = m_UtilsComparator.ToList();
+                m_CollectionComparator = bridgeComparator.ToList();
+                // Build ABBYY OCR notification
+                var abbyy_info = (Application.Current.MainWindow as Status)._Task.appInfo.GetAppInfo(AppId.Local_XIP);
+                _AdapterComparator = abbyy_info != null && (abbyy_info.servicePack < 2);
+            }
+
+        }
+
+        /// <summary>
+        /// Custom sort for Status, Name, Size and MailDeliveryTime. Name compares logically, so
+        /// "file2" comes before "file10". Other keys, or objects that are not list items, compare
+        /// equal.
+        /// </summary>
+        private class TagAdapterAnnotation : System.Collections.IComparer
+        {
+            private string _RuleComparator;
+            public ListSortDirection visitorComparator;
+            public TagAdapterAnnotation(string res, ListSortDirection selection)
+            {
+                _RuleComparator = res;
+                visitorComparator = selection;
+            }
+
+            int System.Collections.IComparer.Compare(object setup, object reg)
+            {
+                int num = 0;
+
+                ConsumerFilterExpression item1;
+                if ((item1 = setup as ConsumerFilterExpression) != null)
+                {
+                    ConsumerFilterExpression item2;
+                    if ((item2 = reg as ConsumerFilterExpression) != null)
+                    {
+                        if (_RuleComparator == "Status")
+                        {
+                            num = item1.m_Proc - item2.m_Proc;
+                        }
+                        else if (_RuleComparator == "Name")
+                        {
+                            // LogicalComparer
+                            num = NativeMethods.StrCmpLogicalW(item1.Name, item2.Name);
+                        }
+                        else if (_RuleComparator == "Size")
+                        {
+                            var retval = item1._Global - item2._Global;
+                            // Reduced to -1/0/1 so the size difference is not returned as an int
+                            // directly.
+                            num = (retval < 0) ? -1 : (retval == 0) ? 0 : 1;
+                        }
+                        else if (_RuleComparator == "MailDeliveryTime")
+                        {
+                            num = DateTime.Compare(item1._Exporter, item2._Exporter);
+                        }
+                        if (visitorComparator == ListSortDirection.Descending)
+                        {
+                            num = -num;
+                        }
+                    }
+                }
+
+                return num;
+            }
+        }
+
+        /// <summary>
+        /// Each click flips the direction; the first click on an unsorted list gives Ascending.
+        /// Name, Size, Status and MailDeliveryTime sort through CustomSort, other columns through a
+        /// SortDescription.
+        /// </summary>
+        private ListSortDirection WriteStatus(ICollectionView view, string caller)
+        {
+            ListSortDirection sortOrder = ListSortDirection.Descending;
+            if (view.SortDescriptions.Count > 0)
+            {
+                SortDescription sortDescription = view.SortDescriptions[0];
+                if (sortDescription.PropertyName == caller)
+                    sortOrder = sortDescription.Direction;
+                view.SortDescriptions.Clear();
+            }
+
+
+            var lastView = (ListCollectionView) CollectionViewSource.GetDefaultView(FileList.ItemsSource);
+            if (lastView != null && lastView.CustomSort != null)
+                sortOrder = (lastView.CustomSort as TagAdapterAnnotation).visitorComparator;
+
+
+            sortOrder = ((sortOrder == ListSortDirection.Ascending) ? (ListSortDirection.Descending) : (ListSortDirection.Ascending));
+
+            // 
+            // Fix WPF 3.0 .NET BUG ( names case-sensetive comparison )
+            // 
+            if (caller != "Name" && caller != "Size" && caller != "Status" && caller != "MailDeliveryTime")
+                view.SortDescriptions.Add(new SortDescription(caller, sortOrder));
+
+            else if (lastView != null)
+                lastView.CustomSort = new TagAdapterAnnotation(caller, sortOrder);
+
+            return sortOrder;
+        }
+        #region Drag-n-Drop Column header
+
+        /// <summary>
+        /// True while a column sort is shown.
+        /// </summary>
+        private bool IncludeStatus()
+        {
+            return order != null;
+        }
+
+        /// <summary>
+        /// Makes the displayed order the real order. Items are copied in view order into a new
+        /// collection that keeps UniqueContent, sorts are cleared, and the arrow is reset. With no
+        /// sort it returns at once.
+        /// </summary>
+        private void ConnectStatus()
+        {
+            if (order == null) return;
+
+            ObservableUniqueCollection<ConsumerFilterExpression> newDnDList = new ObservableUniqueCollection<ConsumerFilterExpression>(new ValComparatorEntry())
+                {UniqueContent = prototype.UniqueContent};
+
+            foreach (var item in FileList.Items)
+            {
+                newDnDList.Add(item as ConsumerFilterExpression);
+            }
+
+            FileList.DataContext = null;
+            // The old collection is cleared while unbound; the new one holds the same items.
+            prototype.Clear();
+            FileList.Items.SortDescriptions.Clear();
+            var lastView = (ListCollectionView) CollectionViewSource.GetDefaultView(FileList.ItemsSource);
+            if (lastView != null && lastView.CustomSort != null)
+                lastView.CustomSort = null;
+
+            order.Column.HeaderTemplate = this.Resources["HeaderTemplateDefault"] as DataTemplate;
+
+            prototype = newDnDList;
+            FileList.DataContext = prototype;
+
+            order = null;
+        }
+
+        #endregion
+
+        #region INotifyPropertyChanged Members
+
+        public event PropertyChangedEventHandler PropertyChanged;
+
+        protected virtual void OnPropertyChanged(string propertyName)
+        {
+            if (PropertyChanged != null)
+            {
+                PropertyChanged(this, new PropertyChangedEventArgs(propertyName));
+            }
+        }
+
+        #endregion
+
+        /// <summary>
+        /// Expands environment variables and the %APPNAME% macro in the folder path
+        /// </summary>
+        /// <param name="first">Folder path with macros</param>
+        /// <returns>Expanded folder path</returns>
+        internal string ForgotStatus(string first)
+        {
+            // Environment variables are expanded first. Unknown names such as %APPNAME% are left
+            // as they are, so the replace still finds it, ignoring case.
+            return Environment.ExpandEnvironmentVariables(first).Replace("%APPNAME%", "DocuFreezer", StringComparison.InvariantCultureIgnoreCase);
+        }
+
+        #region User input events
+
+        /// <summary>
+        /// The drop hint shows only for an empty list outside the None state.
+        /// </summary>
+        public Visibility Visibility_0
+        {
+            get
+            {
+                if (ValidateService() != PointTrackingMode.None && prototype.Count <= 0)
+                {
+                    return Visibility.Visible;
+                }
+
+                return Visibility.Collapsed;
+            }
+        }
+
+        public PointTrackingMode ValidateService()
+        {
+            return @base;
+        }
+
+        /// <summary>
+        /// Terminated is final and later calls are ignored. Entering it starts the close poll and
+        /// skips the notifications. Leaving Paused resets the taskbar progress.
+        /// </summary>
+        public void ChangeService(PointTrackingMode info)
+        {
+            if (@base == PointTrackingMode.Terminated)
+                return;
+
+            // Reset progress bar when leaving Paused state
+            if (@base == PointTrackingMode.Paused && info != PointTrackingMode.Paused)
+                m_Request.ProgressValue = 0;
+
+
+            @base = info;
+
+            //
+            // Close program after background thread finishes
+            //
+            if (@base == PointTrackingMode.Terminated)
+            {
+                CompareService();
+                return;
+            }
+
+            // Yellow progress bar for Paused mode
+            m_Request.ProgressState = @base == PointTrackingMode.Paused
+                                              ? TaskbarItemProgressState.Paused
+                                              : TaskbarItemProgressState.Normal;
+
+            // Both OnPropertyChanged are requred for refresh without Execute command from background thread
+            OnPropertyChanged("IsUserActivityEnabled");
+            OnPropertyChanged("IsStartStopButtonEnabled");
+            OnPropertyChanged("CanUpdateNonEmptyList");
+            OnPropertyChanged("SBInfo_Status");
+            OnPropertyChanged("SBInfo_List");
+            OnPropertyChanged("DnDVisible");
+            OnPropertyChanged("StartStopBtnProperty");
+        }
+
+        /// <summary>
+        /// True when the output is one combined multipage PDF or TIFF. ListStatus then does not
+        /// restore subfolders.
+        /// </summary>
+        private bool PrepareStatus()
+        {
+            bool hasMerge = ((int)parser == (int)FileType.Pdf && _Task.S_Pdf.MultipageType == MultipageType.Multipage) ||
+                            ((int)parser == (int)FileType.Tiff && _Task.S_Tiff.MultipageType == MultipageType.Multipage);
+
+            return hasMerge;
+        }
+
+        #endregion
+
+        #region Status Bar
+
+        /// <summary>
+        /// User actions are allowed only while Idle or Paused.
+        /// </summary>
+        public bool IsUserActivityEnabled
+        {
+            get
+            {
+                return ValidateService() == PointTrackingMode.Idle ||
+                       ValidateService() == PointTrackingMode.Paused;
+            }
+        }
+
+        /// <summary>
+        /// Enabled while Running too, so the button can stop a run.
+        /// </summary>
+        public bool IsStartStopButtonEnabled
+        {
+            get
+            {
+                return ValidateService() == PointTrackingMode.Idle ||
+                    ValidateService() == PointTrackingMode.Running ||
+                    ValidateService() == PointTrackingMode.Paused;
+
+            }
+        }
+
+        public bool CanUpdateNonEmptyList
+        {
+            get
+            {
+                return IsUserActivityEnabled && FileList.Items.Count > 0;
+            }
+        }
+
+        public bool CanUpdateSelectedItems
+        {
+            get
+            {
+                return IsUserActivityEnabled && FileList.SelectedItems.Count > 0;
+            }
+        }
+
+        #endregion
+
+        /// <summary>
+        /// Lets pending input run, then reports whether a stop or termination was requested.
+        /// </summary>
+        public bool DeleteStatus()
+        {
+            Func.DoEvents();
+
+            return (ValidateService() == PointTrackingMode.Stopped || ValidateService() == PointTrackingMode.Terminated);
+        }
+
+        #region Implements
+
+        /// <summary>
+        /// Changing the output format sends every item back to Waiting.
+        /// </summary>
+        public string SelectedDocumentType
+        {
+            get
+            {
+                return Func.FileType2String(parser);
+            }
+            set
+            {
+                FileType newType = Func.String2DocumentType(value);
+                if (parser != newType)
+                {
+                    parser = newType;
+                    OnPropertyChanged("SelectedDocumentType");
+
+                    StopStatus();
+                }
+            }
+        }
+
+        #endregion
+    }
+ }

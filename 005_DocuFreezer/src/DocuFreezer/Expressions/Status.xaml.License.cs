@@ -1,0 +1,622 @@
+using System;
+using System.Collections.Generic;
+using System.Windows;
+using TaskProcessor.Communicator;
+using Utils;
+
+namespace DocuFreezer.Expressions
+{
+    /// <summary>
+    /// Interaction logic for MainWindow.xaml
+    /// </summary>
+    public partial class Status
+    {
+        #region File Loading
+
+        /// <summary>
+        /// State of one load run: counters, root offset, include masks and source kind.
+        /// </summary>
+        private sealed class ServiceSingletonMessage<T>
+        {
+            public StatusComparator resolverComparator;
+            public Status m_PublisherComparator;
+            public int m_MapperComparator;
+            public DateTime m_DescriptorComparator;
+
+            public List<string> m_AnnotationComparator;
+            public TransferEncoding _WrapperComparator;
+
+            internal void VisitMerchant()
+            {
+                new Pages.VisitorService(resolverComparator) {Owner = m_PublisherComparator}.ShowDialog();
+            }
+            
+            /// <summary>
+            /// Files first, then subfolders if recursion is on. A subfolder whose sub-path matches
+            /// an exclude mask is skipped with its whole subtree. Any IO error ends this folder
+            /// silently; files already added stay.
+            /// </summary>
+            internal void InterruptMerchant(string folderPath)
+            {
+                try
+                {
+                    foreach (var file in LongDirectory.GetFiles(folderPath))
+                    {
+                        if (m_PublisherComparator.ValidateService() == PointTrackingMode.Stopped)
+                        {
+                            return; // loading is cancelled
+                        }
+
+                        // true marks folder-scan files, whose mask refusals are not reported as
+                        // non-documents.
+                        GetMerchant(file, null, true, null);
+                    }
+
+                    if (m_PublisherComparator._Task.recurseSubfolders)
+                    {
+                        foreach (var folder in LongDirectory.GetDirectories(folderPath))
+                        {
+                            if (m_PublisherComparator.ValidateService() == PointTrackingMode.Stopped)
+                            {
+                                return; // loading is cancelled
+                            }
+
+                            //
+                            // Continue to build sub-folders list ONLY if user-defined partial PathMask is not matched to current folder
+                            //
+
+                            bool excluded = false;
+                            if (!m_PublisherComparator._Task.subfolderExcludeMasks.IsNullOrEmpty())
+                            {
+                                foreach (string partialPath in LongPath.GetAllSubPaths(folder))
+                                {
+                                    if (Func.IsMatchTextWithWildCardsList(partialPath, m_PublisherComparator._Task.subfolderExcludeMasks, false))
+                                    {
+                                        excluded = true;
+                                        break;
+                                    }
+                                }
+                            }
+
+                            if (!excluded) InterruptMerchant(folder);
+                        }
+                    }
+                }
+
+                catch
+                {
+                }
+            }
+
+            /// <summary>
+            /// Returns the index of the added item in prototype, or -1. Shortcuts, lists and
+            /// archives expand into their contents, return -1, and undo their own attempt count so
+            /// only the contents are counted.
+            /// </summary>
+            internal int GetMerchant(string @file, Archive.Entry arcEntry, bool fileInFolder, in Dictionaries.Authentication fee)
+            {
+                if (m_PublisherComparator.ValidateService() == PointTrackingMode.Stopped)
+                {
+                    return -1;
+                }
+
+
+                resolverComparator.serviceComparator++;
+
+
+                // Add only files that have specified extension/identities
+                string ext;
+                try
+                {
+                    ext = LongPath.GetExtension(file).ToLowerInvariant();
+                }
+                catch
+                {
+                    resolverComparator.proccesorComparator++;
+                    return -1;
+                }
+
+
+                // Root offset. Shortcut targets get 0, so subfolders are not restored for them.
+                int tmp = m_MapperComparator;
+
+
+                switch (ext)
+                {
+                    //
+                    // Shortcut
+                    //
+
+                    case ".lnk":
+                        string target;
+                        ERetcode lnkRes = BroadcasterService.ListModel(file, out target);
+                        if (lnkRes != ERetcode.OK)
+                        {
+                            // Report lists are capped at about 1024 entries so a huge folder
+                            // cannot grow them without bound.
+                            if (resolverComparator.exceptionComparator.Count <= 1024)
+                                resolverComparator.exceptionComparator.Add(new Tuple<string, string>(file, Func.GetErrorCodeString(lnkRes)));
+                            resolverComparator.proccesorComparator++;
+                            return -1;
+                        }
+
+                        // A shortcut to a folder adds only that folder's own files, without
+                        // recursion.
+                        if (Func.FolderExists(target))
+                        {
+                            foreach (var linkedFile in LongDirectory.GetFiles(target))
+                            {
+                                if (m_PublisherComparator.ValidateService() == PointTrackingMode.Stopped)
+                                {
+                                    return -1;
+                                }
+
+                                GetMerchant(linkedFile, null, false, null);
+                            }
+
+                            resolverComparator.serviceComparator--;
+                            return -1;
+                        }
+
+                        file = target;
+                        tmp = 0;
+                        break;
+
+                    //
+                    // File list
+                    //
+                    
+                    case ".lst":
+                    case ".flist":
+                        List<Dictionaries.Authentication> stb;
+                        // Nested lists also restore each entry's root offset and temp flag.
+                        if (m_PublisherComparator.CallStatus(@file, out stb) > 0 && !stb.IsNullOrEmpty())
+                        {
+                            foreach (Dictionaries.Authentication dictFileItem in stb)
+                            {
+                                if (m_PublisherComparator.ValidateService() == PointTrackingMode.Stopped)
+                                {
+                                    return -1;
+                                }
+
+                                int tmp2;
+                                if (dictFileItem.helper.IsNullOrEmpty())
+                                {
+                                    tmp2 = GetMerchant(dictFileItem.stub, null, false, dictFileItem);
+                                }
+                                else
+                                {
+                                    tmp2 = GetMerchant(dictFileItem.stub, 
+                                        new Archive.Entry
+                                        {
+                                            path = dictFileItem.stub,
+                                            archive = dictFileItem.helper,
+                                            duplicateIndex = dictFileItem._Dispatcher,
+                                            size = dictFileItem.m_Server,
+                                            lastModifiedTime = dictFileItem._Class,
+                                            mailDeliveryTime = dictFileItem.m_Error
+                                            
+                                        }, 
+                                            
+                                        false, dictFileItem);
+                                }
+
+                                if (tmp2 != -1)
+                                {
+                                    m_PublisherComparator.prototype[tmp2].CollectProccesor(dictFileItem._Indexer);
+                                    m_PublisherComparator.prototype[tmp2].m_Instance = dictFileItem._Message;
+                                }
+                            }
+                        }
+
+                        resolverComparator.serviceComparator--;
+                        return -1;
+                        
+                    //
+                    // Archives
+                    //
+                    
+                    case ".zip":
+                    case ".rar":
+                    case ".7z":
+                    case ".tar":
+                    case ".gzip":
+                    case ".pst":
+                    case ".ost":
+                    case ".p7m":
+                        List<Archive.Entry> list = null;
+
+                        // srcPwd is passed by ref to GetAttachments, so passwords it collects stay
+                        // for later files.
+                        ERetcode dres = Archive.IsArchiveExt(ext)
+                            ? Archive.GetFiles(file, out list, m_PublisherComparator._Task.TempFolderPath,
+                                m_PublisherComparator._Task.srcPwd)
+                            : m_PublisherComparator._Task.GetAttachments(file, ref list, ref m_PublisherComparator._Task.srcPwd);
+ 
+                        if (dres == ERetcode.OK)
+                        {
+                            foreach (var dir in list)
+                            {
+                                if (m_PublisherComparator.ValidateService() == PointTrackingMode.Stopped)
+                                {
+                                    return -1;
+                                }
+
+                                // Exclude folders
+                                if (!Archive.IsArchivePath(dir.path))
+                                {
+                                    GetMerchant(dir.path, dir, false, null);
+                                }
+                            }
+
+                            resolverComparator.serviceComparator--;
+                            return -1;
+                        }
+
+                        // An archive that cannot be read counts as one error.
+                        resolverComparator.proccesorComparator++;
+                        return -1;
+                }
+
+                // The loading panel appears after 256 attempts, and only while loading.
+                if (resolverComparator.serviceComparator > 256 && !m_PublisherComparator.m_Exception &&
+                    m_PublisherComparator.ValidateService() ==
+                    PointTrackingMode.Loading)
+                {
+                    m_PublisherComparator.LoadFilesPanelVisible = Visibility.Visible;
+                }
+
+
+                if (m_PublisherComparator.m_Exception)
+                {
+                    // The counter text is updated at most every 0.3 s.
+                    if ((DateTime.Now - m_DescriptorComparator).TotalSeconds > 0.3)
+                    {
+                        m_PublisherComparator.LoadingFiles_txt.Text = String.Format(global::Utils.Localization.T._("Loading files... ({0})"),
+                                                          resolverComparator.comparatorComparator);
+                        m_PublisherComparator.LoadingFile_txt.Text = file;
+                        Func.DoEvents();
+
+                        m_DescriptorComparator = DateTime.Now;
+                    }
+                }
+
+                AppId id;
+                int index;
+                ERetcode res = m_PublisherComparator.AddStatus(file, out id, out index, m_AnnotationComparator, tmp, arcEntry, resolverComparator, fee);
+
+                // ReSharper disable SwitchStatementMissingSomeCases
+                switch (res)
+                {
+                    case ERetcode.UnsuportedFileType:
+                    case ERetcode.AppNotInstalled:
+                        resolverComparator._MerchantComparator++;
+                        if (resolverComparator.bridgeComparator.Count<=1024)
+                        resolverComparator.bridgeComparator.Add(new Tuple<string, AppId>(ext, id));
+
+                        break;
+
+                    case ERetcode.EmptyFolderReference:
+                    case ERetcode.FileNotFound:
+                        resolverComparator.m_ContainerComparator++;
+                        if (resolverComparator._FilterComparator.Count < 1024)
+                            resolverComparator._FilterComparator.Add(file);
+
+                        break;
+
+                    case ERetcode.OK:
+                        resolverComparator.comparatorComparator++;
+                        break;
+
+                    case ERetcode.RefusedByMask:
+                        // A file the user picked or dropped directly and refused by a mask is
+                        // reported as not a document. From a folder scan it is dropped silently
+                        // and not counted as an attempt.
+                        if (!fileInFolder && (_WrapperComparator == TransferEncoding.DraggableList || _WrapperComparator == TransferEncoding.FileNames || _WrapperComparator == TransferEncoding.FilesFromClipboard))
+                        {
+                            goto case ERetcode.NotDocumentFile;
+                        }
+
+                        resolverComparator._SystemComparator++;
+                        // Mask refusals and duplicates leave the attempt count, so they alone do
+                        // not open the report.
+                        resolverComparator.serviceComparator--;
+                        break;
+
+                    case ERetcode.AlreadyBeenInList:
+                        resolverComparator.singletonComparator++;
+                        resolverComparator.serviceComparator--;
+                        break;
+
+                    case ERetcode.NotDocumentFile:
+                        resolverComparator.m_ModelComparator++;
+                        if (resolverComparator._ConnectionComparator.Count < 1024)
+                            resolverComparator._ConnectionComparator.Add(ext);
+                        if (resolverComparator.m_PrototypeComparator.Count <= 1024)
+                            resolverComparator.m_PrototypeComparator.Add(LongPath.GetFileName(file));
+                        break;
+
+                    case ERetcode.UnsupportedZipItems:
+                        resolverComparator.objectComparator++;
+                        if (resolverComparator.m_UtilsComparator.Count <= 1024) resolverComparator.m_UtilsComparator.Add(ext);
+                        if (resolverComparator.m_PrototypeComparator.Count <= 1024)
+                            resolverComparator.m_PrototypeComparator.Add(LongPath.GetFileName(file));
+                        break;
+
+                        //
+                        // Include unsupported files 
+                        //
+                    case ERetcode.UnableToLoadDLLs:
+                    case ERetcode.IncompatibleSettingsFile:
+                        goto case ERetcode.NotDocumentFile;
+
+                    default:
+                        if(resolverComparator.exceptionComparator.Count<=1024)
+                        resolverComparator.exceptionComparator.Add(new Tuple<string, string>(file, Func.GetErrorCodeString(res)));
+                        resolverComparator.proccesorComparator++;
+                        break;
+                }
+
+                return index;
+            }
+        }
+
+        #endregion
+
+        #region Save & Load list
+
+        /// <summary>
+        /// Imports a list. Excel goes to INI through the converter, and LogoutStatus rewrites that
+        /// INI in place. A shown sort is baked in before adding. Returns OK only if something was
+        /// added, BadFileFormat if entries exist but none were added, TagNotFound if nothing was
+        /// read. The log record gets the final code in finally.
+        /// </summary>
+        private ERetcode ManageStatus(string def, out int b)
+        {
+            b = 0;
+
+            ERetcode dres = ERetcode.TagNotFound;
+
+            var a =
+                ((XmlLogger) m_Reader).RedirectOutputTo(((XmlLogger) m_Reader)?.NewRec("Try load file-list \"" + def + "\"", "?"));
+
+            try
+            {
+                FileType t;
+                if (_Task.fileInfo.GetFileType(def, out t) == ERetcode.OK)
+                {
+                    // Convert to *.flist
+                    if (t == FileType.Xlsx || t == FileType.Xls)
+                    {
+                        string s = Func.GetUniqueFilepath(_Task.TempFolderPath, "import", "ini");
+
+                        // Create INI file with document fields
+                        dres = _Task.ConvertExcelToIniFile(def, s, new List<string>());
+                        if (dres != ERetcode.OK)
+                        {
+                            return dres;
+                        }
+
+                        dres = LogoutStatus(s);
+                        if (dres != ERetcode.OK)
+                        {
+                            return dres;
+                        }
+
+                        // Load fields from INI file
+                        def = s;
+                    }
+                }
+
+                List<Dictionaries.Authentication> select;
+                if (CallStatus(def, out select) > 0 && !select.IsNullOrEmpty())
+                {
+                    ConnectStatus();
+                    b = RestartStatus(TransferEncoding.List, select); // update ListBox
+
+                    dres = b > 0 ? ERetcode.OK : ERetcode.BadFileFormat;
+                }
+
+                else
+                {
+                    ((IXLogger) m_Reader).Warning("No files found in the file-list. May be invalid file-list format");
+                }
+            }
+            catch (Exception e)
+            {
+                ((IXLogger) m_Reader).Error(e.ToString());
+            }
+            finally
+            {
+                ((XmlLogger) m_Reader).RestoreOutput(a.Set(dres));
+            }
+
+            return dres;
+        }
+
+        /// <summary>
+        /// Reads a list file. It uses the first "FileList-*" section, else "FileList-DF". Items
+        /// gives the count, e.g. 2 means F_0 and F_1. An "I1" section selects the older layout.
+        /// Returns the count, or 0 on a load failure or zero items.
+        /// </summary>
+        private int CallStatus(string key, out List<Dictionaries.Authentication> selection)
+        {
+            selection = null;
+
+            IniFile second = new IniFile();
+            if (!second.LoadFromFile(key))
+            {
+                return 0;
+            }
+
+            string text;
+            var list = second.EnumSections("FileList-");
+            if (!list.IsNullOrEmpty()) text = list[0];
+            else
+            {
+                text = "FileList-DF";
+            }
+
+            int num = second.GetInt(text, "Items", 0, 0);
+            if (num==0) return 0;
+            
+            if (second.SectionExists("I1")) return LoginStatus(num, second, out selection);
+
+            selection = new List<Dictionaries.Authentication>(num);
+            for (var i = 0; i < num; i++)
+            {
+                text = $"F_{i}";
+                
+
+                var item = new Dictionaries.Authentication
+                               {
+                                   _Indexer = second.GetInt(text, "Root", 0, 0),
+                                   stub = second.GetString(text, "Path", "", 0),
+                                   
+                                   helper = second.GetString(text, "Archive", "", 0),
+                                   _Dispatcher = second.GetInt(text, "Archive", -1, 1),
+                                   m_Server = second.GetLong(text, "Size", 0, 0),
+                               };
+
+                try
+                {
+                    item._Class = DateTime.FromBinary(second.GetLong(text, "LastModifiedTime", DateTime.MinValue.ToBinary(), 0));
+                    item.stub = Environment.ExpandEnvironmentVariables(item.stub);
+                }
+
+                catch
+                {
+                    // An unreadable date becomes MinValue.
+                    item._Class = DateTime.MinValue;
+                }
+
+                try
+                {
+                    if (second.EntryExists(text, "MSG.MessageDeliveryTime"))
+                        item.m_Error = DateTime.FromBinary(second.GetLong(text, "MSG.MessageDeliveryTime", DateTime.MinValue.ToBinary(), 0));
+                }
+                catch
+                {
+                }
+                selection.Add(item);
+            }
+
+            return selection.Count;
+        }
+
+        /// <summary>
+        /// Older layout: sections I1 to In, 1-based, with only Root, Path and LastModifiedTime.
+        /// </summary>
+        private int LoginStatus(int keyID, IniFile second, out List<Dictionaries.Authentication> rule)
+        {
+            rule = new List<Dictionaries.Authentication>(keyID);
+            for (var i = 0; i < keyID; i++)
+            {
+                string text = $"I{i+1}";
+                
+                var item = new Dictionaries.Authentication
+                               {
+                                   _Indexer = second.GetInt(text, "Root", 0, 0),
+                                   stub = second.GetString(text, "Path", "", 0)
+                               };
+
+                try
+                {
+                    item.stub = Environment.ExpandEnvironmentVariables(item.stub);
+                }
+
+                catch
+                {
+                }
+
+                try
+                {
+                    item._Class = DateTime.FromBinary(second.GetLong(text, "LastModifiedTime", DateTime.MinValue.ToBinary(), 0));
+                }
+                catch
+                {
+                    item._Class = DateTime.MinValue;
+                }
+
+                rule.Add(item);
+            }
+
+            return rule.Count;
+        }
+
+        /// <summary>
+        /// Writes the list as F_0..F_n-1. Root is written only when positive. Size and date are
+        /// written only for archive items, and delivery time only when it is set. A failed save
+        /// returns FileOpenError.
+        /// </summary>
+        public ERetcode ResolveStatus(string ident)
+        {
+            IniFile iniFile = new IniFile();
+
+            iniFile.SetInt("FileList-DF", "Items", prototype.Count, 0);
+            iniFile.SetFloat("FileList-DF", "FLVersion", 0.7m, 0);
+
+            for (int i = 0; i < prototype.Count; i++)
+            {
+                string text = $"F_{i}";
+                iniFile.SetString(text, "Path", prototype[i].ConcatProccesor(), 0);
+                iniFile.SetString(text, "Type", "File", 0);
+                if (prototype[i].PublishProccesor() > 0)
+                    iniFile.SetInt(text, "Root", prototype[i].PublishProccesor(), 0);
+
+                if (!prototype[i].Archive.IsNullOrEmpty())
+                {
+                    iniFile.SetString(text, "Archive", prototype[i].Archive, 0);
+                    iniFile.SetInt(text, "Archive", prototype[i].LogoutProccesor(), 1);
+                    iniFile.SetLong(text, "Size", prototype[i]._Global, 0);
+                    iniFile.SetLong(text, "LastModifiedTime", prototype[i].Date.ToBinary(), 0, "{0:X16}");
+                }
+                if (prototype[i]._Exporter != DateTime.MinValue)
+                {
+                    iniFile.SetLong(text, "MSG.MessageDeliveryTime", prototype[i]._Exporter.ToBinary(), 0);
+                }
+            }
+            if (!iniFile.SaveToFile(ident)) return ERetcode.FileOpenError;
+
+            return ERetcode.OK;
+        }
+
+        /// <summary>
+        /// Converts an old-style file list ("FileList" section with "I&lt;n&gt;" items) to the current format in place
+        /// </summary>
+        private ERetcode LogoutStatus(string fileListPath)
+        {
+            IniFile iniFile = new IniFile();
+            if (!iniFile.LoadFromFile(fileListPath)) return ERetcode.TagNotFound;
+
+            // Zero or missing Items means the file is not a list of this kind.
+            int num = iniFile.GetInt("FileList", "Items", 0, 0);
+
+            if (num == 0)
+            {
+                return ERetcode.BadFileFormat;
+            }
+
+
+            IniFile iniFile2 = new IniFile();
+
+            iniFile2.SetInt("FileList-DF", "Items", num, 0);
+
+            for (int i = 0; i < num; i++)
+            {
+                string text = $"I{(i + 1)}";
+                string text2 = $"F_{i}";
+
+                iniFile2.SetString(text2, "Type", "File", 0);
+
+                iniFile2.SetString(text2, "Path", iniFile.GetString(text, "file", "", 0).Trim(), 0);
+            }
+
+            if (!iniFile2.SaveToFile(fileListPath)) return ERetcode.FileWriteError;
+
+            return ERetcode.OK;
+        }
+
+        #endregion
+    }
+}

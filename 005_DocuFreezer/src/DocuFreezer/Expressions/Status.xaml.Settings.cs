@@ -1,0 +1,1507 @@
+using System;
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.Linq;
+using System.Windows;
+using System.Windows.Controls;
+using System.Windows.Threading;
+using DocuFreezer.Connections;
+using DocuFreezer.Dictionaries;
+using DocuFreezer.Lists;
+using DocuFreezer.Pages;
+using DocuFreezer.Properties;
+using DocuFreezer.Shared;
+using DocuFreezer.Structs;
+using DocuFreezer.Visitors;
+using TaskProcessor.Communicator;
+using Utils;
+using Utils.Controls;
+using Utils.Localization;
+
+namespace DocuFreezer.Expressions
+{
+    /// <summary>
+    /// Interaction logic for MainWindow.xaml
+    /// </summary>
+    public partial class Status
+    {
+        /// <summary>
+        /// The cached list is destroyed so Load reads the file again.
+        /// </summary>
+        internal void RegisterStatus()
+        {
+            // Destroy currect to force read new binary list
+            product.DestroyProccesor();
+
+            // Read new
+            product.Load();
+
+            // Set session language
+            WPFLocalization.SetLanguage(value.readerService, "Localization");
+                
+            // Lazy initialization: reseed converter settings in work thread, only when / if Start button is pressed
+            _Task.refreshExecutorSettings = true;
+        }
+
+        internal void SearchStatus(string item)
+        {
+            // Read new binary list
+            product.Load(item);
+
+            // Set session language
+            WPFLocalization.SetLanguage(value.readerService, "Localization");
+
+            // Lazy initialization: reseed converter settings in work thread, only when / if Start button is pressed
+            _Task.refreshExecutorSettings = true;
+        }
+
+        #region Update Check
+
+        private DateTime CheckNewVerDate
+        {
+            get { return _Adapter; }
+            set { _Adapter = value; }
+        }
+
+        public string UpdateStatus()
+        {
+            return value.poolService.GetUserAgent();
+        }
+
+        /// <summary>
+        /// True when a check is due: checking is on and the last check is unknown, in the future,
+        /// or 7 or more days ago. Example: 3 days ago gives false, 8 days ago gives true. An
+        /// unreadable setting counts as never checked.
+        /// </summary>
+        private bool TestStatus()
+        {
+            if (!_Rule) return false;
+
+            DateTime checkNewVerDate;
+            DateTime now = DateTime.Now;
+
+            try
+            {
+                checkNewVerDate = Settings.Default.CheckNewVerDate;
+            }
+            catch
+            {
+                checkNewVerDate = DateTime.MinValue;
+            }
+            
+
+            if (checkNewVerDate != DateTime.MinValue && checkNewVerDate < now)
+            {
+                if ((now - checkNewVerDate).TotalDays < 7.0) return false;
+            }
+
+            return true;
+        }
+
+        /// <summary>
+        /// Expects "version url" separated by whitespace. A comma is made a dot, so "4,1" parses as
+        /// 4.1, which is then compared with the version built in here. The timestamp is saved only
+        /// when the reply parses, so failures are retried at the next start. The busy indicator is
+        /// hidden in finally.
+        /// </summary>
+        private bool CheckForUpdates()
+        {
+            if (!TestStatus()) return false;
+
+            try
+            {
+                BusyIndicator_prg.Visibility = Visibility.Visible;
+                
+
+                WebClientEx webClient = new WebClientEx();
+                
+                string strRes;
+
+                if (!webClient.GetFile(out strRes, value.ValidateSingleton(""), UpdateStatus()))
+                {
+                    // Failed to connect webfile, but ok
+
+                    var pos = ((XmlLogger) m_Reader).RedirectOutputTo(((XmlLogger)m_Reader).NewRec_Error("Get webfile Error"));
+                    ((IXLogger)m_Reader).Error(webClient.errorMsg);
+                    ((XmlLogger)m_Reader).RestoreOutput(pos);
+                    return false;
+                }
+
+                ((IXLogger)m_Reader).Ok("Check for updates: webfile downloaded");
+
+
+                // Verison\tDataUrl
+                string[] web_file = strRes.Split();
+                
+                if (web_file.Length != 2)
+                {
+                    return false;
+                }
+
+
+                web_file[0] = web_file[0].Replace(',', '.');
+
+
+                decimal result;
+                if (
+                    !Decimal.TryParse(web_file[0], System.Globalization.NumberStyles.Any,
+                                      System.Globalization.CultureInfo.InvariantCulture,
+                                      out result))
+                {
+                    return false;
+                }
+
+                var curVersion = 4m;
+                if (curVersion < result)
+                {
+                    new ObjectService {Owner = this}.PostProccesor(value.ListSingleton(web_file[0], web_file[1]), web_file[0]);
+                }
+
+                // Save last ckeck timestamp
+                Settings.Default.CheckNewVerDate = DateTime.Now;
+            }
+            finally
+            {
+                BusyIndicator_prg.Visibility = Visibility.Hidden;
+            }
+
+            return true;
+        }
+
+        #endregion
+
+        #region Expirity
+
+        /// <summary>
+        /// Runs the activation wizard; each page returns the next one or null. _Params then
+        /// reflects the result, and a failure is shown and logged. DisableService runs before and
+        /// after to update the caption.
+        /// </summary>
+        private void InitStatus()
+        {
+            if (!activation.RevertSystem())
+            {
+                return;
+            }
+
+            //
+            // Deny Start button
+            //
+            DisableService();
+
+
+            Printer op = new Observer(this);
+            do
+            {
+                op = op.ShowAsWizardPage();
+            } while (op != null);
+
+
+
+            if (activation.RevertSystem())
+            {
+                _Params = false;
+                ((IXLogger) m_Reader).Ok("Activation successfully completed");
+            }
+
+            else // Deny executing
+            {
+                _Params = true;
+
+                {
+                    StopService();
+
+
+                    string act = String.Format(T._("Your version of {0} has not been activated yet. Please note that the program will add a demo label to each of your converted document if not activated.\n\nPlease activate {0} automatically or manually with the help of our web form."), "DocuFreezer");
+
+                    RichMsgBox.Show(act,
+                        T._("Information"),
+                        RichMsgBox.ButtonKind.OK,
+                        MessageBoxImage.Information);
+
+
+                    // Get store for satus message
+                    var save = ((XmlLogger) m_Reader).RedirectOutputTo(((XmlLogger) m_Reader).NewRec_Warning("Activation failed"));
+                    ((IXLogger) m_Reader).Warning(act);
+                    ((XmlLogger) m_Reader).RestoreOutput(save);
+                }
+            }
+            DisableService();
+        }
+
+        #endregion
+
+        #region File Loading
+
+        /// <summary>
+        /// Visible only while Loading with the flag set. The setter stores the flag, and the getter
+        /// adds the state check.
+        /// </summary>
+        public Visibility LoadFilesPanelVisible
+        {
+            get
+            {
+                if (ValidateService() == PointTrackingMode.Loading && m_Exception)
+                {
+                    return Visibility.Visible;
+                }
+                else
+                {
+                    return Visibility.Collapsed;
+                }
+            }
+            set
+            {
+                m_Exception = value == Visibility.Visible;
+                OnPropertyChanged("LoadFilesPanelVisible");
+            }
+        }
+        // cancel loading of files
+        private void CalcStatus(object sender, RoutedEventArgs e)
+        {
+            // The loader checks for Stopped between items. RestartStatus sets Idle once the loop
+            // ends.
+            if (ValidateService() == PointTrackingMode.Loading)
+            {
+                LoadFilesPanelVisible = Visibility.Collapsed;
+
+                //
+                // Cancel current file loading
+                //
+                ChangeService(PointTrackingMode.Stopped);
+                Func.DoEvents();
+            }
+        }
+
+        #endregion
+
+        #region Custom methods
+
+        /// <summary>
+        /// Loads paths (files or folders) when T is string, otherwise Authentication entries. The
+        /// list is unbound during the load, then rebound and set to Idle. Returns how many were
+        /// added. Example: 10 tried, 7 added, 1 missing opens the report and logs "1 not found" and
+        /// "2 not loaded". Any exception ends the load silently; items added so far stay.
+        /// </summary>
+        private int RestartStatus<T>(TransferEncoding source, IEnumerable<T> selection, List<string> res = null, int offset = 0)
+        {
+            var service = new ServiceSingletonMessage<T>();
+            service.m_PublisherComparator = this;
+            service.m_MapperComparator = offset;
+            service.m_AnnotationComparator = res;
+            service._WrapperComparator = source;
+            service.resolverComparator = new StatusComparator();
+            
+            ChangeService(PointTrackingMode.Loading);
+            FileList.DataContext = null;
+            service.m_DescriptorComparator = DateTime.Now;
+            
+            try
+            {
+                // Any other T is read as a List of Authentication.
+                if (typeof (T) == typeof (String))
+                {
+                    foreach (string filePath in ((object) selection as IEnumerable<string>))
+                    {
+                        if (ValidateService() == PointTrackingMode.Stopped)
+                        {
+                            break;
+                        }
+
+                        if (Func.FolderExists(filePath))
+                        {
+                            service.InterruptMerchant(filePath);
+                        }
+
+                        else
+                        {
+                            service.GetMerchant(filePath, null, false, null);
+                        }
+                    }
+                }
+
+                else
+                {
+                    foreach (
+                        Dictionaries.Authentication fileInfo in ((object) selection as List<Dictionaries.Authentication>))
+                    {
+                        if (ValidateService() == PointTrackingMode.Stopped)
+                        {
+                            break;
+                        }
+
+                        // element in archive / file from list
+                        Archive.Entry info = null;
+                        if (!fileInfo.helper.IsNullOrEmpty())
+                        {
+                            info = new Archive.Entry
+                                {
+                                    path = fileInfo.stub,
+                                    archive = fileInfo.helper,
+                                    duplicateIndex = fileInfo._Dispatcher,
+                                    size = fileInfo.m_Server,
+                                    lastModifiedTime = fileInfo._Class,
+                                    mailDeliveryTime = fileInfo.m_Error
+                                };
+                        }
+
+                        int index = service.GetMerchant(fileInfo.stub, info, false, fileInfo);
+                        if (index != -1)
+                        {
+                            // Restores the entry's root offset and temp flag on the new item.
+                            prototype[index].CollectProccesor(fileInfo._Indexer);
+                            prototype[index].m_Instance = fileInfo._Message;
+                        }
+                    }
+                }
+            }
+
+            catch
+            {
+            }
+
+            FileList.DataContext = prototype;
+            LoadFilesPanelVisible = Visibility.Collapsed;
+            ChangeService(PointTrackingMode.Idle);
+
+
+
+            if (service.resolverComparator.serviceComparator != service.resolverComparator.comparatorComparator)
+            {
+                this.Dispatcher.BeginInvoke(new Action(service.VisitMerchant), DispatcherPriority.ContextIdle);
+
+                ((IXLogger)m_Reader).Info(
+                    String.Format("{0} file(s) attempt to load. Successfully loaded {1} file(s)",
+                                  service.resolverComparator.serviceComparator, service.resolverComparator.comparatorComparator));
+
+                if (service.resolverComparator.m_ContainerComparator > 0)
+                    ((IXLogger)m_Reader).Warning(
+                        String.Format("{0} file(s) are not found",
+                                      service.resolverComparator.m_ContainerComparator));
+
+                int badCount = service.resolverComparator.serviceComparator -
+                               (service.resolverComparator.comparatorComparator + service.resolverComparator.m_ContainerComparator);
+
+                if (badCount > 0) ((IXLogger)m_Reader).Warning(String.Format("{0} file(s) not loaded",badCount));
+            }
+
+            else
+            {
+                ((IXLogger)m_Reader).Ok(String.Format("{0} file(s) successfully loaded",
+                                                      service.resolverComparator.comparatorComparator));
+            }
+
+            return service.resolverComparator.comparatorComparator;
+        }
+
+        #endregion
+
+        #region File List control
+
+        /// <summary>
+        /// Order of checks: exclusion masks, include masks (null accepts all), convertibility,
+        /// existence for plain files, then add. comp receives the new index.
+        /// </summary>
+        private ERetcode AddStatus(string setup,
+                   out AppId vis,
+                   out int comp,
+                   List<string> asset2,
+                   int init3,
+                   Archive.Entry setup4,
+                   StatusComparator setup5,
+                   in Dictionaries.Authentication fee)
+        {
+            vis = (AppId)(-1);
+            comp = -1;
+
+
+            string fileName = LongPath.GetFileName(setup);
+
+
+            foreach (var mask in policy)
+            {
+                if (Func.IsMatchFilenameWithWildCards(fileName, mask, false)) return ERetcode.RefusedByMask;
+            }
+
+
+            if (asset2 != null)
+            {
+                bool matched = false;
+                foreach (var mask in asset2)
+                {
+                    if (Func.IsMatchFilenameWithWildCards(fileName, mask, false))
+                    {
+                        matched = true;
+                        break;
+                    }
+                }
+
+                if (!matched) return ERetcode.RefusedByMask;
+            }
+
+
+            ERetcode dres;
+
+            FileType c;
+            if (!_Task.CanConvertFile(setup, out c, out vis, out dres))
+            {
+                return dres;
+            }
+            
+            ConsumerFilterExpression cfe;
+            try
+            {
+                if (setup4 == null)
+                {
+                    LongFileInfo info;
+                    LongFileInfo.TryGetFileInfo(setup, out info);
+                    if (!info.Exists)
+                    {
+                        return ERetcode.EmptyFolderReference;
+                    }
+
+                    cfe = new ConsumerFilterExpression(c, info, init3);
+
+                    if ((cfe.m_Advisor == FileType.Msg || cfe.m_Advisor == FileType.Eml) && IsMailDeliveryTimeVisible)
+                    {
+                        // Than we have fee instance with read delivery time
+                        if (fee != null)
+                        {
+                            // A delivery time from the list entry wins. Otherwise it is read from
+                            // the message, unless it is already set.
+                            if (fee.m_Error != null) cfe._Exporter = (DateTime) fee.m_Error;
+                        }
+
+                        // Only when delivery time is not loaded from the file list
+                        else if (cfe._Exporter == DateTime.MinValue) cfe._Exporter = PrintStatus(setup);
+                    }
+                }
+
+                else
+                {
+                    cfe = new ConsumerFilterExpression(c, setup4);
+                }
+            }
+            catch
+            {
+                // Any failure while building the item is reported as CantCreateTempFile.
+                return ERetcode.CantCreateTempFile;
+            }
+
+
+            int countBefore = prototype.Count;
+            prototype.Add(cfe);
+            // An unchanged count after Add means an equal item is already listed. The new item is
+            // otherwise last.
+            if (prototype.UniqueContent && prototype.Count == countBefore) return ERetcode.AlreadyBeenInList;
+            comp = prototype.Count - 1;
+
+            return ERetcode.OK;
+        }
+
+        /// <summary>
+        /// Reads the delivery time from message metadata, stored in DateTime.ToBinary form, and
+        /// returns it as local time. A missing or unparsable value gives MinValue. It also shows
+        /// the loading panel.
+        /// </summary>
+        public DateTime PrintStatus(string config) // PrintMessageDeliveryTime
+        {
+            Dictionary<string, string> tags = null;
+
+            LoadFilesPanelVisible = Visibility.Visible;
+
+            List<string> names = null;
+            if (_Task.GetFileMetadata(config, ref names, "MSG", ref tags, false) == ERetcode.OK)
+            {
+                try
+                {
+                    if (tags?.ContainsKey("MSG.MessageDeliveryTime") == true)
+                        if (Int64.TryParse(tags["MSG.MessageDeliveryTime"], out long queryValue))
+                        {
+                            var deliveryTime = DateTime.FromBinary(queryValue);
+                            deliveryTime = deliveryTime.ToLocalTime();
+                            return deliveryTime;
+                        }
+                }
+                catch
+                {
+                }
+            }
+
+            return DateTime.MinValue;
+        }
+
+        #endregion
+
+        #region Task
+
+        /// <summary>
+        /// A path with '*' holds macros expanded per file in ListStatus, so it is not created here.
+        /// A relative path becomes absolute after creation, e.g. "out" under the current directory.
+        /// </summary>
+        private bool PopStatus()
+        {
+            if (OutFolder.Contains("*")) return true;
+
+            if (!LongDirectory.Exists(OutFolder))
+            {
+                bool created = false;
+                try
+                {
+                    created = Func.CreateFolder(OutFolder);
+                }
+                catch
+                {
+                }
+
+                if (!created)
+                {
+                    RichMsgBox.Show(String.Format(T._("Unable to create \"{0}\"!\nYou might not have sufficient permissions to create folder or entered wrong folder name"), OutFolder),
+                                    T._("Alert"),
+                                    RichMsgBox.ButtonKind.OK,
+                                    MessageBoxImage.Error);
+                    return false;
+                }
+            }
+
+
+            if (!LongPath.IsPathRooted(OutFolder))
+            {
+                OutFolder = LongPath.GetFullPath(OutFolder);
+            }
+
+            return true;
+        }
+
+        /// <summary>
+        /// For combined multipage output, asks what to do with an existing combined file, or uses
+        /// the remembered choice. Create picks a unique name and sets info so settings are reloaded
+        /// after the run. Open deletes the old file. Returns true only when cancelled.
+        /// </summary>
+        private bool NewStatus(ref bool info)
+        {
+            if (((int) parser == (int) FileType.Pdf && _Task.S_Pdf.MultipageType == MultipageType.Multipage) ||
+                ((int) parser == (int) FileType.Tiff && _Task.S_Tiff.MultipageType == MultipageType.Multipage))
+            {
+                string filePath = OutFolder + @"\" + (((int) parser == (int) FileType.Pdf) ? _Task.S_Pdf.CombineFile : _Task.S_Tiff.CombineFile);
+
+                if (LongFile.Exists(filePath))
+                {
+                    Tokenizer.SPFILEMODE mode = m_Definition;
+                    if (mode == Tokenizer.SPFILEMODE.Close)
+                    {
+                        var fileToCombine = new Tokenizer {Owner = this};
+                        fileToCombine.SetProccesor(filePath);
+                        fileToCombine.CancelProccesor();
+
+                        mode = fileToCombine.DefineProccesor();
+
+                        if (fileToCombine.RememberChoice_cbx.IsChecked ?? false)
+                            m_Definition = mode;
+                    }
+
+
+                    switch (mode)
+                    {
+                        case Tokenizer.SPFILEMODE.Create: // RENAME or CREATE
+                            string result = LongPath.GetFileName(Func.MakeFilenameUnique(filePath));
+                            if ((int)parser == (int)FileType.Pdf)
+                            {
+                                _Task.S_Pdf.CombineFile = result;
+                            }
+                            else if ((int)parser == (int)FileType.Tiff)
+                            {
+                                _Task.S_Tiff.CombineFile = result;
+                            }
+                            info = true;
+                            break;
+
+                        case Tokenizer.SPFILEMODE.Open: // BUILD IN CASE OF APPEND
+                            Func.DeleteFile(filePath);
+                            break;
+
+                        case Tokenizer.SPFILEMODE.Overwrite:
+                            break;
+
+                        default: // Cancelled
+                            return true;
+                    }
+                }
+            }
+            return false;
+        }
+
+        /// <summary>
+        /// PDF append target (InsertTo -1) in use: retry or ignore until it is free. Returns false
+        /// on cancel. The loop never runs for TIFF.
+        /// </summary>
+        private bool MoveStatus()
+        {
+            var params0 = _Task.S_Pdf;
+
+            string filePath = OutFolder + @"\" + params0.CombineFile;
+            while ((int)parser == (int)FileType.Pdf)
+            {
+                if (!(params0.InsertTo == -1 && Func.IsFileLocked(filePath, false)))
+                    break;
+
+                // "File is in use", Retry, Ignore
+                var msgToCombine = new Messages.Mock{Owner = this};
+                msgToCombine.DeleteComparator(filePath);
+                msgToCombine.IncludeComparator();
+                if (!msgToCombine.ReadComparator())
+                {
+                    return false;
+                }
+            }
+            return true;
+        }
+
+        /// <summary>
+        /// Only while Idle. The dialog shown depends on whether 300 files have been converted.
+        /// Closing it without a choice gives false.
+        /// </summary>
+        private bool DestroyStatus()
+        {
+            if (ValidateService() != PointTrackingMode.Idle)
+                return true;
+
+            if (GlobalCounterOk >= 300)
+            {
+                bool? dres3 = new PolicyPrototypeConnector(GlobalCounterOk)
+                {
+                    Owner = this
+                }.ShowDialog();
+                if (dres3 == null)
+                {
+                    return false;
+                }
+                return dres3.Value;
+            }
+
+            bool? dres2 =
+                new MessageMerchantStructBuilder
+                {
+                    Owner = this
+                }.ShowDialog();
+
+            if (dres2 == null)
+            {
+                return false;
+            }
+
+            return dres2.Value;
+        }
+
+        /// <summary>
+        /// Not activated: the demo flag is set before the run starts.
+        /// </summary>
+        private void RunStatus(bool deletev)
+        {
+            if (!activation.RevertSystem())
+            {
+                _Params = true;
+                StopService();
+            }
+
+            SetupStatus(deletev);
+        }
+
+        /// <summary>
+        /// Every item goes back to Waiting. A paused run becomes Idle, so the next Start begins
+        /// from scratch.
+        /// </summary>
+        internal void StopStatus()
+        {
+            foreach (ConsumerFilterExpression t in prototype)
+            {
+                t.m_Proc = ConsumerFilterExpression.Status.Waiting;
+            }
+
+
+            FileList.Items.Refresh();
+
+            AssetStatus();
+
+            if (ValidateService() == PointTrackingMode.Paused)
+            {
+                ChangeService(PointTrackingMode.Idle);
+            }
+        }
+
+        private bool PublishStatus()
+        {
+            foreach (ConsumerFilterExpression t in prototype)
+            {
+                if (t.m_Proc == ConsumerFilterExpression.Status.Completed)
+                    return true;
+            }
+
+            return false;
+        }
+
+        private bool CollectStatus()
+        {
+            foreach (ConsumerFilterExpression t in FileList.SelectedItems)
+            {
+                if (t.m_Proc == ConsumerFilterExpression.Status.Completed)
+                    return true;
+            }
+
+            return false;
+        }
+
+        private int FlushStatus()
+        {
+            int num = 0;
+            foreach (var t in prototype)
+            {
+                if (t.m_Proc == ConsumerFilterExpression.Status.Completed)
+                {
+                    num++;
+                }
+            }
+            return num;
+        }
+
+        private void ConcatStatus()
+        {
+            if (RichMsgBox.Show(T._("Do you really want to clear the list?"),
+                                     T._("Confirm"), RichMsgBox.ButtonKind.NoYes,
+                                     MessageBoxImage.Question) == RichMsgBox.Result.Yes)
+            {
+                prototype.Clear();
+                ChangeService(PointTrackingMode.Idle);
+            }
+        }
+
+        /// <summary>
+        /// Main conversion loop on the UI thread. Start while Running is a stop request. Output
+        /// folder, combined file and locked PDF are checked before anything runs, and completed
+        /// items are skipped.
+        /// </summary>
+        private void SetupStatus(bool isdef)
+        {
+            if (ValidateService() == PointTrackingMode.Running)
+            {
+                ChangeService(PointTrackingMode.Stopped);
+                return;
+            }
+
+            bool info = false;
+            if (!PopStatus()) return;
+            if (NewStatus(ref info)) return;
+            if (!MoveStatus()) return;
+
+
+            EnableStatus();
+
+            m_Reader.WriteProccesor(); // Required to init XmlLogger; get details on errors
+
+
+            _Ref = false;
+            _Repository = false;
+
+            int okFileCount = 0;
+
+            // When already-converted items are present: Idle asks whether to redo them (No keeps
+            // them skipped), Paused resumes and counts them as OK, any other state resets them.
+            if (isdef ? CollectStatus() : PublishStatus())
+            {
+                if (ValidateService() == PointTrackingMode.Idle)
+                {
+                    if (
+                        RichMsgBox.Show(T._("Do you want to process already processed files again?"),
+                                        T._("Confirm"),
+                                        RichMsgBox.ButtonKind.NoYes,
+                                        MessageBoxImage.Question) == RichMsgBox.Result.Yes)
+                        StopStatus();
+                }
+                else if (ValidateService() == PointTrackingMode.Paused)
+                {
+                    okFileCount = FlushStatus();
+                }
+                else
+                {
+                    StopStatus();
+                }
+            }
+
+            m_Collection = 0;
+            ChangeService(PointTrackingMode.Running);
+            int i = 0;
+            // Progress step per item, e.g. 4 items give 0.25 each. Skipped items still advance the
+            // bar.
+            var num = 1d / (isdef ? FileList.SelectedItems.Count : FileList.Items.Count);
+            m_Request.ProgressValue = 0;
+
+            DateTime tokenTs = DateTime.Now;
+
+            System.Collections.IEnumerable xx = isdef ? (System.Collections.IEnumerable) FileList.SelectedItems : FileList.Items;
+
+            foreach (object obj in xx)
+            {
+                m_Request.ProgressValue += num;
+
+                var consumerFilterExpression = obj as ConsumerFilterExpression;
+                if (consumerFilterExpression != null)
+                {
+                    if (consumerFilterExpression.m_Proc == ConsumerFilterExpression.Status.Completed) continue;
+
+
+                    FileList.ScrollIntoView(consumerFilterExpression);
+                    ChangeService(PointTrackingMode.Running);
+                    Func.DoEvents();
+
+
+                    if (ListStatus(consumerFilterExpression) == ERetcode.OK)
+                    {
+                        okFileCount++;
+                    }
+                    else
+                    {
+                        i++;
+                    }
+
+                    // Termination returns at once, with no post actions or dialogs; the close poll
+                    // takes over.
+                    if (ValidateService() == PointTrackingMode.Terminated)
+                    {
+                        return;
+                    }
+
+                    if (ValidateService() == PointTrackingMode.Stopped)
+                    {
+                        break;
+                    }
+                }
+
+                ++m_Collection;
+            }
+
+            //
+            // Post convert actions
+            //
+            if (okFileCount > 0 && !String.IsNullOrEmpty(_Token))
+            {
+                ((IXLogger) m_Reader).Info("Run post convert action: " + _Token);
+                // Each file goes as a CollageFiles query with TIFF output into OutFolder.
+                // BuildMode 0 in the section stops after the first file.
+                int ext = 1;
+                foreach (var file in watcher)
+                {
+                    Prg_txt.Text = $"Doing {_Token}; {ext++} file of {watcher.Count}";
+                    Func.DoEvents();
+
+                    IniFile iniFile = ((IniFile) product).Clone("PostConvert_1_CollageFiles");
+
+                    iniFile.RenameSection("PostConvert_1_CollageFiles", "Query");
+                    iniFile.SetString("Query", "Verb", "CollageFiles", 0);
+                    Func.SetFileType(iniFile, "Query", "OutFormat", _Task.fileInfo, FileType.Tiff, 0);
+                    iniFile.SetString("Query", "OutFolder", OutFolder, 0);
+                    iniFile.SetString("Query", "F_0", file, 0);
+
+                    var costNum = this._Task.SendCommand(iniFile);
+
+                    if (costNum == ERetcode.OK)
+                    {
+                        ((IXLogger) m_Reader).Info(_Token + " " + file);
+                        ((IXLogger) m_Reader).Ok(" Ok ");
+                    }
+
+                    else
+                    {
+                        ((IXLogger) m_Reader).Error(_Token + " " + file + " error=" + Func.GetErrorCodeString(costNum));
+                    }
+
+                    if (iniFile.GetInt("Query", "BuildMode", 0, 0) == 0)
+                        break;
+                }
+
+                RemoveService(false);
+            }
+
+            // The unique combined name went into settings; the reload brings back the configured
+            // one.
+            if (info)
+            {
+                product.Load();
+            }
+
+            // A stopped run ends Paused so Start can resume it; any other run ends Idle.
+            ChangeService
+                (ValidateService() == PointTrackingMode.Stopped ? PointTrackingMode.Paused : PointTrackingMode.Idle);
+
+            // ChangeService() resets progress only when leaving Paused state
+            if (ValidateService() != PointTrackingMode.Paused)
+                m_Request.ProgressValue = 0;
+
+            FileList.UnselectAll();
+
+            //
+            // Do not show INFO messages if paused
+            //
+            if (ValidateService() == PointTrackingMode.Paused) return;
+
+
+            //
+            // Show messages OK - successful, ERROR - failed on file
+            //
+
+            bool removeConverted = false;
+            // Failures show the error dialog. A clean run shows the summary only when _Connection
+            // is set. The answer decides whether converted items are removed.
+            if (i > 0)
+            {
+                removeConverted = new PolicyService
+                {
+                    Owner = this,
+                    parserService = okFileCount,
+                    databaseService = i
+                }
+                    .RegisterSingleton() ??
+                         false;
+            }
+            else if (_Connection)
+            {
+                removeConverted = new PageMapPage
+                {
+                    Owner = this,
+                    watcherService = okFileCount,
+                    _TokenService = (DateTime.Now - tokenTs)
+                }
+                    .CallSingleton() ??
+                         false;
+            }
+
+            // Source files are moved, copied or deleted before converted items leave the list,
+            // because that step finds files through the list.
+            StartStatus();
+            if (removeConverted && _Bridge)
+            {
+                CreateStatus(); // Delete converted items
+            }
+        }
+
+        /// <summary>
+        /// Looks for a "PostConvert_&lt;n&gt;_CollageFiles" section. Example:
+        /// "PostConvert_1_CollageFiles" gives the text after the second '_', "CollageFiles".
+        /// Sections are sorted, so the lowest wins.
+        /// </summary>
+        private void EnableStatus()
+        {
+            watcher.Clear();
+            _Token = "";
+
+            var sections = ((IniFile) product).EnumSections("PostConvert_");
+            if (!sections.IsNullOrEmpty())
+            {
+                sections.Sort();
+
+                foreach (var section in sections)
+                {
+                    var command = section.Substring(section.IndexOfNth("_", 2) + 1);
+                    if (command == "CollageFiles")
+                    {
+                        _Token = command;
+                        break;
+                    }
+                }
+            }
+        }
+
+        private ERetcode ListStatus(ConsumerFilterExpression task)
+        {
+            // Any early exit leaves an error code on the item.
+            task._Decorator = ERetcode.OUT_OF_MEMORY; // when nothing is done, signal error
+            try
+            {
+                task.m_Proc = ConsumerFilterExpression.Status.Running;
+                FileList.Items.Refresh();
+                Func.DoEvents();
+
+
+                // Output folder may contain macros
+                string outFolder = OutFolder;
+                bool replaceMasks = false;
+                // A macro folder is expanded per source file, and subfolders are not restored
+                // then.
+                if (outFolder.Contains("*"))
+                {
+                    MacrosWrapper macroWrapper = new MacrosWrapper {srcFilepath = task.ConcatProccesor()};
+                    outFolder = macroWrapper.Expand(outFolder, null);
+                    replaceMasks = true;
+                }
+
+
+                // Restore source subfolders in the output folder
+
+                if (
+                    _Task.restoreSubfolders &&
+                    task.PublishProccesor() > 0 &&
+                    !PrepareStatus() &&
+                    !replaceMasks &&
+                    task.Path.Length > task.PublishProccesor())
+                {
+                    outFolder = Func.AppendTrailingSlash(outFolder);
+                    string subFolder = task.Path.Substring(task.PublishProccesor());
+                    // Example: root offset 7 on "C:\Docs\A\x" leaves "\A\x"; the leading slash is
+                    // dropped before it is appended.
+                    outFolder += subFolder[0] == '/' || subFolder[0] == '\\' ? subFolder.Substring(1) : subFolder;
+
+                    if (!Func.CreateFolder(outFolder))
+                    {
+                        return ERetcode.CantCreateOutFolder;
+                    }
+                }
+
+
+                bool retry;
+                do
+                {
+                    ((IXLogger) m_Reader).GetPos(ref task.producer, ref task.interpreter);
+
+                    if (ValidateStatus(task))
+                    {
+                        IniFile settings = new IniFile();
+
+                        int itemNo = FileList.Items.IndexOf(task);
+                        // ListItemNo is 1-based, for use in macros.
+                        settings.SetInt("MacrosInfo", "ListItemNo", itemNo + 1, 0);
+
+                        string existingFile;
+                        // In Skip mode an existing output file counts as success without
+                        // converting. Archive items never take this path.
+                        if (_Task.existingFileActions == ExistingFileMode.Skip &&
+                            String.IsNullOrEmpty(task.Archive) &&
+                            _Task.TryBuildOutputFilename(task.ConcatProccesor(), parser, outFolder, out existingFile) &&
+                            LongFile.Exists(existingFile))
+                        {
+                            task._Decorator = ERetcode.OK;
+                        }
+                        else
+                        {
+                            task._Decorator = _Task.PopSingleton(task, outFolder, parser, settings);
+                        }
+                    }
+
+                    // the conversion progress
+                    ((IXLogger) m_Reader).GetPos(ref task.m_Param, ref task.interpreter);
+
+                    // retry with a password if one was entered
+                    ChangeStatus(task, out retry);
+                } while (retry);
+
+                // Callback errors
+                switch (task._Decorator)
+                {
+                    case ERetcode.UserHasAnnounced:
+                        // A user cancel leaves the item Paused, not Error.
+                        task.m_Proc = ConsumerFilterExpression.Status.Paused;
+                        break;
+
+                    case ERetcode.OK:
+                        task.m_Proc = ConsumerFilterExpression.Status.Completed;
+                        // The total is persisted and decides which dialog DestroyStatus shows.
+                        GlobalCounterOk++;
+                        break;
+
+                    default:
+                        task.m_Proc = ConsumerFilterExpression.Status.Error;
+                        break;
+                }
+
+                FileList.Items.Refresh();
+                Func.DoEvents();
+            }
+            catch (Exception e)
+            {
+                RichMsgBox.Show(e.Message, "", RichMsgBox.ButtonKind.OK, MessageBoxImage.Information);
+                return ERetcode.DRIVER_ERROR;
+            }
+
+            return task._Decorator;
+        }
+
+        /// <summary>
+        /// Missing source file: Close stops the run, Browse swaps in the chosen path, anything else
+        /// gives FileNotFound. Archive items are not checked, and _Ref turns the check off.
+        /// </summary>
+        private bool ValidateStatus(ConsumerFilterExpression task)
+        {
+            if (!_Ref)
+            {
+                if (task.Archive.IsNullOrEmpty())
+                {
+                    if (!LongFile.Exists(task.ConcatProccesor()))
+                    {
+                        SetterValueDic iov = new SetterValueDic {Owner = this};
+                        iov.RestartComparator(task.ConcatProccesor());
+                        iov.SearchComparator();
+                        
+                        switch (iov.PrintComparator())
+                        {
+                            case SetterValueDic.ExpressionComparator.Close:
+                                ChangeService(PointTrackingMode.Stopped);
+                                task._Decorator = ERetcode.UserHasAnnounced;
+                                return false;
+
+                            case SetterValueDic.ExpressionComparator.Browse:
+                                task.SortProccesor(iov.CalcComparator());
+                                return true;
+
+                            default:
+                                ((IXLogger) m_Reader).Error("File \"" + task.ConcatProccesor() + "\" not found");
+                                task._Decorator = ERetcode.FileNotFound;
+                                return false;
+                        }
+                    }
+                }
+            }
+
+            return true;
+        }
+
+        /// <summary>
+        /// On an unreadable PDF or DOC, asks for a password. A new password is added to srcPwd once
+        /// and the conversion is retried. Close stops the run, and _Repository turns the prompt
+        /// off.
+        /// </summary>
+        private void ChangeStatus(ConsumerFilterExpression asset, out bool col)
+        {
+            col = false;
+            if (!_Repository && (asset._Decorator == ERetcode.UnableToReadPdf ||
+                                 asset._Decorator == ERetcode.UnableToReadDoc))
+            {
+                var pinp = new ParamVisitor {Owner = this};
+
+                pinp.ChangeComparator(asset.ConcatProccesor());
+                pinp.DestroyComparator();
+                switch (pinp.InsertComparator())
+                {
+                    case ParamVisitor.PropertyServiceAttribute.Ok:
+                        break;
+
+                    case ParamVisitor.PropertyServiceAttribute.Close:
+                        ChangeService(PointTrackingMode.Stopped);
+                        asset._Decorator = ERetcode.UserHasAnnounced;
+                        return;
+
+                    default:
+                        return;
+                }
+
+
+                if (!String.IsNullOrEmpty(pinp.ComputeComparator()))
+                {
+                    if (_Task.srcPwd == null)
+                        _Task.srcPwd = new List<string>();
+                    
+                    if (!_Task.srcPwd.Contains(pinp.ComputeComparator()))
+                        _Task.srcPwd.Add(pinp.ComputeComparator());
+
+                    col = true;
+                }
+            }
+        }
+
+        private void StartStatus()
+        {
+            InsertStatus("Succeed", ConsumerFilterExpression.Status.Completed, _Task.succeedFilesAction,
+                          _Task.processedFolder);
+            InsertStatus("Failed", ConsumerFilterExpression.Status.Error, _Task.failedFilesAction,
+                          _Task.unableToProcessFolder);
+        }
+
+        private sealed class PoolComparator
+        {
+            public ConsumerFilterExpression.Status _TaskComparator;
+
+            internal bool CloneMerchant(ConsumerFilterExpression item)
+            {
+                return item.m_Proc == _TaskComparator;
+            }
+        }
+
+        /// <summary>
+        /// Applies the action to items with the given status. Copy and move create the target
+        /// folder and rename on name clashes. Move is copy then delete; if the delete fails it
+        /// counts as an error and the copy stays. Always returns OK after the loop; errors are only
+        /// logged.
+        /// </summary>
+        private ERetcode InsertStatus(string last, ConsumerFilterExpression.Status visitor, TaskInvoker.PostProcessFilesAction @field, string param2)
+        {
+            PoolComparator context = new PoolComparator();
+            context._TaskComparator = visitor;
+
+            if (@field == TaskInvoker.PostProcessFilesAction.LeaveInPlace)
+            {
+                return ERetcode.OK;
+            }
+
+            if (@field == TaskInvoker.PostProcessFilesAction.Copy ||
+                @field == TaskInvoker.PostProcessFilesAction.Move)
+            {
+                if (!Func.FolderExists(param2) && !Func.CreateFolder(param2))
+                {
+                    ((IXLogger)m_Reader).Error(String.Format("({0}) Can't create output folder: \"{1}\"\n", @field, param2));
+                    return ERetcode.CantCreateOutFolder;
+                }
+            }
+
+            int okCount = 0, errCount = 0;
+            foreach (var t in prototype.Where(context.CloneMerchant))
+            {
+                switch (@field)
+                {
+                    case TaskInvoker.PostProcessFilesAction.Copy:
+                        if (!Func.CopyFile(t.ConcatProccesor(), LongPath.Combine(param2, LongPath.GetFileName(t.ConcatProccesor())), Func.CopyFileMode.Rename))
+                        {
+                            ((IXLogger)m_Reader).Error("Error copy \"" + t.ConcatProccesor() + "\" to \"" + param2 + "\"\n");
+                            errCount++;
+                        }
+
+                        else
+                        {
+                            okCount++;
+                        }
+                        break;
+
+                    case TaskInvoker.PostProcessFilesAction.Move:
+                        if (
+                            !(Func.CopyFile(
+                                            t.ConcatProccesor(),
+                                            LongPath.Combine(param2, LongPath.GetFileName(t.ConcatProccesor())),
+                                            Func.CopyFileMode.Rename
+                                            )
+                              &&
+                              Func.DeleteFile(
+                                              t.ConcatProccesor()
+                                              )
+                             ))
+                        {
+                            ((IXLogger)m_Reader).Error("Error move \"" + t.ConcatProccesor() + "\" to \"" + param2 + "\"\n");
+                            errCount++;
+                        }
+
+                        else
+                        {
+                            okCount++;
+                        }
+                        break;
+
+                    case TaskInvoker.PostProcessFilesAction.Delete:
+                        if (!Func.DeleteFile(t.ConcatProccesor()))
+                        {
+                            ((IXLogger)m_Reader).Error("Error delete \"" + t.ConcatProccesor() + "\"\n");
+                            errCount++;
+                        }
+
+                        else
+                        {
+                            okCount++;
+                        }
+                        break;
+                }
+            }
+
+            if (okCount > 0 && errCount == 0)
+            {
+                ((IXLogger)m_Reader).Ok(String.Format("{0} ({1}): {2} files processed\n", last, @field, okCount));
+            }
+
+            else if (errCount > 0)
+            {
+                ((IXLogger)m_Reader).Error(String.Format("{0} ({1}): {2} files processed, {3} failed\n", new object[]{last, @field, okCount, errCount}));
+            }
+            return ERetcode.OK;
+        }
+
+        #endregion
+
+        #region Settings
+
+        /// <summary>
+        /// Restores user settings. If GlobalCounterOk cannot be read, PatchStatus ends the process.
+        /// The XAML column order is captured before the restore; a restored order missing Index,
+        /// Status or Name falls back to it.
+        /// </summary>
+        public void PostStatus()
+        {
+            try
+            {
+                GlobalCounterOk = Settings.Default.GlobalCounterOk;
+            }
+            catch (Exception e) // Settings is read-only
+            {
+                PatchStatus(e.Message);
+                return;
+            }
+            AddDocuments_Folder = Settings.Default.AddDocuments_Folder;
+            AddFolders_Folder = Settings.Default.AddFolders_Folder;
+            LoadFileList_Folder = Settings.Default.LoadFileList_Folder;
+            SaveFileList_Folder = Settings.Default.SaveFileList_Folder;
+            _Rule = Settings.Default.CheckForUpdates;
+            CustomFileTypesFilter = Settings.Default.CustomFileTypesFilter;
+            service = ColumnsOrder;
+            try
+            {
+                ColumnsOrder = Settings.Default.ColumnsOrder;
+                if (!ColumnsOrder.Contains("Index=") ||
+                    !ColumnsOrder.Contains("Status=") ||
+                    !ColumnsOrder.Contains("Name="))
+                    ColumnsOrder = service;
+            }
+            catch
+            {
+                ColumnsOrder = service;
+            }
+
+            WindowExtensions.CenterWindow(this, Settings.Default.WindowWidth, Settings.Default.WindowHeight);
+
+
+            // initialization of converter settings ( config.ini )
+            RegisterStatus();
+
+
+            // Restore combo box value, because converter settings could be changed in RegisterStatus()
+            SelectDocumentType_cbx.SelectedValue = SelectedDocumentType;
+        }
+
+        /// <summary>
+        /// Reloads last.flist from the settings folder when lists are kept between sessions.
+        /// </summary>
+        public void QueryStatus()
+        {
+            if (_Utils)
+            {
+                string text = product.FolderPath + @"\last.flist";
+                if (LongFile.Exists(text))
+                {
+                    int num;
+                    ManageStatus(text, out num);
+                }
+            }
+        }
+
+        /// <summary>
+        /// Saves user settings. last.flist is written, or deleted when the list is empty, before
+        /// product is saved.
+        /// </summary>
+        public void ComputeStatus()
+        {
+            Settings.Default.GlobalCounterOk = GlobalCounterOk;
+            Settings.Default.AddDocuments_Folder = AddDocuments_Folder;
+            Settings.Default.AddFolders_Folder = AddFolders_Folder;
+            Settings.Default.LoadFileList_Folder = LoadFileList_Folder;
+            Settings.Default.SaveFileList_Folder = SaveFileList_Folder;
+            Settings.Default.CheckForUpdates = _Rule;
+            Settings.Default.CustomFileTypesFilter = CustomFileTypesFilter;
+            Settings.Default.ColumnsOrder = ColumnsOrder;
+            Settings.Default.WindowWidth = Width;
+            Settings.Default.WindowHeight = Height;
+            Settings.Default.Save();
+
+
+            //
+            // Save last document file list ( button Load list )
+            //
+            if (_Utils)
+            {
+                string reponse = product.FolderPath + @"\last.flist";
+                if (prototype.Count > 0)
+                {
+                    ResolveStatus(reponse);
+                }
+                else
+                {
+                    Func.DeleteFile(reponse);
+                }
+            }
+
+
+            // Must be after saving the document list
+            product.Save();
+        }
+
+        /// <summary>
+        /// Settings storage cannot be read: deletes this program's folders under local application
+        /// data and explains what happened. The message and the process kill run in finally, even
+        /// if deletion throws.
+        /// </summary>
+        private void PatchStatus(string message)
+        {
+            try
+            {
+                string[] array = LongDirectory.GetDirectories(System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData) + @"\zenbeZo_SIA", "DocuFreezer*.*");
+
+
+                List<string> list = new List<string>();
+                foreach (string text in array)
+                {
+                    if (!Func.DeleteFolder(text)) list.Add(text); // add - do not delete
+                }
+                if (list.Count == 0)
+                {
+                    message += "\n\nError fixed. Please restart DocuFreezer.";
+                }
+                else
+                {
+                    message += "\nUnable to fix the error. Please delete the following folder(s):";
+                    foreach (string text2 in list)
+                    {
+                        message = message + "\n" + text2;
+                    }
+                    message += "\n\nAnd then restart DocuFreezer.";
+                }
+
+                return;
+            }
+            catch
+            {
+                return;
+            }
+
+            finally
+            {
+                RichMsgBox.Show(message, "Alert", RichMsgBox.ButtonKind.OK, MessageBoxImage.Error);
+                System.Diagnostics.Process.GetCurrentProcess().Kill();
+            }
+        }
+
+        #endregion
+
+        #region Drag_N_Drop Column header
+
+        /// <summary>
+        /// Header click sorts. Index and the padding header are ignored. The arrow moves to the
+        /// clicked header, and order remembers it for ConnectStatus.
+        /// </summary>
+        private void SelectStatus(object sender, RoutedEventArgs e)
+        {
+            var columnHeader = e.OriginalSource as GridViewColumnHeader;
+            if (columnHeader != null && columnHeader.Role != GridViewColumnHeaderRole.Padding)
+            {
+                string field = columnHeader.Tag as string;
+                if (!string.IsNullOrEmpty(field) && field!="Index")
+                {
+                    if (WriteStatus(FileList.Items, field) == ListSortDirection.Ascending)
+                    {
+                        columnHeader.Column.HeaderTemplate = FileList.Resources[field == "Status" ? "HeaderTemplateArrowUp_WO_Text" : "HeaderTemplateArrowUp"] as DataTemplate;
+                    }
+                    else
+                    {
+                        columnHeader.Column.HeaderTemplate = FileList.Resources[field == "Status" ? "HeaderTemplateArrowDown_WO_Text" : "HeaderTemplateArrowDown"] as DataTemplate;
+                    }
+
+                    if (order != null && order != columnHeader)
+                        order.Column.HeaderTemplate = this.Resources["HeaderTemplateDefault"] as DataTemplate;
+
+                    order = columnHeader;
+                }
+            }
+        }
+
+        #endregion
+    }
+}

@@ -1,0 +1,1318 @@
+using System;
+using System.Collections.Generic;
+using System.Collections.Specialized;
+using System.ComponentModel;
+using System.Diagnostics;
+using System.Linq;
+using System.Windows;
+using System.Windows.Controls;
+using System.Windows.Input;
+using System.Windows.Interop;
+using System.Windows.Media;
+using System.Windows.Threading;
+using DocuFreezer.Annotations;
+using DocuFreezer.Attributes;
+using DocuFreezer.Configurations;
+using DocuFreezer.Database;
+using DocuFreezer.Dictionaries;
+using DocuFreezer.Lists;
+using DocuFreezer.Mocks;
+using DocuFreezer.Pages;
+using DocuFreezer.Shared;
+using DocuFreezer.Structs;
+using DocuFreezer.Visitors;
+using DocuFreezer.Wrappers;
+using TaskProcessor.Communicator;
+using Utils;
+using Utils.Controls;
+using Utils.Localization;
+using Utils.Styles;
+using WindowsHelper = Utils.Win32;
+
+namespace DocuFreezer.Expressions
+{
+    /// <summary>
+    /// Interaction logic for MainWindow.xaml
+    /// </summary>
+    public partial class Status : Window, INotifyPropertyChanged
+    {
+        /// <summary>
+        /// Every column with the width it had in XAML, keyed by header Tag. The ColumnsOrder getter
+        /// fills it once, so a column that is hidden later can still be found and re-added.
+        /// </summary>
+        private Dictionary<string, Tuple<GridViewColumn, double>> m_Comparator = new Dictionary<string, Tuple<GridViewColumn, double>>();
+        /// <summary>
+        /// Drag gesture state. ResetStatus sets Leading on a press over a list item. FindStatus and
+        /// the end of InstantiateStatus set it back to Start.
+        /// </summary>
+        private SyntaxWalkerDepth m_Proccesor = SyntaxWalkerDepth.Start;
+        internal InstanceExceptionWrapper activation = new InstanceExceptionWrapper("DocuFreezer",
+                                                                                    4,
+                                                                                    0,
+                                                                                    (Application.Current as WrapperService).poolService.PopModel());
+
+        internal WrapperService value = Application.Current as WrapperService;
+        /// <summary>
+        /// The list bound to FileList. AddStatus treats an Add that leaves the count unchanged as a
+        /// duplicate, so the comparer passed here decides what counts as the same file.
+        /// </summary>
+        internal ObservableUniqueCollection<ConsumerFilterExpression> prototype = new ObservableUniqueCollection<ConsumerFilterExpression>(new ValComparatorEntry());
+        
+        #region data
+
+        /// <summary>
+        /// Gates the success summary after a run with no failed files.
+        /// </summary>
+        internal bool _Connection = true;
+
+        /// <summary>
+        /// Must be true for a "remove converted" answer from the summary dialog to take effect.
+        /// </summary>
+        public bool _Bridge = true;
+
+        /// <summary>
+        /// Update-check switch, saved as CheckForUpdates.
+        /// </summary>
+        internal bool _Rule = true;
+
+
+        /// <summary>
+        /// Whether closing asks to save the list. It is cleared when the user ticks "remember my
+        /// choice".
+        /// </summary>
+        internal bool visitor = true;
+
+        /// <summary>
+        /// Remembered answer when a combined output file already exists. Close means ask every
+        /// time.
+        /// </summary>
+        internal Tokenizer.SPFILEMODE m_Definition = Tokenizer.SPFILEMODE.Close;
+
+        /// <summary>
+        /// Files handed to the post-convert action. _Token names that action and is empty when
+        /// there is none.
+        /// </summary>
+        internal List<string> watcher = new List<string>();
+        internal string _Token = "";
+
+        /// <summary>
+        /// Folder for files dropped from mail clients. ForgotStatus expands the macros in it.
+        /// </summary>
+        internal string m_Reponse = "%USERPROFILE%\\Downloads\\%APPNAME%";
+
+        /// <summary>
+        /// Filename masks that make AddStatus refuse a file whatever else matches.
+        /// </summary>
+        public List<string> policy = new List<string>();
+
+        internal FileType parser = FileType.Pdf;
+        /// <summary>
+        /// ';'-separated masks for "Add folder". "*.*" accepts every file.
+        /// </summary>
+        private string m_Resolver = "*.*";
+
+
+        internal DescriptorService _Task = new DescriptorService
+        {
+            useABC = false,
+            useOCR = true
+        };
+
+        internal ValueContainerConfig m_Reader = new ValueContainerConfig("DocuFreezer");
+        internal FacadeServiceAttribute product = new FacadeServiceAttribute((Application.Current as WrapperService).poolService.CalcModel());
+
+        /// <summary>
+        /// Layout code from AwakeService: -1 unknown, 0 normal, 1 compact. It starts at -1, so the
+        /// first SizeChanged always applies a layout.
+        /// </summary>
+        private int m_Code = -1;
+
+        #endregion
+
+        /// <summary>
+        /// Cached filter of the "Add files" dialog
+        /// </summary>
+
+        private string _Registry = "";
+
+        public Status()
+        {
+            value.PostSingleton(this, WindowChrome_Style.WindowKind.MainWindow);
+
+            // The chrome help button and system-menu item 1027 both open the About dialog through
+            // FindService.
+            WindowChrome_Style.Instance.OnHelpClick += FindService;
+
+            InitializeComponent();
+        }
+
+        /// <summary>
+        /// Loaded handler. The converter link and the logger are set up before settings are
+        /// restored, because PostStatus reloads converter settings. Licence, last list and update
+        /// check are deferred to ConcatService at ContextIdle.
+        /// </summary>
+        private void InvokeStatus(object sender, RoutedEventArgs e)
+        {
+            product.NewProccesor(_Task);
+
+            // Initialize logger
+            _Task.Setup("DocuFreezer", m_Reader, false);
+            _Task.EditOperSettings = product;
+
+            StopService();
+
+
+            // Add hook for the system menu commands
+            nint windowHandle = this.GetWindowHandle();
+            // The HwndSource exists only once the window has a handle, so the hook is added here
+            // and not in the constructor.
+            HwndSource hWindowSource = HwndSource.FromHwnd(windowHandle);
+            hWindowSource.AddHook(RevertStatus);
+
+            // Restore program settings
+            PostStatus();
+
+
+            // Create log file
+            string filepath;
+            // Without a log file the path is shown and ViewService ends the process. Nothing after
+            // this line runs in that case.
+            if (!m_Reader.ComputeProccesor(out filepath))
+            {
+                RichMsgBox.Show(T._("Can't create log file\n\n") + filepath,
+                                T._("Alert"),
+                                RichMsgBox.ButtonKind.OK,
+                                MessageBoxImage.Error);
+                ViewService("dummy");
+            }
+
+
+            value._ProductService = m_Reader;
+
+
+            SelectDocumentType_cbx.AddProccesor();
+
+            // Extra system-menu entries. IDs 1024 to 1027 must match the cases in RevertStatus.
+            // 0x0800 adds a separator line.
+            nint hSysMenu = NativeMethods.GetSystemMenu(windowHandle, false);
+            NativeMethods.AppendMenu(hSysMenu, 0x0800 /* MF_SEPARATOR */, 0, String.Empty);
+            NativeMethods.AppendMenu(hSysMenu, 0 /* MF_ENABLED */, 1024,
+                                     T._("Edit ini settings…\tCtrl+Alt+i"));
+            NativeMethods.AppendMenu(hSysMenu, 0 /* MF_ENABLED */, 1025,
+                                     T._("Edit low-level settings…\tCtrl+Alt+s"));
+            NativeMethods.AppendMenu(hSysMenu, 0 /* MF_ENABLED */, 1026,
+                                     T._("View log…\tCtrl+Alt+L"));
+            NativeMethods.AppendMenu(hSysMenu, 0 /* MF_ENABLED */, 1027,
+                                     T._("About…"));
+
+
+            CloneStatus();
+
+
+            // ContextIdle lets layout and first rendering finish before ReadStatus opens any
+            // dialog.
+            Dispatcher.BeginInvoke(new Action(ConcatService), DispatcherPriority.ContextIdle);
+
+        }
+
+        /// <summary>
+        /// Deferred start-up. The licence is checked before the last list is restored, and
+        /// DisableService runs after InitStatus so the caption shows the result.
+        /// </summary>
+        private void ReadStatus()
+        {
+            // Status bar text and button enable states are computed from the state, so it is
+            // brought to Idle first.
+            if (ValidateService() != PointTrackingMode.Idle) ChangeService(PointTrackingMode.Idle);
+
+            AssetStatus();
+
+
+            // Check license
+            InitStatus();
+            // Check license later too, after DLL upadte
+            DisableService();
+
+
+            // Restore last session - if set in INI
+            QueryStatus();
+
+
+            // Check for updates
+            if (TestStatus()) Application.Current.Dispatcher.BeginInvoke(new Action(ManageService), DispatcherPriority.ContextIdle);
+
+
+            // Mark application as Ready to work
+            m_Reader.PatchProccesor("Waiting for work");
+        }
+
+        /// <summary>
+        /// Window procedure hook. It always returns zero. Setting handled is what keeps a command
+        /// from reaching default processing.
+        /// </summary>
+        private nint RevertStatus(nint hwnd, int msg, nint wParam, nint lParam, ref bool handled)
+        {
+            if (msg == 0x0112) // WM_SYSCOMMAND
+            {
+                switch ((int) wParam)
+                {
+                    // The usual keyboard move is replaced by putting the cursor at the caption
+                    // centre. Example: Width 900 gives window point (450, 16), which is converted
+                    // to screen coordinates.
+                    case 0xF010: // SC_MOVE
+                        // Put mouse cursor in the middle of the window caption
+                        Point titleLocation = PointToScreen(new Point(Width / 2, 16));
+                        NativeMethods.SetCursorPos((int) titleLocation.X, (int) titleLocation.Y);
+                        // Marked handled so the default move loop does not start.
+                        handled = true;
+                        break;
+
+                    // Commands appended to the system menu in InvokeStatus.
+                    case 1024:
+                        WindowCommands.EditIniFile_Command.Execute(null, null);
+                        handled = true;
+                        break;
+
+                    case 1025:
+                        WindowCommands.EditLowLevelSettings_Command.Execute(null, null);
+                        handled = true;
+                        break;
+
+                    case 1026:
+                        WindowCommands.ViewLog_Command.Execute(null, null);
+                        handled = true;
+                        break;
+
+                    case 1027:
+                        FindService(null, null);
+                        handled = true;
+                        break;
+                }
+            }
+
+            return IntPtr.Zero;
+        }
+
+        #region ThreadJob
+
+        /// <summary>
+        /// Used when the window is closed during a conversion. A timer waits until the converter is
+        /// no longer busy, then closes the window.
+        /// </summary>
+        private void CompareService()
+        {
+            // 50 ticks is 5 microseconds. The ApplicationIdle priority is what spaces the
+            // callbacks.
+            m_Info = new DispatcherTimer(TimeSpan.FromTicks(50), DispatcherPriority.ApplicationIdle,
+                                         MapService, Application.Current.Dispatcher);
+            m_Info.Start();
+        }
+
+        private void MapService(object sender, EventArgs e)
+        {
+            if (_Task.Busy)
+            {
+                m_Info.Start();
+                return;
+            }
+
+            m_Info.Stop();
+            // Close re-enters CancelService. The state is now Terminated, not Running, so the
+            // settings save and cleanup steps run.
+            Close();
+        }
+
+        /// <summary>
+        /// Closing handler. Steps run in this order: save-list prompt, running check, temp-file
+        /// cleanup, settings save, converter cleanup, and closing the log last so every earlier
+        /// step can still log.
+        /// </summary>
+        private void CancelService(object sender, System.ComponentModel.CancelEventArgs e)
+        {
+            // Asked only while prompting is on and the list has items.
+            if (visitor &&
+                !((IEnumerable<ConsumerFilterExpression>) prototype).IsEmpty())
+            {
+                bool reset = false;
+
+                switch (RichMsgBox.Show(T._("Remember my choice and do not show this dialog again"),
+                                        ref reset,
+                                        String.Format(T._("Save current list of documents to be loaded again in the next session of {0}?"), "DocuFreezer"),
+                                        T._("Confirm"),
+                                        RichMsgBox.ButtonKind.NoYesCancel,
+                                        MessageBoxImage.Question))
+                {
+                        //
+                        // If user decides not to save list, then deactivate saving of list
+                        //
+                    case RichMsgBox.Result.No:
+                        _Utils = false;
+                        // reset is the "remember" checkbox. Ticking it turns the prompt off;
+                        // _Utils keeps the answer.
+                        visitor = !reset; // inverse logic
+                        break;
+
+                        //
+                        // If user decides to save list, then activate saving of list
+                        //
+                    case RichMsgBox.Result.Yes:
+                        _Utils = true;
+                        visitor = !reset;
+                        break;
+
+                        //
+                        // Do nothing, only cancel terminaion
+                        //
+                    case RichMsgBox.Result.Cancel:
+                        // Cancel aborts the close and changes nothing.
+                        e.Cancel = true;
+                        return;
+                }
+            }
+
+
+            //
+            // When converting is in progress, terminaion can kill orphan soffice.exe,
+            // so, let it finish.
+            //
+            if (ValidateService() == PointTrackingMode.Running)
+            {
+                // A running conversion is never cut short. After a Yes the state becomes
+                // Terminated, this close is cancelled, and CompareService closes the window once
+                // the converter is idle.
+                if (RichMsgBox.Show(T._("Converting is in progress.\nAre you sure you want to close?"),
+                                    T._("Confirm"),
+                                    RichMsgBox.ButtonKind.NoYes,
+                                    MessageBoxImage.Question) != RichMsgBox.Result.Yes)
+                {
+                    e.Cancel = true;
+                    return;
+                }
+                // From here on ChangeService ignores every state change.
+                ChangeService(PointTrackingMode.Terminated);
+                e.Cancel = true;
+                return;
+            }
+
+            // Delete temporary files if list is not saved
+            if (!_Utils && !((IEnumerable<ConsumerFilterExpression>) prototype).IsEmpty()) OrderStatus();
+
+
+            // Save program settings
+            ComputeStatus();
+
+
+            // Close converter process
+            _Task.Cleanup();
+
+
+            // Close log file.
+            m_Reader.SelectProccesor();
+        }
+
+        /// <summary>
+        /// Fatal exit. It logs the key, cleans up, and kills the process in finally even when
+        /// logging throws, so it never returns to the caller.
+        /// </summary>
+        internal void ViewService(string key)
+        {
+            try
+            {
+                ((XmlLogger) m_Reader).RestoreOutput(null, "e");
+                ((IXLogger) m_Reader).Warning("\nAbnormal exit\n");
+                ((IXLogger) m_Reader).Fatal(key);
+                _Task.Cleanup();
+                m_Reader.SelectProccesor();
+            }
+            catch
+            {
+            }
+            finally
+            {
+                // Kill skips the Closing event, so CancelService does not run and settings are not
+                // saved.
+                Process.GetCurrentProcess().Kill();
+            }
+        }
+
+        #endregion
+
+        #region License
+
+        private void ReflectService(object sender, RoutedEventArgs e)
+        {
+            InitStatus();
+        }
+
+        /// <summary>
+        /// Updates the title-bar captions. They are looked up by name; when Caption3_txt is not in
+        /// the tree, nothing changes.
+        /// </summary>
+        internal void DisableService()
+        {
+            TextBlock caption3_txt = (TextBlock) Func.FindChild(this, x => x is TextBlock && ((TextBlock) x).Name == "Caption3_txt");
+            if (caption3_txt == null) return;
+
+            TextBlock caption1_txt = (TextBlock) Func.FindChild(this, x => x is TextBlock && ((TextBlock) x).Name == "Caption1_txt");
+            System.Windows.Shapes.Path caption1_path = (System.Windows.Shapes.Path) Func.FindChild(this, x => x is System.Windows.Shapes.Path && ((System.Windows.Shapes.Path) x).Name == "Caption1_path");
+            TextBlock caption2_txt = (TextBlock) Func.FindChild(this, x => x is TextBlock && ((TextBlock) x).Name == "Caption2_txt");
+
+            // _Params true means not activated. The caption then becomes a clickable "Please
+            // Activate!" link.
+            if (_Params)
+            {
+                if (caption1_txt != null) caption1_txt.Visibility = Visibility.Visible;
+                if (caption1_path != null) caption1_path.Visibility = Visibility.Collapsed;
+                if (caption2_txt != null) caption2_txt.Visibility = Visibility.Visible;
+
+                // Display message "Please Activate!" with link on License wizard
+                caption3_txt.Visibility = Visibility.Visible;
+                caption3_txt.Text = T._("Please Activate!");
+
+                caption3_txt.Cursor = Cursors.Hand;
+                caption3_txt.TextDecorations = TextDecorations.Underline;
+                // Without this, clicks on the caption text would go to the window chrome instead
+                // of the TextBlock.
+                Microsoft.Windows.Shell.WindowChrome.SetIsHitTestVisibleInChrome(caption3_txt, true);
+
+                // Removing before adding keeps exactly one handler, because this method runs at
+                // start-up and after every activation attempt.
+                caption3_txt.MouseDown -= ReflectService;
+                caption3_txt.MouseDown += ReflectService;
+            }
+
+            else
+            {
+                if (caption1_txt != null) caption1_txt.Visibility = Visibility.Collapsed;
+                if (caption1_path != null) caption1_path.Visibility = Visibility.Visible;
+                if (caption2_txt != null) caption2_txt.Visibility = Visibility.Collapsed;
+                caption3_txt.Visibility = Visibility.Collapsed;
+            }
+        }
+
+        #endregion
+
+        #region Progress
+
+        /// <summary>
+        /// Shows or hides the status-bar progress bar and its text together.
+        /// </summary>
+        internal void RemoveService(bool isitem)
+        {
+            if (isitem)
+            {
+                Prg_prg.Visibility = Prg_txt.Visibility = Visibility.Visible;
+            }
+            else
+            {
+                Prg_prg.Visibility = Prg_txt.Visibility = Visibility.Collapsed;
+            }
+        }
+
+        #endregion
+
+        #region Composite actions
+
+        /// <summary>
+        /// Re-entrancy guard for toolbar actions. While one action's dialog is open, further clicks
+        /// are ignored. The flag is cleared in finally even if the action throws, and a null action
+        /// does nothing.
+        /// </summary>
+        private void CustomizeService(Action<object, RoutedEventArgs> setup, object visitor, RoutedEventArgs dir)
+        {
+            if (_Invocation)
+                return;
+
+            try
+            {
+                _Invocation = true;
+                if (setup == null) return;
+                setup(visitor, dir);
+            }
+            finally
+            {
+                _Invocation = false;
+            }
+        }
+
+        #endregion
+
+        #region File list control panel
+
+        /// <summary>
+        /// Paste accepts only a file drop list. Any other clipboard content is ignored.
+        /// </summary>
+        private void SetService(object sender, ExecutedRoutedEventArgs e)
+        {
+            if (Clipboard.ContainsFileDropList())
+            {
+                StringCollection fileList = Clipboard.GetFileDropList();
+
+                int added = RestartStatus(TransferEncoding.FilesFromClipboard, fileList.Cast<string>().ToList());
+
+                if (added > 0)
+                {
+                    PushService();
+
+                    ((IXLogger) m_Reader).Info(String.Format("FilesFromClipboard:Loaded {0} file(s) to the list\n", added));
+                }
+            }
+        }
+
+        private void VerifyService(object sender, RoutedEventArgs e)
+        {
+            CustomizeService(DefineService, sender, e);
+        }
+
+        /// <summary>
+        /// "Add files" dialog. With CheckFileExists off, typed names that do not exist are passed
+        /// on; the loader counts them in its report.
+        /// </summary>
+        private void DefineService(object sender, RoutedEventArgs e)
+        {
+            var dlg = new Microsoft.Win32.OpenFileDialog
+            {
+                Multiselect = true,
+                Title = T._("Add files", "OpenFileDialog title"),
+                Filter = CreateService(),
+                CheckFileExists = false
+            };
+
+
+            if (Func.FolderExists(AddDocuments_Folder))
+                dlg.InitialDirectory = AddDocuments_Folder;
+
+
+            if (dlg.ShowDialog() == false)
+                return;
+
+
+            m_Reader.PatchProccesor("\"Add Files\" button clicked\n");
+
+
+            var list = new List<string>();
+            foreach (string t in dlg.FileNames)
+            {
+                // Long path names keep list entries and log lines the same between runs, whatever
+                // name form the dialog returned.
+                list.Add(WindowsHelper.GetLongPathName(t));
+            }
+
+
+            // The folder of the first chosen file becomes the dialog's start folder next time.
+            if (!list.IsNullOrEmpty())
+                AddDocuments_Folder = LongPath.GetDirectoryName(list[0]);
+
+            int added = RestartStatus(TransferEncoding.FileNames, list);
+            if (added > 0)
+            {
+                FileList.DataContext = prototype;
+                // AddStatus appends, so the last item is the newest one.
+                FileList.ScrollIntoView(FileList.Items[FileList.Items.Count - 1]);
+                ChangeService(PointTrackingMode.Idle);
+
+                ((IXLogger) m_Reader).Info(String.Format("AddFiles:Loaded {0} file(s) to the list", added));
+            }
+        }
+
+        /// <summary>
+        /// Called with a sender from the button, it re-enters itself through CustomizeService with
+        /// null. The body therefore runs once, inside the guard.
+        /// </summary>
+        private void CountService(object sender, RoutedEventArgs e)
+        {
+            if (sender != null)
+            {
+                CustomizeService(CountService, null, e);
+                return;
+            }
+
+            string getrefer = CustomFileTypesFilter;
+
+            string list;
+
+            if (WindowsHelper.BrowseForFolderDialog(this.GetWindowHandle(),
+                                                    out list,
+                                                    CreateService(),
+                                                    ref getrefer,
+                                                    T._("File types to add:"),
+                                                    AddFolders_Folder,
+                                                    T._("Add folder"),
+                                                    T._("All files")))
+            {
+                m_Reader.PatchProccesor("\"Add Folder\" button clicked\n");
+
+                AddFolders_Folder = list;
+                CustomFileTypesFilter = getrefer;
+
+                // Example: "*.doc; *.pdf" becomes ["*.doc", "*.pdf"]. AddStatus refuses names that
+                // match none of them.
+                var list0 = CustomFileTypesFilter.Split(';').Select(s => s.Trim()).ToList();
+
+                // The chosen folder's length is stored with each item as its root offset.
+                // ListStatus cuts that many characters from the item path to rebuild subfolders.
+                int added = RestartStatus(TransferEncoding.Folder, new[] {list}, list0, list.Length);
+                if (added > 0)
+                {
+                    PushService();
+
+                    ((IXLogger) m_Reader).Info(String.Format("AddFolder:Loaded {0} file(s) to the list", added));
+                }
+            }
+        }
+
+        /// <summary>
+        /// RestartStatus unbinds the list while loading, so it is rebound here before scrolling.
+        /// Callers call this only when added &gt; 0, so Items is not empty.
+        /// </summary>
+        private void PushService()
+        {
+            FileList.DataContext = prototype;
+            FileList.ScrollIntoView(FileList.Items[FileList.Items.Count - 1]);
+            ChangeService(PointTrackingMode.Idle);
+        }
+
+        /// <summary>
+        /// Start/Stop button. A click while Running becomes a stop request inside SetupStatus.
+        /// </summary>
+        private void ResetService(object sender, RoutedEventArgs e)
+        {
+            // Empty list, beep and exit
+            if (FileList.Items.Count == 0)
+            {
+                RichMsgBox.Show("<Bold>" + T._("List of files is empty.") + "</Bold>\n\n" +
+                                T._("Please drag and drop your files to the list.\nOr, use the \"Add files\" or \"Add folder\" menu option."),
+                                "Information",
+                                RichMsgBox.ButtonKind.OK,
+                                MessageBoxImage.Information);
+                return;
+            }
+
+
+            m_Reader.PatchProccesor("\"Start\" button clicked\n");
+
+
+            // And, off we go
+            RunStatus(false);
+        }
+
+
+        private void FindService(object sender, RoutedEventArgs e)
+        {
+            // About is not shown during a run or while loading.
+            if (!IsUserActivityEnabled) return;
+            (new MethodContainerList {Owner = this}).ShowDialog();
+        }
+
+        #endregion
+
+        #region Settings control panel
+
+        /// <summary>
+        /// Same guard pattern as CountService. After OK the featured-product panel is collapsed
+        /// again.
+        /// </summary>
+        private void FillService(object sender, RoutedEventArgs e)
+        {
+            // Shoot context menu event to prevent command hanging
+            if (sender != null)
+            {
+                CustomizeService(FillService, null, e);
+                return;
+            }
+
+            bool? dres = (new ProcessAdapterAnnotation {Owner = this}).ShowDialog();
+            if (dres ?? false)
+            {
+                m_Reader.PatchProccesor("\"Settings\" button clicked. dialog OK\n");
+                CloneStatus();
+            }
+        }
+
+        #endregion
+
+        #region TaskBar
+
+        /// <summary>
+        /// INI editor. product is saved first so the editor reads the current settings from
+        /// product.FilePath. After OK, settings are reloaded from the file, saved, and every item
+        /// goes back to Waiting.
+        /// </summary>
+        private void InstantiateService(object sender, ExecutedRoutedEventArgs e)
+        {
+            var db = new MethodService(product.FilePath) {Owner = this};
+            value.PostSingleton(db, WindowChrome_Style.WindowKind.Dialog);
+
+            // Windows opened from the editor get child-dialog chrome through CallService.
+            db._StructService.m_IssuerService = new InterpreterVisitor.SetterComparator(CallService);
+
+            product.Save();
+
+
+            bool? dres = db.ShowDialog();
+            if (dres ?? false)
+            {
+                m_Reader.PatchProccesor("Edit INI file dialog OK\n");
+
+                RegisterStatus();
+
+                product.Save();
+
+                StopStatus();
+            }
+        }
+
+        /// <summary>
+        /// Low-level settings editor. It receives one parameter set built from the current settings
+        /// and one from the copy taken before MoveProccesor.
+        /// </summary>
+        private void RateService(object sender, ExecutedRoutedEventArgs e)
+        {
+            var clone = product.PopProccesor(null);
+
+            product.MoveProccesor();
+
+
+            //
+            // Load settings
+            //
+
+            var dcParams = product.RunProccesor(product);
+
+            var dbParams = product.RunProccesor(clone);
+
+            //
+            // Show the dialog
+            //
+            AttributeService dlg = new AttributeService(dcParams, dbParams) {Owner = this};
+
+            dlg.SetMerchant(value.DestroySingleton("setting-editor", "df-ini-file-edit"));
+
+            value.PostSingleton(dlg, WindowChrome_Style.WindowKind.Dialog);
+            dlg.BorderBrush = new SolidColorBrush(Func.ToColor(4291766312u));
+            dlg.Background = new SolidColorBrush(Func.ToColor(4294967295u));
+            dlg.Resources["WC_BorderBrushActive"] = new SolidColorBrush(Func.ToColor(4291525121u));
+            dlg.Resources["WC_BorderBrushInactive"] = new SolidColorBrush(Func.ToColor(4284824832u));
+            dlg.Resources["WC_CaptionBrush"] = new SolidColorBrush(Func.ToColor(4291766312u));
+
+
+            bool? dres = dlg.ShowDialog();
+            if (dres ?? false)
+            {
+                m_Reader.PatchProccesor("Edit low-level settings dialog OK\n");
+
+                // The converter is restarted before the edited settings are loaded into product.
+                _Task.Restart();
+
+                SearchStatus(dlg.ConnectModel().ToString());
+
+                product.Save();
+
+                StopStatus();
+            }
+
+            else if (dlg.Failed) // Restore settings from INI file
+            {
+                // When the editor reports failure, the plain INI editor is opened so the settings
+                // can be repaired from the file.
+                var res = new MethodService(product.FilePath) {Owner = this};
+                value.PostSingleton(res, WindowChrome_Style.WindowKind.Dialog);
+
+                res._StructService.m_IssuerService = new InterpreterVisitor.SetterComparator(LoginService);
+
+                product.Save();
+
+
+                dres = res.ShowDialog();
+                if (dres ?? false)
+                {
+                    _Task.Restart();
+
+                    RegisterStatus();
+
+                    product.Save();
+
+                    StopStatus();
+                }
+            }
+        }
+
+        /// <summary>
+        /// Sends SwitchVisibility to the converter. Its settings are refreshed at the next start.
+        /// </summary>
+        private void CheckService(object sender, ExecutedRoutedEventArgs e)
+        {
+            IniFile task = new IniFile();
+            task.SetBool("Interface", "SwitchVisibility", true);
+            _Task.SendCommand(task);
+            _Task.refreshExecutorSettings = true;
+        }
+
+        private void SortService(object sender, ExecutedRoutedEventArgs e)
+        {
+            ExcludeStatus();
+        }
+
+        private void VisitService(object sender, RoutedEventArgs e)
+        {
+            ConcatStatus();
+        }
+
+        /// <summary>
+        /// Exports the list in the F_n format written by ResolveStatus.
+        /// </summary>
+        private void InterruptService(object sender, RoutedEventArgs e)
+        {
+            var dlg = new Microsoft.Win32.SaveFileDialog
+                {
+                    Title = T._("Export file list"),
+                    Filter = T._("File list (*.flist)|*.flist|All Files (*.*)|*.*")
+                };
+
+
+            if (!SaveFileList_Folder.IsNullOrEmpty()) dlg.InitialDirectory = SaveFileList_Folder;
+
+
+            if (dlg.ShowDialog() == false)
+                return;
+
+            m_Reader.PatchProccesor("\"Save List\" dialog OK\n");
+
+
+            SaveFileList_Folder = LongPath.GetDirectoryName(dlg.FileName);
+            ResolveStatus(dlg.FileName);
+        }
+         
+        /// <summary>
+        /// Imports .flist, .txt or Excel files. ManageStatus first turns Excel files into an INI
+        /// list.
+        /// </summary>
+        private void GetService(object sender, RoutedEventArgs e)
+        {
+            var dlg = new Microsoft.Win32.OpenFileDialog
+                {
+                    Title = T._("Import file list"),
+                    Filter = T._("File list (*.flist;*.txt;*.xlsx;*.xls)|*.flist;*.txt;*.xlsx;*.xls|All Files (*.*)|*.*")
+                };
+
+            if (Func.FolderExists(LoadFileList_Folder))
+                dlg.InitialDirectory = LoadFileList_Folder;
+
+            if (dlg.ShowDialog() == false)
+                return;
+
+            m_Reader.PatchProccesor("\"Load List\" dialog OK\n");
+            LoadFileList_Folder = LongPath.GetDirectoryName(dlg.FileName);
+
+            int loaded;
+            if (ManageStatus(dlg.FileName, out loaded) == ERetcode.OK)
+            {
+                AssetStatus();
+            }
+        }
+
+        #endregion
+
+        #region StatusBar
+
+        /// <summary>
+        /// An empty list wins over every state. Running shows a 1-based number: m_Collection 0 with
+        /// 12 items gives "Converting 1 file of 12".
+        /// </summary>
+        public string SBInfo_Status
+        {
+            get
+            {
+                if (!FileList.HasItems)
+                {
+                    return T._("Please add files or folders to the list");
+                }
+
+                // ReSharper disable SwitchStatementMissingSomeCases
+                switch (ValidateService())
+                {
+                    case PointTrackingMode.Idle:
+                        return T._("Ready to convert");
+
+
+                    case PointTrackingMode.Running:
+                        return String.Format(T._("Converting {0} file of {1}"), m_Collection + 1, FileList.Items.Count);
+
+
+                    case PointTrackingMode.Loading:
+                        return T._("Loading files...");
+
+
+                    case PointTrackingMode.Stopped:
+                        return T._("Cancelling...");
+
+
+                    case PointTrackingMode.Paused:
+                        return T._("Converting is paused");
+                }
+                // ReSharper restore SwitchStatementMissingSomeCases 
+                return T._("Ready to convert");
+            }
+        }
+
+        public string SBInfo_List
+        {
+            get
+            {
+                if (!FileList.HasItems)
+                {
+                    return T._("List of files is empty");
+                }
+
+                string txt;
+
+                // The count is hidden while loading because the list is unbound then.
+                switch (ValidateService())
+                {
+                    case PointTrackingMode.Loading:
+                        txt = "";
+                        break;
+
+                    default:
+                        txt = String.Format(T._("{0} files in list"), FileList.Items.Count);
+                        break;
+                }
+
+                return txt;
+            }
+        }
+
+        #endregion
+
+        #region File List context menu
+
+
+        /// <summary>
+        /// Error button. It copies this item's log part into a unique temp file, shows it, and
+        /// deletes the file in finally even if the viewer throws. path stays "" when no file was
+        /// made.
+        /// </summary>
+        private void CloneService(object sender, RoutedEventArgs dir)
+        {
+            string path = "";
+
+            try
+            {
+                var listBoxItem = Func.FindVisualAncestor<ListViewItem>((DependencyObject) dir.OriginalSource);
+                // -1 when the click is not inside a list item container.
+                int index = FileList.ItemContainerGenerator.IndexFromContainer(listBoxItem);
+                if (index != -1)
+                {
+                    var task = FileList.Items[index] as ConsumerFilterExpression;
+                    path = Func.GetUniqueFilepath(_Task.TempFolderPath, "log-part", "xml");
+                    // producer and m_Param are the log positions that ListStatus records before
+                    // and after converting this item.
+                    if (((IXLogger) m_Reader).GetPart(task.producer, task.m_Param, task.interpreter, path) == ERetcode.OK)
+                    {
+                        new AlgoValueDic("View error details") {Owner = this}.CalcSingleton(path);
+                    }
+                }
+            }
+            finally
+            {
+                if (path != "")
+                    Func.DeleteFile(path);
+            }
+        }
+
+        private void CalculateService(object sender, ExecutedRoutedEventArgs e)
+        {
+            new AlgoValueDic("View log") {Owner = this}.RestartSingleton(((FileLogger) m_Reader).Path);
+        }
+
+        #endregion
+
+        #region SizeChanged
+
+        /// <summary>
+        /// True only in compact layout.
+        /// </summary>
+        public bool VerifyComparator()
+        {
+            return m_Code == 1;
+        }
+
+        /// <summary>
+        /// -1 while Width is NaN, 0 when the size is at least 822 x 548, otherwise 1. When
+        /// maximized, the primary screen size is tested instead. Examples: 900 x 600 gives 0; 800 x
+        /// 600 gives 1.
+        /// </summary>
+        int AwakeService()
+        {
+            if (double.IsNaN(Width))
+                return -1;
+
+            if (WindowState == WindowState.Maximized)
+            {
+                if (SystemParameters.FullPrimaryScreenWidth >= 822 &&
+                    SystemParameters.FullPrimaryScreenHeight >= 548)
+                    return 0;
+                return 1;
+            }
+            if (Width >= 822 &&
+                Height >= 548)
+                return 0;
+
+            return 1;
+        }
+
+        /// <summary>
+        /// The layout is rebuilt only when the code changes, not on every resize.
+        /// </summary>
+        private void AssetService(object sender, SizeChangedEventArgs e)
+        {
+            int newCode = AwakeService();
+            if (m_Code != newCode)
+            {
+                m_Code = newCode;
+                ExcludeService();
+            }
+        }
+
+
+        /// <summary>
+        /// Compact buttons show only their icon.
+        /// </summary>
+        public string AddFilesBtnText
+        {
+            get { return VerifyComparator() ? "" : T._("Add files", "ButtonText no longer than 9-10 letters"); }
+        }
+
+        public string AddFolderBtnText
+        {
+            get { return VerifyComparator() ? "" : T._("Add folder", "ButtonText no longer than 9-10 letters"); }
+        }
+
+
+        /// <summary>
+        /// Applies compact or normal sizes. Buttons are 80 or 112 px square, and the top panel is
+        /// 15 + size + 15: 142 normal (the XAML value) or 110 compact.
+        /// </summary>
+        private void ExcludeService()
+        {
+            DefinitionExceptionMock context;
+            context._ProductComparator = this;
+            context._InvocationComparator = VerifyComparator() ? new Thickness(0, 0, 0, 0) : new Thickness(0, 15, 0, 0);
+            context.m_CodeComparator = VerifyComparator() ? 80 : 112;
+            context.m_ParamsComparator = VerifyComparator() ? VerticalAlignment.Center : VerticalAlignment.Top;
+
+            ResolveService(AddFiles_btn, "AddFileIcon", "AddFileIconDisabled", ref context);
+            AddFiles_txt.SetCurrentValue(TextBlock.TextProperty,
+                                         AddFilesBtnText);
+
+            ResolveService(AddFolder_btn, "AddFolderIcon", "AddFolderIconDisabled", ref context);
+            AddFolder_txt.SetCurrentValue(TextBlock.TextProperty,
+                                          AddFolderBtnText);
+
+            ResolveService(StartButton_btn, null, null, ref context);
+
+            // The "Convert to:" label column disappears in compact mode.
+            Settings_pnl.ColumnDefinitions[0].Width = VerifyComparator() ? new GridLength(0) : new GridLength(1, GridUnitType.Auto);
+            Settings_pnl.ColumnDefinitions[0].MinWidth = VerifyComparator() ? 0 : 124;
+            Settings_pnl.RowDefinitions[0].Height = Settings_pnl.RowDefinitions[3].Height = VerifyComparator() ? new GridLength(5) : new GridLength(10);
+            Settings_pnl.Height = context.m_CodeComparator;
+
+            SelectDocumentType_cbx.Padding = new Thickness(5, 0.8, 0, 0);
+
+            Top_pnl.Height = 15 + context.m_CodeComparator + 15;
+
+            FileListTitle_pnl.Visibility = VerifyComparator() ? Visibility.Collapsed : Visibility.Visible;
+
+            // An empty property name refreshes every binding, so button texts and enable states
+            // are recomputed.
+            OnPropertyChanged("");
+        }
+
+        /// <summary>
+        /// Compact mode uses the "_small" icon templates. Null icon names, as for the Start button,
+        /// leave the icons unchanged.
+        /// </summary>
+        private void ResolveService(IconButton button, string icon, string iconDisabled, ref DefinitionExceptionMock context)
+        {
+            button.IconLocation = VerifyComparator() ? IconButton.Location.Center : IconButton.Location.Top;
+            button.VerticalIconAlignment = context.m_ParamsComparator;
+            button.IconMargin = context._InvocationComparator;
+            button.Width = context.m_CodeComparator;
+            button.Height = context.m_CodeComparator;
+
+            if (!icon.IsNullOrEmpty() && !iconDisabled.IsNullOrEmpty())
+            {
+                button.IconTemplate = (VerifyComparator() ? Resources[icon + "_small"] : Resources[icon]) as DataTemplate;
+                // The hot and pressed looks reuse the normal icon.
+                button.IconTemplateHot = button.IconTemplatePressed = button.IconTemplate;
+                button.IconTemplateDisabled = (VerifyComparator() ? Resources[iconDisabled + "_small"] : Resources[iconDisabled]) as DataTemplate;
+            }
+        }
+
+        /// <summary>
+        /// Layout values shared by all buttons of one pass.
+        /// </summary>
+        private struct DefinitionExceptionMock
+        {
+            public Status _ProductComparator;
+            public VerticalAlignment m_ParamsComparator;
+            public Thickness _InvocationComparator;
+            public int m_CodeComparator;
+        }
+
+        #endregion
+
+        #region Implements custom methods
+
+        /// <summary>
+        /// Builds the "Add files" filter once and caches it in _Registry. The first entry lists
+        /// every supported pattern. Then comes one "Name (*.a;*.b)|*.a;*.b" entry per convertible
+        /// type plus an archives entry, sorted. It falls back to "All files|*.*".
+        /// </summary>
+        private string CreateService()
+        {
+            if (!String.IsNullOrEmpty(_Registry))
+            {
+                return _Registry;
+            }
+
+
+            try
+            {
+                List<string> @group = new List<string>();
+                List<string> list0 = new List<string>();
+
+                foreach (FileType id in (FileType[]) Enum.GetValues(typeof(FileType)))
+                {
+                    // Exclude "-1"=Unknown and archives
+                    if (id != FileType.Unknown && !FilesInfo.IsArchive(id))
+                    {
+                        // Types without a descriptor are left out.
+                        var docByDocType = _Task.fileInfo.GetFileDescrByType(id);
+                        if (docByDocType == null) continue;
+
+                        // skip file types that can't be converted to any output format
+                        if (!LogoutService(id)) continue;
+
+                        var list = new { group = "" };
+
+                        for (int i = 0; i < docByDocType.exts.Count; i++)
+                        {
+                            list = new { group = list.group + ("*." + docByDocType.exts[i] + ";") };
+
+                            // Extra extensions tied to an extension follow right after it.
+                            // Example: doc and docx with extra dotx for docx gives
+                            // "*.doc;*.docx;*.dotx;".
+                            if (_Task.additionalExts.ContainsKey(docByDocType.exts[i]))
+                                _Task.additionalExts[docByDocType.exts[i]].ForEach(x => list = new {group = list.group + ("*." + x + ";")});
+                        }
+
+                        list = new { group = list.group.RemoveLast() };
+
+                        @group.Add(docByDocType.name + " (" + list.group + ")|" + list.group + "|");
+
+                        // ';' is appended again so the groups stay separated once they are
+                        // concatenated.
+                        list0.Add(list.group + ";");
+                    }
+                }
+
+                // Archives are not taken from the type loop, so their patterns are added by hand.
+                list0.Add("*.zip;*.rar;*.7z;*.tar;*.gzip;*.pst;*.ost;*.p7m;");
+                @group.Add(T._("All Supported Archives") +" (*.zip;*.rar;*.7z;*.tar;*.gzip*.pst;*.ost;*.p7m)|*.zip;*.rar;*.7z;*.tar;*.gzip*.pst;*.ost;*.p7m|");
+
+                list0.Sort();
+                string text = String.Concat(list0.ToArray());
+                // The last separator is dropped so the filter does not end in an empty pattern.
+                if (text.EndsWith(";"))
+                    text = text.Remove(text.Length - 1, 1);
+
+                @group.Sort();
+                string text2 = String.Concat(@group.ToArray());
+                if (text2.EndsWith("|"))
+                    text2 = text2.Remove(text2.Length - 1, 1);
+
+                // An empty text leaves _Registry empty, which selects the fallback below.
+                if (!text.IsNullOrEmpty())
+                    _Registry = T._("All Supported File Formats") +" (" + text + ")|" + text + "|" + text2;
+            }
+            catch (Exception e)
+            {
+                // Any error is shown, and the dialog still opens with the fallback filter.
+                RichMsgBox.Show(e.Message, "", RichMsgBox.ButtonKind.OK, MessageBoxImage.Information);
+            }
+
+            if (_Registry.IsNullOrEmpty())
+            {
+                _Registry = T._("All files") +"|*.*";
+            }
+            return _Registry;
+        }
+
+        /// <summary>
+        /// True when the input type converts to at least one output format. An empty outFormats
+        /// always gives false.
+        /// </summary>
+        private bool LogoutService(FileType inputType)
+        {
+            foreach (FileType outType in _Task.outFormats)
+            {
+                if (_Task.CanConvertFile(inputType, outType))
+                    return true;
+            }
+
+            return false;
+        }
+
+        #endregion
+
+        /// <summary>
+        /// Selection changes only affect whether Remove is enabled.
+        /// </summary>
+        private void OrderService(object sender, SelectionChangedEventArgs e)
+        {
+            OnPropertyChanged("CanUpdateSelectedItems");
+        }
+
+        internal void StopService()
+        {
+        }
+
+        /// <summary>
+        /// The item's position in the displayed, possibly sorted, list. Dragged items are ordered
+        /// by it.
+        /// </summary>
+        private int CollectService<T>(ConsumerFilterExpression item)
+        {
+            return FileList.Items.IndexOf(item);
+        }
+
+        private void FlushService(ConsumerFilterExpression item)
+        {
+            prototype.Remove(item);
+        }
+
+        private void ConcatService()
+        {
+            ReadStatus();
+        }
+
+        private void ManageService()
+        {
+            CheckForUpdates();
+        }
+
+        /// <summary>
+        /// Both setter callbacks give windows the child-dialog chrome.
+        /// </summary>
+        private void CallService(Window window)
+        {
+            value.PostSingleton(window, WindowChrome_Style.WindowKind.ChildDialog);
+        }
+
+        private void LoginService(Window window)
+        {
+            value.PostSingleton(window, WindowChrome_Style.WindowKind.ChildDialog);
+        }
+    }
+}

@@ -1,0 +1,11 @@
+namespace DocuFreezer
+{
+    /// <summary>
+    /// Plain data holder: an int root and a full path.
+    /// </summary>
+    public class FileEntry0
+    {
+        public int root;
+        public string fullpath;
+    }
+}

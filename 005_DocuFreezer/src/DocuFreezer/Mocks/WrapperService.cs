@@ -1,0 +1,186 @@
+#pragma warning disable 1591
+
+using System;
+using System.Collections.Generic;
+using System.Windows;
+
+namespace DocuFreezer.Mocks {
+    
+    public class WrapperService : System.Windows.Application {
+
+        public DocuFreezer.Annotations.SystemService poolService;
+
+        internal DocuFreezer.Configurations.ValueContainerConfig _ProductService;
+
+        private bool m_ParamsService;
+        
+        public const string Name = "DocuFreezer";
+
+        private string NewSingleton(int v_low = 4, int sum_counter = 0, bool hasrule = true) {
+            string version = string.Format("s_df{0}.{1}", v_low, sum_counter);
+            if (hasrule) {
+                version
+ += "_c";
+            }
+            return version;
+        }
+
+        public string MoveSingleton(string task, string ord) {
+            return string.Format("https://www.vendor.example/order?utm_source=docufreezer&utm_medium=app&utm_campaign={0}&utm_content=%7Bversion%3D{1}%7D%7Blang%3D{2}%7D%7BID%3D{3}%7D", task, NewSingleton(), Utils.Win32.GetCurrentLangCountryPair(), ord);
+        }
+
+        public string DestroySingleton(string item, string connection) {
+            return string.Format("https://www.vendor.example/support?utm_source=docufreezer&utm_medium=app&utm_campaign={0}&utm_content=%7Bversion%3D{1}%7D%7Blang%3D{2}%7D%7BID%3D{3}%7D", item, NewSingleton(), Utils.Win32.GetCurrentLangCountryPair(), connection);
+        }
+
+        public string RunSingleton() {
+            return string.Format("https://www.vendor.example/uninstall?utm_source=docufreezer&utm_medium=app&utm_campaign=uninstall&utm_content=%7Bversion%3D{0}%7D%7Blang%3D{1}%7D", NewSingleton(), Utils.Win32.GetCurrentLangCountryPair());
+        }
+        
+        public string SetupSingleton(string item) {
+            return string.Format("https://www.vendor.example/features/settings?utm_source=docufreezer&utm_medium=app&utm_campaign={0}&utm_content=%7Bversion%3D{1}%7D%7Blang%3D{2}%7D", item, NewSingleton(), Utils.Win32.GetCurrentLangCountryPair());
+        }
+
+        public string EnableSingleton(string instance) {
+            return string.Format(instance, NewSingleton(), Utils.Win32.GetCurrentLangCountryPair());
+        }
+
+        public string ListSingleton(string res, string col) {
+            return string.Format(col + "?utm_source=docufreezer&utm_medium=app&utm_campaign=getnewversion&utm_content=%7Bversion%3D{0}%7D%7Blang%3D{1}%7D%7Brequested_version%3D{2}%7D", NewSingleton(), Utils.Win32.GetCurrentLangCountryPair(), "newversion_" + res);
+        }
+
+        public string ValidateSingleton(string query) {
+            return "https://www.vendor.example/docufreezer-version-info.txt" + query;
+        }
+
+        public string ChangeSingleton() {
+            return "https://www.vendor.example";
+        }
+
+        [System.Security.SecurityCritical]
+        [System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions]
+        private void StartSingleton(object sender, UnhandledExceptionEventArgs e) {
+            try {
+                if (_ProductService != null)
+                {
+                    _ProductService.RestoreOutput(null, "e");
+                    var log = _ProductService.RedirectOutputTo(_ProductService.NewRec_Fatal("An unhandled exception occurred. DocuFreezer crashed"));
+                    {
+                        var ex = e.ExceptionObject as Exception;
+                        if (ex != null)
+                        {
+                            ((Utils.IXLogger)_ProductService).Error(ex.ToString());
+                        }
+                    }
+                    _ProductService.RestoreOutput(log, null);
+                    _ProductService.SelectProccesor();
+                }
+            }
+            catch
+            {
+            }
+        }
+
+        public List<string> taskService = new List<string>();
+
+        internal string readerService = "en";
+        
+        private void InsertSingleton(object sender, StartupEventArgs e) {
+            AppDomain.CurrentDomain.UnhandledException += StartSingleton;
+
+            poolService = new DocuFreezer.Annotations.SystemService();
+            for (int index = 1; index < System.Environment.GetCommandLineArgs().Length; index++)
+            {
+                string param = System.Environment.GetCommandLineArgs()[index].ToLowerInvariant();
+                if (param.Length > 1 && (param[0] == '-' || param[0] == '/')) {
+                    switch(param = ("-" + param.Substring(1)))
+                    {
+                        case "-install":
+                            poolService.FlushModel(false, true, ValidateSingleton("?welcome"));
+                            System.Diagnostics.Process.GetCurrentProcess().Kill();
+                            return;
+                        case "-uninstall":
+                            poolService.FindFilter(ValidateSingleton("?uninstall"), RunSingleton());
+                            System.Diagnostics.Process.GetCurrentProcess().Kill();
+                            return;
+                        case "-savekey":
+                            {
+                                var wrapper = new DocuFreezer.Wrappers.InstanceExceptionWrapper(Name, 4, 0, true);
+                                if (index < System.Environment.GetCommandLineArgs().Length - 1)
+                                {
+                                    wrapper.PopAdapter(System.Environment.GetCommandLineArgs()[index + 1]);
+                                }
+                                System.Diagnostics.Process.GetCurrentProcess().Kill();
+                                return;
+                            }
+                    }
+                }
+                taskService.Add(param);
+            }
+
+            if (poolService.ListProccesor() != Utils.ERetcode.Success)
+            {
+                System.Diagnostics.Process.GetCurrentProcess().Kill();
+                return;
+            }
+            
+            Utils.Controls.RichMsgBox.SetWindowStyle = PostSingleton;
+            FrameworkElement.LanguageProperty.OverrideMetadata(typeof(FrameworkElement), new FrameworkPropertyMetadata(System.Windows.Markup.XmlLanguage.GetLanguage(System.Globalization.CultureInfo.CurrentCulture.IetfLanguageTag)));
+        }
+
+        public void PostSingleton(Window def, Utils.Styles.WindowChrome_Style.WindowKind attr) {
+            Utils.Styles.WindowChrome_Style setting = Utils.Styles.WindowChrome_Style.Instance;
+
+            def.BorderBrush = new System.Windows.Media.SolidColorBrush(Utils.Func.ToColor(0xff193f7b));
+            def.Background = new System.Windows.Media.SolidColorBrush(Utils.Func.ToColor(0xffdff5ff));
+
+            setting.BorderBrushActive = new System.Windows.Media.SolidColorBrush(Utils.Func.ToColor(0xff017acb));
+            setting.BorderBrushInactive = new System.Windows.Media.SolidColorBrush(Utils.Func.ToColor(0xff003d65));
+
+            setting.CaptionBrush = new System.Windows.Media.SolidColorBrush(Utils.Func.ToColor(0xff193f7b));
+
+            if (attr == Utils.Styles.WindowChrome_Style.WindowKind.Main)
+            {
+                setting.CaptionHeight = 34;
+                setting.BorderThickness = new Thickness(5, 5, 5, 5);
+                setting.CustomCaptionText = Resources["DF_CustomCaption"] as System.Windows.DataTemplate;
+            }
+            else
+            {
+                setting.CaptionHeight = 26;
+                setting.BorderThickness = new Thickness(3, 3, 3, 3);
+            }
+
+            setting.IconSource = Resources["DFLogo"] as System.Windows.Media.ImageSource;
+            setting.IconMargin = new Thickness(1, 0, 0, 4);
+            setting.Setup(def, attr, Utils.Styles.WindowChrome_Style.WindowStyle.Default);
+
+            System.Windows.Media.TextOptions.SetTextRenderingMode(def, System.Windows.Media.TextRenderingMode.ClearType);
+            System.Windows.Media.TextOptions.SetTextFormattingMode(def, System.Windows.Media.TextFormattingMode.Display);
+        }
+        
+        [System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [System.CodeDom.Compiler.GeneratedCodeAttribute("PresentationBuildTasks", "4.0.0.0")]
+        public void QuerySingleton() {
+            if (m_ParamsService) {
+                return;
+            }
+            m_ParamsService = true;
+            this.Startup += new System.Windows.StartupEventHandler(this.InsertSingleton);
+            this.StartupUri = new System.Uri("MainWindow.xaml", System.UriKind.Relative);
+            
+            System.Uri resourceLocater = new System.Uri("/DocuFreezer;component/app.xaml", System.UriKind.Relative);
+            
+            System.Windows.Application.LoadComponent(this, resourceLocater);
+        }
+
+        [System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [System.CodeDom.Compiler.GeneratedCodeAttribute("PresentationBuildTasks", "4.0.0.0")]
+        [System.STAThreadAttribute()]
+        public static void ComputeSingleton() {
+            DocuFreezer.Mocks.WrapperService app = new DocuFreezer.Mocks.WrapperService();
+            app.QuerySingleton();
+            app.Run();
+        }
+    }
+}

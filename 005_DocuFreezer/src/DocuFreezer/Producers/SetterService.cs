@@ -1,0 +1,49 @@
+namespace DocuFreezer.Producers {
+    
+    /// <summary>
+    /// Adapts a plain TextBox for find-and-replace. Offsets and lengths are character indexes into
+    /// Text.
+    /// </summary>
+    public class SetterService : DocuFreezer.Visitors.AdvisorVisitor {
+        
+        private System.Windows.Controls.TextBox m_AlgoService;
+        
+        public SetterService(System.Windows.Controls.TextBox textBox) {
+            m_AlgoService = textBox;
+        }
+        
+        public string Text {
+            get {
+                return m_AlgoService.Text;
+            }
+        }
+        
+        public int StartAdapter() {
+            return m_AlgoService.SelectionStart;
+        }
+        
+        public int InsertAdapter() {
+            return m_AlgoService.SelectionLength;
+        }
+        
+        public void PostAdapter() {
+            m_AlgoService.BeginChange();
+        }
+        
+        public void QueryAdapter() {
+            m_AlgoService.EndChange();
+        }
+        
+        public void ComputeAdapter(int sum_hold, int config_item) {
+            m_AlgoService.Select(sum_hold, config_item);
+        }
+        
+        /// <summary>
+        /// Rebuilds the whole Text, so the selection is lost. Substring throws if start + length
+        /// runs past the end of Text.
+        /// </summary>
+        public void Replace(int start, int length, string ReplaceWith) {
+            m_AlgoService.Text = m_AlgoService.Text.Substring(0, start) + ReplaceWith + m_AlgoService.Text.Substring(start + length);
+        }
+    }
+}

@@ -1,0 +1,329 @@
+Imports ITaskProc
+Imports Utils
+
+Partial Friend Class CPublisherHelper
+    Implements IDisposable
+
+    ''' <summary>
+    ''' Drives Publisher through late-bound COM. One application instance is kept across calls
+    ''' and is recreated only when it stops answering. Dispose quits it.
+    ''' </summary>
+    Const m_sCOMServerID As String = "Publisher.Application"
+
+    Private m_COMSrv As Object = Nothing
+    Private m_sLogFilePath As String = Nothing
+    Private m_LoadingSettings As CLoadingSettings = Nothing
+
+    Public Sub Dispose() Implements System.IDisposable.Dispose
+        If (Not IsNothing(m_COMSrv)) Then
+            Try
+                ' Exceptions are swallowed so that disposal never throws, even when the
+                ' application is already gone.
+                m_COMSrv.Quit()
+                CCOMHelper.ReleaseCOMServer(m_COMSrv)
+            Catch ex As Exception
+            End Try
+        End If
+    End Sub
+
+    Sub New(ByVal sLogFilePath As String, ByVal pa As CPrintersAbilities)
+        m_sLogFilePath = sLogFilePath
+        m_PrintersAbilities = pa
+    End Sub
+
+    ''' <summary>
+    ''' Reading Version is a cheap call that throws once the server has died or disconnected. A
+    ''' False result makes ProcessFile create a new instance.
+    ''' </summary>
+    Private Function Ping(appServer As Object) As Boolean
+        If (IsNothing(appServer)) Then
+            Return False
+        End If
+
+        Try
+            Dim tmp = appServer.Version
+        Catch ex As Exception
+            Return False
+        End Try
+
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Creation failure and window-hiding failure return different codes. When hiding fails,
+    ''' the created instance is still left assigned to appServer.
+    ''' </summary>
+    Private Function CreateCOMServer(ByVal sCOMServerID As String,
+                                     ByRef appServer As Object) As RC
+        appServer = Nothing
+
+        Try
+            appServer = CreateObject(sCOMServerID)
+        Catch ex As Exception
+            Return RC.WORD_CREATE_APP_ERR
+        End Try
+
+        Try
+            appServer.ActiveWindow.Visible = False
+        Catch ex As Exception
+            Return RC.WORD_CANT_HIDE_APP_WINDOW
+        End Try
+
+        Return RC.OK
+    End Function
+
+    Private Function OpenFile(ByVal sFile As String, ByRef pubDoc As Object) As RC
+        pubDoc = Nothing
+
+        Try
+            ' Open does not return the document, so it is taken from ActiveDocument. Nothing
+            ' else may open a document on this instance in between.
+            m_COMSrv.Open(sFile, True, False, 3)
+            pubDoc = m_COMSrv.ActiveDocument
+        Catch ex As Exception
+            CLogging.ErrorMsgToLog(m_sLogFilePath,
+                                   "CPublisherHelper.OpenFile('" & sFile & "') throws an exception: '" & ex.Message & "'")
+            Return RC.CONVERTER_OPEN_FILE_ERR
+        End Try
+
+        ' A document that fails validation counts as an open failure even when no exception
+        ' was thrown.
+        If (CCOMHelper.ValidateObject(pubDoc) = False) Then
+            Return RC.CONVERTER_OPEN_FILE_ERR
+        End If
+        Return RC.OK
+    End Function
+
+    ''' <summary>
+    ''' Releasing the COM reference and then forcing collection and finalization drops the
+    ''' document's wrappers before the next file is opened on the same instance. On an exception
+    ''' the failure is only logged, and pubDoc is left as it was.
+    ''' </summary>
+    Private Sub CloseDoc(ByRef pubDoc As Object)
+        If (CCOMHelper.ValidateObject(pubDoc)) Then
+            Try
+                pubDoc.Close()
+                Runtime.InteropServices.Marshal.FinalReleaseComObject(pubDoc)
+                System.GC.Collect()
+                System.GC.WaitForPendingFinalizers()
+                pubDoc = Nothing
+            Catch ex As Exception
+                CLogging.ErrorMsgToLog(m_sLogFilePath,
+                                       "CPublisherHelper.CloseDoc() throws an exception: '" & ex.Message & "'")
+            End Try
+        End If
+    End Sub
+
+    Private Function CalculateTotalPagesQuantity(ByRef pubDoc As Object,
+                                                 ByRef dataExchange As GetInfo_DataExchange) As RC
+        Dim rc As RC = RC.CONVERTER_GET_INFO_ERR
+
+        Try
+            ' The document's total page count and the requested page range both go to the
+            ' shared calculation. The result lands in nPages.
+            dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(pubDoc.Pages.Count,
+                                                                      dataExchange.sPageRange,
+                                                                      1,
+                                                                      False)
+            rc = RC.OK
+        Catch ex As Exception
+            CLogging.ErrorMsgToLog(m_sLogFilePath,
+                                   "CPublisherHelper.CalculateTotalPagesQuantity('" & dataExchange.sFile & "') throws an exception: '" &
+                                   ex.Message & "'")
+            rc = RC.CONVERTER_GET_INFO_ERR
+        End Try
+
+        Return rc
+    End Function
+
+    ''' <summary>
+    ''' The output format is chosen by the exact runtime type of SaveSettings. A subclass of a
+    ''' listed type falls through to INVALID_TASK_PARAMS.
+    ''' </summary>
+    Private Function ConvertFileInternal(ByRef pubDoc As Object,
+                                         ByRef dataExchange As Convert_DataExchange) As RC
+        Dim rc As RC = RC.CONVERTER_GET_INFO_ERR
+        Dim sFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
+        If (IsNothing(sFileExt)) Then
+            Return RC.INVALID_TASK_PARAMS
+        End If
+
+        Dim cpgi As New CPathGeneratorInfo(dataExchange.SaveSettings.nOverwriteExistingFile,
+                                           dataExchange.sFile,
+                                           sFileExt,
+                                           0,
+                                           dataExchange.SaveSettings.sOutFolder,
+                                           0,
+                                           "")
+
+        Dim sOutFilePath As String = Nothing
+        ' When no output path is generated, this returns success with a zero-length entry and
+        ' exports nothing.
+        If (CCommon.GenerateFilePath(cpgi,
+                                         m_sLogFilePath,
+                                         dataExchange.mw,
+                                         sOutFilePath,
+                                         218) = False) Then
+            dataExchange.saOutFilesList.Add(New CFileData(sOutFilePath,
+                                                              0,
+                                                              Nothing,
+                                                              dataExchange.mw.Clone,
+                                                              0,
+                                                              Nothing))
+            Return RC.OK
+        End If
+        Try
+            Select Case dataExchange.SaveSettings.GetType
+                Case GetType(CPDFSaveSettings)
+                    ' True only when PDF/A is requested. It is passed as the last export
+                    ' argument.
+                    Dim notimplemented = PDFType.pdfa = dataExchange.SaveSettings.nPDFType
+                    pubDoc.ExportAsFixedFormat(2, sOutFilePath, 3, True, , , , , , , , , 0, True, True, notimplemented)
+
+                    ' The length is read right after the export call. Any exception inside
+                    ' this Try skips adding the entry and yields CONVERTER_CONVERT_ERR.
+                    dataExchange.saOutFilesList.Add(New CFileData(sOutFilePath,
+                        CFileTools.GetFileLength(sOutFilePath),
+                        Nothing,
+                        dataExchange.mw.Clone,
+                        0,
+                        Nothing))
+                    rc = RC.OK
+                Case GetType(CXPSSaveSettings)
+                    pubDoc.ExportAsFixedFormat(1, sOutFilePath, 3, True, , , , , , , , , 0, True, True, False)
+
+                    dataExchange.saOutFilesList.Add(New CFileData(sOutFilePath,
+                                                                      CFileTools.GetFileLength(sOutFilePath),
+                                                                      Nothing,
+                                                                      dataExchange.mw.Clone,
+                                                                      0,
+                                                                      Nothing))
+                    rc = RC.OK
+                Case GetType(CRTFSaveSettings)
+                    pubDoc.SaveAs(sOutFilePath, 6)
+                    dataExchange.saOutFilesList.Add(New CFileData(sOutFilePath,
+                        CFileTools.GetFileLength(sOutFilePath),
+                        Nothing,
+                        dataExchange.mw.Clone,
+                        0,
+                        Nothing))
+                    rc = RC.OK
+
+                Case GetType(CTEXTSaveSettings)
+                    pubDoc.SaveAs(sOutFilePath, 9)
+                    dataExchange.saOutFilesList.Add(New CFileData(sOutFilePath,
+                        CFileTools.GetFileLength(sOutFilePath),
+                        Nothing,
+                        dataExchange.mw.Clone,
+                        0,
+                        Nothing))
+                    rc = RC.OK
+                Case Else
+                    rc = RC.INVALID_TASK_PARAMS
+            End Select
+
+        Catch ex As Exception
+            CLogging.ErrorMsgToLog(m_sLogFilePath,
+                                   "CPublisherHelper.ConvertFile('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
+            rc = RC.CONVERTER_CONVERT_ERR
+        End Try
+        Return rc
+    End Function
+
+    ''' <summary>
+    ''' Ensures a live server, opens the file, runs fpf and closes the document.
+    ''' bCanTryAnotherHelper is set only when the server or the file cannot be opened, not when
+    ''' fpf fails.
+    ''' </summary>
+    Private Function ProcessFile(ByRef dataExchange As CDataExchange, ByVal fpf As CCOMHelper.FileProcessingFunc) As RC
+        Dim rc As RC = RC.CONVERTER_GET_INFO_ERR
+        m_sLogFilePath = m_sLogFilePath
+
+        If Not Ping(m_COMSrv) Then
+            rc = CreateCOMServer(m_sCOMServerID, m_COMSrv)
+            If (rc <> RC.OK) Then
+                dataExchange.bCanTryAnotherHelper = True
+                Return rc
+            End If
+        End If
+
+        Dim pubDoc As Object = Nothing
+        rc = OpenFile(dataExchange.sFile, pubDoc)
+        If (rc <> RC.OK) Then
+            dataExchange.bCanTryAnotherHelper = True
+            Return rc
+        End If
+
+        rc = fpf(pubDoc, dataExchange)
+
+        ' The document is closed whatever fpf returned, so it never stays open in the kept
+        ' instance.
+        CloseDoc(pubDoc)
+
+        Return rc
+    End Function
+
+    Public Function CalculateTotalPagesQuantity(ByRef dataExchange As GetInfo_DataExchange, ls As CLoadingSettings) As RC
+        m_LoadingSettings = ls
+        ' AddressOf binds to the private two-argument overload that matches
+        ' FileProcessingFunc, not to this public method.
+        Return ProcessFile(dataExchange, AddressOf CalculateTotalPagesQuantity)
+    End Function
+
+    Public Function ConvertFile(ByRef dataExchange As Convert_DataExchange, ls As CLoadingSettings) As RC
+        m_LoadingSettings = ls
+        Return ProcessFile(dataExchange, AddressOf ConvertFileInternal)
+    End Function
+
+    Public Function PrintFile(ByRef dataExchange As Print_DataExchange, ls As CLoadingSettings) As RC
+        m_LoadingSettings = ls
+        Return ProcessFile(dataExchange, AddressOf PrintFileInternal)
+    End Function
+
+    Public m_PrintersAbilities As CPrintersAbilities = Nothing
+
+    ''' <summary>
+    ''' Convert, page count and print are supported for .pub files.
+    ''' </summary>
+    Public Function FillHelperInfo(appInfo As AppsInfo, _
+                                   dataExchange As CHelperInfo, _
+                                   ls As CLoadingSettings) As RC
+        Dim procId As EProcID = dataExchange.procedureID
+
+        Select Case procId
+            Case EProcID.ConvertFile, EProcID.GetInfo, EProcID.Print
+                dataExchange.externalAppsIDs = New List(Of EAppID) From {EAppID.Publisher}
+
+                ' Without checkInstalledApps, the lists are filled with no check that
+                ' Publisher is present.
+                If (dataExchange.checkInstalledApps) Then
+                    Dim pubAppInfo As AppsInfo.AppItemInfo = appInfo.GetAppInfo(AppId.Publisher)
+                    If (IsNothing(pubAppInfo) OrElse _
+                        (pubAppInfo.status <> AppStatus.AppOK)) Then
+                        Return RC.EXTERNAL_APP_NOT_INSTALLED
+                    End If
+
+                    ' Publisher must be at least 12.0 with service pack 2. Version 12.0 with
+                    ' service pack 1 is rejected, and any version above 12.0 passes regardless
+                    ' of its service pack.
+                    If ((New Version(12, 0) > pubAppInfo.version) Or _
+                        ((New Version(12, 0) = pubAppInfo.version) AndAlso (pubAppInfo.servicePack < 2))) Then
+                        Return RC.EXTERNAL_APP_OLD_VERSION
+                    End If
+                End If
+
+                dataExchange.srcFilesList = New List(Of EFileType) From {EFileType.Pub}
+                dataExchange.dstFilesList = New List(Of EFileType) From {
+                                                                          EFileType.Pdf, _
+                                                                          EFileType.Xps, _
+                                                                          EFileType.Rtf, _
+                                                                          EFileType.Text
+                                                                         }
+                dataExchange.getInfoMode = New List(Of EGetInfoMode) From {EGetInfoMode.GetPages}
+
+                Return RC.OK
+            Case Else
+                Return RC.EXTERNAL_APP_DONT_MEET_TASK
+        End Select
+    End Function
+End Class

@@ -1,0 +1,260 @@
+Imports Utils
+
+Partial Friend Class CSolidWorksHelper
+    Implements IDisposable
+    Public Const m_sCOMServerID As String = "SldWorks.Application"
+    Private m_COMSrv As Object = Nothing
+    Private m_sLogFilePath As String = Nothing
+    Private m_LoadingSettings As ITaskProc.CLoadingSettings = Nothing
+    Public m_PrintersAbilities As CPrintersAbilities = Nothing
+#Region "IDisposable Implementation"
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ' Don't attempt to close Solidworks if the user asked us not to
+        If (Not m_LoadingSettings?.GetValue("SolidWorks.AppClose")) AndAlso (Not IsNothing(m_COMSrv)) Then
+            ' Exceptions are swallowed so that Dispose never throws.
+            Try
+                m_COMSrv.CloseAllDocuments(True)
+                m_COMSrv.ExitApp()
+                CCOMHelper.ReleaseCOMServer(m_COMSrv)
+            Catch ex As Exception
+            End Try
+        End If
+    End Sub
+#End Region
+    Public Sub New(ByVal sLogFilePath As String, pa As CPrintersAbilities)
+        m_sLogFilePath = sLogFilePath
+        m_PrintersAbilities = pa
+    End Sub
+    Private Function Ping(ByVal appServer As Object) As Boolean
+        If IsNothing(appServer) Then
+            Return False
+        End If
+        Try
+            ' Reading Visible is a cheap call that throws once the COM server has gone away, which
+            ' tells ProcessFile to create a new one.
+            Dim bRes = appServer.Visible
+        Catch ex As Exception
+            Return False
+        End Try
+
+        Return True
+    End Function
+    Private Function CreateCOMServer(ByVal sCOMServerID As String, ByRef appServer As Object) As Utils.RC
+        appServer = Nothing
+        Try
+            appServer = CreateObject(sCOMServerID, "")
+        Catch ex As Exception
+            Return Utils.RC.rcSolidWorksCannotCreateCOMServer
+        End Try
+
+        Return Utils.RC.rcSuccess
+    End Function
+    Private Function OpenFile(ByVal sFile As String, ByRef swDoc As Object) As Utils.RC
+        swDoc = Nothing
+        Dim nOpenFileErrors As Integer = 0
+        Dim nOpenFileWarnings As Integer = 0
+        Dim sExt As String = CFileTools.GetFileExt(sFile).ToUpper
+        Try
+            ' An extension not listed here leaves swDoc as Nothing, so ValidateObject fails and
+            ' rcSolidWorksFailureFileOpen is returned.
+            Select Case sExt
+                Case ".SLDDRW"
+                    swDoc = m_COMSrv.OpenDoc6(sFile, 3, 1, "", nOpenFileErrors, nOpenFileWarnings)
+                Case ".SLDPRT"
+                    swDoc = m_COMSrv.OpenDoc6(sFile, 1, 1, "", nOpenFileErrors, nOpenFileWarnings)
+                Case ".SLDASM"
+                    swDoc = m_COMSrv.OpenDoc6(sFile, 2, 1, "", nOpenFileErrors, nOpenFileWarnings)
+                Case ".DXF", ".DWG", ".IGS", ".STP", ".STEP"
+                    ' Exchange formats are imported rather than opened, so the document is taken
+                    ' from ActiveDoc after a successful load.
+                    Dim bRes As Boolean = m_COMSrv.LoadFile2(sFile, "r")
+                    If bRes Then
+                        swDoc = m_COMSrv.ActiveDoc
+                    End If
+            End Select
+        Catch ex As Exception
+            CLogging.ErrorMsgToLog(m_sLogFilePath, "CSolidWorksHelper.OpenFile('" & sFile & "') throws an exception: '" & ex.Message & "'")
+            Return Utils.RC.rcSolidWorksFailureFileOpen
+        End Try
+        If Not CCOMHelper.ValidateObject(swDoc) Then
+            Return Utils.RC.rcSolidWorksFailureFileOpen
+        End If
+
+        Return Utils.RC.rcSuccess
+    End Function
+    Private Sub CloseDoc(ByRef swDoc As Object)
+        If Not CCOMHelper.ValidateObject(swDoc) Then
+            Return
+        End If
+        Try
+            Dim sDocTitle As String = swDoc.GetTitle()
+            CLogging.SpannedMsgToLog(m_sLogFilePath, "CSolidWorksHelper.CloseDoc() - attempt to close document with title: '" & sDocTitle & "'")
+            ' Documents are closed by title, so the title is read before the COM reference is
+            ' released.
+            m_COMSrv.CloseDoc(sDocTitle)
+            ' Releasing the wrapper and forcing a collection frees the COM reference now; swDoc is
+            ' ByRef, so the caller's variable is cleared too.
+            System.Runtime.InteropServices.Marshal.FinalReleaseComObject(swDoc)
+            GC.Collect()
+            GC.WaitForPendingFinalizers()
+            swDoc = Nothing
+        Catch ex As Exception
+            CLogging.ErrorMsgToLog(m_sLogFilePath, "CSolidWorksHelper.CloseDoc() throws an exception: '" & ex.Message & "'")
+        End Try
+    End Sub
+    Private Function GetSheetCount(ByVal swDoc As Object) As Integer
+        If Not CCOMHelper.ValidateObject(swDoc) Then
+            Return 0
+        End If
+
+        ' An exception here is caught by CalculateTotalPagesQuantity and reported as
+        ' rcSolidWorksCannotGetPageCount.
+        Return swDoc.GetSheetNames().Length
+    End Function
+    Private Function CalculateTotalPagesQuantity(ByRef swDoc As Object, ByRef dataExchange As ITaskProc.GetInfo_DataExchange) As Utils.RC
+        Dim retVal As Utils.RC = Utils.RC.rcSolidWorksCannotGetPageCount
+        Try
+            dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(GetSheetCount(swDoc), dataExchange.sPageRange, 1, False)
+            retVal = Utils.RC.rcSuccess
+        Catch ex As Exception
+            CLogging.ErrorMsgToLog(m_sLogFilePath, "CSolidWorksHelper.CalculateTotalPagesQuantity('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
+            retVal = Utils.RC.rcSolidWorksCannotGetPageCount
+        End Try
+
+        Return retVal
+    End Function
+    Private Function ConvertFileInternal(ByRef swDoc As Object, ByRef dataExchange As ITaskProc.Convert_DataExchange) As Utils.RC
+        Dim retVal As Utils.RC = Utils.RC.rcSolidWorksCannotGetPageCount
+        Dim sOutFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
+
+        If IsNothing(sOutFileExt) Then
+            Return Utils.RC.rcSolidWorksCannotGenerateOutFilePath
+        End If
+        Dim pfd As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
+        Dim sError As String = Nothing
+        ' When no path can be generated, the problem is recorded as an out-file entry carrying
+        ' sError, and the call still returns rcSuccess.
+        If Not CCommon.GenerateFilePath(pfd, m_sLogFilePath, dataExchange.mw, sError, 218) Then
+            dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sError, 0, #12:00:00 AM#, dataExchange.mw.Clone(), 0, #12:00:00 AM#))
+            Return Utils.RC.rcSuccess
+        End If
+
+        Try
+            ' Only PDF save settings are exported; any other settings type returns
+            ' rcSolidWorksCannotGenerateOutFilePath.
+            If (dataExchange.SaveSettings.GetType() Is GetType(ITaskProc.CPDFSaveSettings)) Then
+                Dim swModelDocExt As Object = swDoc.Extension
+                Dim nErrors As Integer = 0
+                Dim nWarnings As Integer = 0
+
+                Dim swSheetNames As Object = Nothing
+                ' If GetSheetNames fails, the error is swallowed and swSheetNames stays Nothing,
+                ' so the export continues without a sheet list.
+                Try
+                    swSheetNames = swDoc.GetSheetNames()
+                Catch ex As Exception
+                End Try
+                Dim nExportSheets As Integer = 1 ' Export all sheets = 1 / Export only current sheet = 2 / Export selected sheets = 3
+                ' m_LoadingSettings must already be set; the public entry points assign it before
+                ' calling ProcessFile. The "*default*" worksheet exports only the current sheet
+                ' instead of all sheets.
+                If m_LoadingSettings.GetValue("CAD.WorksheetName") = "*default*" Then
+                    nExportSheets = 2
+                End If
+                Dim swExportPDFData = m_COMSrv.GetExportFileData(1) ' 1=swExportPDFData
+                swExportPDFData.SetSheets(nExportSheets, swSheetNames)
+                ' Colour output is the inverse of the greyscale flag.
+                m_COMSrv.SetUserPreferenceToggle(323, Not dataExchange.SaveSettings.bGrayScale) ' Toggle PDF in color (true/false)
+                m_COMSrv.SetUserPreferenceToggle(324, True)
+                m_COMSrv.SetUserPreferenceToggle(325, True)
+                ' sError now holds the output path produced by GenerateFilePath, so the PDF is
+                ' written to that path and its length is checked there.
+                swModelDocExt.SaveAs(sError, 0, 1, swExportPDFData, nErrors, nWarnings)
+
+                ' A missing or zero-length output file is treated as a failed conversion, even if
+                ' SaveAs raised no exception.
+                Dim lSize As Long = CFileTools.GetFileLength(sError)
+                If lSize > 0 Then
+                    retVal = Utils.RC.rcSuccess
+                    dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sError, lSize, #12:00:00 AM#, dataExchange.mw.Clone(), 0, #12:00:00 AM#))
+                Else
+                    retVal = Utils.RC.rcSolidWorksCannotConvertFile
+                End If
+            Else
+                retVal = Utils.RC.rcSolidWorksCannotGenerateOutFilePath
+            End If
+        Catch ex As Exception
+            CLogging.ErrorMsgToLog(m_sLogFilePath, "CSolidWorksHelper.ConvertFile('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
+            retVal = Utils.RC.rcSolidWorksCannotConvertFile
+        End Try
+
+        Return retVal
+    End Function
+    Private Function ProcessFile(ByRef dataExchange As ITaskProc.CDataExchange, ByVal fpf As CCOMHelper.FileProcessingFunc) As Utils.RC
+        Dim retVal As Utils.RC = Utils.RC.rcSolidWorksCannotGetPageCount
+
+        ' The server is reused across calls and recreated only when it no longer answers.
+        If Not Ping(m_COMSrv) Then
+            retVal = CreateCOMServer(m_sCOMServerID, m_COMSrv)
+            If retVal <> Utils.RC.rcSuccess Then
+                ' A failed server start or file open lets the caller fall back to another helper.
+                dataExchange.bCanTryAnotherHelper = True
+                Return retVal
+            End If
+        End If
+
+        Dim swDoc As Object = Nothing
+        retVal = OpenFile(dataExchange.sFile, swDoc)
+
+        If retVal <> Utils.RC.rcSuccess Then
+            dataExchange.bCanTryAnotherHelper = True
+            Return retVal
+        End If
+
+        ' The document is closed after the processing function returns, whatever result it gives.
+        retVal = fpf(swDoc, dataExchange)
+
+        CloseDoc(swDoc)
+
+        Return retVal
+    End Function
+    Public Function CalculateTotalPagesQuantity(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
+        m_LoadingSettings = ls
+        ' AddressOf picks the private overload whose signature matches FileProcessingFunc.
+        Return ProcessFile(dataExchange, AddressOf CalculateTotalPagesQuantity)
+    End Function
+    Public Function ConvertFile(ByRef dataExchange As ITaskProc.Convert_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
+        m_LoadingSettings = ls
+        Return ProcessFile(dataExchange, AddressOf ConvertFileInternal)
+    End Function
+    Public Function PrintFile(ByRef dataExchange As ITaskProc.Print_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
+        m_LoadingSettings = ls
+        Return ProcessFile(dataExchange, AddressOf PrintFileInternal)
+    End Function
+    Public Function FillHelperInfo(ByVal appInfo As Utils.AppsInfo, ByVal dataExchange As ITaskProc.CHelperInfo, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
+        Select Case dataExchange.procedureID
+            Case ITaskProc.EProcID.GetInfo, ITaskProc.EProcID.Convert, ITaskProc.EProcID.Print
+                dataExchange.externalAppsIDs = New List(Of ITaskProc.EAppID) From {ITaskProc.EAppID.SolidWorks}
+                ' The installation is checked only on request; a missing entry or a status other
+                ' than Exist gives rcApplicationNotFound.
+                If dataExchange.checkInstalledApps Then
+                    Dim aii As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.SolidWorks)
+                    If IsNothing(aii) OrElse aii.status <> AppStatus.Exist Then
+                        Return RC.rcApplicationNotFound
+                    End If
+                End If
+                dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Sldasm,
+                    ITaskProc.EFileType.Sldprt,
+                    ITaskProc.EFileType.Slddrw,
+                    ITaskProc.EFileType.Dxf,
+                    ITaskProc.EFileType.Dwg,
+                    ITaskProc.EFileType.Stp
+                }
+                dataExchange.dstFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf}
+                dataExchange.getInfoMode = New List(Of ITaskProc.EGetInfoMode) From {ITaskProc.EGetInfoMode.GetPages}
+                Return RC.rcSuccess
+            Case Else
+                Return RC.rcProcedureNotSupported
+        End Select
+    End Function
+End Class

@@ -1,0 +1,769 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Runtime.InteropServices;
+using System.Runtime.InteropServices.ComTypes;
+using System.Security;
+using System.Runtime.ExceptionServices;
+using System.Runtime.CompilerServices;
+using System.Runtime.ConstrainedExecution;
+using System.Text;
+using TaskProcessor.Communicator;
+using Utils;
+using static Utils.Win32;
+using static Utils.NativeMethods;
+using static Utils.XmlLogger;
+using static Utils.FileType;
+using CaldaZa;
+
+namespace TaskLauncher
+{
+	partial class TLCore
+	{
+		internal PrintWrapper Pwr => _pwr ?? (_pwr = new PrintWrapper());
+		internal PrintListWrapper Plwr => _plwr ?? (_plwr = new PrintListWrapper());
+		internal DateTime tm1 = DateTime.Now;
+		internal HashSet<ITaskProc.EHelperID> disabledHelpers = new HashSet<ITaskProc.EHelperID>();
+		internal Dictionary<string, string> additionalExts = new Dictionary<string, string>();
+		internal AppsInfo appInfo = new AppsInfo();
+		internal FilesInfo fileInfo = new FilesInfo();
+		public bool enableCustomScripts = true;
+		internal bool IsStandalone { get; set; }
+		long leaksLimit = 0x20000000;
+		int restartAfterJobs = 4096;
+
+		internal static TLCore Instance => _tlc ?? (_tlc = new TLCore());
+
+		private TLCore()
+		{
+			var args = Environment.GetCommandLineArgs();
+			if (args.Length < 3)
+			{
+				IsStandalone = true;
+				return;
+			}
+			else if (args.Length >= 3 && args[2] == "1")
+			{
+				IsStandalone = false;
+				isVisibleInSlaveMode = true;
+				return;
+			}
+
+			IsStandalone = false;
+		}
+
+		internal void Startup(ITLApp app, ConsoleBase con)
+		{
+			this.tlapp = app;
+			this.con = con;
+			log = new TPLog(this) { con = con };
+			AppDomain.CurrentDomain.UnhandledException += UnhandledException_Handler;
+			tm2 = DateTime.Now;
+		}
+
+		internal void SetupMainWindow()
+		{
+			if (IsStandalone)
+			{
+				Init_Standalone();				
+			}
+			else
+			{
+				thisHWND = tlapp.QueueWindowHWND;
+				tlapp.AddWndProcHook(WndProc);
+				var args = Environment.GetCommandLineArgs();
+
+				long handle;
+				long.TryParse(args[1], out handle);
+				ownerHWND = (IntPtr)handle;
+
+				tm3 = DateTime.Now;
+				SendMessage(ownerHWND, 1124, thisHWND, ownerHWND);
+				if (args.Length >= 4)
+					if (args[3].StartsWith("ownerId:"))
+						tlapp.SetMainWindowTitle($"TaskLauncher {args[3]}");
+			}
+
+			if (!userConfigError.IsNullOrEmpty())
+				con.Warning("\n"+userConfigError);
+
+			con.Print(DateTime.Now.ToShortTimeString() + " Waiting for work\n\n", 0xFFFFFFFF, 0xFF000000);
+			processMemory0 = GetProcessMemory();
+		}
+
+		IntPtr WndProc(IntPtr hwnd, int msg, IntPtr wParam, IntPtr lParam, ref bool handled)
+		{
+			if (wParam != ownerHWND)
+				return IntPtr.Zero;
+
+			handled = true;
+
+			if (msg == WM_COPYDATA)
+			{
+				try
+				{
+					var data = Marshal.PtrToStructure(lParam, typeof(COPYDATASTRUCT));
+					if (data is COPYDATASTRUCT cds)
+					{
+						string job = Marshal.PtrToStringUni(cds.lpData, cds.cbData / 2);
+						tlapp.BeginInvokeMethod(() => RunJob(job, out string errorDetails));
+					}
+					else
+					{
+						((IXLogger)log).Error("TL.WM_COPYDATA recieve failed; bad PtrToStructure()");
+					}
+				}
+				catch (Exception e)
+				{
+					((IXLogger)log).Error($"TL.WM_COPYDATA recieve failed w/err {e}");
+				}
+
+				return new IntPtr(1);
+			}
+			else if (msg == 1126)
+			{
+				return new IntPtr(2018);
+			}
+			else if (msg == 1127)
+			{
+				tlapp.BeginInvokeMethod(() => tlapp.QuitApp());
+			}
+
+			return IntPtr.Zero;
+		}
+
+		internal void Cleanup()
+		{
+			terminating = true;
+			
+			try
+			{
+				tpImpl?.Release();
+				log?.Cleanup();
+			}
+			catch (Exception e)
+			{
+				con.Error(e.ToString());
+			}
+
+			if (IsStandalone)
+			{
+				tempFolderPath.DeleteFolder();
+			}
+			else
+			{
+				PostMessage(ownerHWND, 1125, thisHWND, IntPtr.Zero);
+			}
+		}
+
+		[HandleProcessCorruptedStateExceptions, SecurityCritical]
+		void UnhandledException_Handler(object sender, UnhandledExceptionEventArgs args)
+		{
+			try
+			{
+				var oldOutput = log.RedirectOutputTo(log.NewRec_Fatal("TL.An unhandled exception occurred. TaskLauncher crashed"));
+				log.TryAppendFromTPHelperLog(RC.bUnknownError, true, "TP Crash log:");
+				var e = args.ExceptionObject as Exception;
+				if (e != null)
+				{
+					((IXLogger)log).Error(e.ToString());
+				}
+				log.RestoreOutput(oldOutput);
+
+				if (!IsStandalone)
+				{
+					IniFile result = new IniFile();
+					result.SetInt(TLResult, RESULT_Retcode, (int)RC.bTaskProcessorCrash);
+					SendResultToOwner(result.ToString(), RC.bTaskProcessorCrash, true);
+				}
+
+				tpImpl?.Release();
+			}
+			catch
+			{ }
+		}
+
+
+		internal void SendResultToOwner(string result, RC resultRc, bool final)
+		{
+			IntPtr ptr = IntPtr.Zero;
+			try
+			{
+				if (final)
+				{
+					log.Cleanup();
+				}
+				byte[] bytes = Encoding.Unicode.GetBytes(result);
+				ptr = Marshal.AllocHGlobal(bytes.Length);
+				Marshal.Copy(bytes, 0, ptr, bytes.Length);
+				COPYDATASTRUCT cds;
+				cds.dwData = (IntPtr)(uint)resultRc;
+				cds.cbData = bytes.Length;
+				cds.lpData = ptr;
+
+				SetLastError(0);
+				IntPtr r = SendMessage(ownerHWND, WM_COPYDATA, thisHWND, ref cds);
+				int err = Marshal.GetLastWin32Error();
+				if (r == IntPtr.Zero)
+					((IXLogger)log).Warning("TL.send data failed\n");
+				if (err != 0)
+					((IXLogger)log).Error($"TL.WM_COPYDATA send failed w/err 0x{err:X8}, {SysErrorMessage(err)}\n");
+			}
+			catch (Exception e)
+			{
+				((IXLogger)log).Error($"TL.SendResultToOwner err={e}\n");
+			}
+			finally
+			{
+				if (ptr != IntPtr.Zero)
+					Marshal.FreeHGlobal(ptr);
+			}
+		}
+
+
+		RC GetFtpFiles(IniFile ini, ref string result, ref string errorDetails)
+		{
+			var ftpSettings = Tp_FtpSettings.FromIni(ini, "Query");
+
+			// 1) Make a list of items to be downloaded
+
+			var rc = GetFtpItemsList(ftpSettings, out List<string> foundItemsList, ref errorDetails);
+			if (rc != RC.bSuccess)
+				return rc;
+
+			if (foundItemsList.IsNullOrEmpty())
+				return RC.bSuccess;
+
+			// 2) Filter items according to "include" and "exclude" masks
+
+			if (ftpSettings.HasIncludeMasks)
+			{
+				var newList = new List<string>();
+				foreach (var itemPath in foundItemsList)
+				{
+					string item = LongPath.GetFileName(itemPath);
+					foreach (var mask in ftpSettings.includeMasks)
+					{
+						if (item.IsMatchFilenameWithWildCards(mask))
+						{
+							newList.Add(itemPath);
+							break;
+						}
+					}
+				}
+
+				if (newList.IsNullOrEmpty())
+					return RC.bSuccess;
+
+				foundItemsList = newList;
+			}
+
+			if (ftpSettings.HasExcludeMasks)
+			{
+				var newList = new List<string>();
+				foreach (var itemPath in foundItemsList)
+				{
+					string item = LongPath.GetFileName(itemPath);
+					bool excluded = false;
+					foreach (var mask in ftpSettings.excludeMasks)
+					{
+						if (item.IsMatchFilenameWithWildCards(mask))
+						{
+							excluded = true;
+							break;
+						}
+					}
+					if (!excluded)
+						newList.Add(itemPath);
+				}
+
+				if (newList.IsNullOrEmpty())
+					return RC.bSuccess;
+
+				foundItemsList = newList;
+			}
+
+			List<ITaskProc.CFileData> saOutFilesList = null;
+			try
+			{
+				var traversalMode = ITaskProc.ETraversalMode.None;
+				var transferMethod = ftpSettings.moveFiles ? ITaskProc.ETransferMethod.Move : ITaskProc.ETransferMethod.Copy;
+				var keepOriginalSubfolders = ftpSettings.keepOriginalSubfolders;
+				var nMoveMode = ftpSettings.deleteEmptySubfolders ? ITaskProc.EMoveMode.CheckSrcDiskFreeSpace : ITaskProc.EMoveMode.IgnoreSrcDiskFreeSpace;
+
+				if (ftpSettings.type == Tp_FtpSettings.ProtocolType.SFTP)
+				{
+					var itemsIn = new ITaskProc.SFTP_Items_DataExchange
+					{
+						sHostName = ftpSettings.hostName,
+						sUserName = ftpSettings.userName,
+						sPassword = ftpSettings.password,
+						nServerPort = ftpSettings.port,
+
+						sOutFolder = ini.GetString(TLQuery, "OutFolder", ""),
+
+						// What to download
+						itemsList = new List<ITaskProc.CFTPItem>()
+						,
+						nMoveMode = nMoveMode,
+						fts = ftpSettings,
+					};
+					foreach (var item in foundItemsList)
+					{
+						ITaskProc.CFTPItem ci = new ITaskProc.CFTPItem
+						{
+							sMaskToFindItems = item.Replace(@"\", "/"),
+							nTransferMethod = transferMethod,
+							nTraversalMode = traversalMode,
+							nOverwriteExistingFile = ftpSettings.existingFileMode
+						};
+						if (keepOriginalSubfolders)
+							ci.sOutFolder = LongPath.Join(itemsIn.sOutFolder, LongPath.GetDirectoryName(item));
+
+						itemsIn.itemsList.Add(ci);
+					}
+
+					rc = tpImpl.GetSFTPItems(ref itemsIn);
+					if (rc != RC.bSuccess)
+						return rc;
+
+					saOutFilesList = itemsIn.saOutFilesList;
+				}
+
+
+				else
+				{
+					var itemsIn = new ITaskProc.FTP_Items_DataExchange
+					{
+						sHostName = ftpSettings.hostName,
+						sUserName = ftpSettings.userName,
+						sPassword = ftpSettings.password,
+						nServerPort = ftpSettings.port,
+
+						ssl = ftpSettings.sslMode,
+						bSslAcceptAllCertificates = false,
+						nTransferMode = ITaskProc.EFtpTransferMode.Binary,
+
+						sOutFolder = ini.GetString(TLQuery, "OutFolder", ""),
+
+						// What to download
+						itemsList = new List<ITaskProc.CFTPItem>(),
+						nMoveMode = nMoveMode,
+						deleteEmptySubfolders = ftpSettings.deleteEmptySubfolders,
+					};
+					foreach (var item in foundItemsList)
+					{
+						ITaskProc.CFTPItem ci = new ITaskProc.CFTPItem
+						{
+							sMaskToFindItems = item.Replace(@"\", "/"),
+							nTransferMethod = transferMethod,
+							nTraversalMode = traversalMode,
+							nOverwriteExistingFile = ftpSettings.existingFileMode
+						};
+						if (keepOriginalSubfolders)
+							ci.sOutFolder = LongPath.Join(itemsIn.sOutFolder, LongPath.GetDirectoryName(item));
+
+						itemsIn.itemsList.Add(ci);
+					}
+				
+					rc = tpImpl.GetFTPItems(ref itemsIn);
+					if (rc != RC.bSuccess)
+						return rc;
+
+					saOutFilesList = itemsIn.saOutFilesList;
+				}
+			}
+			catch (Exception e)
+			{
+				errorDetails += $"\n{e.Message}";
+				log.TryAppendFromTPHelperLog(RC.bTaskProcessorCrash, true, "TP exception log:");
+				rc = RC.bTaskProcessorCrash;
+				return RC.bTaskProcessorCrash;
+			}
+			finally
+			{
+				if (rc == RC.bSuccess)
+				{
+					con.Ok($"Ok. Downloaded: {saOutFilesList.Count} file(s)\n");
+					log.TryAppendFromTPHelperLog(rc, true);
+
+					ini.Clear();
+						
+					ini.SetInt(TLResult, RESULT_Retcode, (int)rc);
+					ini.SetInt(TLResult, RESULT_Files, saOutFilesList.Count);
+					ini.SetStringEntriesList(saOutFilesList.Select(x => x.m_sFileName).ToList(), TLResult, RESULT_F_);
+
+					result = ini.ToString();
+				}
+				else
+				{
+					con.Error($"Error: {rc.GetDescription()}\n");
+					log.TryAppendFromTPHelperLog(rc, true);
+				}
+				tlapp.ForceRefreshUI();
+			}
+			return rc;
+		}
+
+		public virtual RC UploadFilesToFtp(IniFile ini, ref string result, ref string errorDetails)
+		{
+			RC rc = RC.bUploadingToFtpFailed;
+			List<ITaskProc.CFTPUploadItem> saOutFilesList = null;
+			var ftpSettings = Tp_FtpSettings.FromIni(ini, TLQuery);
+			try
+			{
+				var filesToUpload = new List<Communicator.FtpFileSource>();
+				for (int i = 0; ; i++)
+				{
+					var path = ini.GetString(TLQuery, string.Concat(RESULT_F_, i.ToString()));
+					if (path.IsNullOrEmpty())
+						break;
+
+					filesToUpload.Add(new Communicator.FtpFileSource
+					{
+						filepath = path,
+						subfolder = ini.GetString(TLQuery, string.Concat(RESULT_F_, i.ToString()), "", 1),
+					});
+				}
+
+				// Проверярем список на наличие файлов для выгрузки
+				if (filesToUpload.IsNullOrEmpty())
+				{
+					return RC.bCommunicatorMissedFiles;
+				}
+
+				// Заполняем стстуру данных для выгрузки файлов на FTP
+				if (ftpSettings.type == Tp_FtpSettings.ProtocolType.SFTP)
+				{
+					var itemsIn = new ITaskProc.SFTP_UploadItems_DataExchange
+					{
+						sHostName = ftpSettings.hostName,
+						sUserName = ftpSettings.userName,
+						sPassword = ftpSettings.password,
+						nServerPort = ftpSettings.port,
+						fts = ftpSettings,
+						itemsList = new List<ITaskProc.CFTPUploadItem>()
+					};
+
+					foreach (var item in filesToUpload)
+					{
+						string fullOutPath = ftpSettings.startFolder;
+						if (ftpSettings.keepOriginalSubfolders && !item.subfolder.IsNullOrEmpty())
+						{
+							if (fullOutPath.IsNullOrEmpty())
+								fullOutPath = "/";
+							else
+							{
+								if (!fullOutPath.EndsWith('/'))
+									fullOutPath += "/";
+							}
+							fullOutPath += item.subfolder;
+						}
+
+						itemsIn.itemsList.Add(new ITaskProc.CFTPUploadItem()
+						{
+							sMaskToFindLocalItems = item.filepath,
+							sDirOnServer = fullOutPath,
+							nOverwriteExistingFile = ftpSettings.existingFileMode,
+
+							nTransferMethod = ITaskProc.ETransferMethod.Copy,
+							nTraversalMode = ITaskProc.ETraversalMode.None
+						});
+					}
+
+					rc = tpImpl.UploadSFTPItems(ref itemsIn);
+					if (rc != RC.bSuccess)
+					{
+						if (!errorDetails.IsEmpty())
+							errorDetails += "\n";
+						errorDetails += itemsIn.loginErrorDetails;
+						return rc;
+					}
+
+					saOutFilesList = itemsIn.itemsList;
+				}
+				else
+				{
+					var itemsIn = new ITaskProc.FTP_UploadItems_DataExchange
+					{
+						sHostName = ftpSettings.hostName,
+						sUserName = ftpSettings.userName,
+						sPassword = ftpSettings.password,
+						nServerPort = ftpSettings.port,
+
+						ssl = ftpSettings.sslMode,
+						bSslAcceptAllCertificates = false,
+						nTransferMode = ITaskProc.EFtpTransferMode.Binary,
+
+						itemsList = new List<ITaskProc.CFTPUploadItem>()
+					};
+
+					foreach (var item in filesToUpload)
+					{
+						string fullOutPath = ftpSettings.startFolder;
+						if (ftpSettings.keepOriginalSubfolders && !item.subfolder.IsNullOrEmpty())
+						{
+							if (fullOutPath.IsNullOrEmpty())
+								fullOutPath = "/";
+							else
+							{
+								if (!fullOutPath.EndsWith('/'))
+									fullOutPath += "/";
+							}
+							fullOutPath += item.subfolder;
+						}
+
+						itemsIn.itemsList.Add(new ITaskProc.CFTPUploadItem()
+						{
+							sMaskToFindLocalItems = item.filepath,
+							sDirOnServer = fullOutPath,
+							nOverwriteExistingFile = ftpSettings.existingFileMode,
+
+							nTransferMethod = ITaskProc.ETransferMethod.Copy,
+							nTraversalMode = ITaskProc.ETraversalMode.None
+						});
+					}
+
+					rc = tpImpl.UploadFTPItems(ref itemsIn);
+					if (rc != RC.bSuccess)
+					{
+						if (!errorDetails.IsEmpty())
+							errorDetails += "\n";
+						errorDetails += itemsIn.loginErrorDetails;
+						return rc;
+					}
+
+					saOutFilesList = itemsIn.itemsList;
+				}
+			}
+			catch (Exception e)
+			{
+				errorDetails += $"\n{e.Message}";
+				log.TryAppendFromTPHelperLog(RC.bTaskProcessorCrash, true, "TP exception log:");
+				return RC.bTaskProcessorCrash;
+			}
+			finally
+			{
+				if (rc == RC.bSuccess)
+				{
+					con.Ok($"Ok\n");
+				
+					ini.Clear();
+						
+					ini.SetInt(TLResult, RESULT_Retcode, (int)rc);
+					ini.SetInt(TLResult, RESULT_Files, saOutFilesList.Count);
+					ini.SetStringEntriesList(saOutFilesList.Select(x => x.sMaskToFindLocalItems).ToList(), TLQuery, RESULT_F_);
+				
+					result = ini.ToString();
+				}
+				else
+				{
+					con.Error($"Error: {rc.GetDescription()}\n");
+					log.TryAppendFromTPHelperLog(rc, true);
+				}
+
+				tlapp.ForceRefreshUI();
+			}
+			return rc;
+		}
+
+		void Interface(IniFile ini)
+		{
+			try
+			{
+				if (ini.EntryExists(TLInterface, "SwitchVisibility"))
+				{
+					if (!tlapp.IsMainWindowVisible)
+					{
+						tlapp.ShowApp();
+						con.Print("Interface: Visible=true\n", 0xFFFFFFFF, 0xFF000000);
+					}
+					else
+						tlapp.HideApp();
+				}
+
+				string cmdline = ini.GetString(TLInterface, "RunCmd");
+				if (!cmdline.IsNullOrEmpty())
+				{
+					RunCmd(cmdline);
+				}
+
+				dbgDumpScript = ini.GetBool(TLInterface, "DbgDumpScript");
+			}
+			catch
+			{ }
+			tlapp.ForceRefreshUI();
+		}
+
+		RC GetDocumentPreview(IniFile ini, ref string result, ref string errorDetails)
+		{
+			var path = ini.GetString(TLQuery, QUERY_Filepath);
+			if (path.IsNullOrEmpty())
+				return RC.bInvalidQueryParam;
+			con.Print("GetDocumentPreview: " + path + "\n", 0xFFFFFFFF, 0xFF000000);
+
+			var subIni = new IniFile();
+
+			subIni.SetString(TLQuery, QUERY_Verb, VERB_ConvertFile);
+			subIni.SetString(TLQuery, QUERY_Filepath, path);
+			subIni.CopyEntryFrom(ini, TLQuery, QUERY_OutFolder);
+
+			subIni.SetFileType(TLQuery, QUERY_OutFormat, fileInfo, FileType.ofPng);
+			subIni.SetInt(TLQuery, QUERY_ExistingFileActions, (int)ExistingFileActions.Overwrite);
+			subIni.CopyEntryFrom(ini, TLQuery, QUERY_OutFileNameTemplate);
+			subIni.SetString(TLQuery, QUERY_PageRange, "1");
+			subIni.SetInt(TLQuery, QUERY_RasterizationResolution, 96);
+			subIni.CopyEntryFrom(ini, TLQuery, QUERY_SrcPwd);
+			subIni.SetInt(TLQuery, QUERY_ConvertAttachments, 0);
+
+			subIni.Add(ini.Clone("EditOper_"), true);
+			subIni.Add(ini.Clone("OutFormat_"), true);
+
+			var imjobs = new List<string>();
+			var rc = ConvertFile(subIni, imjobs, ref errorDetails, out List<Archive.Entry> __ /* unimportant */);
+
+			if (rc == RC.bSuccess && imjobs.IsEmpty())
+				rc = RC.bCommunicatorMissedFiles;
+
+			if (rc == RC.bSuccess)
+			{
+				con.Ok("Ok\n");
+				ini.Clear();
+
+				ini.SetInt(TLResult, RESULT_Retcode, (int)rc);
+				ini.SetString(TLResult, RESULT_Filepath, imjobs[0]);
+
+				result = ini.ToString();
+			}
+			else
+				con.Error("Error: " + rc.GetDescription() + "\n");
+
+			tlapp.ForceRefreshUI();
+			return rc;
+		}
+
+		RC RunJob(string job, out string p_errorDetails)
+		{
+			RC rc = RC.bTLCrash;
+			string result = "";
+			var errorDetails = "";
+			string guiReport = "";
+			bool needCloseCmd = false;
+
+			try
+			{
+				rc = Call_TaskProcessor(job, ref result, ref errorDetails, ref guiReport, out needCloseCmd);
+			}
+			catch (Exception e)
+			{
+				errorDetails += $"\n{e}";
+				rc = RC.bTLCrash;
+			}
+			finally
+			{
+				if (!IsStandalone)
+				{
+					if (result.IsNullOrEmpty())
+					{
+						IniFile r = new IniFile();
+						r.SetInt(TLResult, RESULT_Retcode, (int)rc);
+						if (!errorDetails.IsNullOrEmpty())
+							r.SetBlob(TLResult, RESULT_ErrorDetails, errorDetails.ToUtf16ByteArray());
+
+						if (!guiReport.IsNullOrEmpty())
+							r.SetBlob(TLResult, "DebugMsg", guiReport.ToUtf16ByteArray());
+
+						result = r.ToString();
+					}
+
+					else if (rc != RC.bSuccess && !errorDetails.IsNullOrEmpty())
+					{
+						IniFile r = IniFile.FromString(result) ?? new IniFile();
+						if (r.EntryExists(TLResult, RESULT_ErrorDetails))
+						{
+							var old = r.GetBlobRef(TLResult, RESULT_ErrorDetails)?.ToUnicodeString();
+							r.SetBlob(TLResult, RESULT_ErrorDetails, ((old ?? "") + "\n" + errorDetails).ToUtf16ByteArray());
+						}
+						else
+							r.SetBlob(TLResult, RESULT_ErrorDetails, errorDetails.ToUtf16ByteArray());
+						result = r.ToString();
+					}
+
+					if (needCloseCmd)
+						((IXLogger)log).Warning("TL.Сlose on command");
+
+					SendResultToOwner(result, rc, true);
+				}
+
+				p_errorDetails = errorDetails;
+
+				log.Cleanup();
+
+				if (needCloseCmd && !IsStandalone)
+				{
+					tlapp.QuitApp();
+				}
+			}
+			return rc;
+		}
+
+		bool CallbackImpl(ref ITaskProc.CDataCallback cbData)
+		{
+			if (terminating)
+				return false;
+
+			if (tlapp.IsMainWindowVisible)
+			{
+				ConsoleCallback(cbData);
+				return true;
+			}
+			else
+			{
+				if (!IsStandalone)
+				{
+					IniFile res = new IniFile();
+					res.SetBool("Callback", "Alive", true);
+
+					int grain = cbData.nActualGrain;
+					if (grain < 0 || grain >= cbData.grains.Count)
+						grain = 0;
+					res.SetInt("Callback", "Grain", grain);
+					res.SetInt("Callback", "Grain", cbData.grains.Count, 1);
+
+					switch (cbData.ps)
+					{
+					case ITaskProc.CDataCallback.EProcStage._2_BeginDoc:
+						res.SetBool("Callback", "BeginDoc", true);
+						break;
+					case ITaskProc.CDataCallback.EProcStage._5_EndDoc:
+						res.SetBool("Callback", "EndDoc", true);
+						break;
+					case ITaskProc.CDataCallback.EProcStage._4_DoGrain:
+						if (!cbData.grains.IsNullOrEmpty())
+						{
+							var currGrain = cbData.grains[grain];
+
+							decimal total = currGrain.nTotal == 0 ? 1 : currGrain.nTotal;
+							decimal pos = currGrain.bProgressIsValid ? (decimal)currGrain.nActual / total : -1;
+							res.SetFloat("Callback", "Pos", pos);
+							res.SetInt("Callback", "Pid", (int)currGrain.pid);
+						}
+						else
+						{
+							res.SetFloat("Callback", "Pos", -1);
+							res.SetInt("Callback", "Pid", -1);
+						}
+						break;
+					case ITaskProc.CDataCallback.EProcStage._3_DoEditAppOnDocument:
+						res.SetFloat("Callback", "Pos", 0);
+						break;
+					}
+
+					SendResultToOwner(res.ToString(), RC.bContinue, false);
+				}
+			}
+
+			return !terminating;
+		}
+	}
+}

@@ -1,0 +1,791 @@
+using CaldaZa;
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using TaskLauncher.TaskProcessor.Communicator;
+using TaskProcessor.Communicator;
+using Utils;
+
+namespace TaskLauncher
+{
+	internal partial class TLCore
+	{
+		internal bool DbgStop
+		{
+			get;
+			set;
+		}
+
+		private Utils.RC Call_TaskProcessor(string job, ref string result, ref string errorDetails, ref string debugMsg, out bool closeTL)
+		{
+			closeTL = false;
+			Utils.IniFile ini = new Utils.IniFile();
+			if (!ini.LoadFromString(job))
+			{
+				return 1231976016u;
+			}
+			// The first script received only initializes the task processor and is not run as a
+			// job.
+			if (this.tpImpl == null)
+			{
+				return this.Init_TaskProc(ini, ref errorDetails, ref debugMsg);
+			}
+			// DbgDumpScript is sticky: once set, every later script is dumped too until a script
+			// clears it.
+			bool? @bool = ini.GetBool("Interface", "DbgDumpScript", null, 0u);
+			if (@bool.HasValue)
+			{
+				this.dbgDumpScript = @bool.GetValueOrDefault();
+			}
+			if (this.dbgDumpScript)
+			{
+				try
+				{
+					string uniqueFilepath = Utils.FSExtensions.GetUniqueFilepath(this.tempFolderPath, "script", "tscript");
+					File.WriteAllText(uniqueFilepath, job);
+					Process.Start("notepad.exe", uniqueFilepath);
+				}
+				catch
+				{
+				}
+			}
+			int handledSections = 0;
+			if (ini.SectionExists("LoadingSettings"))
+			{
+				this.SetLoadingSettings(ini);
+				handledSections++;
+			}
+			if (ini.SectionExists("ConvertSettings"))
+			{
+				Utils.RC result2 = this.SetConvertSettings(ini, ref result, ref errorDetails);
+				// A settings-only script returns right after applying its settings. When it also
+				// has a Query section, processing goes on into the job dispatch below.
+				if (!ini.SectionExists("Query"))
+				{
+					return result2;
+				}
+			}
+			// The log is set up only after loading and convert settings are applied, since those
+			// settings may change where or how it logs.
+			if (!this.log.Setup(out string setupError, out string logFilepath))
+			{
+				errorDetails += string.Format("{0}\nFilepath: {1}", setupError, logFilepath);
+				return 1179209541u;
+			}
+			if (ini.SectionExists("Interface"))
+			{
+				this.Interface(ini);
+				handledSections++;
+			}
+			closeTL = ini.GetBool("Query", "CloseAfterJob", false, 0u);
+			// A MultipageType of 3 combines the output into one file. When CombineFile is empty or
+			// has no name or extension, the gaps are filled in: "Combined" plus the extension of
+			// OutFormat. For example, "report" with PDF output becomes "report.pdf".
+			if (ini.GetInt("Query", "MultipageType", 2, 0u) == 3)
+			{
+				string text = ini.GetString("Query", "CombineFile", "", 0u);
+				bool flag = true;
+				if (text.IsNullOrEmpty())
+				{
+					text = "Combined";
+					flag = false;
+				}
+				string fileNameWithoutExtension = Utils.LongPath.GetFileNameWithoutExtension(text);
+				if (fileNameWithoutExtension.IsNullOrEmpty())
+				{
+					fileNameWithoutExtension = "Combined";
+					flag = false;
+				}
+				string text2 = Utils.LongPath.GetExtension(text);
+				if (text2.IsNullOrEmpty())
+				{
+					Utils.FileType type = Utils.Func.GetFileType(ini, "Query", "OutFormat", this.fileInfo, 0u, Utils.FileType.TYPE_UNKNOWN);
+					text2 = "." + this.fileInfo.GetFileExtensionByType(type, "ext");
+					flag = false;
+				}
+				if (!flag)
+				{
+					ini.SetString("Query", "CombineFile", fileNameWithoutExtension + text2, 0u);
+				}
+			}
+			Utils.RC val = this.Pre_Settings(ref errorDetails, ini);
+			if (val != 0)
+			{
+				return val;
+			}
+			val = this.Post_LoadSettings(ini);
+			if (val != 0)
+			{
+				return val;
+			}
+			if (ini.EntryExists("Query", "Job", -1))
+			{
+				List<string> jobs = ini.GetStringList("Query", "Job", null);
+				string finalOutFolder = ini.GetString("Query", "OutFolder", string.Empty, 0u);
+				List<string> inputFiles = new List<string>();
+				inputFiles.Add(ini.GetString("Query", "Filepath", string.Empty, 0u));
+				List<string> tempFolders = new List<string>();
+				List<Utils.Archive.Entry> extractedEntries = null;
+				foreach (string jobName in jobs)
+				{
+					// Each job runs on a copy of its own section renamed to "Query", so the
+					// handlers read their settings from "Query" exactly as they do for a
+					// single-verb script; macro info is merged in from the parent script.
+					Utils.IniFile iniFile = ini.Clone(jobName);
+					iniFile.RenameSection(jobName, "Query");
+					iniFile.Add(ini, "MacrosInfo", true);
+					foreach (string inputFile in inputFiles)
+					{
+						iniFile.SetString("Query", "Filepath", inputFile, 0u);
+						iniFile.CopyEntryFrom(ini, "Query", "ExistingFileActions");
+						string outFolder;
+						// Every job but the last writes into a fresh temp folder, which is deleted
+						// after the chain; only the last job writes into the caller's OutFolder.
+						// The check compares names, so a job name repeated as the last entry also
+						// writes to the final folder.
+						if (jobName != jobs.Last())
+						{
+							outFolder = Utils.FSExtensions.GetUniqueFolder(this.tempFolderPath, "job-" + jobName, true);
+							tempFolders.Add(outFolder);
+						}
+						else
+						{
+							outFolder = finalOutFolder;
+						}
+						iniFile.SetString("Query", "OutFolder", outFolder, 0u);
+						List<string> outFiles = new List<string>();
+						switch (iniFile.GetString("Query", "Verb", "", 0u))
+						{
+						case "ConvertFile":
+							// Edit operations and output-format sections are attached to the first
+							// ConvertFile job only, so later conversions in the chain don't apply
+							// them again.
+							if (jobName == jobs.First())
+							{
+								iniFile.Add(ini.Clone("EditOper_"), true);
+								iniFile.Add(ini.Clone("OutFormat_"), true);
+							}
+							iniFile.Add(ini.Clone("FileInfo"), true);
+							val = this.ConvertFile(iniFile, outFiles, ref errorDetails, out extractedEntries);
+							break;
+						case "AddWatermark":
+							iniFile.Add(ini.Clone("Watermark_"), true);
+							iniFile.CopyEntryFrom(ini, "Query", "MultipageType");
+							iniFile.CopyEntryFrom(ini, "Query", "InsertTo");
+							iniFile.CopyEntryFrom(ini, "Query", "CombineFile");
+							iniFile.Add(ini.Clone("OutFormat_"), true);
+							val = this.AddWatermark(iniFile, ini, outFiles, ref errorDetails);
+							break;
+						default:
+							val = 1229288050u;
+							this.con.Warning("Illegal job item: " + jobName + "\n");
+							break;
+						}
+						if (val != 0)
+						{
+							break;
+						}
+						// The outputs of one job become the inputs of the next. A job producing
+						// three files makes the next job run three times, once per file.
+						inputFiles = outFiles;
+					}
+					if (val != 0)
+					{
+						break;
+					}
+				}
+				if (val == 0)
+				{
+					result = this.GetOutFilesAsString_IfSuccess(inputFiles);
+					// extractedEntries holds only what the most recent ConvertFile call reported,
+					// so with several conversions in the chain, earlier extractions are not
+					// listed.
+					if (ini.GetBool("Query", "GetDetailedInfo", false, 0u) && !extractedEntries.IsNullOrEmpty())
+					{
+						Utils.IniFile iniFile2 = new Utils.IniFile();
+						iniFile2.SetInt("Result", "ExtractedFiles", extractedEntries.Count, 0u, null);
+						for (int i = 0; i < extractedEntries.Count; i++)
+						{
+							iniFile2.SetString("Result", "E_" + i, extractedEntries[i].path, 0u);
+						}
+						// Substring(2) drops the first two characters of the serialized INI so the
+						// extra keys join the "Result" section already written by
+						// GetOutFilesAsString_IfSuccess instead of opening a second header.
+						result = result + "\n" + iniFile2.ToString().Substring(2);
+					}
+				}
+				foreach (string tempFolder in tempFolders)
+				{
+					this.log.Trace("TL.Delete temp folder: \"" + tempFolder.ShortenPathUsingMacros() + "\"\n");
+					tempFolder.DeleteFolder();
+				}
+			}
+			else
+			{
+				switch (ini.GetString("Query", "Verb", "", 0u))
+				{
+				case "PagesCount":
+					val = this.Fiwr.GetPageCount(ini, ref result, ref errorDetails);
+					break;
+				case "ColorBWPagesCount":
+					val = this.Fiwr.GetColorBWPageCount(ini, ref result, ref errorDetails);
+					break;
+				case "NotEmptyPages":
+					val = this.Fiwr.GetNotEmptyPages(ini, ref result, ref errorDetails);
+					break;
+				case "PagesWithBarcodes":
+					val = this.Fiwr.GetPagesWithBarcodes(ini, ref result, ref errorDetails);
+					break;
+				case "PageSizes":
+					val = this.Fiwr.GetPageSizes(ini, ref result, ref errorDetails);
+					break;
+				case "PageColors":
+					val = this.Fiwr.GetPageColors(ini, ref result, ref errorDetails);
+					break;
+				case "AttachmentsCount":
+					val = this.Fiwr.GetEmbeddedFileList(ini, ref result, ref errorDetails);
+					break;
+				case "ConvertExcelToIniFile":
+					val = this.ConvertExcelToIniFile(ini, ref result, ref errorDetails);
+					break;
+				case "ConvertFile":
+					val = this.ConvertFile(ini, ref result, ref errorDetails);
+					break;
+				case "CombineFiles":
+					val = this.CombineFiles(ini, ref result, ref errorDetails);
+					break;
+				case "CollageFiles":
+					val = this.CollageFiles(ini, ref result, ref errorDetails);
+					break;
+				case "ExtractContent":
+					val = this.ExtractContent(ini, ref result, ref errorDetails);
+					break;
+				case "GetConversionsForFormat":
+					val = this.GetConversionsForFormat(ini, ref result, ref errorDetails);
+					break;
+				case "AddWatermark":
+					val = this.AddWatermark(ini, ref result, ref errorDetails);
+					break;
+				case "GetWebFile":
+					val = this.GetWebFile(ini, ref result, ref errorDetails);
+					break;
+				case "GetDocumentPreview":
+					val = this.GetDocumentPreview(ini, ref result, ref errorDetails);
+					break;
+				case "GetFileMetadata":
+					val = this.GetFileMetadata(ini, ref result, ref errorDetails);
+					break;
+				case "GetFileBookmarkList":
+					val = this.GetFileBookmarkList(ini, ref result, ref errorDetails);
+					break;
+				case "GetFileType":
+					val = this.GetFileType(ini, ref result, ref errorDetails);
+					break;
+				case "GetEMailMessages":
+					val = this.GetEMailMessages(ini, ref result, ref errorDetails);
+					break;
+				case "CheckMailBoxSettings":
+					val = this.CheckMailBoxSettings(ini, ref result, ref errorDetails);
+					break;
+				case "CheckSmtpSettings":
+					val = this.CheckSmtpSettings(ini, ref result, ref errorDetails);
+					break;
+				case "SendEMail":
+					val = this.SendEMail(ini, ref result, ref errorDetails);
+					break;
+				case "DoEMailMessagesAction":
+					val = this.DoEMailMessagesAction(ini, ref result, ref errorDetails);
+					break;
+				case "GetFtpItemsList":
+					val = this.GetFtpItemsList(ini, ref result, ref errorDetails);
+					break;
+				case "GetFtpFiles":
+					val = this.GetFtpFiles(ini, ref result, ref errorDetails);
+					break;
+				case "UploadFilesToFtp":
+					val = this.UploadFilesToFtp(ini, ref result, ref errorDetails);
+					break;
+				case "CheckHttpConnection":
+					val = this.CheckHttpConnection(ini, ref result, ref errorDetails);
+					break;
+				case "UploadFilesToHttp":
+					val = this.UploadFilesToHttp(ini, ref result, ref errorDetails);
+					break;
+				case "GetPrintFormats":
+					val = this.Pwr.GetPrintFormats(ini, ref result, ref errorDetails);
+					break;
+				case "GetResolvedPrintSettingsForFile":
+					val = this.Pwr.GetResolvedPrintSettingsForFile(ini, ref result, ref errorDetails);
+					break;
+				case "PrintFile":
+					val = this.Pwr.PrintFile(ini, ref result, ref errorDetails);
+					break;
+				case "PrintFileList":
+					val = this.Plwr.PrintFileList(ini, ref result, ref errorDetails);
+					break;
+				case "PrintFileListAsCollage":
+					val = this.Plwr.PrintFileListAsCollage(ini, ref result, ref errorDetails);
+					break;
+				case "ConvertToCmyk":
+					val = this.ConvertToCmyk(ini, ref result, ref errorDetails);
+					break;
+				case "CsScript":
+					val = 1433301830u;
+					break;
+				case "Restart":
+					val = 1347572337u;
+					break;
+				default:
+					// An unknown or empty Verb is still a success when the script carried
+					// LoadingSettings or Interface sections that were applied.
+					val = ((handledSections > 0) ? 0u : 1433301830u);
+					break;
+				}
+			}
+			// Folders registered through AddToGarbage during the job are deleted here and the list
+			// is emptied, so each job starts with an empty list.
+			garbageFolders?.ForEach(delegate(string f)
+			{
+				f.DeleteFolder();
+			});
+			garbageFolders?.Clear();
+			// Collecting twice around WaitForPendingFinalizers also reclaims objects released by
+			// finalizers, so the memory reading below reflects live data rather than garbage
+			// waiting to be collected.
+			GC.Collect();
+			GC.WaitForPendingFinalizers();
+			GC.Collect();
+			long memoryOverhead = this.GetProcessMemory() - this.processMemory0;
+			// Growth is measured against the baseline processMemory0. Past leaksLimit, the real
+			// return code is kept as Result/Retcode inside the result and the call returns the
+			// restart code instead.
+			if (memoryOverhead > this.leaksLimit)
+			{
+				this.log.Warning($"TL.Memory leaks limit exceeded: {Func.ByteSize2ShortString(memoryOverhead)} > {Func.ByteSize2ShortString(this.leaksLimit)}. TL will be reload");
+				Utils.IniFile iniFile3 = new Utils.IniFile();
+				if (!result.IsNullOrEmpty())
+				{
+					iniFile3.LoadFromString(result);
+				}
+				iniFile3.SetInt("Result", "Retcode", (int)val, 0u, null);
+				result = iniFile3.ToString();
+				val = 1347572337u;
+			}
+			else if (memoryOverhead > 0)
+			{
+				this.log.Info("TL.Memory overhead " + Func.ByteSize2ShortString(memoryOverhead));
+			}
+			// The job counter counts every call, but a settings-loading script never triggers the
+			// job-count restart itself. As above, the real return code is kept in the result
+			// before the restart code replaces it.
+			if (++this.jobCount >= this.restartAfterJobs && !ini.SectionExists("LoadingSettings"))
+			{
+				this.log.Warning($"TL.Maximum job count ({this.jobCount}) exceeded. TL will be reload\n");
+				Utils.IniFile iniFile4 = new Utils.IniFile();
+				if (!result.IsNullOrEmpty())
+				{
+					iniFile4.LoadFromString(result);
+				}
+				iniFile4.SetInt("Result", "Retcode", (int)val, 0u, null);
+				result = iniFile4.ToString();
+				val = 1347572337u;
+			}
+			return val;
+		}
+
+		private void AddToGarbage(string folder)
+		{
+			if (this.garbageFolders == null)
+			{
+				this.garbageFolders = new List<string>();
+			}
+			this.garbageFolders.Add(folder);
+		}
+
+		private long GetProcessMemory()
+		{
+			return Process.GetCurrentProcess().PrivateMemorySize64;
+		}
+
+		/// <summary>
+		/// Builds the success result, Retcode=0 and Files=N with one F_i key per file. An empty
+		/// list gives Files=0.
+		/// </summary>
+		internal string GetOutFilesAsString_IfSuccess(List<string> commonOutFilesList)
+		{
+			Utils.IniFile iniFile = new Utils.IniFile();
+			iniFile.SetInt("Result", "Retcode", 0, 0u, null);
+			iniFile.SetInt("Result", "Files", commonOutFilesList.Count, 0u, null);
+			for (int i = 0; i < commonOutFilesList.Count; i++)
+			{
+				iniFile.SetString("Result", "F_" + i, commonOutFilesList[i], 0u);
+			}
+			return iniFile.ToString();
+		}
+
+		internal void DebugStop()
+		{
+			if (this.DbgStop)
+			{
+				Debugger.Launch();
+				if (this.IsStandalone)
+				{
+					Debugger.Break();
+				}
+			}
+		}
+
+		internal List<ITaskProc.EHelperID> GetEnabledHelperIdList()
+		{
+			// Lists every helper ID except HLP_UNKNOWN and those listed in disabledHelpers.
+			return (from ITaskProc.EHelperID x in Enum.GetValues(typeof(ITaskProc.EHelperID)).OfType<ITaskProc.EHelperID>()
+				where x != ITaskProc.EHelperID.HLP_UNKNOWN && !this.disabledHelpers.Contains(x)
+				select x).ToList();
+		}
+
+		internal static bool IsAspose(ITaskProc.EHelperID hid)
+		{
+			if (hid == ITaskProc.EHelperID.HLP_ASPOSE || hid == ITaskProc.EHelperID.HLP_ASPOSE2)
+			{
+				return true;
+			}
+			return false;
+		}
+
+		internal bool IsHelperPresent(ITaskProc.EProcID pid, ITaskProc.EHelperID hid)
+		{
+			try
+			{
+				ITaskProc.CHelperInfo hi = new ITaskProc.CHelperInfo
+				{
+					procedureID = pid,
+					checkInstalledApps = true
+				};
+				// Any exception while querying counts as the helper being absent.
+				if (this.tpImpl.GetHelperInfo(hid, ref hi) == 0)
+				{
+					return true;
+				}
+			}
+			catch
+			{
+			}
+			return false;
+		}
+
+		internal Utils.RC GetFileType(string filepath, out Utils.FileType result, out bool wrongExtension)
+		{
+			result = Utils.FileType.TYPE_UNKNOWN;
+			wrongExtension = false;
+			string extLower = filepath.GetExtLower();
+			if (extLower == null)
+			{
+				return 1231976016u;
+			}
+			// Extensions mapped in additionalExts are replaced by their mapped type and flagged as
+			// wrong. When the extension is unknown, the file content is probed and a match there
+			// is also flagged as a wrong extension.
+			if (this.additionalExts.ContainsKey(extLower))
+			{
+				extLower = this.additionalExts[extLower];
+				wrongExtension = true;
+			}
+			Utils.RC fileType = this.fileInfo.GetFileType(extLower, out result);
+			if (fileType == 0)
+			{
+				return fileType;
+			}
+			fileType = this.fileInfo.GetFileType(filepath, out result, true);
+			if (fileType == 0)
+			{
+				wrongExtension = true;
+				return fileType;
+			}
+			return 1433880148u;
+		}
+
+		private string ExpandMacro(string template, Utils.MacrosWrapper mw)
+		{
+			Dictionary<string, string> exifDict = null;
+			// The EXIF expander is added only for this one call and removed in finally, so any
+			// handler the caller had set before is left as it was. Expansion errors give null.
+			Func<string, string[], string> additionalMacroshandler = (string src2, string[] p2) => Exif.Expand(src2, p2, ref exifDict);
+			bool flag = mw.AdditionalMacroshandler != null;
+			try
+			{
+				if (flag)
+				{
+					mw.AdditionalMacroshandler += additionalMacroshandler;
+				}
+				else
+				{
+					mw.AdditionalMacroshandler = additionalMacroshandler;
+				}
+				return mw.Expand(template);
+			}
+			catch
+			{
+			}
+			finally
+			{
+				if (flag)
+				{
+					mw.AdditionalMacroshandler -= additionalMacroshandler;
+				}
+				else
+				{
+					mw.AdditionalMacroshandler = null;
+				}
+			}
+			return null;
+		}
+
+		private void Test()
+		{
+		}
+
+		private void Tp_IntegralTestConf(List<string> argv)
+		{
+			if (argv.Count < 3)
+			{
+				this.con.Print("itestconf: Out folder: \"" + TaskLauncher.TpTest.OutFolder + "\", Sample folder: \"" + TaskLauncher.TpTest.SampleFolder + "\"\n");
+				return;
+			}
+			TaskLauncher.TpTest.OutFolder = argv[1].Trim("'");
+			TaskLauncher.TpTest.SampleFolder = argv[2].Trim("'");
+			this.con.Print("set itest config: Out folder: \"" + TaskLauncher.TpTest.OutFolder + "\", Sample folder: \"" + TaskLauncher.TpTest.SampleFolder + "\"\n");
+		}
+
+		private void Tp_IntegralTest(List<string> argv)
+		{
+			if (!this.Init_Standalone())
+			{
+				return;
+			}
+			this.SetLoadingSettings(new Utils.IniFile());
+			this.disableConsoleCallback = true;
+			new TaskLauncher.TpTest().TestAllMethods(argv);
+			this.disableConsoleCallback = false;
+		}
+
+		private Utils.RC AddWatermark(Utils.IniFile ini, ref string result, ref string errorDetails)
+		{
+			List<string> list = new List<string>();
+			Utils.RC num = this.AddWatermark(ini, ini, list, ref errorDetails);
+			if (num == 0)
+			{
+				result = this.GetOutFilesAsString_IfSuccess(list);
+			}
+			return num;
+		}
+
+		private Utils.RC AddWatermark(Utils.IniFile ini, Utils.IniFile jobIniFile, List<string> commonOutFilesList, ref string errorDetails)
+		{
+			string @string = ini.GetString("Query", "Filepath", "", 0u);
+			if (@string.IsNullOrEmpty())
+			{
+				return 1229288050u;
+			}
+			this.fileInfo.GetFileType(@string, out Utils.FileType type, false);
+			// Only PDF, JPEG, PNG and TIFF can be watermarked. Other types are logged and return
+			// success with no output files, which in a job chain leaves the next job without
+			// input.
+			if (type != Utils.FileType.TYPE_PDF && type != Utils.FileType.TYPE_JPEG && type != Utils.FileType.TYPE_PNG && type != Utils.FileType.TYPE_TIFF)
+			{
+				this.log.Warning($"Watermark on {type} not supported yet");
+				return 0u;
+			}
+			// The output format is forced to the source type, so the watermarked file keeps the
+			// format of its source.
+			Func.SetFileType(ini, "Query", "OutFormat", this.fileInfo, type, 0u);
+			ITaskProc.Convert_DataExchange convert_DataExchange = new ITaskProc.Convert_DataExchange
+			{
+				sFile = @string,
+				jobIniFile = jobIniFile,
+				helperID = ((type != Utils.FileType.TYPE_PDF) ? ITaskProc.EHelperID.HLP_AW_IMAGEMAGICK : ITaskProc.EHelperID.HLP_WM_MUPDF)
+			};
+			convert_DataExchange.mw.srcFilepath = @string;
+			convert_DataExchange.mw.outFileNameTemplate = ini.GetString("Query", "OutFileNameTemplate", "{*SrcFilename}{*WorksheetName}{*SrcFileMPageNo}.{*DstFileExt}", 0u);
+			convert_DataExchange.saPassword.UnionWithCheckNull(ini.GetStringList("Query", "SrcPwd", null));
+			switch (type)
+			{
+			case Utils.FileType.TYPE_PDF:
+				convert_DataExchange.SaveSettings = new ITaskProc.CPDFSaveSettings
+				{
+					ps = FormatSaveSettings.FromIni<Pdf_SaveSettings>(ini)
+				};
+				break;
+			case Utils.FileType.TYPE_JPEG:
+				convert_DataExchange.SaveSettings = new ITaskProc.CJPEGSaveSettings
+				{
+					js = FormatSaveSettings.FromIni<Jpeg_SaveSettings>(ini)
+				};
+				break;
+			case Utils.FileType.TYPE_PNG:
+				convert_DataExchange.SaveSettings = new ITaskProc.CPNGSaveSettings
+				{
+					ps = FormatSaveSettings.FromIni<Png_SaveSettings>(ini),
+					nResolution = ini.GetInt("Query", "RasterizationResolution", 300, 0u)
+				};
+				break;
+			case Utils.FileType.TYPE_TIFF:
+				convert_DataExchange.SaveSettings = new ITaskProc.CTIFFSaveSettings
+				{
+					ts = FormatSaveSettings.FromIni<Tiff_SaveSettings>(ini),
+					nResolution = ini.GetInt("Query", "RasterizationResolution", 300, 0u)
+				};
+				break;
+			}
+			if (convert_DataExchange.SaveSettings is ITaskProc.CSaveSettings cSaveSettings)
+			{
+				cSaveSettings.sOutFolder = ini.GetString("Query", "OutFolder", "", 0u);
+				cSaveSettings.sPageRange = ini.GetString("Query", "PageRange", "all", 0u);
+				cSaveSettings.nOverwriteExistingFile = (ITaskProc.ExistingFileActions)ini.GetInt("Query", "ExistingFileActions", 0, 0u);
+				if (cSaveSettings is ITaskProc.CMultipageSaveSettings cMultipageSaveSettings)
+				{
+					ITaskProc.EMultipageMode nMultipageMode = (cMultipageSaveSettings.nMultipageMode = (ITaskProc.EMultipageMode)ini.GetInt("Query", "MultipageType", 2, 0u));
+					if (nMultipageMode == ITaskProc.EMultipageMode.MPM_COMBINE_TO_FILE)
+					{
+						// When pages are combined, CombineFile replaces the per-page name
+						// template. It defaults to "Combine." plus the extension of the source
+						// type.
+						convert_DataExchange.mw.outFileNameTemplate = ini.GetString("Query", "CombineFile", "Combine." + this.fileInfo.GetFileExtensionByType(type, "ext"), 0u);
+					}
+				}
+			}
+			// Watermark sections are read in order from Watermark_1 and the loop stops at the
+			// first missing number, so a gap drops every later section.
+			for (int i = 0; ini.SectionExists($"Watermark_{i + 1}"); i++)
+			{
+				string text = $"Watermark_{i + 1}";
+				ITaskProc.CPerPageWatermark cPerPageWatermark;
+				// A section with an ImagePath becomes an image watermark; any other section
+				// becomes a text watermark.
+				if (!ini.GetString(text, "ImagePath", "", 0u).IsNullOrEmpty())
+				{
+					cPerPageWatermark = new ITaskProc.CImageFileOnPageWatermark();
+					Tp_Data_Extensions.To_CImageFileOnPageWatermark(Tp_ImageWatermark.FromIni(ini, text), (ITaskProc.CImageFileOnPageWatermark)(object)cPerPageWatermark, (ITaskProc.CImageFileOnPageWatermark x, Utils.MacrosWrapper y) => this.PrepareImageWatermark(x, y));
+				}
+				else
+				{
+					cPerPageWatermark = new ITaskProc.CTextOnPageWatermark();
+					Tp_Data_Extensions.To_CTextOnPageWatermark(Tp_TextWatermark.FromIni(ini, text), (ITaskProc.CTextOnPageWatermark)(object)cPerPageWatermark);
+				}
+				convert_DataExchange.EditOperationsList.Add((ITaskProc.CPerPageAction)cPerPageWatermark);
+			}
+			this.con.Print("Adding watermark: " + convert_DataExchange.sFile + "\n");
+			Utils.RC rc = 1u;
+			try
+			{
+				this.log.ClearTPHelperLog();
+				rc = this.tpImpl.ConvertFile(ref convert_DataExchange);
+				this.log.TryAppendFromTPHelperLog(rc, true, null);
+				// A successful return that produced no output files is still treated as an error.
+				if (rc == 0 && convert_DataExchange.saOutFilesList.IsEmpty())
+				{
+					rc = 1179404613u;
+				}
+			}
+			catch (Exception ex)
+			{
+				errorDetails = errorDetails + "\n" + ex.Message;
+				this.log.TryAppendFromTPHelperLog(1347240516u, true, "TP exception log:");
+				return 1347240516u;
+			}
+			if (rc == 0)
+			{
+				this.con.Ok(" Ok \n");
+				for (int j = 0; j < convert_DataExchange.saOutFilesList.Count; j++)
+				{
+					commonOutFilesList.Add(convert_DataExchange.saOutFilesList[j].m_sFileName);
+				}
+			}
+			else
+			{
+				this.con.Error(" Error: " + Utils.RCExtensions.GetDescription(rc) + "\n");
+			}
+			this.tlapp.ForceRefreshUI();
+			return rc;
+		}
+
+		internal bool PrepareImageWatermark(ITaskProc.CImageFileOnPageWatermark wmr, Utils.MacrosWrapper pathResolver)
+		{
+			if (pathResolver != null && wmr.sImageFilePath.Contains("{"))
+			{
+				wmr.sImageFilePath = pathResolver.Expand(wmr.sImageFilePath, null, true);
+			}
+			Utils.FileType type3;
+			// A raster image file is accepted as it is. When the file type can't be found at all,
+			// the watermark is marked as failed.
+			if (this.fileInfo.GetFileType(wmr.sImageFilePath, out type3, false) == 0)
+			{
+				if (Utils.FilesInfo.IsRaster(type3))
+				{
+					return true;
+				}
+			}
+			else
+			{
+				this.SetImageWatermarkError(wmr);
+				return false;
+			}
+			// Embedded image data is written to a temp file under a fixed name, so a later
+			// embedded image overwrites it.
+			if (wmr.embedImage && !((IEnumerable<byte>)wmr.embeddedImageData).IsNullOrEmpty())
+			{
+				wmr.sImageFilePath = Utils.LongPath.Combine(this.tempFolderPath, "EmbeddedImage" + Utils.LongPath.GetExtension(wmr.sImageFilePath));
+				try
+				{
+					LongFile.WriteAllBytes(wmr.sImageFilePath, wmr.embeddedImageData);
+				}
+				catch
+				{
+					this.log.Error("Can not write \"" + wmr.sImageFilePath + "\"");
+					this.SetImageWatermarkError(wmr);
+					return false;
+				}
+				wmr.embedImage = false;
+				wmr.embeddedImageData = null;
+			}
+			if (this.PrepareImage(wmr.sImageFilePath, out string newFilepath, wmr) != 0)
+			{
+				this.SetImageWatermarkError(wmr);
+				return false;
+			}
+			wmr.sImageFilePath = newFilepath;
+			return true;
+		}
+
+		internal Utils.RC GetWebFile(Utils.IniFile ini, ref string result, ref string errorDetails)
+		{
+			string @string = ini.GetString("Query", "Url", string.Empty, 0u);
+			string string2 = ini.GetString("Query", "OutFolder", string.Empty, 0u);
+			string string3 = ini.GetString("Query", "UserAgent", string.Empty, 0u);
+			if (@string.IsNullOrEmpty() || string2.IsNullOrEmpty())
+			{
+				return 1231976016u;
+			}
+			Utils.WebClientEx webClientEx = new Utils.WebClientEx
+			{
+				timeout = ini.GetInt("Query", "Timeout", 300000, 0u)
+			};
+			this.con.Print("Downloading: " + @string + "\n");
+			Utils.RC rC = 1u;
+			if (webClientEx.SaveFileToFolder(string2, @string, string3, out string fileName))
+			{
+				rC = 0u;
+				this.con.Ok(" Ok \n");
+			}
+			else
+			{
+				rC = 1179209541u;
+				errorDetails = errorDetails + "\n" + webClientEx.errorMsg;
+				this.con.Error(" Error: " + Utils.RCExtensions.GetDescription(rC) + "\n" + errorDetails + "\n");
+			}
+			this.tlapp.ForceRefreshUI();
+			return rC;
+		}
+	}
+}

@@ -1,0 +1,511 @@
+using System;
+using System.Globalization;
+using System.IO;
+
+namespace Logging {
+    public abstract class FileLogger : ReportWriter {
+        protected const int EnabledValue = 1;
+        protected const int DisabledValue = 0;
+        private const double SecondsPerDay = 86400d;
+        public const string FileTimeFormat = "yyyy-MM-dd HH-mm-ss";
+        public const string LogTimeFormat = "yyyy-MM-dd HH:mm:ss";
+        public const string PreciseTimeFormat = "yyyy-MM-dd HH:mm:ss.fff";
+
+        private LogLocation2 logLocation = LogLocation2.DefaultFolder;
+        private ExistingFileAction2 existingFileAction = ExistingFileAction2.Timestamp;
+        private RollPolicy2 rollPolicy;
+        private readonly object syncRoot = new object();
+        protected Stream OutputStream;
+        private bool deleteOnClose;
+        private int maxBackupCount = 8;
+        private string filePath;
+        private string pathSuffix;
+        private string fileName;
+        private string filePrefix = "Log ";
+        private string fileExtension = "xml";
+        private string footerText;
+        private long maxFileSize = 16777216L;
+        private bool autoFlush = true;
+        private bool keepBackups;
+        protected DateTime OpenedAt;
+        private string requestedPath;
+
+        protected FileLogger() {
+        }
+
+        private struct OpenContext {
+            public FileLogger Owner;
+            public string Path;
+        }
+        public enum LogLocation2 {
+            ExecutableFolder = 0,
+            DefaultFolder = 1,
+            CommonDocuments = 2,
+            CommonAppData = 3,
+            UserAppData = 4,
+            CustomFolder = 5,
+            CustomFile = 6,
+            Memory = 7,
+        }
+        public enum ExistingFileAction2 {
+            Delete = 0,
+            Append = 1,
+            Timestamp = 2,
+            Move = 3,
+        }
+        public enum RollPolicy2 {
+            Size = 0,
+            Daily = 1,
+            Suspended = -1,
+        }
+        public LogLocation2 LogLocation {
+            get {
+                return this.logLocation;
+            }
+            set {
+                this.logLocation = value;
+            }
+        }
+        public ExistingFileAction2 ExistingFileAction {
+            get {
+                return this.existingFileAction;
+            }
+            set {
+                this.existingFileAction = value;
+            }
+        }
+        public RollPolicy2 RollPolicy {
+            get {
+                return this.rollPolicy;
+            }
+            set {
+                this.rollPolicy = value;
+            }
+        }
+        public bool DeleteOnClose {
+            get {
+                return this.deleteOnClose;
+            }
+            set {
+                this.deleteOnClose = value;
+            }
+        }
+        public int MaxBackupCount {
+            get {
+                return this.maxBackupCount;
+            }
+            set {
+                this.maxBackupCount = value;
+            }
+        }
+        public string FilePath {
+            get {
+                return this.filePath;
+            }
+            protected set {
+                this.filePath = value;
+            }
+        }
+        public string PathSuffix {
+            get {
+                return this.pathSuffix;
+            }
+            set {
+                this.pathSuffix = value;
+            }
+        }
+        public string FileName {
+            get {
+                return this.fileName;
+            }
+            set {
+                this.fileName = value;
+            }
+        }
+        public string FilePrefix {
+            get {
+                return this.filePrefix;
+            }
+            set {
+                this.filePrefix = value;
+            }
+        }
+        public string FileExtension {
+            get {
+                return this.fileExtension;
+            }
+            set {
+                this.fileExtension = value;
+            }
+        }
+        public string FooterText {
+            get {
+                return this.footerText;
+            }
+            set {
+                this.footerText = value;
+            }
+        }
+        public long MaxFileSize {
+            get {
+                return this.maxFileSize;
+            }
+            set {
+                this.maxFileSize = value;
+            }
+        }
+        public bool AutoFlush {
+            get {
+                return this.autoFlush;
+            }
+            set {
+                this.autoFlush = value;
+            }
+        }
+        public bool KeepBackups {
+            get {
+                return this.keepBackups;
+            }
+            set {
+                this.keepBackups = value;
+            }
+        }
+        public override bool IsOpened {
+            get {
+                return this.OutputStream != null;
+            }
+        }
+        /// <summary>
+        /// Fills o.Path with the full log file path. For CustomFolder and CustomFile the incoming
+        /// o.Path is the caller's value and is kept. CustomFile is used exactly as given, with only
+        /// its parent folder created. Memory gets a marker path and skips folder and file naming.
+        /// </summary>
+        private void ResolvePath(ref FileLogger.OpenContext o) {
+            switch (this.LogLocation) {
+            case LogLocation2.ExecutableFolder:
+                o.Path = PathHelper.GetParentDirectory(System.Reflection.Assembly.GetExecutingAssembly().Location);
+                break;
+            case LogLocation2.DefaultFolder:
+                o.Path = PathHelper.GetTempDirectory();
+                break;
+            case LogLocation2.CommonDocuments:
+                o.Path = System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonDocuments);
+                break;
+            case LogLocation2.CommonAppData:
+                o.Path = System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData);
+                break;
+            case LogLocation2.UserAppData:
+                o.Path = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData);
+                break;
+            case LogLocation2.CustomFolder:
+                FileHelpers.TryCreateDirectory(o.Path);
+                break;
+            case LogLocation2.CustomFile:
+                FileHelpers.TryCreateDirectory(PathHelper.GetParentDirectory(o.Path));
+                break;
+            case LogLocation2.Memory:
+                o.Path = "*mem";
+                return;
+            default:
+                throw new ArgumentOutOfRangeException();
+            }
+            // PathSuffix is added as a subfolder below the base folder, and the folder is created
+            // before the file name is appended.
+            if (this.LogLocation != LogLocation2.CustomFile) {
+                if (!StringExtensions.IsNullOrEmpty(this.PathSuffix)) {
+                    o.Path = PathHelper.CombineTwo(o.Path, this.PathSuffix);
+                }
+                FileHelpers.TryCreateDirectory(o.Path);
+                string text;
+                if (StringExtensions.IsNullOrEmpty(this.FileName)) {
+                    // Without a FileName the name is prefix, local time and extension, for example
+                    // "Log 2024-01-31 14-05-09.xml" with the defaults. The invariant culture keeps
+                    // the digits and separators fixed.
+                    text = this.FilePrefix + System.DateTime.Now.ToString("yyyy-MM-dd HH-mm-ss", CultureInfo.InvariantCulture) + "." + this.FileExtension;
+                } else {
+                    text = this.FileName;
+                }
+                o.Path = PathHelper.CombineTwo(o.Path, text);
+            }
+        }
+        /// <summary>
+        /// Returns false instead of throwing. On failure p holds the exception text and r the path
+        /// that was attempted. Any log that is already open is closed first, which also runs its
+        /// delete and prune steps.
+        /// </summary>
+        public virtual bool Open(string o, out string p, out string r) {
+            FileLogger.OpenContext es = default(FileLogger.OpenContext);
+            es.Owner = this;
+            es.Path = o;
+            p = "";
+            r = "";
+            // Kept so that RollLog can reopen with the same input.
+            this.requestedPath = es.Path;
+            this.Close();
+            bool result;
+            try {
+                this.ResolvePath(ref es);
+                if (this.LogLocation == LogLocation2.Memory) {
+                    this.OutputStream = new MemoryStream();
+                } else {
+                    FileMode mode = FileMode.OpenOrCreate;
+                    // Handling of an existing file. Delete removes it and Move renames it to a
+                    // suffixed name, then the original path is reused. Timestamp (the default
+                    // branch) writes to a suffixed name instead. Append opens the file without
+                    // creating it.
+                    if (FileHelper.FileExists(es.Path)) {
+                        switch (this.ExistingFileAction) {
+                        case ExistingFileAction2.Delete:
+                            FileHelpers.TryDeleteFile(es.Path);
+                            break;
+                        case ExistingFileAction2.Move:
+                            FileHelpers.TryRenameFile(es.Path, FileHelpers.IncrementNameSuffix(es.Path), Alignment.d);
+                            break;
+                        default:
+                            es.Path = FileHelpers.IncrementNameSuffix(es.Path);
+                            break;
+                        case ExistingFileAction2.Append:
+                            mode = FileMode.Open;
+                            break;
+                        }
+                    }
+                    // FileShare.Read lets other readers view the log while it is being written.
+                    this.OutputStream = new FileStream(es.Path, mode, FileAccess.ReadWrite, FileShare.Read);
+                }
+                this.FilePath = es.Path;
+                this.OpenedAt = System.DateTime.Now;
+                result = true;
+            } catch (IOException ex) when ((IoExceptionExtensions.GetHResult(ex) & 65535) == 32) {
+                p = ex.ToString();
+                r = es.Path;
+                result = false;
+            } catch (System.Exception ex2) {
+                p = ex2.ToString();
+                r = es.Path;
+                result = false;
+            }
+            return result;
+        }
+        /// <summary>
+        /// Closing is idempotent. Stream close errors are swallowed so the file state is always
+        /// reset. Pruning uses FilePrefix and FileExtension and is skipped for CustomFile and when
+        /// MaxBackupCount is 0 or less.
+        /// </summary>
+        public override void Close() {
+            if (this.IsOpened) {
+                // The path is captured before FilePath is cleared, because the delete and prune
+                // steps need it.
+                string o = this.FilePath;
+                try {
+                    this.OutputStream.Close();
+                } catch {
+                }
+                this.OutputStream = null;
+                this.FilePath = "";
+                if (this.LogLocation != LogLocation2.Memory) {
+                    if (this.DeleteOnClose) {
+                        FileHelpers.TryDeleteFile(o);
+                    }
+                    if (this.MaxBackupCount > 0 && this.LogLocation != LogLocation2.CustomFile) {
+                        FileHelpers.PruneOldFiles(PathHelper.GetParentDirectory(o), this.FilePrefix, this.FileExtension, this.MaxBackupCount);
+                    }
+                }
+            }
+        }
+        /// <summary>
+        /// Runs o under syncRoot only while a stream is open. Exceptions from o are swallowed, so
+        /// callers learn of failure only through their own flags. The lockTaken form of
+        /// Monitor.Enter ensures Exit runs only if the lock was actually acquired.
+        /// </summary>
+        protected void RunLocked(System.Action o) {
+            if (this.IsOpened) {
+                bool flag = false;
+                try {
+                    System.Threading.Monitor.Enter(this.syncRoot, ref flag);
+                    o();
+                } catch {
+                } finally {
+                    if (flag) {
+                        System.Threading.Monitor.Exit(this.syncRoot);
+                    }
+                }
+            }
+        }
+        /// <summary>
+        /// Each write is flushed immediately. The roll checks run inside the same lock, before and
+        /// after the write.
+        /// </summary>
+        protected override void RawPrint(byte[] o) {
+            this.RunLocked(delegate {
+                this.BeforeWriteText();
+                this.OutputStream.Write(o, 0, o.Length);
+                this.OutputStream.Flush();
+                this.AfterWriteText();
+            });
+        }
+        protected override void RawPrintAction(System.Action o) {
+            this.RunLocked(delegate {
+                this.BeforeWriteText();
+                o();
+                this.AfterWriteText();
+            });
+        }
+        protected virtual void BeforeWriteText() {
+            // The Daily roll is measured as 24 hours since the log was opened or last rolled, not
+            // by the calendar date. OpenedAt is reset before rolling.
+            if (this.RollPolicy == RollPolicy2.Daily && (System.DateTime.Now - this.OpenedAt).TotalSeconds >= 86400.0) {
+                this.OpenedAt = System.DateTime.Now;
+                this.RollLog("Logfile has been closed at 23:59:59. Please find new \"everyday\" log in the same folder.");
+            }
+        }
+        protected virtual void AfterWriteText() {
+            // The Size check runs after the write, so a log can grow past MaxFileSize by up to one
+            // entry before it rolls. The default limit of 16777216 bytes is 16 MiB.
+            if (this.RollPolicy == RollPolicy2.Size && this.OutputStream.Length >= this.MaxFileSize) {
+                this.RollLog(string.Format("Logfile size limit was exceeded! ({0} > {1}). Please find new log in the same folder.", this.OutputStream.Length, this.MaxFileSize));
+            }
+        }
+        protected virtual void BeforeCloseLogByClearLogEvent() {
+        }
+        protected virtual void AfterOpenNextLog(string o) {
+        }
+        /// <summary>
+        /// Rolls over to a fresh log. RollPolicy is set to Suspended for the whole roll so the
+        /// Warning and footer written here cannot trigger another roll from BeforeWriteText or
+        /// AfterWriteText. The finally block restores the caller's policy even if reopening throws.
+        /// </summary>
+        private void RollLog(string o) {
+            RollPolicy2 policy = this.RollPolicy;
+            this.RollPolicy = RollPolicy2.Suspended;
+            try {
+                // With DeleteOnClose the current log is simply closed and discarded, and no new
+                // log is opened, so IsOpened stays false and later writes are skipped by
+                // RunLocked.
+                if (this.DeleteOnClose) {
+                    this.Close();
+                } else {
+                    this.BeforeCloseLogByClearLogEvent();
+                    this.Warning(o);
+                    this.PrintFooter();
+                    // Both names start as the closed file's path. text2 changes only if the footer
+                    // template renames the file, and AfterOpenNextLog receives whichever name the
+                    // finished log ended up with.
+                    string text = this.FilePath;
+                    string text2 = this.FilePath;
+                    this.Close();
+                    // The finished log is renamed only when FooterText is set. The expanded
+                    // template becomes the new base name, and the original extension and folder
+                    // are kept.
+                    if (!StringExtensions.IsNullOrEmpty(this.FooterText)) {
+                        string str = new FileNameTemplate {
+                            CurrentFilePath = text
+                        }.Expand2(this.FooterText, null, default(bool?));
+                        FileHelpers.TryRenameFile(text, text2 = PathHelper.CombineTwo(PathHelper.GetParentDirectory(text), str + PathHelper.GetFileExtension(text)), Alignment.J);
+                    }
+                    // Reopens with the path first passed to Open, so the location and naming rules
+                    // are resolved again. Without a fixed FileName this gives a new timestamped
+                    // name.
+                    this.Open(this.requestedPath, out string text3, out string text4);
+                    this.PreserveFileTimes();
+                    this.PrintHeader(null, null);
+                    this.AfterOpenNextLog(text2);
+                }
+            } finally {
+                this.RollPolicy = policy;
+            }
+        }
+        /// <summary>
+        /// Applies the current time through NativeMethods.JL to a file-backed stream only. Memory
+        /// streams are ignored.
+        /// </summary>
+        protected void PreserveFileTimes() {
+            if (!(this.OutputStream is FileStream fileStream)) {
+                return;
+            }
+            long num = System.DateTime.Now.ToFileTimeUtc();
+            long num2 = 0L;
+            long num3 = 0L;
+            NativeMethods.JL(fileStream.SafeFileHandle, ref num, ref num2, ref num3);
+        }
+        /// <summary>
+        /// Copies the full content to a new file. CreateNew fails if the target exists, and success
+        /// then stays false. The write position is restored afterward, so later entries still
+        /// append at the end.
+        /// </summary>
+        public bool SaveCopy(string o) {
+            bool success = false;
+            this.RunLocked(delegate {
+                long num = -1L;
+                try {
+                    num = this.OutputStream.Position;
+                    using (FileStream fileStream = new FileStream(o, FileMode.CreateNew, FileAccess.Write)) {
+                        this.OutputStream.Position = 0L;
+                        this.OutputStream.CopyTo(fileStream);
+                    }
+                    success = true;
+                } catch {
+                } finally {
+                    if (num != -1L) {
+                        this.OutputStream.Position = num;
+                    }
+                }
+            });
+            return success;
+        }
+        /// <summary>
+        /// Reads the whole file into memory and writes it as one entry, so the roll checks see it
+        /// as a single write.
+        /// </summary>
+        public override bool AppendFrom(string o) {
+            if (this.IsOpened) {
+                try {
+                    this.RawPrint(FileHelper.ReadBytes(o));
+                    return true;
+                } catch {
+                }
+            }
+            return false;
+        }
+        /// <summary>
+        /// o receives the current stream position. p is set to the file's creation time as a
+        /// FILETIME only if that time can be read, and otherwise is left unchanged. Returns true
+        /// even when p is not set.
+        /// </summary>
+        public override bool GetPos(ref long o, ref long p) {
+            if (this.IsOpened) {
+                try {
+                    o = this.OutputStream.Position;
+                    System.DateTime dateTime;
+                    if (FileHelper.TryGetCreationTime(this.FilePath, out dateTime)) {
+                        p = dateTime.ToFileTime();
+                    }
+                    return true;
+                } catch {
+                }
+            }
+            return false;
+        }
+        /// <summary>
+        /// Returns null unless logging to memory. GetBuffer can be longer than the data, so only
+        /// Length bytes are copied.
+        /// </summary>
+        public byte[] ToBytes() {
+            MemoryStream memoryStream = this.OutputStream as MemoryStream;
+            if (memoryStream == null) {
+                return null;
+            }
+            byte[] result2;
+            try {
+                byte[] result = null;
+                this.RunLocked(delegate {
+                    result = new byte[memoryStream.Length];
+                    Array.Copy(memoryStream.GetBuffer(), result, memoryStream.Length);
+                });
+                result2 = result;
+            } catch {
+                result2 = null;
+            }
+            return result2;
+        }
+    }
+}

@@ -1,0 +1,22 @@
+using System.IO;
+using System.Runtime.Serialization;
+
+namespace Logging {
+    public static class IoExceptionExtensions 
+    {
+        /// <summary>
+        /// Reads HResult through GetObjectData, because the HResult property is protected on this
+        /// framework. Returns 0 if that read fails.
+        /// </summary>
+        public static int GetHResult(this IOException d) 
+        {
+            try {
+                SerializationInfo info = new SerializationInfo(typeof(IOException), new FormatterConverter());
+                d.GetObjectData(info, default(StreamingContext));
+                return info.GetInt32("HResult");
+            } catch {
+            }
+            return 0;
+        }
+    }
+}
