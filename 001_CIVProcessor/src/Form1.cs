@@ -313,7 +313,7 @@ namespace CIVProcessor
                     if (str[i] == ',')
                     {
                         this.AppendRange(str.Substring(nBegin, i-nBegin));
-                        nBegin = i = i + 1;
+                        nBegin = i + 1;
                     }
                 }
                 // False when no piece yielded a range. The caller checks ranges.Count itself.
