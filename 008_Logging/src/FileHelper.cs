@@ -405,7 +405,7 @@ namespace Logging
                 Int64 creation = (creationTime != null) ? ((DateTime)creationTime).ToFileTimeUtc() : 0;
                 Int64 lastWrite = (lastWriteTime != null) ? ((DateTime)lastWriteTime).ToFileTimeUtc() : 0;
                 Int64 lastAccess = (lastAccessTime != null) ? ((DateTime)lastAccessTime).ToFileTimeUtc() : 0;
-                if (!NativeMethods.SetFileTime(handle, ref creation, ref lastWrite, ref lastAccess))
+                if (!NativeMethods.SetFileTime(handle, ref creation, ref lastAccess, ref lastWrite))
                     throw new System.ComponentModel.Win32Exception();
             }
         }

@@ -259,7 +259,7 @@ namespace Logging {
                             FileHelpers.TryDeleteFile(es.Path);
                             break;
                         case ExistingFileAction2.Move:
-                            FileHelpers.TryRenameFile(es.Path, FileHelpers.IncrementNameSuffix(es.Path), Alignment.d);
+                            FileHelpers.TryRenameFile(es.Path, FileHelpers.IncrementNameSuffix(es.Path), Alignment.Overwrite);
                             break;
                         default:
                             es.Path = FileHelpers.IncrementNameSuffix(es.Path);
@@ -400,7 +400,7 @@ namespace Logging {
                         string str = new FileNameTemplate {
                             CurrentFilePath = text
                         }.Expand2(this.FooterText, null, default(bool?));
-                        FileHelpers.TryRenameFile(text, text2 = PathHelper.CombineTwo(PathHelper.GetParentDirectory(text), str + PathHelper.GetFileExtension(text)), Alignment.J);
+                        FileHelpers.TryRenameFile(text, text2 = PathHelper.CombineTwo(PathHelper.GetParentDirectory(text), str + PathHelper.GetFileExtension(text)), Alignment.Rename);
                     }
                     // Reopens with the path first passed to Open, so the location and naming rules
                     // are resolved again. Without a fixed FileName this gives a new timestamped

@@ -30,10 +30,9 @@ namespace Logging
                 this.Format = format;
                 Extensions = extensions;
                 Name = name;
-                // Splitting an empty string still yields one empty part, so a definition with no
-                // signature gets a zero-length byte signature. A zero-length signature would match
-                // any header.
-                List<string> parts = signatures.Split(new char[] { ';' }).ToList();
+                // Empty parts are dropped, so a definition with no signature gets none at all and
+                // is matched by extension only.
+                List<string> parts = signatures.Split(new char[] { ';' }, StringSplitOptions.RemoveEmptyEntries).ToList();
                 if (CollectionExtensions.IsEmpty<string>(parts))
                 {
                     return;

@@ -5,39 +5,39 @@ namespace Logging
   /// </summary>
   public enum OperationKind
   {
-    Operation100 = 100,
-    Operation101 = 101,
-    Operation102 = 102,
-    Operation103 = 103,
-    Operation104 = 104,
-    Operation105 = 105,
-    Operation106 = 106,
-    Operation107 = 107,
-    Operation108 = 108,
-    Operation109 = 109,
-    Operation110 = 110,
-    Operation200 = 200,
-    Operation201 = 201,
-    Operation202 = 202,
-    Operation203 = 203,
-    Operation204 = 204,
-    Operation205 = 205,
-    Operation206 = 206,
-    Operation207 = 207,
-    Operation208 = 208,
-    Operation209 = 209,
-    Operation210 = 210,
-    Operation211 = 211,
-    Operation212 = 212,
-    Operation213 = 213,
-    Operation214 = 214,
-    Operation215 = 215,
-    Operation216 = 216,
-    Operation217 = 217,
-    Operation218 = 218,
-    Operation219 = 219,
-    Operation221 = 221,
-    Operation222 = 222,
+    Word = 100,
+    Excel = 101,
+    Visio = 102,
+    Outlook = 103,
+    PowerPoint = 104,
+    Publisher = 105,
+    OneNote = 106,
+    MsProject = 107,
+    IExplorer = 108,
+    WordPad = 109,
+    Notepad = 110,
+    AutoCad = 200,
+    AcrobatReader = 201,
+    Acrobat = 202,
+    Inventor = 203,
+    InventorView = 204,
+    CorelDraw = 205,
+    DesignReview = 206,
+    EDrawings = 207,
+    NuancePdf = 208,
+    OpenOffice = 209,
+    GhostScript = 210,
+    SnapShotViewer = 211,
+    MathCad = 212,
+    MathCadPrime = 213,
+    SolidEdge = 214,
+    SolidWorks = 215,
+    Chrome = 216,
+    TrueView = 217,
+    GhostPcl = 218,
+    QT = 219,
+    InDesign = 221,
+    Kompas = 222,
     /// <summary>
     /// Undefined is -1 and is the only negative member.
     /// </summary>
@@ -47,9 +47,9 @@ namespace Logging
 
   public enum Priority
   {
-    Low = 0,
-    Normal = 1,
-    High = 2,
+    NotInstalled = 0,
+    Unsupported = 1,
+    Installed = 2,
   }
 
 
@@ -109,9 +109,9 @@ namespace Logging
 
   public enum Alignment
   {
-    Near = 0,
-    Center = 1,
-    Far = 2,
+    Overwrite = 0,
+    Rename = 1,
+    Skip = 2,
   }
 
 

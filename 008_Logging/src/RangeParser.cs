@@ -18,7 +18,7 @@ namespace Logging
             if (pageCount < 1)
                 return false;
 
-            if (string.IsNullOrWhiteSpace(ranges) || (ranges == "all"))
+            if (string.IsNullOrWhiteSpace(ranges) || string.Equals(ranges, "all", StringComparison.OrdinalIgnoreCase))
             {
                 // Empty text or "all" means every page; int.MaxValue stands for an open upper end.
                 result = new List<Tuple<int, int>>() { new Tuple<int, int>(1, int.MaxValue) };
@@ -29,8 +29,8 @@ namespace Logging
             try
             {
                 result = new List<Tuple<int, int>>();
-                // Input is lower-cased so "LAST" and "All" parts are matched; empty parts between
-                // commas are ignored.
+                // Input is lower-cased so "LAST" parts are matched; empty parts between commas are
+                // ignored.
                 foreach (string part in ranges.ToLowerInvariant().Split(new char[] { ',' }, StringSplitOptions.RemoveEmptyEntries))
                 {
                     string range = part;
@@ -55,12 +55,11 @@ namespace Logging
                             // whole parse fails.
                             if (offset > pageCount)
                                 return false;
-                            // Replace changes every identical token in the part, so the loop keeps
-                            // going until no "last" is left.
-                            range = range.Replace(range.Substring(index, length), (pageCount - offset).ToString());
+                            // Only this token is replaced; the loop goes on until no "last" is left.
+                            range = range.Remove(index, length).Insert(index, (pageCount - offset).ToString());
                         }
                         else
-                            range = range.Replace("last", pageCount.ToString());
+                            range = range.Remove(index, 4).Insert(index, pageCount.ToString());
                         index = range.IndexOf("last");
                     }
 
@@ -108,7 +107,7 @@ namespace Logging
         /// </summary>
         public static int CountPages(string ranges, int pageCount)
         {
-            if (string.IsNullOrWhiteSpace(ranges) || (ranges == "all"))
+            if (string.IsNullOrWhiteSpace(ranges) || string.Equals(ranges, "all", StringComparison.OrdinalIgnoreCase))
                 return pageCount;
 
             List<Tuple<int, int>> parsed;
@@ -149,7 +148,7 @@ namespace Logging
                 return false;
 
             // Empty or "all" input is written as the full span, for example "1-10".
-            if (CollectionExtensions.IsNullOrEmpty(parsed) || string.IsNullOrWhiteSpace(ranges) || (ranges == "all"))
+            if (CollectionExtensions.IsNullOrEmpty(parsed) || string.IsNullOrWhiteSpace(ranges) || string.Equals(ranges, "all", StringComparison.OrdinalIgnoreCase))
             {
                 result = String.Format("1-{0}", pageCount);
                 return true;

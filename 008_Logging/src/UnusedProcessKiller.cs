@@ -9,7 +9,7 @@ namespace Logging
     /// </summary>
     public class UnusedProcessKiller : AppCatalog
     {
-        public List<OperationKind> ProcessKinds = new List<OperationKind>() { OperationKind.Word, OperationKind.Excel, OperationKind.PowerPoint, OperationKind.Visio, OperationKind.Publisher, OperationKind.Project, OperationKind.Acrobat };
+        public List<OperationKind> ProcessKinds = new List<OperationKind>() { OperationKind.Word, OperationKind.Excel, OperationKind.PowerPoint, OperationKind.Visio, OperationKind.Publisher, OperationKind.MsProject, OperationKind.Acrobat };
         public List<string> FileNames = new List<string>();
         public List<Tuple<string, bool, string>> KilledProcesses = new List<Tuple<string, bool, string>>();
 
