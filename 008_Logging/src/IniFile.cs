@@ -489,6 +489,12 @@ public void ReplaceKey(string section, IniKey key) {
 	}
 }
 
+// Stores a copy of the key under the section; the section is created when missing.
+public void SetKey(string section, IniKey key) {
+	GetOrCreateValue(section, key.Name, 0);
+	GetKey(section, key.Name).CopyFrom(key);
+}
+
 public bool RemoveSection(string section) {
 	if(sections.ContainsKey(section)) {
 		sections.Remove(section);
@@ -747,7 +753,7 @@ public ulong GetULong(string section, string key, ulong defaultValue, int index 
 /// <summary>
 /// Values outside the int range are cut to their low 32 bits, since the cast is unchecked.
 /// </summary>
-public int GetInt(string section, string key, int defaultValue, int index = 0) { return (int) GetLong(section, key, defaultValue, index);	 }
+public int GetInt(string section, string key, int defaultValue = 0, int index = 0) { return (int) GetLong(section, key, defaultValue, index);	 }
 
 public int? GetNullableInt(string section, string key, int? defaultValue, int index = 0) {
 	var v = FindValue(section, key, index);
@@ -768,7 +774,7 @@ public List<int> GetIntList(string section, string key) {
 	return res;
 }
 
-public T GetEnum<T>(string section, string key, T defaultValue, int index = 0) where T : struct, Enum {
+public T GetEnum<T>(string section, string key, T defaultValue = default, int index = 0) where T : struct, Enum {
 	T res;
 	var text = GetString(section, key, null, index);
 	if(!StringExtensions.IsNullOrEmpty(text) && Enum.TryParse<T>(text, true, out res))  { return res; }
@@ -777,9 +783,9 @@ public T GetEnum<T>(string section, string key, T defaultValue, int index = 0) w
 	return (T) (object) GetInt(section, key, (int) (object) defaultValue, index);
 }
 
-public List<T> GetEnumList<T>(string section, string key) where T : struct, Enum {
+public List<T> GetEnumList<T>(string section, string key, List<T> defaultValue = null, int startIndex = 0) where T : struct, Enum {
 	List<T> res = null;
-	for(int i = 0; HasValue(section, key, i); ++i) {
+	for(int i = startIndex; HasValue(section, key, i); ++i) {
 		var text = GetString(section, key, null, i);
 		if(text == null) { break; }
 		T val;
@@ -788,10 +794,10 @@ public List<T> GetEnumList<T>(string section, string key) where T : struct, Enum
 			res.Add(val);
 		}
 	}
-	return res;
+	return res ?? defaultValue;
 }
 
-public bool GetBool(string section, string key, bool defaultValue, int index = 0) {
+public bool GetBool(string section, string key, bool defaultValue = false, int index = 0) {
 	var v = FindValue(section, key, index);
 	if(v!=null) {
 		switch(v.Type) {
@@ -967,9 +973,9 @@ public void SetEnum<T>(string section, string key, T value, int index = 0) where
 	SetString(section, key, Enum.GetName(typeof(T), value), index);
 }
 
-public void SetEnumList<T>(string section, string key, List<T> values) where T : Enum {
+public void SetEnumList<T>(string section, string key, List<T> values, int startIndex = 0) where T : Enum {
 	if(!CollectionExtensions.IsNullOrEmpty(values)) {
-		int i = 0;
+		int i = startIndex;
 		foreach(var v in values) {
 			SetString(section, key, v.ToString(), i ++);
 		}
@@ -1123,4 +1129,8 @@ public void SetObject(string section, string key, object value, int index = 0) {
 	}
 }
 }
+/// <summary>
+/// The IniFile that FCUtils' AppSettingsEx builds on; its callers use only IniFile's members.
+/// </summary>
+public class IniFileEx : IniFile { }
 }

@@ -141,6 +141,7 @@ namespace Const
 		
 	};
 
+	} namespace Utils { // the enums that no other file of namespace Utils holds; the rest stay in Const
 	/// <summary>
 	/// No member is 0, so default(DuplexMode) is an unnamed value.
 	/// </summary>
@@ -159,6 +160,7 @@ namespace Const
 		CollateDocuments = 2
 	}
 
+	} namespace Const {
 	public enum ColorspaceType
 	{
 		Rgb = 0,
@@ -180,6 +182,7 @@ namespace Const
 		background = 4
 	}
 
+	} namespace Utils {
 	/// <summary>
 	/// Each group starts at a round number, and unvalued members count up by one from the previous
 	/// member. Inserting inside a group shifts every later member of that group, so add new members
@@ -257,6 +260,7 @@ namespace Const
 		Ps,
 		Snp,
 		Pcl,
+		Prn,
 
 		Jpeg = 900,
 		Tiff,
@@ -331,6 +335,8 @@ namespace Const
 		MCad = 47,
 		XML = 48,
 		TEXT = 49,
+		AsposeWords = 100,
+		AsposeCells = 101,
 		Unknown = -1
 	}
 
@@ -387,6 +393,7 @@ namespace Const
 		CanUsed = 2				//Версия определена. Есть возможность работать
 	}
 
+	} namespace Const {
 	/// <summary>
 	/// Each mr member shares its value with a jm member (mrSOF0 equals jmBaselineSequential).
 	/// ToString cannot show which name was meant, and a switch may list only one name per value.
@@ -441,6 +448,7 @@ namespace Const
 		jmUnknown = -1
 	}
 
+	} namespace Utils {
 	public enum MetadataType
 	{
 		Exif = 0,
@@ -583,6 +591,7 @@ namespace Const
 		PageSizeBased = -2
 	}
 
+	} namespace Const {
 	/// <summary>
 	/// Bits 59 to 63 are attribute flags that format values include. Any value at or above 1UL
 	/// &lt;&lt; 63, such as pfTIFF, carries MULTIPAGE. Test attributes with (value &amp; flag) !=
@@ -751,6 +760,7 @@ namespace Const
 		PT_Unknown = 1073676288u
 	};
 
+	} namespace Utils {
 	public enum Position
 	{
 		sub = -1,
@@ -797,10 +807,12 @@ namespace Const
 		AddTextAnnotation,
 		PageResize,
 		PageRotate,
+		AddBarcode = 120,
 
 		Undefined = -1
 	}
 
+	} namespace Const {
 	public enum ReversePrintOrderMode
 	{
 		Direct = 0,         // Direct printing one side after the other
@@ -933,6 +945,7 @@ namespace Const
 		public const string OutFileNameTemplate = "*SFNAME**WSNAME**SFMPAGENO*.*DFEXT*";
 	}
 
+	} namespace Utils {
 	public enum MergeType
 	{
 		Append = 0,

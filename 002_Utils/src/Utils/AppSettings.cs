@@ -26,24 +26,24 @@ namespace Utils
 			// FolderPath has to be set first; FilePath is built from it.
 			FilePath = FolderPath + @"\" + FileNameWithExt;
 
-			FSExtensions.CreateFolder(FolderPath);
+			FSExtensions.TryCreateDirectory(FolderPath);
 		}
 
 
 		public virtual void Setup(string customIniPath)
 		{
-			FolderPath = LongPath.GetDirectoryName(customIniPath);
+			FolderPath = LongPath.GetParentDirectory(customIniPath);
 			FilePath = customIniPath;
 			SubFolderName = "";
-			FileName = LongPath.GetFileNameWithoutExtension(customIniPath);
+			FileName = LongPath.GetFileStem(customIniPath);
 			// The extension returned here keeps its leading dot, so FileNameWithExt gives a
 			// doubled dot, e.g. "app" + "." + ".cfg" gives "app..cfg". FilePath keeps the exact
 			// path passed in.
-			FileExt = LongPath.GetExtension(customIniPath);
+			FileExt = LongPath.GetFileExtension(customIniPath);
 			// Cast of -1 is outside the SpecialFolder range, so OnInstall never takes the
 			// CommonApplicationData branch for a custom path.
 			Fid = (Environment.SpecialFolder)(-1);
-			FSExtensions.CreateFolder(FolderPath);
+			FSExtensions.TryCreateDirectory(FolderPath);
 		}
 
 
@@ -59,13 +59,13 @@ namespace Utils
 			// can write there. Any other folder is just created.
 			if (Fid == System.Environment.SpecialFolder.CommonApplicationData)
 			{
-				if (!FolderPath.Folder_GrantAccess())
+				if (!FSExtensions.TryGrantEveryoneFullControl(FolderPath))
 				{
 					errorDetails = @"Couldn't create folder """ + FolderPath + "\"\nor set full access rights to it!";
 					return RC.FileAccessDenied;
 				}
 			}
-			else if (!FolderPath.CreateFolder())
+			else if (!FSExtensions.TryCreateDirectory(FolderPath))
 			{
 				errorDetails = @"Couldn't create folder """ + FolderPath + "\"\nor set full access rights to it!";
 				return RC.FileAccessDenied;
@@ -73,7 +73,7 @@ namespace Utils
 
 			// Creating the folder or granting access can still leave it unwritable, so writability
 			// is checked separately.
-			if (! FolderPath.IsFolderWritable())
+			if (! FSExtensions.CanWriteToFolder(FolderPath))
 			{
 				errorDetails = @"Couldn't write to folder """ + FolderPath + "\"\nor set full access rights to that folder!";
 				return RC.FileAccessDenied;
@@ -85,13 +85,13 @@ namespace Utils
 
 		public bool ClearFolder()
 		{
-			return FolderPath.DeleteFolder();
+			return FSExtensions.TryDeleteDirectory(FolderPath);
 		}
 
 
 		public bool ClearFolder_Logged(XmlLogger log)
 		{
-			return FolderPath.DeleteFolder_Logged(false, log);
+			return FSExtensions.DeleteDirectoryLogged(FolderPath, false, log);
 		}
 
 

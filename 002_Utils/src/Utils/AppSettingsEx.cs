@@ -25,23 +25,23 @@ namespace Utils
 			FolderPath = CreateFolderPath();
 			FilePath = FolderPath + @"\" + FileNameWithExt;
 
-			FSExtensions.CreateFolder(FolderPath);
+			FSExtensions.TryCreateDirectory(FolderPath);
 		}
 
 
 		public virtual void Setup(string customIniPath)
 		{
-			FolderPath = LongPath.GetDirectoryName(customIniPath);
+			FolderPath = LongPath.GetParentDirectory(customIniPath);
 			FilePath = customIniPath;
 			SubFolderName = "";
-			FileName = LongPath.GetFileNameWithoutExtension(customIniPath);
+			FileName = LongPath.GetFileStem(customIniPath);
 			// The extension returned here keeps its leading dot, so FileNameWithExt doubles it,
 			// e.g. "app..cfg". FilePath still holds the exact path passed in.
-			FileExt = LongPath.GetExtension(customIniPath);
+			FileExt = LongPath.GetFileExtension(customIniPath);
 			// Cast of -1 is outside the SpecialFolder range, so OnInstall only creates this folder
 			// and never widens its access rights.
 			Fid = (Environment.SpecialFolder)(-1);
-			FSExtensions.CreateFolder(FolderPath);
+			FSExtensions.TryCreateDirectory(FolderPath);
 		}
 
 
@@ -55,13 +55,13 @@ namespace Utils
 
 			if (Fid == System.Environment.SpecialFolder.CommonApplicationData)
 			{
-				if (!FolderPath.Folder_GrantAccess())
+				if (!FSExtensions.TryGrantEveryoneFullControl(FolderPath))
 				{
 					errorDetails = @"Couldn't create folder """ + FolderPath + "\"\nor set full access rights to it!";
 					return RC.FileAccessDenied;
 				}
 			}
-			else if (!FolderPath.CreateFolder())
+			else if (!FSExtensions.TryCreateDirectory(FolderPath))
 			{
 				errorDetails = @"Couldn't create folder """ + FolderPath + "\"\nor set full access rights to it!";
 				return RC.FileAccessDenied;
@@ -69,7 +69,7 @@ namespace Utils
 
 			// Creation can succeed while writes are still denied, so writability is tested on its
 			// own.
-			if (! FolderPath.IsFolderWritable())
+			if (! FSExtensions.CanWriteToFolder(FolderPath))
 			{
 				errorDetails = @"Couldn't write to folder """ + FolderPath + "\"\nor set full access rights to that folder!";
 				return RC.FileAccessDenied;
@@ -81,13 +81,13 @@ namespace Utils
 
 		public bool ClearFolder()
 		{
-			return FolderPath.DeleteFolder();
+			return FSExtensions.TryDeleteDirectory(FolderPath);
 		}
 
 
 		public bool ClearFolder_Logged(XmlLogger log)
 		{
-			return FolderPath.DeleteFolder_Logged(false, log);
+			return FSExtensions.DeleteDirectoryLogged(FolderPath, false, log);
 		}
 
 

@@ -175,7 +175,7 @@ namespace Utils {
         }
 
         public bool TrySetPos(long pos) {
-            return BaseStream.TrySetPos(pos);
+            return BaseStream.TrySeek(pos);
         }
 
         public bool TryGetPos(out long pos) {

@@ -31,7 +31,7 @@ namespace Utils
             try {
                 if (args.Length >= 2) {
                     if (args[0].Equals("-cmdlines", StringComparison.InvariantCultureIgnoreCase) || args[0].Equals("/cmdlines", StringComparison.InvariantCultureIgnoreCase)) {
-                        var File = LongFile.ReadAllLines(args[1]);
+                        var File = LongFile.ReadUtf8Lines(args[1]);
                         foreach (var line in File) {
                             if (string.IsNullOrWhiteSpace(line) || line[0] == ';') {
                                 continue;
@@ -57,7 +57,7 @@ namespace Utils
             if (args.Length >= 2) {
                 if (args[0].Equals("-cmdline", StringComparison.InvariantCultureIgnoreCase) || args[0].Equals("/cmdline", StringComparison.InvariantCultureIgnoreCase)) {
                     try {
-                        args = ReadArgs(LongFile.ReadAllText(args[1]));
+                        args = ReadArgs(string.Join("\n", LongFile.ReadUtf8Lines(args[1])));
                     } catch (Exception exc) {
                         ErrorDetails = exc.ToString();
                         return RC.InvalidParameter;

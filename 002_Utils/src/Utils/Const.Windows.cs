@@ -22,8 +22,8 @@ namespace Utils {
 		public static byte[] GetBlankPDF(decimal inchX = 8.27m, decimal inchY = 11.69m /*A4*/) {
 			// With 72 units per inch, 8.27 in gives 595.44, rounded to 595; 11.69 in gives 841.68,
 			// rounded to 842.
-			int x = (int)(Measurement.Convert(72, Measurement.Unit.Inch, inchX, Measurement.Unit.Pixel) + 0.5m);
-			int y = (int)(Measurement.Convert(72, Measurement.Unit.Inch, inchY, Measurement.Unit.Pixel) + 0.5m);
+			int x = (int)(Measurement.ConvertValue(72, Measurement.LengthUnit.Inch, inchX, Measurement.LengthUnit.Pixel) + 0.5m);
+			int y = (int)(Measurement.ConvertValue(72, Measurement.LengthUnit.Inch, inchY, Measurement.LengthUnit.Pixel) + 0.5m);
 			// Formatting can follow the current culture, so any comma separator is forced to a dot
 			// to keep the MediaBox numbers valid PDF syntax.
 			string mb = $"{x} {y}".Replace(',', '.');  // MediaBox point

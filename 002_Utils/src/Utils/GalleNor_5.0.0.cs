@@ -22,6 +22,7 @@ namespace Utils
 		/// </summary>
 		Booklet = 7,
 		ZoomLevel,
+		FitAllColumnsOnOnePage,
 	};
 
 	public enum ScaleType
@@ -179,6 +180,7 @@ namespace Utils.Gfx
 		UNDEF = 0x40		//undefined type of extra channel start
 	};
 
+	} namespace Utils { // PixelType and PictureFormat are built once, here, in namespace Utils where their callers look
 
 	/// <summary>
 	/// default(PixelType) is AutoDetect (0), so a field left unset asks the loader to choose.
@@ -248,6 +250,7 @@ namespace Utils.Gfx
 		AutoDetect = 0				//let imageloader choose best bitmap pixel type to output
 	};
 
+	} namespace Utils.Gfx {
 
 	public enum BlendingMode
 	{
@@ -279,6 +282,7 @@ namespace Utils.Gfx
 	}
 
 
+	} namespace Utils {
 	/// <summary>
 	/// The five top bits, 59 to 63, are structure flags. Format codes share the same 64 bits, and
 	/// PDF and XPS OR in VECTOR, so a test for that flag picks them out.
@@ -387,6 +391,7 @@ namespace Utils.Gfx
 		Unknown = 18446744073709551615
 	};
 
+	} namespace Utils.Gfx {
 
 
 

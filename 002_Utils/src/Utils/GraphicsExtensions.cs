@@ -3,6 +3,7 @@ using System.Linq;
 
 namespace Utils
 {
+#if false // see PixelType below
     /// <summary>
     /// The low 32 bits hold a four-character code, one ASCII letter per byte from bit 24 down;
     /// capability flags are ORed into the top bits. Every letter is below 0x80, so each shifted int
@@ -96,6 +97,7 @@ namespace Utils
         /// </summary>
         pfUnknown = 0xFFFFFFFFFFFFFFFFUL
 }
+#endif
     /// <summary>
     /// The low six bits name the colour model and bits 64 and 128 match ExtraSampleType, so ST_RGBA
     /// is ST_RGB plus EX_ALPHA. ST_Unknown at 63 stays below both flag bits. Values must fit one
@@ -503,6 +505,7 @@ namespace Utils
         background			//overdraw where image is transparent
     };
 
+#if false
     public enum ColorProfileAction
     {
         IgnoreProfile,                 // Use default sRGB
@@ -510,6 +513,7 @@ namespace Utils
         ApplyExternalProfile,          // Apply profile from file
         ApplyEmbeddedProfileNonRGBOnly // Apply profile embedded to non-RGB images, otherwise sRGB
     };
+#endif
 
     public enum TiffPhotometricMONO
     {
@@ -518,6 +522,7 @@ namespace Utils
         ToMinIsBlack    // Do not invert picture
     }
 
+#if false // PixelType, PictureFormat and ColorProfileAction are built once, from GalleNor_5.0.0.cs (the names their callers use)
     // Values for data type nibble after AND 0xFF
     public enum PixelType : uint
     {
@@ -590,4 +595,5 @@ namespace Utils
         /// </summary>
         PT_Unknown   = (uint)SampleColorType.ST_Unknown   << 24  | (uint)ESampleDataType.SD_Unknown << 16 // 0xFF
     }
+#endif
 }

@@ -12,7 +12,7 @@ namespace Utils {
 		/// Display attributes of one log style; colours are 0xRRGGBB, e.g. 0x2E8B57 is written as
 		/// "#2E8B57" in CSS.
 		/// </summary>
-		public new class TextAttrib {
+		public class TextAttrib {
 			public string id;
 			public uint textColor;
 			public uint backColor;
@@ -68,9 +68,16 @@ namespace Utils {
 		public static readonly TextAttrib externLogOk_Attr = new TextAttrib("exo", defForeColor, 0xEEFFEE, false, false, false);
 		public static readonly TextAttrib externLogError_Attr = new TextAttrib("exe", defForeColor, 0xFFEEEE, false, false, false);
 
+		/// <summary>
+		/// The application shown in the header, and whether the file gets the HTML frame.
+		/// </summary>
+		public string AppName = "", AppComment = "";
+		public int VerMajor, VerMinor;
+		public bool WriteMLFormatHeaders = true;
+
 		/// <summary> ctor </summary>
 		public HtmlLogger() {
-			DefaultExt = "html";
+			FileExtension = "html";
 			sdict[trcAttr.id] = trcAttr;
 			sdict[okeAttr.id] = okeAttr;
 			sdict[errAttr.id] = errAttr;
@@ -101,26 +108,32 @@ namespace Utils {
 		}
 		/// <summary> Сообщение о ходе выполнения программы (в обычный лог). </summary>
 		public override void Info(string text) {
-			if (VerbosityLevel >= LoggerVerbosity.Normal) {
+			if (Level >= Verbosity.Normal) {
+				Print(null, text);
+			}
+		}
+		/// <summary> Details of a step, shown from Verbose on. </summary>
+		public override void Details(string text) {
+			if (Level >= Verbosity.Verbose) {
 				Print(null, text);
 			}
 		}
 		/// <summary> Сообщение об успешном выполнении (в обычный лог). </summary>
 		public override void Ok(string text) {
-			if (VerbosityLevel >= LoggerVerbosity.Normal) {
+			if (Level >= Verbosity.Normal) {
 				Print(okeAttr, text);
 			}
 		}
 		/// <summary> Трассировка. </summary>
 		public override void Trace(string text) {
-			if (VerbosityLevel >= LoggerVerbosity.Trace) {
+			if (Level >= Verbosity.Debug2) {
 				Print(trcAttr, text);
 			}
 		}
 
 		/// <summary> Сообщение о нормальной условии предупреждения(в обычный лог). </summary>
 		public override void Warning(string text) {
-			if (VerbosityLevel >= LoggerVerbosity.Normal) {
+			if (Level >= Verbosity.Normal) {
 				Print(wrnAttr, text);
 			}
 		}
@@ -194,18 +207,18 @@ namespace Utils {
 			}
 		}
 		/// <summary> Открытие/создание лог-файла. </summary>
-		public override bool Open(string path) {
-			bool result = base.Open(path);
+		public override bool Open(string path, out string error, out string triedPath) {
+			bool result = base.Open(path, out error, out triedPath);
 			if (result) {
 				// Headers go only into a new, empty file; an existing log is appended to, and its
 				// header is not rewritten.
-				if (file.Length == 0) {
+				if (OutputStream.Length == 0) {
 					if (WriteMLFormatHeaders) {
 						// UTF-8 byte order mark, written before any text so it is the first three
 						// bytes of the file.
-						file.WriteByte(0xEF);
-						file.WriteByte(0xBB);
-						file.WriteByte(0xBF);
+						OutputStream.WriteByte(0xEF);
+						OutputStream.WriteByte(0xBB);
+						OutputStream.WriteByte(0xBF);
 						if (sdict.IsEmpty()) {
 							RawPrint("<html>\n"+
 									"<head>\n"+
@@ -226,7 +239,7 @@ namespace Utils {
 						}
 					}
 				} else {
-					file.Seek(0, SeekOrigin.End);
+					OutputStream.Seek(0, SeekOrigin.End);
 				}
 			}
 			return result;
@@ -243,7 +256,7 @@ namespace Utils {
 			base.Close();
 		}
 		/// <summary> Печать заголовка открытого лога. </summary>
-		public override void PrintHeader(string extra = null) {
+		public override void PrintHeader(string extra = null, string length = null) {
 			if (IsOpened) {
 				string bits = Environment.Is64BitOperatingSystem ? "x64" : "x32";
 				var stat = new NativeMethods.MEMORYSTATUSEX();
@@ -253,8 +266,8 @@ namespace Utils {
 					string.Format("<H2>Log of {0}</H2>\n", AppName)+
 					string.Format("App : Ver {0}.{1}, {2}\n", VerMajor, VerMinor, AppComment)+
 					string.Format("App : Run as admin={0}, {1}, Start time={2}, Logging start time={3}, LogVerbosity={4}\n",
-								Win32.IsRunAsAdmin(), IntPtr.Size==8 ? "x64" : "x32", Process.GetCurrentProcess().StartTime.ToString(dateFrm, CultureInfo.InvariantCulture), System.DateTime.Now.ToString("HH:mm:ss",CultureInfo.InvariantCulture), VerbosityLevel)+
-					"\nWindows version\t: \""+OSVersionInfo.Name+"\" "+bits+"\n"+
+								Win32.IsRunAsAdmin(), IntPtr.Size==8 ? "x64" : "x32", Process.GetCurrentProcess().StartTime.ToString(LogTimeFormat, CultureInfo.InvariantCulture), System.DateTime.Now.ToString("HH:mm:ss",CultureInfo.InvariantCulture), Level)+
+					"\nWindows version\t: \""+OSVersionInfo.DisplayName+"\" "+bits+"\n"+
 					"Computer name\t: \"" + Environment.MachineName + "\"\n" +
 					string.Format("User\t\t: \"{0}\", in admin group={1}\n", Environment.UserName, Win32.IsUserInAdminGroup()) +
 					string.Format("Physical memory\t: {0:n0} Kb total, {1:n0} Kb free\n", stat.ullTotalPhys / 1024, stat.ullAvailPhys / 1024) +
@@ -274,10 +287,10 @@ namespace Utils {
 			base.PrintFooter();
 		}
 		/// <summary> Возвращает кусочек лога с указанного байта до указанного байта </summary>
-		public override ERetcode GetPart(long pos0, long pos1, long ftime, string targetFilepath) {
+		public override Logging.ErrorCode GetPart(long pos0, long pos1, long ftime, string targetFilepath) {
 			StreamWriter writer=null;
 			try {
-				var localfile = file;
+				var localfile = OutputStream;
 				writer = new StreamWriter(targetFilepath, false, System.Text.Encoding.UTF8);
 				#region headers
 				if (sdict.IsEmpty()) {
@@ -301,7 +314,7 @@ namespace Utils {
 				#endregion
 				// The creation time identifies the log file; if it differs from ftime, a note is
 				// written instead of the log content.
-				long curFtime = File.GetCreationTime(Path).ToFileTime();
+				long curFtime = File.GetCreationTime(FilePath).ToFileTime();
 				if (ftime != curFtime) {
 					writer.Write("Specified logfile was removed/renamed\n");
 				} else {
@@ -334,13 +347,13 @@ namespace Utils {
 							"</html>\n");
 				#endregion
 			} catch {
-				return ERetcode.rc_FileIOError;
+				return (Logging.ErrorCode)RC.FileIOError;
 			} finally {
 				if (writer != null) {
 					writer.Close();
 				}
 			}
-			return ERetcode.rc_Ok;
+			return (Logging.ErrorCode)RC.Ok;
 		}
 	}//class
 }//ns

@@ -25,7 +25,7 @@ namespace Utils
 				{
 					// The slicing below relies on pos.Item1 being the index just past LeftBracket
 					// and pos.Item2 being the length of the name.
-					var pos = template.FindBetween(LeftBracket, RightBracket, StringComparison.InvariantCulture);
+					var pos = template.GetBetweenIndices(LeftBracket, RightBracket, StringComparison.InvariantCulture);
 					if (pos == null)
 					{
 						sb.Append(template);

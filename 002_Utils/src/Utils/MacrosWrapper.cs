@@ -311,7 +311,7 @@ namespace Utils
 								// zero, a negative value, an index past the end, or non-numeric
 								// text yields an empty string rather than null.
 								if (int.TryParse(parameters[0], out int ind) &&
-								    LongPath.GetAllSubPaths(srcFilepath) is string[] split &&
+								    LongPath.SplitPathParts(srcFilepath) is string[] split &&
 								    --ind >= 0 && ind < split.Length)
 									return split[ind];
 								return "";
@@ -322,32 +322,32 @@ namespace Utils
 						if (macro == lw_Macro_SFFolder)         // MacrosWrapper.srcFilepath GetDirectoryName()
 						{
 							if (srcFilepath.IsNullOrEmpty()) return null;
-							return LongPath.GetDirectoryName(srcFilepath);
+							return LongPath.GetParentDirectory(srcFilepath);
 						}
 
 						if (macro == lw_Macro_SFFolderName)     // MacrosWrapper.srcFilepath GetFileName(GetDirectoryName())
 						{
 							if (srcFilepath.IsNullOrEmpty()) return null;
-							return LongPath.GetFileName(LongPath.GetDirectoryName(srcFilepath));
+							return LongPath.GetFileNameOnly(LongPath.GetParentDirectory(srcFilepath));
 						}
 
 						if (macro == lw_Macro_SFName)           // MacrosWrapper.srcFilepath GetFileNameWithoutExtension()
 						{
 							if (srcFilepath.IsNullOrEmpty()) return null;
-							return ApplyModifications(LongPath.GetFileNameWithoutExtension(srcFilepath), parameters);
+							return ApplyModifications(LongPath.GetFileStem(srcFilepath), parameters);
 						}
 
 						if (macro == lw_Macro_SFExt)            // MacrosWrapper.srcFilepath GetExtension()
 						{
 							if (srcFilepath.IsNullOrEmpty()) return null;
-							return LongPath.GetExtension(srcFilepath).TrimStart('.');
+							return LongPath.GetFileExtension(srcFilepath).TrimStart('.');
 						}
 
 						if (macro == lw_Macro_SFType)           // MacrosWrapper.srcFilepath
 						{
 							if (srcFilepath.IsNullOrEmpty()) return null;
 							var ff = new FilesInfo();
-							if (ff.GetFileType(srcFilepath, out var srcFt) == eProcResult.Ok)
+							if (ff.GetFileType(srcFilepath, out var srcFt, false) == RC.Ok)
 								return ff.GetFileDescrByType(srcFt)?.name;
 							return null;
 						}
@@ -411,7 +411,7 @@ namespace Utils
 							int pageNo = (srcFilePage == 0)? 1 : srcFilePage;
 							if (!Is_Expr(parameters))
 								return pageNo.ToString(GetPagesFormatter());
-							if (parameters[0].Contains("Words", StringComparison.InvariantCultureIgnoreCase))
+							if (parameters[0].ContainsText("Words", StringComparison.InvariantCultureIgnoreCase))
 								return pageNo.NumberToWords(langId);
 							// "D*" is replaced by padding sized to the page count, so "{0:D*}"
 							// with 250 pages becomes "{0:D3}".
@@ -432,7 +432,7 @@ namespace Utils
 							if (srcFilePages <= 1) return "";
 							if (!Is_Expr(parameters))
 								return $"-{srcFilePage.ToString(GetPagesFormatter())}";
-							if (parameters[0].Contains("Words", StringComparison.InvariantCultureIgnoreCase))
+							if (parameters[0].ContainsText("Words", StringComparison.InvariantCultureIgnoreCase))
 								return srcFilePage.NumberToWords(langId);
 							if (parameters[0].Contains("D*"))
 								parameters[0] = parameters[0].Replace("D*", GetPagesFormatter());
@@ -483,13 +483,13 @@ namespace Utils
 							// A non-empty worksheet name is prefixed with a dash so it can be
 							// appended directly to a file name; an empty name adds nothing.
 							var str = worksheetName.IsNullOrEmpty()? "" : $"-{worksheetName}";
-							return forFilePath ? str.MakeSafeFilename('_') : str;
+							return forFilePath ? str.ReplaceInvalidFileNameChars('_') : str;
 						}
 
 						if (macro == lw_Macro_BMName)           // MacrosWrapper.bookmarkName
 						{
 							var str = bookmarkName.IsNullOrEmpty()? "" : $"-{bookmarkName}";
-							return forFilePath ? str.MakeSafeFilename('_') : str;
+							return forFilePath ? str.ReplaceInvalidFileNameChars('_') : str;
 						}
 
 						if (macro == lw_Macro_ContainerName)    // MacrosWrapper.containerName
@@ -506,14 +506,14 @@ namespace Utils
 							// afterwards.
 							if (!Is_Expr(parameters)) parameters[0] = "t"; // HH:mm or HH.mm - see culture information
 							var str = DateTime.Now.ToString(parameters[0]);
-							return forFilePath ? str.MakeSafeFilename('.') : str;
+							return forFilePath ? str.ReplaceInvalidFileNameChars('.') : str;
 						}
 
 						if (macro == lw_Macro_Date)             // Current date
 						{
 							if (!Is_Expr(parameters)) parameters[0] = "d"; // dd/mm/yy - see culture information
 							var str = DateTime.Now.ToString(parameters[0]);
-							return forFilePath ? str.MakeSafeFilename('.') : str;
+							return forFilePath ? str.ReplaceInvalidFileNameChars('.') : str;
 						}
 
 						if (macro == lw_Macro_Author)           // Document author
@@ -612,30 +612,30 @@ namespace Utils
 							{
 								str = "";
 							}
-							return forFilePath ? str.MakeSafeFilename('_') : str;
+							return forFilePath ? str.ReplaceInvalidFileNameChars('_') : str;
 						}
 
 						if (macro == lw_Macro_MsgFromAddress)   // MacrosWrapper.msgFromAddress
 						{
-							if (msgFromAddress != null & forFilePath) return msgFromAddress.MakeSafeFilename('_');
+							if (msgFromAddress != null & forFilePath) return msgFromAddress.ReplaceInvalidFileNameChars('_');
 							return  msgFromAddress ?? "";
 						}
 
 						if (macro == lw_Macro_MsgFromName)      // MacrosWrapper.msgFromName
 						{
-							if (msgFromName != null & forFilePath) return msgFromName.MakeSafeFilename('_');
+							if (msgFromName != null & forFilePath) return msgFromName.ReplaceInvalidFileNameChars('_');
 							return  msgFromName ?? "";
 						}
 
 						if (macro == lw_Macro_MsgToAddress)     // MacrosWrapper.msgToAddress
 						{
-							if (msgToAddress != null & forFilePath) return msgToAddress.MakeSafeFilename('_');
+							if (msgToAddress != null & forFilePath) return msgToAddress.ReplaceInvalidFileNameChars('_');
 							return  msgToAddress ?? "";
 						}
 
 						if (macro == lw_Macro_MsgToName)        // MacrosWrapper.msgToName
 						{
-							if (msgToName != null & forFilePath) return msgToName.MakeSafeFilename('_');
+							if (msgToName != null & forFilePath) return msgToName.ReplaceInvalidFileNameChars('_');
 							return  msgToName ?? "";
 						}
 
@@ -645,7 +645,7 @@ namespace Utils
 							// the regex both persist; a second expansion works on the value
 							// already changed here.
 							if (msgSubject != null & forFilePath)
-								msgSubject = msgSubject.MakeSafeFilename('_');
+								msgSubject = msgSubject.ReplaceInvalidFileNameChars('_');
 							if (Is_Expr(parameters))
 								RegexpWrapper.TryApplyRegexp_FlagG(ref msgSubject, parameters[0], rexpDelimiterString);
 							return msgSubject ?? "";
@@ -667,7 +667,7 @@ namespace Utils
 						// failed to match; in file paths its result is sanitised with '_'.
 						if ((res = these.AdditionalMacroshandler?.Invoke(macro, parameters)) != null)
 						{
-							return forFilePath ? res.MakeSafeFilename('_') : res;
+							return forFilePath ? res.ReplaceInvalidFileNameChars('_') : res;
 						}
 					}
 					catch
@@ -844,7 +844,7 @@ namespace Utils
 		public static Dictionary<int, string> CustomTextsFromIni(IniFile ini, string section)
 		{
 			Dictionary<int, string> dict = null;
-			var list = ini.EnumNames(section, "CustomText_");
+			var list = ini.GetKeyNames(section, "CustomText_");
 			if (!list.IsNullOrEmpty())
 			{
 				// The plain "CustomText" key is removed here so that only the numbered entries,
@@ -852,7 +852,7 @@ namespace Utils
 				// numbered entry exists.
 				list.Remove(Macro_CustomText);
 				foreach (var nm in list)
-					if (int.TryParse(nm.TrimStart("CustomText_", true), out int n))
+					if (int.TryParse(nm.TrimPrefix("CustomText_", false), out int n))
 					{
 						if (dict == null) dict = new Dictionary<int, string>();
 						dict[n] = ini.GetString(section, nm);

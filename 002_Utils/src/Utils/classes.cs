@@ -43,7 +43,7 @@ namespace Utils {
 			// list.
 			if (processNames.IsEmpty())
 				CollectInfo();
-			return Win32.KillProcessesByName(processNames, out result);
+			return Logging.WindowsHelper.FindProcessesByName(processNames, out result);
 		}
 
 		public static int KillAll(XmlLogger log) {
@@ -53,10 +53,10 @@ namespace Utils {
 			if (cnt > 0 && log != null) {
 				// Output goes into one warning record and is restored afterwards, so each
 				// per-process line lands inside that record.
-				var recId = log.RedirectOutputTo(log.NewRec($"Try to kill ({cleaner.result.Count}) unused process(es):", "w"));
+				var recId = log.PushEntry(log.NewEntry($"Try to kill ({cleaner.result.Count}) unused process(es):", "w"));
 				foreach (var item in cleaner.result)
 					log.Warning("\t" + item.Item1 + "\t" + (item.Item2 ? "Terminated" : "Can't terminate") + "\t" + item.Item3);
-				log.RestoreOutput(recId);
+				log.PopEntry(recId);
 			}
 			return cnt;
 		}

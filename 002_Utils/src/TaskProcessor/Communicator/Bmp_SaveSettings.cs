@@ -1,5 +1,4 @@
 using Utils;
-using Utils.Encode;
 using Utils.Gfx;
 
 namespace TaskProcessor.Communicator
@@ -14,7 +13,7 @@ namespace TaskProcessor.Communicator
 		public Bmp_SaveSettings()
 		{
 			PictureFormat = PictureFormat.BMP;
-			PixelType = DefPixelType = PixelType.RGB;
+			PixelType = DefPixelType = PixelType.RGB_24;
 			FlateCompressionLevel = null;
 
 			// Shared options set to null are not used for BMP.

@@ -46,7 +46,7 @@ namespace TaskProcessor.Communicator {
 		internal HelperId pdfExtractAttachmentsHelperId = HelperId.PatagamesPdfium;
 		internal HelperId msgExtractAttachmentsHelperId = HelperId.Rebex;
 		internal HelperId fileList2IniHelperId = HelperId.AsposeCells;
-		internal HelperId ocrHelperId = HelperId.TesseractOCR;
+		internal HelperId ocrHelperId = HelperId.PatagamesOCR;
 		internal HelperId pdfPageResizeHelperId = HelperId.ABCPDF;
 
 		/// <summary>File extensions alias for scripts</summary>
@@ -82,20 +82,20 @@ namespace TaskProcessor.Communicator {
 		}
 		public virtual bool Setup(string AppName, XmlLogger log, out string errorDetails, bool tlVisible = false) {
 			if (tempFolderTemplate.IsNullOrEmpty()) {
-				TempFolderPath = FSExtensions.GetUniqueFolder(LongPath.GetTempPath(), AppName, true);
+				TempFolderPath = FSExtensions.GetUniqueFolderName(LongPath.GetTempDirectory(), AppName, true);
 			} else {
 				// A custom template that does not yield a usable unique folder falls back to
 				// %TEMP%. The template field itself is reset, so a later save stores the default.
-				TempFolderPath = FSExtensions.GetUniqueFolder(FSExtensions.ExpandPathMacros(tempFolderTemplate), AppName, true); // eg, custom user temp folder
+				TempFolderPath = FSExtensions.GetUniqueFolderName(FSExtensions.ExpandTempVariablePath(tempFolderTemplate), AppName, true); // eg, custom user temp folder
 				if (TempFolderPath.IsNullOrEmpty()) {
 					tempFolderTemplate = Def_TempFolderTemplate; // fallback to default
-					TempFolderPath = FSExtensions.GetUniqueFolder(FSExtensions.ExpandPathMacros(tempFolderTemplate), AppName, true);
+					TempFolderPath = FSExtensions.GetUniqueFolderName(FSExtensions.ExpandTempVariablePath(tempFolderTemplate), AppName, true);
 				}
 			}
 			return _Setup(log, out errorDetails, tlVisible);
 		}
 		public virtual bool Setup(string tempFolder, string subFolderPrefix, XmlLogger log, out string errorDetails, bool tlVisible = false) {
-			TempFolderPath = FSExtensions.GetUniqueFolder(tempFolder, subFolderPrefix, true);
+			TempFolderPath = FSExtensions.GetUniqueFolderName(tempFolder, subFolderPrefix, true);
 			return _Setup(log, out errorDetails, tlVisible);
 		}
 		/// <summary>
@@ -109,7 +109,7 @@ namespace TaskProcessor.Communicator {
 			string tpLogsFolder = TempFolderPath + "\\tp_logs";
 			logTL_Filepath		= tpLogsFolder + "\\tp_log.xml";
 			logTP_Filepath		= logTL_Filepath + ".2.xml";
-			FSExtensions.CreateFolder(tpLogsFolder);
+			FSExtensions.TryCreateDirectory(tpLogsFolder);
 			return Set(log, "TaskLauncher.exe", false, (long)responseTimeout.TotalMilliseconds, (long)taskProcessingTimeout.TotalMilliseconds, tlVisible, out errorDetails);
 		}
 		/// <summary>
@@ -127,23 +127,23 @@ namespace TaskProcessor.Communicator {
 		/// </summary>
 		public virtual void Cleanup() {
 			Clear();
-			FSExtensions.DeleteFolder(TempFolderPath);
+			FSExtensions.TryDeleteDirectory(TempFolderPath);
 		}
 
 		/// <summary>
 		/// File extensions alias for scripts
 		/// </summary>
 		public static Dictionary<string, List<string>> GetDefault_FileExtensionAliases() => new Dictionary<string, List<string>> {
-			{ "txt", ("bat cmd c cpp h java js php ps1 ps1m py vb vbs").Split_New(StringSplitOptions.RemoveEmptyEntries, ' ').ToList() }
+			{ "txt", ("bat cmd c cpp h java js php ps1 ps1m py vb vbs").Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries).ToList() }
 		};
 
 		#region Setting
 		public virtual void LoadCommunicatorSetting(IniFile ini, string section, bool iniFileReadenOk) {
 			// All three timeouts share the key "Timeout" and differ only by index 0, 1 and 2.
 			// SaveCommunicatorSetting must keep the same order.
-			responseTimeout					= TimeSpan.FromMinutes((double)ini.GetFloat(section, "Timeout", Def_ResponseTimeout_min));
-			taskProcessingTimeout 			= TimeSpan.FromMinutes((double)ini.GetFloat(section, "Timeout", Def_TaskProcessingTimeout_min, 1));
-			taskListProcessingTimeout 		= TimeSpan.FromMinutes((double)ini.GetFloat(section, "Timeout", Def_TaskListProcessingTimeout_min, 2));
+			responseTimeout					= TimeSpan.FromMinutes((double)ini.GetDecimal(section, "Timeout", Def_ResponseTimeout_min));
+			taskProcessingTimeout 			= TimeSpan.FromMinutes((double)ini.GetDecimal(section, "Timeout", Def_TaskProcessingTimeout_min, 1));
+			taskListProcessingTimeout 		= TimeSpan.FromMinutes((double)ini.GetDecimal(section, "Timeout", Def_TaskListProcessingTimeout_min, 2));
 			leaksLimitMb					= ini.GetInt(section, "LeaksLimitMb", 512);
 			restartAfterJobs				= ini.GetInt(section, "RestartAfterJobs", 4096);
 			useCopyOfTheSourceFile			= ini.GetBool(section, "UseCopyOfTheSourceFile");
@@ -156,7 +156,7 @@ namespace TaskProcessor.Communicator {
 			pdfExtractAttachmentsHelperId	= (HelperId)ini.GetInt(section, "PdfExtractAttachmentsHelperId", (int)HelperId.PatagamesPdfium);
 			msgExtractAttachmentsHelperId	= (HelperId)ini.GetInt(section, "MsgExtractAttachmentsHelperId", (int)HelperId.Rebex);
 			fileList2IniHelperId			= (HelperId)ini.GetInt(section, "FileList2IniHelperId", (int)HelperId.AsposeCells);
-			ocrHelperId						= (HelperId)ini.GetInt(section, "OcrHelperId", (int)HelperId.TesseractOCR);
+			ocrHelperId						= (HelperId)ini.GetInt(section, "OcrHelperId", (int)HelperId.PatagamesOCR);
 			pdfPageResizeHelperId			= (HelperId)ini.GetInt(section, "PdfPageResizeHelperId", (int)HelperId.ABCPDF);
 
 			disabledHelpers.Clear();
@@ -173,7 +173,7 @@ namespace TaskProcessor.Communicator {
 				}
 			}
 
-			List<string> names		= ini.EnumNames(section, "AddExt_");
+			List<string> names		= ini.GetKeyNames(section, "AddExt_");
 			if (!names.IsNullOrEmpty()) { // ini already exists (just collected default)
 				foreach (string a in names) {
 					List<string> values	= ini.GetStringList(section, a);
@@ -190,11 +190,11 @@ namespace TaskProcessor.Communicator {
 			// Aliases from the "AddExts" blob are applied after the AddExt_ entries. For the same
 			// key, the blob wins. The blob is Unicode text holding an ini with an "Exts" section
 			// and E_-prefixed names.
-			byte[] exts_ini_b = ini.GetBlobRef(section, "AddExts");
+			byte[] exts_ini_b = ini.GetBytes(section, "AddExts");
 			if (exts_ini_b != null) {
-				IniFile exts_ini = IniFile.FromString(Encoding.Unicode.GetString(exts_ini_b));
+				IniFile exts_ini = IniFile.FromResource(Encoding.Unicode.GetString(exts_ini_b));
 				if (exts_ini != null) {
-					exts_ini.EnumNames("Exts", "E_")?.ForEach(delegate(string name) {
+					exts_ini.GetKeyNames("Exts", "E_")?.ForEach(delegate(string name) {
 						// Names must be longer than the 2-character "E_" prefix, so "E_txt" maps
 						// to "txt".
 						if (name.Length > 2) {
@@ -209,9 +209,9 @@ namespace TaskProcessor.Communicator {
 			}
 		}
 		public virtual void SaveCommunicatorSetting(IniFile ini, string section) {
-			ini.SetFloat(section,	"Timeout",				(decimal)responseTimeout.TotalMinutes);
-			ini.SetFloat(section,	"Timeout",				(decimal)taskProcessingTimeout.TotalMinutes, 1);
-			ini.SetFloat(section,	"Timeout",				(decimal)taskListProcessingTimeout.TotalMinutes, 2);
+			ini.SetDecimal(section,	"Timeout",				(decimal)responseTimeout.TotalMinutes);
+			ini.SetDecimal(section,	"Timeout",				(decimal)taskProcessingTimeout.TotalMinutes, 1);
+			ini.SetDecimal(section,	"Timeout",				(decimal)taskListProcessingTimeout.TotalMinutes, 2);
 			ini.SetInt(section,		"LeaksLimitMb",			leaksLimitMb);
 			ini.SetInt(section,		"RestartAfterJobs",		restartAfterJobs);
 			ini.SetBool(section,	"UseCopyOfTheSourceFile", useCopyOfTheSourceFile);
@@ -274,7 +274,7 @@ namespace TaskProcessor.Communicator {
 					settings.SetString("Settings", "TempFolderPath",	TempFolderPath);
 					settings.SetString("Settings", "LogFilePath",		logTL_Filepath);
 					settings.SetString("Settings", "LogFilePath_TP",	logTP_Filepath);
-					settings.SetEnum("Settings",	"LogVerbosity",		this.log?.VerbosityLevel ?? IXLogger.Verbosity.Regular);
+					settings.SetEnum("Settings",	"LogVerbosity",		this.log?.Level ?? IXLogger.Verbosity.Normal);
 					settings.SetInt("Settings",		"LeaksLimitMb",		leaksLimitMb);
 					settings.SetInt("Settings",		"RestartAfterJobs",	restartAfterJobs);
 					settings.SetLong("Settings", "Timeout",				(long)responseTimeout.TotalMilliseconds);
@@ -323,9 +323,9 @@ namespace TaskProcessor.Communicator {
 				// The same ini object is reused for the reply: the query is wiped and replaced by
 				// the worker's answer. Callers read their "Result" sections from the object they
 				// passed in. If the reply Data is empty, the ini stays cleared.
-				cmd.Clear();
+				cmd.ClearSections();
 				if (!Data.IsNullOrEmpty())
-					cmd.LoadFromString(Data);
+					cmd.LoadFromResource(Data);
 			} catch (Exception e) {
 				log?.Error($"TaskLauncher failed: {e.Message}\n");
 			} finally {
@@ -345,12 +345,12 @@ namespace TaskProcessor.Communicator {
 			// appears under several keys. A match that FilesInfo does not know fails at once, with
 			// no content-based detection.
 			result = FileType.Unknown;
-			string ext = FSExtensions.GetExtLower(filepath);
+			string ext = LongPath.GetFileExtension(filepath)?.TrimStart('.').ToLowerInvariant();
 			if (ext == null) return RC.InvalidParameter;
 			foreach (KeyValuePair<string, List<string>> a in additionalExts) {
 				if (a.Value.Contains(ext, StringComparer.InvariantCultureIgnoreCase)) {
 					fi.GetFileType(a.Key, out result);
-					return result != FileType.Unknown ? RC.Ok : RC.UnknownFileFormat;
+					return result != FileType.Unknown ? RC.Ok : RC.UnsupportedFileType;
 				}
 			}
 			RC rc = fi.GetFileType(ext, out result);
@@ -358,22 +358,22 @@ namespace TaskProcessor.Communicator {
 			// The last attempt uses the whole path with the extra flag set. This is the slower
 			// detection mentioned in the summary.
 			rc = fi.GetFileType(filepath, out result, true);
-			return RC.Ok == rc ? rc : RC.UnknownFileFormat;
+			return RC.Ok == rc ? rc : RC.UnsupportedFileType;
 		}
 
 		#region Public interface
-		protected XmlLogger.Rec CreateLogRecord(string titleMsg) {
-			return log?.RedirectOutputTo(log?.NewRec(titleMsg, "?")) ?? null;
+		protected XmlLogger.LogEntry CreateLogRecord(string titleMsg) {
+			return log?.PushEntry(log?.NewEntry(titleMsg, "?")) ?? null;
 		}
 		/// <summary>
 		/// The worker's main log is always attached and then deleted, so the next command starts
 		/// with a fresh file. The crash log is added only for termination or timeout.
 		/// </summary>
-		protected void AttachLogFromTL(XmlLogger.Rec curRec, RC rc, DateTime startTime) {
+		protected void AttachLogFromTL(XmlLogger.LogEntry curRec, RC rc, DateTime startTime) {
 			// For example, 00:01:05.250 becomes "01:05.250". Only a leading "00:" is cut.
 			static string TimeSpanToShortString(TimeSpan ts) {
 				return ts.ToString(@"hh\:mm\:ss\.fff", System.Globalization.CultureInfo.InvariantCulture)
-					.TrimStart("00:", true);
+					.TrimPrefix("00:", false);
 			}
 			if (log == null) return;
 			string timeStr = TimeSpanToShortString(DateTime.Now - startTime);
@@ -383,14 +383,14 @@ namespace TaskProcessor.Communicator {
 			} else {
 				if (rc == RC.PluginTerminatedUnexpectedly || rc == RC.PluginTimeout) {
 					curRec.AddRawXml(logTP_Filepath, "Crash log:");
-					FSExtensions.DeleteFile(logTP_Filepath);
+					FSExtensions.TryDeleteFile(logTP_Filepath);
 				}
 				log.Error("Error: \"" + rc.GetDescription() + "\". Time spent: " + timeStr);
 			}
-			FSExtensions.DeleteFile(logTL_Filepath);
+			FSExtensions.TryDeleteFile(logTL_Filepath);
 		}
-		protected void CloseLogRecord(XmlLogger.Rec curRec, RC rc) {
-			log?.RestoreOutput(curRec?.SetJobRc(rc));
+		protected void CloseLogRecord(XmlLogger.LogEntry curRec, RC rc) {
+			log?.PopEntry(curRec?.SetStatusWithData((Logging.ErrorCode)rc));
 		}
 		#endregion
 
@@ -403,19 +403,19 @@ namespace TaskProcessor.Communicator {
 		) {
 			if (Busy) return RC.ProcessBusy;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Convert to CMYK");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Convert to CMYK");
 			try {
 				IniFile ini = new ();
 				ini.SetString("Query",	"Filepath",				fromPdf);
 				ini.SetString("Query",	"DstFilepath",			to);
 				ini.SetString("Query",	"PageRange",			pageRange);
-				ini.SetFloat("Query",	"RasterizationResolution", (decimal)resolution);
+				ini.SetDecimal("Query",	"RasterizationResolution", (decimal)resolution);
 				ini.SetBool("Query",	"SaveAlpha",			saveAlpha);
 				ini.SetString("Query",	"ExternalIccProfile",	externalIccProfile);
 				ini.SetBool("Query",	"UseGhostScript",		useGhostScript);
 				ini.SetString("Query",	"Verb",					"ConvertToCmyk");
-				if (!additionalIni.IsNullOrEmpty())
-					ini.Add(additionalIni); // allow custom settings
+				if (!additionalIni.IsEmptyOrNull())
+					ini.MergeFrom(additionalIni); // allow custom settings
 				DateTime dateTime = DateTime.Now;
 				rc = SendCommand(ini);
 				AttachLogFromTL(curRec, rc, dateTime);
@@ -435,16 +435,16 @@ namespace TaskProcessor.Communicator {
 			// Unlike the other commands, this one builds its record inline with an empty title,
 			// which is filled in afterwards from the result. It also does not use AttachLogFromTL,
 			// so the crash log is never attached here.
-			XmlLogger.Rec curRec = log?.RedirectOutputTo(log?.NewRec($"", "?")) ?? null;
+			XmlLogger.LogEntry curRec = log?.PushEntry(log?.NewEntry($"", "?")) ?? null;
 			RC rc = SendCommand(ini);
 			curRec?.AddRawXml(logTL_Filepath);
-			FSExtensions.DeleteFile(logTL_Filepath);
-			string fileName = LongPath.GetFileName(filepath);
+			FSExtensions.TryDeleteFile(logTL_Filepath);
+			string fileName = LongPath.GetFileNameOnly(filepath);
 			if (RC.Ok == rc) {
-				if (curRec != null) curRec.text = $"\"{fileName}\" to ini Ok";
+				if (curRec != null) curRec.Text = $"\"{fileName}\" to ini Ok";
 			} else
-				if (curRec != null) curRec.text = $"\"{fileName}\" to ini failed: {rc.GetDescription()}";
-			log?.RestoreOutput(curRec?.Set(rc));
+				if (curRec != null) curRec.Text = $"\"{fileName}\" to ini failed: {rc.GetDescription()}";
+			log?.PopEntry(curRec?.SetStatus((Logging.ErrorCode)rc));
 			return rc;
 		}
 
@@ -453,7 +453,7 @@ namespace TaskProcessor.Communicator {
 			msgCount = 0;
 			if (Busy) return RC.ProcessBusy;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Check MailBox settings");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Check MailBox settings");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query", "Verb", "CheckMailBoxSettings");
@@ -477,7 +477,7 @@ namespace TaskProcessor.Communicator {
 			outFiles = null;
 			if (Busy) return RC.ProcessBusy;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Get EMail messages");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Get EMail messages");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query", "Verb",	"GetEMailMessages");
@@ -512,7 +512,7 @@ namespace TaskProcessor.Communicator {
 		public RC DoEMailMessagesAction(Tp_IncomingEMailSettings ims, List<Tp_EMailPostProcess> epp) {
 			if (Busy) return RC.ProcessBusy;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Do EMail messages action");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Do EMail messages action");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query", "Verb",	"DoEMailMessagesAction");
@@ -540,7 +540,7 @@ namespace TaskProcessor.Communicator {
 			if (Busy) return RC.ProcessBusy;
 
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Check SMTP settings");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Check SMTP settings");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query",	"Verb",				"CheckSmtpSettings");
@@ -560,7 +560,7 @@ namespace TaskProcessor.Communicator {
 			if (Busy) return RC.ProcessBusy;
 
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Send EMail");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Send EMail");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query", "Verb",			"SendEMail");
@@ -568,7 +568,7 @@ namespace TaskProcessor.Communicator {
 				ini.SetString("Query", "FromAddress",	ExtractAddressPart(oms.fromAddress));
 				ini.SetString("Query", "ToAddress",		ExtractAddressPart(oms.toAddress));
 				if (!attachmentFiles.IsNullOrEmpty())
-					ini.SetStringEntriesList(attachmentFiles, "Attachments");
+					ini.SetIndexedStrings(attachmentFiles, "Attachments", "F_");
 				DateTime dateTime = DateTime.Now;
 				rc = SendCommand(ini);
 				AttachLogFromTL(curRec, rc, dateTime);
@@ -596,7 +596,7 @@ namespace TaskProcessor.Communicator {
 		public virtual RC ExtractFiles(string filepath, string outFolder, List<string> outFiles, List<string> srcPwd) {
 			if (Busy) return RC.ProcessBusy;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Extract files");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Extract files");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query", "Verb",					"ExtractContent");
@@ -629,10 +629,10 @@ namespace TaskProcessor.Communicator {
 
 		#region File info
 		public void LoadFileInfoSetting(IniFile ini, string section, FilesInfo fileInfo) {
-			colorPage_PixelThreshold		= ini.GetFloat(section, "ColorPage_PixelThreshold",	0);
-			colorPage_ChannelThreshold		= ini.GetFloat(section, "ColorPage_ChannelThreshold", 0);
-			emptyPage_PixelThreshold		= ini.GetFloat(section, "EmptyPage_PixelThreshold",	0.5m);
-			emptyPage_ChannelThreshold		= ini.GetFloat(section, "EmptyPage_ChannelThreshold", 4);
+			colorPage_PixelThreshold		= ini.GetDecimal(section, "ColorPage_PixelThreshold",	0);
+			colorPage_ChannelThreshold		= ini.GetDecimal(section, "ColorPage_ChannelThreshold", 0);
+			emptyPage_PixelThreshold		= ini.GetDecimal(section, "EmptyPage_PixelThreshold",	0.5m);
+			emptyPage_ChannelThreshold		= ini.GetDecimal(section, "EmptyPage_ChannelThreshold", 4);
 			// If the helper list cannot be read, any existing preferences are cleared rather than
 			// kept.
 			if (HelperListWrapper.Get(in ini, section, "SetPagesCountHelper_", fileInfo, out Dictionary<FileType, List<HelperId>> lst))
@@ -640,10 +640,10 @@ namespace TaskProcessor.Communicator {
 			else pagesCountUserPreferences.Clear();
 		}
 		public void SaveFileInfoSetting(IniFile ini, string section) {
-			ini.SetFloat(section, "ColorPage_PixelThreshold",	colorPage_PixelThreshold);
-			ini.SetFloat(section, "ColorPage_ChannelThreshold", colorPage_ChannelThreshold);
-			ini.SetFloat(section, "EmptyPage_PixelThreshold",	emptyPage_PixelThreshold);
-			ini.SetFloat(section, "EmptyPage_ChannelThreshold", emptyPage_ChannelThreshold);
+			ini.SetDecimal(section, "ColorPage_PixelThreshold",	colorPage_PixelThreshold);
+			ini.SetDecimal(section, "ColorPage_ChannelThreshold", colorPage_ChannelThreshold);
+			ini.SetDecimal(section, "EmptyPage_PixelThreshold",	emptyPage_PixelThreshold);
+			ini.SetDecimal(section, "EmptyPage_ChannelThreshold", emptyPage_ChannelThreshold);
 			HelperListWrapper.Set(ini, section, "SetPagesCountHelper_", pagesCountUserPreferences);
 		}
 
@@ -651,7 +651,7 @@ namespace TaskProcessor.Communicator {
 			meta = null;
 			if (Busy) return RC.ProcessBusy;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Get file metadata");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Get file metadata");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query", "Verb", "GetFileMetadata");
@@ -662,8 +662,8 @@ namespace TaskProcessor.Communicator {
 				rc = SendCommand(ini);
 				AttachLogFromTL(curRec, rc, dateTime);
 				if (RC.Ok == rc) {
-					if (ini.SectionExists(metadataSectionName)) {
-						List<string> meta_ = ini.EnumNames(metadataSectionName);
+					if (ini.HasSection(metadataSectionName)) {
+						List<string> meta_ = ini.GetKeyNames(metadataSectionName);
 						if (!meta_.IsNullOrEmpty()) {
 							meta = new Dictionary<string, string>();
 							foreach (string i in meta_)
@@ -682,7 +682,7 @@ namespace TaskProcessor.Communicator {
 			outFiles = null;
 			if (Busy) return RC.ProcessBusy;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Get attachments");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Get attachments");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query", "Verb", "AttachmentsCount");
@@ -738,7 +738,7 @@ namespace TaskProcessor.Communicator {
 			count = 0;
 			if (Busy) return RC.ProcessBusy;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Get attachment count");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Get attachment count");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query", "Verb", "AttachmentsCount");
@@ -764,7 +764,7 @@ namespace TaskProcessor.Communicator {
 			pagesCount = 0;
 			if (Busy) return RC.ProcessBusy;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord($"Get pages count of \"{FSExtensions.ShortenPathUsingMacros(filepath)}\"");
+			XmlLogger.LogEntry curRec = CreateLogRecord($"Get pages count of \"{FSExtensions.ToTempVariablePath(filepath)}\"");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query",	"Verb", "PagesCount");
@@ -794,7 +794,7 @@ namespace TaskProcessor.Communicator {
 			bwPagesCount = 0;
 			if (Busy) return RC.ProcessBusy;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord($"Get color/BW pages count of \"{FSExtensions.ShortenPathUsingMacros(filepath)}\"");
+			XmlLogger.LogEntry curRec = CreateLogRecord($"Get color/BW pages count of \"{FSExtensions.ToTempVariablePath(filepath)}\"");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query", "Verb", "ColorBWPagesCount");
@@ -824,7 +824,7 @@ namespace TaskProcessor.Communicator {
 			notEmptyPageRange = null;
 			if (Busy) return RC.ProcessBusy;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Get not blank pages");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Get not blank pages");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query",	"Verb", "NotEmptyPages");
@@ -851,7 +851,7 @@ namespace TaskProcessor.Communicator {
 			pagesWithBarcodes = null;
 			if (Busy) return RC.ProcessBusy;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Get pages with barcodes");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Get pages with barcodes");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query", "Verb", "PagesWithBarcodes");
@@ -886,7 +886,7 @@ namespace TaskProcessor.Communicator {
 			pageColors = null;
 			if (Busy) return RC.ProcessBusy;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Get color info page list");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Get color info page list");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query", "Verb", "PageColors");
@@ -904,7 +904,7 @@ namespace TaskProcessor.Communicator {
 						string section = $"PageColor_{n}";
 						// Reading stops at the first missing entry even if PagesCount is larger.
 						// Index 1 of each entry holds the color flag, which defaults to true.
-						if (!ini.EntryExists("Result", section))
+						if (!ini.HasValue("Result", section))
 							break;
 						(pageColors ??= new List<Tuple<int, bool>>()).Add(new Tuple<int, bool>(
 							ini.GetInt("Result", section),
@@ -922,12 +922,12 @@ namespace TaskProcessor.Communicator {
 			return rc;
 		}
 
-		public virtual RC GetPageSizes(string filepath, string archive, string pageRange, bool exactButSlowly, List<string> srcPwd, out List<Tuple<int /*pageIndex*/, decimal /*width*/, decimal /*height*/>> pageSizes, out Measurement.Unit unit) {
+		public virtual RC GetPageSizes(string filepath, string archive, string pageRange, bool exactButSlowly, List<string> srcPwd, out List<Tuple<int /*pageIndex*/, decimal /*width*/, decimal /*height*/>> pageSizes, out Measurement.LengthUnit unit) {
 			pageSizes = null;
-			unit = Measurement.Unit.Unknown;
+			unit = Measurement.LengthUnit.Unknown;
 			if (Busy) return RC.ProcessBusy;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Get page sizes");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Get page sizes");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query", "Verb", "PageSizes");
@@ -943,16 +943,16 @@ namespace TaskProcessor.Communicator {
 				if (RC.Ok == rc) {
 					// -1 is the default when the worker sends no unit, and it is cast directly to
 					// the enum.
-					unit = (Measurement.Unit)ini.GetInt("Result", "Units", -1);
+					unit = (Measurement.LengthUnit)ini.GetInt("Result", "Units", -1);
 					int count = ini.GetInt("Result", "PagesCount");
 					for (int n = 0; n < count; n++) {
 						string section = $"PageSize_{n}";
-						if (!ini.EntryExists("Result", section))
+						if (!ini.HasValue("Result", section))
 							break;
 						(pageSizes ??= new List<Tuple<int, decimal, decimal>>()).Add(new Tuple<int, decimal, decimal>(
 							ini.GetInt("Result", section),
-							ini.GetFloat("Result", section, 0, 1),
-							ini.GetFloat("Result", section, 0, 2)
+							ini.GetDecimal("Result", section, 0, 1),
+							ini.GetDecimal("Result", section, 0, 2)
 						));
 					}
 					if (pageSizes.IsNullOrEmpty()) {
@@ -970,7 +970,7 @@ namespace TaskProcessor.Communicator {
 			bookmarkList = null;
 			if (Busy) return RC.ProcessBusy;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Get bookmark list");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Get bookmark list");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query", "Verb", "GetFileBookmarkList");
@@ -986,7 +986,7 @@ namespace TaskProcessor.Communicator {
 					int count = ini.GetInt("Result", "Count");
 					for (int n = 0; n < count; n++) {
 						string section = $"Bookmark_{n}";
-						if (!ini.EntryExists("Result", section))
+						if (!ini.HasValue("Result", section))
 							break;
 						(bookmarkList ??= new List<string>()).Add(
 							ini.GetString("Result", section)
@@ -1006,7 +1006,7 @@ namespace TaskProcessor.Communicator {
 		public virtual RC CheckFtpSettings(Tp_FtpSettings ftp) {
 			if (Busy) return RC.ProcessBusy;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Check FTP settings");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Check FTP settings");
 			try {
 				// Checking works on a copy with recursion turned off, so the caller's settings
 				// stay unchanged and only a single listing is requested.
@@ -1028,7 +1028,7 @@ namespace TaskProcessor.Communicator {
 			outFiles = null;
 			if (Busy) return RC.ProcessBusy;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Get FTP file(s)");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Get FTP file(s)");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query", "Verb",		"GetFtpFiles");
@@ -1044,7 +1044,7 @@ namespace TaskProcessor.Communicator {
 						rc = RC.Ok;
 						log?.Info("No files found");
 					} else {
-						outFiles = ini.GetStringEntriesList("Result", "F_");
+						outFiles = ini.GetIndexedStrings("Result", "F_");
 						if (outFiles.IsNullOrEmpty()) {
 							rc = RC.FileListIsEmpty;
 							log?.Error(rc.GetDescription() ?? "");
@@ -1078,7 +1078,7 @@ namespace TaskProcessor.Communicator {
 			if (Busy) return RC.ProcessBusy;
 			if (files.IsNullOrEmpty()) return RC.FileListIsEmpty;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Upload file(s) to FTP");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Upload file(s) to FTP");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query", "Verb",	"UploadFilesToFtp");
@@ -1100,7 +1100,7 @@ namespace TaskProcessor.Communicator {
 			serverReturn = null;
 			if (Busy) return RC.ProcessBusy;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Check HTTP connection");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Check HTTP connection");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query", "Verb", "CheckHttpConnection");
@@ -1109,7 +1109,7 @@ namespace TaskProcessor.Communicator {
 				rc = SendCommand(ini);
 				AttachLogFromTL(curRec, rc, dateTime);
 				if (RC.Ok == rc)
-					serverReturn = ini.GetBlobRef("Result", "ServerReturn");
+					serverReturn = ini.GetBytes("Result", "ServerReturn");
 			} finally {
 				CloseLogRecord(curRec, rc);
 			}
@@ -1121,7 +1121,7 @@ namespace TaskProcessor.Communicator {
 			if (Busy) return RC.ProcessBusy;
 			if (hts.filesToUpload.IsNullOrEmpty()) return RC.FileListIsEmpty;
 			RC rc = RC.UndefinedError;
-			XmlLogger.Rec curRec = CreateLogRecord("Upload files to HTTP");
+			XmlLogger.LogEntry curRec = CreateLogRecord("Upload files to HTTP");
 			try {
 				IniFile ini = new IniFile();
 				ini.SetString("Query", "Verb", "UploadFilesToHttp");
@@ -1130,7 +1130,7 @@ namespace TaskProcessor.Communicator {
 				rc = SendCommand(ini);
 				AttachLogFromTL(curRec, rc, dateTime);
 				if (RC.Ok == rc)
-					serverReturn = ini.GetBlobRef("Result", "ServerReturn");
+					serverReturn = ini.GetBytes("Result", "ServerReturn");
 			} finally {
 				CloseLogRecord(curRec, rc);
 			}
@@ -1196,10 +1196,10 @@ namespace TaskProcessor.Communicator {
 
 				case "OcrHelperId": {
 					List<Tuple<string, int>> i_ = new List<Tuple<string, int>> {
-						new (nameof(HelperId.TesseractOCR), (int)HelperId.TesseractOCR),
+						new (nameof(HelperId.PatagamesOCR), (int)HelperId.PatagamesOCR),
 						new (nameof(HelperId.Acrobat), (int)HelperId.Acrobat),
 					}; // QueryModes
-					lst.AddListBox(group, "General", "OcrHelperId", T._("OCR engine"), from.GetInt("General", "OcrHelperId", (int)HelperId.TesseractOCR), (int)HelperId.TesseractOCR, i_).
+					lst.AddListBox(group, "General", "OcrHelperId", T._("OCR engine"), from.GetInt("General", "OcrHelperId", (int)HelperId.PatagamesOCR), (int)HelperId.PatagamesOCR, i_).
 								HelpTooltip = T._("Select the primary component for OCR"); break;
 				}
 
@@ -1220,7 +1220,7 @@ namespace TaskProcessor.Communicator {
 								HelpTooltip = T._("Try to use active COM-server instance"); break;
 
 				case "TempFolderPath":		lst.AddFolderPicker(group, "General", "TempFolderPath",				T._("Temp folder"), from.GetString(
-									"General", "TempFolderPath", Communicator.Def_TempFolderTemplate), Communicator.Def_TempFolderTemplate, (string fpath) => FSExtensions.ExpandPathMacros(fpath)).
+									"General", "TempFolderPath", Communicator.Def_TempFolderTemplate), Communicator.Def_TempFolderTemplate, (string fpath) => FSExtensions.ExpandTempVariablePath(fpath)).
 									HelpTooltip = T._("Set path to a folder for temporary files. By default, it is %TEMP% which usually opens path \"C:\\Users\\[User]\\AppData\\Local\\Temp\""); break;
 
 				case "DisabledHelpers":     {
@@ -1241,7 +1241,7 @@ namespace TaskProcessor.Communicator {
 								HelpTooltip = T._("Enabling this option will prompt the program to try using its internal (built-in) engines first. If that is not possible, external components will be used for file processing"); break;
 
 				case "PageRange": lst.AddPageRangePicker(group, "General", "PageRange", T._("Page range"), from.GetString("General",
-					"PageRange", CommonCPP.e_PageRange.all.ToString()), CommonCPP.e_PageRange.all.ToString()).
+					"PageRange", Utils.Const.AllPages), Utils.Const.AllPages).
 								HelpTooltip = T._("Specify a page, specific pages, or a range of pages to be processed"); break;
 
 				case "SkipRepeatedPages": lst.AddBool(group, "General", "SkipRepeatedPages", T._("Skip repeated pages"),
@@ -1262,7 +1262,7 @@ namespace TaskProcessor.Communicator {
 								HelpTooltip = T._("Use a rasterization algorithm with anti-aliasing. Anti-aliasing helps make edges of an image smoother (transition is more gradual), and visually reduces the stair-stepped pixels artifact"); break;
 
 				case "SortAttachments": lst.AddListBox(group, "General", "SortAttachments", T._("Sort attachments"), from.GetInt("General",
-								"SortAttachments", (int)SortAttachments.Alphabetically), (int)SortAttachments.Alphabetically,
+								"SortAttachments", (int)SortAttachments.Name), (int)SortAttachments.Name,
 								LocalizedEnums.NamesOf<SortAttachments>(LocalizedEnums.GetNameOf_SortAttachments)).
 								HelpTooltip = T._("Sort attachments alphabetically or using other parameters: by type, date, size, etc. It can be applied, for example, to Outlook MSG or EML files and PDF Portfolio files"); break;
 
@@ -1297,7 +1297,7 @@ namespace TaskProcessor.Communicator {
 				"You can add one or multiple masks at the same time (each on a separate line)");
 					break;
 
-				case "SrcPwd": lst.AddPasswordListPicker(group,  "General",			"SrcPwd", T._("Password list"), from.GetEncryptedStringList("General",
+				case "SrcPwd": lst.AddPasswordListPicker(group,  "General",			"SrcPwd", T._("Password list"), from.GetPackedStringList("General",
 								"SrcPwd"), new List<string>()).
 								HelpTooltip = T._("Enter the password for the source files if they are password-protected. If your files are protected with more than one password, you can specify multiple passwords, too (each on a separate line)"); break;
 				}
@@ -1317,7 +1317,7 @@ namespace TaskProcessor.Communicator {
 		public void Set_CommunicatorFileExts_PIL(PropertyItemList lst, in IniFile from, string displayName = null) {
 			string GetTitle(IniFile iniData) {
 				string title = "";
-				List<string> exts = iniData.EnumNames("Exts", "E_");
+				List<string> exts = iniData.GetKeyNames("Exts", "E_");
 				if (exts != null) {
 					foreach (string j in exts) {
 						List<string> words = iniData.GetStringList("Exts", j);

@@ -136,12 +136,12 @@ namespace TaskProcessor.Communicator
         /// <summary>
         /// Returns true as soon as the file's type converts to any chosen output. Otherwise needApp
         /// and rc describe the first recorded app for that type, or stay Unknown and
-        /// UnknownFileFormat.
+        /// UnsupportedFileType.
         /// </summary>
         public bool CanConvertFile(string filepath, out FileType fileType, out AppId needApp, out RC rc)
         {
             needApp = AppId.Unknown;
-            rc = RC.UnknownFileFormat;
+            rc = RC.UnsupportedFileType;
 
             FillConversionsList();
             if (GetFileType(filepath, fileInfo, out fileType) == RC.Ok)
@@ -160,7 +160,7 @@ namespace TaskProcessor.Communicator
                     {
                         needApp = appstatus.Item1;
                         // WrongVersion asks for an update; every other status asks for a setup.
-                        rc = appstatus.Item2 == AppStatus.WrongVersion ? RC.NeedAppVersionUpdate : RC.NeedAppSetup;
+                        rc = appstatus.Item2 == AppStatus.WrongVersion ? RC.IncompatibleAppVersion : RC.ApplicationIsNotInstalled;
                         break;
                     }
                 }
@@ -199,7 +199,7 @@ namespace TaskProcessor.Communicator
             MacrosWrapper mwrap = new MacrosWrapper { srcFilepath = srcFilepath, dstFileExt = fileInfo.GetFileExtensionByType(outFileType, "ext") };
             // The template is expanded with the source path and the output extension, then joined
             // to the folder.
-            outFilepath = LongPath.Combine(outFolder, mwrap.Expand(outFileNameTemplate));
+            outFilepath = LongPath.CombineTwo(outFolder, mwrap.Expand(outFileNameTemplate));
             return true;
         }
     }

@@ -96,7 +96,7 @@ namespace TaskProcessor.Communicator
             }
         }
 
-        public RC Execute(string queryData, out string result)
+        public virtual RC Execute(string queryData, out string result)
         {
             result = "";
             if (!attached)
@@ -216,15 +216,15 @@ namespace TaskProcessor.Communicator
             if (!jobResult.IsNullOrEmpty())
             {
                 IniFile res = new IniFile();
-                if (res.LoadFromString(jobResult))
+                if (res.LoadFromResource(jobResult))
                 {
                     retcode_tl = (RC)res.GetInt("Result", "Retcode", (int)RC.UndefinedError);
-                    string debugMessage = res.GetBlobRef("Result", "DebugMsg")?.ToUnicodeString() ?? "";
+                    string debugMessage = res.GetBytes("Result", "DebugMsg")?.FromUnicodeBytes() ?? "";
                     if (!debugMessage.IsNullOrEmpty())
                     {
                         log?.Error("TLC.Debug message: " + debugMessage);
                     }
-                    string errorDetails = res.GetBlobRef("Result", "ErrorDetails")?.ToUnicodeString() ?? "";
+                    string errorDetails = res.GetBytes("Result", "ErrorDetails")?.FromUnicodeBytes() ?? "";
                     if (!errorDetails.IsNullOrEmpty())
                     {
                         ErrorDetails = errorDetails;
@@ -320,7 +320,7 @@ namespace TaskProcessor.Communicator
         {
             if (attached)
                 return RC.Ok;
-            XmlLogger.Rec recErr = log?.RedirectOutputTo(log?.NewRec_Error("TLC.Load TaskProc \"" + exeFile + "\""));
+            XmlLogger.LogEntry recErr = log?.PushEntry(log?.CreateError("TLC.Load TaskProc \"" + exeFile + "\""));
 
             RC retcode = RC.UndefinedError;
             try
@@ -341,7 +341,7 @@ namespace TaskProcessor.Communicator
                 {
                     log?.Error("TLC.\"" + exeFile + "\" can't create process");
                     log?.Error(e.ToString());
-                    return retcode = RC.LaunchTLError;
+                    return retcode = RC.PluginLaunchError;
                 }
                 log?.Info("TLC.TL Started");
 
@@ -364,12 +364,12 @@ namespace TaskProcessor.Communicator
                     if (process == null)
                     {
                         log?.Error("TLC.Severe error loading \"" + exeFile + "\"");
-                        return retcode = RC.LaunchTLError;
+                        return retcode = RC.PluginLaunchError;
                     }
                     if ((wait_msec += 4) > 40000)
                     {
                         log?.Error($"TLC. <-> TL 1-st connection timeout: {40000} msec");
-                        return retcode = RC.TLC_C_InitTimeout;
+                        return retcode = RC.PluginTimeout;
                     }
                 }
                 attached = true;
@@ -380,7 +380,7 @@ namespace TaskProcessor.Communicator
             catch(Exception e) { log?.Error(e.ToString()); }
             finally
             {
-                log?.RestoreOutput(recErr?.Set(retcode), null);
+                log?.PopEntry(recErr?.SetStatus((Logging.ErrorCode)retcode), null);
             }
             return retcode;
         }

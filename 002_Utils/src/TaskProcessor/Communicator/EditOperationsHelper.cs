@@ -51,7 +51,7 @@ namespace TaskProcessor.Communicator
                 return;
             }
 
-            var sections = from.EnumSections("EditOper_");
+            var sections = from.GetSectionNames("EditOper_");
 
             if (sections != null)
             {
@@ -108,7 +108,7 @@ namespace TaskProcessor.Communicator
                 return;
             }
 
-            var sections = from.EnumSections("EditOper_");
+            var sections = from.GetSectionNames("EditOper_");
 
             if (sections != null)
             {

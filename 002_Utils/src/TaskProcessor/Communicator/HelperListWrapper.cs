@@ -21,7 +21,7 @@ namespace TaskProcessor.Communicator
             //                   "enabled[1]"
             //                   "disabled[0]"
 
-            var entryNames = from.EnumNames(section, prefix);
+            var entryNames = from.GetKeyNames(section, prefix);
 
             if(entryNames != null)
             {
@@ -35,7 +35,7 @@ namespace TaskProcessor.Communicator
                         FileType fileType;
                         // A dummy file name "A." plus the suffix is built, so the type is found by
                         // extension lookup.
-                        if(fileInfo.GetFileType("A." + fileTypeStr, out fileType) == ErrCode.Ok)
+                        if(fileInfo.GetFileType("A." + fileTypeStr, out fileType, false) == RC.Ok)
                         {
                             List<HelperId> helpers = new List<HelperId>();
                             for(int i = 0; ; i++)
@@ -48,7 +48,7 @@ namespace TaskProcessor.Communicator
                                     break;
                                 }
 
-                                HelperId helperId = s.TryEnumParse<HelperId>(HelperId.Unknown);
+                                HelperId helperId = s.ToEnumOrDefault<HelperId>(HelperId.Unknown);
                                 // Unrecognised helper names are skipped without ending the list.
                                 if (helperId != HelperId.Unknown)
                                 {

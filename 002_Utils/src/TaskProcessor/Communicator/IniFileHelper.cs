@@ -7,7 +7,7 @@ namespace TaskProcessor.Communicator
         public static void RemoveSecurityInfo(this IniFile ini)
         {
             // A null section removes these credential entries from every section.
-            ini.RemoveEntries(null, "Password","KeyFilePassword", "ClientId", "ClientSecretValue", "TenantId", "SrcPwd", "DstPwd");
+            ini.RemoveKeys(null, "Password","KeyFilePassword", "ClientId", "ClientSecretValue", "TenantId", "SrcPwd", "DstPwd");
         }
     }
 

@@ -5,7 +5,7 @@ namespace TaskProcessor.Communicator
 {
     public class MaxCopiesPerJob_CustomDialogData : CustomDialogData
     {
-        public MaxCopiesPerJob_CustomDialogData(in IniFile from, int defaultValue)
+        public MaxCopiesPerJob_CustomDialogData(in IniFile from, int defaultValue = 0)
         {
             // Loads the stored copy limit from Print/MaxCopiesPerJob, falling back to defaultValue
             // when absent.

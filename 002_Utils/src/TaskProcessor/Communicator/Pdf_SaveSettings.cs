@@ -2,9 +2,7 @@ using System;
 using System.Collections.Generic;
 using Utils;
 using Utils.Controls;
-using Utils.Encode;
 using Utils.Localization;
-using Utils.ZLib;
 
 namespace TaskProcessor.Communicator
 {
@@ -63,8 +61,8 @@ namespace TaskProcessor.Communicator
 			PdfFileVersion = (FileVersion)ini.GetInt(section, nameof(PdfFileVersion), (int)FileVersion.v13);
 			PdfA = ini.GetBool(section, nameof(PdfA), false);
 			Text2Curves = ini.GetBool(section, nameof(Text2Curves), false);
-			PageCreationWidth = ini.GetFloat(section, nameof(PageCreationWidth), -1);
-			PageCreationHeight = ini.GetFloat(section, nameof(PageCreationHeight), -1);
+			PageCreationWidth = ini.GetDecimal(section, nameof(PageCreationWidth), -1);
+			PageCreationHeight = ini.GetDecimal(section, nameof(PageCreationHeight), -1);
 			KeepBookmarks = ini.GetBool(section, nameof(KeepBookmarks), true);
 			NewFileBookmarksTitleTemplate = ini.GetString(section, nameof(NewFileBookmarksTitleTemplate));
 
@@ -103,7 +101,7 @@ namespace TaskProcessor.Communicator
 			for(int i = 0; ; i++)
 			{
 				string sectionEmbedded = $"{section}.FFA_{i}";
-				if(!ini.SectionExists(sectionEmbedded))
+				if(!ini.HasSection(sectionEmbedded))
 					break;
 				Tp_FileForAttachmentData ffa = new Tp_FileForAttachmentData();
 				ffa.Get(ini, sectionEmbedded);
@@ -119,8 +117,8 @@ namespace TaskProcessor.Communicator
 			ini.SetInt(section, nameof(PdfFileVersion), (int)PdfFileVersion);
 			ini.SetBool(section, nameof(PdfA), PdfA);
 			ini.SetBool(section, nameof(Text2Curves), Text2Curves);
-			ini.SetFloat(section, nameof(PageCreationWidth), PageCreationWidth);
-			ini.SetFloat(section, nameof(PageCreationHeight), PageCreationHeight);
+			ini.SetDecimal(section, nameof(PageCreationWidth), PageCreationWidth);
+			ini.SetDecimal(section, nameof(PageCreationHeight), PageCreationHeight);
 			ini.SetBool(section, nameof(KeepBookmarks), KeepBookmarks);
 			ini.SetString(section, nameof(NewFileBookmarksTitleTemplate), NewFileBookmarksTitleTemplate);
 
@@ -168,8 +166,8 @@ namespace TaskProcessor.Communicator
 				T._("Switch to PDF/A instead of a regular PDF. Note: converting to PDF/A is possible from Microsoft Office documents only");
 			lst.AddBool(null, section, nameof(Text2Curves), T._("Text to curves"), from.GetBool(section, nameof(Text2Curves), false), false).HelpTooltip =
 				T._("Convert text to curves to prevent documents with sensitive data from editing (the output PDF will be non-searchable)");
-			lst.AddFloat(null, section, nameof(PageCreationWidth), T._("Page creation width"), from.GetFloat(section, nameof(PageCreationWidth), -1), -1);
-			lst.AddFloat(null, section, nameof(PageCreationHeight), T._("Page creation height"), from.GetFloat(section, nameof(PageCreationHeight), -1), -1);
+			lst.AddFloat(null, section, nameof(PageCreationWidth), T._("Page creation width"), from.GetDecimal(section, nameof(PageCreationWidth), -1), -1);
+			lst.AddFloat(null, section, nameof(PageCreationHeight), T._("Page creation height"), from.GetDecimal(section, nameof(PageCreationHeight), -1), -1);
 			lst.AddBool(null, section, nameof(KeepBookmarks), T._("Keep source file's bookmarks"), from.GetBool(section, nameof(KeepBookmarks), true), true).HelpTooltip =
 				T._("Keep bookmarks if they are present in the source files. If your Word files, for example, already have bookmarks, the program will keep them when converting to PDF");
 			lst.AddMacrosPicker(null, section, nameof(NewFileBookmarksTitleTemplate), T._("New file bookmarks title template"), from.GetString(section, nameof(NewFileBookmarksTitleTemplate), ""),

@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using Utils;
-using Utils.Encode;
+using Utils.Controls;
 using Utils.Gfx;
 
 namespace TaskProcessor.Communicator
@@ -16,7 +16,7 @@ namespace TaskProcessor.Communicator
 		public Png_SaveSettings()
 		{
 			PictureFormat = PictureFormat.PNG;
-			PixelType = DefPixelType = PixelType.RGB;
+			PixelType = DefPixelType = PixelType.RGB_24;
 			// Flate level starts at 70 for PNG output.
 			FlateCompressionLevel = 70;
 
@@ -47,20 +47,20 @@ namespace TaskProcessor.Communicator
 			// availPixelTypes.
 			availPixelTypes = new List<Tuple<string, int>>
 			{
-				new("64 (True color, RGBA)",			(int)PixelType.RGBA),
-				new("48 (True color, RGB)",				(int)PixelType.RGB48),
-				new("32 (True color, RGBA)",			(int)PixelType.RGBA32),
-				new("24 (True color, RGB)",				(int)PixelType.RGB),
+				new("64 (True color, RGBA)",			unchecked((int)PixelType.RGBA_64)),
+				new("48 (True color, RGB)",				(int)PixelType.RGB_48),
+				new("32 (True color, RGBA)",			unchecked((int)PixelType.RGBA_32)),
+				new("24 (True color, RGB)",				(int)PixelType.RGB_24),
 				new("8 (Indexed)",						(int)PixelType.INDEXED_8),
 				new("4 (Indexed)",						(int)PixelType.INDEXED_4),
 				new("2 (Indexed)",						(int)PixelType.INDEXED_2),
 				new("1 (Indexed)",						(int)PixelType.INDEXED_1),
-				new("32 (Gray Alpha)",					(int)PixelType.GRAYA32),
-				new("16 (Gray Alpha)",					(int)PixelType.GRAYA16),
-				new("16 (Grayscale)",					(int)PixelType.GRAY16),
-				new("8 (Grayscale)",					(int)PixelType.GRAY8),
-				new("4 (Grayscale)",					(int)PixelType.GRAY4),
-				new("2 (Grayscale)",					(int)PixelType.GRAY2),
+				new("32 (Gray Alpha)",					unchecked((int)PixelType.GRAYA_32)),
+				new("16 (Gray Alpha)",					unchecked((int)PixelType.GRAYA_16)),
+				new("16 (Grayscale)",					(int)PixelType.GRAY_16),
+				new("8 (Grayscale)",					(int)PixelType.GRAY_8),
+				new("4 (Grayscale)",					(int)PixelType.GRAY_4),
+				new("2 (Grayscale)",					(int)PixelType.GRAY_2),
 				new("1 (Mono)",							(int)PixelType.MONO),
 			};
 			base.Set_Format_PIL(lst, in from, section);

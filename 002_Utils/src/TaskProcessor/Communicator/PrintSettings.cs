@@ -7,10 +7,8 @@ using System.Text;
 using System.Windows;
 using Utils;
 using Utils.Controls;
-using Utils.FreeImage;
 using Utils.Localization;
 using Utils.Paper;
-using Utils.PdfFormat;
 
 using Task = System.Threading.Tasks.Task;
 using PrinterResolution = Utils.PrinterResolution;
@@ -61,7 +59,7 @@ namespace TaskProcessor.Communicator
                     ClearCachedSettings();
                     // A duplex mode the new printer cannot do falls back to the printer's own
                     // setting.
-                    if (!selectedPrinterSettings.CanDuplex) duplexMode = DuplexMode.AsInPrinter;
+                    if (!selectedPrinterSettings.CanDuplex) duplexMode = DuplexMode.PrinterDefault;
                     // Positive tray values are RawKind ids from the old printer's paper sources
                     // and mean nothing on another printer. Negative values are the symbolic
                     // choices (-1 AsInPrinter, -2 PageSizeBased, -3 AsInDocument) and are kept.
@@ -196,7 +194,7 @@ namespace TaskProcessor.Communicator
         /// </summary>
         public PrintAttachments printAttachments = PrintAttachments.AfterMainDocument;
         public bool attachmentsInTheSamePrintJob = false;
-        public PrinterColorMode colorMode = PrinterColorMode.AsInPrinter;
+        public PrinterColorMode colorMode = PrinterColorMode.PrinterDefault;
         public int copies = 1;
         /// <summary>
         /// Default -1 here and in Load.
@@ -208,8 +206,8 @@ namespace TaskProcessor.Communicator
         public bool printAsImage = false;
         public bool vectorizeText = false;
         public bool printCutMarks = false;
-        public CollationMode collate = CollationMode.ByDocuments;
-        public DuplexMode duplexMode = DuplexMode.AsInPrinter;
+        public CollationMode collate = CollationMode.CollateDocuments;
+        public DuplexMode duplexMode = DuplexMode.PrinterDefault;
         /// <summary>
         /// Document tray used as the Load default and as the reset value in the PrinterName setter.
         /// </summary>
@@ -224,11 +222,11 @@ namespace TaskProcessor.Communicator
         public PageRangeSelection pageRangeSelection = PageRangeSelection.All;
         public PaperSizeId paperSizeID = PaperSizeId.AsInPrinter;
         public ReversePrintOrderMode reversePrintOrderMode = ReversePrintOrderMode.Direct;
-        public PrinterResolution printerResolution = PrinterResolution.AsInPrinter;
+        public PrinterResolution printerResolution = PrinterResolution.PrinterDefault;
         public ScaleMode scaleMode = ScaleMode.Shrink;
         public int zoomPercent = 100;
-        public Position horAlign = Position.Left;
-        public Position verAlign = Position.Top;
+        public Position horAlign = Position.sub;
+        public Position verAlign = Position.sub;
         public int horOffset = 0;
         public int verOffset = 0;
         public bool ignoreHardMargins = false;
@@ -368,15 +366,15 @@ namespace TaskProcessor.Communicator
         internal void Load(IniFile ini, string section)
         {
             this.autoRotate = (AutoRotation)ini.GetInt(section, "AutoRotate", (int)AutoRotation.Clockwise);
-            this.collate = (CollationMode)ini.GetInt(section, "Collate", (int)CollationMode.ByDocuments);
+            this.collate = (CollationMode)ini.GetInt(section, "Collate", (int)CollationMode.CollateDocuments);
             this.printAttachments = (PrintAttachments)ini.GetInt(section, "PrintAttachments", (int)PrintAttachments.AfterMainDocument);
             // Bools without an explicit default read as false when absent.
             this.attachmentsInTheSamePrintJob = ini.GetBool(section, "AttachmentsInTheSamePrintJob");
             this.copies = ini.GetInt(section, "Copies", 1);
             this.maxCopiesPerJob = ini.GetInt(section, "MaxCopiesPerJob", -1);
             this.printListTimes = ini.GetInt(section, "PrintListTimes", 1);
-            this.duplexMode = (DuplexMode)ini.GetInt(section, "DuplexMode", (int)DuplexMode.AsInPrinter);
-            this.colorMode = (PrinterColorMode)ini.GetInt(section, "ColorMode", (int)PrinterColorMode.AsInPrinter);
+            this.duplexMode = (DuplexMode)ini.GetInt(section, "DuplexMode", (int)DuplexMode.PrinterDefault);
+            this.colorMode = (PrinterColorMode)ini.GetInt(section, "ColorMode", (int)PrinterColorMode.PrinterDefault);
             this.overprint = ini.GetBool(section, "Overprint");
             this.pageRangeSelection = (PageRangeSelection)ini.GetInt(section, "PageRangeSelection", (int)PageRangeSelection.All);
             this.pageOrientation = (PageOrientation)ini.GetInt(section, "PageOrientation", (int)PageOrientation.AsInDocument);
@@ -384,7 +382,7 @@ namespace TaskProcessor.Communicator
             this.printAsImage = ini.GetBool(section, "PrintAsImage");
             this.printCutMarks = ini.GetBool(section, "PrintCutMarks");
             this.reversePrintOrderMode = (ReversePrintOrderMode)ini.GetInt(section, "ReverseOrder", (int)ReversePrintOrderMode.Direct);
-            this.printerResolution = (PrinterResolution)ini.GetInt(section, "ResolutionID", (int)PrinterResolution.AsInPrinter);
+            this.printerResolution = (PrinterResolution)ini.GetInt(section, "ResolutionID", (int)PrinterResolution.PrinterDefault);
             this.scaleMode = (ScaleMode)ini.GetInt(section, "ScaleMode", (int)ScaleMode.Shrink);
             this.zoomPercent = ini.GetInt(section, "ZoomLevel", 100);
             this.coverPageMode = (CoverPageMode)ini.GetInt(section, "CoverPageMode", (int)CoverPageMode.AddCoverPagesPerCopy);
@@ -397,8 +395,8 @@ namespace TaskProcessor.Communicator
             this.paperSourceForFolderCover = (SourceTrayId)ini.GetInt(section, "FolderCoverTrayID", (int)SourceTrayId.AsInDocument);
             this.paperSourceForReport = (SourceTrayId)ini.GetInt(section, "ReportTrayID", (int)SourceTrayId.AsInDocument);
             this.vectorizeText = ini.GetBool(section, "VectorizeText");
-            this.horAlign = (Position)ini.GetInt(section, "HorAlign", (int)Position.Left);
-            this.verAlign = (Position)ini.GetInt(section, "VerAlign", (int)Position.Top);
+            this.horAlign = (Position)ini.GetInt(section, "HorAlign", (int)Position.sub);
+            this.verAlign = (Position)ini.GetInt(section, "VerAlign", (int)Position.sub);
             this.horOffset = ini.GetInt(section, "HorOffset", 0);
             this.verOffset = ini.GetInt(section, "VerOffset", 0);
             this.ignoreHardMargins = ini.GetBool(section, "IgnoreHardMargins");
@@ -416,8 +414,8 @@ namespace TaskProcessor.Communicator
 
             // Per-page dictionaries are filled in place, into the same instances held by the
             // fields.
-            ini.Get_StringIntPairsDict(section, "TrayIdForPages", this.trayIdForPages);
-            ini.Get_StringIntPairsDict(section, "ColorModeForPages", this.colorModeForPages);
+            ini.ReadDictionary(section, "TrayIdForPages", this.trayIdForPages);
+            ini.ReadDictionary(section, "ColorModeForPages", this.colorModeForPages);
 
             // The name goes straight to selectedPrinterSettings, not through the PrinterName
             // setter. Tray and paper ids from the file are therefore kept as saved instead of
@@ -435,7 +433,7 @@ namespace TaskProcessor.Communicator
             // it.
             Devmode = printerName.IsNullOrEmpty()
                 ? null
-                : ini.GetBlobRef(section, "PrinterRawDevmode");
+                : ini.GetBytes(section, "PrinterRawDevmode");
 
             // Engine choices are rebuilt from scratch on every Load.
             helperPreferences.Clear();
@@ -443,13 +441,13 @@ namespace TaskProcessor.Communicator
             // even if no engine is currently available for that type.
             if (!ini.GetBool("General", "CanUseTaskLauncher", true))
             {
-                ini.EnumNames(section, "SetHelper_")?.ForEach(name =>
+                ini.GetKeyNames(section, "SetHelper_")?.ForEach(name =>
                 {
                     // "SetHelper_" is 10 characters, so Substring(10) is the format name and at
                     // least two characters must follow the prefix. It is wrapped as a file name
                     // ("SetHelper_PDF" gives "A.PDF") so file-type detection can work from the
                     // extension.
-                    if (name.Length >= 12 && tpp.fileInfo.GetFileType("A." + name.Substring(10), out var fileType) == Rslt.ok)
+                    if (name.Length >= 12 && tpp.fileInfo.GetFileType("A." + name.Substring(10), out var fileType, false) == RC.Ok)
                     {
                         HelperId helperId = ini.GetEnum<HelperId>(section, name);
                         // One entry holds both the engine name and the auto-select flag. The
@@ -462,12 +460,12 @@ namespace TaskProcessor.Communicator
             }
             else
             {
-                ini.EnumNames(section, "SetHelper_")?.ForEach(name =>
+                ini.GetKeyNames(section, "SetHelper_")?.ForEach(name =>
                 {
                     // With the task launcher on, only formats that currently have an engine list
                     // are kept.
                     if (name.Length >= 12 &&
-                        tpp.fileInfo.GetFileType("A." + name.Substring(10), out var fileType) == Rslt.ok &&
+                        tpp.fileInfo.GetFileType("A." + name.Substring(10), out var fileType, false) == RC.Ok &&
                         tpp.AvailablePrintFormats.ContainsKey(fileType))
                     {
                         HelperId helperId = ini.GetEnum<HelperId>(section, name);
@@ -492,13 +490,13 @@ namespace TaskProcessor.Communicator
 
             // A SetHelpers blob, written by the engine sub-grid in the settings window, replaces
             // everything read from the SetHelper_ entries above.
-            if (ini.GetBlobRef(section, "SetHelpers") is byte[] buf)
+            if (ini.GetBytes(section, "SetHelpers") is byte[] buf)
             {
                 helperPreferences.Clear();
                 // The blob is Unicode text of a nested INI with a "Formats" section and one
                 // "F_<FileType>" entry per format.
-                var subIni = IniFile.FromString(Encoding.Unicode.GetString(buf));
-                subIni?.EnumNames("Formats", "F_")?.ForEach(name =>
+                var subIni = IniFile.FromResource(Encoding.Unicode.GetString(buf));
+                subIni?.GetKeyNames("Formats", "F_")?.ForEach(name =>
                 {
                     // Substring(2) strips "F_". The file type is parsed case-insensitively, and
                     // formats with no available engines are skipped.
@@ -522,7 +520,7 @@ namespace TaskProcessor.Communicator
 
             // The collage, Excel and MSG settings use fixed section names and ignore the section
             // argument, so every profile in the file shares them.
-            pagesCollage.Get(ini, "PagesCollage");
+            pagesCollage.Get(ini, "PagesCollage", "");
 
             // The Excel default here is FitAllColumnsOnOnePage, unlike the AsIs field initializer,
             // so a fresh object and one loaded without an EXCEL section differ.
@@ -549,7 +547,7 @@ namespace TaskProcessor.Communicator
                 if (this.Devmode != null)
                 {
                     // If the driver returned no DEVMODE, nothing is written for that key.
-                    ini.SetBlob(section, "PrinterRawDevmode", this.Devmode);
+                    ini.SetBytes(section, "PrinterRawDevmode", this.Devmode);
                 }
             }
 
@@ -599,8 +597,8 @@ namespace TaskProcessor.Communicator
             ini.SetBool(section, "PrintServicePageOnFrontSide", this.printServicePageOnFrontSide);
             ini.SetString(section, "PrintJobName", this.printJobName);
 
-            ini.Set_StringIntPairsDict(section, "TrayIdForPages", this.trayIdForPages);
-            ini.Set_StringIntPairsDict(section, "ColorModeForPages", this.colorModeForPages);
+            ini.WriteDictionary(section, "TrayIdForPages", this.trayIdForPages);
+            ini.WriteDictionary(section, "ColorModeForPages", this.colorModeForPages);
 
             foreach (var kv in helperPreferences)
             {
@@ -610,7 +608,7 @@ namespace TaskProcessor.Communicator
                 ini.SetBool(section, $"SetHelper_{kv.Key}", kv.Value.Item2, 1);
             }
 
-            pagesCollage.Set(ini, "PagesCollage");
+            pagesCollage.Set(ini, "PagesCollage", "");
 
             ini.SetInt("EXCEL", "ScaleMode", (int)this.excel_scaleMode);
             ini.SetInt("EXCEL", "ZoomLevel", this.excel_zoomPercent);
@@ -652,15 +650,15 @@ namespace TaskProcessor.Communicator
                     break;
                 case "Collate":
                     lst.AddListBox(group, "Print", "Collate", T._("Collate"),
-                            from.GetInt("Print", "Collate", (int) CollationMode.ByDocuments),
-                            (int) CollationMode.ByDocuments,
+                            from.GetInt("Print", "Collate", (int) CollationMode.CollateDocuments),
+                            (int) CollationMode.CollateDocuments,
                             LocalizedEnums.NamesOf<CollationMode>(LocalizedEnums.GetNameOf_CollationMode))
                         .HelpTooltip = T._("Set the sorting of pages to page-by-page or document-by-document");
                     break;
                 case "DuplexMode":
                     lst.AddListBox(group, "Print", "DuplexMode", T._("Duplex mode"),
-                            from.GetInt("Print", "DuplexMode", (int) DuplexMode.AsInPrinter),
-                            (int) DuplexMode.AsInPrinter,
+                            from.GetInt("Print", "DuplexMode", (int) DuplexMode.PrinterDefault),
+                            (int) DuplexMode.PrinterDefault,
                             LocalizedEnums.NamesOf<DuplexMode>(LocalizedEnums.GetNameOf_DuplexMode))
                         .HelpTooltip = T._("Enable duplex mode, i.e., printing on both sides of the paper. " +
                                       "Long-edge or short-edge binding can be selected");
@@ -720,8 +718,8 @@ namespace TaskProcessor.Communicator
                     break;
                 case "ColorMode":
                     lst.AddListBox(group, "Print", "ColorMode", T._("Color mode"),
-                            from.GetInt("Print", "ColorMode", (int) PrinterColorMode.AsInPrinter),
-                            (int) PrinterColorMode.AsInPrinter,
+                            from.GetInt("Print", "ColorMode", (int) PrinterColorMode.PrinterDefault),
+                            (int) PrinterColorMode.PrinterDefault,
                             LocalizedEnums.NamesOf<PrinterColorMode>(LocalizedEnums.GetNameOf_PrinterColorMode))
                         .HelpTooltip = T._("Set color or grayscale (black & white) printing. By default, it is set to \"As in printer\"");
                     break;
@@ -729,15 +727,15 @@ namespace TaskProcessor.Communicator
                     lst.AddStringListMixedWithComboBox(group, "Print", "ColorModeForPages",
                             T._("Color mode for selected pages"),
                             T._("Page range"), T._("Color mode"),
-                            from.Get_StringIntPairsList("Print", "ColorModeForPages"), new List<Tuple<string, int>>(),
+                            from.ReadTupleList("Print", "ColorModeForPages"), new List<Tuple<string, int>>(),
                             LocalizedEnums.NamesOf<PrinterColorMode>(LocalizedEnums.GetNameOf_PrinterColorMode))
                         .HelpTooltip = T._("To set up printing from different color mode, " +
                                       "you can select different color modes for different page ranges");
                     break;
                 case "ResolutionID":
                     lst.AddListBox(group, "Print", "ResolutionID", T._("Printer resolution"),
-                            from.GetInt("Print", "ResolutionID", (int) PrinterResolution.AsInPrinter),
-                            (int) PrinterResolution.AsInPrinter,
+                            from.GetInt("Print", "ResolutionID", (int) PrinterResolution.PrinterDefault),
+                            (int) PrinterResolution.PrinterDefault,
                             LocalizedEnums.NamesOf<PrinterResolution>(LocalizedEnums.GetNameOf_PrinterResolution))
                         .HelpTooltip = T._("Change the print quality by selecting \"High\", \"Medium\", \"Low\", and \"Draft\" resolution modes " +
                                       "supported by most printer models. By default, it is set to \"As in printer\"");
@@ -768,14 +766,14 @@ namespace TaskProcessor.Communicator
                     break;
                 case "HorAlign":
                     lst.AddListBox(group, "Print", "HorAlign", T._("Horizontal alignment"),
-                            from.GetInt("Print", "HorAlign", (int) Position.Left), (int) Position.Left,
+                            from.GetInt("Print", "HorAlign", (int) Position.sub), (int) Position.sub,
                             LocalizedEnums.GetNamesOf_HorizontalPosition())
                         .HelpTooltip = T._("Change the position of a printed page or image horizontally with the \"Horizontal alignment\" setting. " +
                                       "Use \"Left\", \"Center\", \"Right\" options to adjust printouts' alignment on the sheet of paper");
                     break;
                 case "VerAlign":
                     lst.AddListBox(group, "Print", "VerAlign", T._("Vertical alignment"),
-                            from.GetInt("Print", "VerAlign", (int) Position.Top), (int) Position.Top,
+                            from.GetInt("Print", "VerAlign", (int) Position.sub), (int) Position.sub,
                             LocalizedEnums.GetNamesOf_VerticalPosition())
                         .HelpTooltip = T._("Change the position of a printed page or image vertically with the \"Vertical alignment\" setting. " +
                                       "Use \"Top\", \"Center\", \"Bottom\" options to adjust printouts' alignment on the sheet of paper");
@@ -928,7 +926,7 @@ namespace TaskProcessor.Communicator
 
             lst.AddStringListMixedWithComboBox(groupPSrc, "Print", "TrayIdForPages",
                 T._("Paper source for selected pages"), T._("Page range"), T._("Paper source"),
-                from.Get_StringIntPairsList("Print", "TrayIdForPages"), new List<Tuple<string, int>>(), list1)
+                from.ReadTupleList("Print", "TrayIdForPages"), new List<Tuple<string, int>>(), list1)
                 .HelpTooltip =
                 T._(
                     "To set up printing from different printer trays, you can select different paper sources for different page ranges");
@@ -1163,7 +1161,7 @@ namespace TaskProcessor.Communicator
             // Service page size is edited in inches. An empty PD serves as the default.
             lst.AddPaperSizePicker(groupSvPages, "Print", "AdditionalPaperSize", T._("Service pages paper size"),
                     PD.FromIni(from, "Print", "AdditionalPaperSize"), new PD(), 
-                    Measurement.Unit.Inch, true)
+                    Measurement.LengthUnit.Inch, true)
                 .HelpTooltip = T._("Change the paper size for service pages (cover and/or report pages)");
 
             lst.AddSeparator(groupSvPages);
@@ -1180,7 +1178,7 @@ namespace TaskProcessor.Communicator
             {
                 lst.AddString(T_SectionPrinter, "Print", "PrinterName", T._("Printer name"), from.GetString("Print", "PrinterName", ""), null);
                 // The DEVMODE is only flagged as present. Its bytes are not shown or editable.
-                if (from.EntryExists("Print", "PrinterRawDevmode"))
+                if (from.HasValue("Print", "PrinterRawDevmode"))
                 {
                     lst.AddString(T_SectionPrinter, "Print", "PrinterRawDevmode", T._("Printer raw DEVMODE"), "Non editable item", null);
                     lst.Last().Enabled = false;
@@ -1249,7 +1247,7 @@ namespace TaskProcessor.Communicator
             string GetTitle(IniFile iniData)
             {
                 string rslt = "";
-                var entries = iniData.EnumNames("Formats", "F_");
+                var entries = iniData.GetKeyNames("Formats", "F_");
                 if (entries != null)
                     foreach (var entry in entries)
                     {

@@ -79,15 +79,15 @@ namespace TaskProcessor.Communicator
                 return rcFlj;
 
 
-            long fileLength = fs.filepath.GetFileLength();
+            long fileLength = FSExtensions.GetFileSize(fs.filepath);
             // The size is left out of the title when the length is 0, so an empty or unreadable
             // file gets a title without "0 bytes".
             string title = fileLength == 0 ?
-                    "Print \"" + fs.filepath.ShortenPathUsingMacros() + "\" to \"" + ps.PrinterName + "\""
-                    : "Print " + Func.ByteSize2ShortString(fileLength) + " \"" + fs.filepath.ShortenPathUsingMacros() + "\" to \"" + ps.PrinterName + "\"";
+                    "Print \"" + fs.filepath.ToTempVariablePath() + "\" to \"" + ps.PrinterName + "\""
+                    : "Print " + Func.ByteSize2ShortString(fileLength) + " \"" + fs.filepath.ToTempVariablePath() + "\" to \"" + ps.PrinterName + "\"";
             RC rc             = RC.UndefinedError;
             
-            var rec = log?.RedirectOutputTo(log?.NewRec(title));
+            var rec = log?.PushEntry(log?.NewEntry(title, "?"));
 
             try
             {
@@ -110,7 +110,7 @@ namespace TaskProcessor.Communicator
                 ini.SetString("Query", "OriginalFilepath", fs.filepath);
                 ini.SetInt("Query", "RasterizationResolution", rasterizationResolution);
                 // An empty or blank range is sent as "all".
-                ini.SetString("Query", "PageRange", pageRange.IsNullOrWhiteSpace() ? "all" : pageRange);
+                ini.SetString("Query", "PageRange", string.IsNullOrWhiteSpace(pageRange) ? "all" : pageRange);
 
                 ini.SetBool("Query", "PrintCoverPage", PrintCoverPage);
                 ini.SetBool("Query", "PrintEndCoverPage", PrintEndCoverPage);
@@ -123,7 +123,7 @@ namespace TaskProcessor.Communicator
                 // The passwords from srcPwd are written first and additionalSrcPwd is appended
                 // after them, so both lists reach the plugin.
                 ini.SetStringList("Query", "SrcPwd", srcPwd);
-                ini.AddStringList("Query", "SrcPwd", additionalSrcPwd);
+                ini.AppendStringList("Query", "SrcPwd", additionalSrcPwd);
 
                 ini.SetStringList("Query", "ExtractIncludeMask", extractIncludeMask);
                 ini.SetStringList("Query", "ExtractExcludeMask", extractExcludeMask);
@@ -140,7 +140,7 @@ namespace TaskProcessor.Communicator
                 // The caller's extra entries are added after all the standard ones, so they go
                 // into the same request on top of the defaults.
                 if((pfp != null) && (pfp.additionalIni != null))
-                    ini.Add(pfp.additionalIni);
+                    ini.MergeFrom(pfp.additionalIni);
 
 
                 // Service-page settings and edit operations are added only to the main request;
@@ -148,8 +148,8 @@ namespace TaskProcessor.Communicator
                 if(!(pfp?.additionalIni?.GetBool("Query", "ThisIsAdditionalPage", false) ?? false))
                 {
                     PrintServicePagesOnly.Set(ini, "Query", "");
-                    if(!EditOperSettings?.EnumSections("EditOper_").IsNullOrEmpty() ?? false)
-                        ini.Add(EditOperSettings.Clone("EditOper_"));
+                    if(!EditOperSettings?.GetSectionNames("EditOper_").IsNullOrEmpty() ?? false)
+                        ini.MergeFrom(EditOperSettings.CloneFiltered("EditOper_"));
                 }
 
                 rc = SendCommand(ini);
@@ -191,21 +191,21 @@ namespace TaskProcessor.Communicator
                         rec?.AddRawXml(logTP_Filepath, "Crash log:");
 
                         // Удаляем уже не нужный файл лога плагина
-                        logTP_Filepath.DeleteFile();
+                        FSExtensions.TryDeleteFile(logTP_Filepath);
                     }
 
                     log.Error("Error: \"" + rc.GetDescription() + "\"");
                 }
 
                 // Удаляем уже не нужный файл лога
-                logTL_Filepath.DeleteFile();
+                FSExtensions.TryDeleteFile(logTL_Filepath);
 
             }
             finally
             {
-                // SetJobRc runs in finally, so the log record gets the final rc even when an
+                // SetStatusWithData runs in finally, so the log record gets the final rc even when an
                 // exception leaves the method.
-                log?.RestoreOutput(rec?.SetJobRc(rc));
+                log?.PopEntry(rec?.SetStatusWithData((Logging.ErrorCode)rc));
             }
 
             return rc;
@@ -221,7 +221,7 @@ namespace TaskProcessor.Communicator
 
             RC rc = RC.UndefinedError;
 
-            var rec = log?.RedirectOutputTo(log?.NewRec("Single-print-job: Print file list to \"" + ps.PrinterName + "\""));
+            var rec = log?.PushEntry(log?.NewEntry("Single-print-job: Print file list to \"" + ps.PrinterName + "\"", "?"));
 
             try
             {
@@ -235,18 +235,18 @@ namespace TaskProcessor.Communicator
                 ps.SaveTo(ini, "Query", RememberPrinterNameAndSettings);
 
                 {
-                    ini.Add(flist);
-                    if(!EditOperSettings?.EnumSections("EditOper_").IsNullOrEmpty() ?? false)
-                        ini.Add(EditOperSettings.Clone("EditOper_"));
+                    ini.MergeFrom(flist);
+                    if(!EditOperSettings?.GetSectionNames("EditOper_").IsNullOrEmpty() ?? false)
+                        ini.MergeFrom(EditOperSettings.CloneFiltered("EditOper_"));
                 }
 
                 rc = SendCommand(ini);
 
                 rec?.AddRawXml(logTL_Filepath);
-                rec?.Set(rc);
+                rec?.SetStatus((Logging.ErrorCode)rc);
 
                 // Удаляем уже не нужный файл лога
-                logTL_Filepath.DeleteFile();
+                FSExtensions.TryDeleteFile(logTL_Filepath);
 
                 if(rc == RC.Ok)
                 {
@@ -285,7 +285,7 @@ namespace TaskProcessor.Communicator
                     {
                         log?.Warning(string.Format("{0} file(s) printed sucessfully, {1} failed", printedFiles?.Count ?? 0, failedFiles.Count));
                         // rec is used without a null check here, unlike the other uses of it.
-                        rec.attr = "w";
+                        rec.Code = "w";
                     }
                     else
                         log?.Ok("Ok");
@@ -296,7 +296,7 @@ namespace TaskProcessor.Communicator
             }
             finally
             {
-                log?.RestoreOutput(rec);
+                log?.PopEntry(rec);
             }
 
             return rc;
@@ -312,7 +312,7 @@ namespace TaskProcessor.Communicator
 
             RC rc = RC.UndefinedError;
 
-            var rec = log?.RedirectOutputTo(log?.NewRec("Single-print-job: Print file list as collage to \"" + ps.PrinterName + "\""));
+            var rec = log?.PushEntry(log?.NewEntry("Single-print-job: Print file list as collage to \"" + ps.PrinterName + "\"", "?"));
 
             try
             {
@@ -326,18 +326,18 @@ namespace TaskProcessor.Communicator
                 ps.SaveTo(ini, "Query", RememberPrinterNameAndSettings);
 
                 {
-                    ini.Add(flist);
-                    if(!EditOperSettings?.EnumSections("EditOper_").IsNullOrEmpty() ?? false)
-                        ini.Add(EditOperSettings.Clone("EditOper_"));
+                    ini.MergeFrom(flist);
+                    if(!EditOperSettings?.GetSectionNames("EditOper_").IsNullOrEmpty() ?? false)
+                        ini.MergeFrom(EditOperSettings.CloneFiltered("EditOper_"));
                 }
 
                 rc = SendCommand(ini);
 
                 rec?.AddRawXml(logTL_Filepath);
-                rec?.Set(rc);
+                rec?.SetStatus((Logging.ErrorCode)rc);
 
                 // Удаляем уже не нужный файл лога
-                logTL_Filepath.DeleteFile();
+                FSExtensions.TryDeleteFile(logTL_Filepath);
 
                 if(rc == RC.Ok)
                 {
@@ -371,7 +371,7 @@ namespace TaskProcessor.Communicator
                     if((failedFiles?.Count ?? 0) > 0)
                     {
                         log?.Warning(string.Format("{0} file(s) printed sucessfully, {1} failed", printedFiles?.Count ?? 0, failedFiles.Count));
-                        rec.attr = "w";
+                        rec.Code = "w";
                     }
                     else
                         log?.Ok("Ok");
@@ -382,7 +382,7 @@ namespace TaskProcessor.Communicator
             }
             finally
             {
-                log?.RestoreOutput(rec);
+                log?.PopEntry(rec);
             }
 
             return rc;
@@ -454,7 +454,7 @@ namespace TaskProcessor.Communicator
             bool needAttachmentsInTheSamePrintJob = false;
             // When attachments print as a template, the single-job route is not taken for them;
             // the file type is checked only to skip formats that cannot carry attachments.
-            if((ps.printAttachments != PrintInfoMode.PrintTemplate) && ps.attachmentsInTheSamePrintJob)
+            if((ps.printAttachments != PrintAttachments.PrintTemplate) && ps.attachmentsInTheSamePrintJob)
             {
                 fileInfo.GetFileType(fs.filepath, out var ftype, false);
                 if(FilesInfo.CanHasAttachments(ftype))
@@ -470,7 +470,7 @@ namespace TaskProcessor.Communicator
 
             SinglePrintJob spj = null;
 
-            var rec = log?.RedirectOutputTo(log?.NewRec("Print \"" + fs.filepath.ShortenPathUsingMacros() + "\" to \"" + ps.PrinterName + "\""));
+            var rec = log?.PushEntry(log?.NewEntry("Print \"" + fs.filepath.ToTempVariablePath() + "\" to \"" + ps.PrinterName + "\"", "?"));
 
             try
             {
@@ -487,15 +487,15 @@ namespace TaskProcessor.Communicator
 
                 if(pfp?.additionalIni != null)
                 {
-                    coverPageTemplate            = pfp.additionalIni.GetBlobRef("Query", "CoverPageTemplate")?.ToUnicodeString("") ?? "";
-                    endCoverPageTemplate         = pfp.additionalIni.GetBlobRef("Query", "EndCoverPageTemplate")?.ToUnicodeString("") ?? "";
-                    attachmentsPageTemplate      = pfp.additionalIni.GetBlobRef("Query", "AttachmentsCoverPagePageTemplate")?.ToUnicodeString("") ?? "";
+                    coverPageTemplate            = pfp.additionalIni.GetBytes("Query", "CoverPageTemplate")?.FromUnicodeBytes("") ?? "";
+                    endCoverPageTemplate         = pfp.additionalIni.GetBytes("Query", "EndCoverPageTemplate")?.FromUnicodeBytes("") ?? "";
+                    attachmentsPageTemplate      = pfp.additionalIni.GetBytes("Query", "AttachmentsCoverPagePageTemplate")?.FromUnicodeBytes("") ?? "";
 
-                    spjInfo = pfp.additionalIni.Clone("Query");
-                    spjMacrosInfo = pfp.additionalIni.Clone("MacrosInfo");
+                    spjInfo = pfp.additionalIni.CloneFiltered("Query");
+                    spjMacrosInfo = pfp.additionalIni.CloneFiltered("MacrosInfo");
                     // OriginalFilepath is copied from Query into MacrosInfo so the macros for the
                     // cover templates see the path given by the caller.
-                    spjMacrosInfo.CopyEntryFrom(pfp.additionalIni, "Query", "MacrosInfo", "OriginalFilepath");
+                    spjMacrosInfo.CopyKeyToSection(pfp.additionalIni, "Query", "MacrosInfo", "OriginalFilepath");
                 }
 
 
@@ -513,7 +513,7 @@ namespace TaskProcessor.Communicator
                     // Forcing printListTimes to 1 keeps a single file from being printed several
                     // times.
                     string printJobName_old = ps.printJobName;
-                    ps.printJobName = LongPath.GetFileName(fs.filepath);
+                    ps.printJobName = LongPath.GetFileNameOnly(fs.filepath);
 
                     int ppl = ps.printListTimes;
                     ps.printListTimes = 1;
@@ -534,7 +534,7 @@ namespace TaskProcessor.Communicator
             }
             finally
             {
-                log?.RestoreOutput(rec?.SetJobRc(rc));
+                log?.PopEntry(rec?.SetStatusWithData((Logging.ErrorCode)rc));
 
                 // Cleanup runs in finally, so the temporary job is released whether AddFile or
                 // Print failed or threw.
@@ -685,7 +685,7 @@ namespace TaskProcessor.Communicator
                 return rc;
             }
 
-            var fs = ini.EnumNames("Result", "F_");
+            var fs = ini.GetKeyNames("Result", "F_");
             if(fs.IsNullOrEmpty())
             {
                 _availablePrintFormats[FileType.Unknown] = new List<HelperId>() { HelperId.Unknown };
@@ -734,7 +734,7 @@ namespace TaskProcessor.Communicator
         public bool CanPrintFile(string filepath, out FileType fileType, out AppId needApp, out RC rc)
         {
             needApp = AppId.Unknown;
-            rc = RC.UnknownFileFormat;
+            rc = RC.UnsupportedFileType;
 
             // A supported type wins even when a helper app is also listed for it; otherwise the
             // first app listed for the type decides the return code.
@@ -753,7 +753,7 @@ namespace TaskProcessor.Communicator
                         needApp = ap.Item1;
                         // A wrong version gets its own code; any other status counts as not
                         // installed.
-                        rc = (ap.Item2 == AppStatus.WrongVersion) ? RC.PrintAppWrongVersion : RC.PrintAppIsNotInstalled;
+                        rc = (ap.Item2 == AppStatus.WrongVersion) ? RC.IncompatibleAppVersion : RC.ApplicationIsNotInstalled;
                         break;
                     }
                 }
@@ -814,18 +814,18 @@ namespace TaskProcessor.Communicator
             SavePrintSetting(oldSettings, "P_Save");
 
             var newSettings = new IniFile();
-            newSettings.CopyEntryFrom(oldSettings, "P_Save", nameof(ps.PrinterName));
-            newSettings.CopyEntryFrom(oldSettings, "P_Save", nameof(ps.PrinterRawDevmode));
-            newSettings.CopyEntryFrom(oldSettings, "P_Save", "AdditionalPaperSize");
+            newSettings.CopyKey(oldSettings, "P_Save", nameof(ps.PrinterName));
+            newSettings.CopyKey(oldSettings, "P_Save", "PrinterRawDevmode");
+            newSettings.CopyKey(oldSettings, "P_Save", "AdditionalPaperSize");
 
             // AsInDocument means the report uses the same tray as the document.
             if(ps.paperSourceForReport == SourceTrayId.AsInDocument)
-                newSettings.SetInt("P_Save", nameof(ps.SourceTrayID), (int)ps.paperSourceForDocument);
+                newSettings.SetInt("P_Save", "SourceTrayID", (int)ps.paperSourceForDocument);
             else
-                newSettings.SetInt("P_Save", nameof(ps.SourceTrayID), (int)ps.paperSourceForReport);
+                newSettings.SetInt("P_Save", "SourceTrayID", (int)ps.paperSourceForReport);
 
             // Report pages always print on one side, whatever duplex the document uses.
-            newSettings.SetInt("P_Save", nameof(ps.DuplexMode), (int)DuplexModeSetting.ForceSimplex);
+            newSettings.SetInt("P_Save", "DuplexMode", (int)DuplexMode.Simplex);
 
             LoadCommunicatorSetting(newSettings, "C_Save", true);
             LoadPrintSetting(newSettings, "P_Save");
@@ -846,14 +846,14 @@ namespace TaskProcessor.Communicator
             SavePrintSetting(oldSettings, "P_Save");
 
             var newSettings = new IniFile();
-            newSettings.CopyEntryFrom(oldSettings, "P_Save", nameof(ps.PrinterName));
-            newSettings.CopyEntryFrom(oldSettings, "P_Save", nameof(ps.PrinterRawDevmode));
-            newSettings.CopyEntryFrom(oldSettings, "P_Save", "AdditionalPaperSize");
+            newSettings.CopyKey(oldSettings, "P_Save", nameof(ps.PrinterName));
+            newSettings.CopyKey(oldSettings, "P_Save", "PrinterRawDevmode");
+            newSettings.CopyKey(oldSettings, "P_Save", "AdditionalPaperSize");
 
             if(ps.paperSourceForCovers == SourceTrayId.AsInDocument)
-                newSettings.SetInt("P_Save", nameof(ps.SourceTrayID), (int)ps.paperSourceForDocument);
+                newSettings.SetInt("P_Save", "SourceTrayID", (int)ps.paperSourceForDocument);
             else
-                newSettings.SetInt("P_Save", nameof(ps.SourceTrayID), (int)ps.paperSourceForCovers);
+                newSettings.SetInt("P_Save", "SourceTrayID", (int)ps.paperSourceForCovers);
             
             LoadCommunicatorSetting(newSettings, "C_Save", true);
             LoadPrintSetting(newSettings, "P_Save");
@@ -873,14 +873,14 @@ namespace TaskProcessor.Communicator
             SavePrintSetting(oldSettings, "P_Save");
 
             var newSettings = new IniFile();
-            newSettings.CopyEntryFrom(oldSettings, "P_Save", nameof(ps.PrinterName));
-            newSettings.CopyEntryFrom(oldSettings, "P_Save", nameof(ps.PrinterRawDevmode));
-            newSettings.CopyEntryFrom(oldSettings, "P_Save", "AdditionalPaperSize");
+            newSettings.CopyKey(oldSettings, "P_Save", nameof(ps.PrinterName));
+            newSettings.CopyKey(oldSettings, "P_Save", "PrinterRawDevmode");
+            newSettings.CopyKey(oldSettings, "P_Save", "AdditionalPaperSize");
 
             if(ps.paperSourceForFolderCover == SourceTrayId.AsInDocument)
-                newSettings.SetInt("P_Save", nameof(ps.SourceTrayID), (int)ps.paperSourceForDocument);
+                newSettings.SetInt("P_Save", "SourceTrayID", (int)ps.paperSourceForDocument);
             else
-                newSettings.SetInt("P_Save", nameof(ps.SourceTrayID), (int)ps.paperSourceForFolderCover);
+                newSettings.SetInt("P_Save", "SourceTrayID", (int)ps.paperSourceForFolderCover);
 
             LoadCommunicatorSetting(newSettings, "C_Save", true);
             LoadPrintSetting(newSettings, "P_Save");
@@ -909,16 +909,16 @@ namespace TaskProcessor.Communicator
         {
             try
             {
-                var fs1 = LongDirectory.GetFiles(LongPath.GetDirectoryName(Assembly.GetExecutingAssembly().Location) + "\\coverpages", "*.cover", SearchOption.TopDirectoryOnly);
+                var fs1 = LongDirectory.ListFiles(LongPath.GetParentDirectory(Assembly.GetExecutingAssembly().Location) + "\\coverpages", "*.cover", SearchOption.TopDirectoryOnly);
                 for(int i = 0; i < fs1.Length; i++)
-                    fs1[i] = LongPath.GetFileNameWithoutExtension(fs1[i]).CapitalizeFirstLetter();
+                    fs1[i] = LongPath.GetFileStem(fs1[i]).CapitalizeFirst();
 
 
-                var fs2 = LongDirectory.GetFiles(LongPath.GetDirectoryName(Assembly.GetExecutingAssembly().Location) + "\\coverpages", "*.htm*", SearchOption.TopDirectoryOnly);
+                var fs2 = LongDirectory.ListFiles(LongPath.GetParentDirectory(Assembly.GetExecutingAssembly().Location) + "\\coverpages", "*.htm*", SearchOption.TopDirectoryOnly);
                 for(int i = 0; i < fs2.Length; i++)
-                    fs2[i] = LongPath.GetFileNameWithoutExtension(fs2[i]).CapitalizeFirstLetter();
+                    fs2[i] = LongPath.GetFileStem(fs2[i]).CapitalizeFirst();
 
-                return ArrayExtensions.Concat(fs1, fs2);
+                return fs1.Concat(fs2).ToArray();
             }
             catch { }
 

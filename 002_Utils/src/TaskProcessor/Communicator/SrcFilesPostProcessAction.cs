@@ -1,6 +1,5 @@
 using Utils;
 using Utils.Controls;
-using Utils.Encode;
 using Utils.Localization;
 
 namespace TaskProcessor.Communicator
@@ -89,7 +88,7 @@ namespace TaskProcessor.Communicator
 			this.section = section;
 
 			var dlg = new AutoRotatePages_PickerControl();
-			dlg.rotData.Get(from, section);
+			dlg.rotData.Get(from, section, "");
 
 			Dialog = dlg;
 			Dialog.UpdateData(CustomDialogPickerBase.ActualData.Save);
@@ -98,7 +97,7 @@ namespace TaskProcessor.Communicator
 		public override void SaveToIni(IniFile ini)
 		{
 			if(Dialog is AutoRotatePages_PickerControl dlg)
-				dlg.rotData.Set(ini, section);
+				dlg.rotData.Set(ini, section, "");
 		}
 	}
 

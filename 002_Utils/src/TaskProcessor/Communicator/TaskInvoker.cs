@@ -7,10 +7,10 @@ using System.Text;
 using Utils;
 using Utils.Controls;
 using Utils.Gfx;
-using Utils.Measurement;
+using Unit = Logging.UnitConverter.LengthUnit;
 using Utils.Paper;
 using TaskProcessor.Communicator;
-using static Utils.Localization;
+using Utils.Localization;
 
 namespace TaskProcessor.Communicator
 {
@@ -55,9 +55,9 @@ namespace TaskProcessor.Communicator
 		{
 			try
 			{
-				string[] lst = LongDirectory.GetFiles(LongPath.GetDirectoryName(Assembly.GetExecutingAssembly().Location) + "\\AttachmentPlaceholders", "*.placeholder", SearchOption.TopDirectoryOnly);
+				string[] lst = LongDirectory.ListFiles(LongPath.GetParentDirectory(Assembly.GetExecutingAssembly().Location) + "\\AttachmentPlaceholders", "*.placeholder", SearchOption.TopDirectoryOnly);
 				for (int i = 0; i < lst.Length; i++)
-					lst[i] = LongPath.GetFileNameWithoutExtension(lst[i]).CapitalizeFirstLetter();
+					lst[i] = LongPath.GetFileStem(lst[i]).CapitalizeFirst();
 				return lst;
 			}
 			catch
@@ -203,7 +203,7 @@ namespace TaskProcessor.Communicator
 					// SetHelper_X="a","b", quoting every helper name. This is the same shape
 					// LoadConvertSetting expands again.
 					var sh = new List<string>();
-					var ln = from.EnumNames("Convert", "SetHelper_");
+					var ln = from.GetKeyNames("Convert", "SetHelper_");
 					if (ln != null)
 					{
 						foreach (var a in ln)
@@ -228,9 +228,9 @@ namespace TaskProcessor.Communicator
 					// next load.
 					ee.BeforeSave = (ini) =>
 						{
-							var ln2 = ini.EnumNames("Convert", "SetHelper_");
+							var ln2 = ini.GetKeyNames("Convert", "SetHelper_");
 							if (ln2 != null)
-								ini.RemoveEntries("Convert", ln2.ToArray());
+								ini.RemoveKeys("Convert", ln2.ToArray());
 						};
 					ee.HelpTooltip = T._("Enter name(s) of specific converting engines to change the priority of file conversion engines. Don't change this setting unless it was advised by our customer service", "");
 					break;
@@ -291,7 +291,7 @@ namespace TaskProcessor.Communicator
 
 			// The destination password is read through the encrypted accessor; LoadConvertSetting
 			// reads and SaveConvertSetting writes it the same way.
-			var ee = lst.AddPasswordEdit(group, "Convert", "DstPwd", T._("Destination file password", ""), from.GetEncryptedString("Convert", "DstPwd"), "");
+			var ee = lst.AddPasswordEdit(group, "Convert", "DstPwd", T._("Destination file password", ""), from.GetPackedString("Convert", "DstPwd"), "");
 			ee.HelpTooltip = T._("Enter a password to password-protect converted files. Password protection will apply to all successfully processed files from the current List of Files", "");
 
 			lst.AddBool(group, "Convert", "KeepOutputFilesOnAnyError", T._("Keep output files on any error", ""), from.GetBool("Convert", "KeepOutputFilesOnAnyError", true), true).
@@ -432,7 +432,7 @@ namespace TaskProcessor.Communicator
 						return x.ToString();
 					}
 				})).HelpTooltip = T._("\"Yes\" means that the program uses line weights as in DWG or DXF drawing it processes;\n\"No\" means that the program uses the same standard thickness without applying any special size;\n\"As in document\" means that the program gets the line weight value from the DWG or DXF file header", "");
-			lst.AddPaperSizePicker(null, "CADLib", "PaperSizeLimit", T._("Paper size limit", ""), PD.FromIni(from, "CADLib", "PaperSizeLimit", "A3"), new PD(Format.A3, -1M, -1M), Unit.Millimeter, false).HelpTooltip = T._("Set the maximum paper size for processing CAD drawings. Select between \"Standard\" or \"Custom\" paper size", "");
+			lst.AddPaperSizePicker(null, "CADLib", "PaperSizeLimit", T._("Paper size limit", ""), PD.FromIni(from, "CADLib", "PaperSizeLimit", "A3"), new PD(Format.A3, -1M, -1M), Unit.Millimetre, false).HelpTooltip = T._("Set the maximum paper size for processing CAD drawings. Select between \"Standard\" or \"Custom\" paper size", "");
 			lst.AddBool(null, "CADLib", "TryUseSHXFonts", T._("Try to use SHX fonts", ""), from.GetBool("CADLib", "TryUseSHXFonts", true), true).HelpTooltip = T._("By default, the program tries to use SHX fonts (if your drawings have them). This setting is enabled by default", "");
 			lst.AddBool(null, "Convert", "Grayscale", T._("Grayscale", ""), from.GetBool("Convert", "Grayscale", false), false).HelpTooltip = T._("Make CAD drawings grayscale (in shades of gray)", "");
 			// With no stored folders, the editor starts with one empty row rather than no rows.
@@ -441,10 +441,10 @@ namespace TaskProcessor.Communicator
 			lst.AddFolderListPicker(null, "CADLib", "SHXFontFolders", T._("SHX font folders", ""), shxFolders, "").HelpTooltip = T._("Specify the folder(s) with SHX fonts that are usually included with CAD software (AutoCAD, SolidWorks, etc.)", "");
 			// Page margins are stored as four indexed values of one entry: 0 left, 1 top, 2 right,
 			// 3 bottom. CAD margins default to 0.
-			var left = from.GetFloat("CADLib", "PageMargins", 0M, 0);
-			var top = from.GetFloat("CADLib", "PageMargins", 0M, 1);
-			var right = from.GetFloat("CADLib", "PageMargins", 0M, 2);
-			var bottom = from.GetFloat("CADLib", "PageMargins", 0M, 3);
+			var left = from.GetDecimal("CADLib", "PageMargins", 0M, 0);
+			var top = from.GetDecimal("CADLib", "PageMargins", 0M, 1);
+			var right = from.GetDecimal("CADLib", "PageMargins", 0M, 2);
+			var bottom = from.GetDecimal("CADLib", "PageMargins", 0M, 3);
 			lst.AddMarginsPicker(null, "CADLib", "PageMargins", T._("Page margins", ""), left, top, right, bottom, new Tp_Margins()).HelpTooltip = T._("Set custom page margins for CAD drawings in points: left, right, top, and bottom", "");
 			lst.End_SubGroup();
 			AddNode(subGroup, root);
@@ -458,10 +458,10 @@ namespace TaskProcessor.Communicator
 				lst.AddBool(null, "MSG", "PageBreakAfterMessageHeader", T._("Print header on separate page", ""), from.GetBool("MSG", "PageBreakAfterMessageHeader", false), false).HelpTooltip = T._("Print message header on separate page", "");
 			// MSG margins default to 20 on every side, matching msg_PageMargins and the reset
 			// value below.
-			left = from.GetFloat("MSG", "PageMargins", 20M, 0);
-			top = from.GetFloat("MSG", "PageMargins", 20M, 1);
-			right = from.GetFloat("MSG", "PageMargins", 20M, 2);
-			bottom = from.GetFloat("MSG", "PageMargins", 20M, 3);
+			left = from.GetDecimal("MSG", "PageMargins", 20M, 0);
+			top = from.GetDecimal("MSG", "PageMargins", 20M, 1);
+			right = from.GetDecimal("MSG", "PageMargins", 20M, 2);
+			bottom = from.GetDecimal("MSG", "PageMargins", 20M, 3);
 			lst.AddMarginsPicker(null, "MSG", "PageMargins", T._("Page margins", ""), left, top, right, bottom, new Tp_Margins { left = 20M, top = 20M, right = 20M, bottom = 20M }).HelpTooltip = T._("Set custom page margins for MSG files in points: left, right, top, and bottom margin", "");
 			lst.AddBool(null, "MSG", "KeepHeader", T._("Keep message header", ""), from.GetBool("MSG", "KeepHeader", true), true).HelpTooltip = T._("Save the header of the message", "");
 			lst.End_SubGroup();
@@ -513,12 +513,12 @@ namespace TaskProcessor.Communicator
 			lst.AddListBox((string)null, "Format.HTML", "CodePage", T._("Code page", ""), from.GetInt("Format.HTML", "CodePage", -1), -1, Tp_DataStructExtender.GetCodepagesList()).HelpTooltip = T._("Select character encoding for HTML files, e.g., \"Unicode\" or \"ASCII\"", "");
 			var htmlPageSize = PD.FromIni(from, "Format.PDF", "FromHtmlPageSize", "Default");
 			lst.AddPaperSizePicker(null, "Format.PDF", "FromHtmlPageSize", T._("Page size", ""), htmlPageSize, new PD(), Unit.Inch, true).HelpTooltip = T._("Set a specific page size for processing HTML files", "");
-			left = from.GetFloat("Format.HTML", "PageMargins", 0M, 0);
-			top = from.GetFloat("Format.HTML", "PageMargins", 0M, 1);
-			right = from.GetFloat("Format.HTML", "PageMargins", 0M, 2);
-			bottom = from.GetFloat("Format.HTML", "PageMargins", 0M, 3);
+			left = from.GetDecimal("Format.HTML", "PageMargins", 0M, 0);
+			top = from.GetDecimal("Format.HTML", "PageMargins", 0M, 1);
+			right = from.GetDecimal("Format.HTML", "PageMargins", 0M, 2);
+			bottom = from.GetDecimal("Format.HTML", "PageMargins", 0M, 3);
 			lst.AddMarginsPicker(null, "Format.HTML", "PageMargins", T._("Page margins", ""), left, top, right, bottom, new Tp_Margins()).HelpTooltip = T._("Set custom page margins for HTML files in points: left, right, top, and bottom margin", "");
-			lst.AddFloat(null, "Format.HTML", "ZoomLevel", T._("Zoom level", ""), from.GetFloat("Format.HTML", "ZoomLevel", 0M), 0M).HelpTooltip = T._("Set \"Zoom level\" that allows you to fine-tune the scaling by setting a percentage of the original page size", "");
+			lst.AddFloat(null, "Format.HTML", "ZoomLevel", T._("Zoom level", ""), from.GetDecimal("Format.HTML", "ZoomLevel", 0M), 0M).HelpTooltip = T._("Set \"Zoom level\" that allows you to fine-tune the scaling by setting a percentage of the original page size", "");
 			lst.AddListBox((string)null, "Format.HTML", "AutoFitX", T._("Auto fit X", ""), from.GetInt("Format.HTML", "AutoFitX", 1), 1, LocalizedEnums.NamesOf<HtmlToPdfAutoFitMode>(LocalizedEnums.GetNameOf_NL_HtmlToPdfAutoFitMode)).HelpTooltip = T._("Automatically fit HTML pages into paper size by X-axis", "");
 			var autoFitY = lst.AddListBox((string)null, "Format.HTML", "AutoFitY", T._("Auto fit Y", ""), from.GetInt("Format.HTML", "AutoFitY", 0), 0, LocalizedEnums.NamesOf<HtmlToPdfAutoFitMode>(LocalizedEnums.GetNameOf_NL_HtmlToPdfAutoFitMode));
 			autoFitY.HelpTooltip = T._("Automatically fit HTML pages into paper size by Y-axis", "");
@@ -559,12 +559,12 @@ namespace TaskProcessor.Communicator
 			lst.Begin_SubGroup("File loading settings", subGroup);
 			lst.AddListBox((string)null, "TextRender", "CodePage", T._("Code page", ""), from.GetInt("TextRender", "CodePage", -1), -1, Tp_DataStructExtender.GetCodepagesList()).HelpTooltip = T._("Select character encoding for plain text files, e.g., \"Unicode\" or \"ASCII\"", "");
 			Tp_DataStructExtender.Set(Tp_Font.FromIni(from, "TextRender", ""), lst, (string)null, "TextRender", "", (string)null, new Tp_Font()).HelpTooltip = T._("Adjust stylistic attributes of a font: font type, color, size, style", "");
-			lst.AddFloat(null, "TextRender", "LineSpacing", T._("Line spacing", ""), from.GetFloat("TextRender", "LineSpacing", 0.15M), 0.15M).HelpTooltip = T._("Define a custom spacing between lines of text in points", "");
-			lst.AddPaperSizePicker(null, "TextRender", "PaperSize", T._("Paper size", ""), PD.FromIni(from, "TextRender", "PaperSize", "A4"), new PD(Format.A4, -1M, -1M), Unit.Millimeter, false).HelpTooltip = T._("Set a specific page size for your text documents, e.g., A4 or Legal", "");
-			left = from.GetFloat("TextRender", "PageMargins", 20M, 0);
-			top = from.GetFloat("TextRender", "PageMargins", 20M, 1);
-			right = from.GetFloat("TextRender", "PageMargins", 20M, 2);
-			bottom = from.GetFloat("TextRender", "PageMargins", 20M, 3);
+			lst.AddFloat(null, "TextRender", "LineSpacing", T._("Line spacing", ""), from.GetDecimal("TextRender", "LineSpacing", 0.15M), 0.15M).HelpTooltip = T._("Define a custom spacing between lines of text in points", "");
+			lst.AddPaperSizePicker(null, "TextRender", "PaperSize", T._("Paper size", ""), PD.FromIni(from, "TextRender", "PaperSize", "A4"), new PD(Format.A4, -1M, -1M), Unit.Millimetre, false).HelpTooltip = T._("Set a specific page size for your text documents, e.g., A4 or Legal", "");
+			left = from.GetDecimal("TextRender", "PageMargins", 20M, 0);
+			top = from.GetDecimal("TextRender", "PageMargins", 20M, 1);
+			right = from.GetDecimal("TextRender", "PageMargins", 20M, 2);
+			bottom = from.GetDecimal("TextRender", "PageMargins", 20M, 3);
 			lst.AddMarginsPicker(null, "TextRender", "PageMargins", T._("Page margins", ""), left, top, right, bottom, new Tp_Margins { left = 20M, top = 20M, right = 20M, bottom = 20M }).HelpTooltip = T._("Set custom page margins for text drawings in points: left, right, top, and bottom", "");
 			lst.End_SubGroup();
 			AddNode(subGroup, root);
@@ -599,12 +599,12 @@ namespace TaskProcessor.Communicator
 			lst.AddInt(null, "ZPL", "Dpmm", T._("Dpmm", ""), from.GetInt("ZPL", "Dpmm", 8), 8).HelpTooltip = T._("Set ZPL print density (dpmm). It is a specific resolution that matches printhead spacing (8 dpmm = ~203 dpi, 12 dpmm =~ 300 dpi)", "");
 			lst.AddSeparator(null);
 			// The Dpmm help text gives the rule 8 dpmm ≈ 203 dpi (8 × 25.4).
-			var zplWidth = lst.AddFloat(null, "ZPL", "Width", T._("Width (0.001 inches to 15 inches)", ""), from.GetFloat("ZPL", "Width", 4M), 4M);
+			var zplWidth = lst.AddFloat(null, "ZPL", "Width", T._("Width (0.001 inches to 15 inches)", ""), from.GetDecimal("ZPL", "Width", 4M), 4M);
 			zplWidth.HelpTooltip = T._("Set width for ZPL files, in inches", "");
 			// Width is clamped to 0.001–15 inches when saved. For example, 20 becomes 15, and 0 or
 			// a negative value becomes 0.001.
 			zplWidth.ValueConverter = item => Math.Min(15M, Math.Max(0.001M, (item as DecimalItem).Value));
-			var zplHeight = lst.AddFloat(null, "ZPL", "Height", T._("Height (0.001 inches to 15 inches)", ""), from.GetFloat("ZPL", "Height", 6M), 6M);
+			var zplHeight = lst.AddFloat(null, "ZPL", "Height", T._("Height (0.001 inches to 15 inches)", ""), from.GetDecimal("ZPL", "Height", 6M), 6M);
 			zplHeight.HelpTooltip = T._("Set height for ZPL files, in inches", "");
 			// Height uses the same clamp as width. For example, 16 is saved as 15.
 			zplHeight.ValueConverter = item => Math.Min(15M, Math.Max(0.001M, (item as DecimalItem).Value));
@@ -634,10 +634,10 @@ namespace TaskProcessor.Communicator
 		{
 			if (group == null)
 				group = T._("File info", "");
-			lst.AddFloatUpDown(null, "FileInfo", "ColorPage_PixelThreshold", T._("Min pixels quantity threshold", ""), from.GetFloat("FileInfo", "ColorPage_PixelThreshold", 0M), 0M, 0M, 100M, 1M, "{0}%");
-			lst.AddFloatUpDown(null, "FileInfo", "ColorPage_ChannelThreshold", T._("Min channels difference threshold", ""), from.GetFloat("FileInfo", "ColorPage_ChannelThreshold", 0M), 0M, 0M, 100M, 1M, "{0}%");
-			lst.AddFloatUpDown(null, "FileInfo", "EmptyPage_PixelThreshold", T._("Min pixels quantity threshold (for empty pages)", ""), from.GetFloat("FileInfo", "EmptyPage_PixelThreshold", 0.5M), 0.5M, 0M, 100M, 1M, "{0}%");
-			lst.AddFloatUpDown(null, "FileInfo", "EmptyPage_ChannelThreshold", T._("Min channels difference threshold (for empty pages)", ""), from.GetFloat("FileInfo", "EmptyPage_ChannelThreshold", 4M), 4M, 0M, 100M, 1M, "{0}%");
+			lst.AddFloatUpDown(null, "FileInfo", "ColorPage_PixelThreshold", T._("Min pixels quantity threshold", ""), from.GetDecimal("FileInfo", "ColorPage_PixelThreshold", 0M), 0M, 0M, 100M, 1M, "{0}%");
+			lst.AddFloatUpDown(null, "FileInfo", "ColorPage_ChannelThreshold", T._("Min channels difference threshold", ""), from.GetDecimal("FileInfo", "ColorPage_ChannelThreshold", 0M), 0M, 0M, 100M, 1M, "{0}%");
+			lst.AddFloatUpDown(null, "FileInfo", "EmptyPage_PixelThreshold", T._("Min pixels quantity threshold (for empty pages)", ""), from.GetDecimal("FileInfo", "EmptyPage_PixelThreshold", 0.5M), 0.5M, 0M, 100M, 1M, "{0}%");
+			lst.AddFloatUpDown(null, "FileInfo", "EmptyPage_ChannelThreshold", T._("Min channels difference threshold (for empty pages)", ""), from.GetDecimal("FileInfo", "EmptyPage_ChannelThreshold", 4M), 4M, 0M, 100M, 1M, "{0}%");
 		}
 
 		/// <summary>
@@ -649,8 +649,8 @@ namespace TaskProcessor.Communicator
 			if (group == null)
 				group = T._("Blank pages", "");
 			lst.AddBool(group, "General", "RemoveBlankPages", T._("Remove blank pages", ""), from.GetBool("General", "RemoveBlankPages", false), false).HelpTooltip = T._("Remove blank pages from document", "");
-			lst.AddFloatUpDown(group, "FileInfo", "EmptyPage_PixelThreshold", T._("Min pixels quantity threshold", ""), from.GetFloat("FileInfo", "EmptyPage_PixelThreshold", 0.5M), 0.5M, 0M, 100M, 1M, "{0}%").HelpTooltip = T._("Set the minimal number of pixels per page as a tolerance threshold to determine whether a page is blank", "");
-			lst.AddFloatUpDown(group, "FileInfo", "EmptyPage_ChannelThreshold", T._("Min channels difference threshold", ""), from.GetFloat("FileInfo", "EmptyPage_ChannelThreshold", 4M), 4M, 0M, 100M, 1M, "{0}%").HelpTooltip = T._("Set the minimal difference of R, G, and B channels' values as a tolerance threshold to determine whether a page is blank", "");
+			lst.AddFloatUpDown(group, "FileInfo", "EmptyPage_PixelThreshold", T._("Min pixels quantity threshold", ""), from.GetDecimal("FileInfo", "EmptyPage_PixelThreshold", 0.5M), 0.5M, 0M, 100M, 1M, "{0}%").HelpTooltip = T._("Set the minimal number of pixels per page as a tolerance threshold to determine whether a page is blank", "");
+			lst.AddFloatUpDown(group, "FileInfo", "EmptyPage_ChannelThreshold", T._("Min channels difference threshold", ""), from.GetDecimal("FileInfo", "EmptyPage_ChannelThreshold", 4M), 4M, 0M, 100M, 1M, "{0}%").HelpTooltip = T._("Set the minimal difference of R, G, and B channels' values as a tolerance threshold to determine whether a page is blank", "");
 		}
 
 		/// <summary>
@@ -771,9 +771,9 @@ namespace TaskProcessor.Communicator
 			var start = DateTime.Now;
 			// A recorded file size above zero is used as is; otherwise the length is read from
 			// disk. The value is only used for the log text.
-			var fileSize = Func.ByteSize2ShortString(fs.fileSize > 0 ? fs.fileSize : FSExtensions.GetFileLength(fs.filepath));
+			var fileSize = Func.ByteSize2ShortString(fs.fileSize > 0 ? fs.fileSize : FSExtensions.GetFileSize(fs.filepath));
 			var rc = RC.UndefinedError;
-			var rec = CreateLogRecord(string.Format("Convert \"{0}\" (file size: {1}) to {2}, out folder: \"{3}\"", FSExtensions.ShortenPathUsingMacros(fs.filepath), fileSize, outFileType, FSExtensions.ShortenPathUsingMacros(outFolder)));
+			var rec = CreateLogRecord(string.Format("Convert \"{0}\" (file size: {1}) to {2}, out folder: \"{3}\"", FSExtensions.ToTempVariablePath(fs.filepath), fileSize, outFileType, FSExtensions.ToTempVariablePath(outFolder)));
 			try
 			{
 				var ini = new IniFile();
@@ -800,7 +800,7 @@ namespace TaskProcessor.Communicator
 				if (keepOriginalDateTime && LongFile.TryGetLastWriteTime(fs.filepath, out var lastWriteTime))
 				{
 					ini.SetBool("Query", "KeepOriginalDateTime", keepOriginalDateTime);
-					ini.SetDateTime("Query", "KeepOriginalDateTime", lastWriteTime, 1);
+					ini.SetNullableDateTime("Query", "KeepOriginalDateTime", lastWriteTime, 1);
 				}
 				ini.SetStringList("Query", "ExtractIncludeMask", extractIncludeMask);
 				ini.SetStringList("Query", "ExtractExcludeMask", extractExcludeMask);
@@ -830,14 +830,14 @@ namespace TaskProcessor.Communicator
 				ini.SetBool("Query", "OCRRemoveNoise", OCRRemoveNoise);
 				ini.SetBool("Query", "OCRSimdEnabled", OCRSimdEnabled);
 				// Only output types that have an entry in ofms can be saved. Any other type
-				// returns UnknownFileFormat before anything is sent, and the finally block still
+				// returns UnsupportedFileType before anything is sent, and the finally block still
 				// closes the log record with UndefinedError.
 				if (ofms.TryGetValue(outFileType, out var settings))
 					settings.Set(ini, settings.SectionName);
 				else
 				{
 					log?.Error(string.Format("{0} doesn't support for saving\n", outFileType));
-					return RC.UnknownFileFormat;
+					return RC.UnsupportedFileType;
 				}
 				// PDF save settings are always included. When the output is not PDF they are added
 				// next to the chosen format's own section.
@@ -845,12 +845,12 @@ namespace TaskProcessor.Communicator
 					S_Pdf?.Set(ini, S_Pdf.SectionName);
 				// Edit operations are copied only when EditOperSettings has at least one
 				// "EditOper_" section.
-				var editOpers = EditOperSettings?.EnumSections("EditOper_");
+				var editOpers = EditOperSettings?.GetSectionNames("EditOper_");
 				if (!editOpers.IsNullOrEmpty())
-					ini.Add(EditOperSettings.Clone("EditOper_"), true);
+					ini.MergeFrom(EditOperSettings.CloneFiltered("EditOper_"), true);
 				// The caller's extra INI is merged last, after every setting built here.
 				if (additionalIni != null)
-					ini.Add(additionalIni, true);
+					ini.MergeFrom(additionalIni, true);
 				rc = SendCommand(ini);
 				// result is assigned whatever SendCommand returns, including failures, so callers
 				// must check rc before reading result data.
@@ -883,7 +883,7 @@ namespace TaskProcessor.Communicator
 			saveMetadata = ini.GetIntList(section, "SaveMetadata")?.Cast<MetadataType>().ToList();
 			saveIccProfile = ini.GetBool(section, "SaveIccProfile");
 
-			dstPwd = ini.GetEncryptedString(section, "DstPwd");
+			dstPwd = ini.GetPackedString(section, "DstPwd");
 
 			keepOutputFilesOnAnyError = ini.GetBool(section, "KeepOutputFilesOnAnyError", true);
 			keepOriginalDateTime = ini.GetBool(section, "KeepOriginalDateTime");
@@ -910,14 +910,14 @@ namespace TaskProcessor.Communicator
 			// "SetHelper_..." line per item. When it is present it replaces all existing
 			// SetHelper_ entries, and it is then removed so the next load reads only the expanded
 			// entries.
-			if (ini.EntryExists(section, "Internal_Cnv_Eng"))
+			if (ini.HasValue(section, "Internal_Cnv_Eng"))
 			{
 				// Old SetHelper_ entries are removed first so a pair deleted in the editor does
 				// not survive from the previous save.
-				var ea = ini.EnumNames(section, "SetHelper_");
+				var ea = ini.GetKeyNames(section, "SetHelper_");
 				if (ea != null)
 					foreach (var entry in ea)
-						ini.RemoveEntry(section, entry);
+						ini.RemoveKey(section, entry);
 
 				var names = ini.GetStringList(section, "Internal_Cnv_Eng");
 				// Rebuilds the editor lines as a small INI text under the same section and merges
@@ -925,13 +925,13 @@ namespace TaskProcessor.Communicator
 				var si = "[" + section + "]\n";
 				foreach (var _ in names.Where(x => x.StartsWith("SetHelper_")))
 					si += _ + "\n";
-				ini.Add(IniFile.FromString(si), true);
-				ini.RemoveEntry(section, "Internal_Cnv_Eng");
+				ini.MergeFrom(IniFile.FromResource(si), true);
+				ini.RemoveKey(section, "Internal_Cnv_Eng");
 			}
 			// Preferences are rebuilt from scratch on every load, so a pair missing from the INI
 			// loses its preference.
 			userPreferences.Clear();
-			var hlpIds = ini.EnumNames(section, "SetHelper_");
+			var hlpIds = ini.GetKeyNames(section, "SetHelper_");
 			if (hlpIds != null)
 				foreach (var _ in hlpIds)
 				{
@@ -964,7 +964,7 @@ namespace TaskProcessor.Communicator
 								break;
 							// Names that do not parse as a HelperId are dropped silently. The
 							// remaining helpers keep their order, and that order is the priority.
-							var h_id = s.TryEnumParse(HelperId.Unknown, true);
+							var h_id = s.ToEnumOrDefault(HelperId.Unknown, true);
 							if (h_id != HelperId.Unknown)
 								preferredHelpers.Add(h_id);
 							i++;
@@ -991,7 +991,7 @@ namespace TaskProcessor.Communicator
 		{
 			ini.SetInt(section, "ConvertAttachments", (int)convertAttachments);
 			ini.SetInt(section, "ExistingFileActions", (int)existingFileActions);
-			ini.SetEncryptedString(section, "DstPwd", dstPwd);
+			ini.SetEncodedString(section, "DstPwd", dstPwd);
 			ini.SetBool(section, "KeepOutputFilesOnAnyError", keepOutputFilesOnAnyError);
 
 			ini.SetBool(section, "KeepOriginalDateTime", keepOriginalDateTime);
@@ -1096,7 +1096,7 @@ namespace TaskProcessor.Communicator
 
 			txt_Font.Set(ini, "LoadingSettings", "TEXT.");
 			ini.SetInt("LoadingSettings", "TEXT.CodePage", txt_CodePage);
-			ini.SetFloat("LoadingSettings", "TEXT.LineSpacing", txt_LineSpacing);
+			ini.SetDecimal("LoadingSettings", "TEXT.LineSpacing", txt_LineSpacing);
 			txt_PaperSize.SetToIni(ini, "LoadingSettings", "TEXT.PaperSize");
 
 			txt_PageMargins.Set(ini, "LoadingSettings", "TEXT.Page");
@@ -1105,15 +1105,15 @@ namespace TaskProcessor.Communicator
 			ini.SetBool("LoadingSettings", "PCL.DetectPLTFileDimension", pcl_DetectPLTFileDimension);
 
 			ini.SetInt("LoadingSettings", "ZPL.dpmm", zpl_dpmm);
-			ini.SetFloat("LoadingSettings", "ZPL.Width", zpl_Width);
-			ini.SetFloat("LoadingSettings", "ZPL.Height", zpl_Height);
+			ini.SetDecimal("LoadingSettings", "ZPL.Width", zpl_Width);
+			ini.SetDecimal("LoadingSettings", "ZPL.Height", zpl_Height);
 			ini.SetString("LoadingSettings", "ZPL.ProxyHost", zpl_ProxyHost);
 			ini.SetInt("LoadingSettings", "ZPL.ProxyPort", zpl_ProxyPort);
 			ini.SetInt("LoadingSettings", "ZPL.MaxLabelsPerRequest", zpl_MaxLabelsPerRequest);
 
 			ini.SetInt("LoadingSettings", "HTML.CodePage", html_CodePage);
 			html_PageMargins.Set(ini, "LoadingSettings", "HTML.Page");
-			ini.SetFloat("LoadingSettings", "HTML.ZoomLevel", html_ZoomLevel);
+			ini.SetDecimal("LoadingSettings", "HTML.ZoomLevel", html_ZoomLevel);
 			ini.SetInt("LoadingSettings", "HTML.AutoFitX", (int)html_AutoFitX);
 			ini.SetInt("LoadingSettings", "HTML.AutoFitY", (int)html_AutoFitY);
 			ini.SetBool("LoadingSettings", "HTML.AllowProprietaryMediaFormats", html_AllowProprietaryMediaFormats);
@@ -1145,7 +1145,7 @@ namespace TaskProcessor.Communicator
 			// An unset corrupt-file action reads as 1.
 			corruptFileAction = (CorruptFileAction)ini.GetInt(section, "CorruptFileAction", 1);
 
-			srcPwd = ini.GetEncryptedStringList(section, "SrcPwd");
+			srcPwd = ini.GetPackedStringList(section, "SrcPwd");
 
 			// A missing include mask means "*.*", so everything is extracted. A missing exclude
 			// mask stays null.
@@ -1176,7 +1176,7 @@ namespace TaskProcessor.Communicator
 
 			ini.SetInt(section, "CorruptFileAction", (int)corruptFileAction);
 
-			ini.SetEncryptedStringList(section, "SrcPwd", srcPwd);
+			ini.SetEncodedStringList(section, "SrcPwd", srcPwd);
 
 			ini.SetStringList(section, "ExtractIncludeMask", extractIncludeMask);
 			ini.SetStringList(section, "ExtractExcludeMask", extractExcludeMask);
@@ -1248,7 +1248,7 @@ namespace TaskProcessor.Communicator
 
 			txt_Font.Get(in ini, "TextRender", "");
 			txt_CodePage = ini.GetInt("TextRender", "CodePage", -1);
-			txt_LineSpacing = ini.GetFloat("TextRender", "LineSpacing", 0.15M);
+			txt_LineSpacing = ini.GetDecimal("TextRender", "LineSpacing", 0.15M);
 			txt_PaperSize = PD.FromIni(ini, "TextRender", "PaperSize", "A4");
 			txt_PageMargins.Get(ini, "TextRender", "Page", 20M, 20M, 20M, 20M);
 
@@ -1258,15 +1258,15 @@ namespace TaskProcessor.Communicator
 			pcl_DetectPLTFileDimension = ini.GetBool("PCL", "PCL.DetectPLTFileDimension", true);
 
 			zpl_dpmm = ini.GetInt("ZPL", "Dpmm", 8);
-			zpl_Width = ini.GetFloat("ZPL", "Width", 4M);
-			zpl_Height = ini.GetFloat("ZPL", "Height", 6M);
+			zpl_Width = ini.GetDecimal("ZPL", "Width", 4M);
+			zpl_Height = ini.GetDecimal("ZPL", "Height", 6M);
 			zpl_ProxyHost = ini.GetString("ZPL", "ProxyHost", "");
 			zpl_ProxyPort = ini.GetInt("ZPL", "ProxyPort", 0);
 			zpl_MaxLabelsPerRequest = ini.GetInt("ZPL", "MaxLabelsPerRequest", 30);
 
 			html_CodePage = ini.GetInt("Format.HTML", "CodePage", -1);
 			html_PageMargins.Get(ini, "Format.HTML", "Page", 0M, 0M, 0M, 0M);
-			html_ZoomLevel = ini.GetFloat("Format.HTML", "ZoomLevel", 0M);
+			html_ZoomLevel = ini.GetDecimal("Format.HTML", "ZoomLevel", 0M);
 			html_AutoFitX = (HtmlToPdfAutoFitMode)ini.GetInt("Format.HTML", "AutoFitX", 1);
 			html_AutoFitY = (HtmlToPdfAutoFitMode)ini.GetInt("Format.HTML", "AutoFitY", 0);
 			html_AllowProprietaryMediaFormats = ini.GetBool("Format.HTML", "AllowProprietaryMediaFormats", true);
@@ -1337,7 +1337,7 @@ namespace TaskProcessor.Communicator
 
 			txt_Font.Set(ini, "TextRender", "");
 			ini.SetInt("TextRender", "CodePage", txt_CodePage);
-			ini.SetFloat("TextRender", "LineSpacing", txt_LineSpacing);
+			ini.SetDecimal("TextRender", "LineSpacing", txt_LineSpacing);
 			txt_PaperSize.SetToIni(ini, "TextRender", "PaperSize");
 			txt_PageMargins.Set(ini, "TextRender", "Page");
 
@@ -1345,15 +1345,15 @@ namespace TaskProcessor.Communicator
 			ini.SetBool("PCL", "PCL.DetectPLTFileDimension", pcl_DetectPLTFileDimension);
 
 			ini.SetInt("ZPL", "Dpmm", zpl_dpmm);
-			ini.SetFloat("ZPL", "Width", zpl_Width);
-			ini.SetFloat("ZPL", "Height", zpl_Height);
+			ini.SetDecimal("ZPL", "Width", zpl_Width);
+			ini.SetDecimal("ZPL", "Height", zpl_Height);
 			ini.SetString("ZPL", "ProxyHost", zpl_ProxyHost);
 			ini.SetInt("ZPL", "ProxyPort", zpl_ProxyPort);
 			ini.SetInt("ZPL", "MaxLabelsPerRequest", zpl_MaxLabelsPerRequest);
 
 			ini.SetInt("Format.HTML", "CodePage", html_CodePage);
 			html_PageMargins.Set(ini, "Format.HTML", "Page");
-			ini.SetFloat("Format.HTML", "ZoomLevel", html_ZoomLevel);
+			ini.SetDecimal("Format.HTML", "ZoomLevel", html_ZoomLevel);
 			ini.SetInt("Format.HTML", "AutoFitX", (int)html_AutoFitX);
 			ini.SetInt("Format.HTML", "AutoFitY", (int)html_AutoFitY);
 			ini.SetBool("Format.HTML", "AllowProprietaryMediaFormats", html_AllowProprietaryMediaFormats);

@@ -121,16 +121,16 @@ namespace TaskProcessor.Communicator
             // Entry names are the field names with the first letter capitalized, such as "Enabled"
             // and "Printers". entryNamePrefix is not used here, so two instances written to the
             // same section share the same entries.
-            enabled   = ini.GetBool(section, "enabled".CapitalizeFirstLetter(), false);
+            enabled   = ini.GetBool(section, "enabled".CapitalizeFirst(), false);
             // The stored value is cast straight to the enum without a range check, so a number
             // outside 0..3 gives an Algorithm value with no named member. The default of 1 is
             // LeastLoadedPrinter, which matches the field initializer and Clear().
-            algorithm = (Algorithm)ini.GetInt(section, "algorithm".CapitalizeFirstLetter(), 1);
-            allowTheSamePrinterMultipleSelect = ini.GetBool(section, "allowTheSamePrinterMultipleSelect".CapitalizeFirstLetter(), false);
-            savePrinterSettings               = ini.GetBool(section, "savePrinterSettings".CapitalizeFirstLetter(), false);
+            algorithm = (Algorithm)ini.GetInt(section, "algorithm".CapitalizeFirst(), 1);
+            allowTheSamePrinterMultipleSelect = ini.GetBool(section, "allowTheSamePrinterMultipleSelect".CapitalizeFirst(), false);
+            savePrinterSettings               = ini.GetBool(section, "savePrinterSettings".CapitalizeFirst(), false);
 
             printers.Clear();
-            var prs = ini.GetStringList(section, "printers".CapitalizeFirstLetter(), null);
+            var prs = ini.GetStringList(section, "printers".CapitalizeFirst(), null);
             if (!prs.IsNullOrEmpty()) printers.AddRange(prs);
 
             devmodes.Clear();
@@ -138,7 +138,7 @@ namespace TaskProcessor.Communicator
             {
                 for (int i = 0; i < printers.Count; i++)
                 {
-                    var devmode = ini.GetBlobRef(section, $"Devmode_{i}");
+                    var devmode = ini.GetBytes(section, $"Devmode_{i}");
                     if (devmode == null) break;
                     devmodes.Add(devmode);
                 }
@@ -153,26 +153,26 @@ namespace TaskProcessor.Communicator
 
         public override void Set(IniFile ini, string section, string entryNamePrefix)
         {
-            ini.SetBool(section, "enabled".CapitalizeFirstLetter(), enabled);
-            ini.SetInt(section, "algorithm".CapitalizeFirstLetter(), (int)algorithm);
-            ini.SetBool(section, "allowTheSamePrinterMultipleSelect".CapitalizeFirstLetter(), allowTheSamePrinterMultipleSelect);
-            ini.SetBool(section, "savePrinterSettings".CapitalizeFirstLetter(), savePrinterSettings);
+            ini.SetBool(section, "enabled".CapitalizeFirst(), enabled);
+            ini.SetInt(section, "algorithm".CapitalizeFirst(), (int)algorithm);
+            ini.SetBool(section, "allowTheSamePrinterMultipleSelect".CapitalizeFirst(), allowTheSamePrinterMultipleSelect);
+            ini.SetBool(section, "savePrinterSettings".CapitalizeFirst(), savePrinterSettings);
 
-            ini.RemoveEntry(section, "printers".CapitalizeFirstLetter());
-            ini.SetStringList(section, "printers".CapitalizeFirstLetter(), printers);
+            ini.RemoveKey(section, "printers".CapitalizeFirst());
+            ini.SetStringList(section, "printers".CapitalizeFirst(), printers);
 
             // Removes every Devmode_N entry from 0 up to the first index that is absent. This
             // clears blobs left over from an earlier save that had more printers, so a shorter
             // list does not leave stale entries behind. It must run before the new blobs are
             // written.
             int ind = 0;
-            while (ini.RemoveEntry(section, $"Devmode_{ind}"))
+            while (ini.RemoveKey(section, $"Devmode_{ind}"))
                 ind++;
 
             if (savePrinterSettings)
             {
                 for (int i = 0; i < devmodes.Count; i++)
-                    ini.SetBlob(section, $"Devmode_{i}", devmodes[i]);
+                    ini.SetBytes(section, $"Devmode_{i}", devmodes[i]);
             }
         }
     }
@@ -206,7 +206,7 @@ namespace TaskProcessor.Communicator
             printerName = ini.GetString(section, "PrinterName", "");
             // A devmode is read only when a printer name is present. An empty name always gives a
             // null devmode, even if a stale PrinterRawDevmode entry is still in the file.
-            devmode = printerName.IsNullOrEmpty() ? null : ini.GetBlobRef(section, "PrinterRawDevmode");
+            devmode = printerName.IsNullOrEmpty() ? null : ini.GetBytes(section, "PrinterRawDevmode");
             profileFilepath = ini.GetString(section, "ProfileFilepath", "");
         }
 
@@ -220,9 +220,9 @@ namespace TaskProcessor.Communicator
             // taken before the save.
             devmode = (devmode == null) ? PrinterWrapper.GetDevmode(printerName) : devmode;
             if (devmode != null)
-                ini.SetBlob(section, "PrinterRawDevmode", devmode);
+                ini.SetBytes(section, "PrinterRawDevmode", devmode);
             else
-                ini.RemoveEntry(section, "PrinterRawDevmode");
+                ini.RemoveKey(section, "PrinterRawDevmode");
 
             ini.SetString(section, "ProfileFilepath", profileFilepath);
         }
@@ -236,7 +236,7 @@ namespace TaskProcessor.Communicator
             return rhs != null && (
                 printerName == rhs.printerName &&
                 Utils.Func.ByteArrayEquals(devmode, rhs.devmode) &&
-                profileFilepath.ReturnEmptyIfNull() == rhs.profileFilepath.ReturnEmptyIfNull()
+                profileFilepath.NullToEmpty() == rhs.profileFilepath.NullToEmpty()
             );
         }
     }
@@ -311,7 +311,7 @@ namespace TaskProcessor.Communicator
             // The date and the day count share one entry, the date at position 0 and the days at
             // position 1. DateTime.MinValue stands for "no date" in both directions: Get maps it
             // back to null and Set writes it for null.
-            before = ini.GetDateTime(section, $"{entryNamePrefix}{entryName}", DateTime.MinValue);
+            before = ini.GetNullableDateTime(section, $"{entryNamePrefix}{entryName}", DateTime.MinValue);
             if (before == DateTime.MinValue) before = null;
 
             days = ini.GetInt(section, $"{entryNamePrefix}{entryName}", 1, 1);
@@ -319,7 +319,7 @@ namespace TaskProcessor.Communicator
 
         public override void Set(IniFile ini, string section, string entryNamePrefix = "")
         {
-            ini.SetDateTime(section, $"{entryNamePrefix}{entryName}", before ?? DateTime.MinValue);
+            ini.SetNullableDateTime(section, $"{entryNamePrefix}{entryName}", before ?? DateTime.MinValue);
             ini.SetInt(section, $"{entryNamePrefix}{entryName}", days, 1);
         }
         //--------------------------------------------------------------------
@@ -412,7 +412,7 @@ namespace TaskProcessor.Communicator
         public bool underline = false;
         public uint color = 0xFF000000;
 
-        public Measurement.Unit sizeUnit = Measurement.Unit.Point_72i;
+        public Measurement.LengthUnit sizeUnit = Measurement.LengthUnit.Point72;
         public CharacterSet charSet = CharacterSet.DEFAULT_CHARSET;
 
         /// <summary>
@@ -460,7 +460,7 @@ namespace TaskProcessor.Communicator
         {
             var fontEntryName = entryNamePrefix + "Font";
             family        =         ini.GetString(section, fontEntryName, "Consolas");
-            size          = (decimal)ini.GetFloat(section, fontEntryName, 11.0m, 1);
+            size          = (decimal)ini.GetDecimal(section, fontEntryName, 11.0m, 1);
 
             weight        =         ini.GetInt   (section, fontEntryName, FW.NORMAL, 2);
             italic        =         ini.GetBool  (section, fontEntryName, false, 3);
@@ -470,7 +470,7 @@ namespace TaskProcessor.Communicator
             // The defaults 5 and 1 are raw enum numbers. They are not tied to the field
             // initializers Point_72i and DEFAULT_CHARSET, so they must be kept in step with those
             // initializers by hand.
-            sizeUnit      = (Measurement.Unit)ini.GetInt(section, fontEntryName, 5, 6);
+            sizeUnit      = (Measurement.LengthUnit)ini.GetInt(section, fontEntryName, 5, 6);
             charSet       =   (CharacterSet)ini.GetInt(section, fontEntryName, 1, 7);
         }
 
@@ -478,7 +478,7 @@ namespace TaskProcessor.Communicator
         {
             var fontEntryName = entryNamePrefix + "Font";
             ini.SetString(section, fontEntryName, family);
-            ini.SetFloat (section, fontEntryName, size,  1);
+            ini.SetDecimal (section, fontEntryName, size,  1);
 
             ini.SetInt(section, fontEntryName, weight, 2);
             ini.SetBool(section, fontEntryName, italic, 3);
@@ -552,7 +552,7 @@ namespace TaskProcessor.Communicator
         public decimal width  = 0.0m;
         public decimal height = 0.0m;
         public decimal roundRadius = 0.0m;
-        public Measurement.Unit units = Measurement.Unit.Percent;
+        public Measurement.LengthUnit units = Measurement.LengthUnit.Percent;
 
         public bool zOrderForeground = true;
 
@@ -588,19 +588,19 @@ namespace TaskProcessor.Communicator
 
             penColor   =               ini.GetUInt  (section, entryNamePrefix + "PenColor",   0xFF000000);
             brushColor =               ini.GetUInt  (section, entryNamePrefix + "BrushColor", 0xFFFFFFFF);
-            penWidth   = (decimal)     ini.GetFloat (section, entryNamePrefix + "PenWidth", 1.0m);
+            penWidth   = (decimal)     ini.GetDecimal (section, entryNamePrefix + "PenWidth", 1.0m);
 
             // The rectangle is stored as one list of four numbers, in the order x, y, width,
             // height.
-            x          = (decimal)     ini.GetFloat (section, entryNamePrefix + "Rect", 0.0m, 0);
-            y          = (decimal)     ini.GetFloat (section, entryNamePrefix + "Rect", 0.0m, 1);
-            width      = (decimal)     ini.GetFloat (section, entryNamePrefix + "Rect", 0.0m, 2);
-            height     = (decimal)     ini.GetFloat (section, entryNamePrefix + "Rect", 0.0m, 3);
+            x          = (decimal)     ini.GetDecimal (section, entryNamePrefix + "Rect", 0.0m, 0);
+            y          = (decimal)     ini.GetDecimal (section, entryNamePrefix + "Rect", 0.0m, 1);
+            width      = (decimal)     ini.GetDecimal (section, entryNamePrefix + "Rect", 0.0m, 2);
+            height     = (decimal)     ini.GetDecimal (section, entryNamePrefix + "Rect", 0.0m, 3);
 
-            roundRadius= (decimal)     ini.GetFloat (section, entryNamePrefix + "RoundRadius", 0.0m);
+            roundRadius= (decimal)     ini.GetDecimal (section, entryNamePrefix + "RoundRadius", 0.0m);
             // The default of 1 is a raw enum number and is not tied to the Percent initializer of
             // the field.
-            units      =(Measurement.Unit)ini.GetInt (section, entryNamePrefix + "Units", 1);
+            units      =(Measurement.LengthUnit)ini.GetInt (section, entryNamePrefix + "Units", 1);
             zOrderForeground = ini.GetBool(section, entryNamePrefix + "ZOrderForeground", true);
         }
 
@@ -611,10 +611,10 @@ namespace TaskProcessor.Communicator
 
             ini.SetUInt   (section, entryNamePrefix + "PenColor", penColor, 0, "{0:X8}");
             ini.SetUInt   (section, entryNamePrefix + "BrushColor", brushColor, 0, "{0:X8}");
-            ini.SetFloat  (section, entryNamePrefix + "PenWidth", penWidth);
+            ini.SetDecimal  (section, entryNamePrefix + "PenWidth", penWidth);
 
-            ini.SetFloats (section, entryNamePrefix + "Rect", new decimal[] { x, y, width, height } );
-            ini.SetFloat  (section, entryNamePrefix + "RoundRadius", roundRadius);
+            ini.SetDecimals (section, entryNamePrefix + "Rect", new decimal[] { x, y, width, height } );
+            ini.SetDecimal  (section, entryNamePrefix + "RoundRadius", roundRadius);
             ini.SetInt    (section, entryNamePrefix + "Units", (int)units);
             ini.SetBool   (section, entryNamePrefix + "ZOrderForeground", zOrderForeground);
         }
@@ -762,14 +762,14 @@ namespace TaskProcessor.Communicator
             backgroundColor  =         ini.GetULong (section, entryNamePrefix + "BackgroundColor", ulong.MaxValue);
             // "Tolerance" is read without entryNamePrefix, so every prefix in one section shares
             // the same tolerance.
-            tolerance        = (decimal) ini.GetFloat(section, "Tolerance", 0.0m);
+            tolerance        = (decimal) ini.GetDecimal(section, "Tolerance", 0.0m);
         }
 
         public override void Set(IniFile ini, string section, string entryNamePrefix = "")
         {
             ini.SetString(section, entryNamePrefix + "PageRange", pageRange);
             ini.SetULong (section, entryNamePrefix + "BackgroundColor", backgroundColor, 0, "{0:X16}");
-            ini.SetFloat (section, "Tolerance", tolerance);
+            ini.SetDecimal (section, "Tolerance", tolerance);
         }
 
         public void Assign(in Tp_AutoCrop rhs)
@@ -807,8 +807,8 @@ namespace TaskProcessor.Communicator
         public decimal dpi = 96.0m;
         public bool marginsMode = true;
 
-        public Measurement.Unit def_units = Measurement.Unit.Percent;
-        public Measurement.Unit units = Measurement.Unit.Percent;
+        public Measurement.LengthUnit def_units = Measurement.LengthUnit.Percent;
+        public Measurement.LengthUnit units = Measurement.LengthUnit.Percent;
 
         //------------------------------------------------------------------------
         public static Tp_CropSizeto FromIni(IniFile ini, string section, string entryNamePrefix)
@@ -841,26 +841,26 @@ namespace TaskProcessor.Communicator
             backgroundColor  =         ini.GetULong (section, entryNamePrefix + "BackgroundColor", ulong.MaxValue);
             // "Rect", "Dpi", "MarginsMode" and "Units" ignore entryNamePrefix. Only PageRange and
             // BackgroundColor are per prefix.
-            left             = (decimal)ini.GetFloat (section, "Rect", 0.0m, 0);
-            top              = (decimal)ini.GetFloat (section, "Rect", 0.0m, 1);
-            right            = (decimal)ini.GetFloat (section, "Rect", 0.0m, 2);
-            bottom           = (decimal)ini.GetFloat (section, "Rect", 0.0m, 3);
-            dpi              = (decimal)ini.GetFloat (section, "Dpi", 96.0m);
+            left             = (decimal)ini.GetDecimal (section, "Rect", 0.0m, 0);
+            top              = (decimal)ini.GetDecimal (section, "Rect", 0.0m, 1);
+            right            = (decimal)ini.GetDecimal (section, "Rect", 0.0m, 2);
+            bottom           = (decimal)ini.GetDecimal (section, "Rect", 0.0m, 3);
+            dpi              = (decimal)ini.GetDecimal (section, "Dpi", 96.0m);
             // A dpi below 54 is raised to 54 both when loading and when saving. A value in memory
             // can still be lower until the next load.
             if (dpi < 54.0m) dpi = 54.0m;
             marginsMode      =         ini.GetBool  (section, "MarginsMode", true);
             // When the file has no Units entry, the default comes from def_units, so a caller can
             // set def_units before Get to choose the fallback.
-            units            = (Measurement.Unit)ini.GetInt(section, "Units", (int)def_units);
+            units            = (Measurement.LengthUnit)ini.GetInt(section, "Units", (int)def_units);
         }
 
         public override void Set(IniFile ini, string section, string entryNamePrefix = "")
         {
             ini.SetString(section, entryNamePrefix + "PageRange", pageRange);
             ini.SetULong (section, entryNamePrefix + "BackgroundColor", backgroundColor, 0, "{0:X16}");
-            ini.SetFloats(section, "Rect", new decimal[] { left, top, right, bottom } );
-            ini.SetFloat (section, "Dpi", (dpi < 54.0m) ? 54.0m : dpi);
+            ini.SetDecimals(section, "Rect", new decimal[] { left, top, right, bottom } );
+            ini.SetDecimal (section, "Dpi", (dpi < 54.0m) ? 54.0m : dpi);
             ini.SetBool  (section, "MarginsMode", marginsMode);
             ini.SetInt   (section, "Units", (int)units);
         }

@@ -149,8 +149,8 @@ namespace TaskProcessor.Communicator
       for ( int i = 0; i < items; i++ )
       {
         var keyName = $"P_{iP++}";
-        var pValues = ini.GetEntry( section, keyName );
-        if ( pValues.IsNullOrEmpty() )
+        var pValues = ini.GetKey( section, keyName );
+        if ( pValues?.IsEmpty() ?? true )
         {
           break;
         }
@@ -158,14 +158,14 @@ namespace TaskProcessor.Communicator
         // Each entry holds one page number followed by groups of four values (exists flag, index,
         // width, height); e.g. 9 values give (9 - 1) / 4 = 2 pages, and any incomplete trailing
         // group is ignored.
-        var dataItems = (pValues.values.Count - 1) / 4;
+        var dataItems = (pValues.Values.Count - 1) / 4;
         if ( dataItems < 1 )
         {
           break;
         }
 
         int j = 0;
-        var pageNo = ini.GetInt( section, keyName, default(int?), j++ );
+        var pageNo = ini.GetNullableInt( section, keyName, default(int?), j++ );
         if ( !pageNo.HasValue )
         {
           break;
@@ -174,10 +174,10 @@ namespace TaskProcessor.Communicator
         var list = new List<PageToInsert>();
         for ( int k = 0; k < dataItems; k++ )
         {
-          var exists = ini.GetBool( section, keyName, default(bool?), j++ );
-          var existingPageIndex = ini.GetInt( section, keyName, default(int?), j++ );
-          var width = ini.GetFloat( section, keyName, default(decimal?), j++ );
-          var height = ini.GetFloat( section, keyName, default(decimal?), j++ );
+          var exists = ini.GetNullableBool( section, keyName, default(bool?), j++ );
+          var existingPageIndex = ini.GetNullableInt( section, keyName, default(int?), j++ );
+          var width = ini.GetNullableDecimal( section, keyName, default(decimal?), j++ );
+          var height = ini.GetNullableDecimal( section, keyName, default(decimal?), j++ );
           // A partly unreadable group ends this entry's list, but the groups read before it are
           // still kept.
           if ( !exists.HasValue || !existingPageIndex.HasValue || !width.HasValue || !height.HasValue )
@@ -222,8 +222,8 @@ namespace TaskProcessor.Communicator
           // -1 is only a placeholder; the exists flag written just before is what Get uses to tell
           // a real index from none.
           ini.SetInt( section, keyName, ptu.existingPageIndex ?? ( -1 ), j++ );
-          ini.SetFloat( section, keyName, ptu.pageWidthInches, j++ );
-          ini.SetFloat( section, keyName, ptu.pageHeightInches, j++ );
+          ini.SetDecimal( section, keyName, ptu.pageWidthInches, j++ );
+          ini.SetDecimal( section, keyName, ptu.pageHeightInches, j++ );
         }
       }
     }
@@ -308,8 +308,8 @@ namespace TaskProcessor.Communicator
     {
       enabled = ini.GetBool( section, entryNamePrefix + "Enabled", false );
       startNextDocOnNewSheet = ini.GetBool( section, entryNamePrefix + "StartNextDocOnNewSheet", true );
-      horSpace = ini.GetFloat( section, entryNamePrefix + "HorSpace", 0.5M );
-      verSpace = ini.GetFloat( section, entryNamePrefix + "VerSpace", 0.5M );
+      horSpace = ini.GetDecimal( section, entryNamePrefix + "HorSpace", 0.5M );
+      verSpace = ini.GetDecimal( section, entryNamePrefix + "VerSpace", 0.5M );
       drawFrameRect = ini.GetBool( section, entryNamePrefix + "DrawFrameRect", true );
       frameRectColor = ini.GetUInt( section, entryNamePrefix + "FrameRectColor", defaultFrameRectColor );
       // Watermark keys are nested under this prefix plus "TextWatermark.", so two collages with
@@ -332,10 +332,10 @@ namespace TaskProcessor.Communicator
     {
       ini.SetBool( section, entryNamePrefix + "Enabled", enabled);
       ini.SetBool( section, entryNamePrefix + "StartNextDocOnNewSheet", startNextDocOnNewSheet );
-      ini.SetFloat( section, entryNamePrefix + "HorSpace", horSpace );
-      ini.SetFloat( section, entryNamePrefix + "VerSpace", verSpace );
+      ini.SetDecimal( section, entryNamePrefix + "HorSpace", horSpace );
+      ini.SetDecimal( section, entryNamePrefix + "VerSpace", verSpace );
       ini.SetBool( section, entryNamePrefix + "DrawFrameRect", drawFrameRect );
-      ini.SetUInt( section, entryNamePrefix + "FrameRectColor", frameRectColor,"{0:X8}" );
+      ini.SetUInt( section, entryNamePrefix + "FrameRectColor", frameRectColor,format: "{0:X8}" );
       printTextWatermark.Set( ini, section, entryNamePrefix + "TextWatermark." );
       ini.SetBool( section, entryNamePrefix + "BookletMode", bookletMode );
       ini.SetInt( section, entryNamePrefix + "HorPagesOnTheSheet", horPagesOnTheSheet );
@@ -383,10 +383,10 @@ namespace TaskProcessor.Communicator
     /// </summary>
     public const uint defaultFillColor = 0xFFFFFFFF;
 
-    public Measurement.Unit def_units;
+    public Measurement.LengthUnit def_units;
     public decimal width;
     public decimal height;
-    public Measurement.Unit units;
+    public Measurement.LengthUnit units;
     public Position fitAlign;
     /// <summary>
     /// The def_ fields are the fallbacks Get uses when FitMode or Units keys are missing, so set
@@ -441,19 +441,19 @@ namespace TaskProcessor.Communicator
       pageRange = ini.GetString( section, "PageRange", "all" );
       fitMode = (FitMode)ini.GetInt( section, "FitMode", (int)def_fitMode );
       // Width and height are values 0 and 1 of the single "Size" entry.
-      width = ini.GetFloat( section, "Size", 0M, 0 );
-      height = ini.GetFloat( section, "Size", 0M, 1 );
-      dpi = ini.GetFloat( section, "Dpi", 96.0M );
+      width = ini.GetDecimal( section, "Size", 0M, 0 );
+      height = ini.GetDecimal( section, "Size", 0M, 1 );
+      dpi = ini.GetDecimal( section, "Dpi", 96.0M );
       // DPI below 54 is raised to 54 both here and in Set; e.g. a stored 30 loads as 54.
       if ( dpi < 54.0M )
       {
         dpi = 54.0M;
       }
 
-      units = (Measurement.Unit)ini.GetInt( section, "Units", (int)def_units );
+      units = (Measurement.LengthUnit)ini.GetInt( section, "Units", (int)def_units );
       nozoom = ini.GetBool( section, "Nozoom", false );
       scaleType = (ScaleType)ini.GetInt( section, "ScaleType", (int)ScaleType.Bilinear );
-      fitAlign = (Position)ini.GetInt( section, "FitAlign", (int)Position.TopLeft );
+      fitAlign = (Position)ini.GetInt( section, "FitAlign", (int)Position.sub );
       fillColor = ini.GetUInt( section, "FillColor", defaultFillColor );
     }
 
@@ -461,19 +461,24 @@ namespace TaskProcessor.Communicator
     {
       ini.SetString( section, "PageRange", pageRange );
       ini.SetInt( section, "FitMode", (int)fitMode );
-      ini.SetFloat( section, "Size", width, 0 );
-      ini.SetFloat( section, "Size", height, 1 );
-      ini.SetFloat( section, "Dpi", ( dpi < 54.0M ) ? 54.0M : dpi );
+      ini.SetDecimal( section, "Size", width, 0 );
+      ini.SetDecimal( section, "Size", height, 1 );
+      ini.SetDecimal( section, "Dpi", ( dpi < 54.0M ) ? 54.0M : dpi );
       ini.SetInt( section, "Units", (int)units );
       ini.SetBool( section, "Nozoom", nozoom );
       ini.SetInt( section, "ScaleType", (int)scaleType );
       ini.SetInt( section, "FitAlign", (int)fitAlign );
-      ini.SetUInt( section, "FillColor", fillColor, "{0:X8}" );
+      ini.SetUInt( section, "FillColor", fillColor, format: "{0:X8}" );
     }
   }
 
   public class AuthenticationData
   {
+    /// <summary>
+    /// How a mail client signs in; the numbers are the engine's (Login 4, OAuth20 10, None -1).
+    /// </summary>
+    public enum Authentication { DefaultCredentials = 0, NoAuth = -1, UserNameAndPassword = 4, OAuth20 = 10 }
+
     public Authentication authentication;
     public string userName;
     public string password;
@@ -562,12 +567,12 @@ namespace TaskProcessor.Communicator
       server = ini.GetString( section, "Server", "" );
       port = ini.GetInt( section, "Port", DefaultPort );
       sslMode = (SslMode)ini.GetInt( section, "SslMode", (int)SslMode.Auto );
-      timeout = ini.GetFloat( section, "Timeout", DefaultTimeout ); // 1s.
+      timeout = ini.GetDecimal( section, "Timeout", DefaultTimeout ); // 1s.
       authentication = (Authentication)ini.GetInt( section, "Authentication", (int)Authentication.DefaultCredentials );
       userName = ini.GetString( section, "UserName", "" );
       // The password is stored encrypted, so it must be written back through SetEncryptedString,
       // never SetString.
-      password = ini.GetEncryptedString( section, "Password", "" );
+      password = ini.GetPackedString( section, "Password", "" );
       person = ini.GetString( section, "Person", Def_Person );
       fromAddress = ini.GetString( section, "FromAddress", "" );
       toAddress = ini.GetString( section, "ToAddress", "" );
@@ -585,10 +590,10 @@ namespace TaskProcessor.Communicator
       ini.SetString( section, "Server", server );
       ini.SetInt( section, "Port", port );
       ini.SetInt( section, "SslMode", (int)sslMode );
-      ini.SetFloat( section, "Timeout", timeout ); // 1s.
+      ini.SetDecimal( section, "Timeout", timeout ); // 1s.
       ini.SetInt( section, "Authentication", (int)authentication );
       ini.SetString( section, "UserName", userName );
-      ini.SetEncryptedString( section, "Password", password );
+      ini.SetEncodedString( section, "Password", password );
       ini.SetString( section, "Person", person );
       ini.SetString( section, "FromAddress", fromAddress );
       ini.SetString( section, "ToAddress", toAddress );

@@ -1,8 +1,6 @@
 using Utils;
 using Utils.Controls;
-using Utils.Encode;
 using Utils.Localization;
-using Utils.Text;
 
 namespace TaskProcessor.Communicator
 {

@@ -1,8 +1,9 @@
 using System;
 using System.Collections.Generic;
 using Utils;
-using Utils.Encode;
+using Utils.Controls;
 using Utils.Gfx;
+using Localization = Utils.Localization;
 
 namespace TaskProcessor.Communicator
 {
@@ -50,7 +51,7 @@ namespace TaskProcessor.Communicator
 		public Tiff_SaveSettings()
 		{
 			PictureFormat = PictureFormat.TIFF;
-			PixelType = DefPixelType = PixelType.RGB;
+			PixelType = DefPixelType = PixelType.RGB_24;
 			FlateCompressionLevel = 70;
 			MultipageType = Utils.MultipageType.AsIs;
 			SplitMode = Utils.SplitMode.ByPages;
@@ -89,7 +90,7 @@ namespace TaskProcessor.Communicator
 
 			ini.SetInt(section, nameof(Compression), (int)Compression);
 			ini.SetInt(section, nameof(JpegQuality), JpegQuality);
-			ini.SetUInt(section, nameof(JpegSampling), JpegSampling, "{0:X8}");
+			ini.SetUInt(section, nameof(JpegSampling), JpegSampling, format: "{0:X8}");
 
 			ini.SetInt(section, nameof(FillOrder), FillOrder);
 			ini.SetInt(section, nameof(PhotometricMono), PhotometricMono);
@@ -159,15 +160,15 @@ namespace TaskProcessor.Communicator
 			// gray-alpha types.
 			availPixelTypes = new List<Tuple<string, int>>
 			{
-				new("64 (True color, RGBA)",			(int)PixelType.RGBA),
-				new("48 (True color, RGB)",				(int)PixelType.RGB48),
-				new("32 (True color, RGBA)",			(int)PixelType.RGBA32),
-				new("32 (True color, CMYK)",			(int)PixelType.CMYK32),
-				new("24 (True color, RGB)",				(int)PixelType.RGB),				
+				new("64 (True color, RGBA)",			unchecked((int)PixelType.RGBA_64)),
+				new("48 (True color, RGB)",				(int)PixelType.RGB_48),
+				new("32 (True color, RGBA)",			unchecked((int)PixelType.RGBA_32)),
+				new("32 (True color, CMYK)",			(int)PixelType.CMYK_32),
+				new("24 (True color, RGB)",				(int)PixelType.RGB_24),				
 				new("8 (Indexed)",						(int)PixelType.INDEXED_8),
 				new("4 (Indexed)",						(int)PixelType.INDEXED_4),
-				new("8 (Grayscale)",					(int)PixelType.GRAY8),
-				new("4 (Grayscale)",					(int)PixelType.GRAY4),
+				new("8 (Grayscale)",					(int)PixelType.GRAY_8),
+				new("4 (Grayscale)",					(int)PixelType.GRAY_4),
 				new("1 (Mono)",							(int)PixelType.MONO),
 			};
 			base.Set_Format_PIL(lst, in from, section);

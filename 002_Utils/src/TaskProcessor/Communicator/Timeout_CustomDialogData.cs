@@ -23,11 +23,11 @@ namespace TaskProcessor.Communicator
 
             Dialog = new Timeout_PickerControl()
             {
-                Value1 = from.GetFloat(section, entry, def_response, 0),
+                Value1 = from.GetDecimal(section, entry, def_response, 0),
                 DefaultValue1 = def_response,
-                Value2 = from.GetFloat(section, entry, def_task, 1),
+                Value2 = from.GetDecimal(section, entry, def_task, 1),
                 DefaultValue2 = def_task,
-                Value3 = from.GetFloat(section, entry, def_taskList, 2),
+                Value3 = from.GetDecimal(section, entry, def_taskList, 2),
                 DefaultValue3 = def_taskList,
                 ShowTaskListTimeout = showTaskListTimeout
             };
@@ -59,9 +59,9 @@ namespace TaskProcessor.Communicator
         {
             if (Dialog is Timeout_PickerControl p)
             {
-                ini.SetFloat(section, entry, p.Value1, 0);
-                ini.SetFloat(section, entry, p.Value2, 1);
-                ini.SetFloat(section, entry, p.Value3, 2);
+                ini.SetDecimal(section, entry, p.Value1, 0);
+                ini.SetDecimal(section, entry, p.Value2, 1);
+                ini.SetDecimal(section, entry, p.Value3, 2);
             }
         }
     }

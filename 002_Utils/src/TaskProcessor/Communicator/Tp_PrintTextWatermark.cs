@@ -19,7 +19,7 @@ namespace TaskProcessor.Communicator {
 		/// Builds a new instance and fills it from the INI, so missing keys yield the defaults
 		/// applied in Get.
 		/// </summary>
-		public static Tp_PrintTextWatermark FromIni(Utils.IniFile ini, string section, string entryNamePrefix) {
+		public static Tp_PrintTextWatermark FromIni(IniFile ini, string section, string entryNamePrefix) {
 			var tpw= new Tp_PrintTextWatermark();
 			tpw.Get(ini, section, entryNamePrefix);
 			return tpw;
@@ -45,7 +45,7 @@ namespace TaskProcessor.Communicator {
 		/// Missing entries fall back to defaults; HorPos and VerPos default to 1, cast straight to
 		/// Position without range checks.
 		/// </summary>
-		public void Get(Utils.IniFile ini, string section, string entryNamePrefix) {
+		public void Get(IniFile ini, string section, string entryNamePrefix) {
 			enabled = ini.GetBool(section, entryNamePrefix+"Enabled", false);
 			font.Get(ini, section, entryNamePrefix);
 			backgroundColor = ini.GetUInt(section, entryNamePrefix+"BackgroundColor", 0);
@@ -66,7 +66,7 @@ namespace TaskProcessor.Communicator {
 		/// Writes every field back; the colour is stored as eight hex digits, e.g. 0x00FF0000
 		/// becomes "00FF0000".
 		/// </summary>
-		public void Set(Utils.IniFile ini, string section, string entryNamePrefix) {
+		public void Set(IniFile ini, string section, string entryNamePrefix) {
 			ini.SetBool(section, entryNamePrefix+"Enabled", enabled);
 			font.Set(ini, section, entryNamePrefix);
 			ini.SetUInt(section, entryNamePrefix+"BackgroundColor", backgroundColor, 0, "{0:X8}");

@@ -17,13 +17,13 @@ namespace TaskProcessor.Communicator
         /// Unlike the other keys, this one is read and written without the entry prefix, so every
         /// watermark in a section shares a single PageRangeSelection value.
         /// </summary>
-        public PageRangeSelection pageRangeSelection = PageRangeSelection.AllPages;
+        public PageRangeSelection pageRangeSelection = PageRangeSelection.All;
         public string    pageRange = "all" ;
         public Position  horPos = Position.super ;
         public Position  verPos = Position.super ;
         public decimal   horOffset = 0 ;
         public decimal   verOffset = 0 ;
-        public Measurement.Unit units = Measurement.Unit.Percent ;
+        public Measurement.LengthUnit units = Measurement.LengthUnit.Percent ;
         public int       rotationAngle = 0 ;
         public bool      rotationClockwise = true ;
         public uint      backgroundColor = 0xFFFFFF ;
@@ -84,20 +84,20 @@ namespace TaskProcessor.Communicator
         {
             this.enabled                = ini.GetBool  (section, entryNamePrefix + "Enabled"                , false                     );
             this.pageRange              = ini.GetString(section, entryNamePrefix + "PageRange"              , "all"                     );
-            this.pageRangeSelection     = (PageRangeSelection)ini.GetInt(section, "PageRangeSelection", (int)PageRangeSelection.AllPages);
+            this.pageRangeSelection     = (PageRangeSelection)ini.GetInt(section, "PageRangeSelection", (int)PageRangeSelection.All);
             this.backgroundColor        = ini.GetUInt  (section, entryNamePrefix + "BackgroundColor"        , defBackgroundColor        );
             this.rotationAngle          = ini.GetInt   (section, entryNamePrefix + "RotationAngle"          , 0                         );
             this.rotationClockwise      = ini.GetBool  (section, entryNamePrefix + "RotationClockwise"      , true                      );
             this.horPos                 = (Position)ini.GetInt(section            , entryNamePrefix + "HorPos", (int)Position.super);
             this.verPos                 = (Position)ini.GetInt(section            , entryNamePrefix + "VerPos", (int)Position.super);
-            this.horOffset              = ini.GetFloat (section , entryNamePrefix + "HorOffset", (decimal)0);
-            this.verOffset              = ini.GetFloat (section , entryNamePrefix + "VerOffset", (decimal)0);
-            this.units                  = (Measurement.Unit)ini.GetInt(section , entryNamePrefix + "Units"  , (int)Measurement.Unit.Percent);
+            this.horOffset              = ini.GetDecimal (section , entryNamePrefix + "HorOffset", (decimal)0);
+            this.verOffset              = ini.GetDecimal (section , entryNamePrefix + "VerOffset", (decimal)0);
+            this.units                  = (Measurement.LengthUnit)ini.GetInt(section , entryNamePrefix + "Units"  , (int)Measurement.LengthUnit.Percent);
             this.zOrderForeground       = ini.GetBool  (section , entryNamePrefix + "ZOrderForeground"      , true );
             this.url                    = ini.GetString(section , entryNamePrefix + "Url", null                   );
             this.setOpacity             = ini.GetBool  (section , entryNamePrefix + "SetOpacity", false           );
             this.opacity                = ini.GetInt   (section , entryNamePrefix + "Opacity"   , 100             );
-            this.imageSizePercent       = ini.GetFloat (section , entryNamePrefix + "ImageSizePercent", defImageSizePercent );
+            this.imageSizePercent       = ini.GetDecimal (section , entryNamePrefix + "ImageSizePercent", defImageSizePercent );
             // ForPrinting must be read before the check below, because IgnoreHardMarginsOnPage is
             // only read when it is true.
             this.forPrinting            = ini.GetBool  (section , entryNamePrefix + "ForPrinting", true);
@@ -124,19 +124,19 @@ namespace TaskProcessor.Communicator
             ini.SetInt   (section,"PageRangeSelection"                         , (int)pageRangeSelection   );
             // Written as eight hex digits, so a colour with an alpha byte such as 0xFFFFFFFF keeps
             // all four bytes.
-            ini.SetUInt  (section,entryNamePrefix + "BackgroundColor"           , backgroundColor, "{0:X8}" );
+            ini.SetUInt  (section,entryNamePrefix + "BackgroundColor"           , backgroundColor, format: "{0:X8}" );
             ini.SetInt   (section,entryNamePrefix + "RotationAngle"             , rotationAngle             );
             ini.SetBool  (section,entryNamePrefix + "RotationClockwise"         , rotationClockwise         );
             ini.SetInt   (section,entryNamePrefix + "HorPos"                    , (int)horPos               );
             ini.SetInt   (section,entryNamePrefix + "VerPos"                    , (int)verPos               );
-            ini.SetFloat (section,entryNamePrefix + "HorOffset"                 , horOffset                 );
-            ini.SetFloat (section,entryNamePrefix + "VerOffset"                 , verOffset                 );
+            ini.SetDecimal (section,entryNamePrefix + "HorOffset"                 , horOffset                 );
+            ini.SetDecimal (section,entryNamePrefix + "VerOffset"                 , verOffset                 );
             ini.SetInt   (section,entryNamePrefix + "Units"                     , (int)units                );
             ini.SetBool  (section,entryNamePrefix + "ZOrderForeground"          , zOrderForeground          );
             ini.SetString(section,entryNamePrefix + "Url"                       , url                       );
             ini.SetBool  (section,entryNamePrefix + "SetOpacity"                , setOpacity                );
             ini.SetInt   (section,entryNamePrefix + "Opacity"                   , opacity                   );
-            ini.SetFloat (section,entryNamePrefix + "ImageSizePercent"          , imageSizePercent          );
+            ini.SetDecimal (section,entryNamePrefix + "ImageSizePercent"          , imageSizePercent          );
             ini.SetBool  (section,entryNamePrefix + "ForPrinting"               , forPrinting               );
 
             // The key is left out when forPrinting is false, which mirrors Get.
@@ -170,7 +170,7 @@ namespace TaskProcessor.Communicator
                 && units                    == rhs.units                    
                 && ignoreHardMarginsOnPage  == rhs.ignoreHardMarginsOnPage
                 && zOrderForeground         == rhs.zOrderForeground
-                && url.StatesEqual(rhs.url)
+                && url.EqualsNullSafe(rhs.url)
                 && setOpacity               == rhs.setOpacity               
                 && opacity                  == rhs.opacity                  
                 && imageSizePercent         == rhs.imageSizePercent
@@ -324,7 +324,7 @@ namespace TaskProcessor.Communicator
             embedImage      = ini.GetBool  (section, entryNamePrefix + "EmbedImage"     , false);
             // A missing entry leaves the field with whatever GetBlobRef returns for it; Set writes
             // null or empty data by removing the key.
-            embeddedImageData = ini.GetBlobRef(section, entryNamePrefix + "EmbeddedImageData");
+            embeddedImageData = ini.GetBytes(section, entryNamePrefix + "EmbeddedImageData");
             return;
         }
 
@@ -339,11 +339,11 @@ namespace TaskProcessor.Communicator
             // staying in the file.
             if(embeddedImageData.IsNullOrEmpty())
             {
-                ini.RemoveEntry(section, entryNamePrefix + "EmbeddedImageData");
+                ini.RemoveKey(section, entryNamePrefix + "EmbeddedImageData");
             }
             else
             {
-                ini.SetBlob(section, entryNamePrefix + "EmbeddedImageData", embeddedImageData);
+                ini.SetBytes(section, entryNamePrefix + "EmbeddedImageData", embeddedImageData);
             }
 
             return;
@@ -436,11 +436,11 @@ namespace TaskProcessor.Communicator
             base.Get(ini, section, entryNamePrefix);
             contents = ini.GetString(section, entryNamePrefix + "Contents", "");
             format = (BarcodeFormat)ini.GetInt(section, entryNamePrefix + "Format", (int)BarcodeFormat.CODE_128);
-            width = ini.GetFloat(section, entryNamePrefix + "Width", 300);
+            width = ini.GetDecimal(section, entryNamePrefix + "Width", 300);
             // Get and Set both use the key spelling "Hegiht"; changing it in one place alone would
             // break reading existing files.
-            height = ini.GetFloat(section, entryNamePrefix + "Hegiht", 300);
-            margin = ini.GetFloat(section, entryNamePrefix + "Margin", 0);
+            height = ini.GetDecimal(section, entryNamePrefix + "Hegiht", 300);
+            margin = ini.GetDecimal(section, entryNamePrefix + "Margin", 0);
             pureBarcode = ini.GetBool(section, entryNamePrefix + "PureBarcode", false);
             GS1Format = ini.GetBool(section, entryNamePrefix + "GS1Format", false);
 
@@ -456,9 +456,9 @@ namespace TaskProcessor.Communicator
 
             ini.SetString(section, entryNamePrefix + "Contents", contents);
             ini.SetInt(section, entryNamePrefix + "Format", (int)format);
-            ini.SetFloat(section, entryNamePrefix + "Width", width);
-            ini.SetFloat(section, entryNamePrefix + "Hegiht", height);
-            ini.SetFloat(section, entryNamePrefix + "Margin", margin);
+            ini.SetDecimal(section, entryNamePrefix + "Width", width);
+            ini.SetDecimal(section, entryNamePrefix + "Hegiht", height);
+            ini.SetDecimal(section, entryNamePrefix + "Margin", margin);
             ini.SetBool(section, entryNamePrefix + "PureBarcode", pureBarcode);
             ini.SetBool(section, entryNamePrefix + "GS1Format", GS1Format);
 

@@ -1,6 +1,5 @@
 using Utils;
 using Utils.Controls;
-using Utils.Encode;
 using Utils.Localization;
 
 namespace TaskProcessor.Communicator

@@ -31,8 +31,8 @@ namespace Utils.Controls
         public abstract void UpdateData(ActualData ad);
         public virtual FontWeight TitleFontWeight { get { return FontWeights.Normal; } }
         public virtual Brush TitleColor { get { return null; } }
-        public virtual void Get(IniFile ini, string section, string entryNamePrefix) { }
-        public virtual void Set(IniFile ini, string section, string entryNamePrefix) { }
+        public virtual void Get(IniFile ini, string section, string entryNamePrefix = "") { }
+        public virtual void Set(IniFile ini, string section, string entryNamePrefix = "") { }
         public virtual void OnOk() { }
         public virtual void OnCancel() { }
 

@@ -13,7 +13,7 @@ namespace Utils.Controls
     public bool          Underline { get; set; }
     public SolidColorBrush TextColor { get; set; }
     public CharacterSet  Charset { get; set; }
-    public Measurement.Unit SizeUnit { get; set; } = Measurement.Unit.Point_72i;
+    public Measurement.LengthUnit SizeUnit { get; set; } = Measurement.LengthUnit.Point72;
     public TaskProcessor.Communicator.Tp_Font DefaultFont { get; set; }
 
     /// <summary>Content to be displayed in the dialog list and as the Content of the FontPicker</summary>
@@ -33,7 +33,7 @@ namespace Utils.Controls
       // Each value goes into its own numbered slot of the same key, and this order from 0 to 7
       // must match the order used when the entry is read back.
       ini.SetString(Section, Name, Family,  0);
-      ini.SetFloat (Section, Name, Size,    1);
+      ini.SetDecimal (Section, Name, Size,    1);
       // The bold flag is stored as a font weight, 800 for bold and 400 for normal, so any other
       // weight is lost on save.
       ini.SetInt   (Section, Name, Bold?800:400, 2);

@@ -35,10 +35,10 @@ namespace Utils.Controls
         {
             // All four values go under one key, each at its own index from 0 to 3 in the same
             // order as the display.
-            ini.SetFloat(Section, Name, Left, 0);
-            ini.SetFloat(Section, Name, Top, 1);
-            ini.SetFloat(Section, Name, Right, 2);
-            ini.SetFloat(Section, Name, Bottom, 3);
+            ini.SetDecimal(Section, Name, Left, 0);
+            ini.SetDecimal(Section, Name, Top, 1);
+            ini.SetDecimal(Section, Name, Right, 2);
+            ini.SetDecimal(Section, Name, Bottom, 3);
         }
 
         public override ItemBase Clone()

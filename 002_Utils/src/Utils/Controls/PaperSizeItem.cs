@@ -8,7 +8,7 @@ namespace Utils.Controls
 
         public Paper.PD DefaultPaperSize { get; set; }
 
-        public Measurement.Unit Unit { get; set; }
+        public Measurement.LengthUnit Unit { get; set; }
 
         public Visibility DefaultRbtVisibility { get; set; }
 

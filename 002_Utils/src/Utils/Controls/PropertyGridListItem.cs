@@ -20,7 +20,7 @@ namespace Utils.Controls
             {
                 // The nested settings are stored as their text form encoded as UTF-16, kept in one
                 // blob.
-                ini.SetBlob(Section, Name, Encoding.Unicode.GetBytes(Result.ToString()));
+                ini.SetBytes(Section, Name, Encoding.Unicode.GetBytes(Result.ToString()));
             }
         }
 
@@ -40,7 +40,7 @@ namespace Utils.Controls
                 // The sub grid is copied, so edits to the copy stay out of the source.
                 SubGrid = item.SubGrid.Clone();
                 // A null result stays null in the copy.
-                Result = item.Result?.Clone() ?? null;
+                Result = item.Result?.CloneFiltered() ?? null;
                 MakeTitle = item.MakeTitle;
             }
         }

@@ -11,10 +11,7 @@ using System.Windows.Media;
 using TaskProcessor.Communicator;
 using Utils.Gfx;
 using Utils.Localization;
-using Utils.Media;
-using static Utils.ColorMgmt.GammaRamp;
 using static Utils.Gfx.Rgb;
-using static Utils.InputDialog;
 
 namespace Utils.Controls
 {
@@ -47,7 +44,7 @@ namespace Utils.Controls
 			// match it. It only marks a break inside its group.
 			Add(new SeparatorItem() { GroupName = groupName , Section = "", Name = "", DisplayName = "---"});
 		}
-		public BoolItem AddBool(string groupName, string section, string name, string displayName, bool value, bool? defaultValue)
+		public BoolItem AddBool(string groupName, string section, string name, string displayName, bool value, bool? defaultValue = null)
 		{
 			BoolItem it = new BoolItem() { GroupName = groupName, Section = section, Name = name, DisplayName = displayName, Condition = value , DefaultValue = defaultValue };
 			Add(it);
@@ -170,7 +167,7 @@ namespace Utils.Controls
 		/// </summary>
 		public ListTextMultiSelectItem AddEnumMultiSelect<T>(string groupName, string section, string name, string displayName,
 			in List<T> selectedItems,in List<T> defaultSelectedItems,
-			in List<T> choices, string format = null, bool sort = false) where T : Enum
+			in List<T> choices = null, string format = null, bool sort = false) where T : Enum
 		{
 			ListTextMultiSelectItem ms = new ListTextMultiSelectItem()
 			{
@@ -411,7 +408,7 @@ namespace Utils.Controls
 		}
 
 
-		public PaperSizeItem AddPaperSizePicker(string groupName, string section, string name, string displayName, Paper.PD paperSize, Paper.PD defaultPaperSize, Measurement.Unit unit, bool showRadioBtn_Defalut = true)
+		public PaperSizeItem AddPaperSizePicker(string groupName, string section, string name, string displayName, Paper.PD paperSize, Paper.PD defaultPaperSize, Measurement.LengthUnit unit, bool showRadioBtn_Defalut = true)
 		{
 			PaperSizeItem it = new PaperSizeItem()
 			{
@@ -462,7 +459,7 @@ namespace Utils.Controls
 			return it;
 		}
 
-		public PasswordEditItem AddPasswordEdit(string groupName, string section, string name, string displayName, string psw, string defaultPassword)
+		public PasswordEditItem AddPasswordEdit(string groupName, string section, string name, string displayName, string psw, string defaultPassword = null)
 		{
 			PasswordEditItem it = new PasswordEditItem() { GroupName = groupName, Section = section, Name = name, DisplayName = displayName, Value= psw, DefaultValue= defaultPassword };
 			Add(it);
@@ -503,7 +500,7 @@ namespace Utils.Controls
 			Add(it);
 			return it;
 		}
-		public void AddQuotedTextEditorPicker(string groupName, string section, string name, string displayName, List<string> strList, string defaultText = null)
+		public void AddQuotedTextEditorPicker(string groupName, string section, string name, string displayName, List<string> strList = null, string defaultText = null)
 		{
 			
 			EditableQuotedStringListItem it = new EditableQuotedStringListItem() { GroupName = groupName, Section = section, Name = name, DisplayName = displayName,
@@ -538,7 +535,7 @@ namespace Utils.Controls
 			return it;
 		}
 
-		public FileEditItem AddFilePicker(string groupName, string section, string name, string displayName, string folder, string defaultFolder, Func<string, string> expansPathMacros)
+		public FileEditItem AddFilePicker(string groupName, string section, string name, string displayName, string folder, string defaultFolder = null, Func<string, string> expansPathMacros = null)
 		{
 			FileEditItem it = new FileEditItem()
 			{
@@ -622,7 +619,7 @@ namespace Utils.Controls
 			return it;
 		}
 
-		public void AddReadOnlyItem(string groupName, string section, string name, string displayName, string text, IniFile.Entry entry)
+		public void AddReadOnlyItem(string groupName, string section, string name, string displayName, string text, IniFile.IniKey entry)
 		{
 			ReadOnlyEntryItem it = new ReadOnlyEntryItem() { GroupName = groupName, Section = section, Name = name, DisplayName = displayName, Text = text, Entry = entry };
 			Add(it);
@@ -674,7 +671,7 @@ namespace Utils.Controls
 		{
 			if (rhs == null || rhs.IsEmpty()) return null;
 
-			List<string> sections = rhs.EnumSections();
+			List<string> sections = rhs.GetSectionNames();
 			if (sections == null)
 				return null;
 
@@ -682,7 +679,7 @@ namespace Utils.Controls
 
 			foreach (var s in sections)
 			{
-				var names = rhs.EnumNames(s);
+				var names = rhs.GetKeyNames(s);
 				if (names != null)
 				{
 					// Keys inside each section are shown in alphabetical order. Sections keep the
@@ -692,8 +689,8 @@ namespace Utils.Controls
 							select n).ToList();
 					foreach (var n in _names)
 					{
-						object v = rhs.GetValue(s, n);
-						IniFile.Entry t = rhs.GetEntry(s, n);
+						object v = rhs.GetObject(s, n);
+						IniFile.IniKey t = rhs.GetKey(s, n);
 						// A key whose value or entry is missing is left out entirely.
 						if (v != null && t != null)
 						{
@@ -702,13 +699,13 @@ namespace Utils.Controls
 							switch (v.GetType().Name.ToLowerInvariant())
 							{
 							case "string":
-								if (t.values.Count == 1)					
+								if (t.Values.Count == 1)					
 									list.Add(new StringItem() { Section = s, Name = n, Text = (string)v });
 								else
 									list.Add(new NonEditableItem() { Section = s, Name = n, Entry = t });
 								break;
 							case "boolean":
-								if (t.values.Count == 1)
+								if (t.Values.Count == 1)
 									list.Add(new BoolItem() { Section = s, Name = n, Condition = (bool)v });
 								else
 									list.Add(new NonEditableItem() { Section = s, Name = n, Entry = t });
@@ -720,7 +717,7 @@ namespace Utils.Controls
 							case "int16":
 							case "int32":
 							case "int64":
-								if (t.values.Count == 1)
+								if (t.Values.Count == 1)
 									list.Add(new LongItem() { Section = s, Name = n, Value = (long)v });
 								else
 									list.Add(new NonEditableItem() { Section = s, Name = n, Entry = t });
@@ -728,7 +725,7 @@ namespace Utils.Controls
 							case "single":
 							case "double":
 							case "decimal":
-								if (t.values.Count == 1)
+								if (t.Values.Count == 1)
 									list.Add(new DecimalItem() { Section = s, Name = n, Value = (decimal)v });
 								else
 									list.Add(new NonEditableItem() { Section = s, Name = n, Entry = t });

@@ -5,7 +5,7 @@ namespace Utils.Controls
         /// <summary>
         /// The entry is written back whole, under the item's section.
         /// </summary>
-        public IniFile.Entry Entry { get; set; }
+        public IniFile.IniKey Entry { get; set; }
 
         public string Text { get; set; }
 
@@ -13,7 +13,7 @@ namespace Utils.Controls
 
         public override void SaveToIni(IniFile ini)
         {
-            ini.SetEntry(Section, Entry);
+            ini.SetKey(Section, Entry);
         }
 
         public override ItemBase Clone()
@@ -31,8 +31,8 @@ namespace Utils.Controls
             {
                 // A fresh entry is made so the copy can be changed without touching the source's
                 // entry.
-                Entry = new IniFile.Entry();
-                Entry.Assign(item.Entry);
+                Entry = new IniFile.IniKey();
+                Entry.CopyFrom(item.Entry);
                 Text = item.Text;
             }
         }

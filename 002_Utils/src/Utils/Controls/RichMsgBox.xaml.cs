@@ -140,7 +140,7 @@ namespace Utils.Controls
 
             size.Height = Func.GetFlowDocumentHeight(Text_txt.Document) + 40;
             // Windows versions before 10 1607 need 8 more pixels of height.
-            if (OSVersionInfo.VersionNumber < WinNtVersion.Ver10_1607) size.Height += 8;
+            if (OSVersionInfo.MajorVersion < 10 || OSVersionInfo.MajorVersion == 10 && OSVersionInfo.BuildNumber < 14393) size.Height += 8;
             if (size.Height > boundHeight)
                 size.Height = boundHeight;
 
@@ -149,7 +149,7 @@ namespace Utils.Controls
 
             // Before 10 1607 the whole window size is set, adding caption and borders by hand. On
             // later versions only the content size is set and SizeToContent does the rest.
-            if (OSVersionInfo.VersionNumber < WinNtVersion.Ver10_1607)
+            if (OSVersionInfo.MajorVersion < 10 || OSVersionInfo.MajorVersion == 10 && OSVersionInfo.BuildNumber < 14393) // before Windows 10 1607
             {
                 double
                     FcoutionHeight, VerticalBorderWidth, HorizontalBorderHeight;
@@ -219,7 +219,7 @@ namespace Utils.Controls
                 _text = text;
                 var xaml = @"<FlowDocument xml:space=""preserve"" xmlns=""http://schemas.microsoft.com/winfx/2006/xaml/presentation"">";
                 xaml += String.Format(@"<Paragraph Padding=""{0},{1},{2},{3}"">", 14, textXYMargin, textXYMargin, textXYMargin);
-                xaml += hasFormattedText ? text : text.ToSafeXmlElementString();
+                xaml += hasFormattedText ? text : Logging.XmlEscaping.XmlEscape(text);
                 xaml += "</Paragraph></FlowDocument>";
 
                 using (var stream = new MemoryStream(System.Text.Encoding.Unicode.GetBytes(xaml)))

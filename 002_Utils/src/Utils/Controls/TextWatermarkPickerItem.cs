@@ -18,11 +18,11 @@ namespace Utils.Controls
     public Position     AlignY            { get; set; }
     public decimal      OffsetX           { get; set; }
     public decimal      OffsetY           { get; set; }
-    public Measurement.Unit Unit              { get; set; }
+    public Measurement.LengthUnit Unit              { get; set; }
     public int          RotationAngle     { get; set; }    
     public string       Family            { get; set; }
     public decimal      Size              { get; set; }
-    public Measurement.Unit SizeUnit          { get; set; }
+    public Measurement.LengthUnit SizeUnit          { get; set; }
     public bool         Bold              { get; set; } // From font
     public bool         Italic            { get; set; }
     public bool         Underline         { get; set; }

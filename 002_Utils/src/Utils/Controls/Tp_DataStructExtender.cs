@@ -19,7 +19,7 @@ namespace Utils.Controls
 		/// Creates list of Tuples sorted alphabetically.
 		/// <para>List will be padded with line "---", (-666) if needed.</para>
 		/// </summary>
-		public static List<Tuple<string, int>> Dict2IniUIList(Dictionary<int, string> from, int? exclude)
+		public static List<Tuple<string, int>> Dict2IniUIList(this Dictionary<int, string> from, int? exclude = null)
 		{
 			var l = new List<Tuple<string, int>>();
 			foreach (var i in from)
@@ -126,7 +126,7 @@ namespace Utils.Controls
 			lst.AddBool(groupName, section, entryNamePrefix + "RotationClockwise", T._("Clockwise"), rot.rotationClockwise, true);
 		}
         
-		public static void Set(this Tp_Scale s, PropertyItemList lst, string groupName, string section, Measurement.Unit[] neededUnits = null)
+		public static void Set(this Tp_Scale s, PropertyItemList lst, string groupName, string section, Measurement.LengthUnit[] neededUnits = null)
 		{
 			lst.AddPageRangePicker(groupName, section, "PageRange", T._("Page range"), s.pageRange, "all");
 			var list = new List<Tuple<string, int>>();
@@ -161,7 +161,7 @@ namespace Utils.Controls
 			lst.AddFloat(groupName, section, "Dpi", T._("DPI"), s.dpi);
 			list = new List<Tuple<string, int>>();
 			// Null or empty units fall back to pixel and percent.
-			if (neededUnits.IsNullOrEmpty()) neededUnits = new[] { Measurement.Unit.Pixel, Measurement.Unit.Percent };
+			if (neededUnits.IsNullOrEmpty()) neededUnits = new[] { Measurement.LengthUnit.Pixel, Measurement.LengthUnit.Percent };
 			foreach (var i in neededUnits)
 			{
 				list.Add(new Tuple<string, int>(i.GetNameOf_MeasurementUnit(), (int)i));
@@ -187,7 +187,7 @@ namespace Utils.Controls
 			lst.AddColorPicker(groupName, section, "FillColor", T._("Fill color"), s.fillColor, 0xFFFFFFFF);
 		}
         
-		public static void Set(this Tp_CropSizeto s, PropertyItemList lst, string groupName, string section, Measurement.Unit[] neededUnits = null)
+		public static void Set(this Tp_CropSizeto s, PropertyItemList lst, string groupName, string section, Measurement.LengthUnit[] neededUnits = null)
 		{
 			lst.AddPageRangePicker(groupName, section, "PageRange", T._("Page range"), s.pageRange, "all");
 			lst.AddFloat(groupName, section, "Rect", T._("Left"), s.left);
@@ -198,7 +198,7 @@ namespace Utils.Controls
 			lst.AddFloat(groupName, section, "Rect", T._("Height"), s.height).SaveIndex = 3;
 			lst.AddFloat(groupName, section, "Dpi", T._("DPI"), s.dpi);
 			var list = new List<Tuple<string, int>>();
-			if (neededUnits.IsNullOrEmpty()) neededUnits = new[] { Measurement.Unit.Pixel, Measurement.Unit.Percent };
+			if (neededUnits.IsNullOrEmpty()) neededUnits = new[] { Measurement.LengthUnit.Pixel, Measurement.LengthUnit.Percent };
 			foreach (var i in neededUnits)
 			{
 				list.Add(new Tuple<string, int>(i.GetNameOf_MeasurementUnit(), (int)i));
@@ -265,16 +265,16 @@ namespace Utils.Controls
 			lst.AddListBox(groupName, section, "SslMode", T._("TLS/SSL mode"), (int)ims.sslMode, null,
 				new List<Tuple<string, int>>
 				{
-					new Tuple<string, int>(T._("None"), (int)Tp_IncomingEMailSettings.SslMode.None),
-					new Tuple<string, int>(T._("Implicit"), (int)Tp_IncomingEMailSettings.SslMode.Implicit),
-					new Tuple<string, int>(T._("Explicit"), (int)Tp_IncomingEMailSettings.SslMode.Explicit),
-					new Tuple<string, int>(T._("Auto"), (int)Tp_IncomingEMailSettings.SslMode.Auto),
+					new Tuple<string, int>(T._("None"), (int)SslMode.None),
+					new Tuple<string, int>(T._("Implicit"), (int)SslMode.Implicit),
+					new Tuple<string, int>(T._("Explicit"), (int)SslMode.Explicit),
+					new Tuple<string, int>(T._("Auto"), (int)SslMode.Auto),
 				});
 			lst.AddString(groupName, section, "Server", T._("Incoming server"), ims.server);
 			lst.AddListBox(groupName, section, "Authentication", T._("Authentication"), (int)ims.authentication, null,
 				new List<Tuple<string, int>>
 				{
-					new Tuple<string, int>(T._("Username and password"), (int)Tp_IncomingEMailSettings.Authentication.UserName_and_password),
+					new Tuple<string, int>(T._("Username and password"), (int)Tp_IncomingEMailSettings.Authentication.UserNameAndPassword),
 					new Tuple<string, int>(T._("OAuth20"), (int)Tp_IncomingEMailSettings.Authentication.OAuth20),
 				});
 			lst.AddString(groupName, section, "UserName", T._("User name"), ims.userName);
@@ -342,10 +342,10 @@ namespace Utils.Controls
 			lst.AddInt(groupName, section, "Port", T._("Port"), smtp.port);
 			list = new List<Tuple<string, int>>
 			{
-				new Tuple<string, int>(T._("None"), (int)Tp_SMTPServerSettings.SslMode.None),
-				new Tuple<string, int>(T._("Implicit"), (int)Tp_SMTPServerSettings.SslMode.Implicit),
-				new Tuple<string, int>(T._("Explicit"), (int)Tp_SMTPServerSettings.SslMode.Explicit),
-				new Tuple<string, int>(T._("Auto"), (int)Tp_SMTPServerSettings.SslMode.Auto),
+				new Tuple<string, int>(T._("None"), (int)SslMode.None),
+				new Tuple<string, int>(T._("Implicit"), (int)SslMode.Implicit),
+				new Tuple<string, int>(T._("Explicit"), (int)SslMode.Explicit),
+				new Tuple<string, int>(T._("Auto"), (int)SslMode.Auto),
 			};
 			lst.AddListBox(groupName, section, "SslMode", T._("TLS/SSL mode"), (int)smtp.sslMode, null, list);
 			lst.AddFloatUpDown(groupName, section, "Timeout", T._("Timeout"), smtp.timeout, timeout, 1, 60, 0.5m, "{0} min");
@@ -363,19 +363,19 @@ namespace Utils.Controls
 		{
 			// Entry names are the field names with the first letter capitalized, for example
 			// "Enabled" and "Algorithm".
-			var ebi = lst.AddBool(groupName, section, "enabled".CapitalizeFirstLetter(), T._("Enabled"), plb.enabled, false);
+			var ebi = lst.AddBool(groupName, section, "enabled".CapitalizeFirst(), T._("Enabled"), plb.enabled, false);
 			ebi.HelpTooltip = T._("Printer load balancing distributes the printing workload among two or more printers. When enabled, it automatically sends documents to the least busy printer. For systems with multiple printers, this feature efficiently manages sending print jobs across available devices. The system prioritizes printers as follows:\n\n• The least loaded printer\n• If printer load is equal, then each least loaded printer is chosen in turn sequentially \n\nTo apply printer load balancing, enable this feature and select a range of printers in the printer selection box on the program's main window.");
 			
-			var algBi = lst.AddListBox(groupName, section, "algorithm".CapitalizeFirstLetter(), T._("Algorithm"), (int)plb.algorithm, 1, new List<Tuple<string, int>> { new Tuple<string, int>("Sequential printing (Round robin)", 0), new Tuple<string, int>("Least loaded printer", 1) });
+			var algBi = lst.AddListBox(groupName, section, "algorithm".CapitalizeFirst(), T._("Algorithm"), (int)plb.algorithm, 1, new List<Tuple<string, int>> { new Tuple<string, int>("Sequential printing (Round robin)", 0), new Tuple<string, int>("Least loaded printer", 1) });
 			algBi.HelpTooltip = T._("Select the algorithm of \"Printer load balancing\" – how the printer will be selected: \"Round robin\", \"Least loaded printer\"");
 			// The algorithm, multiple-select and save-settings items all depend on the enabled
 			// checkbox.
 			ebi.AddDependencyItem(algBi);
 						
-			var atsmsBi = lst.AddBool(groupName, section, "allowTheSamePrinterMultipleSelect".CapitalizeFirstLetter(), T._("Allow the same printer to be selected multiple times"), plb.allowTheSamePrinterMultipleSelect, false);
+			var atsmsBi = lst.AddBool(groupName, section, "allowTheSamePrinterMultipleSelect".CapitalizeFirst(), T._("Allow the same printer to be selected multiple times"), plb.allowTheSamePrinterMultipleSelect, false);
 			ebi.AddDependencyItem(atsmsBi);
 						
-			var spsBi = lst.AddBool(groupName, section, "savePrinterSettings".CapitalizeFirstLetter(), T._("Save printer settings"), plb.savePrinterSettings, false);
+			var spsBi = lst.AddBool(groupName, section, "savePrinterSettings".CapitalizeFirst(), T._("Save printer settings"), plb.savePrinterSettings, false);
 			ebi.AddDependencyItem(spsBi);
 		}
 		
@@ -408,7 +408,7 @@ namespace Utils.Controls
 		/// _onListSelectionChanged counts on. selectedValue must not be null, because StartsWith is
 		/// called on it.
 		/// </summary>
-		public static SelfModifyingListTextItem AddCoverPageTemplate(this PropertyItemList lst, string groupName, string section, string name, string displayName, string selectedValue, string defaultValue, List<string> choices, Window parentWindow, string designerName)
+		public static SelfModifyingListTextItem AddCoverPageTemplate(this PropertyItemList lst, string groupName, string section, string name, string displayName, string selectedValue, string defaultValue, List<string> choices, Window parentWindow, string designerName = null)
 		{
 			return lst.AddSelfModifyingListBox(groupName, section, name, displayName,
 				smlb => 
@@ -472,7 +472,7 @@ namespace Utils.Controls
 							m.ShowDialog();
 							// Only offered when the designer left behind an existing file, and
 							// only set after the user confirms.
-							if (m.Filepath.FileExists() && RichMsgBox.Result.Yes == RichMsgBox.Show(string.Format(T._("Do you want to set \"{0}\" as cover page template?"), m.Filepath), T._("Confirm"), RichMsgBox.ButtonKind.YesNo, MessageBoxImage.Question))
+							if (FSExtensions.FileExists(m.Filepath) && RichMsgBox.Result.Yes == RichMsgBox.Show(string.Format(T._("Do you want to set \"{0}\" as cover page template?"), m.Filepath), T._("Confirm"), RichMsgBox.ButtonKind.YesNo, MessageBoxImage.Question))
 							{
 								_onListSelectionChanged(m.Filepath, smlb);
 								return true;

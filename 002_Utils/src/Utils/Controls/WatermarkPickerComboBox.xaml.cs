@@ -14,6 +14,7 @@ namespace Utils.Controls
 	using TaskProcessor.Communicator;
 	using Utils.Localization;
 	using static Utils.Localization.T;
+	using PageRangeSelection = Utils.PageRangeSelection;
 
 	/// <summary>
 	/// Interaction logic for WatermarkPickerComboBox.xaml
@@ -43,8 +44,8 @@ namespace Utils.Controls
 		private string _s_family;
 		private int _s_size;
 		private int _s_rotationAngle;
-		private Measurement.Unit _s_sizeUnit;
-		private Measurement.Unit _s_Unit;
+		private Measurement.LengthUnit _s_sizeUnit;
+		private Measurement.LengthUnit _s_Unit;
 		private bool _s_bold;
 		private bool _s_italic;
 		private bool _s_underline;
@@ -111,15 +112,15 @@ namespace Utils.Controls
 				nameof( Size), typeof( int), typeof( WatermarkPickerComboBox),
 				new UIPropertyMetadata( 12));
 
-		public Measurement.Unit SizeUnit
+		public Measurement.LengthUnit SizeUnit
 		{
-			get { return (Measurement.Unit)GetValue( SizeUnitProperty); }
+			get { return (Measurement.LengthUnit)GetValue( SizeUnitProperty); }
 			set { this.SetValue( SizeUnitProperty, value); }
 		}
 		public static readonly DependencyProperty
 			SizeUnitProperty = DependencyProperty.Register(
-				nameof( SizeUnit), typeof( Measurement.Unit), typeof( WatermarkPickerComboBox),
-				new UIPropertyMetadata( Measurement.Unit.Point_100i));
+				nameof( SizeUnit), typeof( Measurement.LengthUnit), typeof( WatermarkPickerComboBox),
+				new UIPropertyMetadata( Measurement.LengthUnit.Point100));
 
 		public bool Bold
 		{
@@ -218,15 +219,15 @@ namespace Utils.Controls
 				nameof( OffsetY), typeof( decimal), typeof( WatermarkPickerComboBox),
 				new UIPropertyMetadata( 0.0M));
 
-		public Measurement.Unit Unit
+		public Measurement.LengthUnit Unit
 		{
-			get { return (Measurement.Unit)GetValue( UnitProperty); }
+			get { return (Measurement.LengthUnit)GetValue( UnitProperty); }
 			set { this.SetValue( UnitProperty, value); }
 		}
 		public static readonly DependencyProperty
 			UnitProperty = DependencyProperty.Register(
-				nameof( Unit), typeof( Measurement.Unit), typeof( WatermarkPickerComboBox),
-				new UIPropertyMetadata( Measurement.Unit.Percent));
+				nameof( Unit), typeof( Measurement.LengthUnit), typeof( WatermarkPickerComboBox),
+				new UIPropertyMetadata( Measurement.LengthUnit.Percent));
 
 		public bool ZOrderForeground
 		{
@@ -341,11 +342,11 @@ namespace Utils.Controls
 		{
 			switch( Unit)
 			{
-				case Measurement.Unit.Percent: return "{0}%";
-				case Measurement.Unit.Point_100i: return "{0}"; // 1/72"
-				case Measurement.Unit.Millimeter: return "{0} mm";
-				case Measurement.Unit.Centimeter: return "{0} cm";
-				case Measurement.Unit.Inch: return "{0}\"";
+				case Measurement.LengthUnit.Percent: return "{0}%";
+				case Measurement.LengthUnit.Point100: return "{0}"; // 1/72"
+				case Measurement.LengthUnit.Millimetre: return "{0} mm";
+				case Measurement.LengthUnit.Centimetre: return "{0} cm";
+				case Measurement.LengthUnit.Inch: return "{0}\"";
 			}
 			return "";
 		}
@@ -498,13 +499,13 @@ namespace Utils.Controls
 				new ComboBoxItem
 				{
 					Content = _( "Points", "typography:  1/72 of an inch"),
-					Tag = Measurement.Unit.Point_72i,
+					Tag = Measurement.LengthUnit.Point72,
 				});
 			SizeUnit_cbx.Items.Add(
 				new ComboBoxItem
 				{
 					Content = _( "Percent of document height"),
-					Tag = Measurement.Unit.Percent,
+					Tag = Measurement.LengthUnit.Percent,
 				});
 
 			AllPages_rbt = WatermarkPickerCombo.Template.FindName( "AllPages_rbt", WatermarkPickerCombo) as RadioButton;
@@ -523,12 +524,12 @@ namespace Utils.Controls
 
 			// Point_100i is not offered as an offset unit here, although GetUnitFrmStr can format
 			// it. A value loaded with that unit leaves Unit_cbx without a matching item.
-			new List<Tuple<Measurement.Unit, string>>
+			new List<Tuple<Measurement.LengthUnit, string>>
 			{
-				new Tuple<Measurement.Unit, string>( Measurement.Unit.Percent, _( "Percent of document width/height", "Context: Measurement unit")),
-				new Tuple<Measurement.Unit, string>( Measurement.Unit.Millimeter, _( "Millimeter", "Context: Measurement unit")),
-				new Tuple<Measurement.Unit, string>( Measurement.Unit.Centimeter, _( "Centimeter", "Context: Measurement unit")),
-				new Tuple<Measurement.Unit, string>( Measurement.Unit.Inch, _( "Inch", "Context: Measurement unit")),
+				new Tuple<Measurement.LengthUnit, string>( Measurement.LengthUnit.Percent, _( "Percent of document width/height", "Context: Measurement unit")),
+				new Tuple<Measurement.LengthUnit, string>( Measurement.LengthUnit.Millimetre, _( "Millimeter", "Context: Measurement unit")),
+				new Tuple<Measurement.LengthUnit, string>( Measurement.LengthUnit.Centimetre, _( "Centimeter", "Context: Measurement unit")),
+				new Tuple<Measurement.LengthUnit, string>( Measurement.LengthUnit.Inch, _( "Inch", "Context: Measurement unit")),
 			}.ForEach(
 				( x) =>
 				{
@@ -692,13 +693,13 @@ namespace Utils.Controls
 			// (spinners, align, z-order, page range) are copied back here on commit.
 			if( ok)
 			{
-				SizeUnit = (Measurement.Unit)SizeUnit_cbx.SelectedValue;
+				SizeUnit = (Measurement.LengthUnit)SizeUnit_cbx.SelectedValue;
 				AlignX = (Position)AlignX_cbx.SelectedValue;
 				AlignY = (Position)AlignY_cbx.SelectedValue;
 				ZOrderForeground = (bool)ZOrder_cbx.SelectedValue;
 				OffsetX = OffsetX_spn.Value;
 				OffsetY = OffsetY_spn.Value;
-				Unit = (Measurement.Unit)Unit_cbx.SelectedValue;
+				Unit = (Measurement.LengthUnit)Unit_cbx.SelectedValue;
 				RotationAngle = (int)RotationAngle_spn.Value;
 				PageRangeSelection = (PageRangeSelection)PageRangeSelection_cbx.SelectedValue;
 

@@ -5,7 +5,6 @@ using System.Security;
 using System.Text;
 using System.Windows;
 using Utils.Gfx;
-using Utils.IO;
 
 namespace Utils.ICM
 {
@@ -121,9 +120,9 @@ namespace Utils.ICM
         public unsafe bool TransformBlock(byte* dst, bool dstGap32, uint outCS, uint outBpp, byte* src,
             int width, int height, uint inCS, int channels, int channelSize, bool gap32, bool wasSetup)
         {
-            int softstride = (int)GfxExtensions.GetLineBytes(width, channels * channelSize, gap32);
+            int softstride = (int)GraphicsExtensions.GetLineBytes(width, channels * channelSize, gap32);
             byte* psrc = src;
-            int stride = (int)GfxExtensions.GetLineBytes(width, (int)outBpp, dstGap32);
+            int stride = (int)GraphicsExtensions.GetLineBytes(width, (int)outBpp, dstGap32);
             byte* pdst = dst;
 
             for (int y = 0; y < height; y++)

@@ -42,18 +42,18 @@ namespace Utils.Localization
         {
             result = "";
             uint len = 0, ofs = 0;
-            if (a.fs.TrySetPos(off) &&
-                (a.fs.ReadUInt32(ref len) && a.fs.ReadUInt32(ref ofs)) &&
+            if (a.fs.TrySeek(off) &&
+                (a.fs.TryReadUInt32(ref len) && a.fs.TryReadUInt32(ref ofs)) &&
                 (len > 0))
             {
                 if (a.needSwab)
                 {
-                    len = len.Swab();
-                    ofs = ofs.Swab();
+                    len = len.ReverseBytes32();
+                    ofs = ofs.ReverseBytes32();
                 }
-                if (a.fs.TrySetPos(ofs))
+                if (a.fs.TrySeek(ofs))
                 {
-                    result = a.fs.ReadUtf8String((int)len);
+                    result = a.fs.ReadString((int)len);
                     return !result.IsNullOrEmpty();
                 }
             }
@@ -73,12 +73,12 @@ namespace Utils.Localization
             try
             {
                 tr.Clear();
-                if (!filepath.FileExists())
+                if (!FSExtensions.FileExists(filepath))
                 {
-                    string name = LongPath.GetFileNameWithoutExtension(filepath);
+                    string name = LongPath.GetFileStem(filepath);
                     if (name.Length == 2)
                     {
-                        string[] lst = LongDirectory.GetFiles(LongPath.GetDirectoryName(filepath), name + "_*.mo");
+                        string[] lst = LongDirectory.GetFiles(LongPath.GetParentDirectory(filepath), name + "_*.mo");
                         if (!lst.IsNullOrEmpty())
                         {
                             filepath = lst[0];
@@ -98,17 +98,17 @@ namespace Utils.Localization
                 if (hdr.sign != 0x950412deU && hdr.sign != 0xde120495U)
                     return false;
                 
-                state.needSwab = !(Gen.IsLittleEndian() == (hdr.sign == 0x950412deU));
+                state.needSwab = !(BitConverter.IsLittleEndian == (hdr.sign == 0x950412deU));
 
                 // sign and fileFormatRevision are left unswapped; they are not read after this
                 // point.
                 if (state.needSwab)
                 {
-                    hdr.numberOfStrings = hdr.numberOfStrings.Swab();
-                    hdr.offsetOfTableWithOriginalStrings = hdr.offsetOfTableWithOriginalStrings.Swab();
-                    hdr.offsetOfTableWithTranslationStrings = hdr.offsetOfTableWithTranslationStrings.Swab();
-                    hdr.sizeOfHashingTable = hdr.sizeOfHashingTable.Swab();
-                    hdr.offsetOfHashingTable = hdr.offsetOfHashingTable.Swab();
+                    hdr.numberOfStrings = hdr.numberOfStrings.ReverseBytes32();
+                    hdr.offsetOfTableWithOriginalStrings = hdr.offsetOfTableWithOriginalStrings.ReverseBytes32();
+                    hdr.offsetOfTableWithTranslationStrings = hdr.offsetOfTableWithTranslationStrings.ReverseBytes32();
+                    hdr.sizeOfHashingTable = hdr.sizeOfHashingTable.ReverseBytes32();
+                    hdr.offsetOfHashingTable = hdr.offsetOfHashingTable.ReverseBytes32();
                 }
 
                 for (int i = 0; i < hdr.numberOfStrings; i++)

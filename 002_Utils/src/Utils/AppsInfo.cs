@@ -5,7 +5,7 @@ using System.Collections.Generic;
 using System.Text;
 using Const;
 using System.Diagnostics;
-using Utils.Win32;
+using static Utils.Win32;
 using System.Globalization;
 using System.Windows;
 using System.Windows.Controls;

@@ -208,6 +208,14 @@ namespace Utils.Controls
             Text_txt.PreviewKeyDown += new KeyEventHandler(Text_PreviewKeyDown);
         }
 
+        /// <summary>
+        /// Shows Value again through FormatString, for when the format changed but Value did not.
+        /// </summary>
+        public void ForceRefreshValue()
+        {
+            Text_txt?.GetBindingExpression(TextBox.TextProperty)?.UpdateTarget();
+        }
+
         private void BtnUp_Click(object sender, RoutedEventArgs e)
         {
             Incr();

@@ -609,6 +609,51 @@ namespace Utils
 			return dnver.Count > 0;
 		}
 
+		/// <summary>The system's text for a Win32 error code.</summary>
+		public static string SysErrorMessage(int error)
+		{
+			return new Win32Exception(error).Message;
+		}
+
+		/// <summary>Starts a program with no window.</summary>
+		public static Process StartProcessSilent(string exeFile, string args)
+		{
+			return Process.Start(new ProcessStartInfo(exeFile, args) { UseShellExecute = false, CreateNoWindow = true, WindowStyle = ProcessWindowStyle.Hidden });
+		}
+
+		/// <summary>Opens a document or link with the program the shell has for it.</summary>
+		public static void ShellExecute(string fileOrUrl)
+		{
+			Process.Start(new ProcessStartInfo(fileOrUrl) { UseShellExecute = true });
+		}
+
+		/// <summary>
+		/// Ends a process. True when it had to be killed and ended; false with afterCloseMsg when it
+		/// had already ended on its own (after a close request), false with errorDetails when it
+		/// could not be ended.
+		/// </summary>
+		public static bool KillProcess(Process process, out string errorDetails, out bool afterCloseMsg, bool waitForExit)
+		{
+			errorDetails = "";
+			afterCloseMsg = false;
+			if (process == null)
+				return false;
+			try
+			{
+				if (process.HasExited)
+				{
+					afterCloseMsg = true;
+					return false;
+				}
+			}
+			catch (Exception e)
+			{
+				errorDetails = e.Message;
+				return false;
+			}
+			return Logging.WindowsHelper.TryKillProcess(process, out errorDetails, waitForExit);
+		}
+
 		/// <summary>
 		/// Terminates every process whose parent is parentProcessId, recursing into their children
 		/// first. Only direct children count toward the returned number.

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Text;
+using SharpCompress.Archives;
 
 namespace Utils
 {
@@ -18,10 +19,11 @@ namespace Utils
             public string archive; // zip varchive file path, if an entry is located inside an archive (also it maybe a pass to nested zip archive)
             public long size;
             public DateTime lastModifiedTime;
+            public DateTime mailDeliveryTime; // of a mail attachment (GetAttachments)
             public List<Entry> extra;
         }
 
-        public static Const.ERetcode GetFiles(string arcFilepath, out List<Entry> result)
+        public static RC GetFiles(string arcFilepath, out List<Entry> result)
         {
             result = new List<Entry>();
 
@@ -55,16 +57,16 @@ namespace Utils
             // An archive that opens but holds only directories is reported as file-not-found.
             if (result.IsNullOrEmpty())
             {
-                return Const.ERetcode.rc_FileNotFound;
+                return RC.FileNotFound;
             }
 
-            return Const.ERetcode.rc_Ok;
+            return RC.Ok;
         }
 
-        public static Const.ERetcode GetFiles(string p_arcFilepath, out List<Entry> p_result, string p_tempFolderPath, List<string> p_srcPwd = null)
+        public static RC GetFiles(string p_arcFilepath, out List<Entry> p_result, string p_tempFolderPath, List<string> p_srcPwd = null)
         {
             var i_retcode = GetFiles_Recursive_(p_arcFilepath, out p_result, p_tempFolderPath, p_srcPwd);
-            if (i_retcode == Const.ERetcode.rc_Ok)
+            if (i_retcode == RC.Ok)
             {
                 // Inner results already carry the path below this archive. Here the outer archive
                 // file path is prefixed with "*", and top-level entries get just the archive path.
@@ -74,7 +76,7 @@ namespace Utils
             return i_retcode;
         }
 
-        public static Const.ERetcode ExtractFileToTemp(string arcFilepath, string file, string tempFolderPath, out string resultFilepath, List<string> srcPwd = null)
+        public static RC ExtractFileToTemp(string arcFilepath, string file, string tempFolderPath, out string resultFilepath, List<string> srcPwd = null)
         {
             // A leading "%temp%" placeholder is expanded to the user temp folder. Each call
             // extracts into its own new unique subfolder.
@@ -82,14 +84,14 @@ namespace Utils
             {
                 tempFolderPath = tempFolderPath.Replace("%temp%", Path.GetTempPath());
             }
-            string tmpFolder = Func.GetUniqueFolder(tempFolderPath, "a2f", true);
+            string tmpFolder = FSExtensions.GetUniqueFolderName(tempFolderPath, "a2f", true);
             return ExtractFileTo(arcFilepath, file, tmpFolder, out resultFilepath, srcPwd);
         }
 
-        public static Const.ERetcode ExtractFileTo(string arcFilepath, string file, string outFolder, out string resultFilepath, List<string> srcPwd = null)
+        public static RC ExtractFileTo(string arcFilepath, string file, string outFolder, out string resultFilepath, List<string> srcPwd = null)
         {
             resultFilepath = "";
-            Const.ERetcode res = Const.ERetcode.rc_UndefinedError;
+            RC res = RC.UndefinedError;
             // Without passwords there is one attempt with an empty password. Otherwise the first
             // password that succeeds wins, and the last failure code is returned.
             if (srcPwd.IsNullOrEmpty())
@@ -101,7 +103,7 @@ namespace Utils
                 foreach (var pwd in srcPwd)
                 {
                     res = ExtractFileTo(arcFilepath, file, outFolder, out resultFilepath, pwd);
-                    if (res == Const.ERetcode.rc_Ok)
+                    if (res == RC.Ok)
                     {
                         break;
                     }
@@ -111,7 +113,7 @@ namespace Utils
             return res;
         }
 
-        private static Const.ERetcode ExtractFileTo(string arcFilepath, string file, string outFolder, out string resultFilepath, string password)
+        private static RC ExtractFileTo(string arcFilepath, string file, string outFolder, out string resultFilepath, string password)
         {
             resultFilepath = "";
             SharpCompress.Archives.IArchive arc = null;
@@ -131,7 +133,7 @@ namespace Utils
                 {
                     // Only the file name is kept. Files with the same name from different folders
                     // would overwrite each other here.
-                    resultFilepath = outFolder.AppendTrailingSlash() + Path.GetFileName(entry.Key);
+                    resultFilepath = FSExtensions.AddTrailingSeparator(outFolder) + Path.GetFileName(entry.Key);
                     entry.WriteToFile(resultFilepath, new SharpCompress.Common.ExtractionOptions
                     {
                         ExtractFullPath = false,
@@ -152,10 +154,10 @@ namespace Utils
             }
             if (resultFilepath.IsNullOrEmpty())
             {
-                return Const.ERetcode.rc_FileNotFound;
+                return RC.FileNotFound;
             }
 
-            return Const.ERetcode.rc_Ok;
+            return RC.Ok;
         }
 
         public class ExtractFilesParam
@@ -168,27 +170,27 @@ namespace Utils
             public object extraParam;
         }
 
-        public delegate Const.ERetcode OnExtractFile(Archive.Entry file, ExtractFilesParam param, out bool addToResultList);
+        public delegate RC OnExtractFile(Archive.Entry file, ExtractFilesParam param, out bool addToResultList);
 
-        public static Const.ERetcode ExtractFilesByMaskTo(string arcFilepath, string outFolder, out List<Entry> resultFiles, ExtractFilesParam param)
+        public static RC ExtractFilesByMaskTo(string arcFilepath, string outFolder, out List<Entry> resultFiles, ExtractFilesParam param)
         {
             resultFiles = new List<Entry>();
             // An Ok result with nothing extracted is turned into files-not-found.
-            Const.ERetcode i_retcode = _ExtractFilesByMaskTo1(arcFilepath, outFolder, resultFiles, param);
-            if (i_retcode == Const.ERetcode.rc_Ok)
+            RC i_retcode = _ExtractFilesByMaskTo1(arcFilepath, outFolder, resultFiles, param);
+            if (i_retcode == RC.Ok)
             {
                 if (resultFiles.IsNullOrEmpty())
                 {
-                    return Const.ERetcode.rc_FilesNotFound;
+                    return RC.FilesNotFound;
                 }
             }
             return i_retcode;
         }
 
-        private static Const.ERetcode _ExtractFilesByMaskTo1(string arcFilepath, string outFolder,
+        private static RC _ExtractFilesByMaskTo1(string arcFilepath, string outFolder,
                                                     List<Entry> resultFiles, ExtractFilesParam param)
         {
-            Const.ERetcode res = Const.ERetcode.rc_UndefinedError;
+            RC res = RC.UndefinedError;
             // если нет пароля, то сразу извлекаем
             if (param.srcPwd.IsNullOrEmpty())
             {
@@ -201,7 +203,7 @@ namespace Utils
                 foreach (var pwd in param.srcPwd)
                 {
                     res = _ExtractFilesByMaskTo2(arcFilepath, outFolder, resultFiles, param, pwd);
-                    if (res == Const.ERetcode.rc_Ok)
+                    if (res == RC.Ok)
                     {
                         break;
                     }
@@ -211,12 +213,12 @@ namespace Utils
             return res;
         }
 
-        private static Const.ERetcode _ExtractFilesByMaskTo2(string arcFilepath, string outFolder,
+        private static RC _ExtractFilesByMaskTo2(string arcFilepath, string outFolder,
                             List<Entry> resultFiles, ExtractFilesParam param, string password)
         {
             SharpCompress.Archives.IArchive arc = null;
             SharpCompress.Readers.IReader entries = null;
-            Const.ERetcode res = Const.ERetcode.rc_Ok;
+            RC res = RC.Ok;
 
             try
             {
@@ -231,18 +233,18 @@ namespace Utils
                 while (entries.MoveToNextEntry())
                 {
                     if (!entries.Entry.IsDirectory
-                        && Func.IsMatchTextWithWildCards(Path.GetFileName(entries.Entry.Key), param.filesMask, false))
+                        && FSExtensions.IsWildcardMatch(Path.GetFileName(entries.Entry.Key), param.filesMask, false))
                     {
-                        string resultFilepath = outFolder.AppendTrailingSlash() + entries.Entry.Key;
+                        string resultFilepath = FSExtensions.AddTrailingSeparator(outFolder) + entries.Entry.Key;
                         // Skips entries whose key, such as "..\x", would resolve outside the
                         // output folder.
-                        if (!IsPathInsideFolder(outFolder.AppendTrailingSlash(), resultFilepath))
+                        if (!IsPathInsideFolder(FSExtensions.AddTrailingSeparator(outFolder), resultFilepath))
                         {
                             continue;
                         }
-                        if (!Func.CreateFolder(Path.GetDirectoryName(resultFilepath)))
+                        if (!FSExtensions.TryCreateDirectory(Path.GetDirectoryName(resultFilepath)))
                         {
-                            return Const.ERetcode.rc_CantCreateOutputFolder;
+                            return RC.CantCreateOutputFolder;
                         }
 
                         using (var fs = File.Create(resultFilepath))
@@ -256,14 +258,14 @@ namespace Utils
                             // A nested archive is extracted beside itself using the same params
                             // and passwords. The first failure aborts the whole extraction.
                             res = _ExtractFilesByMaskTo1(resultFilepath, Path.GetDirectoryName(resultFilepath), resultFiles, param);
-                            if (res != Const.ERetcode.rc_Ok)
+                            if (res != RC.Ok)
                             {
                                 return res;
                             }
 
                             // Deleted only after successful inner extraction. Nested archives are
                             // never added to the result list.
-                            Func.DeleteFile(resultFilepath); // we can delete this nested archive file
+                            FSExtensions.TryDeleteFile(resultFilepath); // we can delete this nested archive file
                         }
                         else
                         {
@@ -274,7 +276,7 @@ namespace Utils
                             {
                                 bool addToResultList;
                                 res = param.OnExtractFile(entry, param, out addToResultList);
-                                if (res != Const.ERetcode.rc_Ok)
+                                if (res != RC.Ok)
                                 {
                                     return res;
                                 }
@@ -326,34 +328,34 @@ namespace Utils
         /// Order matters where exception types overlap. Anything unmatched is reported as a bad
         /// document.
         /// </summary>
-        private static Const.ERetcode Exception2Retcode(Exception e)
+        private static RC Exception2Retcode(Exception e)
         {
             if (e is SharpCompress.Common.CryptographicException)
             {
-                return Const.ERetcode.rc_IncorrectPassword;
+                return RC.IncorrectPassword;
             }
             if (e is FileNotFoundException)
             {
-                return Const.ERetcode.rc_FileNotFound;
+                return RC.FileNotFound;
             }
             if (e is InvalidOperationException)
             {
-                return Const.ERetcode.rc_InvalidOperation;
+                return RC.InvalidOperation;
             }
             if (e is System.ArgumentException)
             {
-                return Const.ERetcode.rc_InvalidParameter;
+                return RC.InvalidParameter;
             }
             if (e is SharpCompress.Common.InvalidFormatException)
             {
-                return Const.ERetcode.rc_FileFormatNotSupported;
+                return RC.FileFormatNotSupported;
             }
             if (e is OutOfMemoryException)
             {
-                return Const.ERetcode.rc_OutOfMemory;
+                return RC.OutOfMemory;
             }
 
-            return Const.ERetcode.rc_BadDocumentFile;
+            return RC.BadDocumentFile;
         }
 
         public static bool IsArchivePath(string path)
@@ -393,11 +395,11 @@ namespace Utils
             }
         }
 
-        internal static Const.ERetcode GetFiles_Recursive_(string arcFilepath, out List<Entry> result, string tempFolderPath, List<string> srcPwd)
+        internal static RC GetFiles_Recursive_(string arcFilepath, out List<Entry> result, string tempFolderPath, List<string> srcPwd)
         {
             // Nested archive entries stay in the list; their contents are appended after them.
-            Const.ERetcode retcode = GetFiles(arcFilepath, out result);
-            if (retcode != Const.ERetcode.rc_Ok)
+            RC retcode = GetFiles(arcFilepath, out result);
+            if (retcode != RC.Ok)
             {
                 return retcode;
             }
@@ -416,11 +418,11 @@ namespace Utils
                     // Extraction failures of a nested archive are ignored, so the outer listing
                     // still returns Ok.
                     retcode = ExtractFileToTemp(arcFilepath, e.path, tempFolderPath, out extracted, srcPwd);
-                    if (retcode == Const.ERetcode.rc_Ok)
+                    if (retcode == RC.Ok)
                     {
                         List<Entry> innerResults;
                         retcode = GetFiles_Recursive_(extracted, out innerResults, tempFolderPath, srcPwd);
-                        if (retcode == Const.ERetcode.rc_Ok)
+                        if (retcode == RC.Ok)
                         {
                             foreach (var ir in innerResults)
                             {
@@ -435,12 +437,12 @@ namespace Utils
                     // not.
                     if (!extracted.IsNullOrEmpty())
                     {
-                        Func.DeleteFolder(Path.GetDirectoryName(extracted));
+                        FSExtensions.TryDeleteDirectory(Path.GetDirectoryName(extracted));
                     }
                 }
             } 
             result.AddRange(results);
-            return Const.ERetcode.rc_Ok;
+            return RC.Ok;
         }
     }
 }
