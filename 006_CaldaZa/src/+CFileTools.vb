@@ -63,18 +63,18 @@ Class LongFilePathIO
             ' The error code must be read before any other API call can overwrite it.
             Dim n = CWINAPI.GetLastError
             Dim sMsg = "CopyFile() is unable to copy file '" & src & "' to '" & dst & "'. GetLastError() = " & n.ToString & "."
-            Dim eRC As RC = RC.ERR_COPY_FILE
+            Dim eRC As RC = RC.CopyFileFailed
             ' On a sharing violation the source is checked for a locking process first, then
             ' the destination; the first non-empty report is added to the message.
             If (CWINAPI.ERROR_SHARING_VIOLATION = n) Then
                 Dim sWho = Utils.Win32.WhoIsLockingAsString(src)
                 If Not (sWho.IsNullOrEmpty) Then
-                    eRC = RC.ERR_OPEN_FILE_EXCLUSIVELY
+                    eRC = RC.FileIsLocked
                     sMsg &= vbLf & sWho
                 Else
                     sWho = Utils.Win32.WhoIsLockingAsString(dst)
                     If Not (sWho.IsNullOrEmpty) Then
-                        eRC = RC.ERR_OPEN_FILE_EXCLUSIVELY
+                        eRC = RC.FileIsLocked
                         sMsg &= vbLf & sWho
                     End If
                 End If
@@ -139,7 +139,7 @@ Public Class CFileTools
                 End Select
             End If
         Next ch
-        Return (sResult.Trim(" ", True, StringComparison.OrdinalIgnoreCase))
+        Return (sResult.TrimAffix(" ", True, StringComparison.OrdinalIgnoreCase))
     End Function
 
     Public Shared Function GetProcessableFolder(ByVal sTmpDir As String, ByVal sHelperID As String) As String

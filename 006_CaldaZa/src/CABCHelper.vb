@@ -89,13 +89,13 @@ Friend Class CABCHelper : Inherits CPrintingBase
                 abcDoc.Page = abcDoc.AddPage
                 nTheID = abcDoc.AddImageToChain(nTheID)
             Loop
-            Return Utils.RC.Success
+            Return Utils.RC.Ok
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper.LoadHTML('" & sFile & "') throws an exception: '" & ex.Message & "'")
         End Try
         abcDoc.Dispose()
 
-        Return Utils.RC.open_input_file_FAILED
+        Return Utils.RC.BadOpen
     End Function
 
 #End Region
@@ -113,7 +113,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
         abcDoc = New WebSupergoo.ABCpdf10.Doc
         Try
             abcDoc.Read(sFile, xr)
-            Return Utils.RC.Success
+            Return Utils.RC.Ok
         Catch ex As Exception
             ' The known failures are recognised only by the exception message text, compared
             ' in lower case. If the library words a message differently, the failure falls
@@ -121,10 +121,10 @@ Friend Class CABCHelper : Inherits CPrintingBase
             Select Case ex.Message.ToLower
                 Case "pdf password is incorrect."
                     CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper.LoadDoc('" & sFile & "') throws an exception: '" & ex.Message & "'")
-                    Return Utils.RC.wrong_password
+                    Return Utils.RC.IncorrectPassword
                 Case "application did not respond within timeout."
                     CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper.LoadDoc('" & sFile & "') throws an exception: '" & ex.Message & "'")
-                    Return Utils.RC.app_timeout
+                    Return Utils.RC.PluginTimeout
                 Case Else
                     ' The retry with ExtraChecks happens at most once per call. ExtraChecks is
                     ' set back to False on both outcomes, because OpenEncriptedFile reuses the
@@ -135,7 +135,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                         Try
                             abcDoc.Read(sFile, xr)
                             xr.ExtraChecks = False
-                            Return Utils.RC.Success
+                            Return Utils.RC.Ok
                         Catch ex1 As Exception
                             xr.ExtraChecks = False
                             CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper.LoadDoc('" & sFile & "') throws an exception: '" & ex1.Message & "'")
@@ -147,7 +147,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
         ' password and timeout cases return earlier.
         abcDoc.Dispose()
 
-        Return Utils.RC.open_input_file_FAILED
+        Return Utils.RC.BadOpen
     End Function
 
     ''' <summary>
@@ -158,9 +158,9 @@ Friend Class CABCHelper : Inherits CPrintingBase
     ''' <param name="saPassword">The sa password.</param>
     ''' <returns></returns>
     Private Function ReadFile(ByRef abcDoc As WebSupergoo.ABCpdf10.Doc, sFile As String, saPassword As HashSet(Of String)) As Utils.RC
-        If False = CFileTools.IsFileExists(sFile) Then Return Utils.RC.there_is_no_input_file
+        If False = CFileTools.IsFileExists(sFile) Then Return Utils.RC.FileNotFound
         ' A zero-length file is rejected before any loader is tried.
-        If 0 = CFileTools.GetFileLength(sFile) Then Return Utils.RC.file_is_invalid
+        If 0 = CFileTools.GetFileLength(sFile) Then Return Utils.RC.BadData
         Dim sFileExt As String = CFileTools.GetFileExt(sFile).ToLower
         Select Case sFileExt
             Case ".htm", ".html", ".mht", ".mhtml"
@@ -185,7 +185,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                     Next
 
                 End Using
-                Return Utils.RC.Success
+                Return Utils.RC.Ok
             Case ".txt", ".php", ".vbs", ".vb", ".cmd", ".bat", ".cpp", ".h", ".java"
                 Dim nCodePage As Integer = CType(m_LoadingSettings.GetValue("TEXT.CodePage"), Integer)
                 Dim sTxt As String = Nothing
@@ -238,7 +238,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
         End If
 
         ' Try to open with the passwords from lisrt
-        Dim nRC = Utils.RC.unknown_error
+        Dim nRC = Utils.RC.UndefinedError
 
         ' Passwords are tried in HashSet order, which is not defined. The first result other
         ' than wrong_password ends the search, so a timeout or an unreadable file also stops
@@ -246,10 +246,10 @@ Friend Class CABCHelper : Inherits CPrintingBase
         For Each sPassword In saPassword
             xr.Password = sPassword
             nRC = LoadDoc(abcDoc, sFile, xr)
-            If Utils.RC.wrong_password <> nRC Then
+            If Utils.RC.IncorrectPassword <> nRC Then
                 ' Only a password that actually opened the file is kept. It is used when the
                 ' output password is "{*SrcPwd}".
-                If Utils.RC.Success = nRC Then m_sSrcPwdValue = sPassword
+                If Utils.RC.Ok = nRC Then m_sSrcPwdValue = sPassword
                 Return nRC
             End If
 
@@ -367,7 +367,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
 
         Next
 
-        Return Utils.RC.Success
+        Return Utils.RC.Ok
     End Function
 
     ''' <summary>
@@ -411,7 +411,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
 
         Next
 
-        Return Utils.RC.Success
+        Return Utils.RC.Ok
     End Function
 #End Region
 
@@ -464,7 +464,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper.OpenFile('" & sFile & "') throws an exception: '" & ex.Message & "'")
         End Try
 
-        Return Utils.RC.open_input_file_FAILED
+        Return Utils.RC.BadOpen
     End Function
 #End Region
 
@@ -481,12 +481,12 @@ Friend Class CABCHelper : Inherits CPrintingBase
             ' Calculate the page range 
             dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(abcDoc.PageCount, dataExchange.sPageRange, 1, False)
 
-            Return Utils.RC.Success
+            Return Utils.RC.Ok
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper.CalculateTotalPagesQuantityInternal('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
         End Try
 
-        Return Utils.RC.open_input_file_FAILED
+        Return Utils.RC.BadOpen
     End Function
 #End Region
 
@@ -502,7 +502,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper.CalculateColorPagesQuantityInternal('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
         End Try
 
-        Return Utils.RC.open_input_file_FAILED
+        Return Utils.RC.BadOpen
     End Function
 
 #End Region
@@ -517,7 +517,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper.GetNotEmptyPagesInternal('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
         End Try
 
-        Return Utils.RC.open_input_file_FAILED
+        Return Utils.RC.BadOpen
     End Function
 #End Region
 
@@ -600,7 +600,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
 
         Next
 
-        Return Utils.RC.Success
+        Return Utils.RC.Ok
     End Function
     Private Function GetBarcodesInternal(ByRef abcDoc As WebSupergoo.ABCpdf10.Doc, ByRef dataExchange As ITaskProc.GetInfo_DataExchange) As Utils.RC
         dataExchange.sNotEmptyPages = Nothing
@@ -610,7 +610,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper.GetBarcodesInternal('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
         End Try
 
-        Return Utils.RC.open_input_file_FAILED
+        Return Utils.RC.BadOpen
     End Function
 #End Region
 
@@ -641,12 +641,12 @@ Friend Class CABCHelper : Inherits CPrintingBase
                     dataExchange.saEmbeddedFilesList.Add(New ITaskProc.CFileData(os.Uri, ef.GetData.Length, DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
                 End If
             Next
-            Return Utils.RC.Success
+            Return Utils.RC.Ok
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper.GetEmbeddedFilesListInternal('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
         End Try
 
-        Return Utils.RC.open_input_file_FAILED
+        Return Utils.RC.BadOpen
     End Function
 #End Region
 
@@ -669,10 +669,10 @@ Friend Class CABCHelper : Inherits CPrintingBase
             Next
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper.StampAnnotations() throws an exception: '" & ex.Message & "'")
-            Return Utils.RC.processing_doc_FAILED
+            Return Utils.RC.Error
         End Try
 
-        Return Utils.RC.Success
+        Return Utils.RC.Ok
     End Function
 
     ''' <summary>
@@ -706,10 +706,10 @@ Friend Class CABCHelper : Inherits CPrintingBase
             Next
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper.AppendPages() throws an exception: '" & ex.Message & "'")
-            Return Utils.RC.processing_doc_FAILED
+            Return Utils.RC.Error
         End Try
 
-        Return Utils.RC.Success
+        Return Utils.RC.Ok
     End Function
 #End Region
 
@@ -726,21 +726,21 @@ Friend Class CABCHelper : Inherits CPrintingBase
             ' Prepare "0 geometry" callbacks
             CHelperCallbackBase.StartGrainCallback(Me.m_Callback, cbData, 0) ' 0-steps such the switching in the 100%
 
-            Return Utils.RC.Success
+            Return Utils.RC.Ok
         End If
 
         ' Progress is counted in pages times actions; for example, 10 pages and 3 actions give
         ' 30 steps. One step is reported for every page of every action, whether or not the
         ' page falls in that action's range.
         If Not CHelperCallbackBase.StartGrainCallback(Me.m_Callback, cbData, abcDoc.PageCount * dataExchange.EditOperationsList.Count) Then
-            Return Utils.RC.stopped_by_callback
+            Return Utils.RC.Cancel
         End If
 
         For Each action As CPerPageAction In dataExchange.EditOperationsList
             Dim nCurrPageLayoutLoading As Integer = -1
             Dim nPageNumber As Integer = -1
             Dim publisherRanges As CRangesCollection = CCommon.GetRange(action.sPageRange, abcDoc.PageCount, 1, CType(m_LoadingSettings.GetValue("SkipRepeatedPages"), Boolean))
-            Dim eRet As Utils.RC = Utils.RC.undefined
+            Dim eRet As Utils.RC = Utils.RC.UndefinedError
 
             ' The loop can only be left in two ways. Continue For runs once every page has
             ' been visited and moves on to the next action. Exit While runs after a step
@@ -756,7 +756,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                 End If
 
                 If Not CHelperCallbackBase.StartPageCallback(Me.m_Callback, cbData, 1) Then
-                    Return Utils.RC.stopped_by_callback
+                    Return Utils.RC.Cancel
                 End If
 
                 ' Check whether current page should be processed, if page is out of ranges - skip it
@@ -777,10 +777,10 @@ Friend Class CABCHelper : Inherits CPrintingBase
                             eRet = DoPageAutocrop(abcDoc, nPageNumber + 1, CType(action, CPageAutoCrop), cbData)
 
                         Case Else
-                            eRet = Utils.RC.not_implemented_in_helper
+                            eRet = Utils.RC.NotImplemented
                     End Select
 
-                    If Utils.RC.Success <> eRet Then
+                    If Utils.RC.Ok <> eRet Then
                         Exit While
                     End If
                 End If
@@ -790,7 +790,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
             Return eRet
         Next
 
-        Return Utils.RC.Success
+        Return Utils.RC.Ok
     End Function
 
     ''' <summary>
@@ -820,7 +820,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
             ' Only right-angle turns are supported. Any other angle leaves the page untouched
             ' and stops the action.
             Case Else
-                Return Utils.RC.not_implemented_in_helper
+                Return Utils.RC.NotImplemented
         End Select
 
         Using newDoc As New WebSupergoo.ABCpdf10.Doc
@@ -852,7 +852,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
             abcDoc.AddImageDoc(newDoc, newDoc.PageNumber, Nothing, True)
         End Using
 
-        Return Utils.RC.Success
+        Return Utils.RC.Ok
     End Function
 
     ''' <summary>
@@ -874,7 +874,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
 
         Dim imageData() As Byte = abcDoc.Rendering.GetData(".bmp")
         If IsNothing(imageData) Then
-            Return Utils.RC.bad_data
+            Return Utils.RC.BadData
         End If
 
         Using ms As New MemoryStream(imageData)
@@ -883,7 +883,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                 Dim rc As New RectangleF
 
                 Dim eRet As Utils.RC = CGDIImageHelper.GetCropRectByContent(bmp, nTolerance, EUnitMeasure.points72, rc)
-                If Utils.RC.Success <> eRet Then
+                If Utils.RC.Ok <> eRet Then
                     Return eRet
                 End If
 
@@ -907,7 +907,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
 
         End Using
 
-        Return Utils.RC.Success
+        Return Utils.RC.Ok
     End Function
 
     ''' <summary>
@@ -970,7 +970,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
 
         End Using
 
-        Return Utils.RC.Success
+        Return Utils.RC.Ok
     End Function
 
     ''' <summary>
@@ -983,7 +983,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
         ' Check outfile extension
         Dim sOutFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
         If IsNothing(sOutFileExt) Then
-            Return Utils.RC.no_output_driver_exist
+            Return Utils.RC.PrinterError
         End If
 
         ' use page range
@@ -999,12 +999,12 @@ Friend Class CABCHelper : Inherits CPrintingBase
         ' numbers, possibly reversed or filtered. Nothing means the range could not be applied
         ' to this document.
         If IsNothing(naFilesList) Then
-            Return Utils.RC.invalid_page_range
+            Return Utils.RC.InvalidPageRange
         End If
 
         ' Apply edit operations...
         Dim eRet As Utils.RC = ApplyChanges(abcDoc, dataExchange, m_cbData)
-        If Utils.RC.Success <> eRet Then
+        If Utils.RC.Ok <> eRet Then
             Return eRet
         End If
 
@@ -1026,7 +1026,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                         Next
                     Catch ex As Exception
                         CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper.ConvertFileInternal('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-                        eRet = Utils.RC.processing_doc_FAILED
+                        eRet = Utils.RC.Error
                     End Try
                 End If
 
@@ -1050,7 +1050,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                         dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
 
                     End If
-                    eRet = Utils.RC.Success
+                    eRet = Utils.RC.Ok
 
                 Case GetType(ITaskProc.CPDFSaveSettings)
                     Dim pcPDF As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
@@ -1066,13 +1066,13 @@ Friend Class CABCHelper : Inherits CPrintingBase
                             eRet = SavePDFFile(abcDoc, sFileNane, CType(objDstPassword, String), WebSupergoo.ABCpdf10.Operations.PdfConformance.None)
                         End If
 
-                        If Utils.RC.Success = eRet Then
+                        If Utils.RC.Ok = eRet Then
                             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, CFileTools.GetFileLength(sFileNane), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
 
                         End If
 
                     Else
-                        eRet = Utils.RC.Success
+                        eRet = Utils.RC.Ok
 
                         dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
 
@@ -1103,7 +1103,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                         dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
 
                     End If
-                    eRet = Utils.RC.Success
+                    eRet = Utils.RC.Ok
 
                 Case GetType(ITaskProc.CPNGSaveSettings)
                     For i As Integer = 1 To abcDoc.PageCount
@@ -1126,7 +1126,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
 
                         End If
                     Next
-                    eRet = Utils.RC.Success
+                    eRet = Utils.RC.Ok
 
                 Case GetType(ITaskProc.CJPEGSaveSettings)
                     For i As Integer = 1 To abcDoc.PageCount
@@ -1151,7 +1151,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
 
                         End If
                     Next
-                    eRet = Utils.RC.Success
+                    eRet = Utils.RC.Ok
 
                 Case GetType(ITaskProc.CTEXTSaveSettings)
                     ' Export pages as the text file (an plain text for each page)
@@ -1175,7 +1175,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                                 dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
 
                             End If
-                            eRet = Utils.RC.Success
+                            eRet = Utils.RC.Ok
 
                         Case ITaskProc.EMultipageMode.Split
                             For i As Integer = 1 To abcDoc.PageCount
@@ -1192,21 +1192,21 @@ Friend Class CABCHelper : Inherits CPrintingBase
 
                                 End If
                             Next
-                            eRet = Utils.RC.Success
+                            eRet = Utils.RC.Ok
 
                         Case Else
-                            eRet = Utils.RC.not_implemented_in_helper
+                            eRet = Utils.RC.NotImplemented
                     End Select
 
                 Case Else
-                    eRet = Utils.RC.no_output_driver_exist
+                    eRet = Utils.RC.PrinterError
 
             End Select
             Return eRet
 
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper.ConvertFileInternal('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-            Return Utils.RC.processing_doc_FAILED
+            Return Utils.RC.Error
         End Try
 
     End Function
@@ -1224,7 +1224,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
     ''' <returns>Return code.</returns>
     Private Function SavePDFFile(abcDoc As WebSupergoo.ABCpdf10.Doc, sOutFileName As String, Optional sPassword As String = Nothing, Optional nConf As WebSupergoo.ABCpdf10.Operations.PdfConformance = WebSupergoo.ABCpdf10.Operations.PdfConformance.None) As Utils.RC
         If (IsNothing(abcDoc)) Or (String.IsNullOrEmpty(sOutFileName)) Then
-            Return Utils.RC.wrong_parameter
+            Return Utils.RC.InvalidParameter
         End If
 
         Try
@@ -1233,7 +1233,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                     ' The PDF/A file cannot be password protected.
                     If Not String.IsNullOrEmpty(sPassword) AndAlso sPassword.Any() Then
                         CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper.SavePDFFile() error: PDF/A file cannot be password protected!")
-                        Return Utils.RC.wrong_parameter
+                        Return Utils.RC.InvalidParameter
 
                     End If
 
@@ -1243,7 +1243,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                         ' copied, so they are part of the content that the conformance save
                         ' receives.
                         Dim eRet As Utils.RC = StampAnnotations(abcDoc)
-                        If Utils.RC.Success <> eRet Then
+                        If Utils.RC.Ok <> eRet Then
                             Return eRet
                         End If
                     End If
@@ -1253,7 +1253,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                     '    Page objects that are not a child of Catalog Pages, e.g. a COC PDF"
                     Using newDoc As New WebSupergoo.ABCpdf10.Doc
                         Dim eRet As Utils.RC = AppendPages(abcDoc, newDoc, "all")
-                        If Utils.RC.Success <> eRet Then
+                        If Utils.RC.Ok <> eRet Then
                             Return eRet
                         End If
 
@@ -1264,7 +1264,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                             ' Returning inside both Using blocks still disposes op and newDoc.
                             ' The encryption settings below are never applied to a PDF/A
                             ' output.
-                            Return Utils.RC.Success
+                            Return Utils.RC.Ok
                         End Using
                     End Using
 
@@ -1287,12 +1287,12 @@ Friend Class CABCHelper : Inherits CPrintingBase
             End If
 
             abcDoc.Save(sOutFileName)
-            Return Utils.RC.Success
+            Return Utils.RC.Ok
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper.SavePDFFile('" & sOutFileName & "') throws an exception: '" & ex.Message & "'")
         End Try
 
-        Return Utils.RC.processing_doc_FAILED
+        Return Utils.RC.Error
     End Function
 #End Region
 
@@ -1343,10 +1343,10 @@ Friend Class CABCHelper : Inherits CPrintingBase
 
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper.ExtractEmbeddedFilesInternal('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-            Return Utils.RC.processing_doc_FAILED
+            Return Utils.RC.Error
         End Try
 
-        Return Utils.RC.Success
+        Return Utils.RC.Ok
     End Function
 
     ''' <summary>
@@ -1411,7 +1411,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
         Using hold As New CHelperCallbackBase.CDocumentCallbackHolder(m_Callback, m_cbData)
             Dim abcpdf As WebSupergoo.ABCpdf10.Doc = Nothing
             Dim eRet As Utils.RC = OpenFile(dataExchange.sFile, dataExchange.saPassword, abcpdf)
-            If Utils.RC.Success = eRet Then
+            If Utils.RC.Ok = eRet Then
                 If IsNothing(dataExchange.jobIniFile) Then
                     m_sSrcFilePath = dataExchange.sFile
                 Else
@@ -1430,7 +1430,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
             Else
                 ' Only a generic open failure lets the caller try another helper. A missing or
                 ' empty file, a wrong password or a timeout is reported as final.
-                dataExchange.bCanTryAnotherHelper = (Utils.RC.open_input_file_FAILED = eRet)
+                dataExchange.bCanTryAnotherHelper = (Utils.RC.BadOpen = eRet)
 
             End If
 
@@ -1708,7 +1708,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
         Dim nPagesQty As Integer = dataExchange.PrintSettings.PagesCollage.nHorPagesOnTheSheet * dataExchange.PrintSettings.PagesCollage.nVerPagesOnTheSheet
         ' A grid of one cell or fewer leaves both the document and the page list untouched.
         If 1 >= nPagesQty Then
-            Return Utils.RC.Success ' Just to do not change some values
+            Return Utils.RC.Ok ' Just to do not change some values
         End If
 
         ' Get full sizes, cell sizes and spacings of the collage
@@ -1719,14 +1719,14 @@ Friend Class CABCHelper : Inherits CPrintingBase
         Dim nHorSpacingPdf As Decimal = 0
         Dim nVerSpacingPdf As Decimal = 0
 
-        If Not GetCollageGeometryInPDFPoints(dataExchange.PrintSettings, nFullWidthPdf, nFullHeightPdf, nCellWidthPdf, nCellHeightPdf, nHorSpacingPdf, nVerSpacingPdf) Then Return Utils.RC.Failure
+        If Not GetCollageGeometryInPDFPoints(dataExchange.PrintSettings, nFullWidthPdf, nFullHeightPdf, nCellWidthPdf, nCellHeightPdf, nHorSpacingPdf, nVerSpacingPdf) Then Return Utils.RC.Error
 
         Dim nStartPagesNumber As Integer = 0
 
         ' Initiate the complex callbacks (arrays of callbacks: one for whole operation, one for each file (!ABCpdf 9 images), one for each AdvancedCollage page)
         Dim nAmountSteps As Integer = m_PRNpagesList.Count
         If Not CHelperCallbackBase.StartGrainCallback(Me.m_Callback, Me.m_cbData, nAmountSteps) Then
-            Return Utils.RC.stopped_by_callback
+            Return Utils.RC.Cancel
         End If
 
         ' Add options to pass annotations or not to collage building
@@ -1771,7 +1771,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
             For i = 0 To dataExchange.PrintSettings.PagesCollage.nVerPagesOnTheSheet - 1
                 For j = 0 To dataExchange.PrintSettings.PagesCollage.nHorPagesOnTheSheet - 1
                     If Not CHelperCallbackBase.StartPageCallback(Me.m_Callback, Me.m_cbData, nCurrPageLayoutLoading) Then
-                        Return Utils.RC.stopped_by_callback
+                        Return Utils.RC.Cancel
                     End If
 
                     abcDoc.PageNumber = m_PRNpagesList(nStartPagesNumber)
@@ -1869,7 +1869,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
 
         m_PRNpagesList = CCommon.GetPagesListFromRanges(abcDoc.PageCount, "all", False, ITaskProc.EPageRangeSelection.All, 1, CType(m_LoadingSettings.GetValue("SkipRepeatedPages"), Boolean))
 
-        Return Utils.RC.Success
+        Return Utils.RC.Ok
 
     End Function
 #End Region
@@ -1926,7 +1926,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
         Dim fResultWidth As Decimal = fParamWidth
         Dim fResultHeight As Decimal = fParamHeight
         ' Is stretch or shrink page size
-        If Utils.FitMode.Stretch <> action.nFitMode Then
+        If Utils.FitMode.None_or_Stretch <> action.nFitMode Then
             fInitialWidth = fResultWidth
             fInitialHeight = fResultHeight
         End If
@@ -1963,7 +1963,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
             abcDoc.SetInfo(abcDoc.Page, "/Rotate", nPageRotationAngle)
         End Using
 
-        Return Utils.RC.Success
+        Return Utils.RC.Ok
     End Function
 #End Region
 
@@ -1976,7 +1976,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
     ''' <returns>Return code.</returns>
     Private Function PrintFileInternal_PD(ByRef abcDoc As WebSupergoo.ABCpdf10.Doc, ByRef dataExchange As ITaskProc.Print_DataExchange) As Utils.RC
         CLogging.SpannedMsgToLog(m_sLogFilePath, "CABCHelper.PrintFileInternal_PD() entry")
-        Dim eRet As Utils.RC = Utils.RC.undefined
+        Dim eRet As Utils.RC = Utils.RC.UndefinedError
 
         Try
             ' Collect output files list, iterate pages and save them with corresponding names in the output folder
@@ -1985,7 +1985,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
             ' The page list is built from the source document before the collage step, which
             ' may replace both the document and the list.
             If IsNothing(m_PRNpagesList) Then
-                Return Utils.RC.invalid_page_range
+                Return Utils.RC.InvalidPageRange
             End If
 
             ' update the member
@@ -2016,7 +2016,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
             FillCustomColorModeForPages(m_PRN_nTotalPageNum, CType(m_LoadingSettings.GetValue("SkipRepeatedPages"), Boolean))
 
             If Not CHelperCallbackBase.StartGrainCallback(Me.m_Callback, Me.m_cbData, m_PRNpagesList.Count) Then
-                Return Utils.RC.stopped_by_callback
+                Return Utils.RC.Cancel
             End If
 
             ' PrintPage will be executed here for each page to be printed
@@ -2024,19 +2024,19 @@ Friend Class CABCHelper : Inherits CPrintingBase
             Dim fPrintPage As New System.Drawing.Printing.PrintPageEventHandler(AddressOf PrintPage)
             Dim sJobName As String = CCommon.GetPrintJobName(dataExchange, Nothing, 0)
             eRet = m_PrintersAbilities.Print(dataExchange.PrintSettings, sJobName, fQueryPageSettings, fPrintPage)
-            If Utils.RC.Success <> eRet Then
+            If Utils.RC.Ok <> eRet Then
                 Return eRet
             End If
 
             ' Copy processed pages quantity to DE object
             If 0 < m_PRN_nProcessedPagesCounter Then
                 dataExchange.nPrintedPages = m_PRN_nProcessedPagesCounter
-                eRet = Utils.RC.Success
+                eRet = Utils.RC.Ok
             End If
 
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "Exception: '" & ex.Message & "'")
-            eRet = Utils.RC.processing_doc_FAILED
+            eRet = Utils.RC.Error
         End Try
 
         Return eRet
@@ -2090,7 +2090,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
     End Sub
 
     Public Function CreateXPSForPrinting(ByRef sOutXPSFile As String, prnTicket As System.Printing.PrintTicket, prnCap As System.Printing.PrintCapabilities) As Utils.RC
-        If IsNothing(prnTicket) Or IsNothing(prnCap) Then Return Utils.RC.bad_data
+        If IsNothing(prnTicket) Or IsNothing(prnCap) Then Return Utils.RC.BadData
 
         ' Add options to pass annotations or not
         Dim bDrawAnnotations As Object = m_LoadingSettings.GetValue("PDF.DrawAnnotations")
@@ -2177,7 +2177,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
 
         End Using
         sOutXPSFile = CXPSHelper.XPS2MSXPS(sOutXPSFile, Nothing) ' convert to MSXPS only, so we can use reflection to create Package.
-        Return Utils.RC.Success
+        Return Utils.RC.Ok
     End Function
 
     ''' <summary>
@@ -2206,13 +2206,13 @@ Friend Class CABCHelper : Inherits CPrintingBase
     ''' <returns>Return code.</returns>
     Private Function PrintFileInternal_RF(ByRef abcDoc As WebSupergoo.ABCpdf10.Doc, ByRef dataExchange As ITaskProc.Print_DataExchange) As Utils.RC
         CLogging.SpannedMsgToLog(m_sLogFilePath, "CABCHelper.PrintFileInternal_RF() entry")
-        Dim eRet As Utils.RC = Utils.RC.undefined
+        Dim eRet As Utils.RC = Utils.RC.UndefinedError
 
         ' Collect output files list, iterate pages and save them with corresponding names in the output folder
         m_PRNpagesList = CCommon.GetPagesListFromRanges(abcDoc.PageCount, dataExchange.PrintSettings.sPageRange, dataExchange.PrintSettings.nReverseOrder,
                                                             dataExchange.PrintSettings.nPageRangeSelection, 1, CType(m_LoadingSettings.GetValue("SkipRepeatedPages"), Boolean))
         If IsNothing(m_PRNpagesList) Then
-            Return Utils.RC.invalid_page_range
+            Return Utils.RC.InvalidPageRange
         End If
 
         ' update the member
@@ -2240,19 +2240,19 @@ Friend Class CABCHelper : Inherits CPrintingBase
         FillCustomColorModeForPages(m_PRN_nTotalPageNum, CType(m_LoadingSettings.GetValue("SkipRepeatedPages"), Boolean))
 
         If Not CHelperCallbackBase.StartGrainCallback(Me.m_Callback, Me.m_cbData, m_PRNpagesList.Count) Then
-            Return Utils.RC.stopped_by_callback
+            Return Utils.RC.Cancel
         End If
 
         Dim sJobName As String = CCommon.GetPrintJobName(dataExchange, Nothing, 0)
         eRet = m_PrintersAbilities.Print(dataExchange.PrintSettings, sJobName, New CreatXPSForPrintingDelegate(AddressOf CreateXPSForPrinting), New SetPageSourceDelegate(AddressOf SetPageSource))
-        If Utils.RC.Success <> eRet Then
+        If Utils.RC.Ok <> eRet Then
             Return eRet
         End If
 
         ' Copy processed pages quantity to DE object
         If 0 < m_PRN_nProcessedPagesCounter Then
             dataExchange.nPrintedPages = m_PRN_nProcessedPagesCounter
-            eRet = Utils.RC.Success
+            eRet = Utils.RC.Ok
         End If
 
         Return eRet
@@ -2369,11 +2369,11 @@ Friend Class CABCHelper : Inherits CPrintingBase
     ''' <param name="dataExchange">Some parameters for the helper and additionaly some output information for CC.</param>
     ''' <returns>This function applies sign to document and returns status.</returns>
     Private Function SignFileInternal(ByRef abcDoc As WebSupergoo.ABCpdf10.Doc, ByRef dataExchange As ITaskProc.PDFSign_DataExchange) As Utils.RC
-        Dim eRet As Utils.RC = Utils.RC.unknown_error
+        Dim eRet As Utils.RC = Utils.RC.UndefinedError
 
         ' add the user's signature
         If Not ApplySign(abcDoc, dataExchange.signData) Then
-            Return Utils.RC.processing_doc_FAILED
+            Return Utils.RC.Error
         End If
 
         ' Save output file
@@ -2388,7 +2388,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
         If CCommon.GenerateFilePath(pc, m_sLogFilePath, dataExchange.mw, sFileNane, 218) Then
             eRet = SavePDFFile(abcDoc, sFileNane, sDstPassword, WebSupergoo.ABCpdf10.Operations.PdfConformance.None)
         End If
-        If Utils.RC.Success = eRet Then
+        If Utils.RC.Ok = eRet Then
             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, CFileTools.GetFileLength(sFileNane), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
         End If
 
@@ -2438,7 +2438,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
 
     Public Overrides Function CombineFilesList(ByRef dataExchange As ITaskProc.Combine_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
         ' Operation CombineFilesList doesn't supports by the OnCombine SDK
-        Return Utils.RC.not_implemented_in_helper
+        Return Utils.RC.NotImplemented
     End Function
 
     ''' <summary>
@@ -2501,29 +2501,29 @@ Friend Class CABCHelper : Inherits CPrintingBase
                     Dim oWordAppInfo = appInfo.GetAppInfo(Utils.AppId.Word)
                     Dim oExcelAppInfo = appInfo.GetAppInfo(Utils.AppId.Excel)
                     Dim oPowerPointAppInfo = appInfo.GetAppInfo(Utils.AppId.PowerPoint)
-                    Dim oOOAppInfo = appInfo.GetAppInfo(Utils.AppId.OO)
+                    Dim oOOAppInfo = appInfo.GetAppInfo(Utils.AppId.OpenOffice)
 
                     ' An entry counts only when its status is AsExpected and its version is
                     ' above 12.0, or exactly 12.0 with service pack 2 or later. For example,
                     ' 12.0 SP1 is refused and 14.0 with no service pack is accepted.
-                    If Not IsNothing(oWordAppInfo) AndAlso Utils.AppStatus.AsExpected = oWordAppInfo.status AndAlso (New Version(12, 0) < oWordAppInfo.version Or (New Version(12, 0) = oWordAppInfo.version AndAlso Not (oWordAppInfo.servicePack < 2))) Then
+                    If Not IsNothing(oWordAppInfo) AndAlso Utils.AppStatus.CanUsed = oWordAppInfo.status AndAlso (New Version(12, 0) < oWordAppInfo.version Or (New Version(12, 0) = oWordAppInfo.version AndAlso Not (oWordAppInfo.servicePack < 2))) Then
                         AddItem2Dict(dict, ITaskProc.EFileType.Doc)
                         AddItem2Dict(dict, ITaskProc.EFileType.DocX)
                         AddItem2Dict(dict, ITaskProc.EFileType.Rtf)
                         AddItem2Dict(dict, ITaskProc.EFileType.Wpd)
                         AddItem2Dict(dict, ITaskProc.EFileType.Odt)
                     End If
-                    If Not IsNothing(oExcelAppInfo) AndAlso Utils.AppStatus.AsExpected = oExcelAppInfo.status AndAlso (New Version(12, 0) < oExcelAppInfo.version Or (New Version(12, 0) = oExcelAppInfo.version AndAlso Not (oExcelAppInfo.servicePack < 2))) Then
+                    If Not IsNothing(oExcelAppInfo) AndAlso Utils.AppStatus.CanUsed = oExcelAppInfo.status AndAlso (New Version(12, 0) < oExcelAppInfo.version Or (New Version(12, 0) = oExcelAppInfo.version AndAlso Not (oExcelAppInfo.servicePack < 2))) Then
                         AddItem2Dict(dict, ITaskProc.EFileType.Xls)
                         AddItem2Dict(dict, ITaskProc.EFileType.XlsX)
                         AddItem2Dict(dict, ITaskProc.EFileType.Csv)
                         AddItem2Dict(dict, ITaskProc.EFileType.Ods)
                     End If
-                    If Not IsNothing(oPowerPointAppInfo) AndAlso Utils.AppStatus.AsExpected = oPowerPointAppInfo.status AndAlso (New Version(12, 0) < oPowerPointAppInfo.version Or (New Version(12, 0) = oPowerPointAppInfo.version AndAlso Not (oPowerPointAppInfo.servicePack < 2))) Then
+                    If Not IsNothing(oPowerPointAppInfo) AndAlso Utils.AppStatus.CanUsed = oPowerPointAppInfo.status AndAlso (New Version(12, 0) < oPowerPointAppInfo.version Or (New Version(12, 0) = oPowerPointAppInfo.version AndAlso Not (oPowerPointAppInfo.servicePack < 2))) Then
                         AddItem2Dict(dict, ITaskProc.EFileType.Ppt)
                         AddItem2Dict(dict, ITaskProc.EFileType.PptX)
                     End If
-                    If Not IsNothing(oOOAppInfo) AndAlso Utils.AppStatus.AsExpected = oOOAppInfo.status Then
+                    If Not IsNothing(oOOAppInfo) AndAlso Utils.AppStatus.CanUsed = oOOAppInfo.status Then
                         ' Formats already added by an earlier check are ignored by
                         ' AddItem2Dict, so overlapping lists add nothing twice.
                         AddItem2Dict(dict, ITaskProc.EFileType.Odf)
@@ -2579,9 +2579,9 @@ Friend Class CABCHelper : Inherits CPrintingBase
                 dataExchange.getInfoMode = New List(Of ITaskProc.EGetInfoMode)
                 dataExchange.getInfoMode.Add(ITaskProc.EGetInfoMode.GetPages)
 
-                Return Utils.RC.Success
+                Return Utils.RC.Ok
             Case Else
-                Return Utils.RC.not_implemented_in_helper
+                Return Utils.RC.NotImplemented
         End Select
 
     End Function

@@ -46,7 +46,7 @@ Class CABCImageHelper
                 theDoc.SetFile(dataExchange.sFile)
                 ' Each image frame counts as one page when matched against sPageRange.
                 dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(theDoc.FrameCount, dataExchange.sPageRange, 1, False)
-                Return RC.rcOK
+                Return RC.Ok
             End Using
         Catch ex As System.Exception
             CLogging.ErrorMsgToLog(sLogFilePath, "CABCImageHelper.CalculateTotalPagesQuantity('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
@@ -54,7 +54,7 @@ Class CABCImageHelper
 
         ' Reached only after an exception, so any failure, including an unreadable file, reports
         ' this code with nPages left at 0.
-        Return (RC.rcNotEnoughPagesForRange)
+        Return (RC.InvalidPageRange)
     End Function
 
 
@@ -63,11 +63,11 @@ Class CABCImageHelper
             Case EProcID.peCreatePdfPages
                 dataExchange.srcFilesList = New List(Of EFileType) From {EFileType.Swf, EFileType.Ps}
                 dataExchange.getInfoMode = New List(Of EGetInfoMode) From {EGetInfoMode.GetPages}
-                Return (RC.rcOK)
+                Return (RC.Ok)
 
             ' Every procedure except peCreatePdfPages is reported as having nothing to process.
             Case Else
-                Return (RC.rcNothingToProcess)
+                Return (RC.NoErr_NothingToDo)
         End Select
     End Function
 

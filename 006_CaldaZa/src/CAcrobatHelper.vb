@@ -16,19 +16,19 @@ Friend Class CAcrobatHelper
 #Region "Virtual functions implementations"
 
     Public Overrides Function CalculateColorPagesQuantity(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.ErrorCodes.ERR_HLP_UNSUPPORTED_HELPER_PROC
+        Return Utils.RC.UnsupportedFeature
     End Function
 
     Public Overrides Function GetEmbeddedFilesList(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.ErrorCodes.ERR_HLP_UNSUPPORTED_HELPER_PROC
+        Return Utils.RC.UnsupportedFeature
     End Function
 
     Public Overrides Function CombineFilesList(ByRef dataExchange As ITaskProc.Combine_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.ErrorCodes.ERR_HLP_UNSUPPORTED_HELPER_PROC
+        Return Utils.RC.UnsupportedFeature
     End Function
 
     Public Overrides Function SignFile(ByRef dataExchange As ITaskProc.PDFSign_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.ErrorCodes.ERR_HLP_UNSUPPORTED_HELPER_PROC
+        Return Utils.RC.UnsupportedFeature
     End Function
 
     Public Overrides Function ExtractEmbeddedFiles(ByRef dataExchange As ITaskProc.Extract_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
@@ -68,7 +68,7 @@ Friend Class CAcrobatHelper
         Try
             appServer = CreateObject(sCOMServerID)
         Catch ex As Exception
-            Return Utils.ErrorCodes.ERR_HLP_COM_SERVER_INITIALIZATION_FAILED
+            Return Utils.RC.COMServerCreationFailed
         End Try
 
         Try
@@ -76,10 +76,10 @@ Friend Class CAcrobatHelper
             ' than a failure to create it.
             appServer.Hide()
         Catch ex As Exception
-            Return Utils.ErrorCodes.ERR_HLP_COM_SERVER_REQUESTED_OPERATION_FAILED
+            Return Utils.RC.COMExcept
         End Try
 
-        Return Utils.ErrorCodes.NO_ERROR
+        Return Utils.RC.Ok
     End Function
 
     Public Sub CloseDoc(ByRef acroDoc As CAcrobatDocument)
@@ -103,7 +103,7 @@ Friend Class CAcrobatHelper
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CAcrobatHelper.OpenFile('" & sFile & "') throws an exception: '" & ex.Message & "'")
         End Try
 
-        Return Utils.ErrorCodes.ERR_HLP_FILE_OPEN_FAILED
+        Return Utils.RC.BadOpen
     End Function
 
 #End Region
@@ -113,7 +113,7 @@ Friend Class CAcrobatHelper
     Private Function CalculateTotalPagesQuantityInternal(ByRef acroDoc As CAcrobatDocument, ByRef dataExchange As ITaskProc.GetInfo_DataExchange) As Utils.RC
         Dim iTotalPages As Integer = 0
         Dim eRetVal As Utils.RC = acroDoc.GetPagesQuantity(iTotalPages)
-        If Utils.ErrorCodes.NO_ERROR <> eRetVal Then Return eRetVal
+        If Utils.RC.Ok <> eRetVal Then Return eRetVal
         ' The raw page count is narrowed to the requested sPageRange before it is reported.
         dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(iTotalPages, dataExchange.sPageRange, 1, False)
         Return eRetVal
@@ -125,7 +125,7 @@ Friend Class CAcrobatHelper
         Dim pdDoc As Object = Nothing
         Dim attachmentsList As Object = Nothing
         Dim eRetVal As Utils.RC = acroDoc.GetJSObject(pdDoc)
-        If Utils.ErrorCodes.NO_ERROR <> eRetVal Then Return eRetVal
+        If Utils.RC.Ok <> eRetVal Then Return eRetVal
 
         ' If reading dataobjects throws, the document is treated as having no attachments, and the
         ' call returns success with nothing extracted.
@@ -133,7 +133,7 @@ Friend Class CAcrobatHelper
             attachmentsList = pdDoc.dataobjects
         Catch ex As Exception
             CLogging.SpannedMsgToLog(m_sLogFilePath, "No Attached files found")
-            Return Utils.ErrorCodes.NO_ERROR
+            Return Utils.RC.Ok
         End Try
 
         Try
@@ -163,10 +163,10 @@ Friend Class CAcrobatHelper
             Next
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "ExtractEmbeddedFilesInternal() failed. Exceprion message: " & ex.Message)
-            Return Utils.ErrorCodes.ERR_CLR_COM_SPECIFIC
+            Return Utils.RC.COMExcept
         End Try
 
-        Return Utils.ErrorCodes.NO_ERROR
+        Return Utils.RC.Ok
     End Function
 
     Private Function ConvertFileInternal(ByRef acroDoc As CAcrobatDocument, ByRef dataExchange As ITaskProc.Convert_DataExchange) As Utils.RC
@@ -175,7 +175,7 @@ Friend Class CAcrobatHelper
         Dim sFileExtension As String = CCommon.GetFileExt(dataExchange.SaveSettings)
 
         ' An output format with no known extension is rejected before any path is generated.
-        If IsNothing(sFileExtension) Then Return Utils.ErrorCodes.ERR_HLP_CONVERTER_ER_FORMAT_NOT_SUPPORTED
+        If IsNothing(sFileExtension) Then Return Utils.RC.InvalidConversion
         Dim PathGenInfo As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, _
                                                   sFileExtension, 0, _
                                                   dataExchange.SaveSettings.sOutFolder, _
@@ -189,7 +189,7 @@ Friend Class CAcrobatHelper
         If bRes = False Then
             'spoof output
             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutputFile, 0L, Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
-            Return Utils.ErrorCodes.NO_ERROR
+            Return Utils.RC.Ok
         End If
         CLogging.SpannedMsgToLog(m_sLogFilePath, "sOutFile = " & sOutputFile)
 
@@ -216,12 +216,12 @@ Friend Class CAcrobatHelper
                         saveFormat = "com.callas.preflight.pdfx"
                 End Select
             Case Else
-                Return Utils.ErrorCodes.ERR_HLP_CONVERTER_ER_FORMAT_NOT_SUPPORTED
+                Return Utils.RC.InvalidConversion
         End Select
 
         Dim pdDoc As Object = Nothing
         Dim eRetVal As Utils.RC = acroDoc.GetJSObject(pdDoc)
-        If Utils.ErrorCodes.NO_ERROR <> eRetVal Then Return eRetVal
+        If Utils.RC.Ok <> eRetVal Then Return eRetVal
 
         Try
             ' Any edit operation that carries a page range stops the conversion with
@@ -229,8 +229,8 @@ Friend Class CAcrobatHelper
             ' and saving continues.
             For Each editOper As ITaskProc.CPerPageAction In dataExchange.EditOperationsList
                 If Not String.IsNullOrEmpty(editOper.sPageRange) Then
-                    eRetVal = Utils.ErrorCodes.ERR_HLP_AC_PAGE_CHANGE_DENIED
-                    If Utils.ErrorCodes.NO_ERROR <> eRetVal Then Return eRetVal
+                    eRetVal = Utils.RC.UnsupportedFeature
+                    If Utils.RC.Ok <> eRetVal Then Return eRetVal
                 End If
             Next
         Catch ex As Exception
@@ -247,13 +247,13 @@ Friend Class CAcrobatHelper
             ' is ERR_HLP_CONVERTER_ER_FILE_OPEN even when no exception was thrown.
             If CFileTools.IsFileExists(sOutputFile) Then
                 dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutputFile, CFileTools.GetFileLength(sOutputFile), Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
-                eRetVal = Utils.ErrorCodes.NO_ERROR
+                eRetVal = Utils.RC.Ok
             Else
-                eRetVal = Utils.ErrorCodes.ERR_HLP_CONVERTER_ER_FILE_OPEN
+                eRetVal = Utils.RC.BadOpen
             End If
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CAcrobatHelper.ConvertFileInternal('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-            eRetVal = Utils.ErrorCodes.ERR_HLP_CONVERTER_ER_FILE_OPEN
+            eRetVal = Utils.RC.BadOpen
         End Try
 
         Return eRetVal
@@ -274,7 +274,7 @@ Friend Class CAcrobatHelper
     Private Function OCRFile01(ByRef acroDoc As CAcrobatDocument, ByRef dataExchange As ITaskProc.OCR_DataExchange) As Utils.RC
         Dim newDX As New ITaskProc.Convert_DataExchange(dataExchange)
         Dim eRetVal As Utils.RC = Me.ConvertFileInternal(acroDoc, newDX)
-        If Utils.ErrorCodes.NO_ERROR <> eRetVal Then Return eRetVal
+        If Utils.RC.Ok <> eRetVal Then Return eRetVal
         For Each item In newDX.saOutFilesList
             dataExchange.saOutFilesList.Add(item)
         Next
@@ -282,19 +282,19 @@ Friend Class CAcrobatHelper
     End Function
 
     Private Function OCRFile02(ByRef acroDoc As CAcrobatDocument, ByRef dataExchange As ITaskProc.OCR_DataExchange) As Utils.RC
-        Dim eRetVal As Utils.RC = Utils.ErrorCodes.NO_ERROR
+        Dim eRetVal As Utils.RC = Utils.RC.Ok
         ' The helper ID comes from the "AcrobatWord2PDFHelperId" setting. A missing CDIHelper or
         ' helper gives ERR_HLP_UNINITIALIZED_CLASS.
         Dim awHelperID = m_LoadingSettings.GetValue("AcrobatWord2PDFHelperId")
         Dim awHelper As Object = m_cdiHelper?.GetHelper(CType(awHelperID, ITaskProc.EHelperID))
-        If IsNothing(awHelper) Then Return Utils.ErrorCodes.ERR_HLP_UNINITIALIZED_CLASS
+        If IsNothing(awHelper) Then Return Utils.RC.NotInitialized
         'do MS Word [to DOCX] conversion first, then do [DOCX to] PDF conversion
         Dim newDX As New ITaskProc.Convert_DataExchange(dataExchange) With {.SaveSettings = New ITaskProc.CDOCXSaveSettings() With {.sPageRange = "all", .nMultipageMode = ITaskProc.EMultipageMode.AsIs, .sOutFolder = Me.m_sHelperFolder, .nOverwriteExistingFile = ITaskProc.ExistingFileActions.CreateNewFile}}
         ' The intermediate DOCX covers all pages in AsIs mode and goes into the helper folder as a
         ' new file, not into the caller's output folder.
         eRetVal = Me.ConvertFileInternal(acroDoc, newDX)
 
-        If Utils.ErrorCodes.NO_ERROR <> eRetVal Then Return eRetVal
+        If Utils.RC.Ok <> eRetVal Then Return eRetVal
         ' The Word helper's results are gathered here and appended only after every intermediate
         ' file converts. Because saOutFilesList was cleared on entry, a failure partway leaves it
         ' empty.
@@ -302,7 +302,7 @@ Friend Class CAcrobatHelper
         For Each fd As ITaskProc.CFileData In newDX.saOutFilesList
             Dim newAwDX As New ITaskProc.Convert_DataExchange(dataExchange) With {.sFile = fd.m_sFileName, .helperID = CType(awHelperID, ITaskProc.EHelperID)}
             eRetVal = awHelper.ConvertFile(newAwDX, m_LoadingSettings)
-            If Utils.ErrorCodes.NO_ERROR <> eRetVal Then Return eRetVal
+            If Utils.RC.Ok <> eRetVal Then Return eRetVal
             For Each item In newAwDX.saOutFilesList
                 outFiles.Add(New ITaskProc.CFileData(item))
             Next
@@ -323,7 +323,7 @@ Friend Class CAcrobatHelper
         ' A copy count below 1 is rejected before the document or the COM objects are touched.
         If dataExchange.PrintSettings.nCopies < 1 Then
             CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal() failed: m_nCopiesToPrint = " & dataExchange.PrintSettings.nCopies)
-            Return Utils.ErrorCodes.ERR_HLP_PRN_INTERNAL_HELPER_ERROR
+            Return Utils.RC.InternalError
         End If
 
         ' The counter is reset for every print job because one helper instance handles many files.
@@ -333,11 +333,11 @@ Friend Class CAcrobatHelper
         Dim iTotalPages As Integer = 0
         Dim jsPrintPlatformJavaScriptObject As Object = Nothing
         Dim pdDoc As Object = Nothing
-        Dim eRetVal As Utils.RC = Utils.ErrorCodes.NO_ERROR
+        Dim eRetVal As Utils.RC = Utils.RC.Ok
 
         eRetVal = acroDoc.GetPagesQuantity(iTotalPages)
 
-        If Utils.ErrorCodes.NO_ERROR <> eRetVal Then
+        If Utils.RC.Ok <> eRetVal Then
             Return eRetVal
         End If
 
@@ -347,7 +347,7 @@ Friend Class CAcrobatHelper
         Dim iPagesPartsQty As Integer = sapAdoptedPageRanges.GetItemsQuantity()
         ' An empty adopted range fails before the JavaScript object is fetched or any watermark is
         ' drawn.
-        If iPagesPartsQty < 1 Then Return Utils.ErrorCodes.ERR_HLP_PRN_PAGE_RANGE_IS_EMPTY
+        If iPagesPartsQty < 1 Then Return Utils.RC.EmptyRange
         Try
             ' Watermarks are drawn on the open document before getPrintParams is read. Only text
             ' watermarks are drawn, and a failure in this block returns ERR_HLP_PRN_COM_SPECIFIC.
@@ -363,7 +363,7 @@ Friend Class CAcrobatHelper
             pdDoc = jsPrintPlatformJavaScriptObject.getPrintParams
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal(): Attempt to get access to PrintParams object failed! Exception message: " & ex.Message)
-            Return Utils.ErrorCodes.ERR_HLP_PRN_COM_SPECIFIC
+            Return Utils.RC.PrintError
         End Try
 
         Try
@@ -424,7 +424,7 @@ Friend Class CAcrobatHelper
             End If
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal(): Attempt to change PrintParams variables failed! Exception message: " & ex.Message)
-            Return Utils.ErrorCodes.ERR_HLP_PRN_COM_SPECIFIC
+            Return Utils.RC.PrintError
         End Try
 
         Dim nRangeCtr As Integer = 0
@@ -434,7 +434,7 @@ Friend Class CAcrobatHelper
             pdDoc.NumCopies = dataExchange.PrintSettings.nCopies
             For nRangeCtr = 0 To iPagesPartsQty - 1
                 eRetVal = DoPrint(pdDoc, jsPrintPlatformJavaScriptObject, sapAdoptedPageRanges.GeItem(nRangeCtr))
-                If Utils.ErrorCodes.NO_ERROR <> eRetVal Then Return eRetVal
+                If Utils.RC.Ok <> eRetVal Then Return eRetVal
             Next
             dataExchange.nPrintedPages = m_PRN_nProcessedPagesCounter
         Else
@@ -453,14 +453,14 @@ Friend Class CAcrobatHelper
                     ' 1,1,1,2,2,2.
                     For uCtr = 1 To dataExchange.PrintSettings.nCopies / pdDoc.NumCopies
                         eRetVal = DoPrint(pdDoc, jsPrintPlatformJavaScriptObject, New CRange(i, i))
-                        If Utils.ErrorCodes.NO_ERROR <> eRetVal Then Return eRetVal
+                        If Utils.RC.Ok <> eRetVal Then Return eRetVal
                     Next
                 Next
             Next
             dataExchange.nPrintedPages = m_PRN_nProcessedPagesCounter
         End If
 
-        Return Utils.ErrorCodes.NO_ERROR
+        Return Utils.RC.Ok
     End Function
 
     Private Function DoPrint(ByVal printParams As Object, ByVal jsObj As Object, ByVal range As CRange) As Utils.RC
@@ -474,10 +474,10 @@ Friend Class CAcrobatHelper
             ' adds 6. This sum becomes nPrintedPages.
             m_PRN_nProcessedPagesCounter += (range.m_nLast - range.m_nFirst + 1) * printParams.NumCopies
         Catch ex As Exception
-            Return Utils.ErrorCodes.ERR_HLP_PRN_COM_SPECIFIC
+            Return Utils.RC.PrintError
         End Try
 
-        Return Utils.ErrorCodes.NO_ERROR
+        Return Utils.RC.Ok
     End Function
 
 #End Region
@@ -487,10 +487,10 @@ Friend Class CAcrobatHelper
     ''' ERR_HLP_FILE_OPEN_FAILED. It is not set when processing itself fails.
     ''' </summary>
     Private Function ProcessFile(ByRef dataExchange As ITaskProc.CDataExchange, fpf As CCOMHelper.FileProcessingFunc) As Utils.RC
-        Dim eRetVal As Utils.RC = Utils.ErrorCodes.ERR_HLP_COM_SERVER_REQUESTED_OPERATION_FAILED
+        Dim eRetVal As Utils.RC = Utils.RC.COMExcept
         If Not Ping(m_COMSrv) Then
             eRetVal = CreateCOMServer(m_sCOMServerID, m_COMSrv)
-            If Utils.ErrorCodes.NO_ERROR <> eRetVal Then
+            If Utils.RC.Ok <> eRetVal Then
                 dataExchange.bCanTryAnotherHelper = True
                 Return eRetVal
             End If
@@ -498,8 +498,8 @@ Friend Class CAcrobatHelper
 
         Dim acroDoc As CAcrobatDocument = Nothing
         eRetVal = OpenFile(dataExchange.sFile, acroDoc)
-        If Utils.ErrorCodes.NO_ERROR <> eRetVal Then
-            dataExchange.bCanTryAnotherHelper = (Utils.ErrorCodes.ERR_HLP_FILE_OPEN_FAILED = eRetVal)
+        If Utils.RC.Ok <> eRetVal Then
+            dataExchange.bCanTryAnotherHelper = (Utils.RC.BadOpen = eRetVal)
             Return eRetVal
         End If
 
@@ -549,24 +549,24 @@ Friend Class CAcrobatHelper
                 dataExchange.externalAppsIDs = New List(Of ITaskProc.EAppID) From {ITaskProc.EAppID.Acrobat}
                 If dataExchange.checkInstalledApps Then
                     Dim acrobatInfo As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.Acrobat)
-                    If IsNothing(acrobatInfo) OrElse acrobatInfo.status <> Utils.AppStatus.OK Then Return Utils.ErrorCodes.ERR_HLP_REQUIRED_APP_NOT_INSTALLED
+                    If IsNothing(acrobatInfo) OrElse acrobatInfo.status <> Utils.AppStatus.CanUsed Then Return Utils.RC.ApplicationIsNotInstalled
                 End If
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf, ITaskProc.EFileType.Tiff, ITaskProc.EFileType.Bmp, ITaskProc.EFileType.Jpeg, ITaskProc.EFileType.Png, ITaskProc.EFileType.Gif, ITaskProc.EFileType.Rtf, ITaskProc.EFileType.Text}
                 dataExchange.dstFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf, ITaskProc.EFileType.DocX, ITaskProc.EFileType.XlsX, ITaskProc.EFileType.Rtf}
                 dataExchange.getInfoMode = New List(Of ITaskProc.EGetInfoMode) From {ITaskProc.EGetInfoMode.GetPages}
-                Return Utils.ErrorCodes.NO_ERROR
+                Return Utils.RC.Ok
             Case ITaskProc.EProcID.OCR
                 dataExchange.externalAppsIDs = New List(Of ITaskProc.EAppID) From {ITaskProc.EAppID.Acrobat}
                 If dataExchange.checkInstalledApps Then
                     Dim acrobatInfo As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.Acrobat)
-                    If IsNothing(acrobatInfo) OrElse acrobatInfo.status <> Utils.AppStatus.OK Then Return Utils.ErrorCodes.ERR_HLP_REQUIRED_APP_NOT_INSTALLED
+                    If IsNothing(acrobatInfo) OrElse acrobatInfo.status <> Utils.AppStatus.CanUsed Then Return Utils.RC.ApplicationIsNotInstalled
                 End If
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf, ITaskProc.EFileType.Tiff, ITaskProc.EFileType.Bmp, ITaskProc.EFileType.Jpeg, ITaskProc.EFileType.Png, ITaskProc.EFileType.Gif}
                 dataExchange.dstFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.DocX, ITaskProc.EFileType.XlsX, ITaskProc.EFileType.Rtf}
-                Return Utils.ErrorCodes.NO_ERROR
+                Return Utils.RC.Ok
 
         End Select
-        Return Utils.ErrorCodes.ERR_HLP_UNSUPPORTED_HELPER_PROC
+        Return Utils.RC.UnsupportedFeature
     End Function
 
 End Class

@@ -100,7 +100,7 @@ Friend Class CAsposeCellsHelper
 		excelDoc = Nothing
 		Dim sFile As String = If(dataExchange Is Nothing, Nothing, dataExchange.sFile)
 		If (String.IsNullOrEmpty(sFile)) Then
-			Return Utils.RC.ERR_INVALID_FILE_NAME
+			Return Utils.RC.BadFilename
 		End If
 
 		Dim sExt As String = CFileTools.GetFileExt(sFile)
@@ -121,17 +121,17 @@ Friend Class CAsposeCellsHelper
 
 			Select Case (ce.Code)
 				Case ExceptionType.IncorrectPassword
-					Return Utils.RC.ERR_INVALID_OR_MISSED_PASSWORD
+					Return Utils.RC.IncorrectPassword
 				Case Else
-					Return Utils.RC.ERR_UNABLE_READ_FROM_FILE
+					Return Utils.RC.ReadError
 			End Select
 		End Try
 
 		If (IsNothing(excelDoc)) Then
-			Return Utils.RC.ERR_UNABLE_READ_FROM_FILE
+			Return Utils.RC.ReadError
 		End If
 
-		Return Utils.RC.S_OK
+		Return Utils.RC.Ok
 	End Function
 
 #End Region
@@ -188,7 +188,7 @@ Friend Class CAsposeCellsHelper
 	Private Function DoExportWorkSheet(ByVal excelDoc As Workbook, ByVal ws As Worksheet, ByVal sOutFile As String, ByVal so As PdfSaveOptions, ByVal sPageRange As String) As Utils.RC
 		CLogging.SpannedMsgToLog(m_sLogFilePath, "CAsposeCellsHelper.DoExportWorkSheet() entry")
 		If (IsNothing(excelDoc) Or IsNothing(ws) Or String.IsNullOrEmpty(sOutFile)) Then
-			Return Utils.RC.ERR_BAD_DATA
+			Return Utils.RC.BadData
 		End If
 
 		' DoExport passes one PdfSaveOptions instance for every sheet, so the page window is
@@ -232,7 +232,7 @@ Friend Class CAsposeCellsHelper
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CAsposeCellsHelper.DoExportWorkSheet() throws an exception: '" & ex.Message & "'")
 		End Try
 
-		Return Utils.RC.S_OK
+		Return Utils.RC.Ok
 	End Function
 
 	Private Function ChangeWSPageSetup(ByVal ws As Worksheet, ByVal sPrinterName As String, ByVal nPaperSizeID As Integer, ByVal nPageOrientation As ITaskProc.EPageOrientation, ByVal nScaleMode As ITaskProc.EScaleMode, ByVal nZoomPercent As Integer, ByVal nColorMode As ITaskProc.EPrinterColorMode) As Boolean
@@ -320,7 +320,7 @@ Friend Class CAsposeCellsHelper
 	Private Function DoExport(ByVal excelDoc As Workbook, ByRef dataExchange As ITaskProc.Convert_DataExchange, ByVal outFileType As Integer, ByVal sOutFileExt As String) As Utils.RC
 		CLogging.SpannedMsgToLog(m_sLogFilePath, "CAsposeCellsHelper.DoExport() entry")
 
-		Dim retVal As Utils.RC = Utils.RC.ERR_EXPORT_FILE_TO_PDF
+		Dim retVal As Utils.RC = Utils.RC.FileConvertingFailed
 		Dim sOutFile As String = Nothing
 		Dim lsExcelWS As List(Of String) = CType(m_LoadingSettings.GetValue("XLS.WorksheetNames"), List(Of String))
 		Dim bWbSplitSheets As Boolean = CType(m_LoadingSettings.GetValue("XLS.SplitWorksheets"), Boolean)
@@ -351,7 +351,7 @@ Friend Class CAsposeCellsHelper
 				End Select
 			Case Else
 				'Other file formats are not currently supported
-				Return Utils.RC.ERR_INVALID_ARGUMENT
+				Return Utils.RC.InvalidParameter
 		End Select
 
 		' "*default*" takes precedence: only the active sheet is exported, and the code below
@@ -365,13 +365,13 @@ Friend Class CAsposeCellsHelper
 				' is returned without writing anything.
 				If (Not CCommon.GenerateFilePath(New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, sSheetName), m_sLogFilePath, dataExchange.mw, sOutFile, 218)) Then
 					dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
-					Return Utils.RC.S_OK
+					Return Utils.RC.Ok
 				End If
 
 				ChangeWSPageSetup(ws, sPrinterName, nPaperSizeID, nPageOrientation, nScaleMode, nZoomPercent, nColorMode)
 
 				retVal = DoExportWorkSheet(excelDoc, ws, sOutFile, sPDFSaveOptions, dataExchange.SaveSettings.sPageRange)
-				If (retVal = Utils.RC.S_OK) Then
+				If (retVal = Utils.RC.Ok) Then
 					dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Nothing, dataExchange.mw.Clone, 0, Nothing))
 				End If
 				Return retVal
@@ -388,14 +388,14 @@ Friend Class CAsposeCellsHelper
 					CLogging.SpannedMsgToLog(m_sLogFilePath, "CAsposeCellsHelper.DoExport() attempts to process worksheet '" & ws.Name & "'")
 					If (Not CCommon.GenerateFilePath(New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, ws.Name), m_sLogFilePath, dataExchange.mw, sOutFile, 218)) Then
 						dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
-						retVal = Utils.RC.S_OK
+						retVal = Utils.RC.Ok
 						Continue For
 					End If
 
 					Try
 						ChangeWSPageSetup(ws, sPrinterName, nPaperSizeID, nPageOrientation, nScaleMode, nZoomPercent, nColorMode)
 						retVal = DoExportWorkSheet(excelDoc, ws, sOutFile, sPDFSaveOptions, dataExchange.SaveSettings.sPageRange)
-						If (retVal = Utils.RC.S_OK) Then
+						If (retVal = Utils.RC.Ok) Then
 							dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Nothing, dataExchange.mw.Clone, 0, Nothing))
 						End If
 					Catch ex As Exception
@@ -428,7 +428,7 @@ Friend Class CAsposeCellsHelper
 				retVal = m_PDFHelper.CombineFilesList(datEx, m_LoadingSettings)
 				' On success the parts are deleted and the list is replaced by the merged
 				' output. On failure the parts stay listed and retVal carries the merge error.
-				If (retVal = Utils.RC.S_OK) Then
+				If (retVal = Utils.RC.Ok) Then
 					'Remove split files
 					For Each sFilePath As String In saFilesList
 						CFileTools.RemoveFile(sFilePath)
@@ -446,14 +446,14 @@ Friend Class CAsposeCellsHelper
 					CLogging.SpannedMsgToLog(m_sLogFilePath, "CAsposeCellsHelper.DoExport() attempts to process worksheet '" & ws.Name & "'")
 					If (Not CCommon.GenerateFilePath(New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, ws.Name), m_sLogFilePath, dataExchange.mw, sOutFile, 218)) Then
 						dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
-						retVal = Utils.RC.S_OK
+						retVal = Utils.RC.Ok
 						Continue For
 					End If
 
 					Try
 						ChangeWSPageSetup(ws, sPrinterName, nPaperSizeID, nPageOrientation, nScaleMode, nZoomPercent, nColorMode)
 						retVal = DoExportWorkSheet(excelDoc, ws, sOutFile, sPDFSaveOptions, dataExchange.SaveSettings.sPageRange)
-						If (retVal = Utils.RC.S_OK) Then
+						If (retVal = Utils.RC.Ok) Then
 							dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Nothing, dataExchange.mw.Clone, 0, Nothing))
 						End If
 					Catch ex As Exception
@@ -477,7 +477,7 @@ Friend Class CAsposeCellsHelper
 				dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
 			End If
 
-			Return Utils.RC.S_OK
+			Return Utils.RC.Ok
 		End If
 	End Function
 
@@ -485,7 +485,7 @@ Friend Class CAsposeCellsHelper
 		CLogging.SpannedMsgToLog(m_sLogFilePath, "CAsposeCellsHelper.ConvertFileInternal() entry")
 		Dim sOutFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
 		If (IsNothing(sOutFileExt)) Then
-			Return Utils.RC.ERR_INVALID_ARGUMENT
+			Return Utils.RC.InvalidParameter
 		End If
 
 		Try
@@ -497,9 +497,9 @@ Friend Class CAsposeCellsHelper
 			End Select
 		Catch ex As Exception
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CAsposeCellsHelper.ConvertFileInternal('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-			Return Utils.RC.ERR_UNKNOWN
+			Return Utils.RC.UndefinedError
 		End Try
-		Return Utils.RC.ERR_INVALID_ARGUMENT
+		Return Utils.RC.InvalidParameter
 	End Function
 
 	Private Function ProcessFile(ByRef dataExchange As ITaskProc.CDataExchange, ByVal fpf As CCOMHelper.FileProcessingFunc) As Utils.RC
@@ -511,7 +511,7 @@ Friend Class CAsposeCellsHelper
 		SetLicense()
 
 		Dim rc As Utils.RC = OpenFile(dataExchange, excelDoc)
-		If (rc <> Utils.RC.S_OK) Then
+		If (rc <> Utils.RC.Ok) Then
 			' Only an open failure marks the file for another helper; failures inside fpf
 			' leave the flag as it is.
 			dataExchange.bCanTryAnotherHelper = True
@@ -545,12 +545,12 @@ Friend Class CAsposeCellsHelper
 					' Pages are counted without the SkipRepeatedPages setting.
 					dataExchange.nPages += CCommon.CalculateTotalPagesQuantity(wsRender.PageCount, dataExchange.sPageRange, 1, False)
 				Next
-				Return Utils.RC.S_OK
+				Return Utils.RC.Ok
 			ElseIf (CExcelHelper.FindStringInList(lsExcelWS, "*default*", True)) Then
 				Dim ws As Worksheet = excelDoc.Worksheets(excelDoc.Worksheets.ActiveSheetIndex)
 				Dim wsRender = New SheetRender(ws, imageOptions)
 				dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(wsRender.PageCount, dataExchange.sPageRange, 1, False)
-				Return Utils.RC.S_OK
+				Return Utils.RC.Ok
 			Else
 				For Each ws As Worksheet In excelDoc.Worksheets
 					If (CExcelHelper.FindStringInList(lsExcelWS, ws.Name, True)) Then
@@ -561,13 +561,13 @@ Friend Class CAsposeCellsHelper
 						Exit For
 					End If
 				Next
-				Return Utils.RC.S_OK
+				Return Utils.RC.Ok
 			End If
 		Catch ex As Exception
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CAsposeCellsHelper.CalculateTotalPagesQuantity('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
 		End Try
 
-		Return Utils.RC.ERR_EXPORT_FILE_TO_PDF
+		Return Utils.RC.FileConvertingFailed
 	End Function
 
 #End Region
@@ -594,7 +594,7 @@ Friend Class CAsposeCellsHelper
 				wbRender.ToPrinter(ps, CFileTools.GetFileNameExt(dataExchange.sFile))
 				dataExchange.nPrintedPages = (nTotalPages * ps.Copies)
 
-				Return Utils.RC.S_OK
+				Return Utils.RC.Ok
 			Else
 				Dim ranges As CRangesCollection = New CRangesCollection
 				Dim sAdoptedPageRange As String = CCommon.GetAdoptedPageRange(dataExchange.PrintSettings.sPageRange, nTotalPages, 1, CType(m_LoadingSettings.GetValue("SkipRepeatedPages"), Boolean))
@@ -602,7 +602,7 @@ Friend Class CAsposeCellsHelper
 				Dim nRangesQuantity As Integer = ranges.GetItemsQuantity()
 
 				If (nRangesQuantity < 1) Then
-					Return Utils.RC.ERR_INVALID_COMMAND_ARG
+					Return Utils.RC.InvalidParameter
 				End If
 
 				For nIndex As Integer = 0 To nRangesQuantity - 1
@@ -629,10 +629,10 @@ Friend Class CAsposeCellsHelper
 		Catch ex As Exception
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CAsposeCellsHelper.PrintWorkBook('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
 			dataExchange.bCanTryAnotherHelper = True
-			Return Utils.RC.ERR_PRINT_FILE
+			Return Utils.RC.PrintError
 		End Try
 
-		Return Utils.RC.S_OK
+		Return Utils.RC.Ok
 	End Function
 
 	Private Function PrintWorkSheet(ByVal ws As Worksheet, ByVal dataExchange As ITaskProc.Print_DataExchange, ByVal ps As PrinterSettings) As Utils.RC
@@ -652,7 +652,7 @@ Friend Class CAsposeCellsHelper
 				wsRender.ToPrinter(ps, CFileTools.GetFileNameExt(dataExchange.sFile))
 
 				dataExchange.nPrintedPages = (nTotalPages * wsPS.nCopies)
-				Return Utils.RC.S_OK
+				Return Utils.RC.Ok
 			Else
 				Dim ranges As CRangesCollection = New CRangesCollection
 				Dim sAdoptedPageRange As String = CCommon.GetAdoptedPageRange(wsPS.sPageRange, nTotalPages, 1, CType(m_LoadingSettings.GetValue("SkipRepeatedPages"), Boolean))
@@ -660,7 +660,7 @@ Friend Class CAsposeCellsHelper
 				Dim nRangesQuantity As Integer = ranges.GetItemsQuantity()
 
 				If (nRangesQuantity < 1) Then
-					Return Utils.RC.ERR_INVALID_COMMAND_ARG
+					Return Utils.RC.InvalidParameter
 				End If
 
 				For nIndex As Integer = 0 To nRangesQuantity - 1
@@ -679,12 +679,12 @@ Friend Class CAsposeCellsHelper
 				Dim lsSelectedPages As List(Of Integer) = CCommon.GetPagesListFromRanges(nTotalPages, sAdoptedPageRange, CBool(wsPS.nReverseOrder), wsPS.nPageRangeSelection, 1, CType(m_LoadingSettings.GetValue("SkipRepeatedPages"), Boolean))
 				' If no page list is returned, one page per copy is counted.
 				dataExchange.nPrintedPages = ((If(IsNothing(lsSelectedPages), 1, CInt(lsSelectedPages.Count))) * wsPS.nCopies)
-				Return Utils.RC.S_OK
+				Return Utils.RC.Ok
 			End If
 		Catch ex As Exception
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CAsposeCellsHelper.PrintWorksheet('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
 			dataExchange.bCanTryAnotherHelper = True
-			Return Utils.RC.ERR_PRINT_FILE
+			Return Utils.RC.PrintError
 		End Try
 	End Function
 
@@ -731,21 +731,21 @@ Friend Class CAsposeCellsHelper
 		' These checks return before anything is sent to a printer.
 		If (dataExchange.PrintSettings.nCopies < 1) Then
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal() failed: m_nCopiesToPrint = " & dataExchange.PrintSettings.nCopies)
-			Return Utils.RC.ERR_INVALID_PARAM_IN_INI
+			Return Utils.RC.InvalidParameter
 		End If
 
 		If (String.IsNullOrEmpty(dataExchange.PrintSettings.sPrinterName)) Then
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal() failed: Invalid printer name")
-			Return Utils.RC.ERR_INVALID_PARAM_IN_INI
+			Return Utils.RC.InvalidParameter
 		End If
 
 		If (String.IsNullOrEmpty(dataExchange.PrintSettings.sPageRange)) Then
-			Return Utils.RC.ERR_INVALID_COMMAND_ARG
+			Return Utils.RC.InvalidParameter
 		End If
 
 		Dim lsExcelWS As List(Of String) = CType(m_LoadingSettings.GetValue("XLS.WorksheetNames"), List(Of String))
 
-		Dim retVal As Utils.RC = Utils.RC.ERR_NOTHING_TO_PROCESS
+		Dim retVal As Utils.RC = Utils.RC.NoErr_NothingToDo
 
 		Dim ps As PrinterSettings = FillPrinterSettings(dataExchange)
 
@@ -756,7 +756,7 @@ Friend Class CAsposeCellsHelper
 				For Each ws As Worksheet In excelDoc.Worksheets
 					If ws.VisibilityType = VisibilityType.Visible Then
 						retVal = PrintWorkSheet(ws, dataExchange, ps)
-						If (retVal <> Utils.RC.S_OK) Then
+						If (retVal <> Utils.RC.Ok) Then
 							Exit For
 						End If
 					End If
@@ -775,7 +775,7 @@ Friend Class CAsposeCellsHelper
 			For Each ws As Worksheet In excelDoc.Worksheets
 				If (CExcelHelper.FindStringInList(lsExcelWS, ws.Name, True)) Then
 					retVal = PrintWorkSheet(ws, dataExchange, ps)
-					If (retVal <> Utils.RC.S_OK) Then
+					If (retVal <> Utils.RC.Ok) Then
 						Exit For
 					End If
 				End If
@@ -833,9 +833,9 @@ Friend Class CAsposeCellsHelper
 				dataExchange.getInfoMode = New List(Of ITaskProc.EGetInfoMode) From {
 						ITaskProc.EGetInfoMode.GetPages
 						}
-				Return Utils.RC.S_OK
+				Return Utils.RC.Ok
 		End Select
-		Return Utils.RC.ERR_HELPER_NOT_FOUND
+		Return Utils.RC.ExeLaunchError
 	End Function
 
 #Region "GetFilesList Functionality Implementation"
@@ -847,7 +847,7 @@ Friend Class CAsposeCellsHelper
 		CLogging.SpannedMsgToLog(m_sLogFilePath, "CAsposeCellsHelper.WorkSheet2TheList() entry")
 
 		If (IsNothing(ws) OrElse IsNothing(ws.Cells)) Then
-			Return Utils.RC.ERR_INVALID_DOCUMENT_FORMAT
+			Return Utils.RC.FileFormatNotSupported
 		End If
 
 		Dim bCommit As Boolean = False
@@ -866,10 +866,10 @@ Friend Class CAsposeCellsHelper
 				End If
 			Next
 		Catch ex As Exception
-			Return Utils.RC.ERR_INVALID_DOCUMENT_FORMAT
+			Return Utils.RC.FileFormatNotSupported
 		End Try
 		If (Not myTitlesList.Any) Then
-			Return Utils.RC.ERR_INVALID_DOCUMENT_FORMAT
+			Return Utils.RC.FileFormatNotSupported
 		End If
 
 		For nRow As Object = 1 To nMaxRow
@@ -905,10 +905,10 @@ Friend Class CAsposeCellsHelper
 
 		' S_OK is returned only if at least one row was added.
 		If bCommit Then
-			Return Utils.RC.S_OK
+			Return Utils.RC.Ok
 		End If
 
-		Return Utils.RC.ERR_INVALID_DOCUMENT_FORMAT
+		Return Utils.RC.FileFormatNotSupported
 	End Function
 
 	Private Function GetFilesListInternal(ByRef excelDoc As Object, ByRef dataExchange As ITaskProc.GetList_DataExchange) As Utils.RC
@@ -916,7 +916,7 @@ Friend Class CAsposeCellsHelper
 		Dim filesList As New List(Of Dictionary(Of String, String))
 
 		Dim lsExcelWS As List(Of String) = CType(m_LoadingSettings.GetValue("XLS.WorksheetNames"), List(Of String))
-		Dim retVal As Utils.RC = Utils.RC.ERR_NOTHING_TO_PROCESS
+		Dim retVal As Utils.RC = Utils.RC.NoErr_NothingToDo
 
 		If (CExcelHelper.FindStringInList(lsExcelWS, "*all*", True)) Then
 			' Per-sheet results are ignored here; the outcome depends only on whether any
@@ -924,7 +924,7 @@ Friend Class CAsposeCellsHelper
 			For Each ws In excelDoc.Worksheets
 				WorkSheet2TheList(ws, dataExchange, filesList)
 			Next
-			retVal = If(filesList.Any, Utils.RC.S_OK, Utils.RC.ERR_INVALID_DOCUMENT_FORMAT)
+			retVal = If(filesList.Any, Utils.RC.Ok, Utils.RC.FileFormatNotSupported)
 		ElseIf (CExcelHelper.FindStringInList(lsExcelWS, "*default*", True)) Then
 			Dim ws As Object = excelDoc.Worksheets(excelDoc.Worksheets.ActiveSheetIndex)
 			retVal = WorkSheet2TheList(ws, dataExchange, filesList)
@@ -938,7 +938,7 @@ Friend Class CAsposeCellsHelper
 			Next
 		End If
 
-		If (retVal <> Utils.RC.S_OK) Then
+		If (retVal <> Utils.RC.Ok) Then
 			Return retVal
 		End If
 

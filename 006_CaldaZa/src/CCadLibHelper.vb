@@ -25,23 +25,23 @@ Friend Class CCadLibHelper
     Public m_PrintersAbilities As CPrintersAbilities = Nothing
 
     Public Overrides Function CalculateColorPagesQuantity(ByRef dataExchange As GetInfo_DataExchange, ByVal ls As CLoadingSettings) As RC
-        Return RC.ENotSupported
+        Return RC.UnsupportedFeature
     End Function
 
     Public Overrides Function GetEmbeddedFilesList(ByRef dataExchange As GetInfo_DataExchange, ByVal ls As CLoadingSettings) As RC
-        Return RC.ENotSupported
+        Return RC.UnsupportedFeature
     End Function
 
     Public Overrides Function ExtractEmbeddedFiles(ByRef dataExchange As Extract_DataExchange, ByVal ls As CLoadingSettings) As RC
-        Return RC.ENotSupported
+        Return RC.UnsupportedFeature
     End Function
 
     Public Overrides Function CombineFilesList(ByRef dataExchange As Combine_DataExchange, ByVal ls As CLoadingSettings) As RC
-        Return RC.ENotSupported
+        Return RC.UnsupportedFeature
     End Function
 
     Public Overrides Function SignFile(ByRef dataExchange As PDFSign_DataExchange, ByVal ls As CLoadingSettings) As RC
-        Return RC.ENotSupported
+        Return RC.UnsupportedFeature
     End Function
 
     Public Overrides Sub Dispose()
@@ -128,9 +128,9 @@ Friend Class CCadLibHelper
             myModel = WW.Cad.IO.CadReader.Read(sFile, True)
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CCadLibHelper.OpenFile('" & sFile & "') throws an exception: '" & ex.Message & "'")
-            Return RC.EOpenFile
+            Return RC.BadOpen
         End Try
-        Return RC.EOk
+        Return RC.Ok
     End Function
 
     ''' <summary>
@@ -411,7 +411,7 @@ Friend Class CCadLibHelper
     Private Function Export2PDF(ByVal myModel As DxfModel, ByVal dataExchange As Convert_DataExchange) As RC
         CLogging.SpannedMsgToLog(m_sLogFilePath, "CCadLibHelper.Export2PDF() entry")
         If IsNothing(myModel) Then
-            Return RC.ENothingToDo
+            Return RC.NoErr_NothingToDo
         End If
 
         Dim defExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
@@ -477,7 +477,7 @@ Friend Class CCadLibHelper
             Select Case sWorksheet
                 Case "*default*"
                     If Not StartGrainCallback(m_Callback, m_cbData, 1) Then
-                        Return RC.ECanceled
+                        Return RC.Cancel
                     End If
 
                     ' The model layout is used when the header asks to show model space or
@@ -492,7 +492,7 @@ Friend Class CCadLibHelper
                     ' reported with zero length and EOk is returned at once.
                     If Not CCommon.GenerateFilePath(genInfo, m_sLogFilePath, dataExchange.mw, sFilePath, 218) Then
                         dataExchange.saOutFilesList.Add(New CFileData(sFilePath, 0, #12:00:00 AM#, dataExchange.mw.Clone, 0, #12:00:00 AM#))
-                        Return RC.EOk
+                        Return RC.Ok
                     End If
 
                     ' Disposing the exporter completes and closes the file before its length
@@ -513,7 +513,7 @@ Friend Class CCadLibHelper
 
                 Case "*all*"
                     If Not StartGrainCallback(m_Callback, m_cbData, myModel.OrderedLayouts.Count) Then
-                        Return RC.ECanceled
+                        Return RC.Cancel
                     End If
 
                     Dim sFilePath As String
@@ -523,23 +523,23 @@ Friend Class CCadLibHelper
                     ' file is kept only when its layout was drawn and the file is not empty.
                     If CBool(splitWorksheets) Then
                         For Each lt As DxfLayout In myModel.OrderedLayouts
-                            res = RC.EAborted
+                            res = RC.UserAbort
                             Dim fileLength As Integer = 0
 
                             Dim genInfo As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, defExt, 0, dataExchange.SaveSettings.sOutFolder, 0, lt.Name)
                             sFilePath = Nothing
                             If Not CCommon.GenerateFilePath(genInfo, m_sLogFilePath, dataExchange.mw, sFilePath, 218) Then
                                 dataExchange.saOutFilesList.Add(New CFileData(sFilePath, 0, #12:00:00 AM#, dataExchange.mw.Clone, 0, #12:00:00 AM#))
-                                res = RC.EOk
+                                res = RC.Ok
                             Else
 
                                 Using pdfExporter = New MyPDFExporter(System.IO.File.Create(sFilePath))
                                     If AddLayoutToPdfExporter(pdfExporter.GetExporterInstance(), gfxConfig, myModel, Nothing, lt) Then
                                         nPagesQuantity += 1
-                                        res = RC.EOk
+                                        res = RC.Ok
                                     End If
                                 End Using
-                                If res = RC.EOk Then
+                                If res = RC.Ok Then
                                     fileLength = CInt(CFileTools.GetFileLength(sFilePath))
                                 End If
                                 If fileLength > 0 Then
@@ -555,7 +555,7 @@ Friend Class CCadLibHelper
                         sFilePath = Nothing
                         If Not CCommon.GenerateFilePath(genInfo, m_sLogFilePath, dataExchange.mw, sFilePath, 218) Then
                             dataExchange.saOutFilesList.Add(New CFileData(sFilePath, 0, #12:00:00 AM#, dataExchange.mw.Clone, 0, #12:00:00 AM#))
-                            Return RC.EOk
+                            Return RC.Ok
                         End If
 
                         ' Combined mode puts every drawable layout as a page into one file.
@@ -578,27 +578,27 @@ Friend Class CCadLibHelper
                     ' layout gets its own file.
                     Dim wsName As String = CType(m_LoadingSettings.GetValue("CAD.WorksheetName"), String)
                     If Not StartGrainCallback(m_Callback, m_cbData, 1) Then
-                        Return RC.ECanceled
+                        Return RC.Cancel
                     End If
                     For Each lt As DxfLayout In myModel.OrderedLayouts
                         If String.Compare(lt.Name, wsName, True) = 0 Then
-                            Dim res As RC = RC.EAborted
+                            Dim res As RC = RC.UserAbort
                             Dim fileLength As Integer = 0
 
                             Dim genInfo As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, defExt, 0, dataExchange.SaveSettings.sOutFolder, 0, lt.Name)
                             Dim sFilePath As String = Nothing
                             If Not CCommon.GenerateFilePath(genInfo, m_sLogFilePath, dataExchange.mw, sFilePath, 218) Then
-                                res = RC.EOk
+                                res = RC.Ok
                                 dataExchange.saOutFilesList.Add(New CFileData(sFilePath, 0, #12:00:00 AM#, dataExchange.mw.Clone, 0, #12:00:00 AM#))
                             Else
 
                                 Using pdfExporter = New MyPDFExporter(System.IO.File.Create(sFilePath))
                                     If AddLayoutToPdfExporter(pdfExporter.GetExporterInstance(), gfxConfig, myModel, Nothing, lt) Then
                                         nPagesQuantity += 1
-                                        res = RC.EOk
+                                        res = RC.Ok
                                     End If
                                 End Using
-                                If res = RC.EOk Then
+                                If res = RC.Ok Then
                                     fileLength = CInt(CFileTools.GetFileLength(sFilePath))
                                 End If
                                 If fileLength > 0 Then
@@ -613,16 +613,16 @@ Friend Class CCadLibHelper
             End Select
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CCadLibHelper.Export2PDF() throws an exception: '" & ex.Message & "'")
-            Return RC.ECreateFile
+            Return RC.CantCreateFile
         End Try
 
         ' Only drawn pages count. Files reported through a declined path do not, so such a
         ' call can still end in ENothingToDo.
         If nPagesQuantity > 0 Then
-            Return RC.EOk
+            Return RC.Ok
         End If
 
-        Return RC.ENothingToDo
+        Return RC.NoErr_NothingToDo
     End Function
 
     ''' <summary>
@@ -632,16 +632,16 @@ Friend Class CCadLibHelper
     Private Function ConvertFileInternal(ByRef myModel As DxfModel, ByRef dataExchange As ITaskProc.Convert_DataExchange) As RC
         CLogging.SpannedMsgToLog(m_sLogFilePath, "CCadLibHelper.ConvertFileInternal() entry")
 
-        Dim res As RC = RC.ENothingToDo
+        Dim res As RC = RC.NoErr_NothingToDo
         If IsNothing(CCommon.GetFileExt(dataExchange.SaveSettings)) Then
-            Return RC.ESrcClassNotSupportDstClass
+            Return RC.InvalidConversion
         End If
         ' Exact type comparison: a subclass of CPDFSaveSettings is reported as
         ' EDstFormatNotSupported.
         If dataExchange.SaveSettings.GetType() = GetType(CPDFSaveSettings) Then
             res = Export2PDF(myModel, dataExchange)
         Else
-            res = RC.EDstFormatNotSupported
+            res = RC.InvalidConversion
         End If
 
         Return res
@@ -656,10 +656,10 @@ Friend Class CCadLibHelper
             dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(PageCount, dataExchange.sPageRange, 1, False)
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CCadLibHelper.CalculateTotalPagesQuantity('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-            Return RC.EAborted
+            Return RC.UserAbort
         End Try
 
-        Return RC.EOk
+        Return RC.Ok
     End Function
 
     Private Sub RemoveBrokenPOLYLINEentities(ByRef myModel As DxfModel)
@@ -704,7 +704,7 @@ Friend Class CCadLibHelper
         Using docCallbackHolder As New CHelperCallbackBase.CDocumentCallbackHolder(m_Callback, m_cbData)
             Dim myModel As DxfModel = Nothing
             Dim res As RC = OpenFile(dataExchange.sFile, myModel)
-            If res = RC.EOk Then
+            If res = RC.Ok Then
                 RemoveBrokenPOLYLINEentities(myModel)
                 res = fpf(myModel, dataExchange)
             End If
@@ -730,7 +730,7 @@ Friend Class CCadLibHelper
     Public Overrides Function PrintFile(ByRef dataExchange As Print_DataExchange, ByVal ls As CLoadingSettings) As RC
         m_LoadingSettings = ls
 
-        Return RC.ENotSupported
+        Return RC.UnsupportedFeature
     End Function
 
     Public Overrides Function FillHelperInfo(ByVal appInfo As Utils.AppsInfo, ByVal dataExchange As ITaskProc.CHelperInfo, ByVal ls As CLoadingSettings) As RC
@@ -740,9 +740,9 @@ Friend Class CCadLibHelper
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Dxf, ITaskProc.EFileType.Dwg}
                 dataExchange.dstFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf}
                 dataExchange.getInfoMode = New List(Of ITaskProc.EGetInfoMode) From {ITaskProc.EGetInfoMode.GetPages}
-                Return RC.EOk
+                Return RC.Ok
             Case Else
-                Return RC.ENotSupported
+                Return RC.UnsupportedFeature
         End Select
     End Function
 

@@ -46,13 +46,13 @@ Public Class CChromeHelper
         ' rejected as unsupported.
         If Not (                                                    _
           dataExchange.SaveSettings.GetType() Is GetType(CPDFSaveSettings)) Then
-            Return Utils.RC.eUnsupportedFileFormat
+            Return Utils.RC.FileFormatNotSupported
         End If
 
         Dim sChromeExePath As String = GetChromeExePath()
         ' Nothing from both lookups means the browser is not installed.
         If True = IsNothing(sChromeExePath) Then
-            Return Utils.RC.eProcessIsNotInstalled
+            Return Utils.RC.ApplicationIsNotInstalled
         End If
         CLogging.SpannedMsgToLog(m_sLogFilePath, _
           "sChromeExePath = '" & sChromeExePath & "'")
@@ -62,7 +62,7 @@ Public Class CChromeHelper
 
         Dim sDstFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
         If IsNothing(sDstFileExt) Then
-            Return Utils.RC.eUnsupportedFileFormat
+            Return Utils.RC.FileFormatNotSupported
         End If
 
         Dim pathinfo As New CPathGeneratorInfo(dataExchange.SaveSettings.nOverwriteExistingFile, dataExchange.sFile, _
@@ -76,7 +76,7 @@ Public Class CChromeHelper
 
             dataExchange.saOutFilesList.Add(New CFileData(sOutFilePath, 0, DateTime.MinValue, _
               dataExchange.mw.Clone(), 0, DateTime.MinValue))
-            Return Utils.RC.eOK
+            Return Utils.RC.Ok
         End If
 
         Dim sFileURI As New System.Uri(dataExchange.sFile)
@@ -89,7 +89,7 @@ Public Class CChromeHelper
         If 0 <> nExitCode Then
             CLogging.SpannedMsgToLog(m_sLogFilePath, _
               "CallExecutable() exit code value is: " & nExitCode.ToString())
-            Return Utils.RC.eExitFromExternalApp
+            Return Utils.RC.PluginTerminatedUnexpectedly
         End If
 
         ' A zero exit code is not enough. The file is recorded only if it appears within the same
@@ -98,9 +98,9 @@ Public Class CChromeHelper
             dataExchange.saOutFilesList.Add(New CFileData(sOutFilePath, _
               CFileTools.GetFileLength(sOutFilePath), DateTime.MinValue, _
               dataExchange.mw.Clone(), 0, DateTime.MinValue))
-            Return Utils.RC.eOK
+            Return Utils.RC.Ok
         End If
-        Return Utils.RC.eExitFromExternalApp
+        Return Utils.RC.PluginTerminatedUnexpectedly
     End Function
 
     ''' <summary>
@@ -115,19 +115,19 @@ Public Class CChromeHelper
                   EAppID.Chrome}
                 If dataExchange.checkInstalledApps Then
                     Dim appInfoItem As Utils.AppsInfo.AppItemInfo = _
-                      appInfo.GetAppInfo(Utils.AppId.eChrome)
+                      appInfo.GetAppInfo(Utils.AppId.Chrome)
                     If IsNothing(appInfoItem) OrElse _
-                      appInfoItem.status <> Utils.AppStatus.eInstalled Then
-                        Return Utils.RC.eProcessIsNotInstalled
+                      appInfoItem.status <> Utils.AppStatus.CanUsed Then
+                        Return Utils.RC.ApplicationIsNotInstalled
                     End If
                 End If
                 dataExchange.srcFilesList = New List(Of EFileType)() From { _
                   EFileType.Html}
                 dataExchange.dstFilesList = New List(Of EFileType)() From { _
                   EFileType.Pdf}
-                Return Utils.RC.eOK
+                Return Utils.RC.Ok
             Case Else
-                Return Utils.RC.eProcedureIsNotSupported
+                Return Utils.RC.UnsupportedFeature
         End Select
     End Function
 

@@ -178,15 +178,15 @@ Public Class CCommon
 	End Function
 
 	Public Shared Function AddRangeToList(r As CRange, ByRef lstPages As List(Of Integer)) As Utils.RC
-		If (IsNothing(r)) Then Return Utils.RC.ERR_INVALID_PARAMETER1
-		If (IsNothing(lstPages)) Then Return Utils.RC.ERR_INVALID_PARAMETER2
+		If (IsNothing(r)) Then Return Utils.RC.InvalidParameter
+		If (IsNothing(lstPages)) Then Return Utils.RC.InvalidParameter
 
 		' Both ends are inclusive; when m_nFirst is greater than m_nLast nothing is added.
 		For p As Int32 = r.m_nFirst To r.m_nLast
 			lstPages.Add(p)
 		Next
 
-		Return Utils.RC.S_OK
+		Return Utils.RC.Ok
 	End Function
 
 	Public Shared Function HtmlEncode(ByVal s As String) As String
@@ -312,7 +312,7 @@ not_add_char:
 
 	Public Shared Function RenderOutputFilename(pgi As CPathGeneratorInfo, sLogFilePath As String, mw As Utils.MacrosWrapper) As String
 		Dim sTmp As String = RenderMacroString(mw.outFileNameTemplate.TrimEnd, pgi, sLogFilePath, mw)
-		Dim sFilepath As String = sTmp.MakeSafeFilename("_"c)
+		Dim sFilepath As String = Logging.FileHelpers.ReplaceInvalidFileNameChars(sTmp, "_"c)
 
 		Dim sFilename As String = CFileTools.GetFileName(sFilepath)
 		Dim sFileExt As String = CFileTools.GetFileExt(sFilepath)

@@ -2,7 +2,6 @@ Option Strict Off
 Option Explicit On
 Imports System.IO
 Imports Independentsoft.Email.Mime.Header
-Imports CaldaZa.ITaskProc
 Imports WW.Cad.IO
 Imports EO.Pdf.Internal.Html.Css
 Imports CaldaZa.Utils
@@ -37,8 +36,8 @@ Partial Public Class CDIHelper
                     ' Single-image formats are counted here as one page with the page range
                     ' applied. These are the only branches that compute nPaperSheets in this
                     ' method.
-                    dataExchange.nPages = Utils.CCommon.CalculateTotalPagesQuantity(1, dataExchange.sPageRange, 1, False)
-                    dataExchange.nPaperSheets = Utils.CCommon.GetPaperSheetsQuantity(dataExchange.nPages, dataExchange.nDuplexMode, dataExchange.sPrinterName, GetPrintersAbilities())
+                    dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(1, dataExchange.sPageRange, 1, False)
+                    dataExchange.nPaperSheets = CCommon.GetPaperSheetsQuantity(dataExchange.nPages, dataExchange.nDuplexMode, dataExchange.sPrinterName, GetPrintersAbilities())
                     ForecastTotalPagesQuantity = RC.OK
                 Case ".tif", ".tiff", ".gif", ".dcx", ".snp", ".dcm", ".dic"
                     ' When GetHelper returns Nothing, the null-conditional call yields Nothing and
@@ -53,7 +52,7 @@ Partial Public Class CDIHelper
                     ' Word returns RC.NoAspose, so any other Word error is returned unchanged.
                     If RC.OK <> ForecastTotalPagesQuantity Then
                         ForecastTotalPagesQuantity = If(GetHelper(ITaskProc.EHelperID.Word)?.CalculateTotalPagesQuantity(dataExchange, ls), RC.InvalidOperation) 'If Aspose not applicable for specific MS Word file
-                        If RC.NoAspose = ForecastTotalPagesQuantity Then
+                        If RC.FailedToLoadProductDll = ForecastTotalPagesQuantity Then
                             ForecastTotalPagesQuantity = If(GetHelper(ITaskProc.EHelperID.OpenOffice)?.CalculateTotalPagesQuantity(dataExchange, ls), RC.InvalidOperation) 'If Aspose and MS Word not applicable
                         End If
                     End If
@@ -72,7 +71,7 @@ Partial Public Class CDIHelper
                     ForecastTotalPagesQuantity = If(GetHelper(ITaskProc.EHelperID.PowerPoint)?.CalculateTotalPagesQuantity(dataExchange, ls), RC.InvalidOperation)
                     ' Only RC.NoAspose from PowerPoint leads to OpenOffice. Any other PowerPoint
                     ' failure is returned as is.
-                    If RC.NoAspose = ForecastTotalPagesQuantity Then
+                    If RC.FailedToLoadProductDll = ForecastTotalPagesQuantity Then
                         ForecastTotalPagesQuantity = If(GetHelper(ITaskProc.EHelperID.OpenOffice)?.CalculateTotalPagesQuantity(dataExchange, ls), RC.InvalidOperation) 'If PowerPoint is not installed for example
                     End If
                 Case ".odp"
@@ -88,7 +87,7 @@ Partial Public Class CDIHelper
                     ' failure, then OpenOffice only when Excel returns RC.NoAspose.
                     If RC.OK <> ForecastTotalPagesQuantity Then
                         ForecastTotalPagesQuantity = If(GetHelper(ITaskProc.EHelperID.Excel)?.CalculateTotalPagesQuantity(dataExchange, ls), RC.InvalidOperation) 'If Aspose not applicable
-                        If RC.NoAspose = ForecastTotalPagesQuantity Then
+                        If RC.FailedToLoadProductDll = ForecastTotalPagesQuantity Then
                             ForecastTotalPagesQuantity = If(GetHelper(ITaskProc.EHelperID.OpenOffice)?.CalculateTotalPagesQuantity(dataExchange, ls), RC.InvalidOperation) 'If Aspose and MS Excel not applicable
                         End If
                     End If

@@ -24,7 +24,7 @@ Partial Public Class CDIHelper
         dataExchange.nPages = 0
 
         'Fix rc 
-        Dim retCode As Utils.RC = Utils.RC.GS_UNKNOWNROPS
+        Dim retCode As Utils.RC = Utils.RC.UnsupportedFileType
 
         Try
             ' Lower-casing makes the extension match case-insensitive.
@@ -38,12 +38,12 @@ Partial Public Class CDIHelper
                     ' If GetHelper returns Nothing, the ?. call yields Nothing and
                     ' GS_HELPERNOTFOUND is returned.
                     retCode = If(GetHelper(ITaskProc.EHelperID.GDIImage)?.
-                        CalculateColorPagesQuantity(dataExchange, ls), Utils.RC.GS_HELPERNOTFOUND)
+                        CalculateColorPagesQuantity(dataExchange, ls), Utils.RC.ExeLaunchError)
 
                 Case ".msg", ".eml", ".emlx", ".ics"
 
                     retCode = If(GetHelper(ITaskProc.EHelperID.Outlook)?.
-                        CalculateColorPagesQuantity(dataExchange, ls), Utils.RC.GS_HELPERNOTFOUND)
+                        CalculateColorPagesQuantity(dataExchange, ls), Utils.RC.ExeLaunchError)
 
                 Case ".pdf", ".xps", ".oxps", ".psd", ".eps", ".swf", ".ps", ".pdb",
                      ".doc", ".dot", ".docx", ".dotx", ".docm", ".dotm", ".rtf", ".odt", ".txt", ".htm", ".html",
@@ -52,19 +52,19 @@ Partial Public Class CDIHelper
                      ".wpd", ".mht"
 
                     retCode = If(GetHelper(ITaskProc.EHelperID.ABCPDF)?.
-                        CalculateColorPagesQuantity(dataExchange, ls), Utils.RC.GS_HELPERNOTFOUND)
+                        CalculateColorPagesQuantity(dataExchange, ls), Utils.RC.ExeLaunchError)
 
             End Select
         Catch ex As Exception
             ErrorMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.ForecastColorPagesQuantity() exception: " & ex.Message)
 
             ' Returning here skips the nPages sum and ClearHelperFolder, unlike the normal path.
-            Return Utils.RC.GS_INTERNALERROR
+            Return Utils.RC.InternalError
         End Try
 
         ' Only a successful forecast sets nPages, as grayscale plus color pages (for example 3 + 2
         ' gives 5). On failure it keeps the zero set above.
-        If retCode = Utils.RC.SUCCESS Then 'Hot fix for empty nPages
+        If retCode = Utils.RC.Ok Then 'Hot fix for empty nPages
             dataExchange.nPages = dataExchange.nGrayPages + dataExchange.nColorPages
         End If
 
@@ -75,14 +75,14 @@ Partial Public Class CDIHelper
 
     Private Function GetEmbeddedFilesList(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
         SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetEmbeddedFilesList() entry")
-        Dim retCode As Utils.RC = Utils.RC.GS_UNKNOWNROPS
+        Dim retCode As Utils.RC = Utils.RC.UnsupportedFileType
 
         Try
             Dim ext As String = CFileTools.GetFileExt(dataExchange.sFile).ToLower()
             Select Case ext
                 Case ".pdf"
 
-                    retCode = If(GetHelper(ITaskProc.EHelperID.PatagamesPdfium)?.GetEmbeddedFilesList(dataExchange, ls), Utils.RC.GS_HELPERNOTFOUND)
+                    retCode = If(GetHelper(ITaskProc.EHelperID.PatagamesPdfium)?.GetEmbeddedFilesList(dataExchange, ls), Utils.RC.ExeLaunchError)
 
                 Case ".msg", ".eml", ".emlx"
 
@@ -91,16 +91,16 @@ Partial Public Class CDIHelper
                     ' When the setting gives Nothing, mail attachments fall back to the Rebex
                     ' helper.
                     nMsgExtractAttachmentsHelperId = If(IsNothing(nMsgExtractAttachmentsHelperId), ITaskProc.EHelperID.Rebex, nMsgExtractAttachmentsHelperId)
-                    retCode = If(GetHelper(nMsgExtractAttachmentsHelperId)?.GetEmbeddedFilesList(dataExchange, ls), Utils.RC.GS_HELPERNOTFOUND)
+                    retCode = If(GetHelper(nMsgExtractAttachmentsHelperId)?.GetEmbeddedFilesList(dataExchange, ls), Utils.RC.ExeLaunchError)
 
                 Case ".zip", ".rar", ".tar", ".gz", ".bz2", ".lz", ".xz", ".7z"
-                    retCode = If(GetHelper(ITaskProc.EHelperID.SharpCompress)?.GetEmbeddedFilesList(dataExchange, ls), Utils.RC.GS_HELPERNOTFOUND)
+                    retCode = If(GetHelper(ITaskProc.EHelperID.SharpCompress)?.GetEmbeddedFilesList(dataExchange, ls), Utils.RC.ExeLaunchError)
 
                 Case ".pst", ".ost"
-                    retCode = If(GetHelper(ITaskProc.EHelperID.PST)?.GetEmbeddedFilesList(dataExchange, ls), Utils.RC.GS_HELPERNOTFOUND)
+                    retCode = If(GetHelper(ITaskProc.EHelperID.PST)?.GetEmbeddedFilesList(dataExchange, ls), Utils.RC.ExeLaunchError)
 
                 Case ".p7m"
-                    retCode = If(GetHelper(ITaskProc.EHelperID.P7M)?.GetEmbeddedFilesList(dataExchange, ls), Utils.RC.GS_HELPERNOTFOUND)
+                    retCode = If(GetHelper(ITaskProc.EHelperID.P7M)?.GetEmbeddedFilesList(dataExchange, ls), Utils.RC.ExeLaunchError)
             End Select
         Catch ex As Exception
             ' Unlike ForecastColorPagesQuantity, the exception is not returned. retCode keeps its

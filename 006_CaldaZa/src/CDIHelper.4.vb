@@ -17,7 +17,7 @@ Partial Public Class CDIHelper
     Private Function GetPageSizes(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
 
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetPageSizes() entry")
-        Dim iRet As Utils.RC = Utils.RC.rcE_UNSUPPORTED_FILE_TYPE
+        Dim iRet As Utils.RC = Utils.RC.UnsupportedFileType
         Try
             Dim sFileExt As String
             sFileExt = CFileTools.GetFileExt(dataExchange.sFile).ToLowerInvariant
@@ -27,10 +27,10 @@ Partial Public Class CDIHelper
                 ' A missing helper makes obj?. yield Nothing, which maps to rcE_LOAD_DOC. The call
                 ' is late-bound, so a helper without this method throws, and iRet keeps
                 ' rcE_UNSUPPORTED_FILE_TYPE.
-                iRet = If(obj?.GetPageSizes(dataExchange, ls), Utils.RC.rcE_LOAD_DOC)
+                iRet = If(obj?.GetPageSizes(dataExchange, ls), Utils.RC.FileLoadingFailed)
             Else
                 Dim obj As Object = Me.GetHelper(ITaskProc.EHelperID.GPHelper)
-                iRet = If(obj?.GetPageSizes(dataExchange, ls), Utils.RC.rcE_LOAD_DOC)
+                iRet = If(obj?.GetPageSizes(dataExchange, ls), Utils.RC.FileLoadingFailed)
             End If
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetPageSizes() exception: " & ex.Message)
@@ -43,7 +43,7 @@ Partial Public Class CDIHelper
     Public Function GetFileInfo(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
 
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetFileInfo() entry")
-        Dim iRet As Utils.RC = Utils.RC.rcE_UNEXPECTED
+        Dim iRet As Utils.RC = Utils.RC.InternalError
         Dim sOrigFile As String = dataExchange.sFile
         ' Counters are zeroed so values from an earlier call never survive a failed or skipped
         ' step.
@@ -64,24 +64,24 @@ Partial Public Class CDIHelper
                         ' These image formats count as one page, and the requested page range is
                         ' applied to that single page.
                         dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(1, dataExchange.sPageRange, 1, False)
-                        iRet = Utils.RC.rcSUCCESS
+                        iRet = Utils.RC.Ok
                     Case Else
                         Try
                             ' An exception here leaves iRet at rcE_UNEXPECTED, which skips the
                             ' paper sheet estimate below.
-                            iRet = If(Not IsNothing(obj), obj.CalculateTotalPagesQuantity(dataExchange, ls), Utils.RC.rcE_LOAD_DOC)
+                            iRet = If(Not IsNothing(obj), obj.CalculateTotalPagesQuantity(dataExchange, ls), Utils.RC.FileLoadingFailed)
                         Catch ex As Exception
                             CLogging.ErrorMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetFileInfo() exception: " & ex.Message)
                         End Try
                 End Select
 
                 ' Paper sheets are only computed from a page count that succeeded.
-                If iRet = Utils.RC.rcSUCCESS Then
+                If iRet = Utils.RC.Ok Then
                     Dim ai As New Utils.AppsInfo
                     Dim hi As New ITaskProc.CHelperInfo With {.procedureID = ITaskProc.EProcID.PrintDuplex}
                     ' Duplex is used only when the helper reports rcSUCCESS for PrintDuplex. In
                     ' every other case the sheet count is for one-sided printing.
-                    Dim bDuplexPrinting As Boolean = If(Not IsNothing(obj), Utils.RC.rcSUCCESS = obj.FillHelperInfo(ai, hi, ls), False)
+                    Dim bDuplexPrinting As Boolean = If(Not IsNothing(obj), Utils.RC.Ok = obj.FillHelperInfo(ai, hi, ls), False)
                     dataExchange.nPaperSheets = CCommon.GetPaperSheetsQuantity(dataExchange.nPages, If(bDuplexPrinting, dataExchange.nDuplexMode, ITaskProc.EDuplexMode.eNone), dataExchange.sPrinterName, Me.GetPrintersAbilities())
                 End If
 
@@ -89,7 +89,7 @@ Partial Public Class CDIHelper
 
             If (dataExchange.nMode And ITaskProc.EGetInfoMode.GetNotEmptyPages) <> 0 Then
                 Try
-                    iRet = If(Not IsNothing(obj), obj.GetNotEmptyPages(dataExchange, ls), Utils.RC.rcE_LOAD_DOC)
+                    iRet = If(Not IsNothing(obj), obj.GetNotEmptyPages(dataExchange, ls), Utils.RC.FileLoadingFailed)
                 Catch ex As Exception
                     CLogging.ErrorMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetFileInfo() exception: " & ex.Message)
                 End Try
@@ -97,7 +97,7 @@ Partial Public Class CDIHelper
 
             If (dataExchange.nMode And ITaskProc.EGetInfoMode.GetBarcodes) <> 0 Then
                 Try
-                    iRet = If(Not IsNothing(obj), obj.GetBarcodes(dataExchange, ls), Utils.RC.rcE_LOAD_DOC)
+                    iRet = If(Not IsNothing(obj), obj.GetBarcodes(dataExchange, ls), Utils.RC.FileLoadingFailed)
                 Catch ex As Exception
                     CLogging.ErrorMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetFileInfo() exception: " & ex.Message)
                 End Try
@@ -116,13 +116,13 @@ Partial Public Class CDIHelper
     Public Function GetDocInfo(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
 
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetDocInfo() entry")
-        Dim iRet As Utils.RC = Utils.RC.rcE_UNEXPECTED
+        Dim iRet As Utils.RC = Utils.RC.InternalError
         Dim sOrigFile As String = dataExchange.sFile
         Using fsrc As New CSrcFileKeeper(dataExchange.sFile, m_gs?.m_sLogFilePath, Me.GetHelperFolder(), m_gs.m_bUseCopyOfTheSourceFile)
 
             If (dataExchange.nMode And ITaskProc.EGetInfoMode.GetPages) <> 0 Then
                 iRet = Me.ForecastTotalPagesQuantity(dataExchange, ls)
-                If iRet <> Utils.RC.rcSUCCESS Then
+                If iRet <> Utils.RC.Ok Then
                     ' Page and color counts stop the sequence on failure. Later steps do not, so
                     ' their iRet is the last one run. The Using block still disposes fsrc on this
                     ' early Return.
@@ -133,7 +133,7 @@ Partial Public Class CDIHelper
 
             If (dataExchange.nMode And ITaskProc.EGetInfoMode.GetColorPages) <> 0 Then
                 iRet = Me.ForecastColorPagesQuantity(dataExchange, ls)
-                If iRet <> Utils.RC.rcSUCCESS Then
+                If iRet <> Utils.RC.Ok Then
                     dataExchange.sFile = sOrigFile
                     Return iRet
                 End If
@@ -178,7 +178,7 @@ Partial Public Class CDIHelper
 
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.ValidateSettings(Convert_DataExchange) entry")
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcE_BAD_DATA
+            Return Utils.RC.BadData
         End If
 
         ' The output folder is created before the source is checked, so it can exist even when the
@@ -188,7 +188,7 @@ Partial Public Class CDIHelper
                 CFileTools.CreateFolder(dataExchange.SaveSettings.sOutFolder)
             Catch ex As Exception
                 CLogging.ErrorMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.ValidateSettings() throws an exception: '" & ex.Message & "'")
-                Return Utils.RC.rcE_CREATE_FOLDER
+                Return Utils.RC.CantCreateFolder
             End Try
         End If
 
@@ -201,30 +201,30 @@ Partial Public Class CDIHelper
                     ' swallowed and the method ends in rcE_NOT_EXIST.
                     Dim uri As Uri = New Uri(dataExchange.sFile)
                     CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "URL detected")
-                    Return Utils.RC.rcSUCCESS
+                    Return Utils.RC.Ok
                 End If
             Catch ex As Exception
 
             End Try
             CLogging.ErrorMsgToLog(m_gs?.m_sLogFilePath, "Unable to find file: '" & dataExchange.sFile & "'")
-            Return Utils.RC.rcE_NOT_EXIST
+            Return Utils.RC.FileNotFound
         End If
 
-        Return Utils.RC.rcSUCCESS
+        Return Utils.RC.Ok
     End Function
 
     Public Function ConvertFile(ByRef dataExchange As ITaskProc.Convert_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
 
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.ConvertFile() entry")
         Dim iRet As Utils.RC = ValidateSettings(dataExchange)
-        If iRet <> Utils.RC.rcSUCCESS Then
+        If iRet <> Utils.RC.Ok Then
             Return iRet
         End If
         Dim sOrigFile As String = dataExchange.sFile
         Try
             Using src As New CSrcFileKeeper(dataExchange.sFile, m_gs?.m_sLogFilePath, Me.GetHelperFolder(), m_gs?.m_bUseCopyOfTheSourceFile)
                 Dim obj As Object = Me.GetHelper(dataExchange.helperID)
-                iRet = If(obj?.ConvertFile(dataExchange, ls), Utils.RC.rcE_LOAD_DOC)
+                iRet = If(obj?.ConvertFile(dataExchange, ls), Utils.RC.FileLoadingFailed)
                 Me.ClearHelperFolder()
             End Using
             dataExchange.sFile = sOrigFile
@@ -235,7 +235,7 @@ Partial Public Class CDIHelper
             If ex.Data.Contains("rc") Then
                 iRet = ex.Data("rc")
             Else
-                iRet = Utils.RC.rcE_CALL_APPLICATION
+                iRet = Utils.RC.ExeLaunchError
             End If
         End Try
         Return iRet
@@ -247,14 +247,14 @@ Partial Public Class CDIHelper
     Private Function ValidateSettings(ByVal dataExchange As ITaskProc.Extract_DataExchange) As Utils.RC
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.ValidateSettings(Extract_DataExchange) entry")
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcE_BAD_DATA
+            Return Utils.RC.BadData
         End If
 
         ' Unlike conversion, extraction accepts no URL, and the source must exist before the
         ' output folder is created.
         If Not CFileTools.IsFileExists(dataExchange.sFile) Then
             CLogging.ErrorMsgToLog(m_gs?.m_sLogFilePath, "Unable to find file: '" & dataExchange.sFile & "'")
-            Return Utils.RC.rcE_NOT_EXIST
+            Return Utils.RC.FileNotFound
         End If
 
         If Not CFileTools.IsFileExists(dataExchange.sOutFolder) Then
@@ -262,18 +262,18 @@ Partial Public Class CDIHelper
                 CFileTools.CreateFolder(dataExchange.sOutFolder)
             Catch ex As Exception
                 CLogging.ErrorMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.ValidateSettings() throws an exception: '" & ex.Message & "'")
-                Return Utils.RC.rcE_CREATE_FOLDER
+                Return Utils.RC.CantCreateFolder
             End Try
         End If
 
-        Return Utils.RC.rcSUCCESS
+        Return Utils.RC.Ok
     End Function
 
     Public Function ExtractEmbeddedFiles(ByRef dataExchange As ITaskProc.Extract_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
 
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.ExtractEmbeddedFiles() entry")
         Dim iRet As Utils.RC = ValidateSettings(dataExchange)
-        If iRet <> Utils.RC.rcSUCCESS Then
+        If iRet <> Utils.RC.Ok Then
             Return iRet
         End If
 
@@ -281,7 +281,7 @@ Partial Public Class CDIHelper
         Using src As New CSrcFileKeeper(dataExchange.sFile, m_gs?.m_sLogFilePath, Me.GetHelperFolder(), m_gs?.m_bUseCopyOfTheSourceFile)
             Dim obj As Object = Me.GetHelper(dataExchange.helperID)
             ' A missing helper yields rcE_LOAD_DOC through the null-conditional call.
-            iRet = If(obj?.ExtractEmbeddedFiles(dataExchange, ls), Utils.RC.rcE_LOAD_DOC)
+            iRet = If(obj?.ExtractEmbeddedFiles(dataExchange, ls), Utils.RC.FileLoadingFailed)
             Me.ClearHelperFolder()
         End Using
         dataExchange.sFile = sOrigFile
@@ -317,7 +317,7 @@ Partial Public Class CDIHelper
 
         Dim obj As Object = Me.GetHelper(helperID)
         ' When no helper is found, the result is rcE_NOT_INIT_PRINTER_MODULE.
-        Dim iRet As Utils.RC = If(obj?.FillHelperInfo(GetAppInfo(), dataExchange, ls), Utils.RC.rcE_NOT_INIT_PRINTER_MODULE)
+        Dim iRet As Utils.RC = If(obj?.FillHelperInfo(GetAppInfo(), dataExchange, ls), Utils.RC.PrinterError)
         Return iRet
     End Function
 

@@ -16,7 +16,7 @@ Partial Public Class CDIHelper
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.ValidateSettings(OCR_DataExchange) entry")
 
         If IsNothing(dataExchange) Then
-            Return Utils.RC.IncorrectDataExchangeObject
+            Return Utils.RC.InvalidDataExchangePtr
         End If
 
         ' The source must exist before any output folder is created, so a missing source
@@ -34,11 +34,11 @@ Partial Public Class CDIHelper
                 CFileTools.CreateFolder(dataExchange.SaveSettings.sOutFolder)
             Catch ex As Exception
                 CLogging.ErrorMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.ValidateSettings() throws an exception: '" & ex.Message & "'")
-                Return Utils.RC.CannotCreateOutputFolder
+                Return Utils.RC.CantCreateOutputFolder
             End Try
         End If
 
-        Return Utils.RC.eOK
+        Return Utils.RC.Ok
     End Function
 
     Public Function OCRFile(ByRef dataExchange As OCR_DataExchange, ByVal ls As CLoadingSettings) As Utils.RC
@@ -57,7 +57,7 @@ Partial Public Class CDIHelper
         Using oSrcFileKeeper As New CSrcFileKeeper(dataExchange.sFile, m_gs?.m_sLogFilePath, GetHelperFolder(), m_gs?.m_bUseCopyOfTheSourceFile)
             ' If GetHelper returns Nothing, the ?. call yields Nothing and If substitutes
             ' UnsupportedFormat; an unknown helperID therefore fails without an exception.
-            rc = If(GetHelper(dataExchange.helperID)?.OCRFile(dataExchange, ls), Utils.RC.UnsupportedFormat)
+            rc = If(GetHelper(dataExchange.helperID)?.OCRFile(dataExchange, ls), Utils.RC.FileFormatNotSupported)
             ' Runs inside the Using block, so the helper folder is cleared before the keeper
             ' is disposed.
             ClearHelperFolder()
@@ -75,14 +75,14 @@ Partial Public Class CDIHelper
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.ValidateSettings(Print_DataExchange) entry")
 
         If IsNothing(dataExchange) Then
-            Return Utils.RC.IncorrectDataExchangeObject
+            Return Utils.RC.InvalidDataExchangePtr
         End If
         If IsNothing(dataExchange.PrintSettings) Then
-            Return Utils.RC.IncorrectDataExchangeObject
+            Return Utils.RC.InvalidDataExchangePtr
         End If
         ' An existing local file is accepted first, before any URL check.
         If CFileTools.IsFileExists(dataExchange.sFile) Then
-            Return Utils.RC.eOK
+            Return Utils.RC.Ok
         End If
 
         ' A path that is not an existing file is still accepted as a URL. If the string is
@@ -92,7 +92,7 @@ Partial Public Class CDIHelper
             If CCommon.IsURL(dataExchange.sFile) Then
                 Dim u As New Uri(dataExchange.sFile)
                 CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "URL detected")
-                Return Utils.RC.eOK
+                Return Utils.RC.Ok
             End If
         Catch ex As Exception
         End Try
@@ -118,7 +118,7 @@ Partial Public Class CDIHelper
                 GetPrintersAbilities()?.ReleaseSession(dataExchange.PrintSettings.sPrinterName)
             End If
 
-            rc = If(GetHelper(dataExchange.helperID)?.PrintFile(dataExchange, ls), Utils.RC.UnsupportedFormat)
+            rc = If(GetHelper(dataExchange.helperID)?.PrintFile(dataExchange, ls), Utils.RC.FileFormatNotSupported)
             ClearHelperFolder()
         End Using
 
@@ -132,15 +132,15 @@ Partial Public Class CDIHelper
 #Region "Combine files"
     Private Function ValidateSettings(ByVal dataExchange As Combine_DataExchange) As Utils.RC
         If IsNothing(dataExchange) Then
-            Return Utils.RC.IncorrectDataExchangeObject
+            Return Utils.RC.InvalidDataExchangePtr
         End If
         ' A missing or empty list is rejected, but individual entries are not checked for
         ' existence here; the handler receives the paths as given.
         If IsNothing(dataExchange.saFilesList) OrElse Not dataExchange.saFilesList.Any() Then
-            Return Utils.RC.FilesListIsEmpty
+            Return Utils.RC.FileListIsEmpty
         End If
 
-        Return Utils.RC.eOK
+        Return Utils.RC.Ok
     End Function
 
     Public Function CombineFilesList(ByRef dataExchange As Combine_DataExchange, ByVal ls As CLoadingSettings) As Utils.RC
@@ -152,7 +152,7 @@ Partial Public Class CDIHelper
 
         ' No source-file keeper is used for lists, so the handler works on the listed paths
         ' directly.
-        rc = If(GetHelper(dataExchange.helperID)?.CombineFilesList(dataExchange, ls), Utils.RC.UnsupportedFormat)
+        rc = If(GetHelper(dataExchange.helperID)?.CombineFilesList(dataExchange, ls), Utils.RC.FileFormatNotSupported)
         ClearHelperFolder()
         Return rc
     End Function
@@ -161,13 +161,13 @@ Partial Public Class CDIHelper
 #Region "Collage files"
     Private Function ValidateSettings(ByVal dataExchange As Collage_DataExchange) As Utils.RC
         If IsNothing(dataExchange) Then
-            Return Utils.RC.IncorrectDataExchangeObject
+            Return Utils.RC.InvalidDataExchangePtr
         End If
         If IsNothing(dataExchange.saFilesList) OrElse Not dataExchange.saFilesList.Any() Then
-            Return Utils.RC.FilesListIsEmpty
+            Return Utils.RC.FileListIsEmpty
         End If
 
-        Return Utils.RC.eOK
+        Return Utils.RC.Ok
     End Function
 
     Public Function CollageFilesList(ByRef dataExchange As Collage_DataExchange, ByVal ls As CLoadingSettings) As Utils.RC
@@ -177,7 +177,7 @@ Partial Public Class CDIHelper
             Return rc
         End If
 
-        rc = If(GetHelper(dataExchange.helperID)?.CollageFilesList(dataExchange, ls), Utils.RC.UnsupportedFormat)
+        rc = If(GetHelper(dataExchange.helperID)?.CollageFilesList(dataExchange, ls), Utils.RC.FileFormatNotSupported)
         ClearHelperFolder()
         Return rc
     End Function
@@ -188,7 +188,7 @@ Partial Public Class CDIHelper
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.ValidateSettings(GetList_DataExchange) entry")
 
         If IsNothing(dataExchange) Then
-            Return Utils.RC.IncorrectDataExchangeObject
+            Return Utils.RC.InvalidDataExchangePtr
         End If
 
         ' Only the container file is checked; no output folder is needed for listing.
@@ -197,7 +197,7 @@ Partial Public Class CDIHelper
             Return Utils.RC.FileNotFound
         End If
 
-        Return Utils.RC.eOK
+        Return Utils.RC.Ok
     End Function
 
     Public Function GetFilesList(ByRef dataExchange As GetList_DataExchange, ByVal ls As CLoadingSettings) As Utils.RC
@@ -207,7 +207,7 @@ Partial Public Class CDIHelper
             Return rc
         End If
 
-        rc = If(GetHelper(dataExchange.helperID)?.GetFilesList(dataExchange, ls), Utils.RC.UnsupportedFormat)
+        rc = If(GetHelper(dataExchange.helperID)?.GetFilesList(dataExchange, ls), Utils.RC.FileFormatNotSupported)
         ClearHelperFolder()
         Return rc
     End Function
@@ -216,18 +216,18 @@ Partial Public Class CDIHelper
 #Region "Print files"
     Private Function ValidateSettings(ByVal dataExchange As PrintList_DataExchange) As Utils.RC
         If IsNothing(dataExchange) Then
-            Return Utils.RC.IncorrectDataExchangeObject
+            Return Utils.RC.InvalidDataExchangePtr
         End If
         If IsNothing(dataExchange.CommonPrintSettings) Then
-            Return Utils.RC.IncorrectDataExchangeObject
+            Return Utils.RC.InvalidDataExchangePtr
         End If
         ' Only a missing list is rejected; an empty itemsList passes validation and is left to
         ' the handler.
         If IsNothing(dataExchange.itemsList) Then
-            Return Utils.RC.IncorrectDataExchangeObject
+            Return Utils.RC.InvalidDataExchangePtr
         End If
 
-        Return Utils.RC.eOK
+        Return Utils.RC.Ok
     End Function
 
     Public Function PrintFiles(ByRef dataExchange As PrintList_DataExchange, ByVal ls As CLoadingSettings) As Utils.RC
@@ -243,7 +243,7 @@ Partial Public Class CDIHelper
             GetPrintersAbilities()?.ReleaseSession(dataExchange.CommonPrintSettings.sPrinterName)
         End If
 
-        rc = If(GetHelper(dataExchange.helperID)?.PrintFiles(dataExchange, ls), Utils.RC.UnsupportedFormat)
+        rc = If(GetHelper(dataExchange.helperID)?.PrintFiles(dataExchange, ls), Utils.RC.FileFormatNotSupported)
         ClearHelperFolder()
         Return rc
     End Function
@@ -255,10 +255,10 @@ Partial Public Class CDIHelper
     ''' </summary>
     Private Function ValidateSettings(ByVal dataExchange As IMAP_FoldersList_DataExchange) As Utils.RC
         If IsNothing(dataExchange) Then
-            Return Utils.RC.IncorrectDataExchangeObject
+            Return Utils.RC.InvalidDataExchangePtr
         End If
 
-        Return Utils.RC.eOK
+        Return Utils.RC.Ok
     End Function
 
     Public Function CheckIMAPConnection(ByRef dataExchange As IMAP_CheckConnection_DataExchange, ByVal ls As CLoadingSettings) As Utils.RC
@@ -268,7 +268,7 @@ Partial Public Class CDIHelper
             Return rc
         End If
 
-        rc = If(GetHelper(dataExchange.helperID)?.CheckConnection(dataExchange, ls), Utils.RC.UnsupportedFormat)
+        rc = If(GetHelper(dataExchange.helperID)?.CheckConnection(dataExchange, ls), Utils.RC.FileFormatNotSupported)
         ClearHelperFolder()
         Return rc
     End Function
@@ -280,7 +280,7 @@ Partial Public Class CDIHelper
             Return rc
         End If
 
-        rc = If(GetHelper(dataExchange.helperID)?.GetFoldersList(dataExchange, ls), Utils.RC.UnsupportedFormat)
+        rc = If(GetHelper(dataExchange.helperID)?.GetFoldersList(dataExchange, ls), Utils.RC.FileFormatNotSupported)
         ClearHelperFolder()
         Return rc
     End Function
@@ -289,10 +289,10 @@ Partial Public Class CDIHelper
 #Region "Get IMAP messages list"
     Private Function ValidateSettings(ByVal dataExchange As IMAP_MessagesList_DataExchange) As Utils.RC
         If IsNothing(dataExchange) Then
-            Return Utils.RC.IncorrectDataExchangeObject
+            Return Utils.RC.InvalidDataExchangePtr
         End If
 
-        Return Utils.RC.eOK
+        Return Utils.RC.Ok
     End Function
 
     Public Function GetIMAPMessagesList(ByRef dataExchange As IMAP_MessagesList_DataExchange, ByVal ls As CLoadingSettings) As Utils.RC
@@ -302,7 +302,7 @@ Partial Public Class CDIHelper
             Return rc
         End If
 
-        rc = If(GetHelper(dataExchange.helperID)?.GetMessagesList(dataExchange, ls), Utils.RC.UnsupportedFormat)
+        rc = If(GetHelper(dataExchange.helperID)?.GetMessagesList(dataExchange, ls), Utils.RC.FileFormatNotSupported)
         ClearHelperFolder()
         Return rc
     End Function
@@ -311,10 +311,10 @@ Partial Public Class CDIHelper
 #Region "Get IMAP messages"
     Private Function ValidateSettings(ByVal dataExchange As IMAP_Messages_DataExchange) As Utils.RC
         If IsNothing(dataExchange) Then
-            Return Utils.RC.IncorrectDataExchangeObject
+            Return Utils.RC.InvalidDataExchangePtr
         End If
 
-        Return Utils.RC.eOK
+        Return Utils.RC.Ok
     End Function
 
     Public Function GetIMAPMessages(ByRef dataExchange As IMAP_Messages_DataExchange, ByVal ls As CLoadingSettings) As Utils.RC
@@ -324,7 +324,7 @@ Partial Public Class CDIHelper
             Return rc
         End If
 
-        rc = If(GetHelper(dataExchange.helperID)?.GetMessages(dataExchange, ls), Utils.RC.UnsupportedFormat)
+        rc = If(GetHelper(dataExchange.helperID)?.GetMessages(dataExchange, ls), Utils.RC.FileFormatNotSupported)
         ClearHelperFolder()
         Return rc
     End Function
@@ -333,10 +333,10 @@ Partial Public Class CDIHelper
 #Region "IMAP Message action"
     Private Function ValidateSettings(ByVal dataExchange As IMAP_MessagesActions_DataExchange) As Utils.RC
         If IsNothing(dataExchange) Then
-            Return Utils.RC.IncorrectDataExchangeObject
+            Return Utils.RC.InvalidDataExchangePtr
         End If
 
-        Return Utils.RC.eOK
+        Return Utils.RC.Ok
     End Function
 
     Public Function DoIMAPMessageActions(ByRef dataExchange As IMAP_MessagesActions_DataExchange, ByVal ls As CLoadingSettings) As Utils.RC
@@ -346,7 +346,7 @@ Partial Public Class CDIHelper
             Return rc
         End If
 
-        rc = If(GetHelper(dataExchange.helperID)?.DoIMAPMessageActions(dataExchange, ls), Utils.RC.UnsupportedFormat)
+        rc = If(GetHelper(dataExchange.helperID)?.DoIMAPMessageActions(dataExchange, ls), Utils.RC.FileFormatNotSupported)
         ClearHelperFolder()
         Return rc
     End Function
@@ -363,7 +363,7 @@ Partial Public Class CDIHelper
 
         ' Unlike the other entry points, this one does not call ClearHelperFolder after the
         ' handler returns.
-        rc = If(GetHelper(dataExchange.helperID)?.GetMessageInfoList(dataExchange, ls), Utils.RC.UnsupportedFormat)
+        rc = If(GetHelper(dataExchange.helperID)?.GetMessageInfoList(dataExchange, ls), Utils.RC.FileFormatNotSupported)
         Return rc
     End Function
 #End Region

@@ -20,13 +20,13 @@ Partial Public Class CDIHelper
     ' The ValidateSettings overload is picked at compile time from the declared type of
     ' dataExchange. Each overload checks only its own exchange type.
     Dim nRet As Utils.RC = ValidateSettings(dataExchange)
-    If (nRet <> Utils.RC.eOK) Then Return nRet
+    If (nRet <> Utils.RC.Ok) Then Return nRet
 
     ' GetHelper may return Nothing. The ?. then yields Nothing instead of throwing, and If() turns
     ' that into eUnsupportedFormat. An unknown helperID is therefore reported as an unsupported
     ' format, not as a data exchange error.
     nRet = If(GetHelper(dataExchange.helperID)?.
-                    CheckMailBoxSettings(dataExchange, ls), Utils.RC.eUnsupportedFormat)
+                    CheckMailBoxSettings(dataExchange, ls), Utils.RC.FileFormatNotSupported)
 
     ' This operation returns without calling ClearHelperFolder.
     Return nRet
@@ -45,10 +45,10 @@ Partial Public Class CDIHelper
     CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetPOP3Messages() entry")
 
     Dim nRet As Utils.RC = ValidateSettings(dataExchange)
-    If (nRet <> Utils.RC.eOK) Then Return nRet
+    If (nRet <> Utils.RC.Ok) Then Return nRet
 
     nRet = If(GetHelper(dataExchange.helperID)?.
-                    GetMessages(dataExchange, ls), Utils.RC.eUnsupportedFormat)
+                    GetMessages(dataExchange, ls), Utils.RC.FileFormatNotSupported)
 
     ' The folder is cleared whatever code the helper returned, but only when the helper returns
     ' normally. An exception from the helper propagates past this call. A failed validation above
@@ -70,10 +70,10 @@ Partial Public Class CDIHelper
     CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.DeletePOP3Messages() entry")
 
     Dim nRet As Utils.RC = ValidateSettings(dataExchange)
-    If (nRet <> Utils.RC.eOK) Then Return nRet
+    If (nRet <> Utils.RC.Ok) Then Return nRet
 
     nRet = If(GetHelper(dataExchange.helperID)?.
-                    DeletePOP3Messages(dataExchange, ls), Utils.RC.eUnsupportedFormat)
+                    DeletePOP3Messages(dataExchange, ls), Utils.RC.FileFormatNotSupported)
 
     ClearHelperFolder()
     Return nRet
@@ -93,10 +93,10 @@ Partial Public Class CDIHelper
     ' Only a Nothing check. Any other content of the exchange object is left for the helper to
     ' judge.
     If IsNothing(dataExchange) Then
-      Return Utils.RC.eIncorrectDataExchange
+      Return Utils.RC.InvalidDataExchangePtr
     End If
 
-    Return Utils.RC.eOK
+    Return Utils.RC.Ok
   End Function
 
 
@@ -109,10 +109,10 @@ Partial Public Class CDIHelper
   Private Function ValidateSettings(ByVal dataExchange As POP3_Messages_DataExchange) As Utils.RC
 
     If IsNothing(dataExchange) Then
-      Return Utils.RC.eIncorrectDataExchange
+      Return Utils.RC.InvalidDataExchangePtr
     End If
 
-    Return Utils.RC.eOK
+    Return Utils.RC.Ok
   End Function
 
 
@@ -127,10 +127,10 @@ Partial Public Class CDIHelper
     ' A Nothing exchange is the only case rejected here. Server and account fields pass through
     ' unchecked to the helper.
     If IsNothing(dataExchange) Then
-      Return Utils.RC.eIncorrectDataExchange
+      Return Utils.RC.InvalidDataExchangePtr
     End If
 
-    Return Utils.RC.eOK
+    Return Utils.RC.Ok
   End Function
 
 
@@ -143,10 +143,10 @@ Partial Public Class CDIHelper
   Private Function ValidateSettings(ByVal dataExchange As POP3_MessagesDelete_DataExchange) As Utils.RC
 
     If IsNothing(dataExchange) Then
-      Return Utils.RC.eIncorrectDataExchange
+      Return Utils.RC.InvalidDataExchangePtr
     End If
 
-    Return Utils.RC.eOK
+    Return Utils.RC.Ok
   End Function
 #End Region
 
@@ -166,17 +166,17 @@ Partial Public Class CDIHelper
     CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.ValidateSettings(PDFSign_DataExchange) entry")
 
     If IsNothing(dataExchange) Then
-      Return Utils.RC.eIncorrectDataExchange
+      Return Utils.RC.InvalidDataExchangePtr
     End If
 
     ' The input file must exist before any helper is looked up. A missing file is logged with its
     ' path and reported as eInputFileNotFound.
     If (Not CFileTools.IsFileExists(dataExchange.sFile)) Then
       CLogging.ErrorMsgToLog(m_gs?.m_sLogFilePath, "Unable to find file: '" & dataExchange.sFile & "'")
-      Return Utils.RC.eInputFileNotFound
+      Return Utils.RC.FileNotFound
     End If
 
-    Return Utils.RC.eOK
+    Return Utils.RC.Ok
   End Function
 
 
@@ -192,10 +192,10 @@ Partial Public Class CDIHelper
     Dim nRet As Utils.RC = ValidateSettings(dataExchange)
     ' A failed check returns before GetHelper is called and before ClearHelperFolder, so the
     ' helper folder is left as it was.
-    If (nRet <> Utils.RC.eOK) Then Return nRet
+    If (nRet <> Utils.RC.Ok) Then Return nRet
 
     nRet = If(GetHelper(dataExchange.helperID)?.
-                    SignFile(dataExchange, ls), Utils.RC.eUnsupportedFormat)
+                    SignFile(dataExchange, ls), Utils.RC.FileFormatNotSupported)
 
     ClearHelperFolder()
     Return nRet
@@ -214,7 +214,7 @@ Partial Public Class CDIHelper
 
     CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetDocToBePrintedInfo() entry")
 
-    Dim nRet As Utils.RC = Utils.RC.eUnknownError
+    Dim nRet As Utils.RC = Utils.RC.UndefinedError
     ' No ValidateSettings runs here, so dataExchange must not be Nothing. The original path is
     ' saved so that every exit, early or late, writes it back into dataExchange.sFile and the
     ' caller sees the path it passed in.
@@ -228,12 +228,12 @@ Partial Public Class CDIHelper
       ' nMode is a set of bit flags, and And with one EGetInfoMode value is nonzero only when that
       ' flag is set. A Return from inside the Using disposes the keeper but skips the
       ' ClearHelperFolder call below.
-      If ((dataExchange.nMode And EGetInfoMode.GetPages) <> 0) AndAlso (nRet <> Utils.RC.eOK) Then
+      If ((dataExchange.nMode And EGetInfoMode.GetPages) <> 0) AndAlso (nRet <> Utils.RC.Ok) Then
         dataExchange.sFile = sOrigFile
         Return nRet
       End If
 
-      If ((dataExchange.nMode And EGetInfoMode.GetColorPages) <> 0) AndAlso (nRet <> Utils.RC.eOK) Then
+      If ((dataExchange.nMode And EGetInfoMode.GetColorPages) <> 0) AndAlso (nRet <> Utils.RC.Ok) Then
         dataExchange.sFile = sOrigFile
         Return nRet
       End If
@@ -260,10 +260,10 @@ Partial Public Class CDIHelper
     CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetFTPItemsList() entry")
 
     Dim nRet As Utils.RC = ValidateSettings(dataExchange)
-    If (nRet <> Utils.RC.eOK) Then Return nRet
+    If (nRet <> Utils.RC.Ok) Then Return nRet
 
     nRet = If(GetHelper(dataExchange.helperID)?.
-                    GetFTPItemsList(dataExchange, ls), Utils.RC.eUnsupportedFormat)
+                    GetFTPItemsList(dataExchange, ls), Utils.RC.FileFormatNotSupported)
 
     ClearHelperFolder()
     Return nRet
@@ -279,10 +279,10 @@ Partial Public Class CDIHelper
   Private Function ValidateSettings(ByVal dataExchange As FTP_ItemsList_DataExchange) As Utils.RC
 
     If IsNothing(dataExchange) Then
-      Return Utils.RC.eIncorrectDataExchange
+      Return Utils.RC.InvalidDataExchangePtr
     End If
 
-    Return Utils.RC.eOK
+    Return Utils.RC.Ok
   End Function
 #End Region
 
@@ -297,10 +297,10 @@ Partial Public Class CDIHelper
     CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetFTPItems() entry")
 
     Dim nRet As Utils.RC = ValidateSettings(dataExchange)
-    If (nRet <> Utils.RC.eOK) Then Return nRet
+    If (nRet <> Utils.RC.Ok) Then Return nRet
 
     nRet = If(GetHelper(dataExchange.helperID)?.
-                    GetFTPItems(dataExchange, ls), Utils.RC.eUnsupportedFormat)
+                    GetFTPItems(dataExchange, ls), Utils.RC.FileFormatNotSupported)
 
     ClearHelperFolder()
     Return nRet
@@ -316,10 +316,10 @@ Partial Public Class CDIHelper
   Private Function ValidateSettings(ByVal dataExchange As FTP_Items_DataExchange) As Utils.RC
 
     If IsNothing(dataExchange) Then
-      Return Utils.RC.eIncorrectDataExchange
+      Return Utils.RC.InvalidDataExchangePtr
     End If
 
-    Return Utils.RC.eOK
+    Return Utils.RC.Ok
   End Function
 #End Region
 
@@ -335,12 +335,12 @@ Partial Public Class CDIHelper
     CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetSFTPItemsList() entry")
 
     Dim nRet As Utils.RC = ValidateSettings(dataExchange)
-    If (nRet <> Utils.RC.eOK) Then Return nRet
+    If (nRet <> Utils.RC.Ok) Then Return nRet
 
     ' The SFTP listing calls the same helper member name as the FTP listing. The
     ' SFTP_ItemsList_DataExchange argument type decides which helper member binds.
     nRet = If(GetHelper(dataExchange.helperID)?.
-                    GetFTPItemsList(dataExchange, ls), Utils.RC.eUnsupportedFormat)
+                    GetFTPItemsList(dataExchange, ls), Utils.RC.FileFormatNotSupported)
 
     ClearHelperFolder()
     Return nRet
@@ -356,10 +356,10 @@ Partial Public Class CDIHelper
   Private Function ValidateSettings(ByVal dataExchange As SFTP_ItemsList_DataExchange) As Utils.RC
 
     If IsNothing(dataExchange) Then
-      Return Utils.RC.eIncorrectDataExchange
+      Return Utils.RC.InvalidDataExchangePtr
     End If
 
-    Return Utils.RC.eOK
+    Return Utils.RC.Ok
   End Function
 #End Region
 
@@ -374,12 +374,12 @@ Partial Public Class CDIHelper
     CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetSFTPItems() entry")
 
     Dim nRet As Utils.RC = ValidateSettings(dataExchange)
-    If (nRet <> Utils.RC.eOK) Then Return nRet
+    If (nRet <> Utils.RC.Ok) Then Return nRet
 
     ' Same member name as the FTP call. The SFTP_Items_DataExchange argument type decides which
     ' helper member binds.
     nRet = If(GetHelper(dataExchange.helperID)?.
-                    GetFTPItems(dataExchange, ls), Utils.RC.eUnsupportedFormat)
+                    GetFTPItems(dataExchange, ls), Utils.RC.FileFormatNotSupported)
 
     ClearHelperFolder()
     Return nRet
@@ -395,10 +395,10 @@ Partial Public Class CDIHelper
   Private Function ValidateSettings(ByVal dataExchange As SFTP_Items_DataExchange) As Utils.RC
 
     If IsNothing(dataExchange) Then
-      Return Utils.RC.eIncorrectDataExchange
+      Return Utils.RC.InvalidDataExchangePtr
     End If
 
-    Return Utils.RC.eOK
+    Return Utils.RC.Ok
   End Function
 #End Region
 
@@ -415,10 +415,10 @@ Partial Public Class CDIHelper
     CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.UploadFTPItems() entry")
 
     Dim nRet As Utils.RC = ValidateSettings(dataExchange)
-    If (nRet <> Utils.RC.eOK) Then Return nRet
+    If (nRet <> Utils.RC.Ok) Then Return nRet
 
     nRet = If(GetHelper(dataExchange.helperID)?.
-                    UploadFTPItems(dataExchange, ls), Utils.RC.eUnsupportedFormat)
+                    UploadFTPItems(dataExchange, ls), Utils.RC.FileFormatNotSupported)
 
     ClearHelperFolder()
     Return nRet
@@ -434,10 +434,10 @@ Partial Public Class CDIHelper
   Private Function ValidateSettings(ByVal dataExchange As FTP_UploadItems_DataExchange) As Utils.RC
 
     If IsNothing(dataExchange) Then
-      Return Utils.RC.eIncorrectDataExchange
+      Return Utils.RC.InvalidDataExchangePtr
     End If
 
-    Return Utils.RC.eOK
+    Return Utils.RC.Ok
   End Function
 #End Region
 
@@ -454,10 +454,10 @@ Partial Public Class CDIHelper
     CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.UploadSFTPItems() entry")
 
     Dim nRet As Utils.RC = ValidateSettings(dataExchange)
-    If (nRet <> Utils.RC.eOK) Then Return nRet
+    If (nRet <> Utils.RC.Ok) Then Return nRet
 
     nRet = If(GetHelper(dataExchange.helperID)?.
-                    UploadSFTPItems(dataExchange, ls), Utils.RC.eUnsupportedFormat)
+                    UploadSFTPItems(dataExchange, ls), Utils.RC.FileFormatNotSupported)
 
     ClearHelperFolder()
     Return nRet
@@ -473,10 +473,10 @@ Partial Public Class CDIHelper
   Private Function ValidateSettings(ByVal dataExchange As SFTP_UploadItems_DataExchange) As Utils.RC
 
     If IsNothing(dataExchange) Then
-      Return Utils.RC.eIncorrectDataExchange
+      Return Utils.RC.InvalidDataExchangePtr
     End If
 
-    Return Utils.RC.eOK
+    Return Utils.RC.Ok
   End Function
 #End Region
 
@@ -493,10 +493,10 @@ Partial Public Class CDIHelper
     CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.SendSMTPMessages() entry")
 
     Dim nRet As Utils.RC = ValidateSettings(dataExchange)
-    If (nRet <> Utils.RC.eOK) Then Return nRet
+    If (nRet <> Utils.RC.Ok) Then Return nRet
 
     nRet = If(GetHelper(dataExchange.helperID)?.
-                    SendSMTPMessages(dataExchange, ls), Utils.RC.eUnsupportedFormat)
+                    SendSMTPMessages(dataExchange, ls), Utils.RC.FileFormatNotSupported)
 
     ClearHelperFolder()
     Return nRet
@@ -518,10 +518,10 @@ Partial Public Class CDIHelper
     ' The connection check takes the send-messages exchange type, so it goes through the same
     ' Nothing-only validation as sending.
     Dim nRet As Utils.RC = ValidateSettings(dataExchange)
-    If (nRet <> Utils.RC.eOK) Then Return nRet
+    If (nRet <> Utils.RC.Ok) Then Return nRet
 
     nRet = If(GetHelper(dataExchange.helperID)?.
-                    CheckSMTPConnection(dataExchange, ls), Utils.RC.eUnsupportedFormat)
+                    CheckSMTPConnection(dataExchange, ls), Utils.RC.FileFormatNotSupported)
 
     ClearHelperFolder()
     Return nRet
@@ -537,10 +537,10 @@ Partial Public Class CDIHelper
   Private Function ValidateSettings(ByVal dataExchange As SMTP_SendMessages_DataExchange) As Utils.RC
 
     If IsNothing(dataExchange) Then
-      Return Utils.RC.eIncorrectDataExchange
+      Return Utils.RC.InvalidDataExchangePtr
     End If
 
-    Return Utils.RC.eOK
+    Return Utils.RC.Ok
   End Function
 #End Region
 
@@ -557,10 +557,10 @@ Partial Public Class CDIHelper
     CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.UploadHTTPItems() entry")
 
     Dim nRet As Utils.RC = ValidateSettings(dataExchange)
-    If (nRet <> Utils.RC.eOK) Then Return nRet
+    If (nRet <> Utils.RC.Ok) Then Return nRet
 
     nRet = If(GetHelper(dataExchange.helperID)?.
-                    UploadHTTPItems(dataExchange, ls), Utils.RC.eUnsupportedFormat)
+                    UploadHTTPItems(dataExchange, ls), Utils.RC.FileFormatNotSupported)
 
     ClearHelperFolder()
     Return nRet
@@ -577,17 +577,17 @@ Partial Public Class CDIHelper
 
     ' Checked first so that the field reads below cannot throw on a missing exchange object.
     If IsNothing(dataExchange) Then
-      Return Utils.RC.eIncorrectDataExchange
+      Return Utils.RC.InvalidDataExchangePtr
     End If
 
     ' Or evaluates both sides. That is harmless here, because dataExchange was checked above and
     ' neither test throws on Nothing. An empty URL is rejected, but an empty itemsList that is not
     ' Nothing passes.
     If String.IsNullOrEmpty(dataExchange.sURL) Or IsNothing(dataExchange.itemsList) Then
-      Return Utils.RC.eIncorrectDataExchange
+      Return Utils.RC.InvalidDataExchangePtr
     End If
 
-    Return Utils.RC.eOK
+    Return Utils.RC.Ok
   End Function
 #End Region
 

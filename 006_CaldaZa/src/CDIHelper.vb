@@ -40,8 +40,8 @@ Partial Public Class CDIHelper
     Private Function GetFileTypeByExt(ByRef dataExchange As ITaskProc.GetInfo_DataExchange) As RC
 
         ' A missing FilesInfo yields eIncorrectData instead of an exception.
-        Dim rc As RC = If(GetFileInfo()?.GetFileType(dataExchange.sFile, dataExchange.nFileType), RC.eIncorrectData)
-        If (RC.isSuccess(rc)) Then
+        Dim rc As RC = If(GetFileInfo()?.GetFileType(dataExchange.sFile, dataExchange.nFileType), RC.BadData)
+        If (rc = RC.Ok) Then
 
             Return rc
         End If
@@ -55,8 +55,8 @@ Partial Public Class CDIHelper
 
         ' The only difference from GetFileTypeByExt is the extra True argument. The detected
         ' type is written back through the ByRef dataExchange.
-        Dim rc As RC = If(GetFileInfo()?.GetFileType(dataExchange.sFile, dataExchange.nFileType, True), RC.eIncorrectData)
-        If (RC.isSuccess(rc)) Then
+        Dim rc As RC = If(GetFileInfo()?.GetFileType(dataExchange.sFile, dataExchange.nFileType, True), RC.BadData)
+        If (rc = RC.Ok) Then
 
             Return rc
         End If
@@ -339,24 +339,24 @@ Partial Public Class CDIHelper
 
     Private Function GetFileMetadata(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ls As ITaskProc.CLoadingSettings) As RC
 
-        Dim rc As RC = RC.eIncorrectData
-        Dim nFileType As FileType = FileType.eNone
+        Dim rc As RC = RC.BadData
+        Dim nFileType As FileType = FileType.Unknown
 
         ' The type is detected into a local variable, so dataExchange.nFileType is left
         ' unchanged by this method.
-        rc = If(GetFileInfo()?.GetFileType(dataExchange.sFile, nFileType), RC.eIncorrectData)
-        If (RC.isSuccess(rc)) Then
+        rc = If(GetFileInfo()?.GetFileType(dataExchange.sFile, nFileType), RC.BadData)
+        If (rc = RC.Ok) Then
 
             Try
 
                 Select Case nFileType
-                    Case FileType.ePdf
+                    Case FileType.Pdf
                         ' Helper calls are late-bound. A Nothing helper short-circuits through
                         ' ?. to eIncorrectData.
                         rc = If(GetHelper(ITaskProc.EHelperID.PatagamesPdfium)?.GetFileMetadata(dataExchange, ls),
-                                RC.eIncorrectData)
+                                RC.BadData)
                     Case _
-                        FileType.eDwg,
+                        FileType.Dwg,
                         FileType.eStp,
                         FileType.eJt,
                         FileType.ePrc,
@@ -365,29 +365,29 @@ Partial Public Class CDIHelper
                         FileType.eCatShape,
                         FileType.eCgr,
                         FileType.eDgn,
-                        FileType.eIpt,
+                        FileType.Ipt,
                         FileType.eOfd,
-                        FileType.eAsm,
+                        FileType.Asm,
                         FileType.eModel,
                         FileType.eDrw,
                         FileType.e3dm
                         rc = If(GetHelper(ITaskProc.EHelperID.GPHelper)?.GetFileMetadata(dataExchange, ls),
-                                RC.eIncorrectData)
+                                RC.BadData)
                     Case _
-                        FileType.eDoc,
+                        FileType.Doc,
                         FileType.ePps,
-                        FileType.eXls,
-                        FileType.eRtf
+                        FileType.Xls,
+                        FileType.Rtf
                         rc = If(GetHelper(ITaskProc.EHelperID.Rebex)?.GetFileMetadata(dataExchange, ls),
-                                RC.eIncorrectData)
+                                RC.BadData)
                     ' Types not listed above report eIncorrectData rather than success.
                     Case Else
-                        rc = RC.eIncorrectData
+                        rc = RC.BadData
                 End Select
             Catch ex As Exception
 
                 CLogging.ErrorMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetFileMetadata() exception: " & ex.Message)
-                rc = RC.eException
+                rc = RC.InternalError
             End Try
 
             ' The working folder is cleared whenever type detection succeeded, including after
@@ -401,20 +401,20 @@ Partial Public Class CDIHelper
 
     Private Function GetDocumentIdMetadata(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ls As ITaskProc.CLoadingSettings) As RC
 
-        Dim nFileType As FileType = FileType.eNone
-        Dim rc As RC = If(GetFileInfo()?.GetFileType(dataExchange.sFile, nFileType), RC.eIncorrectData)
+        Dim nFileType As FileType = FileType.Unknown
+        Dim rc As RC = If(GetFileInfo()?.GetFileType(dataExchange.sFile, nFileType), RC.BadData)
         ' When detection fails, the method returns without clearing the helper folder.
-        If (Not RC.isSuccess(rc)) Then
+        If (rc <> RC.Ok) Then
 
             Return rc
         End If
 
         ' Reset so that every type other than eDocx reports eIncorrectData.
-        rc = RC.eIncorrectData
+        rc = RC.BadData
 
         Try
             Select Case nFileType
-                Case FileType.eDocx
+                Case FileType.DocX
                     Dim nHelperID As ITaskProc.EHelperID = ITaskProc.EHelperID.AsposeWords
                     If (Not IsNothing(ls)) Then
 
@@ -425,12 +425,12 @@ Partial Public Class CDIHelper
                     End If
 
                     rc = If(GetHelper(nHelperID)?.GetDocumentIdMetadata(dataExchange, ls),
-                            RC.eIncorrectData)
+                            RC.BadData)
             End Select
         Catch ex As Exception
 
             CLogging.ErrorMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetDocumentIdMetadata() exception: " & ex.Message)
-            rc = RC.eException
+            rc = RC.InternalError
         End Try
 
         ' Runs for every detected type, including after an exception.

@@ -28,22 +28,22 @@ Public Class CDirectPrintHelper
 		CLogging.SpannedMsgToLog(m_sLogFilePath, "CDirectPrintHelper.PrintFile() entry")
 		If dataExchange.PrintSettings.nCopies < 1 Then
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFile() failed: m_nCopiesToPrint = " & dataExchange.PrintSettings.nCopies)
-			Return Utils.RC.eInvalidParamsValue
+			Return Utils.RC.InvalidParameter
 		End If
 
 		If String.IsNullOrEmpty(dataExchange.PrintSettings.sPrinterName) Then
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFile() failed: Invalid printer name")
-			Return Utils.RC.eInvalidParamsValue
+			Return Utils.RC.InvalidParameter
 		End If
 
 		If String.IsNullOrEmpty(dataExchange.PrintSettings.sPageRange) Then
-			Return Utils.RC.eEmptyPageRange
+			Return Utils.RC.EmptyRange
 		End If
 
 		' A zero-length file is reported as skipped rather than as a failure, and nothing is
 		' sent to the printer.
 		If CFileTools.GetFileLength(dataExchange.sFile) <= 0 Then
-			Return Utils.RC.ePrSkiped
+			Return Utils.RC.NoErr_NothingToDo
 		End If
 
 		Dim sError As String = ""
@@ -51,9 +51,9 @@ Public Class CDirectPrintHelper
 		' the format.
 		If Not Utils.PrinterWrapper.PrintRawData(dataExchange.PrintSettings.sPrinterName, dataExchange.sFile, dataExchange.PrintSettings.nCopies, sError) Then
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFile() failed: " & sError)
-			Return Utils.RC.eFailedPrintFromDirectPrintHelper
+			Return Utils.RC.PrintError
 		Else
-			Return Utils.RC.SUCCESSRC
+			Return Utils.RC.Ok
 		End If
 	End Function
 
@@ -71,10 +71,10 @@ Public Class CDirectPrintHelper
 					ITaskProc.EFileType.Text,
 					ITaskProc.EFileType.Prn
 				}
-				Return Utils.RC.SUCCESSRC
+				Return Utils.RC.Ok
 
 			Case Else
-				Return Utils.RC.eProcNotSupported
+				Return Utils.RC.UnsupportedFeature
 		End Select
 	End Function
 

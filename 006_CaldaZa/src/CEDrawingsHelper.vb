@@ -40,26 +40,26 @@ Public Class CEDrawingsHelper
 		Dim sEDrawingsHelperPath As String = ls.GetValue("CAD.eDrawingsHelperPath")
 
 		If String.IsNullOrEmpty(sEDrawingsHelperPath) Then
-			Return Utils.RC.eNoCADApp
+			Return Utils.RC.ApplicationIsNotInstalled
 		End If
 
 		If Not CFileTools.IsFileExists(sEDrawingsHelperPath) Then
-			Return Utils.RC.eNoCADApp
+			Return Utils.RC.ApplicationIsNotInstalled
 		End If
 		CLogging.SpannedMsgToLog(m_sLogFilePath, "sEDrawingsHelperPath = '" & sEDrawingsHelperPath & "'")
 
 		If dataExchange.PrintSettings.nCopies < 1 Then
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFile() failed: m_nCopiesToPrint = " & dataExchange.PrintSettings.nCopies)
-			Return Utils.RC.eInvalidParamsValue
+			Return Utils.RC.InvalidParameter
 		End If
 
 		If String.IsNullOrEmpty(dataExchange.PrintSettings.sPrinterName) Then
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFile() failed: Invalid printer name")
-			Return Utils.RC.eInvalidParamsValue
+			Return Utils.RC.InvalidParameter
 		End If
 
 		If String.IsNullOrEmpty(dataExchange.PrintSettings.sPageRange) Then
-			Return Utils.RC.eEmptyPageRange
+			Return Utils.RC.EmptyRange
 		End If
 
 		' Any orientation other than Portrait or Landscape is passed as -1. Any scale mode
@@ -97,12 +97,12 @@ Public Class CEDrawingsHelper
 		' Any non-zero exit code counts as a failure, and the code is logged.
 		If nRes <> 0 Then
 			CLogging.SpannedMsgToLog(m_sLogFilePath, "CallExecutable() exit code value is: " & nRes.ToString())
-			Return Utils.RC.eFailedPrintFromEDrawingsHelper
+			Return Utils.RC.PrintError
 		End If
 
 		' The copy count is stored as the printed page count.
 		dataExchange.nPrintedPages = dataExchange.PrintSettings.nCopies
-		Return Utils.RC.SUCCESSRC
+		Return Utils.RC.Ok
 	End Function
 
 	Public Function FillHelperInfo(ByVal appInfo As Utils.AppsInfo, ByVal dataExchange As ITaskProc.CHelperInfo,
@@ -114,8 +114,8 @@ Public Class CEDrawingsHelper
 				' list is filled even if the viewer is absent.
 				If dataExchange.checkInstalledApps Then
 					Dim appInfo1 As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.EDrawings)
-					If IsNothing(appInfo1) OrElse appInfo1.status <> Utils.AppStatus.eApp_Installed Then
-						Return Utils.RC.eNoCADApp
+					If IsNothing(appInfo1) OrElse appInfo1.status <> Utils.AppStatus.CanUsed Then
+						Return Utils.RC.ApplicationIsNotInstalled
 					End If
 				End If
 
@@ -144,10 +144,10 @@ Public Class CEDrawingsHelper
 					ITaskProc.EFileType.Stp
 				}
 
-				Return Utils.RC.SUCCESSRC
+				Return Utils.RC.Ok
 
 			Case Else
-				Return Utils.RC.eProcNotSupported
+				Return Utils.RC.UnsupportedFeature
 		End Select
 	End Function
 #End Region

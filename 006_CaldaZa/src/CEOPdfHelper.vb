@@ -124,13 +124,13 @@ Public Class CEOPdfHelper
 	Public Function FillHelperInfo(ByVal appInfo As Utils.AppsInfo, ByVal dataExchange As ITaskProc.CHelperInfo,
 							 ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
 		' Windows Server needs 2012 or later, and client Windows needs Windows 7 or later.
-		If Utils.OSVersionInfo.IsWindowsServer Then
-			If Utils.OSVersionInfo.VersionNumber < Utils.EWindowsVersion.eWin8_2012 Then
-				Return Utils.RC.eHTMLHelperUnsuppprotedPlatform
+		If OSVersionInfo.IsServer() Then
+			If OSVersionInfo.VersionNumber < Utils.EWindowsVersion.eWin8_2012 Then
+				Return Utils.RC.UnsupportedFeature
 			End If
 		Else
-			If Utils.OSVersionInfo.VersionNumber < Utils.EWindowsVersion.eWin7 Then
-				Return Utils.RC.eHTMLHelperUnsuppprotedPlatform
+			If OSVersionInfo.VersionNumber < Utils.EWindowsVersion.eWin7 Then
+				Return Utils.RC.UnsupportedFeature
 			End If
 		End If
 
@@ -153,10 +153,10 @@ Public Class CEOPdfHelper
 				}
 
 			Case Else
-				Return Utils.RC.eProcNotSupported
+				Return Utils.RC.UnsupportedFeature
 		End Select
 
-		Return Utils.RC.SUCCESSRC
+		Return Utils.RC.Ok
 	End Function
 
 	Private Sub SetCacheFolderPath(ByVal sPath As String)
@@ -172,12 +172,12 @@ Public Class CEOPdfHelper
 
 		Dim sOutExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
 		If IsNothing(sOutExt) Then
-			Return Utils.RC.eUnexpectedVal
+			Return Utils.RC.InvalidParameter
 		End If
 
 		' The exact type is compared, so a subclass of CPDFSaveSettings is rejected too.
 		If dataExchange.SaveSettings.GetType() IsNot GetType(ITaskProc.CPDFSaveSettings) Then
-			Return Utils.RC.ePHmgConvertFileFailed
+			Return Utils.RC.FileConvertingFailed
 		End If
 
 		Dim dPageWidth = dataExchange.SaveSettings.pageCreationWidth
@@ -244,11 +244,11 @@ Public Class CEOPdfHelper
 			Else
 				dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, New Date, dataExchange.mw.Clone(), 0, New Date))
 			End If
-			Return Utils.RC.SUCCESSRC
+			Return Utils.RC.Ok
 
 		Catch ex As Exception
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CEOPdfHelper.ConvertFile('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-			Return Utils.RC.ePHmgConvertFileFailed
+			Return Utils.RC.FileConvertingFailed
 		End Try
 	End Function
 
@@ -264,7 +264,7 @@ Public Class CEOPdfHelper
 			''' I didn't make eIncompletePrintInfo because now printerame is better default vaule for eIncompletePrintInfo.
 			''' It shows that printername is incorrect. Since printername or pagesize can be incorrect. 
 			''' And pagesize is requried vaule. It show that person who fill prinsettingsforperson doesn't know about printername
-			Return Utils.RC.eInvalidPrinterName
+			Return Utils.RC.InvalidPrinterName
 		End If
 
 		SetCacheFolderPath(m_sHelperFolder)
@@ -350,7 +350,7 @@ Public Class CEOPdfHelper
 		' after the wait so the reused view does not collect handlers.
 		AddHandler browser.AfterPrint, AddressOf WebView_AfterPrint
 
-		Select Case Utils.FSExtensions.GetExtLower(dataExchange.sFile)
+		Select Case FSExtensions.GetExtLower(dataExchange.sFile)
 			' MHT and MHTML keep their document title. Other files get the print job name as
 			' their title.
 			Case "mht", "mhtml"
@@ -381,16 +381,16 @@ Public Class CEOPdfHelper
 		' eFailedPrintFromEopdfHelper. A Failed result is reported as skipped.
 		Select Case m_PrintResult
 			Case EPrintResult.Canceled
-				Return Utils.RC.ePrCancelled
+				Return Utils.RC.Cancel
 
 			Case EPrintResult.OK
-				Return Utils.RC.SUCCESSRC
+				Return Utils.RC.Ok
 
 			Case EPrintResult.Failed
-				Return Utils.RC.ePrSkiped
+				Return Utils.RC.NoErr_NothingToDo
 
 			Case Else
-				Return Utils.RC.eFailedPrintFromEopdfHelper
+				Return Utils.RC.PrintError
 		End Select
 	End Function
 

@@ -146,7 +146,7 @@ Partial Class CExcelHelper
     Try
       appServer = CreateObject(sCOMServerID)
     Catch ex As Exception
-      Return RC.eCannotCreateCOMServer
+      Return RC.COMServerCreationFailed
     End Try
 
     HideMainWindow(appServer)
@@ -181,7 +181,7 @@ Partial Class CExcelHelper
     Catch ex As Exception
     End Try
 
-    Return RC.eOK
+    Return RC.Ok
   End Function
 
   Private Function TryActivate(ByVal excelDoc As Object) As Boolean
@@ -207,16 +207,16 @@ Partial Class CExcelHelper
       End If
       nTimeout += 1
       If nTimeout > nTotalTimeoutInSeconds Then
-        Return RC.eCOMOperationTimeout
+        Return RC.PluginTimeout
       End If
       ' If the server has died, the code stops at once rather than waiting out the whole
       ' timeout.
       If Not Ping(m_COMSrv) Then
-        Return RC.eCOMServerNotAvailable
+        Return RC.COMServerLost
       End If
       Threading.Thread.Sleep(1000)
     Loop
-    Return RC.eOK
+    Return RC.Ok
   End Function
 
   Private Function OpenEncriptedFile(ByVal sFile As String, ByVal saPassword As HashSet(Of String)) As Object
@@ -261,12 +261,12 @@ Partial Class CExcelHelper
         excelDoc = OpenEncriptedFile(sFile, saPassword)
       End If
       If Not ValidateObject(excelDoc) Then
-        Return RC.eFailedToOpenFileInCOMServer
+        Return RC.BadOpen
       End If
       Dim aRet As RC = ActivateDocument(excelDoc)
       ' Only on a timeout is the document closed here. For any other result, excelDoc is handed
       ' back to the caller as it is.
-      If RC.eCOMOperationTimeout = aRet Then
+      If RC.PluginTimeout = aRet Then
         Try
           CloseDoc(excelDoc)
         Catch ex As Exception
@@ -276,9 +276,9 @@ Partial Class CExcelHelper
     Catch exCOM As COMException
       CLogging.ErrorMsgToLog(m_sLogFilePath, "CExcelHelper.OpenFile('" & sFile & "') throws an exception: '" & exCOM.Message & "'")
       If &H800A03EC = exCOM.ErrorCode Then
-        Return RC.aFileRequiresAPassword
+        Return RC.NeedsPassword
       End If
-      Return RC.eFailedToOpenFileInCOMServer
+      Return RC.BadOpen
     End Try
   End Function
 
@@ -304,7 +304,7 @@ Partial Class CExcelHelper
 
   Private Function ProcessFile(ByRef dataExchange As CDataExchange, ByVal fpf As CCOMHelper.FileProcessingFunc) As RC
     CLogging.SpannedMsgToLog(m_sLogFilePath, "CExcelHelper.ProcessFile() entry")
-    Dim nRet As RC = RC.eUnexpectedError
+    Dim nRet As RC = RC.InternalError
     ' Listing files reads cell values only. The other operations use page setup, so a default
     ' printer is chosen from the installed ones if none is set. An empty printer list returns
     ' aSystemError. If no printer validates, the code goes on with no default set.
@@ -315,7 +315,7 @@ Partial Class CExcelHelper
         Dim prnList As List(Of String) = m_PrintersAbilities.GetInstalledPrinters(False)
         CLogging.SpannedMsgToLog(m_sLogFilePath, "prnList.Count() = " & prnList?.Count.ToString())
         If Not prnList.Any() Then
-          Return RC.aSystemError
+          Return RC.Error
         End If
         For Each item In prnList
           CLogging.SpannedMsgToLog(m_sLogFilePath, "item = " & item)
@@ -332,14 +332,14 @@ Partial Class CExcelHelper
     ' file cannot be opened.
     If Not Ping(m_COMSrv) Then
       nRet = CreateCOMServer(m_sCOMServerID, m_COMSrv)
-      If RC.eOK <> nRet Then
+      If RC.Ok <> nRet Then
         dataExchange.bCanTryAnotherHelper = True
         Return nRet
       End If
     End If
     Dim excelDoc As Object = Nothing
     nRet = OpenFile(dataExchange.sFile, dataExchange.saPassword, excelDoc)
-    If RC.eOK <> nRet Then
+    If RC.Ok <> nRet Then
       dataExchange.bCanTryAnotherHelper = True
       Return nRet
     End If
@@ -362,10 +362,10 @@ Partial Class CExcelHelper
         For index As Integer = 1 To nTotalWorkSheets
           dataExchange.nPages += CCommon.CalculateTotalPagesQuantity(excelDoc.Worksheets(index).PageSetup.Pages.Count, dataExchange.sPageRange, 1, False)
         Next
-        Return RC.eOK
+        Return RC.Ok
       ElseIf FindStringInList(lstWorksheetNames, "*default*") Then
         dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(excelDoc.ActiveSheet.PageSetup.Pages.Count, dataExchange.sPageRange, 1, False)
-        Return RC.eOK
+        Return RC.Ok
       Else
         For index As Integer = 1 To nTotalWorkSheets
           If FindStringInList(lstWorksheetNames, excelDoc.Worksheets(index).name) Then
@@ -374,11 +374,11 @@ Partial Class CExcelHelper
           End If
         Next
       End If
-      Return RC.eOK
+      Return RC.Ok
     Catch ex As Exception
       CLogging.ErrorMsgToLog(m_sLogFilePath, "CExcelHelper.CalculateTotalPagesQuantity('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
     End Try
-    Return RC.eUnexpectedError
+    Return RC.InternalError
   End Function
 
   ''' <summary>
@@ -441,7 +441,7 @@ Partial Class CExcelHelper
                                      ByVal sPageRange As String) As RC
     CLogging.SpannedMsgToLog(m_sLogFilePath, "CExcelHelper.DoExportWorkSheet() entry")
     If IsNothing(excelDoc) Or IsNothing(ws) Or String.IsNullOrEmpty(sOutFile) Then
-      Return RC.eBadCSMParameters
+      Return RC.InvalidParameter
     End If
     ' A worksheet with no Previous is the first sheet. It is exported through a copy placed
     ' after the last worksheet, which then sits at index count + 1. If the export throws, the
@@ -454,7 +454,7 @@ Partial Class CExcelHelper
         Dim ws2Export As Object = excelDoc.Worksheets(lTotaltWorkSheets + 1)
         MyExportAsFixedFormat(ws2Export, outFileType, sOutFile, nQual, sPageRange)
         ws2Export.Delete()
-        Return RC.eOK
+        Return RC.Ok
       Catch ex As Exception
         CLogging.ErrorMsgToLog(m_sLogFilePath, "CExcelHelper.DoExportWorkSheet() throws an exception: '" & ex.Message & "'")
       End Try
@@ -473,12 +473,12 @@ Partial Class CExcelHelper
         CLogging.ErrorMsgToLog(m_sLogFilePath, "CExcelHelper.DoExportWorkSheet() throws an exception: '" & ex.Message & "'")
       End Try
     End If
-    Return RC.eOK
+    Return RC.Ok
   End Function
 
   Private Function DoExport(ByVal excelDoc As Object, ByRef dataExchange As Convert_DataExchange, ByVal outFileType As Integer, ByVal sOutFileExt As String) As RC
     CLogging.SpannedMsgToLog(m_sLogFilePath, "CExcelHelper.DoExport() entry")
-    Dim nRet As RC = RC.eUnexpectedError
+    Dim nRet As RC = RC.InternalError
     Dim sOutFile As String = Nothing
     Dim lstWorksheetNames As List(Of String) = m_LoadingSettings.GetValue("XLS.WorksheetNames")
     Dim bSplitWorksheets As Boolean = m_LoadingSettings.GetValue("XLS.SplitWorksheets")
@@ -509,7 +509,7 @@ Partial Class CExcelHelper
                                       dataExchange.mw,
                                       sOutFile, 218) Then
         dataExchange.saOutFilesList.Add(New CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
-        Return RC.eOK
+        Return RC.Ok
       End If
       Try
         ChangeWSPageSetup(excelDoc.ActiveSheet,
@@ -525,7 +525,7 @@ Partial Class CExcelHelper
                                  sOutFile, _
                                  nQual, _
                                  dataExchange.SaveSettings.sPageRange)
-        If RC.eOK = nRet Then
+        If RC.Ok = nRet Then
           dataExchange.saOutFilesList.Add(New CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Nothing, dataExchange.mw.Clone(), 0, Nothing))
         End If
         Return nRet
@@ -550,7 +550,7 @@ Partial Class CExcelHelper
                                           dataExchange.mw, _
                                           sOutFile, 218) Then
             dataExchange.saOutFilesList.Add(New CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
-            nRet = RC.eOK
+            nRet = RC.Ok
             Continue For
           End If
           Try
@@ -567,7 +567,7 @@ Partial Class CExcelHelper
                                      sOutFile, _
                                      nQual, _
                                      dataExchange.SaveSettings.sPageRange)
-            If RC.eOK = nRet Then
+            If RC.Ok = nRet Then
               dataExchange.saOutFilesList.Add(New CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Nothing, dataExchange.mw.Clone(), 0, Nothing))
             End If
           Catch ex As Exception
@@ -595,7 +595,7 @@ Partial Class CExcelHelper
         Next
         pdfcd.saFilesList = lstFiles.ToArray()
         nRet = m_PDFHelper.CombineFilesList(pdfcd, m_LoadingSettings)
-        If RC.eOK = nRet Then
+        If RC.Ok = nRet Then
           For Each sFile In lstFiles
             CFileTools.RemoveFile(sFile)
           Next
@@ -622,7 +622,7 @@ Partial Class CExcelHelper
                                           dataExchange.mw, _
                                           sOutFile, 218) Then
             dataExchange.saOutFilesList.Add(New CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
-            nRet = RC.eOK
+            nRet = RC.Ok
             Continue For
           End If
           Try
@@ -639,7 +639,7 @@ Partial Class CExcelHelper
                                      sOutFile, _
                                      nQual, _
                                      dataExchange.SaveSettings.sPageRange)
-            If RC.eOK = nRet Then
+            If RC.Ok = nRet Then
               dataExchange.saOutFilesList.Add(New CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Nothing, dataExchange.mw.Clone(), 0, Nothing))
             End If
           Catch ex As Exception
@@ -673,7 +673,7 @@ Partial Class CExcelHelper
     Else
       dataExchange.saOutFilesList.Add(New CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
     End If
-    Return RC.eOK
+    Return RC.Ok
   End Function
 
   Private Function DoSaveAs(ByVal excelDoc As Object, ByRef dataExchange As Convert_DataExchange, ByVal outFileType As Integer, ByVal sOutFileExt As String) As RC
@@ -689,14 +689,14 @@ Partial Class CExcelHelper
     Else
       dataExchange.saOutFilesList.Add(New CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
     End If
-    Return RC.eOK
+    Return RC.Ok
   End Function
 
   Private Function ConvertFileInternal(ByRef excelDoc As Object, ByRef dataExchange As Convert_DataExchange) As RC
     CLogging.SpannedMsgToLog(m_sLogFilePath, "CExcelHelper.ConvertFileInternal() entry")
     Dim sOutFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
     If IsNothing(sOutFileExt) Then
-      Return RC.a7ZInternalError
+      Return RC.InternalError
     End If
     Try
       Select Case dataExchange.SaveSettings.GetType()
@@ -716,10 +716,10 @@ Partial Class CExcelHelper
       End Select
     Catch ex As Exception
       CLogging.ErrorMsgToLog(m_sLogFilePath, "CExcelHelper.ConvertFileInternal('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-      Return RC.eGeneralConversionError
+      Return RC.FileConvertingFailed
     End Try
     ' Any other save-settings type falls through to here.
-    Return RC.a7ZInternalError
+    Return RC.InternalError
   End Function
 
   Private Function ChangeWBPageSetup(ByVal excelDoc As Object, _
@@ -836,17 +836,17 @@ Partial Class CExcelHelper
     CLogging.SpannedMsgToLog(m_sLogFilePath, "CExcelHelper.PrintFileInternal() entry")
     If dataExchange.PrintSettings.nCopies < 1 Then
       CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal() failed: m_nCopiesToPrint = " & dataExchange.PrintSettings.nCopies)
-      Return RC.eZeroCopiesRequestedToPrint
+      Return RC.InvalidParameter
     End If
     If String.IsNullOrEmpty(dataExchange.PrintSettings.sPrinterName) Then
       CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal() failed: Invalid printer name")
-      Return RC.eZeroCopiesRequestedToPrint
+      Return RC.InvalidParameter
     End If
     If String.IsNullOrEmpty(dataExchange.PrintSettings.sPageRange) Then
-      Return RC.eEmptyPageRange
+      Return RC.EmptyRange
     End If
     Dim lstWorksheetNames As List(Of String) = m_LoadingSettings.GetValue("XLS.WorksheetNames")
-    Dim nRet As RC = RC.eSystemError
+    Dim nRet As RC = RC.Error
     ' With split printing, printing stops at the first sheet that fails. If no sheet is visible,
     ' the result stays eSystemError. The same holds when named mode matches no sheet.
     If FindStringInList(lstWorksheetNames, "*all*") Then
@@ -854,7 +854,7 @@ Partial Class CExcelHelper
         For Each ws In excelDoc.Worksheets
           If -1 = ws.Visible Then ' is not hidden
             nRet = PrintWorkSheet(ws, dataExchange)
-            If RC.eOK <> nRet Then
+            If RC.Ok <> nRet Then
               Exit For
             End If
           End If
@@ -869,7 +869,7 @@ Partial Class CExcelHelper
     For Each ws In excelDoc.Worksheets
       If FindStringInList(lstWorksheetNames, ws.Name) Then
         nRet = PrintWorkSheet(ws, dataExchange)
-        If RC.eOK <> nRet Then
+        If RC.Ok <> nRet Then
           Return nRet
         End If
       End If
@@ -906,7 +906,7 @@ Partial Class CExcelHelper
     ' UsedRange.Count counts cells, so a sheet with fewer than two used cells holds no header
     ' plus data.
     If ws.UsedRange.Count < 2 Then ' There is not any data in cells or only one row\col contains some data
-      Return RC.eNoPDFFilesFound
+      Return RC.FileListIsEmpty
     End If
     Dim bRes As Boolean = False
     Dim nEndColumn As Object = ws.UsedRange.Columns.Count
@@ -923,10 +923,10 @@ Partial Class CExcelHelper
         End If
       Next
     Catch ex As Exception
-      Return RC.eNoPDFFilesFound
+      Return RC.FileListIsEmpty
     End Try
     If Not tplsList.Any() Then
-      Return RC.eNoPDFFilesFound
+      Return RC.FileListIsEmpty
     End If
     For iRow = 2 To nEndRow
       Dim dict As New Dictionary(Of String, String)
@@ -953,12 +953,12 @@ Partial Class CExcelHelper
         bRes = True
       End If
     Next
-    Return If(bRes, RC.eOK, RC.eNoPDFFilesFound)
+    Return If(bRes, RC.Ok, RC.FileListIsEmpty)
   End Function
 
   Public Shared Function FilesList2INI(ByVal filesList As List(Of Dictionary(Of String, String)), ByVal sINIFilePath As String) As RC
     If IsNothing(filesList) Or String.IsNullOrEmpty(sINIFilePath) Then
-      Return RC.eBadCSMParameters
+      Return RC.InvalidParameter
     End If
     Dim iniFile As New IniFile()
     ' The layout is [FileList] Items=n, followed by sections I1..In in list order. A leading "#"
@@ -979,14 +979,14 @@ Partial Class CExcelHelper
         iniFile.SetString(sINIKey, sKey, pair.Value, 0)
       Next
     Next
-    Return If(iniFile.SaveToFile(sINIFilePath), RC.eOK, RC.eINIFileError)
+    Return If(iniFile.SaveToFile(sINIFilePath), RC.Ok, RC.InvalidParameter)
   End Function
 
   Private Function GetFilesListInternal(ByRef excelDoc As Object, ByRef dataExchange As GetList_DataExchange) As RC
     CLogging.SpannedMsgToLog(m_sLogFilePath, "CExcelHelper.GetFilesListInternal() entry")
     Dim filesList As New List(Of Dictionary(Of String, String))
     Dim lstWorksheetNames As List(Of String) = m_LoadingSettings.GetValue("XLS.WorksheetNames")
-    Dim nRet As RC = RC.eSystemError
+    Dim nRet As RC = RC.Error
     ' In "*all*" mode, the per-sheet results are ignored: success means at least one row was
     ' collected from any sheet. In named mode, the last matching sheet's result decides, even
     ' though earlier sheets' rows are kept. If nothing matches, the result is eSystemError.
@@ -994,7 +994,7 @@ Partial Class CExcelHelper
       For Each ws In excelDoc.Worksheets
         WorkSheet2TheList(ws, dataExchange, filesList)
       Next
-      nRet = If(filesList.Any(), RC.eOK, RC.eNoPDFFilesFound)
+      nRet = If(filesList.Any(), RC.Ok, RC.FileListIsEmpty)
     ElseIf FindStringInList(lstWorksheetNames, "*default*") Then
       nRet = WorkSheet2TheList(excelDoc.ActiveSheet, dataExchange, filesList)
     Else
@@ -1004,7 +1004,7 @@ Partial Class CExcelHelper
         End If
       Next
     End If
-    If RC.eOK <> nRet Then
+    If RC.Ok <> nRet Then
       Return nRet
     End If
     Return FilesList2INI(filesList, dataExchange.sINIFilePath)
@@ -1043,9 +1043,9 @@ Partial Class CExcelHelper
            EProcID.GetFilesList, EProcID.FilesList2INI
         dataExchange.externalAppsIDs = New List(Of EAppID) From {EAppID.Excel}
         If dataExchange.checkInstalledApps Then
-          Dim appInfoItem As AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.MS_Excel)
-          If IsNothing(appInfoItem) OrElse (appInfoItem.status <> AppStatus.installed) Then
-            Return RC.eExternalAppIsNotFound
+          Dim appInfoItem As AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.Excel)
+          If IsNothing(appInfoItem) OrElse (appInfoItem.status <> AppStatus.CanUsed) Then
+            Return RC.ApplicationIsNotInstalled
           End If
           dataExchange.srcFilesList = New List(Of EFileType) From {EFileType.Xls, EFileType.Csv, EFileType.Ods}
           ' XLSX input and all destination formats are offered only above 12.0, or on 12.0 with
@@ -1061,9 +1061,9 @@ Partial Class CExcelHelper
           dataExchange.dstFilesList = New List(Of EFileType) From {EFileType.XlsX, EFileType.Pdf, EFileType.Xps, EFileType.Text}
         End If
         dataExchange.getInfoMode = New List(Of EGetInfoMode) From {EGetInfoMode.GetPages}
-        Return RC.eOK
+        Return RC.Ok
       Case Else
     End Select
-    Return RC.eNotImplemented
+    Return RC.NotImplemented
   End Function
 End Class

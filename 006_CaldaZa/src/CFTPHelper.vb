@@ -90,10 +90,10 @@ Friend Class CFTPHelper
         Catch ex As Exception
             dataExchange.loginErrorDetails = ex.Message
             CLogging.ErrorMsgToLog(m_sLogFilePath, String.Format("Unable to create FTP client: {0}", ex.Message))
-            Return RC.eFTPOperationFailed
+            Return RC.FtpError
         End Try
 
-        Return RC.eSuccessS
+        Return RC.Ok
     End Function
 
     Private Sub client_ProblemDetected(ByVal sender As Object, ByVal e As FtpProblemDetectedEventArgs)
@@ -101,7 +101,7 @@ Friend Class CFTPHelper
     End Sub
 
     Public Overrides Function FillHelperInfo(appInfo As Utils.AppsInfo, dataExchange As ITaskProc.CHelperInfo, ls As CLoadingSettings) As RC
-        Return RC.eSuccessS
+        Return RC.Ok
     End Function
 
     Private Function GetItems(client As Ftp, sActualDir As String, ByRef itemsList As List(Of CFTPItemData), bRecurseSubFolders As Boolean) As RC
@@ -111,19 +111,19 @@ Friend Class CFTPHelper
         Try
             client.ChangeDirectory(sActualDir)
         Catch ex As Exception
-            Return RC.eFTP_ChangeRemoteDirFailed
+            Return RC.FtpError
         End Try
         ' Get a list of items in the current server directory.
         Dim items As FtpItemCollection = client.GetList()
         m_cbData.grains.Add(New CDataCallback.CGrain() With {.pid = EProcID.GetFilesList, .duration = 1})
 
         If (Not CHelperCallbackBase.StartGrainCallback(m_Callback, m_cbData, items.Count)) Then
-            Return RC.eProcessingTimeout
+            Return RC.PluginTimeout
         End If
 
         For Each item As FtpItem In items
             If (Not CHelperCallbackBase.StartPageCallback(m_Callback, m_cbData, 1)) Then
-                Return RC.eProcessingTimeout
+                Return RC.PluginTimeout
             End If
 
             Dim SingleFTPItem As EFTPItemType = EFTPItemType.Unknown
@@ -140,7 +140,7 @@ Friend Class CFTPHelper
             If (bRecurseSubFolders And SingleFTPItem = EFTPItemType.isDirectory) Then 'if subfolder is detected and recurse subfolders option is set
                 FTPItemData.subitemsList = New List(Of CFTPItemData)
                 Dim res = GetItems(client, item.Name, FTPItemData.subitemsList, bRecurseSubFolders)
-                If (res <> RC.eSuccessS) Then
+                If (res <> RC.Ok) Then
                     Return res
                 End If
             End If
@@ -148,7 +148,7 @@ Friend Class CFTPHelper
         Next
         client.ChangeDirectory(activeDirectory)
 
-        Return RC.eSuccessS
+        Return RC.Ok
     End Function
 
     Public Function GetFTPItemsList(ByRef dataExchange As FTP_ItemsList_DataExchange, ls As CLoadingSettings) As RC
@@ -160,14 +160,14 @@ Friend Class CFTPHelper
             Try
                 Dim client As Rebex.Net.Ftp = Nothing
                 Dim res = Connect(dataExchange, client)
-                If (RC.eSuccessS <> res) Then
+                If (RC.Ok <> res) Then
                     Return res
                 End If
                 If (String.IsNullOrEmpty(dataExchange.sActualDir)) Then
                     dataExchange.sActualDir = client.GetCurrentDirectory()
                 End If
                 res = GetItems(client, dataExchange.sActualDir, dataExchange.itemsList, dataExchange.bRecurseSubFolders)
-                If (res <> RC.eSuccessS) Then
+                If (res <> RC.Ok) Then
                     Return res
                 End If
                 Dim sRes As String = client.Disconnect()
@@ -175,17 +175,17 @@ Friend Class CFTPHelper
                 client.Dispose()
             Catch ex As Exception
                 CLogging.ErrorMsgToLog(m_sLogFilePath, ex.Message)
-                Return RC.eFTPOperationFailed
+                Return RC.FtpError
             End Try
         End Using
 
-        Return RC.eSuccessS
+        Return RC.Ok
     End Function
 
     Public Function GetFTPItems(ByRef dataExchange As FTP_Items_DataExchange, ls As CLoadingSettings) As RC
         CLogging.SpannedMsgToLog(m_sLogFilePath, "CFTPHelper.GetFTPItems() entry")
-        If (Not FSExtensions.CreateFolder(dataExchange.sOutFolder)) Then
-            Return RC.eCanNotCreateOutputFolder
+        If (Not FSExtensions.TryCreateDirectory(dataExchange.sOutFolder)) Then
+            Return RC.CantCreateOutputFolder
         End If
 
         dataExchange.saOutFilesList.Clear()
@@ -196,19 +196,19 @@ Friend Class CFTPHelper
         Using New CDocumentCallbackHolder(Me.m_Callback, m_cbData)
 
             If (Not CHelperCallbackBase.StartGrainCallback(m_Callback, m_cbData, dataExchange.itemsList.Count)) Then
-                Return RC.eProcessingTimeout
+                Return RC.PluginTimeout
             End If
 
             Try
                 Dim client As Rebex.Net.Ftp = Nothing
                 Dim returnCode = Connect(dataExchange, client)
-                If (RC.eSuccessS <> returnCode) Then
+                If (RC.Ok <> returnCode) Then
                     Return returnCode
                 End If
 
                 For Each FTPItem As CFTPItem In dataExchange.itemsList
                     If (Not CHelperCallbackBase.StartPageCallback(m_Callback, m_cbData, 1)) Then
-                        Return RC.eProcessingTimeout
+                        Return RC.PluginTimeout
                     End If
 
                     Dim existType As Rebex.IO.ActionOnExistingFiles = CType(6, Rebex.IO.ActionOnExistingFiles)
@@ -220,8 +220,8 @@ Friend Class CFTPHelper
                             existType = Rebex.IO.ActionOnExistingFiles.Skip
                     End Select
 
-                    If (Not IsNothing(FTPItem.sOutFolder) AndAlso Not FSExtensions.CreateFolder(FTPItem.sOutFolder)) Then
-                        Return RC.eCanNotCreateOutputFolder
+                    If (Not IsNothing(FTPItem.sOutFolder) AndAlso Not FSExtensions.TryCreateDirectory(FTPItem.sOutFolder)) Then
+                        Return RC.CantCreateOutputFolder
                     End If
 
                     client.Download(FTPItem.sMaskToFindItems, If(IsNothing(FTPItem.sOutFolder), dataExchange.sOutFolder, FTPItem.sOutFolder), FTPItem.nTraversalMode, FTPItem.nTransferMethod, existType)
@@ -231,7 +231,7 @@ Friend Class CFTPHelper
                 client.Dispose()
             Catch ex As Exception
                 CLogging.ErrorMsgToLog(m_sLogFilePath, ex.Message)
-                Return RC.eFTPOperationFailed
+                Return RC.FtpError
             End Try
 
         End Using
@@ -240,7 +240,7 @@ Friend Class CFTPHelper
             dataExchange.saOutFilesList.Add(New CFileData(f))
         Next
 
-        Return RC.eSuccessS
+        Return RC.Ok
     End Function
 
     Private m_saOutFilesList As List(Of CFileData) = Nothing
@@ -266,17 +266,17 @@ Friend Class CFTPHelper
 
         Using New CDocumentCallbackHolder(Me.m_Callback, m_cbData)
             If (Not CHelperCallbackBase.StartGrainCallback(m_Callback, m_cbData, dataExchange.itemsList.Count)) Then
-                Return RC.eProcessingTimeout
+                Return RC.PluginTimeout
             End If
             Dim client As Rebex.Net.Ftp = Nothing
             Try
                 Dim returnCode = Connect(dataExchange, client)
-                If (RC.eSuccessS <> returnCode) Then
+                If (RC.Ok <> returnCode) Then
                     Return returnCode
                 End If
                 For Each FTPItem As CFTPUploadItem In dataExchange.itemsList
                     If (Not CHelperCallbackBase.StartPageCallback(m_Callback, m_cbData, 1)) Then
-                        Return RC.eProcessingTimeout
+                        Return RC.PluginTimeout
                     End If
 
                     Dim existType As Rebex.IO.ActionOnExistingFiles = CType(6, Rebex.IO.ActionOnExistingFiles)
@@ -288,7 +288,7 @@ Friend Class CFTPHelper
                             existType = Rebex.IO.ActionOnExistingFiles.Skip
                     End Select
 
-                    If (StringExtensions.IsNullOrEmpty(FTPItem.sDirOnServer)) Then
+                    If (Logging.StringExtensions.IsNullOrEmpty(FTPItem.sDirOnServer)) Then
                         FTPItem.sDirOnServer = "/"
                     End If
 
@@ -302,7 +302,7 @@ Friend Class CFTPHelper
                 CLogging.SpannedMsgToLog(m_sLogFilePath, sRes)
             Catch ex As Exception
                 CLogging.ErrorMsgToLog(m_sLogFilePath, ex.Message)
-                Return RC.eFTPOperationFailed
+                Return RC.FtpError
             Finally
                 client?.Dispose()
             End Try
@@ -312,7 +312,7 @@ Friend Class CFTPHelper
             dataExchange.saOutFilesList.Add(New CFileData(f))
         Next
 
-        Return RC.eSuccessS
+        Return RC.Ok
     End Function
 
 End Class

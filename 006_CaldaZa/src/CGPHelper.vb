@@ -295,7 +295,7 @@ Partial Friend Class CGPHelper
             Return Utils.PictureFormat.TIFF
         End If
 
-        Return Utils.PictureFormat.None
+        Return Utils.PictureFormat.Unknown
     End Function
 
     ''' <summary>
@@ -317,7 +317,7 @@ Partial Friend Class CGPHelper
             Return Utils.FileType.TIFF
         End If
 
-        Return Utils.FileType.None
+        Return Utils.FileType.Unknown
     End Function
 
     ''' <summary>
@@ -565,7 +565,7 @@ Partial Friend Class CGPHelper
             sFileName = CFileTools.CreateUnicueFileName(CFileTools.CombinePath(m_sHelperFolder, "Barcode.png"), False, 218)
             ' Using disposes the bitmap once it is saved, even if the save fails.
             Using bc
-                Dim iniFile = New Utils.IniFile
+                Dim iniFile = New IniFile
                 iniFile.SetInt("Image", "PictureFormat", Utils.FileType.PNG, 0, Nothing)
                 iniFile.SetInt("Image", "PixelType", Utils.PixelType.SEP, 0, Nothing)
                 nRes = GPInterfaceNET.GPInterface.SaveToFileViaGP(bc, sFileName, iniFile, Nothing, Nothing)
@@ -620,15 +620,15 @@ Partial Friend Class CGPHelper
             Dim bottom As Decimal = dataCrop.bottom
 
             Select Case dataCrop.units
-                Case Utils.Measurement.Unit.centimeters, Utils.Measurement.Unit.inches, Utils.Measurement.Unit.milimeters
+                Case Measurement.LengthUnit.Centimetre, Measurement.LengthUnit.Inch, Measurement.LengthUnit.Millimetre
                     ' Physical units use the horizontal resolution for left and right and the
                     ' vertical resolution for top and bottom.
-                    left = Utils.Measurement.Convert(iinfo.xres, dataCrop.units, left, Utils.Measurement.Unit.pixels)
-                    top = Utils.Measurement.Convert(iinfo.yres, dataCrop.units, top, Utils.Measurement.Unit.pixels)
-                    right = Utils.Measurement.Convert(iinfo.xres, dataCrop.units, right, Utils.Measurement.Unit.pixels)
-                    bottom = Utils.Measurement.Convert(iinfo.yres, dataCrop.units, bottom, Utils.Measurement.Unit.pixels)
+                    left = Measurement.ConvertValue(iinfo.xres, dataCrop.units, left, Measurement.LengthUnit.Pixel)
+                    top = Measurement.ConvertValue(iinfo.yres, dataCrop.units, top, Measurement.LengthUnit.Pixel)
+                    right = Measurement.ConvertValue(iinfo.xres, dataCrop.units, right, Measurement.LengthUnit.Pixel)
+                    bottom = Measurement.ConvertValue(iinfo.yres, dataCrop.units, bottom, Measurement.LengthUnit.Pixel)
 
-                Case Utils.Measurement.Unit.percents
+                Case Measurement.LengthUnit.Percent
                     ' Percentages apply to the current size: 5 on a 2000 px wide image gives
                     ' 100 px.
                     left = (left * nWidth) / 100
@@ -637,7 +637,7 @@ Partial Friend Class CGPHelper
                     bottom = (bottom * nHeight) / 100
 
                 ' Pixel values pass through unchanged.
-                Case Utils.Measurement.Unit.pixels
+                Case Measurement.LengthUnit.Pixel
 
                 Case Else
                     Return CType(1231976016UI, Utils.RC)

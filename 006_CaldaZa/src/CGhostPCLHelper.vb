@@ -28,18 +28,18 @@ Public Class CGhostPCLHelper
                 dataExchange.externalAppsIDs = New List(Of EAppID) From {EAppID.GhostPCL}
                 ' The installation check runs only when the caller requests it.
                 If (dataExchange.checkInstalledApps = True) Then
-                    Dim ai As AppsInfo.AppItemInfo = appInfo.GetAppInfo(AppId.GHOST_PCL)
-                    If (IsNothing(ai) OrElse ai.status <> AppStatus.INSTALLED) Then
-                        Return RC.ERC_GHOSTPCL_HELPER_DOESNT_INSTALLED
+                    Dim ai As AppsInfo.AppItemInfo = appInfo.GetAppInfo(AppId.GhostPCL)
+                    If (IsNothing(ai) OrElse ai.status <> AppStatus.CanUsed) Then
+                        Return RC.ApplicationIsNotInstalled
                     End If
                 End If
                 dataExchange.srcFilesList = New List(Of EFileType) From {EFileType.Pcl}
                 dataExchange.dstFilesList = New List(Of EFileType) From {EFileType.Pdf, EFileType.Tiff}
             Case Else
-                Return RC.ERC_GHOSTPCL_HELPER_NOT_IMPLEMENTED_PROCEDURE
+                Return RC.NotImplemented
         End Select
 
-        Return RC.SUCCESS
+        Return RC.Ok
     End Function
 
     ''' <summary>
@@ -51,9 +51,9 @@ Public Class CGhostPCLHelper
 
         Dim sGhostPCLPath As String = CType(ls.GetValue("PCL.GhostPCLPath"), String)
         ' A blank setting and a missing executable both count as not installed.
-        If (String.IsNullOrEmpty(sGhostPCLPath) = True) Then Return RC.ERC_GHOSTPCL_HELPER_DOESNT_INSTALLED
+        If (String.IsNullOrEmpty(sGhostPCLPath) = True) Then Return RC.ApplicationIsNotInstalled
         Dim bFileExists As Boolean = CFileTools.IsFileExists(sGhostPCLPath)
-        If (bFileExists = False) Then Return RC.ERC_GHOSTPCL_HELPER_DOESNT_INSTALLED
+        If (bFileExists = False) Then Return RC.ApplicationIsNotInstalled
 
         CLogging.SpannedMsgToLog(m_sLogFilePath, "sGhostPCLPath = '" & sGhostPCLPath & "'")
         ' -dNOPAUSE and -dBATCH stop the converter from prompting between pages or waiting for
@@ -80,16 +80,16 @@ Public Class CGhostPCLHelper
         End If
 
         Dim sSrcExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
-        If (IsNothing(sSrcExt) = True) Then Return RC.ERC_GHOSTPCL_HELPER_SRCFILEEXT_IS_UNDEFINED
+        If (IsNothing(sSrcExt) = True) Then Return RC.UnsupportedFileType
 
         'create destination file
         Dim generatorInfo As New CPathGeneratorInfo(dataExchange.SaveSettings.nOverwriteExistingFile, dataExchange.sFile, sSrcExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
         Dim sDestFilePath As String = Nothing
         ' When no new path is generated, the path is still listed with zero length and success is
         ' returned without running the converter.
-        If (CCommon.GenerateFilePath(generatorInfo, m_sLogFilePath, dataExchange.mw, sDestFilePath, AppId.GHOST_PCL) = False) Then
+        If (CCommon.GenerateFilePath(generatorInfo, m_sLogFilePath, dataExchange.mw, sDestFilePath, AppId.GhostPCL) = False) Then
             dataExchange.saOutFilesList.Add(New CFileData(sDestFilePath, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
-            Return RC.SUCCESS
+            Return RC.Ok
         End If
 
         ' GetType compares exact runtime types, so a subclass of either settings class gets no
@@ -100,7 +100,7 @@ Public Class CGhostPCLHelper
             Case GetType(CTIFFSaveSettings)
                 sAddParams &= " -sDEVICE=tifflzw"
             Case Else
-                Return RC.ERC_GHOSTPCL_HELPER_SRCFILEEXT_IS_UNDEFINED
+                Return RC.UnsupportedFileType
         End Select
 
         ' Both paths are quoted so spaces survive, and the input file must come last, after every
@@ -109,17 +109,17 @@ Public Class CGhostPCLHelper
         Dim nExitCode As Integer = CCommon.CallExecutable(sGhostPCLPath, sAddParams, True, m_nTimeoutInMilliseconds)
         If (nExitCode <> 0) Then
             CLogging.SpannedMsgToLog(m_sLogFilePath, "CallExecutable() exit code value is: " & nExitCode.ToString)
-            Return RC.ERC_GHOSTPCL_HELPER_CALL_EXECUTABLE_FAILED
+            Return RC.ExeLaunchError
         End If
 
         Dim bFlag As Boolean = CCommon.WaitForOutputFileCreation(sDestFilePath, m_nTimeoutInMilliseconds)
         If (bFlag = True) Then
             dataExchange.saOutFilesList.Add(New CFileData(sDestFilePath, CFileTools.GetFileLength(sDestFilePath), Nothing, dataExchange.mw.Clone(), 0, Nothing))
-            Return RC.SUCCESS
+            Return RC.Ok
         End If
         ' A zero exit code alone is not success; the output file must also appear within the
         ' timeout.
-        Return RC.ERC_GHOSTPCL_HELPER_CALL_EXECUTABLE_FAILED
+        Return RC.ExeLaunchError
     End Function
 
 #Region "Members"

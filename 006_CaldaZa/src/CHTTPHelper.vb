@@ -19,7 +19,7 @@ Public Class CHTTPHelper
     End Sub
 
     Public Function FillHelperInfo(appInfo As Utils.AppsInfo, dataExchange As ITaskProc.CHelperInfo, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.rcOK
+        Return Utils.RC.Ok
     End Function
 
     Public Function UploadHTTPItems(ByRef dataExchange As ITaskProc.HTTP_Upload_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
@@ -80,7 +80,7 @@ Public Class CHTTPHelper
                     ' The upload runs inside the Using blocks, after the final flush, so the array
                     ' holds the closing boundary and the stream is still open.
                     dataExchange.serverReturn = client.UploadData(dataExchange.sURL, stream.ToArray())
-                    Return Utils.RC.rcOK
+                    Return Utils.RC.Ok
                 End Using
             End Using
 
@@ -93,7 +93,7 @@ Public Class CHTTPHelper
             client?.Dispose()
         End Try
 
-        Return Utils.RC.rcError
+        Return Utils.RC.Error
 
     End Function
 

@@ -25,47 +25,47 @@ Public MustInherit Class CHelperBase
     Public Shared m_FileInfo As New FilesInfo
 
     Public Overridable Function CalculateTotalPagesQuantity(ByRef dataExchange As GetInfo_DataExchange, ls As CLoadingSettings) As RC
-        Return RC.rcNotImplemented
+        Return RC.NotImplemented
     End Function
 
     Public Overridable Function CalculateColorPagesQuantity(ByRef dataExchange As GetInfo_DataExchange, ls As CLoadingSettings) As RC
-        Return RC.rcNotImplemented
+        Return RC.NotImplemented
     End Function
 
     Public Overridable Function GetPageSizes(ByRef dataExchange As GetInfo_DataExchange, ls As CLoadingSettings) As RC
-        Return RC.rcNotImplemented
+        Return RC.NotImplemented
     End Function
 
     Public Overridable Function GetNotEmptyPages(dataExchange As GetInfo_DataExchange, ls As CLoadingSettings) As RC
-        Return RC.rcNotImplemented
+        Return RC.NotImplemented
     End Function
 
     Public Overridable Function GetBarcodes(dataExchange As GetInfo_DataExchange, ls As CLoadingSettings) As RC
-        Return RC.rcNotImplemented
+        Return RC.NotImplemented
     End Function
 
     Public Overridable Function GetEmbeddedFilesList(ByRef dataExchange As GetInfo_DataExchange, ls As CLoadingSettings) As RC
-        Return RC.rcNotImplemented
+        Return RC.NotImplemented
     End Function
 
     Public Overridable Function ExtractEmbeddedFiles(ByRef dataExchange As Extract_DataExchange, ls As CLoadingSettings) As RC
-        Return RC.rcNotImplemented
+        Return RC.NotImplemented
     End Function
 
     Public Overridable Function ConvertFile(ByRef dataExchange As Convert_DataExchange, ls As CLoadingSettings) As RC
-        Return RC.rcNotImplemented
+        Return RC.NotImplemented
     End Function
 
     Public Overridable Function PrintFile(ByRef dataExchange As Print_DataExchange, ls As CLoadingSettings) As RC
-        Return RC.rcNotImplemented
+        Return RC.NotImplemented
     End Function
 
     Public Overridable Function CombineFilesList(ByRef dataExchange As Combine_DataExchange, ls As CLoadingSettings) As RC
-        Return RC.rcNotImplemented
+        Return RC.NotImplemented
     End Function
 
     Public Overridable Function SignFile(ByRef dataExchange As PDFSign_DataExchange, ls As CLoadingSettings) As RC
-        Return RC.rcNotImplemented
+        Return RC.NotImplemented
     End Function
 
 End Class

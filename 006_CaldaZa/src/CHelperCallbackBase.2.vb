@@ -10,27 +10,27 @@ Friend Class CSharpCompressHelper
   Private m_sLogFilePath As String = Nothing
 
   Public Overrides Function CalculateColorPagesQuantity(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-    Return Utils.RC.rcNotImplemented
+    Return Utils.RC.NotImplemented
   End Function
 
   Public Overrides Function CalculateTotalPagesQuantity(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-    Return Utils.RC.rcNotImplemented
+    Return Utils.RC.NotImplemented
   End Function
 
   Public Overrides Function ConvertFile(ByRef dataExchange As ITaskProc.Convert_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-    Return Utils.RC.rcNotImplemented
+    Return Utils.RC.NotImplemented
   End Function
 
   Public Overrides Function PrintFile(ByRef dataExchange As ITaskProc.Print_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-    Return Utils.RC.rcNotImplemented
+    Return Utils.RC.NotImplemented
   End Function
 
   Public Overrides Function CombineFilesList(ByRef dataExchange As ITaskProc.Combine_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-    Return Utils.RC.rcNotImplemented
+    Return Utils.RC.NotImplemented
   End Function
 
   Public Overrides Function SignFile(ByRef dataExchange As ITaskProc.PDFSign_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-    Return Utils.RC.rcNotImplemented
+    Return Utils.RC.NotImplemented
   End Function
 
   ''' <summary>
@@ -51,7 +51,7 @@ Friend Class CSharpCompressHelper
   ''' ".zip" take the same path.
   ''' </summary>
   Private Function OpenArcReader(fStrm As System.IO.FileStream, sPassword As String, ByRef zArchive As Object, ByRef zReader As Object) As Utils.RC
-    Dim result As Utils.RC = Utils.RC.rc7ZReader
+    Dim result As Utils.RC = Utils.RC.ArchiveFileError
 
     Dim sExt As String = CFileTools.GetFileExt(fStrm.Name).ToLower()
     zReader = Nothing
@@ -80,15 +80,15 @@ Friend Class CSharpCompressHelper
         zArchive = Archives.ArchiveFactory.Open(fStrm, opts)
         zReader = zArchive.ExtractAllEntries()
 
-        result = Utils.RC.rcSuccess
+        result = Utils.RC.Ok
       Else
         zReader = Readers.ReaderFactory.Open(fStrm, opts)
 
-        result = Utils.RC.rcSuccess
+        result = Utils.RC.Ok
       End If
     Catch ex As Exception
       CLogging.ErrorMsgToLog(m_sLogFilePath, "CSharpCompressHelper.OpenArcReader('" & fStrm.Name & "') throws an exception: '" & ex.Message & "'")
-      result = Utils.RC.rcFailedToOpenZArchive
+      result = Utils.RC.ArchiveFileError
     End Try
 
     Return result
@@ -112,10 +112,10 @@ Friend Class CSharpCompressHelper
         End If
       End While
 
-      result = Utils.RC.rcSuccess
+      result = Utils.RC.Ok
     Catch ex As Exception
       CLogging.ErrorMsgToLog(m_sLogFilePath, "CSharpCompressHelper.GetEmbeddedFilesListInternal('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-      Return Utils.RC.rcFailedToOpenZArchive
+      Return Utils.RC.ArchiveFileError
     End Try
 
     Return result
@@ -152,15 +152,15 @@ Friend Class CSharpCompressHelper
     Catch ex As Exception
       ' Only an exception of exactly this cryptographic type maps to rcPasswordException, and
       ' derived types do not. Files already written stay on disk and in saExtractedFilesList.
-      Dim rcOut As Utils.RC = Utils.RC.rcFailedToOpenZFiles
+      Dim rcOut As Utils.RC = Utils.RC.ArchiveFileError
       If ex.GetType() = GetType(Common.CryptographicException) Then
-        rcOut = Utils.RC.rcPasswordException
+        rcOut = Utils.RC.IncorrectPassword
       End If
       CLogging.ErrorMsgToLog(m_sLogFilePath, "CSharpCompressHelper.ExtractEmbeddedFilesInternal('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
       Return rcOut
     End Try
 
-    Return Utils.RC.rcSuccess
+    Return Utils.RC.Ok
   End Function
 
   ''' <summary>
@@ -182,7 +182,7 @@ Friend Class CSharpCompressHelper
   ''' time.
   ''' </summary>
   Private Function ProcessFile(ByRef dataExchange As ITaskProc.CDataExchange, fpf As CCOMHelper.FileProcessingFunc) As Utils.RC
-    Dim result As Utils.RC = Utils.RC.rc7ZReader
+    Dim result As Utils.RC = Utils.RC.ArchiveFileError
 
     Try
 
@@ -205,13 +205,13 @@ Friend Class CSharpCompressHelper
           For Each sPassword As String In dataExchange.saPassword
             result = OpenArcReader(fStrm, sPassword, zArchive, zReader)
 
-            If Utils.RC.rcPasswordException <> result Then
+            If Utils.RC.IncorrectPassword <> result Then
               Exit For
             End If
           Next
         End If
 
-        If Utils.RC.rcSuccess <> result Then
+        If Utils.RC.Ok <> result Then
           Return result
         End If
 
@@ -255,10 +255,10 @@ Friend Class CSharpCompressHelper
                                                                           }
 
       Case Else
-        Return Utils.RC.rcNotImplemented
+        Return Utils.RC.NotImplemented
     End Select
 
-    Return Utils.RC.rcSuccess
+    Return Utils.RC.Ok
   End Function
 
 End Class
@@ -274,7 +274,7 @@ Friend Class CSMTPHelper
 
 
   Public Overrides Function FillHelperInfo(appInfo As Utils.AppsInfo, dataExchange As ITaskProc.CHelperInfo, ls As ITaskProc.CLoadingSettings) As Utils.RC
-    Return Utils.RC.rcSuccess
+    Return Utils.RC.Ok
   End Function
 
   ''' <summary>
@@ -304,7 +304,7 @@ Friend Class CSMTPHelper
 
     ' An empty or missing list returns before the license is set or any connection is made.
     If IsNothing(dataExchange.messagesList) OrElse 0 = dataExchange.messagesList.Count Then
-      Return Utils.RC.rcNoFilesToSend
+      Return Utils.RC.FileListIsEmpty
     End If
 
     SetLicense()
@@ -316,7 +316,7 @@ Friend Class CSMTPHelper
 
 
       If Not CHelperCallbackBase.StartGrainCallback(Me.m_Callback, Me.m_cbData, dataExchange.messagesList.Count) Then
-        Return Utils.RC.rcCanceledByUser
+        Return Utils.RC.Cancel
       End If
 
       Dim nMsgSent As Integer = 0
@@ -344,7 +344,7 @@ Friend Class CSMTPHelper
             ' On cancel, messages already sent stay sent, and the Using block closes the
             ' connection.
             If Not CHelperCallbackBase.StartPageCallback(Me.m_Callback, Me.m_cbData, 1) Then
-              Return Utils.RC.rcCanceledByUser
+              Return Utils.RC.Cancel
             End If
 
             ' compose a message
@@ -405,7 +405,7 @@ Friend Class CSMTPHelper
                 ' An unsupported body file ends the whole batch. Messages after this one are not
                 ' sent, and earlier ones already were.
                 Case Else
-                  Return Utils.RC.rcFileFormatNotSupported
+                  Return Utils.RC.FileFormatNotSupported
               End Select
             End If
 
@@ -433,14 +433,14 @@ Friend Class CSMTPHelper
         dataExchange.loginErrorDetails = ex.Message
         CLogging.ErrorMsgToLog(m_sLogFilePath, ex.Message)
         If 0 = nMsgSent Then
-          Return Utils.RC.rcFailedConnectionToSMTPServer
+          Return Utils.RC.ConnectFailed
         End If
 
-        Return Utils.RC.rcFailedSendingMSGViaSMTP
+        Return Utils.RC.SendEMailFailed
       End Try
     End Using
 
-    Return Utils.RC.rcSuccess
+    Return Utils.RC.Ok
   End Function
 
   Public Function CheckSMTPConnection(ByRef dataExchange As ITaskProc.SMTP_SendMessages_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
@@ -469,10 +469,10 @@ Friend Class CSMTPHelper
     Catch ex As Exception
       dataExchange.loginErrorDetails = ex.Message
       CLogging.ErrorMsgToLog(m_sLogFilePath, ex.Message)
-      Return Utils.RC.rcFailedConnectionToSMTPServer
+      Return Utils.RC.ConnectFailed
     End Try
 
-    Return Utils.RC.rcSuccess
+    Return Utils.RC.Ok
   End Function
 
 End Class

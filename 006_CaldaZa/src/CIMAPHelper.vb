@@ -54,9 +54,9 @@ Class CIMAPHelper
         ' passed to it for the reason.
         If IsNothing(imapClient) Then
             CLogging.ErrorMsgToLog(m_sLogFilePath, "Unable to create IMAP client")
-            Return Utils.RC.eIMAPError
+            Return Utils.RC.GetEMailFailed
         End If
-        Return Utils.RC.eSuccess
+        Return Utils.RC.Ok
 
     End Function
 
@@ -65,11 +65,11 @@ Class CIMAPHelper
         CLogging.SpannedMsgToLog(m_sLogFilePath, "CIMAPHelper.CheckConnection() entry")
 
         Dim imapClient As Rebex.Net.Imap = Nothing
-        Dim res As Utils.RC = Utils.RC.eIMAPError
+        Dim res As Utils.RC = Utils.RC.GetEMailFailed
         Try
 
             res = Connect(dataExchange, imapClient)
-            If res <> Utils.RC.eSuccess Then
+            If res <> Utils.RC.Ok Then
                 Return res
             End If
 
@@ -90,7 +90,7 @@ Class CIMAPHelper
             If Not IsNothing(msgCollection) Then
                 dataExchange.messageCount = msgCollection.Count
             End If
-            res = Utils.RC.eSuccess
+            res = Utils.RC.Ok
 
         Catch ex As Exception
             dataExchange.errorDetails = ex.Message
@@ -98,9 +98,9 @@ Class CIMAPHelper
             ' The folder-missing case is recognised only by a case-insensitive match on the
             ' exception text. Every other failure maps to eIMAPError.
             If ex.Message.IndexOf("folder not found", StringComparison.InvariantCultureIgnoreCase) <> -1 Then
-                Return Utils.RC.eIMAPFolderNotFound
+                Return Utils.RC.GetEMailFailed
             Else
-                Return Utils.RC.eIMAPError
+                Return Utils.RC.GetEMailFailed
             End If
         Finally
             If imapClient IsNot Nothing Then
@@ -123,7 +123,7 @@ Class CIMAPHelper
         Try
 
             Dim iRes = Connect(dataExchange, imapClient)
-            If iRes <> Utils.RC.eSuccess Then
+            If iRes <> Utils.RC.Ok Then
                 Return iRes
             End If
 
@@ -144,9 +144,9 @@ Class CIMAPHelper
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, ex.Message)
             If ex.Message.IndexOf("folder not found", StringComparison.InvariantCultureIgnoreCase) <> -1 Then
-                Return Utils.RC.eIMAPFolderNotFound
+                Return Utils.RC.GetEMailFailed
             Else
-                Return Utils.RC.eIMAPError
+                Return Utils.RC.GetEMailFailed
             End If
         Finally
             If imapClient IsNot Nothing Then
@@ -154,7 +154,7 @@ Class CIMAPHelper
             End If
         End Try
 
-        Return Utils.RC.eSuccess
+        Return Utils.RC.Ok
 
     End Function
     Public Function GetMessagesList(ByRef dataExchange As ITaskProc.IMAP_MessagesList_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
@@ -164,18 +164,18 @@ Class CIMAPHelper
         dataExchange.messagesList.Clear()
 
         Dim imapClient As Rebex.Net.Imap = Nothing
-        Dim res As Utils.RC = Utils.RC.eIMAPError
+        Dim res As Utils.RC = Utils.RC.GetEMailFailed
         Try
 
             res = Connect(dataExchange, imapClient)
-            If res <> Utils.RC.eSuccess Then
+            If res <> Utils.RC.Ok Then
                 Return res
             End If
 
             ' The error code returned tracks the stage reached: eFailedGetMessagesList while
             ' building the query and eFailedGetMsgLst while fetching. An exception inside Connect
             ' leaves eIMAPError.
-            res = Utils.RC.eFailedGetMessagesList
+            res = Utils.RC.GetEMailFailed
             Dim searchParameters As New Generic.List(Of ImapSearchParameter) From {ImapSearchParameter.Arrived(dataExchange.arrivedSince, dataExchange.arrivedBefore)}
             If dataExchange.bOnlyUnreadMessages Then
                 searchParameters.Add(ImapSearchParameter.Unread)
@@ -217,7 +217,7 @@ Class CIMAPHelper
             Dim searchData As New CMessagesSearchData With {
                 .parameters = searchParameters.ToArray()
             }
-            res = Utils.RC.eFailedGetMsgLst
+            res = Utils.RC.GetEMailFailed
             Dim msgCollection As ImapMessageCollection = CIMAP.GetListOfMessages(imapClient, searchData, dataExchange.sImapStartFolder)
             If Not IsNothing(msgCollection) Then
                 For Each message In msgCollection
@@ -244,7 +244,7 @@ Class CIMAPHelper
             End If
         End Try
 
-        Return Utils.RC.eSuccess
+        Return Utils.RC.Ok
 
     End Function
 
@@ -262,27 +262,27 @@ Class CIMAPHelper
             ' The total step count is the number of requested IDs. A cancel here returns before
             ' any connection is made.
             If Not StartGrainCallback(m_Callback, m_cbData, dataExchange.saMessageUniqueIDs.Count) Then
-                Return Utils.RC.CallbackOperationCanceled
+                Return Utils.RC.Cancel
             End If
 
             Dim imapClient As Rebex.Net.Imap = Nothing
             Try
 
                 Dim iRes = Connect(dataExchange, imapClient)
-                If iRes <> Utils.RC.eSuccess Then
+                If iRes <> Utils.RC.Ok Then
                     Return iRes
                 End If
 
                 If Not CIMAP.SelectIMAPFolder(imapClient, dataExchange.sImapStartFolder) Then
                     imapClient.Disconnect()
-                    Return Utils.RC.eIMAPFolderNotFound
+                    Return Utils.RC.GetEMailFailed
                 End If
 
                 For Each msgID In dataExchange.saMessageUniqueIDs
                     ' Advances one step per message before fetching it. If the caller cancels, the
                     ' Finally block still disconnects.
                     If Not StartPageCallback(m_Callback, m_cbData, 1) Then
-                        Return Utils.RC.CallbackOperationCanceled
+                        Return Utils.RC.Cancel
                     End If
                     Try
 
@@ -301,7 +301,7 @@ Class CIMAPHelper
                         Dim sMsgFilePath As String = Nothing
                         If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sMsgFilePath, 218) Then
                             dataExchange.saOutFilesList.Add(New ITaskProc.CMessageFileData(sMsgFilePath, 0, DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue, Nothing))
-                            Return Utils.RC.eSuccess
+                            Return Utils.RC.Ok
                         End If
                         msg.Save(sMsgFilePath, Rebex.Mail.MailFormat.OutlookMsg)
 
@@ -322,7 +322,7 @@ Class CIMAPHelper
                 Next
             Catch ex As Exception
                 CLogging.ErrorMsgToLog(m_sLogFilePath, ex.Message)
-                Return Utils.RC.eIMAPError
+                Return Utils.RC.GetEMailFailed
             Finally
                 If imapClient IsNot Nothing Then
                     imapClient.Disconnect()
@@ -331,7 +331,7 @@ Class CIMAPHelper
 
         End Using
 
-        Return Utils.RC.eSuccess
+        Return Utils.RC.Ok
 
     End Function
 
@@ -339,18 +339,18 @@ Class CIMAPHelper
 
         CLogging.SpannedMsgToLog(m_sLogFilePath, "CIMAPHelper.DoIMAPMessageActions() entry")
 
-        Dim res As Utils.RC = Utils.RC.eUnknownError
+        Dim res As Utils.RC = Utils.RC.UndefinedError
         Dim imapClient As Rebex.Net.Imap = Nothing
         Try
 
             res = Connect(dataExchange, imapClient)
-            If res <> Utils.RC.eSuccess Then
+            If res <> Utils.RC.Ok Then
                 Return res
             End If
 
             If Not CIMAP.SelectIMAPFolder(imapClient, dataExchange.sImapStartFolder) Then
                 imapClient.Disconnect()
-                Return Utils.RC.eIMAPFolderNotFound
+                Return Utils.RC.GetEMailFailed
             End If
 
             ' Actions run in the given order. The first message that throws stops the loop, and
@@ -376,17 +376,17 @@ Class CIMAPHelper
                     Next
                 Catch ex As Exception
                     CLogging.SpannedMsgToLog(m_sLogFilePath, "Unable to process message with ID = " & msgAct.sUniqueID & ". Exception: " & ex.Message)
-                    res = Utils.RC.eIMAPMessageActionError
+                    res = Utils.RC.EMailActionFailed
                     Exit For
                 End Try
                 ' Reached only when every action for this message succeeded, so a later failure
                 ' overwrites it.
-                res = Utils.RC.eSuccess
+                res = Utils.RC.Ok
             Next
 
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, ex.Message)
-            res = Utils.RC.eIMAPError
+            res = Utils.RC.GetEMailFailed
         Finally
             If imapClient IsNot Nothing Then
                 ' Deletions made above, including the delete half of a move, take effect only when
@@ -404,7 +404,7 @@ Class CIMAPHelper
     ''' Adds no helper information and always reports success.
     ''' </summary>
     Public Overrides Function FillHelperInfo(appInfo As Utils.AppsInfo, dataExchange As ITaskProc.CHelperInfo, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.eSuccess
+        Return Utils.RC.Ok
     End Function
 
 End Class

@@ -44,16 +44,16 @@ Public Class CInDesignHelper
 		' first check fails at once.
 		Dim nTimeout As Integer = CInt(CInt(m_nTimeoutInMilliseconds / 1000))
 		If IsNothing(appServer) Then
-			Return CCOMHelper.RC_SUCCESS
+			Return Utils.RC.Ok
 		Else
 			While Not Ping(m_COMSrv)
 				nStep = nStep + 1
 				If nStep > nTimeout Then
-					Return CCOMHelper.RC_FAILED_TO_LOAD
+					Return Utils.RC.PluginTimeout
 				End If
 				System.Threading.Thread.Sleep(1000)
 			End While
-			Return CCOMHelper.RC_SUCCESS
+			Return Utils.RC.Ok
 		End If
 
 	End Function
@@ -174,14 +174,14 @@ Public Class CInDesignHelper
 		While Not IsDocLoaded(inDesignDoc)
 			nStep = nStep + 1
 			If nStep > nTimeout Then
-				Return CCOMHelper.RC_FAILED_TO_LOAD
+				Return Utils.RC.PluginTimeout
 			End If
 			If Not Ping(m_COMSrv) Then
-				Return CCOMHelper.RC_FAILED_TO_COMMUNICATE_WITH_COM_SERVER
+				Return Utils.RC.COMServerLost
 			End If
 			System.Threading.Thread.Sleep(1000)
 		End While
-		Return CCOMHelper.RC_SUCCESS
+		Return Utils.RC.Ok
 	End Function
 
 	Private Function ConvertFileInternal(ByRef inDesignDoc As Object, ByRef dataExchange As ITaskProc.Convert_DataExchange) As Utils.RC
@@ -198,7 +198,7 @@ Public Class CInDesignHelper
 		' length and success is returned.
 		If Not CCommon.GenerateFilePath(genInfo, m_sLogFilePath, dataExchange.mw, sNewFilePath, 218) Then
 			dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sNewFilePath, 0, DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
-			Return CCOMHelper.RC_SUCCESS
+			Return Utils.RC.Ok
 		End If
 		Try
 			' Exact type comparison: only CPDFSaveSettings itself is accepted, and a derived
@@ -206,7 +206,7 @@ Public Class CInDesignHelper
 			If dataExchange.SaveSettings.GetType Is GetType(ITaskProc.CPDFSaveSettings) Then
 				inDesignDoc.Export(Constants.idExportFormat.idPDFType, sNewFilePath, False)
 				dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sNewFilePath, CFileTools.GetFileLength(sNewFilePath), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
-				rc = CCOMHelper.RC_SUCCESS
+				rc = Utils.RC.Ok
 			Else
 				Return CType(1433618004UI, Utils.RC)
 			End If
@@ -223,10 +223,10 @@ Public Class CInDesignHelper
 			inDesignDoc = m_COMSrv.Open(sFile, False, Constants.idOpenOptions.idOpenOriginal)
 		Catch ex As Exception
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CInDesignHelper.OpenFile('" + sFile + "') throws an exception: '" + ex.Message + "'")
-			Return CCOMHelper.RC_OPEN_FILE_FAILED
+			Return Utils.RC.BadOpen
 		End Try
 		If Not CCOMHelper.ValidateObject(inDesignDoc) Then
-			Return CCOMHelper.RC_OPEN_FILE_FAILED
+			Return Utils.RC.BadOpen
 		End If
 		Return ActivateDocument(inDesignDoc)
 	End Function
@@ -255,7 +255,7 @@ Public Class CInDesignHelper
 	''' covers only the open step; fpf runs after the watcher has been told to stop.
 	''' </summary>
 	Private Function ProcessFile(ByRef dataExchange As ITaskProc.CDataExchange, ByVal fpf As CCOMHelper.FileProcessingFunc) As Utils.RC
-		Dim rc As Utils.RC = ITaskProc.RC.oOpenSrcFileFailed
+		Dim rc As Utils.RC = Utils.RC.BadOpen
 		If Not Ping(m_COMSrv) Then
 			rc = CreateCOMServer(m_sCOMServerID, m_COMSrv)
 			If rc <> 0 Then
@@ -295,17 +295,17 @@ Public Class CInDesignHelper
 
 				If dataExchange.checkInstalledApps Then
 					Dim ai As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.InDesign)
-					If IsNothing(ai) OrElse ai.status <> Utils.AppStatus.StInstalled Then
-						Return CCOMHelper.RC_Interactive_APP_IS_NOT_INSTALLED
+					If IsNothing(ai) OrElse ai.status <> Utils.AppStatus.CanUsed Then
+						Return Utils.RC.ApplicationIsNotInstalled
 					End If
 				End If
 
 				dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.iNdd}
 				dataExchange.dstFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf}
 
-				Return CCOMHelper.RC_SUCCESS
+				Return Utils.RC.Ok
 		End Select
-		Return CCOMHelper.RC_DO_INTERNALLY
+		Return Utils.RC.UnsupportedFeature
 	End Function
 
 End Class

@@ -26,10 +26,10 @@ Public Class CInventorViewHelper
 		' reported as the application not being installed.
 		Dim sIVPath As String = CStr(ls.GetValue("CAD.IVHelperPath"))
 		If String.IsNullOrEmpty(sIVPath) Then
-			Return CCOMHelper.RC_Interactive_APP_IS_NOT_INSTALLED
+			Return Utils.RC.ApplicationIsNotInstalled
 		End If
 		If (Not CFileTools.IsFileExists(sIVPath)) Then
-			Return CCOMHelper.RC_Interactive_APP_IS_NOT_INSTALLED
+			Return Utils.RC.ApplicationIsNotInstalled
 		End If
 		CLogging.SpannedMsgToLog(m_sLogFilePath, "sIVHelperPath = '" + sIVPath + "'")
 
@@ -45,7 +45,7 @@ Public Class CInventorViewHelper
 
 		' An empty page range is rejected rather than read as all pages.
 		If String.IsNullOrEmpty(dataExchange.PrintSettings.sPageRange) Then
-			Return ITaskProc.RC.oPrintAllPagesFailed
+			Return Utils.RC.PrintError
 		End If
 
 		Dim sLogPath As String = CLogging.GetOldStyleLogPath(m_sHelperFolder)
@@ -62,7 +62,7 @@ Public Class CInventorViewHelper
 		If nPrintResultCode = 0 Then
 			' Records the copy count, not a count of printed pages.
 			dataExchange.nPrintedPages = dataExchange.PrintSettings.nCopies
-			Return CCOMHelper.RC_SUCCESS
+			Return Utils.RC.Ok
 		Else
 			' A nonzero exit lets the caller fall back to another print helper.
 			dataExchange.bCanTryAnotherHelper = True
@@ -81,16 +81,16 @@ Public Class CInventorViewHelper
 
 				If dataExchange.checkInstalledApps Then
 					Dim ai As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.AutodeskInventorView)
-					If IsNothing(ai) OrElse ai.status <> Utils.AppStatus.StInstalled Then
-						Return CCOMHelper.RC_Interactive_APP_IS_NOT_INSTALLED
+					If IsNothing(ai) OrElse ai.status <> Utils.AppStatus.CanUsed Then
+						Return Utils.RC.ApplicationIsNotInstalled
 					End If
 				End If
 
 				dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Idw, ITaskProc.EFileType.Dwg}
 
-				Return CCOMHelper.RC_SUCCESS
+				Return Utils.RC.Ok
 		End Select
-		Return CCOMHelper.RC_DO_INTERNALLY
+		Return Utils.RC.UnsupportedFeature
 	End Function
 
 End Class

@@ -62,7 +62,7 @@ Public Class CKompasHelper
         Try
             appServer = CreateObject(sCOMServerID)
         Catch ex As Exception
-            Return Utils.RC.srErr_CouldNotCreateCOMServer
+            Return Utils.RC.COMServerCreationFailed
         End Try
 
         'disable all windows
@@ -72,10 +72,10 @@ Public Class CKompasHelper
             appServer.Visible = False
             appServer.HideMessage = 1 'ksHideMessageNo
         Catch ex As Exception
-            Return Utils.RC.srErr_CouldNotSetCOMServerProp
+            Return Utils.RC.COMServerConfigurationFailed
         End Try
 
-        Return Utils.RC.srOK
+        Return Utils.RC.Ok
     End Function
 
 #End Region
@@ -83,7 +83,7 @@ Public Class CKompasHelper
 
 #Region "KOMPAS - PDF conversion"
     Public Function ConvertFile(ByRef dataExchange As ITaskProc.Convert_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Dim RetCode As Utils.RC = Utils.RC.srErr_NoError
+        Dim RetCode As Utils.RC = Utils.RC.Ok
 
         Dim sPdf2dDllPath As String = Nothing
 
@@ -92,28 +92,28 @@ Public Class CKompasHelper
         If IsNothing(m_Converter) Then
             'check kompas installation
             Dim sExecutablePath As String = ls.GetValue("KOMPAS.ExecutablePath")
-            If String.IsNullOrEmpty(sExecutablePath) Then Return Utils.RC.srErr_KOMPASIsNotInstalled
+            If String.IsNullOrEmpty(sExecutablePath) Then Return Utils.RC.ApplicationIsNotInstalled
             Dim sExecutableDir As String = CFileTools.GetFileDirectory(sExecutablePath)
-            If String.IsNullOrEmpty(sExecutableDir) Then Return Utils.RC.srErr_KOMPASIsNotInstalled
+            If String.IsNullOrEmpty(sExecutableDir) Then Return Utils.RC.ApplicationIsNotInstalled
 
             ' The converter DLL sits next to the KOMPAS executable; if it is missing, KOMPAS is
             ' reported as not installed.
             sPdf2dDllPath = CFileTools.CombinePath(sExecutableDir, "Pdf2d.dll")
-            If CFileTools.IsFileExists(sPdf2dDllPath) = False Then Return Utils.RC.srErr_KOMPASIsNotInstalled
+            If CFileTools.IsFileExists(sPdf2dDllPath) = False Then Return Utils.RC.ApplicationIsNotInstalled
         End If
 
         'convert
         Dim sOutFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
         ' Nothing means the save settings have no known output extension.
         If IsNothing(sOutFileExt) Then
-            Return Utils.RC.srErrFtp_InvalidSaveSettings
+            Return Utils.RC.InvalidParameter
         End If
 
         'ping com server
         If Not (Ping(m_COMSrv)) Then
             'create COM server
             RetCode = CreateCOMServer(m_sCOMServerID, m_COMSrv)
-            If RetCode <> Utils.RC.srOK Then Return RetCode
+            If RetCode <> Utils.RC.Ok Then Return RetCode
         End If
 
         Try
@@ -139,7 +139,7 @@ Public Class CKompasHelper
                         CCommon.RegisterDLL(sPdf2dDllPath)
                         m_Converter = m_COMSrv.Converter(sPdf2dDllPath)
                         If IsNothing(m_Converter) Then
-                            Return Utils.RC.srErr_CouldNotCreateCOMServer
+                            Return Utils.RC.COMServerCreationFailed
                         End If
                     End If
 
@@ -152,13 +152,13 @@ Public Class CKompasHelper
                     dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFilePath, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
                 End If
 
-                Return Utils.RC.srErr_NoError
+                Return Utils.RC.Ok
             End If
 
-            Return Utils.RC.srErrFtp_UnknownSaveSettings
+            Return Utils.RC.InvalidParameter
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CCorelHelper.ConvertFile('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-            Return Utils.RC.srErrFtp_CorelThrowsException
+            Return Utils.RC.InternalError
         End Try
     End Function
 #End Region
@@ -175,18 +175,18 @@ Public Class CKompasHelper
                 dataExchange.externalAppsIDs = New List(Of ITaskProc.EAppID)({ITaskProc.EAppID.KOMPAS})
                 If dataExchange.checkInstalledApps Then
                     Dim appItem As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.KOMPAS)
-                    If IsNothing(appItem) OrElse appItem.status <> Utils.AppStatus.Installed Then
-                        Return Utils.RC.srErr_KOMPASIsNotInstalled
+                    If IsNothing(appItem) OrElse appItem.status <> Utils.AppStatus.CanUsed Then
+                        Return Utils.RC.ApplicationIsNotInstalled
                     End If
                 End If
 
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType)({ITaskProc.EFileType.Cdw, ITaskProc.EFileType.Spw, ITaskProc.EFileType.Kdw})
                 dataExchange.dstFilesList = New List(Of ITaskProc.EFileType)({ITaskProc.EFileType.Pdf})
-                Return Utils.RC.srOK
+                Return Utils.RC.Ok
 
 
             Case Else
-                Return Utils.RC.srErrDT_UnknownProcID
+                Return Utils.RC.UndefinedAction
 
         End Select
     End Function

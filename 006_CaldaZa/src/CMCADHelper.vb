@@ -61,10 +61,10 @@ Friend Class CMCADHelper
 		Try
 			appServer = CreateObject(sCOMServerID)
 		Catch ex As Exception
-			Return Utils.RC.err_mcad_svr_create_fault
+			Return Utils.RC.COMServerCreationFailed
 		End Try
 
-		rc = Utils.RC.rc_Ok
+		rc = Utils.RC.Ok
 		Return rc
 	End Function
 
@@ -89,10 +89,10 @@ Friend Class CMCADHelper
 	Private Function ConvertFileInternal(ByRef mcadWorksheet As Object, ByRef _
 	 dataExchange As ITaskProc.Convert_DataExchange) As Utils.RC
 
-		Dim rc As Utils.RC = Utils.RC.err_unknown_err
+		Dim rc As Utils.RC = Utils.RC.UndefinedError
 		Dim sExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
 		If IsNothing(sExt) Then
-			Return Utils.RC.err_save_settings_unsupported
+			Return Utils.RC.UnsupportedFeature
 		End If
 
 		Dim pgi As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), _
@@ -103,7 +103,7 @@ Friend Class CMCADHelper
 		If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sOutFilePath, 218) Then
 			dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFilePath, 0, _
 			 System.DateTime.MinValue, dataExchange.mw.Clone, 0, System.DateTime.MinValue))
-			Return Utils.RC.rc_Ok
+			Return Utils.RC.Ok
 		End If
 
 		Try
@@ -117,13 +117,13 @@ Friend Class CMCADHelper
 
 				dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFilePath, _
 				 CFileTools.GetFileLength(sOutFilePath), System.DateTime.MinValue, dataExchange.mw.Clone, 0, System.DateTime.MinValue))
-				rc = Utils.RC.rc_Ok
+				rc = Utils.RC.Ok
 			Else
-				Return Utils.RC.err_save_settings_unsupported
+				Return Utils.RC.UnsupportedFeature
 			End If
 		Catch ex As Exception
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CMCADHelper.ConvertFileInternal('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-			rc = Utils.RC.err_mcad_save_as_xps
+			rc = Utils.RC.FileSavingFailed
 		End Try
 
 		Return rc
@@ -136,15 +136,15 @@ Friend Class CMCADHelper
 			mcadWorksheet = m_COMSrv.Open(sFile)
 		Catch ex As Exception
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CMCADHelper.OpenFile('" & sFile & "') throws an exception: '" & ex.Message & "'")
-			Return Utils.RC.err_open_file
+			Return Utils.RC.BadOpen
 		End Try
 
 		' A call that returns without throwing but gives an object that fails validation is also
 		' reported as err_open_file.
 		If Not CCOMHelper.ValidateObject(mcadWorksheet) Then
-			Return Utils.RC.err_open_file
+			Return Utils.RC.BadOpen
 		End If
-		Return Utils.RC.rc_Ok
+		Return Utils.RC.Ok
 	End Function
 
 	Private Sub CloseDoc(ByRef mcadWorksheet As Object)
@@ -167,10 +167,10 @@ Friend Class CMCADHelper
 	End Sub
 
 	Private Function ProcessFile(ByRef dataExchange As ITaskProc.CDataExchange, ByVal fpf As CCOMHelper.FileProcessingFunc) As Utils.RC
-		Dim rc As Utils.RC = Utils.RC.err_unknown_err
+		Dim rc As Utils.RC = Utils.RC.UndefinedError
 		If Not Ping(m_COMSrv) Then
 			rc = CreateCOMServer(m_sCOMServerID, m_COMSrv)
-			If rc <> Utils.RC.rc_Ok Then
+			If rc <> Utils.RC.Ok Then
 				Return rc
 			End If
 		End If
@@ -179,7 +179,7 @@ Friend Class CMCADHelper
 		' If opening fails the method returns before CloseDoc, because there is no worksheet to
 		' close.
 		rc = OpenFile(dataExchange.sFile, mcadWorksheet)
-		If rc <> Utils.RC.rc_Ok Then
+		If rc <> Utils.RC.Ok Then
 			Return rc
 		End If
 
@@ -216,9 +216,9 @@ Friend Class CMCADHelper
 				' err_required_app_missing.
 				If dataExchange.checkInstalledApps Then
 					Dim appItemInfo As Utils.AppsInfo.AppItemInfo = _
-					 appInfo.GetAppInfo(Utils.AppId.id_app_MathCADPrime)
-					If IsNothing(appItemInfo) OrElse appItemInfo.status <> Utils.AppStatus.app_Installed Then
-						Return Utils.RC.err_required_app_missing
+					 appInfo.GetAppInfo(Utils.AppId.MathCADPrime)
+					If IsNothing(appItemInfo) OrElse appItemInfo.status <> Utils.AppStatus.CanUsed Then
+						Return Utils.RC.ApplicationIsNotInstalled
 					End If
 				End If
 
@@ -230,10 +230,10 @@ Friend Class CMCADHelper
 				dataExchange.dstFilesList.Add(ITaskProc.EFileType.Xps)
 
 			Case Else
-				Return Utils.RC.err_unsupported_proc
+				Return Utils.RC.UnsupportedFeature
 		End Select
 
-		Return Utils.RC.rc_Ok
+		Return Utils.RC.Ok
 	End Function
 
 #End Region

@@ -60,7 +60,7 @@ Public Class CNotepadHelper
 		' never runs and that value is reported anyway.
 		dataExchange.nPrintedPages = dataExchange.PrintSettings.nCopies
 
-		Return Utils.RC.rc_Ok
+		Return Utils.RC.Ok
 	End Function
 
 	Public Function FillHelperInfo(ByVal appInfo As Utils.AppsInfo, ByVal _
@@ -70,10 +70,10 @@ Public Class CNotepadHelper
 			Case ITaskProc.EProcID.Print
 				dataExchange.srcFilesList = New List(Of ITaskProc.EFileType)
 				dataExchange.srcFilesList.Add(ITaskProc.EFileType.Text)
-				Return Utils.RC.rc_Ok
+				Return Utils.RC.Ok
 
 			Case Else
-				Return Utils.RC.err_unsupported_proc
+				Return Utils.RC.UnsupportedFeature
 		End Select
 	End Function
 

@@ -54,14 +54,14 @@ Friend Class COpenOfficeHelper
 		Try 
             m_ServiceManager = CreateObject("com.sun.star.ServiceManager")
             m_Desktop = m_ServiceManager.createInstance("com.sun.star.frame.Desktop")
-			Return RC.eSuccess
+			Return RC.Ok
 		Catch ex As Exception
 			' Clears a half-created server so that m_ServiceManager is Nothing again and the next
 			' ProcessFile retries creation.
 			Me.Dispose()
 		End Try
 
-		Return RC.eCanNotCreateObject
+		Return RC.COMServerCreationFailed
 	End Function
 
 	''' <summary>
@@ -88,12 +88,12 @@ Friend Class COpenOfficeHelper
 			ooDoc = m_Desktop.loadComponentFromURL(PathFileUrl.AbsoluteUri, "_blank", 0, aArgs)
 		Catch ex As Exception
 			CLogging.ErrorMsgToLog(Me.m_sLogFilePath, "OpenFile() failed! Exception message: " & ex.Message)
-			Return RC.eDocNotLoaded
+			Return RC.FileLoadingFailed
 		End Try
 
         ' A load can return without throwing and still give no usable document.
-        If CCOMHelper.ValidateObject(ooDoc) = False Then Return RC.eDocNotLoaded
-		Return RC.eSuccess
+        If CCOMHelper.ValidateObject(ooDoc) = False Then Return RC.FileLoadingFailed
+		Return RC.Ok
 	End Function
 
 	Private Sub CloseDoc(ByRef ooDoc As Object)
@@ -139,12 +139,12 @@ Friend Class COpenOfficeHelper
             Dim aExportArgs(1) As Object
             aExportArgs(0) = MakePropertyValue("Overwrite", True, m_ServiceManager)
             ooDoc.storeToURL(ToFileURL.AbsoluteUri, aExportArgs)
-			Return RC.eSuccess
+			Return RC.Ok
 		Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "COpenOfficeHelper.ExportToDOCX() throws an exception: '" & ex.Message & "'")
 		End Try
 		' Failure here shares the code used for PDF failures.
-		Return RC.ePDFCreationFail
+		Return RC.FileConvertingFailed
 	End Function
 
 	Private Function ExportToPDF(ByVal ooDoc As Object, ByVal sOutFile As String, ByVal sPDFExporter As String) As RC
@@ -154,11 +154,11 @@ Friend Class COpenOfficeHelper
             aExportArgs(0) = MakePropertyValue("FilterName", sPDFExporter, m_ServiceManager)
             aExportArgs(1) = MakePropertyValue("Overwrite", True, m_ServiceManager)
             ooDoc.storeToURL(ToFileURL.AbsoluteUri, aExportArgs)
-            Return RC.eSuccess
+            Return RC.Ok
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "COpenOfficeHelper.ExportToPDF() throws an exception: '" & ex.Message & "'")
         End Try
-        Return RC.ePDFCreationFail
+        Return RC.FileConvertingFailed
     End Function
 
     ''' <summary>
@@ -201,7 +201,7 @@ Friend Class COpenOfficeHelper
                     End If
                 Loop While oViewCursor.jumpToNextPage
 
-                Return RC.eSuccess
+                Return RC.Ok
             ElseIf nMultipageMode = EMultipageMode.AsIs Then
                 Dim pgInfo As CPathGeneratorInfo = New CPathGeneratorInfo(CInt(dataExchange.SaveSettings.nOverwriteExistingFile), _
                  dataExchange.sFile, ".txt", Nothing, dataExchange.SaveSettings.sOutFolder, nPagesQuantity, "")
@@ -209,7 +209,7 @@ Friend Class COpenOfficeHelper
                 ' A False result records the path and reports success without writing anything.
                 If CCommon.GenerateFilePath(pgInfo, m_sLogFilePath, dataExchange.mw, sDstFilePath, 218) = False Then
                     dataExchange.saOutFilesList.Add(New CFileData(sDstFilePath, Nothing, DateTime.MinValue, dataExchange.mw.Clone(), Nothing, DateTime.MinValue))
-                    Return RC.eSuccess
+                    Return RC.Ok
                 End If
                 ' The view cursor is still at the document start, so the selection covers the
                 ' whole text through the end of the last page.
@@ -223,12 +223,12 @@ Friend Class COpenOfficeHelper
                 End Using
                 dataExchange.saOutFilesList.Add(New CFileData(sDstFilePath, CFileTools.GetFileLength(sDstFilePath), DateTime.MinValue, dataExchange.mw.Clone(), Nothing, DateTime.MinValue))
 
-                Return RC.eSuccess
+                Return RC.Ok
             End If 
         Catch exc As Exception
         End Try
 
-        Return RC.ePDFCreationFail
+        Return RC.FileConvertingFailed
     End Function
 
 	''' <summary>
@@ -253,12 +253,12 @@ Friend Class COpenOfficeHelper
                     Dim sSrcPDFFilePath As String = CFileTools.CombinePath(Me.m_sHelperFolder, CFileTools.GetFileName(sSrcFilePath) & ".pdf")
                     Dim pdfFile As String = CFileTools.CreateUnicueFileName(sSrcPDFFilePath, False, 218)
                     Dim retCode As RC = Me.ExportToPDF(ooDoc, pdfFile, Me.GetPDFExporterName(sSrcFilePath))
-                    If retCode <> RC.eSuccess Then Return 0
+                    If retCode <> RC.Ok Then Return 0
 
                     Dim gi As New GetInfo_DataExchange(Nothing) With {.nMode = EGetInfoMode.GetPages, .sFile = pdfFile, .sPageRange = "all"}
                     ' Reads m_LoadingSettings, so a public entry point must have set it first.
                     retCode = Me.m_PDFHelper.CalculateTotalPagesQuantity(gi, Me.m_LoadingSettings)
-                    If retCode <> RC.eSuccess Then Return 0
+                    If retCode <> RC.Ok Then Return 0
 
                     Return gi.nPages
                 End Try
@@ -271,15 +271,15 @@ Friend Class COpenOfficeHelper
         ' count is 0.
         Dim nPagesQuantity As Integer = CCommon.CalculateTotalPagesQuantity(GetPagesCount(ooDoc, dataExchange.sFile), dataExchange.sPageRange, 1, False)
         dataExchange.nPages = nPagesQuantity
-        Return RC.eSuccess
+        Return RC.Ok
     End Function
 
     Private Function ConvertFileInternal(ByRef ooDoc As Object, ByRef dataExchange As Convert_DataExchange) As RC
         CLogging.SpannedMsgToLog(m_sLogFilePath, "COpenOfficeHelper.ConvertFileInternal() entry")
-        Dim retCode As RC = RC.eFileConvertFail
+        Dim retCode As RC = RC.FileConvertingFailed
 
         Dim sDstFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
-        If IsNothing(sDstFileExt) Then Return RC.eCanNotDetectExt
+        If IsNothing(sDstFileExt) Then Return RC.UnsupportedFileType
 
         Dim pgInfo As CPathGeneratorInfo = _
             New CPathGeneratorInfo(CInt(dataExchange.SaveSettings.nOverwriteExistingFile), _
@@ -288,7 +288,7 @@ Friend Class COpenOfficeHelper
         ' A False result records the path without a length and counts as success with no export.
         If CCommon.GenerateFilePath(pgInfo, m_sLogFilePath, dataExchange.mw, sDstFilePath, 218) = False Then
             dataExchange.saOutFilesList.Add(New CFileData(sDstFilePath, Nothing, DateTime.MinValue, dataExchange.mw.Clone(), Nothing, DateTime.MinValue))
-            Return RC.eSuccess
+            Return RC.Ok
         End If
 
         Try
@@ -305,10 +305,10 @@ Friend Class COpenOfficeHelper
             End If
         Catch e As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "COpenOfficeHelper.ConvertFile('" & dataExchange.sFile & "') throws an exception: '" & e.Message & "'")
-            Return RC.ePDFCreationFail
+            Return RC.FileConvertingFailed
         End Try
 
-        If retCode = RC.eSuccess Then
+        If retCode = RC.Ok Then
             dataExchange.saOutFilesList.Add(New CFileData(sDstFilePath, CFileTools.GetFileLength(sDstFilePath), DateTime.MinValue, dataExchange.mw.Clone(), Nothing, DateTime.MinValue))
         End If
 
@@ -322,11 +322,11 @@ Friend Class COpenOfficeHelper
 	Private Function ProcessFile(ByRef dataExchange As CDataExchange, ByVal fpf As CCOMHelper.FileProcessingFunc) As RC
 		CLogging.SpannedMsgToLog(m_sLogFilePath, "COpenOfficeHelper.ProcessFile() entry")
 
-		Dim retCode As RC = RC.eFileConvertFail
+		Dim retCode As RC = RC.FileConvertingFailed
 
 		If (IsNothing(Me.m_ServiceManager)) Then
 			retCode = Me.CreateCOMServer()
-			If retCode <> RC.eSuccess Then
+			If retCode <> RC.Ok Then
 				dataExchange.bCanTryAnotherHelper = True
 				Return retCode
 			End If
@@ -334,7 +334,7 @@ Friend Class COpenOfficeHelper
 
 		Dim ooDoc As Object = Nothing
 		retCode = Me.OpenFile(dataExchange.sFile, ooDoc)
-		If retCode <> RC.eSuccess Then
+		If retCode <> RC.Ok Then
 			dataExchange.bCanTryAnotherHelper = True
 			Return retCode
 		End If
@@ -369,20 +369,20 @@ Friend Class COpenOfficeHelper
 		' Settings are validated before any call into OpenOffice.
 		If dataExchange.PrintSettings.nCopies < 1 Then
 			CLogging.ErrorMsgToLog(Me.m_sLogFilePath, "PrintFileInternal() failed: " & "m_nCopiesToPrint = " & dataExchange.PrintSettings.nCopies)
-			Return RC.ePrintFail
+			Return RC.PrintError
 		End If
 		If String.IsNullOrEmpty(dataExchange.PrintSettings.sPrinterName) Then
 			CLogging.ErrorMsgToLog(Me.m_sLogFilePath, "PrintFileInternal() failed: " & "Invalid printer name")
-			Return RC.ePrintFail
+			Return RC.PrintError
 		End If
 
-		If String.IsNullOrEmpty(dataExchange.PrintSettings.sPageRange) Then Return RC.eInvalidPageRange
+		If String.IsNullOrEmpty(dataExchange.PrintSettings.sPageRange) Then Return RC.InvalidPageRange
         Dim ePagesQuantity As Integer = Me.GetPagesCount(ooDoc, dataExchange.sFile)
-        If ePagesQuantity < 1 Then Return RC.eInvalidPageRange
+        If ePagesQuantity < 1 Then Return RC.InvalidPageRange
 
 		Dim sAdoptedPageRange As String = CCommon.GetAdoptedPageRange(dataExchange.PrintSettings.sPageRange, ePagesQuantity, 1, CBool(Me.m_LoadingSettings.GetValue("SkipRepeatedPages")))
 		' An empty adopted range means none of the requested pages exist in the document.
-		If Not sAdoptedPageRange.Any() Then Return RC.eInvalidPageRange
+		If Not sAdoptedPageRange.Any() Then Return RC.InvalidPageRange
 
 		Try
             Dim NoWarningDialogArgs(1) As Object
@@ -420,10 +420,10 @@ Friend Class COpenOfficeHelper
             ' Any printing exception lets another helper try, and it is reported as
             ' eNotEnoughMemoryToPrint.
             dataExchange.bCanTryAnotherHelper = True
-            Return RC.eNotEnoughMemoryToPrint
+            Return RC.OutOfMemory
         End Try
 
-        Return RC.eSuccess
+        Return RC.Ok
     End Function
 
     ''' <summary>
@@ -434,14 +434,14 @@ Friend Class COpenOfficeHelper
         Select Case dataExchange.procedureID
             Case EProcID.GetInfo, EProcID.Convert, EProcID.Print
             Case Else
-                Return RC.eInternalProcessingError
+                Return RC.InternalError
         End Select
         dataExchange.externalAppsIDs = New List(Of EAppID)() From {EAppID.OpenOffice}
 
         If dataExchange.checkInstalledApps Then
-            Dim appItemInfo As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.OPEN_OFFICE_ID)
-            If IsNothing(appItemInfo) OrElse appItemInfo.status <> Utils.AppStatus.istInstalled Then
-                Return RC.eOpenOfficeIsNotInstalled
+            Dim appItemInfo As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.OpenOffice)
+            If IsNothing(appItemInfo) OrElse appItemInfo.status <> Utils.AppStatus.CanUsed Then
+                Return RC.ApplicationIsNotInstalled
             End If
         End If
 
@@ -452,6 +452,6 @@ Friend Class COpenOfficeHelper
         dataExchange.dstFilesList = New List(Of EFileType)() From {EFileType.Pdf, EFileType.Text, EFileType.Rtf}
         dataExchange.getInfoMode = New List(Of EGetInfoMode)() From {EGetInfoMode.GetPages}
 
-        Return RC.eSuccess
+        Return RC.Ok
     End Function
 End Class

@@ -30,7 +30,7 @@ Public Class CP7MHelper
         Dim nSrcFileType As Utils.FileType = Utils.FileType.unknown
         Dim rc As Utils.RC = m_FileInfo.GetFileType(fileData, nSrcFileType)
         ' If the type cannot be detected, nothing is written or listed.
-        If rc <> Utils.RC.rcSuccess Then
+        If rc <> Utils.RC.Ok Then
             Return rc
         End If
 
@@ -42,7 +42,7 @@ Public Class CP7MHelper
         Dim sEmbeddedFileName_u As String = CFileTools.CreateUnicueFileName(sEmbeddedFileName, False, 218)
         System.IO.File.WriteAllBytes(sEmbeddedFileName_u, fileData)
         dataExchange.saExtractedFilesList.Add(New ITaskProc.CFileData(sEmbeddedFileName_u, fileData.Length, DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
-        Return Utils.RC.rcSuccess
+        Return Utils.RC.Ok
     End Function
 
     Private Function GetEmbeddedFilesListInternal(ByRef fileData() As Byte, ByRef dataExchange As ITaskProc.GetInfo_DataExchange) As Utils.RC
@@ -53,18 +53,18 @@ Public Class CP7MHelper
         Dim sSrcFileName As String = CFileTools.GetFileName(dataExchange.sFile)
         Dim nSrcFileType As Utils.FileType = Utils.FileType.unknown
         Dim rc As Utils.RC = m_FileInfo.GetFileType(fileData, nSrcFileType)
-        If rc <> Utils.RC.rcSuccess Then
+        If rc <> Utils.RC.Ok Then
             Return rc
         End If
 
         Dim sSrcFileExt As String = m_FileInfo.GetFileExtensionByType(nSrcFileType, "ext")
         dataExchange.saEmbeddedFilesList.Add(New ITaskProc.CFileData(sSrcFileName & "." & sSrcFileExt, fileData.Length, DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
-        Return Utils.RC.rcSuccess
+        Return Utils.RC.Ok
     End Function
 
     Private Function ProcessFile(ByRef dataExchange As ITaskProc.CDataExchange, fpf As CCOMHelper.FileProcessingFunc) As Utils.RC
         SetLicense()
-        Dim rc As Utils.RC = Utils.RC.rcGeneralError
+        Dim rc As Utils.RC = Utils.RC.Error
 
         Try
             Dim signedData As Rebex.Security.Cryptography.Pkcs.SignedData = New Rebex.Security.Cryptography.Pkcs.SignedData
@@ -97,9 +97,9 @@ Public Class CP7MHelper
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType)
                 dataExchange.srcFilesList.Add(ITaskProc.EFileType.p7m)
 
-                rc = Utils.RC.rcSuccess
+                rc = Utils.RC.Ok
             Case Else
-                rc = Utils.RC.rcActionNotSupportedForSource
+                rc = Utils.RC.UnsupportedFeature
         End Select
         Return rc
     End Function

@@ -156,7 +156,7 @@ Public Class CPDFiumCommon
     Dim palette As Integer() = Nothing
     GetPdfFormat(gdiImg, pdfFmt, palette)
     If pdfFmt = BitmapFormats.FXDIB_Invalid Then
-      Dim res As Utils.RC = Utils.RC.UnknownError
+      Dim res As Utils.RC = Utils.RC.UndefinedError
       ' The converted copy is disposed at End Using. Its format is derived again from the
       ' converted image.
       Using gdiImg24 As System.Drawing.Bitmap = GPInterfaceNET.GPInterface.ConvertColorspaceViaGP(gdiImg, res, System.Drawing.Imaging.PixelFormat.Format24bppRgb, Nothing, Nothing, Nothing)

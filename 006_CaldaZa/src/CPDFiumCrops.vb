@@ -22,7 +22,7 @@ Public Class CPDFiumCrops
 
 	Public Shared Function DoPageCanvasRectangle(ByRef pdfiumPage As Patagames.Pdf.Net.PdfPage, action As ITaskProc.CPageCanvasRectangle, cbData As ITaskProc.CDataCallback) As RC
 		If IsNothing(action.rect) Then
-			Return RC.ERR_DO_PAGE_ACTION_FAILED
+			Return RC.Error
 		End If
 		Dim originalWidth As Decimal = CPDFiumCommon.GetPageWidth(pdfiumPage)
 		Dim originalHeight As Decimal = CPDFiumCommon.GetPageHeight(pdfiumPage)
@@ -55,7 +55,7 @@ Public Class CPDFiumCrops
 		' Setting the media box to the same rectangle keeps the two boxes equal.
 		Patagames.Pdf.Pdfium.FPDFPage_SetMediaBox(pdfiumPage.Handle, l, realPageHeight - b, r, realPageHeight - t)
 		CPDFiumCommon.ReloadPageToApplyChanges(pdfiumPage)
-		Return RC.FC_OK
+		Return RC.Ok
 	End Function
 
 	Public Shared Function DoPageCropMargins(ByRef pdfiumPage As Patagames.Pdf.Net.PdfPage, action As ITaskProc.CPageCropMargins, cbData As ITaskProc.CDataCallback) As RC
@@ -91,7 +91,7 @@ Public Class CPDFiumCrops
 		Patagames.Pdf.Pdfium.FPDFPage_SetCropBox(pdfiumPage.Handle, tmpL + l, tmpB + b, tmpR - r, tmpT - t)
 		Patagames.Pdf.Pdfium.FPDFPage_SetMediaBox(pdfiumPage.Handle, tmpL + l, tmpB + b, tmpR - r, tmpT - t)
 		CPDFiumCommon.ReloadPageToApplyChanges(pdfiumPage)
-		Return RC.FC_OK
+		Return RC.Ok
 	End Function
 
 	Public Shared Function DoPageAutocrop(ByRef pdfiumPage As Patagames.Pdf.Net.PdfPage,
@@ -99,7 +99,7 @@ Public Class CPDFiumCrops
 	cbData As ITaskProc.CDataCallback, ls As ITaskProc.CLoadingSettings) As RC
 
 		If IsNothing(pdfiumPage) Then
-			Return RC.ERR_DO_PAGE_ACTION_FAILED
+			Return RC.Error
 		End If
 
 		Dim resolution As Integer = action.nPDFPageRenderResolution
@@ -127,7 +127,7 @@ Public Class CPDFiumCrops
 			Dim rect As Drawing.RectangleF = Nothing
 			ret = CGDIImageHelper.GetCropRectByContent(pix, tolerance, ITaskProc.EUnitMeasure.points72, rect)
 			' On failure, the page's boxes stay untouched.
-			If ret <> RC.FC_OK Then
+			If ret <> RC.Ok Then
 				Return ret
 			End If
 			' Detection works top-down on the unrotated render (rotation 0), so y is flipped
@@ -136,7 +136,7 @@ Public Class CPDFiumCrops
 			CPDFiumCommon.SetMediaBox(pdfiumPage, rect.Left, originalHeight - rect.Top, rect.Right, originalHeight - rect.Bottom)
 			CPDFiumCommon.ReloadPageToApplyChanges(pdfiumPage)
 		End Using
-		Return RC.FC_OK
+		Return RC.Ok
 	End Function
 
 End Class

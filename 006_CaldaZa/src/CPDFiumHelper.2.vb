@@ -16,31 +16,31 @@ Class CMyPrintHelper
     Public Overrides Sub Dispose()
     End Sub
     Public Overrides Function GetEmbeddedFilesList(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.eFeatureIsNotSupported
+        Return Utils.RC.UnsupportedFeature
     End Function
     Public Overrides Function CalculateColorPagesQuantity(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.eFeatureIsNotSupported
+        Return Utils.RC.UnsupportedFeature
     End Function
     Public Overrides Function ExtractEmbeddedFiles(ByRef dataExchange As ITaskProc.Extract_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.eFeatureIsNotSupported
+        Return Utils.RC.UnsupportedFeature
     End Function
     Public Overrides Function CalculateTotalPagesQuantity(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.eFeatureIsNotSupported
+        Return Utils.RC.UnsupportedFeature
     End Function
     Public Overrides Function ConvertFile(ByRef dataExchange As ITaskProc.Convert_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.eFeatureIsNotSupported
+        Return Utils.RC.UnsupportedFeature
     End Function
     Public Overrides Function PrintFile(ByRef dataExchange As ITaskProc.Print_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.eFeatureIsNotSupported
+        Return Utils.RC.UnsupportedFeature
     End Function
     Public Overrides Function FillHelperInfo(appInfo As Utils.AppsInfo, dataExchange As ITaskProc.CHelperInfo, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.eFeatureIsNotSupported
+        Return Utils.RC.UnsupportedFeature
     End Function
     Public Overrides Function CombineFilesList(ByRef dataExchange As ITaskProc.Combine_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.eFeatureIsNotSupported
+        Return Utils.RC.UnsupportedFeature
     End Function
     Public Overrides Function SignFile(ByRef dataExchange As ITaskProc.PDFSign_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.eFeatureIsNotSupported
+        Return Utils.RC.UnsupportedFeature
     End Function
 #End Region
 End Class
@@ -136,7 +136,7 @@ Friend Class CPDFiumHelperList
 
     Public Function OpenNextFile(itemsList As List(Of ITaskProc.CListItemData), saPasswords As HashSet(Of String), mw As Utils.MacrosWrapper) As Utils.RC
         CLogging.SpannedMsgToLog(m_sLogFilePath, "CPDFiumHelperList::OpenNextFile() entry")
-        Dim retcode As Utils.RC = Utils.RC.eUnknownError
+        Dim retcode As Utils.RC = Utils.RC.UndefinedError
         m_ph.m_PRN_nActualPagesListPos = 0
         Dim sPrinterName As String = m_ph.m_PrintSettings.sPrinterName
         Dim nCopies As Integer = m_ph.m_PrintSettings.nCopies
@@ -149,9 +149,9 @@ Friend Class CPDFiumHelperList
             For i As Integer = m_PRN_sActualFilePositionInList To itemsList.Count - 1
                 CloseDoc(m_PRN_pdfiumDoc, m_sLogFilePath)
                 m_itemsList(i).nPrintedPages = 0
-                CLogging.TraceMsgToLog(m_sLogFilePath, "File: '" & Utils.FSExtensions.ShortenPathUsingMacros(m_itemsList(i).sFilePath) & "'")
+                CLogging.TraceMsgToLog(m_sLogFilePath, "File: '" & FSExtensions.ShortenPathUsingMacros(m_itemsList(i).sFilePath) & "'")
                 retcode = CPDFiumHelper.OpenEncriptedPDF(m_itemsList(i).sFilePath, m_LoadingSettings, saPasswords, m_PRN_pdfiumDoc, mw, m_sSrcPwdValue, m_sLogFilePath, m_sHelperFolder, AddressOf GenerateContentCallback, m_Callback, m_cbData)
-                If retcode = Utils.RC.eOK Then
+                If retcode = Utils.RC.Ok Then
                     ' One holder per opened document, disposed by CloseDoc.
                     m_cbHolder = New CHelperCallbackBase.CDocumentCallbackHolder(m_Callback, m_cbData)
                     m_ph.m_PRN_nTotalPageNum = CInt(m_PRN_pdfiumDoc.Pages.Count)
@@ -185,7 +185,7 @@ Friend Class CPDFiumHelperList
                     End If
                     mw.FillMacrosFromDict(m_itemsList(i).fileMacros)
                     If Not StartGrainCallback(m_Callback, m_cbData, m_ph.m_PRNpagesList.Count) Then
-                        retcode = Utils.RC.eAborted
+                        retcode = Utils.RC.UserAbort
                         Exit For
                     End If
                     ' This tells QueryPageSettings to apply this file's paper size, copies, duplex
@@ -193,33 +193,33 @@ Friend Class CPDFiumHelperList
                     m_bNextFileOpened = True
                     Return retcode
                 End If
-                If retcode <> Utils.RC.eOK Then
+                If retcode <> Utils.RC.Ok Then
                     m_itemsList(i).printRetcode = retcode
                 End If
                 ' The failed or skipped file still closes its progress grain, so the overall
                 ' progress keeps moving.
                 If Not StartGrainCallback(m_Callback, m_cbData, 0) Then
-                    retcode = Utils.RC.eAborted
+                    retcode = Utils.RC.UserAbort
                     Exit For
                 End If
             Next
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CPDFiumHelperList::OpenNextFile() failed! Exception message = " & ex.Message)
-            Return Utils.RC.eFailed
+            Return Utils.RC.Error
         End Try
-        If retcode = Utils.RC.eOK AndAlso IsNothing(m_ph.m_PRNpagesList) Then
-            retcode = Utils.RC.eEmptyPageRange
+        If retcode = Utils.RC.Ok AndAlso IsNothing(m_ph.m_PRNpagesList) Then
+            retcode = Utils.RC.EmptyRange
         End If
         Return retcode
     End Function
 
     Public Function PrintFiles(ByRef dataExchange As ITaskProc.PrintList_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
         CLogging.SpannedMsgToLog(m_sLogFilePath, "CPDFiumHelperList::PrintFiles() entry")
-        Dim retcode As Utils.RC = Utils.RC.eUndefined
+        Dim retcode As Utils.RC = Utils.RC.UndefinedError
         ' Rejected before any state is touched.
         If dataExchange.CommonPrintSettings.nCopies < 1 Then
             CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal() failed: m_nCopiesToPrint = " & dataExchange.CommonPrintSettings.nCopies.ToString())
-            Return Utils.RC.eInvalidParameter
+            Return Utils.RC.InvalidParameter
         End If
 
         m_LoadingSettings = ls
@@ -269,7 +269,7 @@ Friend Class CPDFiumHelperList
         m_bPrintExtraEmptyEvenPageInDuplex = dataExchange.bPrintExtraEmptyEvenPageInDuplex
         m_bPrintExtraEmptyPage = False
         retcode = OpenNextFile(m_itemsList, m_saPasswords, m_mw)
-        If retcode <> Utils.RC.eOK Then
+        If retcode <> Utils.RC.Ok Then
             Return retcode
         End If
 
@@ -378,7 +378,7 @@ Friend Class CPDFiumHelperList
             m_PRN_nProcessedFilesCounter += 1
             m_PRN_sActualFilePositionInList += 1
             m_ph.m_PRN_nProcessedPagesCounter += 1
-            ev.HasMorePages = OpenNextFile(m_itemsList, m_saPasswords, m_mw) = Utils.RC.eOK
+            ev.HasMorePages = OpenNextFile(m_itemsList, m_saPasswords, m_mw) = Utils.RC.Ok
             Return
         End If
         Try
@@ -401,7 +401,7 @@ Friend Class CPDFiumHelperList
             m_PRN_pdfiumPage = Nothing
             ' This adds the job-level copy count for each sheet.
             m_itemsList(m_PRN_sActualFilePositionInList).nPrintedPages += m_ph.m_PrintSettings.nCopies
-            m_itemsList(m_PRN_sActualFilePositionInList).printRetcode = Utils.RC.eOK
+            m_itemsList(m_PRN_sActualFilePositionInList).printRetcode = Utils.RC.Ok
             CLogging.TraceMsgToLog(m_sLogFilePath, "CPDFiumHelperList::PrintPage() retcode = " & m_itemsList(m_PRN_sActualFilePositionInList).printRetcode.ToString())
             If m_ph.m_PRN_nActualPagesListPos < m_ph.m_PRNpagesList.Count Then
                 ev.HasMorePages = True
@@ -424,38 +424,38 @@ Friend Class CPDFiumHelperList
                 End If
             End If
         Catch ex As Exception
-            m_itemsList(m_PRN_sActualFilePositionInList).printRetcode = Utils.RC.ePrintingError
+            m_itemsList(m_PRN_sActualFilePositionInList).printRetcode = Utils.RC.PrintError
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CPDFiumHelperList::PrintPage() failed! Error message = " & ex.Message)
         End Try
         m_PRN_nProcessedFilesCounter += 1
         m_PRN_sActualFilePositionInList += 1
-        ev.HasMorePages = OpenNextFile(m_itemsList, m_saPasswords, m_mw) = Utils.RC.eOK
+        ev.HasMorePages = OpenNextFile(m_itemsList, m_saPasswords, m_mw) = Utils.RC.Ok
     End Sub
 
 #Region "Implement abstract functions"
     Public Overrides Function GetEmbeddedFilesList(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.eFeatureIsNotSupported
+        Return Utils.RC.UnsupportedFeature
     End Function
     Public Overrides Function CalculateColorPagesQuantity(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.eFeatureIsNotSupported
+        Return Utils.RC.UnsupportedFeature
     End Function
     Public Overrides Function ExtractEmbeddedFiles(ByRef dataExchange As ITaskProc.Extract_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.eFeatureIsNotSupported
+        Return Utils.RC.UnsupportedFeature
     End Function
     Public Overrides Function CalculateTotalPagesQuantity(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.eFeatureIsNotSupported
+        Return Utils.RC.UnsupportedFeature
     End Function
     Public Overrides Function ConvertFile(ByRef dataExchange As ITaskProc.Convert_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.eFeatureIsNotSupported
+        Return Utils.RC.UnsupportedFeature
     End Function
     Public Overrides Function PrintFile(ByRef dataExchange As ITaskProc.Print_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.eFeatureIsNotSupported
+        Return Utils.RC.UnsupportedFeature
     End Function
     Public Overrides Function CombineFilesList(ByRef dataExchange As ITaskProc.Combine_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.eFeatureIsNotSupported
+        Return Utils.RC.UnsupportedFeature
     End Function
     Public Overrides Function SignFile(ByRef dataExchange As ITaskProc.PDFSign_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.eFeatureIsNotSupported
+        Return Utils.RC.UnsupportedFeature
     End Function
     ''' <summary>
     ''' Lists the input types accepted by the print procedures; every other procedure is
@@ -465,9 +465,9 @@ Friend Class CPDFiumHelperList
         Select Case dataExchange.procedureID
             Case ITaskProc.EProcID.Print, ITaskProc.EProcID.PrintFile, ITaskProc.EProcID.PrintPages, ITaskProc.EProcID.PrintAsCollage, ITaskProc.EProcID.PrintList
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf, ITaskProc.EFileType.Png, ITaskProc.EFileType.Gif, ITaskProc.EFileType.Tiff, ITaskProc.EFileType.Bmp, ITaskProc.EFileType.Jpeg, ITaskProc.EFileType.Wmf}
-                Return Utils.RC.eOK
+                Return Utils.RC.Ok
             Case Else
-                Return Utils.RC.eFeatureIsNotSupported
+                Return Utils.RC.UnsupportedFeature
         End Select
     End Function
 #End Region

@@ -75,13 +75,13 @@ Public Class CPDFiumHelper
                                       ByVal gccb As Pdfium.GenerateContentCallback, ByVal sLogFilePath As String, _
                                       ByVal tpcb As ITaskProc.TPCallback, ByVal tpcbData As ITaskProc.CDataCallback, _
                                       ByVal sHelperFolder As String, ByVal mw As Utils.MacrosWrapper) As Utils.RC
-        Dim nRes As Utils.RC = Utils.RC.FC_UNKNOWN_ERROR
-        If loadingSettings.GetValue("RasterImageHelperId") = Utils.RasterImageHelperId.GDIPlusId Then
+        Dim nRes As Utils.RC = Utils.RC.UndefinedError
+        If loadingSettings.GetValue("RasterImageHelperId") = Utils.RasterImageHelperId.GDIPlus Then
             Call CLogging.SpannedMsgToLog(sLogFilePath, "CPDFiumHelper.ImageToPDF() - GDI+")
             Try
                 Using gdiImg As Bitmap = Bitmap.FromFile(srcFile, useEmbeddedColorManagement)
                     nRes = ImageToPDF_GDIPlus(gdiImg, sSrcFileExt, pdfiumDoc, gccb, sLogFilePath, tpcb, tpcbData, sHelperFolder, mw)
-                    If Utils.RC.FC_OK = nRes Then
+                    If Utils.RC.Ok = nRes Then
                         ImageToPDF = nRes
                         Return ImageToPDF
                     End If
@@ -93,9 +93,9 @@ Public Class CPDFiumHelper
         Using gpImg As New GPInterfaceNET.GPImageWrapper
             Call CLogging.SpannedMsgToLog(sLogFilePath, "CPDFiumHelper.ImageToPDF() - GP")
             nRes = gpImg.Create()
-            If Utils.RC.FC_OK = nRes Then
+            If Utils.RC.Ok = nRes Then
                 nRes = gpImg.LoadFromFile(srcFile)
-                If Utils.RC.FC_OK = nRes Then
+                If Utils.RC.Ok = nRes Then
                     ImageToPDF = ImageToPDF_GP(gpImg, sSrcFileExt, pdfiumDoc, gccb, sLogFilePath, tpcb, tpcbData)
                     Return ImageToPDF
                 End If
@@ -115,7 +115,7 @@ Public Class CPDFiumHelper
             Dim nPagesQuantity As Integer = info.pages.ToInt32()
 
             If Not CHelperCallbackBase.StartGrainCallback(tpcb, tpcbData, nPagesQuantity) Then
-                ImageToPDF_GP = Utils.RC.FC_UserCancel
+                ImageToPDF_GP = Utils.RC.Cancel
                 Return ImageToPDF_GP
             End If
 
@@ -124,19 +124,19 @@ Public Class CPDFiumHelper
             Dim nActualPage As Integer
             For nActualPage = 1 To nPagesQuantity
                 If Not CHelperCallbackBase.StartPageCallback(tpcb, tpcbData, 1) Then
-                    ImageToPDF_GP = Utils.RC.FC_UserCancel
+                    ImageToPDF_GP = Utils.RC.Cancel
                     Return ImageToPDF_GP
                 End If
 
                 Dim nRes As Utils.RC = gpImg.SeekToPage(nActualPage - 1)
-                If Utils.RC.FC_OK <> nRes Then
+                If Utils.RC.Ok <> nRes Then
                     ImageToPDF_GP = nRes
                     Return ImageToPDF_GP
                 End If
 
 
                 Using pdfiumBmp As PdfBitmap = CPDFiumCommon.CreateBitmap_GP(gpImg, nRes)
-                    If Utils.RC.FC_OK <> nRes Then
+                    If Utils.RC.Ok <> nRes Then
                         CLogging.ErrorMsgToLog(sLogFilePath, String.Format("CreateBitmap_GP() fail; {0}", nRes.GetDescription()))
                         ImageToPDF_GP = nRes
                         Return ImageToPDF_GP
@@ -163,11 +163,11 @@ Public Class CPDFiumHelper
                 End Using
             Next
 
-            ImageToPDF_GP = Utils.RC.FC_OK
+            ImageToPDF_GP = Utils.RC.Ok
         Catch ex As Exception
             Call CLogging.ErrorMsgToLog(sLogFilePath, "CPDFiumHelper.ImageToPDF_GP() throws an exception: '" & ex.Message & "'")
             CloseDoc(pdfiumDoc, sLogFilePath)
-            ImageToPDF_GP = Utils.RC.FC_READ_FILE_ERROR
+            ImageToPDF_GP = Utils.RC.ReadError
         End Try
 
         Return ImageToPDF_GP
@@ -184,7 +184,7 @@ Public Class CPDFiumHelper
             Dim nPagesQuantity As Integer = gdiImg.GetFrameCount(pageDimension)
 
             If Not CHelperCallbackBase.StartGrainCallback(tpcb, tpcbData, nPagesQuantity) Then
-                ImageToPDF_GDIPlus = Utils.RC.FC_UserCancel
+                ImageToPDF_GDIPlus = Utils.RC.Cancel
                 Return ImageToPDF_GDIPlus
             End If
 
@@ -193,7 +193,7 @@ Public Class CPDFiumHelper
             Dim nActualPage As Integer
             For nActualPage = 1 To nPagesQuantity Step 1
                 If Not CHelperCallbackBase.StartPageCallback(tpcb, tpcbData, 1) Then
-                    ImageToPDF_GDIPlus = Utils.RC.FC_UserCancel
+                    ImageToPDF_GDIPlus = Utils.RC.Cancel
                     Return ImageToPDF_GDIPlus
                 End If
 
@@ -220,12 +220,12 @@ Public Class CPDFiumHelper
                 '://///////////////////////////////////
             Next
 
-            ImageToPDF_GDIPlus = Utils.RC.FC_OK
+            ImageToPDF_GDIPlus = Utils.RC.Ok
         Catch ex As Exception
             Call CLogging.ErrorMsgToLog(sLogFilePath, "CPDFiumHelper.ImageToPDF_GDIPlus() throws an exception: '" & ex.Message & "'")
             CloseDoc(pdfiumDoc, sLogFilePath)
             tpcbData.nActualGrain -= 1
-            ImageToPDF_GDIPlus = Utils.RC.FC_READ_FILE_ERROR
+            ImageToPDF_GDIPlus = Utils.RC.ReadError
         End Try
 
         Return ImageToPDF_GDIPlus
@@ -233,9 +233,9 @@ Public Class CPDFiumHelper
 
     Public Shared Function GetFileType(ByVal sFile As String) As Utils.FileType
         Dim nFileType As Utils.FileType = CType(-1, Utils.FileType)
-        If Utils.RC.FC_OK = m_FileInfo.GetFileType(sFile, nFileType, True) Then
+        If Utils.RC.Ok = m_FileInfo.GetFileType(sFile, nFileType, True) Then
             GetFileType = nFileType
-        ElseIf Utils.RC.FC_OK = m_FileInfo.GetFileType(sFile, nFileType, False) Then
+        ElseIf Utils.RC.Ok = m_FileInfo.GetFileType(sFile, nFileType, False) Then
             GetFileType = nFileType
         Else
             GetFileType = CType(-1, Utils.FileType)
@@ -260,30 +260,30 @@ Public Class CPDFiumHelper
 
             Select Case ex.GetType()
                 Case GetType(System.IO.IOException)
-                    If (CType(ex, IOException).GetHResult_v40() And &HFFFF) = 32 Then
+                    If (CType(ex, IOException).GetHResult() And &HFFFF) = 32 Then
                         Dim busy_msg As String = Utils.Win32.WhoIsLockingAsString(sFile)
                         If Not busy_msg.IsNullOrEmpty() Then
                             CLogging.ErrorMsgToLog(sLogFilePath, busy_msg)
                         End If
-                        Return Utils.RC.FC_FILE_SHARED
+                        Return Utils.RC.FileIsLocked
                     Else
-                        Return Utils.RC.FC_IO_ERROR
+                        Return Utils.RC.FileIOError
                     End If
                 Case GetType(Patagames.Pdf.Net.Exceptions.InvalidPasswordException)
-                    Return Utils.RC.FC_FILE_REQUIRES_PASSWORD
+                    Return Utils.RC.NeedsPassword
                 Case GetType(Patagames.Pdf.Net.Exceptions.BadFormatException)
-                    Return Utils.RC.FC_CRC_ERROR
+                    Return Utils.RC.CrcError
                 Case Else
-                    Return Utils.RC.FC_READ_FILE_ERROR
+                    Return Utils.RC.ReadError
             End Select
         End Try
 
         If IsNothing(pdfiumDoc) OrElse IsNothing(pdfiumDoc.Pages) Then
-            OpenFileViaStream = Utils.RC.FC_READ_FILE_ERROR
+            OpenFileViaStream = Utils.RC.ReadError
         ElseIf pdfiumDoc.Pages.Count > 0 Then
-            OpenFileViaStream = Utils.RC.FC_OK
+            OpenFileViaStream = Utils.RC.Ok
         Else
-            OpenFileViaStream = Utils.RC.FC_READ_FILE_ERROR
+            OpenFileViaStream = Utils.RC.ReadError
         End If
     End Function
 
@@ -292,22 +292,22 @@ Public Class CPDFiumHelper
 
         pdfiumDoc = Nothing
 
-        Dim nRes As Utils.RC = Utils.RC.FC_READ_FILE_ERROR
+        Dim nRes As Utils.RC = Utils.RC.ReadError
         Try
             Call CLogging.SpannedMsgToLog(sLogFilePath, "sFile = '" & sFile & "'")
             Dim nFileType As Utils.FileType = GetFileType(sFile)
             Call CLogging.SpannedMsgToLog(sLogFilePath, "nFileType = " & nFileType.ToString())
             Select Case nFileType
-                Case Utils.FileType.nPDF
+                Case Utils.FileType.Pdf
                     nRes = OpenFileViaStream(sFile, sPassword, sLogFilePath, pdfiumDoc)
-                Case Utils.FileType.nBMP, Utils.FileType.nTIFF, Utils.FileType.nJPEG, Utils.FileType.nPNG, Utils.FileType.nGIF, Utils.FileType.nJPEG2000
+                Case Utils.FileType.Bmp, Utils.FileType.Tiff, Utils.FileType.Jpeg, Utils.FileType.Png, Utils.FileType.Gif, Utils.FileType.J2k
                     If CBool(loadingSettings.GetValue("PDF.LoadImageAsJPEG")) Then
                         Dim quality As Integer = CInt(loadingSettings.GetValue("PDF.LoadImageAsJPEGQuality"))
                         nRes = CPDFiumImageHelper.Image2PDF(sFile, pdfiumDoc, ITaskProc.EPDFFileVersion.v13, sHelperFolder, sLogFilePath, mw, gccb, quality)
                     Else
                         nRes = ImageToPDF(sFile, True, loadingSettings, CFileTools.GetFileExt(sFile).ToLower, pdfiumDoc, gccb, sLogFilePath, tpcb, tpcbData, sHelperFolder, mw)
                     End If
-                Case Utils.FileType.nWMF
+                Case Utils.FileType.Wmf
                     Using srcImg = Bitmap.FromFile(sFile)
                         Using dstImg = DirectCast(srcImg.GetThumbnailImage(srcImg.Width, srcImg.Height, Nothing, Nothing), Bitmap)
                             dstImg.SetResolution(srcImg.HorizontalResolution, srcImg.VerticalResolution)
@@ -315,27 +315,27 @@ Public Class CPDFiumHelper
                         End Using
                     End Using
                 Case Else
-                    Return Utils.RC.FC_UNSUPPORTED_FILE_FORMAT
+                    Return Utils.RC.FileFormatNotSupported
             End Select
         Catch ex As Exception
             Call CLogging.ErrorMsgToLog(sLogFilePath, "CPDFiumHelper.OpenFile('" & sFile & "') throws an exception: '" & ex.Message & "'")
-            nRes = Utils.RC.FC_READ_FILE_ERROR
+            nRes = Utils.RC.ReadError
         End Try
 
         Try
-            If Utils.RC.FC_OK <> nRes Then
+            If Utils.RC.Ok <> nRes Then
                 Return nRes
             End If
 
             If IsNothing(pdfiumDoc) OrElse IsNothing(pdfiumDoc.Pages) Then
-                Return Utils.RC.FC_READ_FILE_ERROR
+                Return Utils.RC.ReadError
             ElseIf pdfiumDoc.Pages.Count > 0 Then
-                Return Utils.RC.FC_OK
+                Return Utils.RC.Ok
             End If
         Catch ex As Exception
         End Try
 
-        Return Utils.RC.FC_READ_FILE_ERROR
+        Return Utils.RC.ReadError
     End Function
 
     Public Shared Sub CloseDoc(ByRef pdfiumDoc As PdfDocument, ByVal sLogFilePath As String)
@@ -354,13 +354,13 @@ Public Class CPDFiumHelper
     End Sub
 
     Private Function CalculateTotalPagesQuantityInternal(ByRef pdfiumDoc As PdfDocument, ByRef dataExchange As ITaskProc.GetInfo_DataExchange) As Utils.RC
-        Dim nRes As Utils.RC = Utils.RC.FC_UNKNOWN_ERROR
+        Dim nRes As Utils.RC = Utils.RC.UndefinedError
         dataExchange.nPages = 0
         Try
             dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(pdfiumDoc.Pages.Count, dataExchange.sPageRange, 1, False)
-            nRes = Utils.RC.FC_OK
+            nRes = Utils.RC.Ok
         Catch ex As Exception
-            nRes = Utils.RC.FC_READ_FILE_ERROR
+            nRes = Utils.RC.ReadError
             Call CLogging.ErrorMsgToLog(m_sLogFilePath, "CPDFiumHelper.CalculateTotalPagesQuantity('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
         End Try
 
@@ -370,7 +370,7 @@ Public Class CPDFiumHelper
     Private Function RenderPagesGP(ByVal pdfiumDoc As PdfDocument, ByVal dataExchange As ITaskProc.Convert_DataExchange, ByVal cbData As ITaskProc.CDataCallback) As Utils.RC
         Call CLogging.SpannedMsgToLog(m_sLogFilePath, "CPDFiumHelper.RenderPagesGP() entry")
 
-        Dim nRes As Utils.RC = Utils.RC.FC_UNKNOWN_ERROR
+        Dim nRes As Utils.RC = Utils.RC.UndefinedError
 
         Dim rndFlags As RenderFlags = RenderFlags.FPDF_LCD_TEXT Or RenderFlags.FPDF_RENDER_FORCEHALFTONE
         Dim nMaxPath As Integer = 2048
@@ -385,17 +385,17 @@ Public Class CPDFiumHelper
         Try
             Dim pages As List(Of Integer) = CCommon.GetPagesListFromRanges(pdfiumDoc.Pages.Count, dataExchange.SaveSettings.sPageRange, dataExchange.SaveSettings.bReverseOrder, dataExchange.SaveSettings.nPageRangeSelection, 1, CBool(m_LoadingSettings.GetValue("SkipRepeatedPages")))
             If IsNothing(pages) Then
-                Return Utils.RC.FC_NO_PAGES_TO_CONVERT
+                Return Utils.RC.NoPagesInRange
             End If
 
             If Not CHelperCallbackBase.StartGrainCallback(m_Callback, cbData, pages.Count) Then
-                Return Utils.RC.FC_UserCancel
+                Return Utils.RC.Cancel
             End If
 
             Dim sFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
             Dim bIsAlphaSupported As Boolean = False
             Dim bIsStripped As Boolean = False
-            Dim paramIniFile As Utils.IniFile = New Utils.IniFile
+            Dim paramIniFile As IniFile = New IniFile
 
             Select Case dataExchange.SaveSettings.GetType()
                 Case GetType(ITaskProc.CTIFFSaveSettings)
@@ -419,7 +419,7 @@ Public Class CPDFiumHelper
 
                     Call paramIniFile.SetInt("Image", "PixelType", ss.js.PixelType, 0, Nothing)
                     Call paramIniFile.SetInt("Image", "PictureFormat", 900, 0, Nothing)
-                    Call paramIniFile.SetInt("Image", "JpegQuality", ss.js.Quality, 0, Nothing)
+                    Call paramIniFile.SetInt("Image", "JpegQuality", ss.js.JpegQuality, 0, Nothing)
                 Case GetType(ITaskProc.CPNGSaveSettings)
                     Dim ss As ITaskProc.CPNGSaveSettings = CType(dataExchange.SaveSettings, ITaskProc.CPNGSaveSettings)
                     bIsAlphaSupported = CCommon.HasAlphaChannel(ss.ps.PixelType)
@@ -430,7 +430,7 @@ Public Class CPDFiumHelper
                     Call paramIniFile.SetInt("Image", "PixelType", ss.ps.PixelType, 0, Nothing)
                     Call paramIniFile.SetInt("Image", "PictureFormat", 902, 0, Nothing)
                 Case Else
-                    Return Utils.RC.FC_UNSUPPORTED_FILE_FORMAT
+                    Return Utils.RC.FileFormatNotSupported
             End Select
 
             Dim nActualPagesCounter As Integer = 0
@@ -438,7 +438,7 @@ Public Class CPDFiumHelper
 
             For Each nActualPageIdx As Integer In pages
                 If Not CHelperCallbackBase.StartPageCallback(m_Callback, cbData, 1) Then
-                    Return Utils.RC.FC_UserCancel
+                    Return Utils.RC.Cancel
                 End If
 
                 Using pdfiumPage As PdfPage = pdfiumDoc.Pages(nActualPageIdx - 1)
@@ -456,12 +456,12 @@ Public Class CPDFiumHelper
                     Call paramIniFile.SetInt("Image", "Height", height, 0, Nothing)
                     Call paramIniFile.SetInt("Image", "StripeHeight", nMaxHeight, 0, Nothing)
                     Call paramIniFile.SetInt("Image", "StripePixelFormat", 2498570, 0, Nothing)
-                    Call paramIniFile.SetFloat("Image", "XRes", dataExchange.SaveSettings.nResolution, 0)
-                    Call paramIniFile.SetFloat("Image", "YRes", dataExchange.SaveSettings.nResolution, 0)
+                    Call paramIniFile.SetDecimal("Image", "XRes", dataExchange.SaveSettings.nResolution, 0)
+                    Call paramIniFile.SetDecimal("Image", "YRes", dataExchange.SaveSettings.nResolution, 0)
 
                     Using imgWriter As GPInterfaceNET.StrippedImage = New GPInterfaceNET.StrippedImage
                         nRes = imgWriter.Create(paramIniFile)
-                        If Utils.RC.FC_OK <> nRes Then
+                        If Utils.RC.Ok <> nRes Then
                             Return nRes
                         End If
 
@@ -481,13 +481,13 @@ Public Class CPDFiumHelper
                                 pdfiumPage.Render(bmp, 0, 0 - (nActualStripe * nMaxHeight), width, height, Patagames.Pdf.Enums.PageRotate.Normal, rndFlags)
                                 pdfiumPage.RenderForms(bmp, 0, 0 - (nActualStripe * nMaxHeight), width, height, Patagames.Pdf.Enums.PageRotate.Normal, rndFlags)
                                 nRes = imgWriter.AddStripe(nActualStripe, bmp.Image)
-                                If Utils.RC.FC_OK <> nRes Then
+                                If Utils.RC.Ok <> nRes Then
                                     Return nRes
                                 End If
 
                                 m_cbData.ps = ITaskProc.CDataCallback.EProcStage.Alive
                                 If Not CHelperCallbackBase.CallbackHandler(m_Callback, m_cbData) Then
-                                    Return Utils.RC.FC_UserCancel
+                                    Return Utils.RC.Cancel
                                 End If
                             Next
                         End Using
@@ -498,7 +498,7 @@ Public Class CPDFiumHelper
                                 sOutFile = Nothing
                                 If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sOutFile, nMaxPath) Then
                                     dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
-                                    Return Utils.RC.FC_OK
+                                    Return Utils.RC.Ok
                                 End If
 
                                 Call paramIniFile.SetString("Image", "OutFilepath", sOutFile, 0)
@@ -506,7 +506,7 @@ Public Class CPDFiumHelper
                             End If
 
                             nRes = imgWriter.SaveToFile()
-                            If Utils.RC.FC_OK <> nRes Then
+                            If Utils.RC.Ok <> nRes Then
                                 Return nRes
                             End If
 
@@ -518,14 +518,14 @@ Public Class CPDFiumHelper
                             sOutFile = Nothing
                             If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sOutFile, nMaxPath) Then
                                 dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
-                                Return Utils.RC.FC_OK
+                                Return Utils.RC.Ok
                             End If
 
                             Call paramIniFile.SetString("Image", "OutFilepath", sOutFile, 0)
                             Call paramIniFile.SetBool("Image", "Append", False, 0)
 
                             nRes = imgWriter.SaveToFile()
-                            If Utils.RC.FC_OK <> nRes Then
+                            If Utils.RC.Ok <> nRes Then
                                 Return nRes
                             End If
 
@@ -538,22 +538,22 @@ Public Class CPDFiumHelper
 
         Catch ex As Exception
             Call CLogging.ErrorMsgToLog(m_sLogFilePath, "CPdfiumHelper.RenderPagesGP() throws an exception: '" & ex.Message & "'")
-            nRes = Utils.RC.FC_INTERNAL_ERROR
+            nRes = Utils.RC.InternalError
         End Try
 
         Return nRes
     End Function
 
     Private Function CreateLongFileStream(ByVal sFile As String, ByVal fm As FileMode, ByVal fa As FileAccess, ByVal fs As FileShare, ByVal enc As Encoding) As StreamWriter
-        If (FileMode.Append <> fm) And Utils.LongFile.Exists(sFile) Then
-            Call Utils.LongFile.Delete(sFile)
+        If (FileMode.Append <> fm) And LongFile.FileExists(sFile) Then
+            Call LongFile.DeleteFile(sFile)
         End If
-        Return New StreamWriter(Utils.LongFile.Open(sFile, fm, fa, fs), enc)
+        Return New StreamWriter(LongFile.OpenFileStream(sFile, fm, fa, fs), enc)
     End Function
 
     Private Function SaveAsTXT(ByVal pdfiumDoc As PdfDocument, ByVal dataExchange As ITaskProc.Convert_DataExchange, _
                                ByVal cbData As ITaskProc.CDataCallback) As Utils.RC
-        Dim nRes As Utils.RC = Utils.RC.FC_UNKNOWN_ERROR
+        Dim nRes As Utils.RC = Utils.RC.UndefinedError
 
         Dim sFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
 
@@ -563,26 +563,26 @@ Public Class CPDFiumHelper
             '//////////////////////////////////////////////////////////
             Dim pages As List(Of Integer) = CCommon.GetPagesListFromRanges(pdfiumDoc.Pages.Count, dataExchange.SaveSettings.sPageRange, dataExchange.SaveSettings.bReverseOrder, dataExchange.SaveSettings.nPageRangeSelection, 1, CBool(m_LoadingSettings.GetValue("SkipRepeatedPages")))
             If IsNothing(pages) Then
-                Return Utils.RC.FC_NO_PAGES_TO_CONVERT
+                Return Utils.RC.NoPagesInRange
             End If
 
             Select Case dataExchange.SaveSettings.nMultipageMode
                 Case ITaskProc.EMultipageMode.AsIs
                     If Not CHelperCallbackBase.StartGrainCallback(m_Callback, cbData, pages.Count) Then
-                        Return Utils.RC.FC_UserCancel
+                        Return Utils.RC.Cancel
                     End If
 
                     Dim pgi As New CPathGeneratorInfo(dataExchange.SaveSettings.nOverwriteExistingFile, dataExchange.sFile, sFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
                     Dim sOutFile As String = Nothing
                     If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sOutFile, nMaxPath) Then
                         dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
-                        Return Utils.RC.FC_OK
+                        Return Utils.RC.Ok
                     End If
 
                     Using sw = CreateLongFileStream(sOutFile, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite, Encoding.UTF8)
                         For Each nActualPageIdx As Integer In pages
                             If Not CHelperCallbackBase.StartPageCallback(m_Callback, cbData, 1) Then
-                                Return Utils.RC.FC_UserCancel
+                                Return Utils.RC.Cancel
                             End If
 
                             Dim pdfiumPage As PdfPage = pdfiumDoc.Pages(nActualPageIdx - 1)
@@ -596,17 +596,17 @@ Public Class CPDFiumHelper
                     End Using
                     dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
 
-                    nRes = Utils.RC.FC_OK
+                    nRes = Utils.RC.Ok
                 Case ITaskProc.EMultipageMode.Append
                     If Not CHelperCallbackBase.StartGrainCallback(m_Callback, cbData, pages.Count) Then
-                        Return Utils.RC.FC_UserCancel
+                        Return Utils.RC.Cancel
                     End If
 
                     Dim pgi As New CPathGeneratorInfo(-1, dataExchange.sFile, sFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
                     Dim sOutFile As String = Nothing
                     If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sOutFile, nMaxPath) Then
                         dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
-                        Return Utils.RC.FC_OK
+                        Return Utils.RC.Ok
                     End If
                     Call CLogging.SpannedMsgToLog(m_sLogFilePath, "sOutFile = " & sOutFile)
 
@@ -617,7 +617,7 @@ Public Class CPDFiumHelper
                     Using sw = CreateLongFileStream(sOutFile, FileMode.Append, FileAccess.ReadWrite, FileShare.ReadWrite, Encoding.UTF8)
                         For Each nActualPageIdx As Integer In pages
                             If Not CHelperCallbackBase.StartPageCallback(m_Callback, cbData, 1) Then
-                                Return Utils.RC.FC_UserCancel
+                                Return Utils.RC.Cancel
                             End If
 
                             Dim pdfiumPage As PdfPage = pdfiumDoc.Pages(nActualPageIdx - 1)
@@ -631,11 +631,11 @@ Public Class CPDFiumHelper
                     End Using
                     dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
 
-                    nRes = Utils.RC.FC_OK
+                    nRes = Utils.RC.Ok
                 Case ITaskProc.EMultipageMode.Split
                     For Each nActualPageIdx As Integer In pages
                         If Not CHelperCallbackBase.StartPageCallback(m_Callback, m_cbData, 1) Then
-                            Return Utils.RC.FC_UserCancel
+                            Return Utils.RC.Cancel
                         End If
 
                         Dim pgi As New CPathGeneratorInfo(dataExchange.SaveSettings.nOverwriteExistingFile, dataExchange.sFile, sFileExt, nActualPageIdx, dataExchange.SaveSettings.sOutFolder, pages.Count, "")
@@ -656,11 +656,11 @@ Public Class CPDFiumHelper
                         End Using
                         dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
                     Next
-                    nRes = Utils.RC.FC_OK
+                    nRes = Utils.RC.Ok
             End Select
         Catch ex As Exception
             Call CLogging.ErrorMsgToLog(m_sLogFilePath, "CPdfiumHelper.SaveAsTXT() throws an exception: '" & ex.Message & "'")
-            nRes = Utils.RC.FC_INTERNAL_ERROR
+            nRes = Utils.RC.InternalError
         End Try
 
         Return nRes
@@ -675,10 +675,10 @@ Public Class CPDFiumHelper
 
         Dim nRes As Utils.RC = OpenFile(sFile, "", loadingSettings, pdfiumDoc, mw, sLogFilePath, sHelperFolder, gccb, tpcb, tpcbData)
         Select Case nRes
-            Case Utils.RC.FC_OK
+            Case Utils.RC.Ok
                 sSrcPwdValue = Nothing
                 OpenEncriptedPDF = nRes
-            Case Utils.RC.FC_FILE_REQUIRES_PASSWORD
+            Case Utils.RC.NeedsPassword
                 If IsNothing(saPassword) Then
                     OpenEncriptedPDF = nRes
                     Return OpenEncriptedPDF
@@ -686,8 +686,8 @@ Public Class CPDFiumHelper
 
                 For Each sPwd As String In saPassword
                     nRes = OpenFile(sFile, sPwd, loadingSettings, pdfiumDoc, mw, sLogFilePath, sHelperFolder, gccb, tpcb, tpcbData)
-                    If Utils.RC.FC_FILE_REQUIRES_PASSWORD <> nRes Then
-                        If Utils.RC.FC_OK <> nRes Then
+                    If Utils.RC.NeedsPassword <> nRes Then
+                        If Utils.RC.Ok <> nRes Then
                             Exit For
                         End If
                         sSrcPwdValue = sPwd
@@ -708,7 +708,7 @@ Public Class CPDFiumHelper
                                        Optional ByVal sPassword As String = Nothing, _
                                        Optional ByVal sLogFilePath As String = Nothing) As Utils.RC
         If IsNothing(pdfiumDoc) Or String.IsNullOrEmpty(sOutFileName) Then
-            SavePDFFile = Utils.RC.FC_INVALID_PARAMETER
+            SavePDFFile = Utils.RC.InvalidParameter
             Return SavePDFFile
         End If
 
@@ -723,10 +723,10 @@ Public Class CPDFiumHelper
 
             pdfiumDoc.Save(sOutFileName, sf, nPDFFileVersion)
 
-            SavePDFFile = Utils.RC.FC_OK
+            SavePDFFile = Utils.RC.Ok
         Catch ex As Exception
             Call CLogging.ErrorMsgToLog(sLogFilePath, "CPDFiumHelper.SavePDFFile('" & sOutFileName & "') throws an exception: '" & ex.Message & "'")
-            SavePDFFile = Utils.RC.FC_INTERNAL_ERROR
+            SavePDFFile = Utils.RC.InternalError
         End Try
 
         Return SavePDFFile
@@ -861,7 +861,7 @@ Public Class CPDFiumHelper
                                ByVal cbData As ITaskProc.CDataCallback) As Utils.RC
         Call CLogging.SpannedMsgToLog(m_sLogFilePath, "CPDFiumHelper.SaveAsPDF() entry")
 
-        Dim nRes As Utils.RC = Utils.RC.FC_INTERNAL_ERROR
+        Dim nRes As Utils.RC = Utils.RC.InternalError
 
         Dim sFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
         Dim nMaxPath As Integer = 2048
@@ -873,18 +873,18 @@ Public Class CPDFiumHelper
 
         Dim pages As List(Of Integer) = CCommon.GetPagesListFromRanges(pdfiumDoc.Pages.Count, dataExchange.SaveSettings.sPageRange, dataExchange.SaveSettings.bReverseOrder, dataExchange.SaveSettings.nPageRangeSelection, 1, CBool(m_LoadingSettings?.GetValue("SkipRepeatedPages")))
         If IsNothing(pages) Then
-            Return Utils.RC.FC_NO_PAGES_TO_CONVERT
+            Return Utils.RC.NoPagesInRange
         End If
 
         Try
             Select Case dataExchange.SaveSettings.nMultipageMode
                 Case ITaskProc.EMultipageMode.Split
                     If Not CHelperCallbackBase.StartGrainCallback(m_Callback, cbData, pages.Count) Then
-                        Return Utils.RC.FC_UserCancel
+                        Return Utils.RC.Cancel
                     End If
                     For nActualPageIdx As Integer = 0 To pages.Count - 1 Step dataExchange.SaveSettings.splitStep
                         If Not CHelperCallbackBase.StartPageCallback(m_Callback, cbData, 1) Then
-                            Return Utils.RC.FC_UserCancel
+                            Return Utils.RC.Cancel
                         End If
 
                         Using newPdfDoc As PdfDocument = PdfDocument.CreateNew(Nothing)
@@ -892,7 +892,7 @@ Public Class CPDFiumHelper
                             Dim pgi As New CPathGeneratorInfo(dataExchange.SaveSettings.nOverwriteExistingFile, dataExchange.sFile, sFileExt, pages(nActualPageIdx), dataExchange.SaveSettings.sOutFolder, pages.Count, "")
                             Dim sOutFile As String = Nothing
                             If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sOutFile, nMaxPath) Then
-                                nRes = Utils.RC.FC_OK
+                                nRes = Utils.RC.Ok
                                 dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
                                 Continue For
                             End If
@@ -910,21 +910,21 @@ Public Class CPDFiumHelper
                             newPdfDoc.Pages.ImportPages(pdfiumDoc, sPagesList, 0)
 
                             nRes = SavePDFFile(newPdfDoc, sOutFile, CType(dataExchange.SaveSettings.nPDFFileVersion, ITaskProc.EPDFFileVersion), oDstPwd, m_sLogFilePath)
-                            If Utils.RC.FC_OK = nRes Then
+                            If Utils.RC.Ok = nRes Then
                                 dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
                             End If
                         End Using
                     Next
                 Case ITaskProc.EMultipageMode.AsIs
                     If Not CHelperCallbackBase.StartGrainCallback(m_Callback, cbData, -1) Then
-                        Return Utils.RC.FC_UserCancel
+                        Return Utils.RC.Cancel
                     End If
 
                     Dim pgi As New CPathGeneratorInfo(dataExchange.SaveSettings.nOverwriteExistingFile, dataExchange.sFile, sFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
                     Dim sOutFile As String = Nothing
                     If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sOutFile, nMaxPath) Then
                         dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
-                        Return Utils.RC.FC_OK
+                        Return Utils.RC.Ok
                     End If
                     Call CLogging.SpannedMsgToLog(m_sLogFilePath, "sOutFile = " & sOutFile)
 
@@ -939,19 +939,19 @@ Public Class CPDFiumHelper
                             nRes = SavePDFFile(newPdfDoc, sOutFile, CType(dataExchange.SaveSettings.nPDFFileVersion, ITaskProc.EPDFFileVersion), oDstPwd, m_sLogFilePath)
                         End Using
                     End If
-                    If Utils.RC.FC_OK = nRes Then
+                    If Utils.RC.Ok = nRes Then
                         dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
                     End If
                 Case ITaskProc.EMultipageMode.Append
                     If Not CHelperCallbackBase.StartGrainCallback(m_Callback, cbData, -1) Then
-                        Return Utils.RC.FC_UserCancel
+                        Return Utils.RC.Cancel
                     End If
 
                     Dim pgi As New CPathGeneratorInfo(-1, dataExchange.sFile, sFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
                     Dim sOutFile As String = Nothing
                     If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sOutFile, nMaxPath) Then
                         dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
-                        Return Utils.RC.FC_OK
+                        Return Utils.RC.Ok
                     End If
                     Call CLogging.SpannedMsgToLog(m_sLogFilePath, "sOutFile = " & sOutFile)
 
@@ -964,11 +964,11 @@ Public Class CPDFiumHelper
                         Dim sSecondTempFilepath As String = CFileTools.CreateUnicueFileName(sTmpDstPath, False, 218)
                         If Not CFileTools.MoveFile(sOutFile, sSecondTempFilepath) Then
                             Call CLogging.ErrorMsgToLog(m_sLogFilePath, "CPDFiomHelper.SaveAsPDF() is unable to move file: '" & sOutFile & "' to '" & sSecondTempFilepath & "'.")
-                            Return Utils.RC.FC_INTERNAL_ERROR
+                            Return Utils.RC.InternalError
                         End If
                         Dim newPdfDoc As PdfDocument = Nothing
                         nRes = OpenEncriptedPDF(sSecondTempFilepath, m_LoadingSettings, dataExchange.saPassword, newPdfDoc, dataExchange.mw, m_sSrcPwdValue, m_sLogFilePath, m_sHelperFolder, AddressOf GenerateContentCallback, m_Callback, m_cbData)
-                        If Utils.RC.FC_OK = nRes Then
+                        If Utils.RC.Ok = nRes Then
                             Dim nExistingPagesCnt As Integer = newPdfDoc.Pages.Count
                             Select Case dataExchange.SaveSettings.insertTo
                                 Case -1
@@ -998,14 +998,14 @@ Public Class CPDFiumHelper
 
                             nRes = SavePDFFile(newPdfDoc, sOutFile, CType(dataExchange.SaveSettings.nPDFFileVersion, ITaskProc.EPDFFileVersion), oDstPwd, m_sLogFilePath)
                         End Using
-                        If Utils.RC.FC_OK = nRes Then
+                        If Utils.RC.Ok = nRes Then
                             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
                         End If
                     End If
             End Select
         Catch ex As Exception
             Call CLogging.ErrorMsgToLog(m_sLogFilePath, "CPDFiumHelper.SaveAsPDF('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-            nRes = Utils.RC.FC_INTERNAL_ERROR
+            nRes = Utils.RC.InternalError
         End Try
 
         Return nRes
@@ -1028,9 +1028,9 @@ Public Class CPDFiumHelper
                     nRotAngle += If(action.bClockwiseRotation, 90, -90)
                     pdfiumPage.Rotation = CPDFiumCommon.RotAngle2Enum(nRotAngle)
                 End If
-                DoPageAutoRotate = Utils.RC.FC_OK
+                DoPageAutoRotate = Utils.RC.Ok
             Case Else
-                DoPageAutoRotate = Utils.RC.FC_OK
+                DoPageAutoRotate = Utils.RC.Ok
         End Select
 
         Return DoPageAutoRotate
@@ -1040,7 +1040,7 @@ Public Class CPDFiumHelper
         Dim a As Decimal = CPDFiumCommon.Enum2RotAngle(pdfiumPage.Rotation) + If(action.bClockwiseRotation, action.angle, -(action.angle))
         pdfiumPage.Rotation = CPDFiumCommon.RotAngle2Enum(a)
 
-        Return Utils.RC.FC_OK
+        Return Utils.RC.Ok
     End Function
 
     Private Function PageIdx2StringRange(ByVal nIdx As Integer, ByVal nRepetitions As Integer) As String
@@ -1056,13 +1056,13 @@ Public Class CPDFiumHelper
 
     Private Function DoPageSplit(ByRef pdfiumDoc As PdfDocument, ByRef nPage As Integer, ByVal action As ITaskProc.CPageSplit, ByVal cbData As ITaskProc.CDataCallback) As Utils.RC
         If 0 >= action.nHorParts Or 0 >= action.nVertParts Then
-            DoPageSplit = Utils.RC.FC_OK
+            DoPageSplit = Utils.RC.Ok
             Return DoPageSplit
         End If
 
         Dim nPagesCnt As Integer = action.nHorParts * action.nVertParts - 1
         If 0 = nPagesCnt Then
-            DoPageSplit = Utils.RC.FC_OK
+            DoPageSplit = Utils.RC.Ok
             Return DoPageSplit
         End If
 
@@ -1099,7 +1099,7 @@ Public Class CPDFiumHelper
         '// Next source document page is a first child copied page
         nPage += nPagesCnt
 
-        DoPageSplit = Utils.RC.FC_OK
+        DoPageSplit = Utils.RC.Ok
         Return DoPageSplit
     End Function
 
@@ -1147,7 +1147,7 @@ Public Class CPDFiumHelper
         Next
 
         '//////////////////////////////////////////////////////
-        DoEmptyPagesInsert = Utils.RC.FC_OK
+        DoEmptyPagesInsert = Utils.RC.Ok
         Return DoEmptyPagesInsert
     End Function
 
@@ -1192,9 +1192,9 @@ Public Class CPDFiumHelper
                 Dim medWH As Decimal = (width_expected + height_expected) / 2
                 penWidth = (medWH * penWidth) / 100
                 penRoundRadius = (medWH * penRoundRadius) / 100
-                DoPagePainter = Utils.RC.FC_OK
+                DoPagePainter = Utils.RC.Ok
             Case ITaskProc.EUnitMeasure.points72
-                DoPagePainter = Utils.RC.FC_OK
+                DoPagePainter = Utils.RC.Ok
             Case ITaskProc.EUnitMeasure.inches
                 x_left = CCommon.Inches2PDF(x_left)
                 y_top = CCommon.Inches2PDF(y_top)
@@ -1202,7 +1202,7 @@ Public Class CPDFiumHelper
                 y_bottom = CCommon.Inches2PDF(y_bottom)
                 penWidth = CCommon.Inches2PDF(penWidth)
                 penRoundRadius = CCommon.Inches2PDF(penRoundRadius)
-                DoPagePainter = Utils.RC.FC_OK
+                DoPagePainter = Utils.RC.Ok
             Case ITaskProc.EUnitMeasure.millimeters
                 x_left = CCommon.MM2PDF(x_left)
                 y_top = CCommon.MM2PDF(y_top)
@@ -1210,7 +1210,7 @@ Public Class CPDFiumHelper
                 y_bottom = CCommon.MM2PDF(y_bottom)
                 penWidth = CCommon.MM2PDF(penWidth)
                 penRoundRadius = CCommon.MM2PDF(penRoundRadius)
-                DoPagePainter = Utils.RC.FC_OK
+                DoPagePainter = Utils.RC.Ok
             Case ITaskProc.EUnitMeasure.pixels
                 x_left = CCommon.Pixels2PDF(x_left, 72)
                 y_top = CCommon.Pixels2PDF(y_top, 72)
@@ -1218,12 +1218,12 @@ Public Class CPDFiumHelper
                 y_bottom = CCommon.Pixels2PDF(y_bottom, 72)
                 penWidth = CCommon.Pixels2PDF(penWidth, 72)
                 penRoundRadius = CCommon.Pixels2PDF(penRoundRadius, 72)
-                DoPagePainter = Utils.RC.FC_OK
+                DoPagePainter = Utils.RC.Ok
             Case Else
-                DoPagePainter = Utils.RC.FC_NOT_IMPLEMENTED
+                DoPagePainter = Utils.RC.NotImplemented
         End Select
 
-        If Utils.RC.FC_OK = DoPagePainter Then
+        If Utils.RC.Ok = DoPagePainter Then
             Dim left = (pos.X + x_left)
             Dim right = (pos.X + x_right)
             Dim top = (pos.Y + height_expected - y_top)
@@ -1237,7 +1237,7 @@ Public Class CPDFiumHelper
 
             Dim bRet As Boolean = Pdfium.FPDFPage_GenerateContentEx(pdfiumPage.Handle, IntPtr.Zero, _
                                                              AddressOf GenerateContentCallback, IntPtr.Zero)
-            DoPagePainter = Utils.RC.FC_OK
+            DoPagePainter = Utils.RC.Ok
         End If
 
         Return DoPagePainter
@@ -1245,7 +1245,7 @@ Public Class CPDFiumHelper
 
     Private Function DoPageRasterize(ByRef pdfiumPage As PdfPage, ByVal action As ITaskProc.CPageRasterize, ByVal cbData As ITaskProc.CDataCallback) As Utils.RC
         If IsNothing(pdfiumPage) Then
-            DoPageRasterize = Utils.RC.FC_CORRUPTED_DOC
+            DoPageRasterize = Utils.RC.BadDocumentFile
             Return DoPageRasterize
         End If
 
@@ -1298,7 +1298,7 @@ Public Class CPDFiumHelper
 
         Dim bRet As Boolean = pdfiumPage.GenerateContent(False)
 
-        DoPageRasterize = Utils.RC.FC_OK
+        DoPageRasterize = Utils.RC.Ok
 
         Return DoPageRasterize
     End Function
@@ -1307,11 +1307,11 @@ Public Class CPDFiumHelper
                                   ByVal cbData As ITaskProc.CDataCallback) As Utils.RC
         If Not dataExchange.EditOperationsList.Any Then
             Call CHelperCallbackBase.StartGrainCallback(m_Callback, cbData, 0)
-            Return Utils.RC.FC_OK
+            Return Utils.RC.Ok
         End If
 
         If Not CHelperCallbackBase.StartGrainCallback(m_Callback, cbData, (pdfiumDoc.Pages.Count * dataExchange.EditOperationsList.Count)) Then
-            Return Utils.RC.FC_UserCancel
+            Return Utils.RC.Cancel
         End If
 
         For Each action As ITaskProc.CPerPageAction In dataExchange.EditOperationsList
@@ -1322,14 +1322,14 @@ Public Class CPDFiumHelper
             Dim nActualPageIdx As Integer = -1
             Dim nActualPageNum As Integer = -1
             Dim pages_range As CRangesCollection = CCommon.GetRange(action.sPageRange, pdfiumDoc.Pages.Count, 1, CBool(m_LoadingSettings.GetValue("SkipRepeatedPages")))
-            Dim nRC As Utils.RC = Utils.RC.FC_UNDEFINED_ACTION
+            Dim nRC As Utils.RC = Utils.RC.UndefinedAction
             Do
                 nActualPageNum += 1
                 nActualPageIdx += 1
                 If nActualPageIdx >= pdfiumDoc.Pages.Count Then Exit Do  '//go out of the limits => the end of document
 
                 If Not CHelperCallbackBase.StartPageCallback(m_Callback, cbData, 1) Then
-                    Return Utils.RC.FC_UserCancel
+                    Return Utils.RC.Cancel
                 End If
 
                 If pages_range.IsItemInCollection(nActualPageNum + 1) Then
@@ -1371,10 +1371,10 @@ Public Class CPDFiumHelper
                                 nRC = DoPageRasterize(pdfiumPage, CType(action, ITaskProc.CPageRasterize), cbData)
                             End Using
                         Case Else
-                            nRC = Utils.RC.FC_NOT_IMPLEMENTED
+                            nRC = Utils.RC.NotImplemented
                     End Select
 
-                    If Utils.RC.FC_OK <> nRC Then
+                    If Utils.RC.Ok <> nRC Then
                         Return nRC
                     End If
                 End If
@@ -1382,7 +1382,7 @@ Public Class CPDFiumHelper
             Loop
         Next
 
-        Return Utils.RC.FC_OK
+        Return Utils.RC.Ok
     End Function
 
 
@@ -1390,12 +1390,12 @@ Public Class CPDFiumHelper
         Call CLogging.SpannedMsgToLog(m_sLogFilePath, "CPDFiumHelper.ConvertFileShared() entry")
 
         If IsNothing(CCommon.GetFileExt(dataExchange.SaveSettings)) Then
-            Return Utils.RC.FC_UNSUPPORTED_CONVERT_FORMATS
+            Return Utils.RC.InvalidConversion
         End If
 
         '//Changes should be applied to either PDF and Images converting
         Dim nRC As Utils.RC = ApplyChanges(pdfiumDoc, dataExchange, cbData)
-        If Utils.RC.FC_OK <> nRC Then
+        If Utils.RC.Ok <> nRC Then
             Return nRC
         End If
 
@@ -1408,11 +1408,11 @@ Public Class CPDFiumHelper
                 Case GetType(ITaskProc.CTEXTSaveSettings)
                     Return SaveAsTXT(pdfiumDoc, dataExchange, cbData)
                 Case Else
-                    Return Utils.RC.FC_UNSUPPORTED_CONVERT_FORMATS
+                    Return Utils.RC.InvalidConversion
             End Select
         Catch ex As Exception
             Call CLogging.ErrorMsgToLog(m_sLogFilePath, "CPDFiumHelper.ConvertFile('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-            Return Utils.RC.FC_INTERNAL_ERROR
+            Return Utils.RC.InternalError
         End Try
     End Function
 
@@ -1470,10 +1470,10 @@ Public Class CPDFiumHelper
                 End If
             Next
 
-            GetEmbeddedFilesListInternal = Utils.RC.FC_OK
+            GetEmbeddedFilesListInternal = Utils.RC.Ok
         Catch ex As Exception
             Call CLogging.ErrorMsgToLog(m_sLogFilePath, "CPDFiumHelper.GetEmbeddedFilesListInternal('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-            GetEmbeddedFilesListInternal = Utils.RC.FC_INTERNAL_ERROR
+            GetEmbeddedFilesListInternal = Utils.RC.InternalError
         End Try
 
         Return GetEmbeddedFilesListInternal
@@ -1498,7 +1498,7 @@ Public Class CPDFiumHelper
         Dim min As String = sDate.Substring(12, 2)
         Dim sec As String = sDate.Substring(14, 2)
         Dim tz As String = sDate.Substring(16)
-        tz = tz.TrimEnd("'", True, StringComparison.OrdinalIgnoreCase)
+        tz = tz.TrimSuffix("'", True, StringComparison.OrdinalIgnoreCase)
         tz = tz.Replace("'", ":")
 
         Dim sFinalDate As String = year & "-" & month & "-" & day & "T" & hour & ":" & min & ":" & sec & tz
@@ -1639,10 +1639,10 @@ Public Class CPDFiumHelper
                                                        End Function)
             End If
 
-            ExtractEmbeddedFilesInternal = Utils.RC.FC_OK
+            ExtractEmbeddedFilesInternal = Utils.RC.Ok
         Catch ex As Exception
             Call CLogging.ErrorMsgToLog(m_sLogFilePath, "CPDFiumHelper.ExtractEmbeddedFilesInternal('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-            ExtractEmbeddedFilesInternal = Utils.RC.FC_INTERNAL_ERROR
+            ExtractEmbeddedFilesInternal = Utils.RC.InternalError
         End Try
 
         Return ExtractEmbeddedFilesInternal
@@ -1800,10 +1800,10 @@ Public Class CPDFiumHelper
     Private Function PrintFileInternal(ByRef pdfiumDoc As PdfDocument, ByRef dataExchange As ITaskProc.Print_DataExchange) As Utils.RC
         Call CLogging.SpannedMsgToLog(m_sLogFilePath, "CPDFiumHelper.PrintFileInternal() entry")
 
-        Dim nRes As Utils.RC = Utils.RC.FC_GDI_PRINTER_ERROR
+        Dim nRes As Utils.RC = Utils.RC.PrinterError
         If 1 > dataExchange.PrintSettings.nCopies Then
             Call CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal() failed: m_nCopiesToPrint = " & dataExchange.PrintSettings.nCopies.ToString())
-            Return Utils.RC.FC_INVALID_PARAMETER
+            Return Utils.RC.InvalidParameter
         End If
 
         Try
@@ -1811,25 +1811,25 @@ Public Class CPDFiumHelper
             m_PRNpagesList = CCommon.GetPagesListFromRanges(pdfiumDoc.Pages.Count, dataExchange.PrintSettings.sPageRange, dataExchange.PrintSettings.nReverseOrder, dataExchange.PrintSettings.nPageRangeSelection, 1, CBool(m_LoadingSettings.GetValue("SkipRepeatedPages")))
 
             If IsNothing(m_PRNpagesList) Then
-                Return Utils.RC.FC_NO_PAGES_TO_CONVERT
+                Return Utils.RC.NoPagesInRange
             End If
             m_PrintSettings = dataExchange.PrintSettings
             dataExchange.nPrintedPages = 0
 
             Dim splitedList As List(Of List(Of Integer)) = SplitList(m_PRNpagesList, dataExchange.PrintSettings.m_nPagesPerPrintJob)
             If IsNothing(splitedList) Then
-                Return Utils.RC.FC_NO_PAGES_TO_CONVERT
+                Return Utils.RC.NoPagesInRange
             End If
 
             Dim m_PRN_QueryPageSettingsEventHandler As QueryPageSettingsEventHandler = AddressOf QueryPageSettings
             Dim m_PRN_PrintPageEventHandler As PrintPageEventHandler = AddressOf PrintPage
 
             If Not CHelperCallbackBase.StartGrainCallback(m_Callback, m_cbData, m_PRNpagesList.Count) Then
-                Return Utils.RC.FC_UserCancel
+                Return Utils.RC.Cancel
             End If
 
             If IsPagesCollageConfigured(dataExchange.PrintSettings) AndAlso Not CHelperCallbackBase.StartGrainCallback(m_Callback, m_cbData, m_PRNpagesList.Count) Then
-                Return Utils.RC.FC_UserCancel
+                Return Utils.RC.Cancel
             End If
 
             Dim nPrintJobCounter As Integer = 0
@@ -1858,12 +1858,12 @@ Public Class CPDFiumHelper
             Next
 
             If 0 < dataExchange.nPrintedPages Then
-                nRes = Utils.RC.FC_OK
+                nRes = Utils.RC.Ok
             End If
 
         Catch ex As Exception
             Call CLogging.ErrorMsgToLog(m_sLogFilePath, "CPdfiumHelper.PrintFileInternal() throws an exception: '" & ex.Message & "'")
-            nRes = Utils.RC.FC_INTERNAL_ERROR
+            nRes = Utils.RC.InternalError
         End Try
 
         Return nRes
@@ -1891,7 +1891,7 @@ Public Class CPDFiumHelper
             Dim gduration As Decimal = CDec(0.0D)
 
             If IsPagesCollageConfigured(pdx.PrintSettings) Then
-                If Utils.FileType.nPDF <> GetFileType(dataExchange.sFile) Then
+                If Utils.FileType.Pdf <> GetFileType(dataExchange.sFile) Then
                     gduration = 0.333D
                     m_cbData.grains.Add(New ITaskProc.CDataCallback.CGrain() With {.pid = ITaskProc.EProcID.ConvertFile, .duration = gduration})
                 Else
@@ -1901,7 +1901,7 @@ Public Class CPDFiumHelper
                 m_cbData.grains.Add(New ITaskProc.CDataCallback.CGrain() With {.pid = ITaskProc.EProcID.ConvertFile, .duration = gduration})
                 m_cbData.grains.Add(New ITaskProc.CDataCallback.CGrain() With {.pid = ITaskProc.EProcID.Print, .duration = gduration})
             Else
-                If Utils.FileType.nPDF <> GetFileType(dataExchange.sFile) Then
+                If Utils.FileType.Pdf <> GetFileType(dataExchange.sFile) Then
                     gduration = 0.5D
                     m_cbData.grains.Add(New ITaskProc.CDataCallback.CGrain() With {.pid = ITaskProc.EProcID.ConvertFile, .duration = gduration})
                 Else
@@ -1917,7 +1917,7 @@ Public Class CPDFiumHelper
 
             m_sSrcPwdValue = Nothing
             Dim nRes As Utils.RC = OpenEncriptedPDF(dataExchange.sFile, m_LoadingSettings, dataExchange.saPassword, pdfiumDoc, dataExchange.mw, m_sSrcPwdValue, m_sLogFilePath, m_sHelperFolder, AddressOf GenerateContentCallback, m_Callback, m_cbData)
-            If Utils.RC.FC_OK = nRes Then
+            If Utils.RC.Ok = nRes Then
                 If IsNothing(dataExchange.jobIniFile) Then
                     m_sSrcFilePath = dataExchange.sFile
                 Else
@@ -1929,7 +1929,7 @@ Public Class CPDFiumHelper
                 nRes = fpf(pdfiumDoc, dataExchange)
 
             Else
-                dataExchange.bCanTryAnotherHelper = (Utils.RC.FC_READ_FILE_ERROR = nRes)
+                dataExchange.bCanTryAnotherHelper = (Utils.RC.ReadError = nRes)
             End If
 
             Call CloseDoc(pdfiumDoc, m_sLogFilePath)
@@ -1957,7 +1957,7 @@ Public Class CPDFiumHelper
             }
         }
 
-        Return Utils.RC.FC_OK
+        Return Utils.RC.Ok
     End Function
 
     Private Function GetPageSizesInternal(ByRef pdfiumDoc As PdfDocument, ByRef dataExchange As ITaskProc.GetInfo_DataExchange) As Utils.RC
@@ -1965,7 +1965,7 @@ Public Class CPDFiumHelper
 
         Dim pages As List(Of Integer) = CCommon.GetPagesListFromRanges(pdfiumDoc.Pages.Count, dataExchange.sPageRange, False, ITaskProc.EPageRangeSelection.All, 1, CBool(m_LoadingSettings.GetValue("SkipRepeatedPages")))
         If IsNothing(pages) Then
-            Return Utils.RC.FC_NO_PAGES_TO_CONVERT
+            Return Utils.RC.NoPagesInRange
         End If
         dataExchange.pageSizesList = New List(Of Tuple(Of Integer, SizeF))
 
@@ -1978,7 +1978,7 @@ Public Class CPDFiumHelper
             End Try
         Next
 
-        Return Utils.RC.FC_OK
+        Return Utils.RC.Ok
     End Function
 
 
@@ -1994,7 +1994,7 @@ Public Class CPDFiumHelper
         m_LoadingSettings = ls
         m_MacrosWrapper = dataExchange.mw
 
-        Return Utils.RC.FC_NOT_IMPLEMENTED
+        Return Utils.RC.NotImplemented
     End Function
 
     Public Overrides Function ExtractEmbeddedFiles(ByRef dataExchange As ITaskProc.Extract_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
@@ -2043,25 +2043,25 @@ Public Class CPDFiumHelper
             Next
         End If
         If Not CHelperCallbackBase.StartGrainCallback(m_Callback, m_cbData, dataExchange.saFilesList.Count) Then
-            Return Utils.RC.FC_UserCancel
+            Return Utils.RC.Cancel
         End If
 
         If dataExchange.SaveSettings.GetType() <> GetType(ITaskProc.CPDFSaveSettings) Then
-            Return Utils.RC.FC_UNSUPPORTED_CONVERT_FORMATS
+            Return Utils.RC.InvalidConversion
         End If
-        Dim nFileRC As Utils.RC = Utils.RC.FC_ERROR
+        Dim nFileRC As Utils.RC = Utils.RC.Error
 
         Try
             Using newPdfDoc As PdfDocument = PdfDocument.CreateNew(Nothing)
                 Dim nFilesToWorkPerGrain As Integer = CInt(Math.Max(1, dataExchange.saFilesList.Count / 100))
                 For Each sFile As String In dataExchange.saFilesList
-                    sFile = sFile.Trim("""", True, StringComparison.OrdinalIgnoreCase)
+                    sFile = sFile.TrimAffix("""", True, StringComparison.OrdinalIgnoreCase)
                     If Not CHelperCallbackBase.StartPageCallback(m_Callback, m_cbData, nFilesToWorkPerGrain) Then
-                        Return Utils.RC.FC_UserCancel
+                        Return Utils.RC.Cancel
                     End If
                     Dim tmpPdfDoc As PdfDocument = Nothing
                     nFileRC = OpenEncriptedPDF(sFile, m_LoadingSettings, dataExchange.saPassword, tmpPdfDoc, dataExchange.mw, m_sSrcPwdValue, m_sLogFilePath, m_sHelperFolder, AddressOf GenerateContentCallback, m_Callback, m_cbData)
-                    If Utils.RC.FC_OK <> nFileRC Then
+                    If Utils.RC.Ok <> nFileRC Then
                         Call CLogging.ErrorMsgToLog(m_sLogFilePath, "Unable to load file: " & sFile)
                         Return nFileRC
                     End If
@@ -2083,7 +2083,7 @@ Public Class CPDFiumHelper
                             End If
                         Catch ex As Exception
                             Call CLogging.ErrorMsgToLog(m_sLogFilePath, "CPDFiumHelper.CombineFilesList(" & sFile & ") throws an exception: '" & ex.Message & "'")
-                            Return Utils.RC.FC_INTERNAL_ERROR
+                            Return Utils.RC.InternalError
                         End Try
                     End If
                     Call CloseDoc(tmpPdfDoc, m_sLogFilePath)
@@ -2094,7 +2094,7 @@ Public Class CPDFiumHelper
                 Dim sOutFile As String = Nothing
                 If Not CCommon.GenerateFilePath(pgin, m_sLogFilePath, dataExchange.mw, sOutFile, 218) Then
                     dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
-                    Return Utils.RC.FC_OK
+                    Return Utils.RC.Ok
                 End If
                 Call CLogging.SpannedMsgToLog(m_sLogFilePath, "sOutFile = " & sOutFile)
 
@@ -2103,7 +2103,7 @@ Public Class CPDFiumHelper
                     oDstPwd = m_sSrcPwdValue
                 End If
                 nFileRC = SavePDFFile(newPdfDoc, sOutFile, CType(dataExchange.SaveSettings.nPDFFileVersion, ITaskProc.EPDFFileVersion), oDstPwd, m_sLogFilePath)
-                If Utils.RC.FC_OK = nFileRC Then
+                If Utils.RC.Ok = nFileRC Then
                     dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
                 End If
 
@@ -2113,7 +2113,7 @@ Public Class CPDFiumHelper
             Call CLogging.ErrorMsgToLog(m_sLogFilePath, "CPDFiumHelper.CombineFilesList() throws an exception: '" & ex.Message & "'")
         End Try
 
-        Return Utils.RC.FC_INTERNAL_ERROR
+        Return Utils.RC.InternalError
     End Function
 
     Public Function GetFileMetadata(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
@@ -2128,21 +2128,21 @@ Public Class CPDFiumHelper
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf, ITaskProc.EFileType.Png, ITaskProc.EFileType.Gif, ITaskProc.EFileType.Tiff, ITaskProc.EFileType.Bmp, ITaskProc.EFileType.Jpeg, ITaskProc.EFileType.Wmf}
                 dataExchange.dstFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf, ITaskProc.EFileType.Tiff, ITaskProc.EFileType.Png, ITaskProc.EFileType.Jpeg, ITaskProc.EFileType.Text}
                 dataExchange.getInfoMode = New List(Of ITaskProc.EGetInfoMode) From {ITaskProc.EGetInfoMode.GetPages}
-                Return Utils.RC.FC_OK
+                Return Utils.RC.Ok
             Case ITaskProc.EProcID.CombineList
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf, ITaskProc.EFileType.Png, ITaskProc.EFileType.Gif, ITaskProc.EFileType.Tiff, ITaskProc.EFileType.Bmp, ITaskProc.EFileType.Jpeg, ITaskProc.EFileType.Wmf}
                 dataExchange.dstFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf}
-                Return Utils.RC.FC_OK
+                Return Utils.RC.Ok
             Case ITaskProc.EProcID.Print, ITaskProc.EProcID.PageAutoRotate, ITaskProc.EProcID.PageSplit, ITaskProc.EProcID.AddTextWatermark, ITaskProc.EProcID.AddImageWatermark, ITaskProc.EProcID.AddTextAnnotation, ITaskProc.EProcID.PageRotate, ITaskProc.EProcID.PagePainter, ITaskProc.EProcID.PageAutoCrop, ITaskProc.EProcID.AddBarcode, ITaskProc.EProcID.PageCropMargins, ITaskProc.EProcID.PageCanvasRectangle, ITaskProc.EProcID.InsertEmptyPages, ITaskProc.EProcID.PageRasterize, CType(201, ITaskProc.EProcID) To CType(211, ITaskProc.EProcID)
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf, ITaskProc.EFileType.Png, ITaskProc.EFileType.Gif, ITaskProc.EFileType.Tiff, ITaskProc.EFileType.Bmp, ITaskProc.EFileType.Jpeg, ITaskProc.EFileType.Wmf}
-                Return Utils.RC.FC_OK
+                Return Utils.RC.Ok
             Case Else
-                Return Utils.RC.FC_NOT_IMPLEMENTED
+                Return Utils.RC.NotImplemented
         End Select
     End Function
 
     Public Overrides Function SignFile(ByRef dataExchange As ITaskProc.PDFSign_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
-        SignFile = Utils.RC.FC_NOT_IMPLEMENTED
+        SignFile = Utils.RC.NotImplemented
     End Function
 
     Public Overrides Function GetPageSizes(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC

@@ -19,7 +19,7 @@ Public Class CPDFiumImageHelper
     ''' </summary>
     Public Shared Function Append2PDF(ByRef pdfiumDoc As PdfDocument, ByVal sJPEGFilePath As String, ByVal pageWidth As Decimal, ByVal pageHeight As Decimal, ByVal sLogFilePath As String, ByVal gccb As Pdfium.GenerateContentCallback) As Utils.RC
         If (String.IsNullOrEmpty(sJPEGFilePath)) Then
-            Return Utils.RC.eImageError
+            Return Utils.RC.BadImageFile
         End If
         Dim msg As String
 
@@ -48,10 +48,10 @@ Public Class CPDFiumImageHelper
         Catch ex As Exception
             msg = String.Format("CPDFiumImageHelper.Append2PDF() throws an exception: '{0}'", ex.Message)
             CLogging.ErrorMsgToLog(sLogFilePath, msg)
-            Return Utils.RC.ePdfiumError
+            Return Utils.RC.Error
         End Try
 
-        Return Utils.RC.eOK
+        Return Utils.RC.Ok
     End Function
 
 
@@ -67,7 +67,7 @@ Public Class CPDFiumImageHelper
     Public Shared Function Image2PDF(ByVal sImageFile As String, ByRef pdfiumDoc As PdfDocument, ByVal nPDFFileVersion As ITaskProc.EPDFFileVersion, ByVal sHelperFolder As String, _
         ByVal sLogFilePath As String, ByVal mw As Utils.MacrosWrapper, ByVal gccb As Pdfium.GenerateContentCallback, ByVal nJPEGQuality As Integer) As Utils.RC
 
-        Dim rc As Utils.RC = Utils.RC.eUnknownError
+        Dim rc As Utils.RC = Utils.RC.UndefinedError
         Dim msg As String = String.Empty
         pdfiumDoc = Nothing
         Dim imagePdfDoc As PdfDocument = Nothing
@@ -76,7 +76,7 @@ Public Class CPDFiumImageHelper
         Try
             Dim ii As GPInterfaceNET.GPInterface.Data_GetInfo = Nothing
             rc = GPInterfaceNET.GPInterface.GetInfoFromFile(sImageFile, ii)
-            If rc <> Utils.RC.eOK Then
+            If rc <> Utils.RC.Ok Then
                 Return rc
             End If
 
@@ -84,18 +84,18 @@ Public Class CPDFiumImageHelper
             If ii.orientationAngle <> 0 Or ii.pictureFormat <> 1246774599UL Then
                 Using gpImage1 = New GPInterfaceNET.GPImageWrapper
                     rc = gpImage1.Create()
-                    If rc <> Utils.RC.eOK Then
+                    If rc <> Utils.RC.Ok Then
                         Return rc
                     End If
                     rc = gpImage1.LoadFromFile(sImageFile)
-                    If rc <> Utils.RC.eOK Then
+                    If rc <> Utils.RC.Ok Then
                         Return rc
                     End If
 
                     Dim sJPEGFilePath As String = Nothing
                     Dim p1 As New CPathGeneratorInfo(ITaskProc.ExistingFileActions.CreateNewFile, sImageFile, "", ITaskProc.EConvertSubDocsToFiles.eNone, sHelperFolder, 0, "")
                     If CCommon.GenerateFilePath(CFileTools.GetFileName(sImageFile) & ".jpg", p1, sLogFilePath, mw, sJPEGFilePath) = False Then
-                        Return Utils.RC.eOK
+                        Return Utils.RC.Ok
                     End If
 
                     Dim iiNext = gpImage1.Info
@@ -104,22 +104,22 @@ Public Class CPDFiumImageHelper
                     For i = 0 To iiNext.pages.ToInt32() - 1
                         If (i > 0) Then
                             rc = gpImage1.SeekToPage(i)
-                            If rc <> Utils.RC.eOK Then
+                            If rc <> Utils.RC.Ok Then
                                 Return rc
                             End If
                             ' Reload info for the current page
                             ii = gpImage1.Info
                         End If
 
-                        Dim iniFile = New Utils.IniFile()
+                        Dim iniFile = New IniFile()
                         iniFile.SetString("Image", "OutFilepath", sJPEGFilePath)
                         iniFile.SetInt("Image", "PictureFormat", 900)
                         iniFile.SetInt("Image", "PixelType", 100729608)
-                        iniFile.SetFloat("Image", "XRes", ii.xres)
-                        iniFile.SetFloat("Image", "YRes", ii.yres)
+                        iniFile.SetDecimal("Image", "XRes", ii.xres)
+                        iniFile.SetDecimal("Image", "YRes", ii.yres)
                         iniFile.SetInt("Image", "JpegQuality", nJPEGQuality)
                         rc = gpImage1.SaveToFile(iniFile)
-                        If rc <> Utils.RC.eOK Then
+                        If rc <> Utils.RC.Ok Then
                             Return rc
                         End If
 
@@ -134,7 +134,7 @@ Public Class CPDFiumImageHelper
                         ' The temporary JPEG is removed even when appending failed, before the
                         ' next page writes to the same path.
                         CFileTools.RemoveFile(sJPEGFilePath)
-                        If (rc <> Utils.RC.eOK) Then
+                        If (rc <> Utils.RC.Ok) Then
                             ' rc keeps the failure code, so the check after the Try returns it
                             ' and nothing is saved.
                             Exit For
@@ -155,7 +155,7 @@ Public Class CPDFiumImageHelper
             GoTo MyError
         End Try
 
-        If (rc <> Utils.RC.eOK) Then
+        If (rc <> Utils.RC.Ok) Then
             Return rc
         End If
 
@@ -163,7 +163,7 @@ Public Class CPDFiumImageHelper
             Dim sOutFilePath As String = Nothing
             Dim fullPdfFilePath As New CPathGeneratorInfo(ITaskProc.ExistingFileActions.CreateNewFile, sImageFile, "", ITaskProc.EConvertSubDocsToFiles.eNone, sHelperFolder, 0, "")
             If CCommon.GenerateFilePath(CFileTools.GetFileName(sImageFile) & ".pdf", fullPdfFilePath, sLogFilePath, mw, sOutFilePath) = False Then
-                Return Utils.RC.eOK
+                Return Utils.RC.Ok
             End If
             ' The document is written as a full file, disposed, and then reopened from disk.
             ' The caller therefore gets a document loaded from the saved file.
@@ -177,12 +177,12 @@ Public Class CPDFiumImageHelper
             GoTo MyError
         End Try
 
-        Return Utils.RC.eOK
+        Return Utils.RC.Ok
 
 ' Both Try blocks land here, log msg and return ePdfiumError.
 MyError:
         CLogging.ErrorMsgToLog(sLogFilePath, msg)
-        Return Utils.RC.ePdfiumError
+        Return Utils.RC.Error
     End Function
 
 End Class

@@ -44,7 +44,7 @@ Public Class CPDFiumWatermark
         ByVal rotAngleGradInTotal As Integer,
         ByVal sLogFilePath As String) As Utils.RC
 
-        If IsNothing(pdfiumPage) Or IsNothing(action) Then Return RC.eInternalError
+        If IsNothing(pdfiumPage) Or IsNothing(action) Then Return RC.InternalError
 
         Dim sTemplate As String = Nothing
         Dim lFont As CLogFont = Nothing
@@ -72,10 +72,10 @@ Public Class CPDFiumWatermark
                 End With
         End Select
 
-        If String.IsNullOrEmpty(sTemplate) Then Return RC.eNothingToDo
+        If String.IsNullOrEmpty(sTemplate) Then Return RC.NoErr_NothingToDo
         ' This rejects sizes below 1 pt. That includes 0, which GetFontSize returns for non-text
         ' actions.
-        If dFontSize < 1 Then Return RC.eInvalidSize
+        If dFontSize < 1 Then Return RC.InvalidParameter
 
         Dim sString As String = CCommon.RenderWatermarkString(sTemplate, pgi, sLogFilePath, mw)
 
@@ -89,7 +89,7 @@ Public Class CPDFiumWatermark
 
         Dim fsFontColor As FS_COLOR = CCommon.Color2FSColor(fontColor)
 
-        If IsNothing(SFont) Then Return RC.eInternalError
+        If IsNothing(SFont) Then Return RC.InternalError
 
         Dim dRotAngleRad As Decimal = CCommon.Gradus2Radian(rotAngleGradInTotal)
         ' The wrap width is W·cos² + H·sin² of the total angle, which blends the page width and
@@ -99,7 +99,7 @@ Public Class CPDFiumWatermark
 
         Dim textList As List(Of String) = CTEXTHelper.Text2List(sString, dRotWidth, True, SFont, dFontSize)
         ' On Nothing, textObjectsList is left as the caller passed it.
-        If IsNothing(textList) Then Return RC.eEmptyList
+        If IsNothing(textList) Then Return RC.EmptyList
 
         textObjectsList = New List(Of PdfTextObject)
 
@@ -109,7 +109,7 @@ Public Class CPDFiumWatermark
             textObjectsList.Add(newTextObj)
         Next
 
-        Return RC.eOK
+        Return RC.Ok
     End Function
 #End Region
 
@@ -130,7 +130,7 @@ Public Class CPDFiumWatermark
         CLogging.SpannedMsgToLog(sLogFilePath, "CPDFiumWatermark.CreateWatermarkObjects() entry")
 
         ' This stays as the result for any action type not listed below.
-        Dim retCode As Utils.RC = RC.eCannotRenderObject
+        Dim retCode As Utils.RC = RC.RasterizationError
 
         Select Case action.GetType
             Case GetType(ITaskProc.CTextOnPageWatermark)
@@ -157,20 +157,20 @@ Public Class CPDFiumWatermark
                     If Not IsNothing(.PrepareWatermark) Then
                         ' PrepareWatermark is optional. When present, a False result aborts the
                         ' stamp.
-                        If Not .PrepareWatermark(action, mw) Then Return RC.eCannotPrepareWatermark
+                        If Not .PrepareWatermark(action, mw) Then Return RC.InvalidWatermark
                     End If
 
                     ' Embedded data is used only when embedImage is set and data is present.
                     ' Otherwise an image file path is required.
                     Dim embeddedTransporent As Boolean = .embedImage AndAlso Not IsNothing(.embeddedImageData)
 
-                    Dim sFilePath As String = If(embeddedTransporent, Nothing, StringExtensions.Trim(.sImageFilePath, " ", True, StringComparison.OrdinalIgnoreCase))
-                    If Not embeddedTransporent AndAlso String.IsNullOrEmpty(sFilePath) Then Return RC.eMissingImageFile
+                    Dim sFilePath As String = If(embeddedTransporent, Nothing, Logging.StringExtensions.TrimAffix(.sImageFilePath, " ", True, StringComparison.OrdinalIgnoreCase))
+                    If Not embeddedTransporent AndAlso String.IsNullOrEmpty(sFilePath) Then Return RC.FileNotFound
 
                     Dim ImageFileToOpen As Bitmap = Nothing
                     retCode = GPInterfaceNET.GPInterface.LoadImageViaGP(ImageFileToOpen, sFilePath, .embeddedImageData,
                                 .setOpacity, .opacity)
-                    If retCode <> RC.eOK Then
+                    If retCode <> RC.Ok Then
                         CLogging.WarningMsgToLog(sLogFilePath, String.Format("LoadImageViaGP failed, {0}", retCode.GetDescription))
                         Return retCode
                     End If
@@ -218,7 +218,7 @@ Public Class CPDFiumWatermark
                     retCode = CBarcoder.Encode(.bcGenData, sLogFilePath, barcodeBmp, pgWidth, pgHeight,
                                           .imageSizePercentOfPageSize, mw, pgi, ITaskProc.EUnitMeasure.points72)
 
-                    If retCode <> RC.eOK Then Return retCode
+                    If retCode <> RC.Ok Then Return retCode
 
                     Using barcodeBmp
                         Using bmp As PdfBitmap = CreateBitmap(barcodeBmp)
@@ -254,11 +254,11 @@ Public Class CPDFiumWatermark
                 End With
         End Select
 
-        If retCode <> RC.eOK Then Return retCode
+        If retCode <> RC.Ok Then Return retCode
 
         ' A success code with no objects counts as an internal error, because positioning indexes
         ' the first object.
-        If IsNothing(newObjects) Then Return RC.eInternalError
+        If IsNothing(newObjects) Then Return RC.InternalError
 
         Return retCode
     End Function
@@ -274,7 +274,7 @@ Public Class CPDFiumWatermark
                                            ByVal sSrcFilePath As String, ByVal sOutFileExt As String) As Utils.RC
         If IsNothing(pdfiumPage) Or IsNothing(action) Then
             CLogging.SpannedMsgToLog(sLogFilePath, "CPDFiumWatermark.DoPageWatermark() failed")
-            Return RC.eBadData
+            Return RC.BadData
         End If
 
         ' The page number passed here is 1-based, while nActualPage is 0-based.
@@ -354,13 +354,13 @@ Public Class CPDFiumWatermark
         ' An empty template counts as success. With bIgnoreAnyError set, any failure leaves the
         ' page unchanged and still reports eOK.
         Select Case retCode
-            Case RC.eNothingToDo
-                Return RC.eOK
+            Case RC.NoErr_NothingToDo
+                Return RC.Ok
 
-            Case Is <> RC.eOK
+            Case Is <> RC.Ok
                 If action.bIgnoreAnyError Then
                     CLogging.WarningMsgToLog(sLogFilePath, "Watermark error was ignored")
-                    Return RC.eOK
+                    Return RC.Ok
                 Else
                     Return retCode
                 End If
@@ -535,6 +535,6 @@ Public Class CPDFiumWatermark
         Next
 #End Region
 
-        Return RC.eOK
+        Return RC.Ok
     End Function
 End Class

@@ -6,7 +6,6 @@ Imports GalleNor.Utils
 Imports GalleNor.Common
 Imports GalleNor.Logging
 
-Imports CaldaZa.ITaskProc
 Imports CaldaZa.CCOMHelper
 
 Imports Independentsoft.Pst
@@ -155,14 +154,14 @@ Friend Class CPSTHelper
 
             ' One progress page per folder, so the grain total is the folder count.
             If Not StartGrainCallback(m_Callback, m_cbData, folders.Count) Then
-                Return RC.ECanceled
+                Return RC.Cancel
             End If
 
             For Each fldr As Folder In folders
                 ' Progress and cancellation are checked once per folder, so a folder's items are
                 ' always processed together without a cancel check between them.
                 If Not StartPageCallback(m_Callback, m_cbData, 1) Then
-                    Return RC.ECanceled
+                    Return RC.Cancel
                 End If
                 Dim items As IList(Of Item) = fldr.GetItems
                 For Each itm As Item In items
@@ -187,7 +186,7 @@ Friend Class CPSTHelper
         Catch ex As Exception
             ErrorMsgToLog(m_sLogFilePath, "CPSTHelper.GetEmbeddedFilesListInternal('" + dataExchange.sFile + "') throws an exception: '" + ex.Message + "'")
         End Try
-        Return RC.EFail
+        Return RC.Error
     End Function
 
 #Region "Extract embedded files"
@@ -354,11 +353,11 @@ Friend Class CPSTHelper
             Dim diddAlreadyAdded As New HashSet(Of String)
 
             If Not StartGrainCallback(m_Callback, m_cbData, folders.Count) Then
-                Return RC.ECanceled
+                Return RC.Cancel
             End If
             For Each fldr As Folder In folders
                 If Not StartPageCallback(m_Callback, m_cbData, 1) Then
-                    Return RC.ECanceled
+                    Return RC.Cancel
                 End If
                 Dim items As IList(Of Item) = fldr.GetItems
                 For Each itm As Item In items
@@ -403,14 +402,14 @@ Friend Class CPSTHelper
         Catch ex As Exception
             ErrorMsgToLog(m_sLogFilePath, "CPSTHelper.ExtractEmbeddedFilesInternal('" + dataExchange.sFile + "') throws an exception: '" + ex.Message + "'")
         End Try
-        Return RC.EFail
+        Return RC.Error
     End Function
 
 #End Region
 
     Private Function ProcessFile(ByRef dataExchange As CDataExchange, _
                                  ByVal fpf As FileProcessingFunc) As RC
-        Dim nResult As RC = RC.EFail
+        Dim nResult As RC = RC.Error
 
         Try
             ' A fresh callback data object per call, so progress from an earlier file does not
@@ -430,7 +429,7 @@ Friend Class CPSTHelper
         Catch ex As Exception
             ' Exceptions from opening the archive land here; those inside the internal functions
             ' are caught and logged there.
-            nResult = RC.EFail
+            nResult = RC.Error
             ErrorMsgToLog(m_sLogFilePath, "CPSTHelper.ProcessFile('" + dataExchange.sFile + "') throws an exception: '" + ex.Message + "'")
         End Try
 

@@ -37,35 +37,35 @@ Friend Class CPatagamesOCRHelper
     Private m_sSrcPwdValue As String = Nothing
 
     Public Overrides Function CalculateColorPagesQuantity(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.ImproperCallRC
+        Return Utils.RC.InvalidOperation
     End Function
 
     Public Overrides Function CalculateTotalPagesQuantity(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.ImproperCallRC
+        Return Utils.RC.InvalidOperation
     End Function
 
     Public Overrides Function ConvertFile(ByRef dataExchange As ITaskProc.Convert_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.ImproperCallRC
+        Return Utils.RC.InvalidOperation
     End Function
 
     Public Overrides Function GetEmbeddedFilesList(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.ImproperCallRC
+        Return Utils.RC.InvalidOperation
     End Function
 
     Public Overrides Function ExtractEmbeddedFiles(ByRef dataExchange As ITaskProc.Extract_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.ImproperCallRC
+        Return Utils.RC.InvalidOperation
     End Function
 
     Public Overrides Function PrintFile(ByRef dataExchange As ITaskProc.Print_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.ImproperCallRC
+        Return Utils.RC.InvalidOperation
     End Function
 
     Public Overrides Function CombineFilesList(ByRef dataExchange As ITaskProc.Combine_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.ImproperCallRC
+        Return Utils.RC.InvalidOperation
     End Function
 
     Public Overrides Function SignFile(ByRef dataExchange As ITaskProc.PDFSign_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.ImproperCallRC
+        Return Utils.RC.InvalidOperation
     End Function
 
     Public Sub New(ByVal sHelperFolder As String, ByVal pdfiumHelper As CPDFiumHelper, ByVal gs As ITaskProc.CGlobalSettings)
@@ -138,7 +138,7 @@ Friend Class CPatagamesOCRHelper
         Dim rc As Utils.RC = Utils.RC.ReadError
         Dim sSaveExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
         If IsNothing(sSaveExt) Then
-            Return Utils.RC.SrcFormatNotSupported
+            Return Utils.RC.FileFormatNotSupported
         End If
         Dim frameDimensionID As FrameDimension = CGDIImageHelper.GetFrameDimensionID(CFileTools.GetFileExt(dataExchange.sFile))
         Dim fgi As New CPathGeneratorInfo(CType(CInt(dataExchange.SaveSettings.nOverwriteExistingFile), ITaskProc.ExistingFileActions), dataExchange.sFile, sSaveExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
@@ -168,17 +168,17 @@ Friend Class CPatagamesOCRHelper
                             ' Nothing list means the range could not be applied.
                             Dim pages As List(Of Integer) = CCommon.GetPagesListFromRanges(bmp.GetFrameCount(frameDimensionID), dataExchange.SaveSettings.sPageRange, dataExchange.SaveSettings.bReverseOrder, dataExchange.SaveSettings.nPageRangeSelection, 1, m_LoadingSettings.GetValue("SkipRepeatedPages"))
                             If IsNothing(pages) Then
-                                Return Utils.RC.WrongParameter
+                                Return Utils.RC.InvalidParameter
                             End If
                             ' A False return from the grain or page callback means the user
                             ' cancelled.
                             If Not StartGrainCallback(m_Callback, m_cbData, pages.Count) Then
-                                Return Utils.RC.UserCanceled
+                                Return Utils.RC.Cancel
                             End If
                             renderer.BeginDocument("document title")
                             For Each iPage As Integer In pages
                                 If Not StartPageCallback(m_Callback, m_cbData, 1) Then
-                                    Return Utils.RC.UserCanceled
+                                    Return Utils.RC.Cancel
                                 End If
                                 bmp.SelectActiveFrame(frameDimensionID, iPage - 1)
 
@@ -219,14 +219,14 @@ Friend Class CPatagamesOCRHelper
                         Using bmp As System.Drawing.Image = Image.FromFile(dataExchange.sFile)
                             Dim pages As List(Of Integer) = CCommon.GetPagesListFromRanges(bmp.GetFrameCount(frameDimensionID), dataExchange.SaveSettings.sPageRange, dataExchange.SaveSettings.bReverseOrder, dataExchange.SaveSettings.nPageRangeSelection, 1, m_LoadingSettings.GetValue("SkipRepeatedPages"))
                             If IsNothing(pages) Then
-                                Return Utils.RC.WrongParameter
+                                Return Utils.RC.InvalidParameter
                             End If
                             If Not StartGrainCallback(m_Callback, m_cbData, pages.Count) Then
-                                Return Utils.RC.UserCanceled
+                                Return Utils.RC.Cancel
                             End If
                             For Each iPage As Integer In pages
                                 If Not StartPageCallback(m_Callback, m_cbData, 1) Then
-                                    Return Utils.RC.UserCanceled
+                                    Return Utils.RC.Cancel
                                 End If
                                 bmp.SelectActiveFrame(frameDimensionID, iPage - 1)
                                 DetectPageSegmentationMode(bmp)
@@ -310,10 +310,10 @@ Friend Class CPatagamesOCRHelper
         CLogging.SpannedMsgToLog(m_sLogFilePath, "CPatagamesOCRHelper.OCRPDFToFile() entry")
         Dim sSaveExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
         If IsNothing(sSaveExt) Then
-            Return Utils.RC.SrcFormatNotSupported
+            Return Utils.RC.FileFormatNotSupported
         End If
         Dim sFileTemp As String = Nothing
-        sFileTemp = Utils.FSExtensions.GetUniqueFilepath(m_sHelperFolder, "ocr temp file", "pdf")
+        sFileTemp = FSExtensions.GetUniqueFileName(m_sHelperFolder, "ocr temp file", "pdf")
         Dim sFileTempNamePart As String = CFileTools.CombinePath(m_sHelperFolder, CFileTools.GetFileName(sFileTemp))
         Dim fgi As New CPathGeneratorInfo(CType(CInt(dataExchange.SaveSettings.nOverwriteExistingFile), ITaskProc.ExistingFileActions), dataExchange.sFile, sSaveExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
         Dim sUniquePathHash As String = Nothing
@@ -330,14 +330,14 @@ Friend Class CPatagamesOCRHelper
                 sTempSrcPwdValue = m_sSrcPwdValue
                 Dim saCroppedPages As List(Of Integer) = CCommon.GetPagesListFromRanges(pdfDocOuputSrc.Pages.Count, dataExchange.SaveSettings.sPageRange, dataExchange.SaveSettings.bReverseOrder, dataExchange.SaveSettings.nPageRangeSelection, 1, m_LoadingSettings.GetValue("SkipRepeatedPages"))
                 If IsNothing(saCroppedPages) Then
-                    Return Utils.RC.WrongParameter
+                    Return Utils.RC.InvalidParameter
                 End If
                 If Not StartGrainCallback(m_Callback, m_cbData, saCroppedPages.Count) Then
-                    Return Utils.RC.UserCanceled
+                    Return Utils.RC.Cancel
                 End If
                 For Each iPage As Integer In saCroppedPages
                     If Not StartPageCallback(m_Callback, m_cbData, 1) Then
-                        Return Utils.RC.UserCanceled
+                        Return Utils.RC.Cancel
                     End If
                     ' lForRemovePages stores 0-based page indexes.
                     Using page As PdfPage = pdfDocOuputSrc.Pages(iPage - 1)
@@ -352,7 +352,7 @@ Friend Class CPatagamesOCRHelper
                     End Using
                 Next
                 If Not StartGrainCallback(m_Callback, m_cbData, lForRemovePages.Count) Then
-                    Return Utils.RC.UserCanceled
+                    Return Utils.RC.Cancel
                 End If
 
                 Using renderer As OcrPdfRenderer = OcrPdfRenderer.Create(sFileTempNamePart, "tessdata")
@@ -360,7 +360,7 @@ Friend Class CPatagamesOCRHelper
                     'Render all pages to the Bitmap object and perform OCR.
                     For Each iPage As Integer In lForRemovePages
                         If Not StartPageCallback(m_Callback, m_cbData, 1) Then
-                            Return Utils.RC.UserCanceled
+                            Return Utils.RC.Cancel
                         End If
                         Using page As PdfPage = pdfDocOuputSrc.Pages(iPage)
                             ' Removes objects backwards, so RemoveAt does not shift indexes not
@@ -411,11 +411,11 @@ Friend Class CPatagamesOCRHelper
                     ' Page objects are removed inside a For Each over the pages, and each page is
                     ' disposed once it has been handled.
                     If Not StartGrainCallback(m_Callback, m_cbData, pdfDocumentOCR.Pages.Count) Then
-                        Return Utils.RC.UserCanceled
+                        Return Utils.RC.Cancel
                     End If
                     For Each page As PdfPage In pdfDocumentOCR.Pages
                         If Not StartPageCallback(m_Callback, m_cbData, 1) Then
-                            Return Utils.RC.UserCanceled
+                            Return Utils.RC.Cancel
                         End If
                         ' Only the OCR text layer is kept; the recognised image and other objects
                         ' are dropped before the import.
@@ -439,11 +439,11 @@ Friend Class CPatagamesOCRHelper
                 End Using
 
                 If Not StartGrainCallback(m_Callback, m_cbData, lAddedPages.Count) Then
-                    Return Utils.RC.UserCanceled
+                    Return Utils.RC.Cancel
                 End If
                 For i As Integer = 0 To lAddedPages.Count - 1
                     If Not StartPageCallback(m_Callback, m_cbData, 1) Then
-                        Return Utils.RC.UserCanceled
+                        Return Utils.RC.Cancel
                     End If
                     Dim srcPage As PdfPage = pdfDocOuputSrc.Pages(lAddedPages(i))
                     ' ImportPages appended the OCR pages starting at index n, so imported page n +
@@ -527,9 +527,9 @@ Friend Class CPatagamesOCRHelper
         Catch ex As Exception
             ' Any failure gives FileLoadError, except an InvalidPasswordException, which means no
             ' given password opened the file.
-            Dim rc As Utils.RC = Utils.RC.FileLoadError
+            Dim rc As Utils.RC = Utils.RC.FileLoadingFailed
             If ex.GetType Is GetType(Patagames.Pdf.Net.Exceptions.InvalidPasswordException) Then
-                rc = Utils.RC.InvalidPasswordError
+                rc = Utils.RC.IncorrectPassword
             End If
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CPatagamesOCRHelper.OCRPDFToFile('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
             Return rc
@@ -563,7 +563,7 @@ Friend Class CPatagamesOCRHelper
 
     Private Function OCRFileInternal(ByRef dummy As Object, ByRef dataExchange As ITaskProc.OCR_DataExchange) As Utils.RC
         If dataExchange.SaveSettings.GetType IsNot GetType(ITaskProc.CPDFSaveSettings) AndAlso dataExchange.SaveSettings.GetType IsNot GetType(ITaskProc.CTEXTSaveSettings) Then
-            Return Utils.RC.SrcFormatNotSupported
+            Return Utils.RC.FileFormatNotSupported
         End If
         Dim aLangs As ITaskProc.OCRLanguage() = dataExchange.OCRLanguages.ToArray
         ' The engine is kept between files and is released and initialised again only when the
@@ -612,7 +612,7 @@ Friend Class CPatagamesOCRHelper
                 m_cbData.grains.Add(New ITaskProc.CDataCallback.CGrain With {.pid = ITaskProc.EProcID.ConvertFile, .duration = CDec(0.1)})
                 res = OCRPDFToFile(dataExchange)
             Case Else
-                Return Utils.RC.SrcFormatNotSupported
+                Return Utils.RC.FileFormatNotSupported
         End Select
         Return res
     End Function
@@ -638,7 +638,7 @@ Friend Class CPatagamesOCRHelper
                 dataExchange.dstFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf, ITaskProc.EFileType.Text}
                 Return Utils.RC.Ok
             Case Else
-                Return Utils.RC.ImproperCallRC
+                Return Utils.RC.InvalidOperation
         End Select
     End Function
 

@@ -26,7 +26,7 @@ Public Class CPathGeneratorInfo
 
         m_nOverwriteExistingFile = nOverwriteExistingFile
         m_sSrcFilePath = sSrcFilePath
-        m_sDstFileExt = sDstFileExt.TrimStart(".", _
+        m_sDstFileExt = sDstFileExt.TrimPrefix(".", _
           True, StringComparison.OrdinalIgnoreCase)
         m_nSrcPageNumber = nSrcPageNumber
         ' sOutFolderPath must not be Nothing, because Replace would throw. Forward slashes become

@@ -26,7 +26,7 @@ Public Class CPdfSharpHelper
 
         Dim sFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
         If IsNothing(sFileExt) Then
-            Return RC.eInvalidInputData
+            Return RC.BadData
         End If
 
         ' This is an exact type match, so a subclass of CPDFSaveSettings falls through to
@@ -39,7 +39,7 @@ Public Class CPdfSharpHelper
             ' no conversion runs.
             If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sResultFile_PDF, 218) Then
                 dataExchange.saOutFilesList.Add(New CFileData(sResultFile_PDF, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
-                Return RC.eOK
+                Return RC.Ok
             End If
 
             ' If the helper gives back no file name, the original XPS file is converted as is.
@@ -71,14 +71,14 @@ Public Class CPdfSharpHelper
                 ' The entry is added only after Save returns, with the length read from the
                 ' written file.
                 dataExchange.saOutFilesList.Add(New CFileData(sResultFile_PDF, CFileTools.GetFileLength(sResultFile_PDF), Nothing, dataExchange.mw.Clone, 0, Nothing))
-                Return RC.eOK
+                Return RC.Ok
             Catch ex As Exception
                 CLogging.ErrorMsgToLog(m_sLogFilePath, "CPdfSharpHelper.ConvertFile('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-                Return RC.ePDFSharpConvertFailure_Import
+                Return RC.FileConvertingFailed
             End Try
         End If
 
-        Return RC.eInvalidInputData
+        Return RC.BadData
     End Function
 
     Public Function FillHelperInfo(ByVal appInfo As AppsInfo, ByVal dataExchange As CHelperInfo, ByVal ls As CLoadingSettings) As RC
@@ -87,9 +87,9 @@ Public Class CPdfSharpHelper
                 ' This helper takes XPS and OpenXPS input and produces PDF only.
                 dataExchange.srcFilesList = New List(Of EFileType)({EFileType.Xps, EFileType.OXps})
                 dataExchange.dstFilesList = New List(Of EFileType)({EFileType.Pdf})
-                Return RC.eOK
+                Return RC.Ok
             Case Else
-                Return RC.eActionNotSupported
+                Return RC.UnsupportedFeature
         End Select
     End Function
 End Class

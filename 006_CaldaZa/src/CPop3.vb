@@ -85,10 +85,10 @@ Friend Class CPOP3Helper
         pop3Client = CPOP3.ConnectToPOP3(pop3Server, m_sLogFilePath, dataExchange.errorDetails)
         If IsNothing(pop3Client) Then
             CLogging.ErrorMsgToLog(m_sLogFilePath, "Unable to create POP3 client")
-            Return RC.eInvalidInputData
+            Return RC.BadData
         End If
 
-        Return RC.eOK
+        Return RC.Ok
     End Function
 
     Public Function GetMessageInfoList(ByRef dataExchange As POP3_MessageInfoList_DataExchange, ls As CLoadingSettings) As RC
@@ -103,26 +103,26 @@ Friend Class CPOP3Helper
         Dim pop3Client As Rebex.Net.Pop3 = Nothing
         Try
             Dim result = Connect(dataExchange, pop3Client)
-            If result <> RC.eOK Then
+            If result <> RC.Ok Then
                 Return result
             End If
 
             Dim n As Integer = pop3Client.GetMessageCount()
             ' With an empty mailbox the method returns before any progress callback is started.
             If n = 0 Then
-                Return RC.eOK
+                Return RC.Ok
             End If
             Using cb As New CDocumentCallbackHolder(m_Callback, m_cbData)
 
                 If Not StartGrainCallback(m_Callback, m_cbData, n) Then
-                    Return RC.eCancelledByUser
+                    Return RC.Cancel
                 End If
 
                 ' POP3 message numbers start at 1. Every message takes one progress step,
                 ' including those the filters drop.
                 For nMsg = 1 To n
                     If Not StartPageCallback(m_Callback, m_cbData, 1) Then
-                        Return RC.eCancelledByUser
+                        Return RC.Cancel
                     End If
 
                     Dim info As Pop3MessageInfo = pop3Client.GetMessageInfo(nMsg)
@@ -171,7 +171,7 @@ Friend Class CPOP3Helper
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, ex.Message)
             dataExchange.errorDetails = ex.Message
-            Return RC.eGetInputFileDetailsFailure_POP3
+            Return RC.GetEMailFailed
         Finally
             ' This also runs after a cancellation, so every exit after a successful Connect closes
             ' the session.
@@ -180,7 +180,7 @@ Friend Class CPOP3Helper
             End If
         End Try
 
-        Return RC.eOK
+        Return RC.Ok
     End Function
 
     Public Function CheckMailBoxSettings(ByRef dataExchange As POP3_CheckMailBoxSettings_DataExchange, ls As CLoadingSettings) As RC
@@ -191,7 +191,7 @@ Friend Class CPOP3Helper
         Dim pop3Client As Rebex.Net.Pop3 = Nothing
         Try
             Dim result = Connect(dataExchange, pop3Client)
-            If result <> RC.eOK Then
+            If result <> RC.Ok Then
                 Return result
             End If
 
@@ -199,14 +199,14 @@ Friend Class CPOP3Helper
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, ex.Message)
             dataExchange.errorDetails = ex.Message
-            Return RC.eGetInputFileDetailsFailure_POP3
+            Return RC.GetEMailFailed
         Finally
             If Not pop3Client Is Nothing Then
                 pop3Client.Disconnect()
             End If
         End Try
 
-        Return Utils.RC.eOK
+        Return Utils.RC.Ok
     End Function
 
     Public Function GetMessages(ByRef dataExchange As POP3_Messages_DataExchange, ls As CLoadingSettings) As RC
@@ -219,19 +219,19 @@ Friend Class CPOP3Helper
         Using cb As New CDocumentCallbackHolder(m_Callback, m_cbData)
 
             If Not StartGrainCallback(m_Callback, m_cbData, dataExchange.saMessageUniqueIDs.Count) Then
-                Return RC.eCancelledByUser
+                Return RC.Cancel
             End If
 
             Dim pop3Client As Rebex.Net.Pop3 = Nothing
             Try
                 Dim result = Connect(dataExchange, pop3Client)
-                If result <> RC.eOK Then
+                If result <> RC.Ok Then
                     Return result
                 End If
 
                 For Each uniq As String In dataExchange.saMessageUniqueIDs
                     If Not StartPageCallback(m_Callback, m_cbData, 1) Then
-                        Return RC.eCancelledByUser
+                        Return RC.Cancel
                     End If
 
                     ' A failure for one ID is logged and only that ID is skipped; the loop goes on
@@ -294,7 +294,7 @@ Friend Class CPOP3Helper
                         If Not CCommon.GenerateFilePath(pgiEmail, m_sLogFilePath, dataExchange.mw, sEmailFilePath) Then
                             dataExchange.saOutFilesList.Add(New CMessageFileData(sEmailFilePath, 0, Nothing,
                                                                                  dataExchange.mw.Clone, 0, Nothing, Nothing))
-                            Return RC.eOK
+                            Return RC.Ok
                         End If
                         ' The file gets the .msg extension, but its content is written in MIME
                         ' format.
@@ -310,7 +310,7 @@ Friend Class CPOP3Helper
             Catch ex As Exception
                 CLogging.ErrorMsgToLog(m_sLogFilePath, ex.Message)
                 dataExchange.errorDetails = ex.Message
-                Return Utils.RC.eGetDocInfoFailure_POP3
+                Return Utils.RC.GetEMailFailed
             Finally
                 If Not pop3Client Is Nothing Then
                     pop3Client.Disconnect()
@@ -318,7 +318,7 @@ Friend Class CPOP3Helper
             End Try
         End Using
 
-        Return Utils.RC.eOK
+        Return Utils.RC.Ok
     End Function
 
     Public Function DeletePOP3Messages(ByRef dataExchange As POP3_MessagesDelete_DataExchange, ls As CLoadingSettings) As RC
@@ -327,23 +327,23 @@ Friend Class CPOP3Helper
         m_cbData = New CDataCallback()
         m_cbData.grains.Add(New CDataCallback.CGrain With {.pid = EProcID.GetDocInfo, .duration = 1})
 
-        Dim result As RC = RC.eCancelByUserActionFailure_Common
+        Dim result As RC = RC.Cancel
 
         Using cb As New CDocumentCallbackHolder(m_Callback, m_cbData)
             If Not StartGrainCallback(m_Callback, m_cbData, dataExchange.saMessageUniqueIDs.Count) Then
-                Return RC.eCancelledByUser
+                Return RC.Cancel
             End If
 
             Try
                 Dim pop3Client As Rebex.Net.Pop3 = Nothing
                 result = Connect(dataExchange, pop3Client)
-                If result <> RC.eOK Then
+                If result <> RC.Ok Then
                     Return result
                 End If
 
                 For Each uniq As String In dataExchange.saMessageUniqueIDs
                     If Not StartPageCallback(m_Callback, m_cbData, 1) Then
-                        Return RC.eCancelledByUser
+                        Return RC.Cancel
                     End If
                     Try
                         ' The message is downloaded before deleting; if that yields Nothing the
@@ -359,17 +359,17 @@ Friend Class CPOP3Helper
                         ' result is overwritten for each ID, so the returned code reflects the
                         ' last ID handled: a failed delete followed by a successful one returns
                         ' eOK.
-                        result = RC.eOK
+                        result = RC.Ok
                     Catch ex As Exception
                         CLogging.SpannedMsgToLog(m_sLogFilePath, "Unable to delete message with SequenceNumber =" & uniq & ". Exception: " & ex.Message)
-                        result = RC.eDeleteMessageFailure_POP3
+                        result = RC.EMailActionFailed
                     End Try
                 Next
                 pop3Client.Disconnect()
             Catch ex As Exception
                 CLogging.ErrorMsgToLog(m_sLogFilePath, ex.Message)
                 dataExchange.errorDetails = ex.Message
-                result = RC.eGetDocInfoFailure_POP3
+                result = RC.GetEMailFailed
             End Try
         End Using
 
@@ -377,7 +377,7 @@ Friend Class CPOP3Helper
     End Function
 
     Public Overrides Function FillHelperInfo(appInfo As AppsInfo, dataExchange As CHelperInfo, ls As CLoadingSettings) As RC
-        Return RC.eOK
+        Return RC.Ok
     End Function
 
 End Class

@@ -289,7 +289,7 @@ Partial Friend Class CPowerPointHelper
                 dataExchange.externalAppsIDs = New List(Of ITaskProc.EAppID) From {ITaskProc.EAppID.PowerPoint}
                 If dataExchange.checkInstalledApps Then
                     Dim aii As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.PowerPoint)
-                    If IsNothing(aii) OrElse aii.status <> Utils.AppStatus.Installed Then
+                    If IsNothing(aii) OrElse aii.status <> Utils.AppStatus.CanUsed Then
                         Return 1097879113
                     End If
                     dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Ppt}

@@ -475,11 +475,11 @@ Public Class CPrintersAbilities
 
         ' In VB, a string compared = Nothing is also true for an empty string.
         Select Case sPrinterName
-            Case Is = Nothing, String.Empty : Return Utils.RC.eInvalidParameter
+            Case Is = Nothing, String.Empty : Return Utils.RC.InvalidParameter
         End Select
 
         Dim ab As CPrinterAbilitiesHolder = FindTheAbility(sPrinterName)
-        If Information.IsNothing(ab) Then Return Utils.RC.eInvalidParameter
+        If Information.IsNothing(ab) Then Return Utils.RC.InvalidParameter
 
         Try
             ' Settings must be applied before printing. No page source handler is used on this
@@ -490,7 +490,7 @@ Public Class CPrintersAbilities
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CPrintersAbilities() throws an exception: '" + ex.Message + "'")
             ab.ReleaseSession()
         End Try
-        Return Utils.RC.eThrowErrorException
+        Return Utils.RC.InternalError
     End Function
 
     ''' <summary>
@@ -504,11 +504,11 @@ Public Class CPrintersAbilities
         If Information.IsNothing(sPrinterName) Then sPrinterName = Nothing
 
         Select Case sPrinterName
-            Case Is = Nothing, String.Empty : Return Utils.RC.eInvalidParameter
+            Case Is = Nothing, String.Empty : Return Utils.RC.InvalidParameter
         End Select
 
         Dim ab As CPrinterAbilitiesHolder = FindTheAbility(sPrinterName)
-        If Information.IsNothing(ab) Then Return Utils.RC.eInvalidParameter
+        If Information.IsNothing(ab) Then Return Utils.RC.InvalidParameter
 
         Try
             ab.ChangePrinterSettings(prnSettings, sPrintJobName, setPageSourceHandlers)
@@ -527,7 +527,7 @@ Public Class CPrintersAbilities
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CPrintersAbilities() throws an exception: '" + ex.Message + "'")
             ab.ReleaseSession()
         End Try
-        Return Utils.RC.eThrowErrorException
+        Return Utils.RC.InternalError
     End Function
 
     Public Function GetDefaultPrinterName(ByVal bStartNewSession As Boolean) As String

@@ -119,7 +119,7 @@ Public MustInherit Class CPrintingBase
                                 Dim gpi As CPathGeneratorInfo = New CPathGeneratorInfo(ExistingFileActions.CreateNewFile, sDocName, "", nPage, "", nTotalPages, "")
                                 Dim res As Utils.RC = CBarcoder.Encode(printInBarCodedWatermark.bcGenData, Nothing, gdiImgStamp, pageRect.Width, pageRect.Height, printInBarCodedWatermark.imageSizePercentOfPageSize, mw, gpi, EUnitMeasure.points100)
 
-                                If res = Utils.RC.rcSuccess Then
+                                If res = Utils.RC.Ok Then
                                     DrawImageWatermark(gr, nPage, nTotalPages, printInBarCodedWatermark, pageRect, hardMargins, rotAngle, gdiImgStamp)
                                 End If
                                 If Not IsNothing(gdiImgStamp) Then
@@ -586,7 +586,7 @@ Public MustInherit Class CPrintingBase
     Public Function DocumentToCollage(pdfiumDoc As PdfDocument, printSettings As CPrintSettings, mw As Utils.MacrosWrapper, sLogFilePath As String, bSkipRepeatedPages As Boolean, ByRef newPdfiumDoc As PdfDocument) As Utils.RC
         ' Without a collage, success is returned and newPdfiumDoc is not assigned.
         If Not IsPagesCollageConfigured(printSettings) Then
-            Return Utils.RC.rcSuccess
+            Return Utils.RC.Ok
         End If
         CLogging.SpannedMsgToLog(sLogFilePath, "CPrintingBase::DocumentToCollage() is started")
 
@@ -599,7 +599,7 @@ Public MustInherit Class CPrintingBase
 
 
         If Not GetCollageGeometryInPDFPoints(printSettings, pageWidth, pageHeight, maxThumbWidth, maxThumbHeight, horMargin, verMargin) Then
-            Return Utils.RC.invalid_parameter_found
+            Return Utils.RC.InvalidParameter
         End If
 
         Dim nSrcPgsListPos As Integer = 0
@@ -622,7 +622,7 @@ Public MustInherit Class CPrintingBase
                         ' Cancelling through the callback returns at once, leaving newPdfiumDoc
                         ' with the sheets built so far.
                         If Not StartPageCallback(m_Callback, m_cbData, 1) Then
-                            Return Utils.RC.users_error
+                            Return Utils.RC.Cancel
                         End If
                         ' The list holds 1-based page numbers, hence the minus one when indexing
                         ' Pages.
@@ -732,7 +732,7 @@ LExitFromCollageLoop:
         ' From here on the page list refers to the collage document: every new sheet, numbered
         ' from 1, replaces the source page numbers.
         m_PRNpagesList = CCommon.GetPagesListFromRanges(newPdfiumDoc.Pages.Count, "all", False, EPageRangeSelection.All, 1, bSkipRepeatedPages)
-        Return Utils.RC.rcSuccess
+        Return Utils.RC.Ok
     End Function
 
 End Class

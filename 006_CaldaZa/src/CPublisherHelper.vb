@@ -60,13 +60,13 @@ Partial Friend Class CPublisherHelper
         Try
             appServer = CreateObject(sCOMServerID)
         Catch ex As Exception
-            Return RC.WORD_CREATE_APP_ERR
+            Return RC.COMServerCreationFailed
         End Try
 
         Try
             appServer.ActiveWindow.Visible = False
         Catch ex As Exception
-            Return RC.WORD_CANT_HIDE_APP_WINDOW
+            Return RC.COMExcept
         End Try
 
         Return RC.OK
@@ -83,13 +83,13 @@ Partial Friend Class CPublisherHelper
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath,
                                    "CPublisherHelper.OpenFile('" & sFile & "') throws an exception: '" & ex.Message & "'")
-            Return RC.CONVERTER_OPEN_FILE_ERR
+            Return RC.BadOpen
         End Try
 
         ' A document that fails validation counts as an open failure even when no exception
         ' was thrown.
         If (CCOMHelper.ValidateObject(pubDoc) = False) Then
-            Return RC.CONVERTER_OPEN_FILE_ERR
+            Return RC.BadOpen
         End If
         Return RC.OK
     End Function
@@ -116,7 +116,7 @@ Partial Friend Class CPublisherHelper
 
     Private Function CalculateTotalPagesQuantity(ByRef pubDoc As Object,
                                                  ByRef dataExchange As GetInfo_DataExchange) As RC
-        Dim rc As RC = RC.CONVERTER_GET_INFO_ERR
+        Dim rc As RC = RC.GetPageInfoFailed
 
         Try
             ' The document's total page count and the requested page range both go to the
@@ -130,7 +130,7 @@ Partial Friend Class CPublisherHelper
             CLogging.ErrorMsgToLog(m_sLogFilePath,
                                    "CPublisherHelper.CalculateTotalPagesQuantity('" & dataExchange.sFile & "') throws an exception: '" &
                                    ex.Message & "'")
-            rc = RC.CONVERTER_GET_INFO_ERR
+            rc = RC.GetPageInfoFailed
         End Try
 
         Return rc
@@ -142,10 +142,10 @@ Partial Friend Class CPublisherHelper
     ''' </summary>
     Private Function ConvertFileInternal(ByRef pubDoc As Object,
                                          ByRef dataExchange As Convert_DataExchange) As RC
-        Dim rc As RC = RC.CONVERTER_GET_INFO_ERR
+        Dim rc As RC = RC.GetPageInfoFailed
         Dim sFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
         If (IsNothing(sFileExt)) Then
-            Return RC.INVALID_TASK_PARAMS
+            Return RC.InvalidParameter
         End If
 
         Dim cpgi As New CPathGeneratorInfo(dataExchange.SaveSettings.nOverwriteExistingFile,
@@ -219,13 +219,13 @@ Partial Friend Class CPublisherHelper
                         Nothing))
                     rc = RC.OK
                 Case Else
-                    rc = RC.INVALID_TASK_PARAMS
+                    rc = RC.InvalidParameter
             End Select
 
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath,
                                    "CPublisherHelper.ConvertFile('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-            rc = RC.CONVERTER_CONVERT_ERR
+            rc = RC.FileConvertingFailed
         End Try
         Return rc
     End Function
@@ -236,7 +236,7 @@ Partial Friend Class CPublisherHelper
     ''' fpf fails.
     ''' </summary>
     Private Function ProcessFile(ByRef dataExchange As CDataExchange, ByVal fpf As CCOMHelper.FileProcessingFunc) As RC
-        Dim rc As RC = RC.CONVERTER_GET_INFO_ERR
+        Dim rc As RC = RC.GetPageInfoFailed
         m_sLogFilePath = m_sLogFilePath
 
         If Not Ping(m_COMSrv) Then
@@ -299,8 +299,8 @@ Partial Friend Class CPublisherHelper
                 If (dataExchange.checkInstalledApps) Then
                     Dim pubAppInfo As AppsInfo.AppItemInfo = appInfo.GetAppInfo(AppId.Publisher)
                     If (IsNothing(pubAppInfo) OrElse _
-                        (pubAppInfo.status <> AppStatus.AppOK)) Then
-                        Return RC.EXTERNAL_APP_NOT_INSTALLED
+                        (pubAppInfo.status <> AppStatus.CanUsed)) Then
+                        Return RC.ApplicationIsNotInstalled
                     End If
 
                     ' Publisher must be at least 12.0 with service pack 2. Version 12.0 with
@@ -308,7 +308,7 @@ Partial Friend Class CPublisherHelper
                     ' of its service pack.
                     If ((New Version(12, 0) > pubAppInfo.version) Or _
                         ((New Version(12, 0) = pubAppInfo.version) AndAlso (pubAppInfo.servicePack < 2))) Then
-                        Return RC.EXTERNAL_APP_OLD_VERSION
+                        Return RC.IncompatibleAppVersion
                     End If
                 End If
 
@@ -323,7 +323,7 @@ Partial Friend Class CPublisherHelper
 
                 Return RC.OK
             Case Else
-                Return RC.EXTERNAL_APP_DONT_MEET_TASK
+                Return RC.UnsupportedFeature
         End Select
     End Function
 End Class

@@ -53,10 +53,10 @@ Public Class CQTHelper
                    ' ConvertFile, so moving the tool means changing both places.
                    Dim sHtm2PdfPath As String = Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), m_HTM2PDF_exe)
                    If (String.IsNullOrEmpty(sHtm2PdfPath)) Then
-                       Return RC.CONVERTER_USER_CONFIG_ERROR
+                       Return RC.InvalidParameter
                    Else
                        If CFileTools.IsFileExists(sHtm2PdfPath) = False Then
-                           Return RC.CONVERTER_USER_CONFIG_ERROR
+                           Return RC.InvalidParameter
                        End If
                    End If
 
@@ -69,7 +69,7 @@ Public Class CQTHelper
 
 
                Case Else
-                   Return RC.EXTERNAL_APP_DONT_MEET_TASK
+                   Return RC.UnsupportedFeature
            End Select
        End Function
 
@@ -79,17 +79,17 @@ Public Class CQTHelper
 
            Dim sHtm2PdfPath As String = Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), m_HTM2PDF_exe)
            If (String.IsNullOrEmpty(sHtm2PdfPath)) Then
-               Return RC.CONVERTER_USER_CONFIG_ERROR
+               Return RC.InvalidParameter
            Else
                If CFileTools.IsFileExists(sHtm2PdfPath) = False Then
-                   Return RC.CONVERTER_USER_CONFIG_ERROR
+                   Return RC.InvalidParameter
                End If
            End If
            CLogging.SpannedMsgToLog(m_sLogFilePath, "sHtml2PdfPath = '" & sHtm2PdfPath & "'")
 
            Dim sOutFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
            If (IsNothing(sOutFileExt)) Then
-               Return RC.INVALID_TASK_PARAMS
+               Return RC.InvalidParameter
            End If
 
            Dim cpgi As New CPathGeneratorInfo(dataExchange.SaveSettings.nOverwriteExistingFile, _
@@ -139,7 +139,7 @@ Public Class CQTHelper
            Dim rcode As Integer = CCommon.CallExecutable(sHtm2PdfPath, sCmd, True, m_nTimeoutInMilliseconds)
            If (rcode <> 0) Then
                CLogging.SpannedMsgToLog(m_sLogFilePath, "CallExecutable() exit code value is: " & rcode.ToString)
-               Return RC.CONVERTER_INTERNAL_ERROR
+               Return RC.InternalError
            End If
 
            ' A zero exit code alone is not taken as success. The output file must appear within
@@ -155,7 +155,7 @@ Public Class CQTHelper
                Return RC.OK
            End If
 
-           Return RC.CONVERTER_INTERNAL_ERROR
+           Return RC.InternalError
        End Function
 
    End Class

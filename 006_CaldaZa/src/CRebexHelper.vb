@@ -70,10 +70,10 @@ Public Class CRebexHelper
       rebexMailDoc.Load(sFile)
     Catch ex As Exception
       CLogging.ErrorMsgToLog(m_sLogFilePath, "CRebexHelper.OpenFile('" & sFile & "') throws an exception: '" & ex.Message & "'")
-      Return Utils.RC.eFileOpenError ' This error isn't continuable - need another handler to open the file
+      Return Utils.RC.BadOpen ' This error isn't continuable - need another handler to open the file
     End Try
 
-    Return Utils.RC.eSuccess
+    Return Utils.RC.Ok
   End Function
 
   ''' <summary>
@@ -83,7 +83,7 @@ Public Class CRebexHelper
   ''' eFileListError is returned.
   ''' </summary>
   Private Function GetEmbeddedFilesList(ByRef rebexMailDoc As Rebex.Mail.MailMessage, ByRef dataExchange As ITaskProc.GetInfo_DataExchange) As Utils.RC
-    Dim rc As Utils.RC = Utils.RC.eFileListError
+    Dim rc As Utils.RC = Utils.RC.BadFileList
 
     dataExchange.saEmbeddedFilesList.Clear()
 
@@ -112,7 +112,7 @@ Public Class CRebexHelper
         End If
       Next
 
-      Return Utils.RC.eSuccess
+      Return Utils.RC.Ok
     Catch ex As Exception
       CLogging.ErrorMsgToLog(m_sLogFilePath, "CRebexHelper.GetEmbeddedFilesList('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
     End Try
@@ -170,7 +170,7 @@ Public Class CRebexHelper
       ' An encrypted message that cannot be decrypted stops the export here; otherwise it is
       ' decrypted in place on the clone.
       If doc.IsEncrypted AndAlso doc.CanDecrypt = False Then
-        Return Utils.RC.eEmailIsEnctypted
+        Return Utils.RC.NeedsPassword
       ElseIf doc.IsEncrypted Then
         doc.Decrypt()
       End If
@@ -210,13 +210,13 @@ Public Class CRebexHelper
 
       ' Save message to MHT-file
       doc.Save(sMHTFile)
-      Return Utils.RC.eSuccess
+      Return Utils.RC.Ok
     Catch ex As Exception
       CLogging.ErrorMsgToLog(m_sLogFilePath, "CRebexHelper.SaveMesssageAsPDF('" & sMHTFile & "') throws an exception: '" & ex.Message & "'")
     End Try
 
     ' Any exception while building or saving the MHT is logged and reported as eLibWrongVersion.
-    Return Utils.RC.eLibWrongVersion
+    Return Utils.RC.IncompatibleAppVersion
   End Function
 
   ''' <summary>
@@ -310,10 +310,10 @@ Public Class CRebexHelper
       Next
     Catch ex As Exception
       CLogging.ErrorMsgToLog(m_sLogFilePath, "CRebexHelper.ReadMessageHeader() throws an exception: '" & ex.Message & "'")
-      Return Utils.RC.eFileOpenError ' This error is continuable - need to try to view file
+      Return Utils.RC.BadOpen ' This error is continuable - need to try to view file
     End Try
 
-    Return Utils.RC.eSuccess
+    Return Utils.RC.Ok
   End Function
 
   ''' <summary>
@@ -326,7 +326,7 @@ Public Class CRebexHelper
     CLogging.SpannedMsgToLog(m_sLogFilePath, "CRebexHelper.ExportMessage() entry")
 
     If IsNothing(CCommon.GetFileExt(dataExchange.SaveSettings)) Then
-      Return Utils.RC.eDstFileFormatUnknown 'This error is unrecoverable - incorrect/unsupported task
+      Return Utils.RC.InvalidConversion 'This error is unrecoverable - incorrect/unsupported task
     End If
 
     ' The temporary MHT is named after the source file in the helper folder and made unique there.
@@ -336,7 +336,7 @@ Public Class CRebexHelper
 
     ' Save message to MHT-file
     Dim rc As Utils.RC = SaveMesssageAsMHT(rebexMailDoc, sMHTFile)
-    If rc <> Utils.RC.eSuccess Then
+    If rc <> Utils.RC.Ok Then
       Return rc
     End If
     ' Copy dataExchange to exchangeData and update input file name
@@ -344,7 +344,7 @@ Public Class CRebexHelper
     exchangeData.sFile = sMHTFile
     ' Read message header into exchangeData._sMessageHeader
     rc = ReadMessageHeader(rebexMailDoc, exchangeData._sMessageHeader)
-    If rc <> Utils.RC.eSuccess Then
+    If rc <> Utils.RC.Ok Then
       Return rc
     End If
     ' Read page size from settings
@@ -356,7 +356,7 @@ Public Class CRebexHelper
       exchangeData.SaveSettings.pageCreationHeight, pageSize.height)
     ' Convert MHT-file with the selected helper
     rc = m_WordHelper.ConvertFile(exchangeData, m_LoadingSettings)
-    If rc <> Utils.RC.eSuccess Then
+    If rc <> Utils.RC.Ok Then
       Return rc
     End If
 
@@ -377,7 +377,7 @@ Public Class CRebexHelper
   Private Function SaveMesssageAsMSG(ByVal rebexMailDoc As Rebex.Mail.MailMessage, ByVal dataExchange As ITaskProc.Convert_DataExchange) As Utils.RC
     ' Check if destination file format is defined
     If IsNothing(CCommon.GetFileExt(dataExchange.SaveSettings)) Then
-      Return Utils.RC.eDstFileFormatUnknown 'This error is unrecoverable - incorrect/unsupported task
+      Return Utils.RC.InvalidConversion 'This error is unrecoverable - incorrect/unsupported task
     End If
     ' The MSG file is written from the original message into the output folder, named after the
     ' source file and made unique.
@@ -390,12 +390,12 @@ Public Class CRebexHelper
       ' Add file to list of output files
       dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFileName, CFileTools.GetFileLength(sOutFileName), DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
 
-      Return Utils.RC.eSuccess
+      Return Utils.RC.Ok
     Catch ex As Exception
       CLogging.ErrorMsgToLog(m_sLogFilePath, "CRebexHelper.SaveMesssageAsMSG('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
     End Try
 
-    Return Utils.RC.eLibWrongVersion
+    Return Utils.RC.IncompatibleAppVersion
   End Function
 
   ''' <summary>
@@ -432,7 +432,7 @@ Public Class CRebexHelper
         attFile.Save(sTmpName)
 
         Dim ft As Utils.FileType = Utils.FileType.Unknown
-        If CHelperBase.m_FileInfo.GetFileType(sTmpName, ft, True) = Utils.RC.eSuccess Then
+        If CHelperBase.m_FileInfo.GetFileType(sTmpName, ft, True) = Utils.RC.Ok Then
           sFileExt = "." & CHelperBase.m_FileInfo.GetFileExtensionByType(ft, "ext")
         End If
       End If
@@ -539,10 +539,10 @@ Public Class CRebexHelper
       Next
     Catch ex As Exception
       CLogging.ErrorMsgToLog(m_sLogFilePath, "CRebexHelper.ExtractEmbeddedFiles('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-      Return Utils.RC.eLibWrongVersion
+      Return Utils.RC.IncompatibleAppVersion
     End Try
 
-    Return Utils.RC.eSuccess
+    Return Utils.RC.Ok
   End Function
 
   ''' <summary>
@@ -554,10 +554,10 @@ Public Class CRebexHelper
   Private Function ConvertFileInternal(ByRef rebexMailDoc As Object, ByRef dataExchange As ITaskProc.Convert_DataExchange) As Utils.RC
     ' A missing output folder is rejected before any work.
     If IsNothing(dataExchange.SaveSettings.sOutFolder) Then
-      Return Utils.RC.eFolderCreationError
+      Return Utils.RC.CantCreateFolder
     End If
 
-    Dim rc As Utils.RC = Utils.RC.eFileListError
+    Dim rc As Utils.RC = Utils.RC.BadFileList
 
     Try
       ' Dispatch on the exact runtime type of SaveSettings; a derived settings type matches none
@@ -568,11 +568,11 @@ Public Class CRebexHelper
         Case GetType(ITaskProc.CMSGSaveSettings)
           rc = SaveMesssageAsMSG(rebexMailDoc, dataExchange)
         Case Else
-          rc = Utils.RC.eDstFileFormatUnknown
+          rc = Utils.RC.InvalidConversion
       End Select
     Catch ex As Exception
       CLogging.ErrorMsgToLog(m_sLogFilePath, "CRebexHelper.ConvertFile('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-      rc = Utils.RC.eLibWrongVersion ' This error is continuable - need to try to view file
+      rc = Utils.RC.IncompatibleAppVersion ' This error is continuable - need to try to view file
     End Try
 
     Return rc
@@ -596,10 +596,10 @@ Public Class CRebexHelper
     m_WordHelper = m_cdiHelper?.GetHelper(sHelperID)
 
     ' Load document
-    Dim rc As Utils.RC = Utils.RC.eFileListError
+    Dim rc As Utils.RC = Utils.RC.BadFileList
     Dim rebexMailDoc As Rebex.Mail.MailMessage = Nothing
     rc = OpenFile(dataExchange.sFile, rebexMailDoc)
-    If rc <> Utils.RC.eSuccess Then
+    If rc <> Utils.RC.Ok Then
       dataExchange.bCanTryAnotherHelper = True
       Return rc
     End If
@@ -660,7 +660,7 @@ Public Class CRebexHelper
     CLogging.SpannedMsgToLog(m_sLogFilePath, "CRebexHelper.GetMessageFileInfoInternal() entry")
 
     If IsNothing(rebexMailDoc) Then
-      Return Utils.RC.eMSGReadHeaderError ' This error is continuable - need to try to view file
+      Return Utils.RC.GetEMailFailed ' This error is continuable - need to try to view file
     End If
 
     Dim sDateTime As String = Nothing
@@ -724,7 +724,7 @@ Public Class CRebexHelper
           }
         }
 
-    Return Utils.RC.eSuccess
+    Return Utils.RC.Ok
   End Function
 
   Public Function GetFileMetadata(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
@@ -746,9 +746,9 @@ Public Class CRebexHelper
           dataExchange.externalAppsIDs.Add(ITaskProc.EAppID.Word)
         End If
         If dataExchange.checkInstalledApps And isWordUsed Then
-          Dim iaiWord As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.ApplicationMicrosoftWord)
-          If IsNothing(iaiWord) OrElse iaiWord.status <> Utils.AppStatus.Installed Then
-            Return Utils.RC.eWordNotInstalled ' Nessesary MS Word application is not installed
+          Dim iaiWord As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.Word)
+          If IsNothing(iaiWord) OrElse iaiWord.status <> Utils.AppStatus.CanUsed Then
+            Return Utils.RC.ApplicationIsNotInstalled ' Nessesary MS Word application is not installed
           ElseIf (iaiWord.version > New Version(12, 0)) Or ((iaiWord.version = New Version(12, 0)) AndAlso (iaiWord.servicePack >= 2)) Then
             dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Msg, ITaskProc.EFileType.Eml, ITaskProc.EFileType.EmlX}
             dataExchange.dstFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf, ITaskProc.EFileType.Xps, ITaskProc.EFileType.DocX, ITaskProc.EFileType.Msg}
@@ -757,7 +757,7 @@ Public Class CRebexHelper
           dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Msg, ITaskProc.EFileType.Eml, ITaskProc.EFileType.EmlX}
           dataExchange.dstFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf, ITaskProc.EFileType.Xps, ITaskProc.EFileType.DocX, ITaskProc.EFileType.Msg}
         End If
-        Return Utils.RC.eSuccess
+        Return Utils.RC.Ok
       ' Extraction has no destination formats, so only source types are filled.
       Case ITaskProc.EProcID.ExtractEmbeddedFiles
         dataExchange.externalAppsIDs = New List(Of ITaskProc.EAppID)
@@ -765,18 +765,18 @@ Public Class CRebexHelper
           dataExchange.externalAppsIDs.Add(ITaskProc.EAppID.Word)
         End If
         If dataExchange.checkInstalledApps And isWordUsed Then
-          Dim iaiWord As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.ApplicationMicrosoftWord)
-          If IsNothing(iaiWord) OrElse iaiWord.status <> Utils.AppStatus.Installed Then
-            Return Utils.RC.eWordNotInstalled ' Nessesary MS Word application is not installed
+          Dim iaiWord As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.Word)
+          If IsNothing(iaiWord) OrElse iaiWord.status <> Utils.AppStatus.CanUsed Then
+            Return Utils.RC.ApplicationIsNotInstalled ' Nessesary MS Word application is not installed
           ElseIf (iaiWord.version > New Version(12, 0)) Or ((iaiWord.version = New Version(12, 0)) AndAlso (iaiWord.servicePack >= 2)) Then
             dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Msg, ITaskProc.EFileType.Eml, ITaskProc.EFileType.EmlX}
           End If
         Else
           dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Msg, ITaskProc.EFileType.Eml, ITaskProc.EFileType.EmlX}
         End If
-        Return Utils.RC.eSuccess
+        Return Utils.RC.Ok
       Case Else
-        Return Utils.RC.eTaskNotSupported 'Bad/unsupported task
+        Return Utils.RC.UnsupportedFeature 'Bad/unsupported task
     End Select
   End Function
 

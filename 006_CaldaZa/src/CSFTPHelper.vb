@@ -99,7 +99,7 @@ Friend Class CSFTPHelper
                     ' An unrecognised authentication kind fails without an exception, so
                     ' loginErrorDetails stays unset.
                     Case Else
-                        Return RC.SFTPConnectionError
+                        Return RC.ConnectFailed
                 End Select
             Else
                 ' Without SFTP settings the login falls back to user name and password.
@@ -113,7 +113,7 @@ Friend Class CSFTPHelper
             ' The exception text is handed back to the caller as the login error details.
             dataExchange.loginErrorDetails = ex.Message
             CLogging.ErrorMsgToLog(m_sLogFilePath, String.Format("Unable to create SFTP client: {0}", ex.Message))
-            Return RC.SFTPConnectionError
+            Return RC.ConnectFailed
         End Try
         Return RC.OK
     End Function
@@ -127,15 +127,15 @@ Friend Class CSFTPHelper
         Try
             client.ChangeDirectory(sActualDir)
         Catch ex As Exception
-            Return RC.SftpReadDirectoryError
+            Return RC.FtpError
         End Try
         Dim lst As SftpItemCollection = client.GetList()
         ' Each visited folder adds its own grain, sized to the number of entries it holds.
         m_cbData.grains.Add(New CDataCallback.CGrain With {.pid = EProcID.GetFilesList, .duration = 1})
-        If Not StartGrainCallback(m_Callback, m_cbData, lst.Count) Then Return RC.TaskPoolStopped
+        If Not StartGrainCallback(m_Callback, m_cbData, lst.Count) Then Return RC.Cancel
         For Each it As SftpItem In lst
             ' at each loop we process a single item, regardless item type
-            If Not CHelperCallbackBase.StartPageCallback(m_Callback, m_cbData, 1) Then Return RC.TaskPoolStopped
+            If Not CHelperCallbackBase.StartPageCallback(m_Callback, m_cbData, 1) Then Return RC.Cancel
 
             ' The checks run in order and the last true one wins: link beats file, file beats
             ' directory.
@@ -189,7 +189,7 @@ Friend Class CSFTPHelper
 
             Catch ex As Exception
                 CLogging.ErrorMsgToLog(m_sLogFilePath, ex.Message)
-                Return RC.SFTPConnectionError
+                Return RC.ConnectFailed
             End Try
         End Using
         Return RC.OK
@@ -198,8 +198,8 @@ Friend Class CSFTPHelper
     Public Function GetFTPItems(ByRef dataExchange As SFTP_Items_DataExchange, ls As CLoadingSettings) As RC
         CLogging.SpannedMsgToLog(m_sLogFilePath, "CSFTPHelper.GetFTPItems() entry")
 
-        If Not Utils.CreateFolder(dataExchange.sOutFolder) Then
-            Return RC.CantCreateTempFolder
+        If Not Utils.Func.CreateFolder(dataExchange.sOutFolder) Then
+            Return RC.CantCreateFolder
         End If
 
         ' fill filesdata list
@@ -213,7 +213,7 @@ Friend Class CSFTPHelper
 
         Using callbackHolder As New CDocumentCallbackHolder(m_Callback, m_cbData)
             ' begin file processing
-            If Not CHelperCallbackBase.StartGrainCallback(m_Callback, m_cbData, dataExchange.itemsList.Count) Then Return RC.TaskPoolStopped
+            If Not CHelperCallbackBase.StartGrainCallback(m_Callback, m_cbData, dataExchange.itemsList.Count) Then Return RC.Cancel
 
             Try
                 Dim client As Sftp = Nothing
@@ -224,7 +224,7 @@ Friend Class CSFTPHelper
 
                 ' Login successfull, execute client commands
                 For Each ftpitem As CFTPItem In dataExchange.itemsList
-                    If Not CHelperCallbackBase.StartPageCallback(m_Callback, m_cbData, 1) Then Return RC.TaskPoolStopped
+                    If Not CHelperCallbackBase.StartPageCallback(m_Callback, m_cbData, 1) Then Return RC.Cancel
                     ' Any other overwrite setting keeps ThrowException, so an existing target
                     ' file ends the run with SFTPConnectionError.
                     Dim eoe As Rebex.IO.ActionOnExistingFiles = Rebex.IO.ActionOnExistingFiles.ThrowException
@@ -237,7 +237,7 @@ Friend Class CSFTPHelper
 
                     ' An item's own folder overrides the shared output folder and is created
                     ' on demand.
-                    If Not IsNothing(ftpitem.sOutFolder) Then If Not Utils.CreateFolder(ftpitem.sOutFolder) Then Return RC.CantCreateTempFolder
+                    If Not IsNothing(ftpitem.sOutFolder) Then If Not Utils.Func.CreateFolder(ftpitem.sOutFolder) Then Return RC.CantCreateFolder
 
                     client.Download(ftpitem.sMaskToFindItems,
                                            If(IsNothing(ftpitem.sOutFolder), dataExchange.sOutFolder, ftpitem.sOutFolder),
@@ -251,7 +251,7 @@ Friend Class CSFTPHelper
                 client.Dispose()
             Catch ex As Exception
                 CLogging.ErrorMsgToLog(m_sLogFilePath, ex.Message)
-                Return RC.SFTPConnectionError
+                Return RC.ConnectFailed
             End Try
         End Using
         ' Files are copied out only after every item succeeded; any early return leaves the
@@ -270,7 +270,7 @@ Friend Class CSFTPHelper
         m_cbData = New CDataCallback()
         m_cbData.grains.Add(New CDataCallback.CGrain With {.pid = EProcID.GetDocInfo, .duration = 1})
         Using callbackHolder As New CDocumentCallbackHolder(m_Callback, m_cbData)
-            If Not CHelperCallbackBase.StartGrainCallback(m_Callback, m_cbData, dataExchange.itemsList.Count) Then Return RC.TaskPoolStopped
+            If Not CHelperCallbackBase.StartGrainCallback(m_Callback, m_cbData, dataExchange.itemsList.Count) Then Return RC.Cancel
             Dim client As Sftp = Nothing
             Try
                 Dim ec As RC = Connect(dataExchange, client)
@@ -278,7 +278,7 @@ Friend Class CSFTPHelper
                     Return ec
                 End If
                 For Each itData As CFTPUploadItem In dataExchange.itemsList
-                    If Not CHelperCallbackBase.StartPageCallback(m_Callback, m_cbData, 1) Then Return RC.TaskPoolStopped
+                    If Not CHelperCallbackBase.StartPageCallback(m_Callback, m_cbData, 1) Then Return RC.Cancel
                     Dim eoe As Rebex.IO.ActionOnExistingFiles = Rebex.IO.ActionOnExistingFiles.ThrowException
                     Select Case itData.nOverwriteExistingFile
                         Case ExistingFileActions.Overwrite
@@ -301,7 +301,7 @@ Friend Class CSFTPHelper
                 client.Disconnect()
             Catch ex As Exception
                 CLogging.ErrorMsgToLog(m_sLogFilePath, ex.Message)
-                Return RC.SFTPConnectionError
+                Return RC.ConnectFailed
             Finally
                 ' Runs on every exit path, including a stopped task pool and a failed connect
                 ' that still produced a client.

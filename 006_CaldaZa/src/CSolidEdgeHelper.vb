@@ -91,7 +91,7 @@ Class CSolidEdgeHelper
                 appServer = Activator.CreateInstance(typ)
                 m_bAutoCloseApp = True
             Catch ex1 As Exception
-                Return Utils.RC.ERR_CAD_COULD_NOT_CREATE_COM_OBJ
+                Return Utils.RC.COMServerCreationFailed
             End Try
         End Try
         Try
@@ -102,9 +102,9 @@ Class CSolidEdgeHelper
         Catch ex As Exception
             ' Dispose quits the application only if this helper started it.
             Dispose()
-            Return Utils.RC.ERR_CAD_CANNOT_ACTIVATE_OBJECT
+            Return Utils.RC.COMExcept
         End Try
-        Return Utils.RC.SUCCESS
+        Return Utils.RC.Ok
     End Function
 
     Public Sub New(sHelperFolder As String, pdfHelper As CHelperBase, sLogFilePath As String)
@@ -128,15 +128,15 @@ Class CSolidEdgeHelper
             seDoc = m_COMSrv.Documents.Open(sFile, sUserName, sPassword, bReadOnly, nType, bVisible)
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CSolidEdgeHelper.OpenFile('" & sFile & "') throws an exception: '" & ex.Message & "'")
-            Return Utils.RC.ERR_CAD_CANNOT_OPEN_CADFILE
+            Return Utils.RC.BadOpen
         End Try
 
         'Проверить результат
         If Not CCOMHelper.ValidateObject(seDoc) Then
-            Return Utils.RC.ERR_CAD_CANNOT_OPEN_CADFILE
+            Return Utils.RC.BadOpen
         End If
 
-        Return Utils.RC.SUCCESS
+        Return Utils.RC.Ok
     End Function
 
     ''' <summary>
@@ -164,9 +164,9 @@ Class CSolidEdgeHelper
             m_COMSrv.SetGlobalParameter(172, varCurrentPrintSheetSelection)
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CSolidEdgeHelper.Export() throws an exception: '" & ex.Message & "'")
-            Return Utils.RC.ERR_CAD_EXPORT
+            Return Utils.RC.FileConvertingFailed
         End Try
-        Return Utils.RC.SUCCESS
+        Return Utils.RC.Ok
     End Function
 
     ''' <summary>
@@ -194,13 +194,13 @@ Class CSolidEdgeHelper
     ''' Подсчитываем количество страниц у документа
     ''' </summary>
     Private Function CalculateTotalPagesQuantity(ByRef seDoc As Object, ByRef dataExchange As ITaskProc.GetInfo_DataExchange) As Utils.RC
-        Dim nRC = Utils.RC.ERR_UNKNOWN
+        Dim nRC = Utils.RC.UndefinedError
         Try
             ' The PDF goes to the helper folder under a unique name, so repeated counts of the
             ' same drawing do not collide.
             Dim sOutFile = CFileTools.CreateUnicueFileName(CFileTools.CombinePath(m_sHelperFolder, CFileTools.GetFileName(dataExchange.sFile) & ".pdf"), False, 218)
             nRC = Export(seDoc, sOutFile)
-            If nRC <> Utils.RC.SUCCESS Then
+            If nRC <> Utils.RC.Ok Then
                 Return nRC
             End If
             ' A copy carries the temporary PDF path, so the caller's sFile is untouched. Only
@@ -208,12 +208,12 @@ Class CSolidEdgeHelper
             Dim pdfData = New ITaskProc.GetInfo_DataExchange(dataExchange)
             pdfData.sFile = sOutFile
             nRC = m_PDFHelper.CalculateTotalPagesQuantity(pdfData, m_LoadingSettings)
-            If nRC = Utils.RC.SUCCESS Then
+            If nRC = Utils.RC.Ok Then
                 dataExchange.nPages = pdfData.nPages
             End If
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CSolidEdgeHelper.CalculateTotalPagesQuantity('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-            nRC = Utils.RC.ERR_UNKNOWN
+            nRC = Utils.RC.UndefinedError
         End Try
 
         Return nRC
@@ -223,10 +223,10 @@ Class CSolidEdgeHelper
     ''' Конвертируем
     ''' </summary>
     Private Function ConvertFileInternal(ByRef seDoc As Object, ByRef dataExchange As ITaskProc.Convert_DataExchange) As Utils.RC
-        Dim nRC = Utils.RC.ERR_UNKNOWN
+        Dim nRC = Utils.RC.UndefinedError
         Dim sResultFileExt = CCommon.GetFileExt(dataExchange.SaveSettings)
         If IsNothing(sResultFileExt) Then
-            Return Utils.RC.ERR_WORK_FORMAT_UNSUPPORTED_CONVERT
+            Return Utils.RC.InvalidConversion
         End If
         Dim pgi = New CPathGeneratorInfo(dataExchange.SaveSettings.nOverwriteExistingFile, dataExchange.sFile, sResultFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
         Dim sOutFilePath As String = Nothing
@@ -234,7 +234,7 @@ Class CSolidEdgeHelper
         ' with a length of zero and success is returned.
         If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sOutFilePath, 218) Then
             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFilePath, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
-            Return Utils.RC.SUCCESS
+            Return Utils.RC.Ok
         End If
         Try
             ' The type must match exactly, so a subclass of CPDFSaveSettings is reported as
@@ -242,14 +242,14 @@ Class CSolidEdgeHelper
             If dataExchange.SaveSettings.GetType = GetType(ITaskProc.CPDFSaveSettings) Then
                 nRC = Export(seDoc, sOutFilePath)
             Else
-                nRC = Utils.RC.ERR_WORK_FORMAT_UNSUPPORTED_CONVERT
+                nRC = Utils.RC.InvalidConversion
             End If
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CSolidEdgeHelper.ConvertFile('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-            nRC = Utils.RC.ERR_CAD_EXPORT
+            nRC = Utils.RC.FileConvertingFailed
         End Try
 
-        If nRC = Utils.RC.SUCCESS Then
+        If nRC = Utils.RC.Ok Then
             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFilePath, CFileTools.GetFileLength(sOutFilePath), Nothing, dataExchange.mw.Clone, 0, Nothing))
         End If
 
@@ -260,12 +260,12 @@ Class CSolidEdgeHelper
     ''' Процедура процессинга файла
     ''' </summary>
     Private Function ProcessFile(ByRef dataExchange As ITaskProc.CDataExchange, fpf As CCOMHelper.FileProcessingFunc) As Utils.RC
-        Dim nRC = Utils.RC.ERR_UNKNOWN
+        Dim nRC = Utils.RC.UndefinedError
         ' Reading Version fails once the application has gone away, and then a fresh server is
         ' obtained before opening the file.
         If Not Ping(m_COMSrv) Then
             nRC = CreateCOMServer(m_sCOMServerID, m_COMSrv)
-            If nRC <> Utils.RC.SUCCESS Then
+            If nRC <> Utils.RC.Ok Then
                 ' Failing to start the application or open the file lets the caller try
                 ' another helper. Failures inside fpf do not set this flag.
                 dataExchange.bCanTryAnotherHelper = True
@@ -274,7 +274,7 @@ Class CSolidEdgeHelper
         End If
         Dim seDoc As Object = Nothing
         nRC = OpenFile(dataExchange.sFile, seDoc)
-        If nRC <> Utils.RC.SUCCESS Then
+        If nRC <> Utils.RC.Ok Then
             dataExchange.bCanTryAnotherHelper = True
             Return nRC
         End If
@@ -315,9 +315,9 @@ Class CSolidEdgeHelper
                 ' The installation check runs only when requested. Otherwise the lists below
                 ' are filled regardless of whether the application is present.
                 If dataExchange.checkInstalledApps Then
-                    Dim ai = appInfo.GetAppInfo(Utils.AppId.APP_ID_SOLIDEDGE)
-                    If IsNothing(ai) OrElse ai.status <> Utils.AppStatus.IS_OK Then
-                        Return Utils.RC.ERR_TASKPROC_EXTERNAL_BASEAPP_INVALID
+                    Dim ai = appInfo.GetAppInfo(Utils.AppId.SolidEdge)
+                    If IsNothing(ai) OrElse ai.status <> Utils.AppStatus.CanUsed Then
+                        Return Utils.RC.ApplicationIsNotInstalled
                     End If
                 End If
                 ' Only Dft drawings are accepted, only PDF is produced, and page counting is
@@ -325,9 +325,9 @@ Class CSolidEdgeHelper
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Dft}
                 dataExchange.dstFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf}
                 dataExchange.getInfoMode = New List(Of ITaskProc.EGetInfoMode) From {ITaskProc.EGetInfoMode.GetPages}
-                Return Utils.RC.SUCCESS
+                Return Utils.RC.Ok
             Case Else
-                Return Utils.RC.ERR_TASKPROC_WRONG_PROCEDURE_ID
+                Return Utils.RC.UndefinedAction
         End Select
     End Function
 

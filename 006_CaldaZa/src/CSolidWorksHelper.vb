@@ -44,10 +44,10 @@ Partial Friend Class CSolidWorksHelper
         Try
             appServer = CreateObject(sCOMServerID, "")
         Catch ex As Exception
-            Return Utils.RC.rcSolidWorksCannotCreateCOMServer
+            Return Utils.RC.COMServerCreationFailed
         End Try
 
-        Return Utils.RC.rcSuccess
+        Return Utils.RC.Ok
     End Function
     Private Function OpenFile(ByVal sFile As String, ByRef swDoc As Object) As Utils.RC
         swDoc = Nothing
@@ -74,13 +74,13 @@ Partial Friend Class CSolidWorksHelper
             End Select
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CSolidWorksHelper.OpenFile('" & sFile & "') throws an exception: '" & ex.Message & "'")
-            Return Utils.RC.rcSolidWorksFailureFileOpen
+            Return Utils.RC.BadOpen
         End Try
         If Not CCOMHelper.ValidateObject(swDoc) Then
-            Return Utils.RC.rcSolidWorksFailureFileOpen
+            Return Utils.RC.BadOpen
         End If
 
-        Return Utils.RC.rcSuccess
+        Return Utils.RC.Ok
     End Function
     Private Sub CloseDoc(ByRef swDoc As Object)
         If Not CCOMHelper.ValidateObject(swDoc) Then
@@ -112,23 +112,23 @@ Partial Friend Class CSolidWorksHelper
         Return swDoc.GetSheetNames().Length
     End Function
     Private Function CalculateTotalPagesQuantity(ByRef swDoc As Object, ByRef dataExchange As ITaskProc.GetInfo_DataExchange) As Utils.RC
-        Dim retVal As Utils.RC = Utils.RC.rcSolidWorksCannotGetPageCount
+        Dim retVal As Utils.RC = Utils.RC.GetPageInfoFailed
         Try
             dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(GetSheetCount(swDoc), dataExchange.sPageRange, 1, False)
-            retVal = Utils.RC.rcSuccess
+            retVal = Utils.RC.Ok
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CSolidWorksHelper.CalculateTotalPagesQuantity('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-            retVal = Utils.RC.rcSolidWorksCannotGetPageCount
+            retVal = Utils.RC.GetPageInfoFailed
         End Try
 
         Return retVal
     End Function
     Private Function ConvertFileInternal(ByRef swDoc As Object, ByRef dataExchange As ITaskProc.Convert_DataExchange) As Utils.RC
-        Dim retVal As Utils.RC = Utils.RC.rcSolidWorksCannotGetPageCount
+        Dim retVal As Utils.RC = Utils.RC.GetPageInfoFailed
         Dim sOutFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
 
         If IsNothing(sOutFileExt) Then
-            Return Utils.RC.rcSolidWorksCannotGenerateOutFilePath
+            Return Utils.RC.BadFilename
         End If
         Dim pfd As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
         Dim sError As String = Nothing
@@ -136,7 +136,7 @@ Partial Friend Class CSolidWorksHelper
         ' sError, and the call still returns rcSuccess.
         If Not CCommon.GenerateFilePath(pfd, m_sLogFilePath, dataExchange.mw, sError, 218) Then
             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sError, 0, #12:00:00 AM#, dataExchange.mw.Clone(), 0, #12:00:00 AM#))
-            Return Utils.RC.rcSuccess
+            Return Utils.RC.Ok
         End If
 
         Try
@@ -175,28 +175,28 @@ Partial Friend Class CSolidWorksHelper
                 ' SaveAs raised no exception.
                 Dim lSize As Long = CFileTools.GetFileLength(sError)
                 If lSize > 0 Then
-                    retVal = Utils.RC.rcSuccess
+                    retVal = Utils.RC.Ok
                     dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sError, lSize, #12:00:00 AM#, dataExchange.mw.Clone(), 0, #12:00:00 AM#))
                 Else
-                    retVal = Utils.RC.rcSolidWorksCannotConvertFile
+                    retVal = Utils.RC.FileConvertingFailed
                 End If
             Else
-                retVal = Utils.RC.rcSolidWorksCannotGenerateOutFilePath
+                retVal = Utils.RC.BadFilename
             End If
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CSolidWorksHelper.ConvertFile('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-            retVal = Utils.RC.rcSolidWorksCannotConvertFile
+            retVal = Utils.RC.FileConvertingFailed
         End Try
 
         Return retVal
     End Function
     Private Function ProcessFile(ByRef dataExchange As ITaskProc.CDataExchange, ByVal fpf As CCOMHelper.FileProcessingFunc) As Utils.RC
-        Dim retVal As Utils.RC = Utils.RC.rcSolidWorksCannotGetPageCount
+        Dim retVal As Utils.RC = Utils.RC.GetPageInfoFailed
 
         ' The server is reused across calls and recreated only when it no longer answers.
         If Not Ping(m_COMSrv) Then
             retVal = CreateCOMServer(m_sCOMServerID, m_COMSrv)
-            If retVal <> Utils.RC.rcSuccess Then
+            If retVal <> Utils.RC.Ok Then
                 ' A failed server start or file open lets the caller fall back to another helper.
                 dataExchange.bCanTryAnotherHelper = True
                 Return retVal
@@ -206,7 +206,7 @@ Partial Friend Class CSolidWorksHelper
         Dim swDoc As Object = Nothing
         retVal = OpenFile(dataExchange.sFile, swDoc)
 
-        If retVal <> Utils.RC.rcSuccess Then
+        If retVal <> Utils.RC.Ok Then
             dataExchange.bCanTryAnotherHelper = True
             Return retVal
         End If
@@ -239,8 +239,8 @@ Partial Friend Class CSolidWorksHelper
                 ' than Exist gives rcApplicationNotFound.
                 If dataExchange.checkInstalledApps Then
                     Dim aii As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.SolidWorks)
-                    If IsNothing(aii) OrElse aii.status <> AppStatus.Exist Then
-                        Return RC.rcApplicationNotFound
+                    If IsNothing(aii) OrElse aii.status <> AppStatus.CanUsed Then
+                        Return RC.ApplicationIsNotInstalled
                     End If
                 End If
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Sldasm,
@@ -252,9 +252,9 @@ Partial Friend Class CSolidWorksHelper
                 }
                 dataExchange.dstFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf}
                 dataExchange.getInfoMode = New List(Of ITaskProc.EGetInfoMode) From {ITaskProc.EGetInfoMode.GetPages}
-                Return RC.rcSuccess
+                Return RC.Ok
             Case Else
-                Return RC.rcProcedureNotSupported
+                Return RC.UnsupportedFeature
         End Select
     End Function
 End Class

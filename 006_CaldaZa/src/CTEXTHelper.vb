@@ -10,7 +10,6 @@ Imports Patagames.Pdf.Net
 
 Imports ImageHandler
 
-Imports CaldaZa.ITaskProc
 
 #End Region 'Imports
 
@@ -333,10 +332,10 @@ Public Class CTEXTHelper
 #End Region 'Static functions
 
     Public Function ConvertFile(ByRef dataExchange As Convert_DataExchange, ls As CLoadingSettings) As Utils.RC
-        If IsNothing(ls) Then Return Utils.RC.eInvalidSettings
+        If IsNothing(ls) Then Return Utils.RC.InvalidParameter
 
         ' Zero-length files are rejected before any decoding or PDF work.
-        If CFileTools.GetFileLength(dataExchange.sFile) = 0 Then Return Utils.RC.eZeroFileSize
+        If CFileTools.GetFileLength(dataExchange.sFile) = 0 Then Return Utils.RC.FileHasZeroLength
 
         Dim paperSize As Printing.PaperSize = ls.GetValue("TEXT.PaperSize")
         Dim margins As CPageMargins = ls.GetValue("TEXT.PageMargins")
@@ -355,7 +354,7 @@ Public Class CTEXTHelper
         ' PdfFont.CreateFont below needs a face name.
         If IsNothing(logFnt) OrElse String.IsNullOrEmpty(logFnt.sFaceName) Then
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CTEXTHelper.ConvertFile() error: Invalid font data!")
-            Return Utils.RC.eInvalidFont
+            Return Utils.RC.InvalidParameter
         End If
         SetLicense()
 
@@ -372,7 +371,7 @@ Public Class CTEXTHelper
                     If buff.Length = 0 Then buff = " "
 
                     Dim ext As String = CCommon.GetFileExt(dataExchange.SaveSettings)
-                    If IsNothing(ext) Then Return Utils.RC.eNotSupportedConversion
+                    If IsNothing(ext) Then Return Utils.RC.InvalidConversion
 
                     ' This runs before wrapping, so Text2ListFast ends one line per CRLF pair.
                     buff = buff.Replace(vbCrLf, vbCr)
@@ -416,7 +415,7 @@ Public Class CTEXTHelper
                                             saCurPageLines = CTEXTHelper.Text2ListFast(buff, nMaxLineLength, bSkipEndLines)
                                         End If
 
-                                        If IsNothing(saCurPageLines) Then Return Utils.RC.eWrongData
+                                        If IsNothing(saCurPageLines) Then Return Utils.RC.BadData
 
                                         ' The first baseline sits one font size below the top
                                         ' margin.
@@ -476,7 +475,7 @@ Public Class CTEXTHelper
                                         ' length 0 and eOK is returned without saving.
                                         If Not CCommon.GenerateFilePath(pgNumSett, m_sLogFilePath, dataExchange.mw, sOutFile, 218) Then
                                             dataExchange.saOutFilesList.Add(New CFileData(sOutFile, 0, DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
-                                            Return Utils.RC.eOK
+                                            Return Utils.RC.Ok
                                         End If
 
                                         pdfDoc.Save(sOutFile, SaveFlags.NoIncremental, 0)
@@ -491,7 +490,7 @@ Public Class CTEXTHelper
                                                 Dim sOutFile As String = Nothing
                                                 If Not CCommon.GenerateFilePath(pgNumSett, m_sLogFilePath, dataExchange.mw, sOutFile, 218) Then
                                                     dataExchange.saOutFilesList.Add(New CFileData(sOutFile, 0, DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
-                                                    Return Utils.RC.eOK
+                                                    Return Utils.RC.Ok
                                                 End If
 
                                                 ' The writer opens in append mode, so text goes
@@ -536,19 +535,19 @@ Public Class CTEXTHelper
                                                 Next
 
                                             Case Else
-                                                Return Utils.RC.eNotSupportedCall
+                                                Return Utils.RC.UnsupportedFeature
                                         End Select
                                 End Select
                             End Using
-                            Return Utils.RC.eOK
+                            Return Utils.RC.Ok
 
                         Case Else
-                            Return Utils.RC.eFileNotSting
+                            Return Utils.RC.UnsupportedFileType
                     End Select
                 End Using
 
             Case Else
-                Return Utils.RC.eNotSupportedConversion
+                Return Utils.RC.InvalidConversion
         End Select
     End Function
 
@@ -563,10 +562,10 @@ Public Class CTEXTHelper
             Case EProcID.ConvertFile
                 dataExchange.srcFilesList = New List(Of EFileType) From {EFileType.Text, EFileType.Xml}
                 dataExchange.dstFilesList = New List(Of EFileType) From {EFileType.Pdf, EFileType.Text}
-                rc = Utils.RC.eOK
+                rc = Utils.RC.Ok
 
             Case Else
-                rc = Utils.RC.eNotSupportedCall
+                rc = Utils.RC.UnsupportedFeature
 
         End Select
 

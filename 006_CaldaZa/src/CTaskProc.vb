@@ -194,68 +194,68 @@ Public Class CTaskProc
     ''' </summary>
     Public Function GetDocInfo(ByRef dataExchange As ITaskProc.GetInfo_DataExchange) As Utils.RC Implements ITaskProc.GetDocInfo
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.GetDocInfo(dataExchange, LoadingSettings)
     End Function
 
     Public Function GetFileInfo(ByRef dataExchange As ITaskProc.GetInfo_DataExchange) As Utils.RC Implements ITaskProc.GetFileInfo
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.GetFileInfo(dataExchange, LoadingSettings)
     End Function
 
     Public Function ConvertFile(ByRef dataExchange As ITaskProc.Convert_DataExchange) As Utils.RC Implements ITaskProc.ConvertFile
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         ' Only ConvertFile, OCRFile, PrintFile and CombineFilesList require mw. If it is missing
         ' they return rcZeroWarrning without reaching the helper.
         If IsNothing(dataExchange.mw) Then
-            Return Utils.RC.rcZeroWarrning
+            Return Utils.RC.NoErr_NothingToDo
         End If
         Return m_DIHelper.ConvertFile(dataExchange, LoadingSettings)
     End Function
 
     Public Function ExtractEmbeddedFiles(ByRef dataExchange As ITaskProc.Extract_DataExchange) As Utils.RC Implements ITaskProc.ExtractEmbeddedFiles
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.ExtractEmbeddedFiles(dataExchange, LoadingSettings)
     End Function
 
     Public Function GetHelperInfo(ByVal id As ITaskProc.EHelperID, ByRef dataExchange As ITaskProc.CHelperInfo) As Utils.RC Implements ITaskProc.GetHelperInfo
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.GetHelperInfo(id, dataExchange, LoadingSettings)
     End Function
 
     Public Function OCRFile(ByRef dataExchange As ITaskProc.OCR_DataExchange) As Utils.RC Implements ITaskProc.OCRFile
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         If IsNothing(dataExchange.mw) Then
-            Return Utils.RC.rcZeroWarrning
+            Return Utils.RC.NoErr_NothingToDo
         End If
         Return m_DIHelper.OCRFile(dataExchange, LoadingSettings)
     End Function
@@ -270,26 +270,26 @@ Public Class CTaskProc
             dataExchange.bCanTryAnotherHelper = False
         End If
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         If IsNothing(dataExchange.mw) Then
-            Return Utils.RC.rcZeroWarrning
+            Return Utils.RC.NoErr_NothingToDo
         End If
         Return m_DIHelper.PrintFile(dataExchange, LoadingSettings)
     End Function
 
     Public Function CombineFilesList(ByRef dataExchange As ITaskProc.Combine_DataExchange) As Utils.RC Implements ITaskProc.CombineFilesList
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         If IsNothing(dataExchange.mw) Then
-            Return Utils.RC.rcZeroWarrning
+            Return Utils.RC.NoErr_NothingToDo
         End If
         Return m_DIHelper.CombineFilesList(dataExchange, LoadingSettings)
     End Function
@@ -300,210 +300,210 @@ Public Class CTaskProc
     ''' </summary>
     Public Function CollageFilesList(ByRef dataExchange As ITaskProc.Collage_DataExchange) As Utils.RC Implements ITaskProc.CollageFilesList
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.CollageFilesList(dataExchange, LoadingSettings)
     End Function
 
     Public Function GetFilesList(ByRef dataExchange As ITaskProc.GetList_DataExchange) As Utils.RC Implements ITaskProc.GetFilesList
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.GetFilesList(dataExchange, LoadingSettings)
     End Function
 
     Public Function PrintFiles(ByRef dataExchange As ITaskProc.PrintList_DataExchange) As Utils.RC Implements ITaskProc.PrintFiles
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.PrintFiles(dataExchange, LoadingSettings)
     End Function
 
     Public Function CheckIMAPConnection(ByRef dataExchange As ITaskProc.IMAP_CheckConnection_DataExchange) As Utils.RC Implements ITaskProc.CheckIMAPConnection
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.CheckIMAPConnection(dataExchange, LoadingSettings)
     End Function
 
     Public Function GetIMAPFoldersList(ByRef dataExchange As ITaskProc.IMAP_FoldersList_DataExchange) As Utils.RC Implements ITaskProc.GetIMAPFoldersList
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.GetIMAPFoldersList(dataExchange, LoadingSettings)
     End Function
 
     Public Function GetIMAPMessagesList(ByRef dataExchange As ITaskProc.IMAP_MessagesList_DataExchange) As Utils.RC Implements ITaskProc.GetIMAPMessagesList
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.GetIMAPMessagesList(dataExchange, LoadingSettings)
     End Function
 
     Public Function GetIMAPMessages(ByRef dataExchange As ITaskProc.IMAP_Messages_DataExchange) As Utils.RC Implements ITaskProc.GetIMAPMessages
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.GetIMAPMessages(dataExchange, LoadingSettings)
     End Function
 
     Public Function DoIMAPMessageActions(ByRef dataExchange As ITaskProc.IMAP_MessagesActions_DataExchange) As Utils.RC Implements ITaskProc.DoIMAPMessageActions
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.DoIMAPMessageActions(dataExchange, LoadingSettings)
     End Function
 
     Public Function SignFile(ByRef dataExchange As ITaskProc.PDFSign_DataExchange) As Utils.RC Implements ITaskProc.SignFile
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.SignFile(dataExchange, LoadingSettings)
     End Function
 
     Public Function GetDocToBePrintedInfo(ByRef dataExchange As ITaskProc.GetToBePrintedInfo_DataExchange) As Utils.RC Implements ITaskProc.GetDocToBePrintedInfo
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.GetDocToBePrintedInfo(dataExchange, LoadingSettings)
     End Function
 
     Public Function GetPOP3MessageInfoList(ByRef dataExchange As ITaskProc.POP3_MessageInfoList_DataExchange) As Utils.RC Implements ITaskProc.GetPOP3MessageInfoList
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.GetPOP3MessageInfoList(dataExchange, LoadingSettings)
     End Function
 
     Public Function CheckPOP3MailBoxSettings(ByRef dataExchange As ITaskProc.POP3_CheckMailBoxSettings_DataExchange) As Utils.RC Implements ITaskProc.CheckPOP3MailBoxSettings
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.CheckPOP3MailBoxSettings(dataExchange, LoadingSettings)
     End Function
 
     Public Function GetPOP3Messages(ByRef dataExchange As ITaskProc.POP3_Messages_DataExchange) As Utils.RC Implements ITaskProc.GetPOP3Messages
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.GetPOP3Messages(dataExchange, LoadingSettings)
     End Function
 
     Public Function DeletePOP3Messages(ByRef dataExchange As ITaskProc.POP3_MessagesDelete_DataExchange) As Utils.RC Implements ITaskProc.DeletePOP3Messages
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.DeletePOP3Messages(dataExchange, LoadingSettings)
     End Function
 
     Public Function GetFTPItemsList(ByRef dataExchange As ITaskProc.FTP_ItemsList_DataExchange) As Utils.RC Implements ITaskProc.GetFTPItemsList
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.GetFTPItemsList(dataExchange, LoadingSettings)
     End Function
 
     Public Function GetFTPItems(ByRef dataExchange As ITaskProc.FTP_Items_DataExchange) As Utils.RC Implements ITaskProc.GetFTPItems
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.GetFTPItems(dataExchange, LoadingSettings)
     End Function
 
     Public Function GetSFTPItemsList(ByRef dataExchange As ITaskProc.SFTP_ItemsList_DataExchange) As Utils.RC Implements ITaskProc.GetSFTPItemsList
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.GetSFTPItemsList(dataExchange, LoadingSettings)
     End Function
 
     Public Function GetSFTPItems(ByRef dataExchange As ITaskProc.SFTP_Items_DataExchange) As Utils.RC Implements ITaskProc.GetSFTPItems
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.GetSFTPItems(dataExchange, LoadingSettings)
     End Function
 
     Public Function UploadFTPItems(ByRef dataExchange As ITaskProc.FTP_UploadItems_DataExchange) As Utils.RC Implements ITaskProc.UploadFTPItems
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.UploadFTPItems(dataExchange, LoadingSettings)
     End Function
 
     Public Function UploadSFTPItems(ByRef dataExchange As ITaskProc.SFTP_UploadItems_DataExchange) As Utils.RC Implements ITaskProc.UploadSFTPItems
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.UploadSFTPItems(dataExchange, LoadingSettings)
     End Function
 
     Public Function SendSMTPMessages(ByRef dataExchange As ITaskProc.SMTP_SendMessages_DataExchange) As Utils.RC Implements ITaskProc.SendSMTPMessages
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.SendSMTPMessages(dataExchange, LoadingSettings)
     End Function
@@ -514,20 +514,20 @@ Public Class CTaskProc
     ''' </summary>
     Public Function CheckSMTPConnection(ByRef dataExchange As ITaskProc.SMTP_SendMessages_DataExchange) As Utils.RC Implements ITaskProc.CheckSMTPConnection
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.CheckSMTPConnection(dataExchange, LoadingSettings)
     End Function
 
     Public Function UploadHTTPItems(ByRef dataExchange As ITaskProc.HTTP_Upload_DataExchange) As Utils.RC Implements ITaskProc.UploadHTTPItems
         If IsNothing(m_DIHelper) Then
-            Return Utils.RC.rcNotInitialized
+            Return Utils.RC.NotInitialized
         End If
         If IsNothing(dataExchange) Then
-            Return Utils.RC.rcBadArgs
+            Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.UploadHTTPItems(dataExchange, LoadingSettings)
     End Function

@@ -231,7 +231,7 @@ Public Class CVCalendar : Implements IDisposable
                     ' The first parameter that starts with the prefix wins.
                     If Not String.IsNullOrEmpty(sData) AndAlso sData.StartsWith(sIDSign, StringComparison.InvariantCultureIgnoreCase) Then
                         sParamValue = sData.Substring(sIDSign.Length)
-                        sParamValue = Utils.StringExtensions.Trim(sParamValue, """", True, StringComparison.OrdinalIgnoreCase)
+                        sParamValue = Logging.StringExtensions.TrimAffix(sParamValue, """", True, StringComparison.OrdinalIgnoreCase)
                         Exit For
                     End If
                 Next
@@ -275,7 +275,7 @@ Public Class CVCalendar : Implements IDisposable
                         sName += ":"
                     End If
                     If (Not String.IsNullOrEmpty(sValue)) AndAlso (sValue.Any) Then
-                        sValue = Utils.StringExtensions.Trim(sValue, ";", True, StringComparison.OrdinalIgnoreCase)
+                        sValue = Logging.StringExtensions.TrimAffix(sValue, ";", True, StringComparison.OrdinalIgnoreCase)
                         ' Encoding happens before "<br>" is inserted, so the tag is not escaped.
                         ' Spaces become &nbsp; so runs of spaces survive the HTML import.
                         sValue = System.Net.WebUtility.HtmlEncode(sValue).Replace(vbLf, "<br>")
@@ -521,13 +521,13 @@ Public Class CVCalendar : Implements IDisposable
         Dim vCalendars As List(Of CVCalendar.CCalendar) = LoadICS(dataExchange.sFile)
         ' An input with no complete calendar block is reported as unloadable.
         If IsNothing(vCalendars) OrElse (vCalendars.Count < 1) Then
-            lastError = FCUtils.Error.Errors.ERR_CANT_LOAD_INPUT_FILE
+            lastError = Utils.RC.FileLoadingFailed
             Return lastError
         End If
         Dim doc As Aspose.Words.Document = GenerateDOC(vCalendars)
         Dim sTargetExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
         If IsNothing(sTargetExt) Then
-            lastError = FCUtils.Error.Errors.ERR_UNKNOWN_OUTPUT_FORMAT
+            lastError = Utils.RC.InvalidConversion
             Return lastError
         End If
         ' Only PDF output is produced. Any other save-settings type returns
@@ -556,7 +556,7 @@ Public Class CVCalendar : Implements IDisposable
                 dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sDstPath, Nothing, Nothing, dataExchange.mw.Clone, 0, Nothing))
             End If
         Else
-            lastError = FCUtils.Error.Errors.ERR_UNSUPPORTED_OUTPUT_FORMAT
+            lastError = Utils.RC.InvalidConversion
             Return lastError
         End If
         Return lastError
@@ -569,9 +569,9 @@ Public Class CVCalendar : Implements IDisposable
                 ' ID is rejected.
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Ics}
                 dataExchange.dstFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf}
-                Return FCUtils.Error.Errors.ERR_SUCCESS
+                Return Utils.RC.Ok
             Case Else
-                Return FCUtils.Error.Errors.ERR_INVALID_PROCEDUREID_IN_XCONFIG_FILE
+                Return Utils.RC.UnsupportedFeature
         End Select
     End Function
 End Class

@@ -259,7 +259,7 @@ Friend Class CVCardHelper
 
 						' Items with an empty value emit no row.
 						If Not String.IsNullOrEmpty(sValue) Then
-							sValue = sValue.Trim(";", True, StringComparison.OrdinalIgnoreCase)
+							sValue = sValue.TrimAffix(";", True, StringComparison.OrdinalIgnoreCase)
 							' Only the value is HTML-encoded. Spaces become &nbsp; after
 							' encoding so labels and values do not wrap inside the cell.
 							sHTMLString &= "<tr><td><b>" & sItemDesc.Replace(" ", "&nbsp;") & "</b></td><td>" & System.Net.WebUtility.HtmlEncode(sValue).Replace(" ", "&nbsp;") & "</td></tr>"
@@ -394,11 +394,11 @@ Friend Class CVCardHelper
 				' Only vcf to PDF conversion is declared; other procedures get NotImplErr.
 				dataExchange.srcFilesList = New List(Of EFileType)() From {EFileType.vcf}
 				dataExchange.dstFilesList = New List(Of EFileType)() From {EFileType.Pdf}
-				Return RC.SuccessRes
+				Return RC.Ok
 			Case Else
 		End Select
 
-		Return RC.NotImplErr
+		Return RC.NotImplemented
 	End Function
 
 	Private Function GenerateDOC(ByVal vCards As List(Of CVCard)) As Aspose.Words.Document
@@ -490,7 +490,7 @@ Friend Class CVCardHelper
 		'Export in target format
 		Dim targetFormat = CCommon.GetFileExt(dataExchange.SaveSettings)
 		If IsNothing(targetFormat) Then
-			Return RC.ConvErr
+			Return RC.FileConvertingFailed
 		End If
 
 
@@ -523,9 +523,9 @@ Friend Class CVCardHelper
 				dataExchange.saOutFilesList.Add(New CFileData(sDstFilePath, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
 			End If
 		Else
-			Return RC.FormatNotSupportedErr
+			Return RC.FileFormatNotSupported
 		End If
 
-		Return RC.SuccessRes
+		Return RC.Ok
 	End Function
 End Class

@@ -112,7 +112,7 @@ Partial Class CVisioHelper
 		Try
 			appServer = CreateObject(sCOMServerID)
 		Catch excp As Exception
-			Return RC.eUnknownViaCOMServer
+			Return RC.COMExcept
 		End Try
 
 		Try
@@ -150,7 +150,7 @@ Partial Class CVisioHelper
 		Catch excp As Exception
 		End Try
 
-		Return RC.eOK
+		Return RC.Ok
 	End Function
 
 	Public Function OpenFile(ByVal sFile As String, ByRef visioDoc As Object) As RC
@@ -166,14 +166,14 @@ Partial Class CVisioHelper
 		Catch excp As Exception
 			CLogging.ErrorMsgToLog(m_sLogFilePath, _
 				"CVisioHelper.OpenFile('" + sFile + "') throws an exception: '" + excp.Message + "'")
-			Return RC.eCannotOpenFile
+			Return RC.BadOpen
 		End Try
 
 		If Not CCOMHelper.ValidateObject(visioDoc) Then
-			Return RC.eCannotOpenFile
+			Return RC.BadOpen
 		End If
 
-		Return RC.eOK
+		Return RC.Ok
 	End Function
 
 	''' <summary>
@@ -202,11 +202,11 @@ Partial Class CVisioHelper
 	''' cannot start or the file cannot open, not when processing fails.
 	''' </summary>
 	Private Function ProcessFile(ByRef dataExchange As CDataExchange, ByVal fpf As CCOMHelper.FileProcessingFunc) As RC
-		Dim nRetVal As RC = RC.eFileProcessingError
+		Dim nRetVal As RC = RC.Error
 
 		If Not Ping(m_COMSrv) Then
 			nRetVal = CreateCOMServer(m_sCOMServerID, m_COMSrv)
-			If (nRetVal <> RC.eOK) Then
+			If (nRetVal <> RC.Ok) Then
 				dataExchange.bCanTryAnotherHelper = True
 				Return nRetVal
 			End If
@@ -215,7 +215,7 @@ Partial Class CVisioHelper
 		Dim visioDoc As Object = Nothing
 		nRetVal = OpenFile(dataExchange.sFile, visioDoc)
 
-		If (nRetVal <> RC.eOK) Then
+		If (nRetVal <> RC.Ok) Then
 			dataExchange.bCanTryAnotherHelper = True
 			Return nRetVal
 		End If
@@ -228,25 +228,25 @@ Partial Class CVisioHelper
 	End Function
 
 	Private Function CalculateTotalPagesQuantity(ByRef visioDoc As Object, ByRef dataExchange As GetInfo_DataExchange) As RC
-		Dim nRetVal As RC = RC.eFileProcessingError
+		Dim nRetVal As RC = RC.Error
 		Try
 			dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(visioDoc.Pages.Count, _
 				dataExchange.sPageRange, 1, False)
 
-			nRetVal = RC.eOK
+			nRetVal = RC.Ok
 		Catch excp As Exception
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CVisioHelper.CalculateTotalPagesQuantity('" + dataExchange.sFile + "') throws an exception: '" + excp.Message + "'")
-			nRetVal = RC.eFileProcessingError
+			nRetVal = RC.Error
 		End Try
 
 		Return nRetVal
 	End Function
 
 	Private Function ConvertFileInternal(ByRef visioDoc As Object, ByRef dataExchange As Convert_DataExchange) As RC
-		Dim nRetVal As RC = RC.eFileProcessingError
+		Dim nRetVal As RC = RC.Error
 		Dim sOutFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
 		If IsNothing(sOutFileExt) Then
-			Return RC.eInvalidInputParameter
+			Return RC.InvalidParameter
 		End If
 
 		Dim pgi As CPathGeneratorInfo = New CPathGeneratorInfo( _
@@ -266,7 +266,7 @@ Partial Class CVisioHelper
 													dataExchange.mw.Clone(), _
 													0, _
 													DateTime.MinValue))
-			Return RC.eOK
+			Return RC.Ok
 		End If
 
 		Try
@@ -282,15 +282,15 @@ Partial Class CVisioHelper
 												visDocExIntentPrint, visPrintAll, _
 												System.Reflection.Missing.Value, System.Reflection.Missing.Value, _
 												False, True, True, True, saveFormat)
-					nRetVal = RC.eOK
+					nRetVal = RC.Ok
 				Case GetType(ITaskProc.CXPSSaveSettings)
 					visioDoc.ExportAsFixedFormat(visFixedFormatXPS, sOutFilePath, _
 												visDocExIntentPrint, visPrintAll, _
 												System.Reflection.Missing.Value, System.Reflection.Missing.Value, _
 												False, True, True, True, False)
-					nRetVal = RC.eOK
+					nRetVal = RC.Ok
 				Case Else
-					nRetVal = RC.eInvalidInputParameter
+					nRetVal = RC.InvalidParameter
 			End Select
 		Catch excp As Exception
 			CLogging.ErrorMsgToLog(m_sLogFilePath, _
@@ -298,11 +298,11 @@ Partial Class CVisioHelper
 										dataExchange.sFile + _
 									"') throws an exception: '" + _
 									excp.Message + "'")
-			nRetVal = RC.eSaveAsFailed
+			nRetVal = RC.FileSavingFailed
 		End Try
 
 		' Only a finished export is listed, with the real size of the written file.
-		If (nRetVal = RC.eOK) Then
+		If (nRetVal = RC.Ok) Then
 			dataExchange.saOutFilesList.Add(New CFileData(sOutFilePath, _
 													CFileTools.GetFileLength(sOutFilePath), _
 													DateTime.MinValue, _
@@ -341,12 +341,12 @@ Partial Class CVisioHelper
 					ITaskProc.EProcID.Print, ITaskProc.EProcID.PrintInGrayscale
 				dataExchange.externalAppsIDs = New List(Of ITaskProc.EAppID)(New ITaskProc.EAppID() {ITaskProc.EAppID.Visio})
 				If dataExchange.checkInstalledApps Then
-					Dim VisioInfo As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.eVisio)
+					Dim VisioInfo As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.Visio)
 					If IsNothing(VisioInfo) Then
-						Return Utils.RC.eAppNotFound
+						Return Utils.RC.ApplicationIsNotInstalled
 					End If
-					If Not (VisioInfo.status = Utils.AppStatus.eInstalled) Then
-						Return Utils.RC.eAppNotFound
+					If Not (VisioInfo.status = Utils.AppStatus.CanUsed) Then
+						Return Utils.RC.ApplicationIsNotInstalled
 					End If
 					dataExchange.srcFilesList = New List(Of ITaskProc.EFileType)(New ITaskProc.EFileType() {ITaskProc.EFileType.Vsd})
 					' Vsdx input needs Visio 15.0 or later.
@@ -370,10 +370,10 @@ Partial Class CVisioHelper
 
 				dataExchange.getInfoMode = _
 							New List(Of ITaskProc.EGetInfoMode)(New ITaskProc.EGetInfoMode() {ITaskProc.EGetInfoMode.GetPages})
-				Return RC.eOK
+				Return RC.Ok
 
 			Case Else
-				Return RC.eProcIsNotSupported
+				Return RC.UnsupportedFeature
 		End Select
 	End Function
 

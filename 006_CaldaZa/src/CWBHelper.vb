@@ -41,10 +41,10 @@ Public Class CWBHelper
 		' A missing setting and a missing file both report eAppNotFound.
 		Dim sWBHelperPath As String = m_LoadingSettings.GetValue("HTML.WBHelperPath")
 		If (String.IsNullOrEmpty(sWBHelperPath)) Then
-			Return Utils.RC.eAppNotFound
+			Return Utils.RC.ApplicationIsNotInstalled
 		End If
 		If Not CFileTools.IsFileExists(sWBHelperPath) Then
-			Return Utils.RC.eAppNotFound
+			Return Utils.RC.ApplicationIsNotInstalled
 		End If
 		CLogging.SpannedMsgToLog(m_sLogFilePath, "sWBHelperPath = '" + sWBHelperPath + "'")
 
@@ -52,17 +52,17 @@ Public Class CWBHelper
 			CLogging.ErrorMsgToLog(m_sLogFilePath, _
 				"PrintFile() failed: m_nCopiesToPrint = " + _
 				CStr(dataExchange.PrintSettings.nCopies))
-			Return RC.ePrintingError
+			Return RC.PrintError
 		End If
 
 		If (String.IsNullOrEmpty(dataExchange.PrintSettings.sPrinterName)) Then
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFile() failed: Invalid printer name")
-			Return Utils.RC.ePrintingError
+			Return Utils.RC.PrintError
 		End If
 
 		' Only the presence of a page range is checked; the helper gets no range.
 		If String.IsNullOrEmpty(dataExchange.PrintSettings.sPageRange) Then
-			Return Utils.RC.eNoPagesToPrint
+			Return Utils.RC.NoPagesInRange
 		End If
 
 		Dim sOldLogFilePath As String = CLogging.GetOldStyleLogPath(m_sHelperFolder)
@@ -81,12 +81,12 @@ Public Class CWBHelper
 		If (retCode = 0) Then
 			' Conversion was successful
 			dataExchange.nPrintedPages = dataExchange.PrintSettings.nCopies
-			Return Utils.RC.eOK
+			Return Utils.RC.Ok
 		Else
 			CLogging.SpannedMsgToLog(m_sLogFilePath, _
 				"CallExecutable() exit code value is: " + retCode.ToString())
 			' Any nonzero exit code, including the result of a timeout, ends here.
-			Return Utils.RC.eSaveAsFailed
+			Return Utils.RC.FileSavingFailed
 		End If
 	End Function
 
@@ -97,20 +97,20 @@ Public Class CWBHelper
 			Case ITaskProc.EProcID.Print
 				dataExchange.externalAppsIDs = New List(Of ITaskProc.EAppID)(New ITaskProc.EAppID() {ITaskProc.EAppID.IExplorer})
 				If dataExchange.checkInstalledApps Then
-					Dim ieInfo As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.eIExplorer)
+					Dim ieInfo As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.IExplorer)
 					If IsNothing(ieInfo) Then
-						Return Utils.RC.eAppNotFound
+						Return Utils.RC.ApplicationIsNotInstalled
 					End If
-					If Not (ieInfo.status = Utils.AppStatus.eInstalled) Then
-						Return Utils.RC.eAppNotFound
+					If Not (ieInfo.status = Utils.AppStatus.CanUsed) Then
+						Return Utils.RC.ApplicationIsNotInstalled
 					End If
 				End If
 				' The input list is always Html, and no output list is set.
 				dataExchange.srcFilesList = New List(Of ITaskProc.EFileType)(New ITaskProc.EFileType() {ITaskProc.EFileType.Html})
-				Return RC.eOK
+				Return RC.Ok
 
 			Case Else
-				Return RC.eProcIsNotSupported
+				Return RC.UnsupportedFeature
 		End Select
 	End Function
 

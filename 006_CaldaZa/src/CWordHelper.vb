@@ -149,11 +149,11 @@ Friend Class CWordHelper
         Try
             appServer = CreateObject(sCOMServerID)
         Catch ex As Exception
-            Return Utils.RC.eCOMCreateObjectFailed
+            Return Utils.RC.COMServerCreationFailed
         End Try
 
         Dim rc = ActivateCOMServer(appServer)
-        If rc <> Utils.RC.eOK Then
+        If rc <> Utils.RC.Ok Then
             Return rc
         End If
 
@@ -212,7 +212,7 @@ Friend Class CWordHelper
 
         End Try
 
-        Return Utils.RC.eOK
+        Return Utils.RC.Ok
     End Function
 
     Private Sub AddMessageHeader(ByVal wordDoc As Object, ByVal sMessageHeader As String)
@@ -323,15 +323,15 @@ Friend Class CWordHelper
             While Not Ping(m_COMSrv)
                 nCounter = nCounter + 1
                 If (nCounter > nSleepTime) Then
-                    Return Utils.RC.eTimeout
+                    Return Utils.RC.PluginTimeout
                 End If
 
                 Threading.Thread.Sleep(1000)
             End While
-            Return Utils.RC.eOK
+            Return Utils.RC.Ok
         End If
 
-        Return Utils.RC.eOK
+        Return Utils.RC.Ok
     End Function
 
     Private Function ActivateDocument(ByVal wordDoc As Object) As Utils.RC
@@ -341,28 +341,28 @@ Friend Class CWordHelper
         While Not TryActivateDOC(wordDoc)
             nCounter = nCounter + 1
             If (nCounter > nSleepTime) Then
-                Return Utils.RC.eTimeout
+                Return Utils.RC.PluginTimeout
             End If
 
             If (Not Ping(m_COMSrv)) Then
-                Return Utils.RC.eCOMServerNotResponding
+                Return Utils.RC.COMServerLost
             End If
 
             Threading.Thread.Sleep(1000)
         End While
 
-        Return Utils.RC.eOK
+        Return Utils.RC.Ok
     End Function
 
     Private Function WordException2ERetCode(ByVal ex As Exception) As Utils.RC
         Select Case DirectCast(ex, Runtime.InteropServices.ExternalException).ErrorCode
             Case -2146823137 'wdErrorWordConversionInvalidFormat
-                Return Utils.RC.eUnsupportedFile
+                Return Utils.RC.UnsupportedFileType
             Case -2146822880, -2146822200 'wdErrorWrongPassword or wdErrorPasswordProtect
-                Return Utils.RC.eOpenDocPass
+                Return Utils.RC.NeedsPassword
         End Select
 
-        Return Utils.RC.eOpenDocArchiveFile
+        Return Utils.RC.ArchiveFileError
     End Function
 
     Private Function OpenEncriptedFileHelper(ByVal sFile As String, ByVal sPassword As String, ByRef wordDoc As Object, ByVal nEncoding As Integer, ByVal bReadOnly As Boolean) As Utils.RC
@@ -385,10 +385,10 @@ Friend Class CWordHelper
         End Try
 
         If (CCOMHelper.ValidateObject(wordDoc)) Then
-            Return Utils.RC.eOK
+            Return Utils.RC.Ok
         End If
 
-        Return Utils.RC.eOpenDocArchiveFile
+        Return Utils.RC.ArchiveFileError
     End Function
 
     Private Function OpenRepairEncriptedFileHelper(ByVal sFile As String, ByVal sPassword As String, ByRef wordDoc As Object, ByVal nEncoding As Integer, ByVal bReadOnly As Boolean) As Utils.RC
@@ -404,10 +404,10 @@ Friend Class CWordHelper
         End Try
 
         If (CCOMHelper.ValidateObject(wordDoc)) Then
-            Return Utils.RC.eOK
+            Return Utils.RC.Ok
         End If
 
-        Return Utils.RC.eOpenDocArchiveFile
+        Return Utils.RC.ArchiveFileError
     End Function
 
     Private Function OpenRepairEncriptedFile(ByVal sFile As String, ByVal saPassword As HashSet(Of String), ByRef wordDoc As Object, ByVal nEncoding As Integer, ByVal bReadOnly As Boolean) As Utils.RC
@@ -415,11 +415,11 @@ Friend Class CWordHelper
             Return OpenRepairEncriptedFileHelper(sFile, " ", wordDoc, nEncoding, bReadOnly)
         End If
 
-        Dim rc As Utils.RC = Utils.RC.ePasswordProtect
+        Dim rc As Utils.RC = Utils.RC.NeedsPassword
         For Each sPassword In saPassword
             rc = OpenRepairEncriptedFileHelper(sFile, sPassword, wordDoc, nEncoding, bReadOnly)
 
-            If (Utils.RC.eOpenDocPass <> rc) Then
+            If (Utils.RC.NeedsPassword <> rc) Then
                 Return rc
             End If
         Next
@@ -432,12 +432,12 @@ Friend Class CWordHelper
             Return OpenEncriptedFileHelper(sFile, " ", wordDoc, nEncoding, bReadOnly)
         End If
 
-        Dim rc As Utils.RC = Utils.RC.ePasswordProtect
+        Dim rc As Utils.RC = Utils.RC.NeedsPassword
         For Each sPassword In saPassword
             sPassword = If(String.IsNullOrEmpty(sPassword), " ", sPassword)
             rc = OpenEncriptedFileHelper(sFile, sPassword, wordDoc, nEncoding, bReadOnly)
 
-            If (Utils.RC.eOpenDocPass <> rc) Then
+            If (Utils.RC.NeedsPassword <> rc) Then
                 Return rc
             End If
         Next
@@ -468,7 +468,7 @@ Friend Class CWordHelper
                 Dim sError As String = ""
                 If (Not Utils.XmlHelpers.ConvertToUtf16(sFile, sLocalFile, sError)) Then
                     CLogging.ErrorMsgToLog(m_sLogFilePath, "Utils.XmlHelpers.ConvertToUtf16() failed: " + sError)
-                    Return Utils.RC.eOpenDocArchiveFile
+                    Return Utils.RC.ArchiveFileError
                 End If
 
         End Select
@@ -476,13 +476,13 @@ Friend Class CWordHelper
         Dim rci As Utils.RC = openFileFuncAddress(sLocalFile, saPassword, wordDoc, nEncoding, bReadOnly)
 
         Dim rc As Utils.RC = rci
-        If (Utils.RC.eOK <> rc) Then
+        If (Utils.RC.Ok <> rc) Then
             Return rc
         End If
 
         rc = ActivateDocument(wordDoc)
         Select Case rc
-            Case Utils.RC.eTimeout
+            Case Utils.RC.PluginTimeout
                 Try
                     wordDoc.Saved = True
                     wordDoc.Close(0)
@@ -492,7 +492,7 @@ Friend Class CWordHelper
                 End Try
                 Return rc
 
-            Case Utils.RC.eFail
+            Case Utils.RC.Error
                 Return rc
         End Select
 
@@ -543,7 +543,7 @@ Friend Class CWordHelper
             CLogging.WarningMsgToLog(m_sLogFilePath, "CWordHelper.OpenFile('" + sFile + "') throws an exception: '" + ex.Message + "'")
         End Try
 
-        Return Utils.RC.eOK
+        Return Utils.RC.Ok
     End Function
 
     Private Sub CloseDoc(ByRef wordDoc As Object)
@@ -579,7 +579,7 @@ Friend Class CWordHelper
         Try
             wordDoc.Repaginate()
             Dim rc As Utils.RC = ActivateDocument(wordDoc)
-            If (Utils.RC.eOK <> rc) Then
+            If (Utils.RC.Ok <> rc) Then
                 CLogging.WarningMsgToLog(m_sLogFilePath, "GetPagesCount(): ActivateDocument failed")
             End If
 
@@ -598,7 +598,7 @@ Friend Class CWordHelper
         CLogging.SpannedMsgToLog(m_sLogFilePath, "CWordHelper.CalculateTotalPagesQuantity() entry")
 
         dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(GetPagesCount(wordDoc), dataExchange.sPageRange, 1, False)
-        Return Utils.RC.eOK
+        Return Utils.RC.Ok
     End Function
 
     Private Function ChangeCanwasSize(ByVal wordDoc As Object, ByVal w As Single, ByVal h As Single) As Boolean
@@ -646,7 +646,7 @@ Friend Class CWordHelper
 
         If Not Ping(m_COMSrv) Then
             rc = CreateCOMServer(m_sCOMServerID, m_COMSrv)
-            If (Utils.RC.eOK <> rc) Then
+            If (Utils.RC.Ok <> rc) Then
                 dataExchange.bCanTryAnotherHelper = True
                 Return rc
             End If
@@ -666,14 +666,14 @@ Friend Class CWordHelper
 
         rc = OpenFile(dataExchange.sFile, dataExchange.saPassword, wordDoc, bEnableMacroses, AddressOf OpenEncriptedFile)
         Select Case rc
-            Case Utils.RC.eUnsupportedFile, Utils.RC.eOpenDocArchiveFile
+            Case Utils.RC.UnsupportedFileType, Utils.RC.ArchiveFileError
                 rc = OpenFile(dataExchange.sFile, dataExchange.saPassword, wordDoc, bEnableMacroses, AddressOf OpenRepairEncriptedFile)
-                If (rc <> Utils.RC.eOK) Then
+                If (rc <> Utils.RC.Ok) Then
                     dataExchange.bCanTryAnotherHelper = True
                     Return rc
                 End If
 
-            Case Utils.RC.eOK
+            Case Utils.RC.Ok
 
             Case Else
                 dataExchange.bCanTryAnotherHelper = True
@@ -706,11 +706,11 @@ Friend Class CWordHelper
             sSpIDAndNumber = GetSharePointID(wordDoc.WordOpenXML)
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "GetDocumentIdMetadata(): failed! Exception message: " + ex.Message)
-            Return Utils.RC.eReadMetadataFailed
+            Return Utils.RC.ReadError
         End Try
 
         If (String.IsNullOrEmpty(sSpIDAndNumber)) Then
-            Return Utils.RC.eMetadataNotFound
+            Return Utils.RC.ItemNotFound
         End If
 
         dataExchange.metadataList = New List(Of ITaskProc.FileMetadataBase) From {
@@ -718,7 +718,7 @@ Friend Class CWordHelper
             {.info = New Dictionary(Of String, String) From {{"SharePointID", sSpIDAndNumber}}}
         }
 
-        Return Utils.RC.eOK
+        Return Utils.RC.Ok
     End Function
 
     Public Function CalculateTotalPagesQuantity(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
@@ -748,9 +748,9 @@ Friend Class CWordHelper
 
                 dataExchange.externalAppsIDs = New List(Of ITaskProc.EAppID) From {ITaskProc.EAppID.Word}
                 If (dataExchange.checkInstalledApps) Then
-                    Dim wordAppInfo = appInfo.GetAppInfo(Utils.AppId.eMicrosoftWord)
-                    If (IsNothing(wordAppInfo) OrElse wordAppInfo.status <> Utils.AppStatus.eAppEXEExists) Then
-                        Return Utils.RC.eCOMServerUnavailable
+                    Dim wordAppInfo = appInfo.GetAppInfo(Utils.AppId.Word)
+                    If (IsNothing(wordAppInfo) OrElse wordAppInfo.status <> Utils.AppStatus.CanUsed) Then
+                        Return Utils.RC.COMServerLost
                     End If
 
                     dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {
@@ -781,10 +781,10 @@ Friend Class CWordHelper
                 End If
 
                 dataExchange.getInfoMode = New List(Of ITaskProc.EGetInfoMode) From {ITaskProc.EGetInfoMode.GetPages}
-                Return Utils.RC.eOK
+                Return Utils.RC.Ok
 
             Case Else
-                Return Utils.RC.eUnsupportedProc
+                Return Utils.RC.UnsupportedFeature
 
         End Select
     End Function

@@ -41,7 +41,7 @@ Public Class CWordpadHelper
         ' This is the copy count, not a page count. Three copies of a five-page document report 3.
         dataExchange.nPrintedPages = dataExchange.PrintSettings.nCopies
 
-        Return RC.eNoError
+        Return RC.Ok
     End Function
 
     ' Source file list: WORDPAD reads TEXT and DOCX files
@@ -57,10 +57,10 @@ Public Class CWordpadHelper
                 ' Only Print is supported, and it fills no destination list.
                 dataExchange.srcFilesList = New List(Of EFileType) From {EFileType.Text, EFileType.DocX}
 
-                Return RC.eNoError
+                Return RC.Ok
 
             Case Else
-                Return RC.eNotImplemented
+                Return RC.NotImplemented
 
         End Select
     End Function

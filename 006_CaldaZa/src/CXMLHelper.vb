@@ -44,7 +44,7 @@ Public Class CXMLHelper
         Dim sErr As String = ""
         Dim ext As String = CCommon.GetFileExt(dataExchange.SaveSettings)
         ' A Nothing extension means the save settings map to no known output type.
-        If IsNothing(ext) Then Return RC.eSaveNotImplemented
+        If IsNothing(ext) Then Return RC.NotImplemented
 
         Dim pgi = New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions) _
                                          , dataExchange.sFile, ext, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
@@ -53,7 +53,7 @@ Public Class CXMLHelper
         ' conversion runs, and the call returns eNoError.
         If Not (CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, dstFileName, 218)) Then
             dataExchange.saOutFilesList.Add(New CFileData(dstFileName, 0L, DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
-            Return RC.eNoError
+            Return RC.Ok
         End If
 
         ' Matching on GetType() is exact, so subclasses of these settings types fall through to
@@ -68,7 +68,7 @@ Public Class CXMLHelper
                 Else
                     CLogging.ErrorMsgToLog(m_sLogFilePath, "Utils.XmlHelpers.ConvertToUtf16() failed: " & sErr)
                     ' On failure no entry is added to saOutFilesList.
-                    Return RC.eErrorSavingFile
+                    Return RC.FileSavingFailed
                 End If
 
             Case GetType(ITaskProc.CTEXTSaveSettings)
@@ -76,17 +76,17 @@ Public Class CXMLHelper
                     dataExchange.saOutFilesList.Add(New CFileData(dstFileName, CFileTools.GetFileLength(dstFileName), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
                 Else
                     CLogging.ErrorMsgToLog(m_sLogFilePath, "Utils.XmlHelpers.ConvertToPlainText() failed: " & sErr)
-                    Return RC.eErrorSavingFile
+                    Return RC.FileSavingFailed
                 End If
 
             ' This branch is reached after a destination path was already generated, and nothing
             ' is written to it.
             Case Else
-                Return RC.eSaveNotImplemented
+                Return RC.NotImplemented
 
         End Select
 
-        Return RC.eNoError
+        Return RC.Ok
     End Function
 
     Public Function FillHelperInfo(
@@ -103,11 +103,11 @@ Public Class CXMLHelper
                 dataExchange.dstFilesList = New List(Of EFileType) From {EFileType.Text, EFileType.Xml}
 
             Case Else
-                Return RC.eNotImplemented
+                Return RC.NotImplemented
 
         End Select
 
-        Return RC.eNoError
+        Return RC.Ok
     End Function
 
 End Class

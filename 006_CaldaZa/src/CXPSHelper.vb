@@ -63,7 +63,7 @@ Class CXPSHelper
         Return sMSXPSFile
     End Function
     Public Overrides Function CombineFilesList(ByRef dataExchange As ITaskProc.Combine_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.SECE_NOTIMPL
+        Return Utils.RC.NotImplemented
     End Function
 
 
@@ -96,12 +96,12 @@ Class CXPSHelper
                 dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(pc.Count, dataExchange.sPageRange, 1, False)
             End Using
 
-            Return Utils.RC.S_OK
+            Return Utils.RC.Ok
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CXPSHelper.CalculateTotalPagesQuantityInternal('" + dataExchange.sFile + "') throws an exception: '" + ex.Message + "'")
         End Try
 
-        Return Utils.RC.SECE_OPERATIONFAILED
+        Return Utils.RC.Error
     End Function
 
     Private Function ConvertFileInternal(ByRef dummy As Object, ByRef dataExchange As ITaskProc.Convert_DataExchange) As Utils.RC
@@ -110,7 +110,7 @@ Class CXPSHelper
         ' A save setting with no known extension is rejected before any file is opened.
         Dim sOutFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
         If (IsNothing(sOutFileExt)) Then
-            Return Utils.RC.SECE_UNSUPPORTEDFILETYPE
+            Return Utils.RC.UnsupportedFileType
         End If
 
         ' Select Case on a Type compares for equality, so only these exact settings classes
@@ -121,21 +121,21 @@ Class CXPSHelper
                 Dim sOutPDFFile As String = Nothing
                 If (Not CCommon.GenerateFilePath(gi, m_sLogFilePath, dataExchange.mw, sOutPDFFile, 218)) Then
                     dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutPDFFile, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
-                    Return Utils.RC.S_OK
+                    Return Utils.RC.Ok
                 End If
                 Dim sCallAppArgs As String = "-verb xps2pdf -src """ + dataExchange.sFile + """"
                 sCallAppArgs &= " -dst """ & sOutPDFFile & """"
                 Dim nExitCode As Integer = CCommon.CallExecutable("FCTools32.exe", sCallAppArgs, True, m_nTimeoutInMilliseconds)
                 If (0 <> nExitCode) Then
                     CLogging.SpannedMsgToLog(m_sLogFilePath, "CallExecutable() exit code value is: " + nExitCode.ToString())
-                    Return Utils.RC.SECE_OPERATIONFAILED
+                    Return Utils.RC.Error
                 End If
                 ' Success needs both a zero exit code and the output file appearing within the
                 ' same timeout. If the wait fails, control falls through to the
                 ' SECE_OPERATIONFAILED at the end.
                 If (CCommon.WaitForOutputFileCreation(sOutPDFFile, m_nTimeoutInMilliseconds)) Then
                     dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutPDFFile, CFileTools.GetFileLength(sOutPDFFile), Nothing, dataExchange.mw.Clone(), 0, Nothing))
-                    Return Utils.RC.S_OK
+                    Return Utils.RC.Ok
                 End If
             Case GetType(ITaskProc.CJPEGSaveSettings), GetType(ITaskProc.CPNGSaveSettings), GetType(ITaskProc.CTIFFSaveSettings)
                 Dim fGrainSize As Decimal = 0
@@ -150,18 +150,18 @@ Class CXPSHelper
                         ' resolved and is reported as bad arguments.
                         Dim plPages As List(Of Integer) = CCommon.GetPagesListFromRanges(nSrcPageCount, dataExchange.SaveSettings.sPageRange, dataExchange.SaveSettings.bReverseOrder, dataExchange.SaveSettings.nPageRangeSelection, 1, CBool(m_LoadingSettings.GetValue("SkipRepeatedPages")))
                         If (IsNothing(plPages)) Then
-                            Return Utils.RC.SECE_BADARGS
+                            Return Utils.RC.InvalidParameter
                         End If
 
                         ' Progress is announced for the whole page list before any output is
                         ' written. A False return ends with S_FALSE, and S_FALSE is also
                         ' returned if a per-page callback refuses.
                         If (Not StartGrainCallback(m_Callback, m_cbData, plPages.Count)) Then
-                            Return Utils.RC.S_FALSE
+                            Return Utils.RC.Cancel
                         End If
 
                         Dim fCreateSingleTiff As Boolean = False
-                        Dim iniSaveSettings As New Utils.IniFile()
+                        Dim iniSaveSettings As New IniFile()
                         iniSaveSettings.SetBool("Image", "Append", False, 0)
 
                         Select Case (dataExchange.SaveSettings.GetType())
@@ -182,7 +182,7 @@ Class CXPSHelper
                                 fGrainSize = CDec(Convert.ToDouble(fResolution) / 96)
                                 iniSaveSettings.SetInt("Image", "PixelType", jpgsvst.js.PixelType, 0, Nothing)
                                 iniSaveSettings.SetInt("Image", "PictureFormat", 900, 0, Nothing)
-                                iniSaveSettings.SetInt("Image", "JpegQuality", jpgsvst.js.Quality, 0, Nothing)
+                                iniSaveSettings.SetInt("Image", "JpegQuality", jpgsvst.js.JpegQuality, 0, Nothing)
                             Case GetType(ITaskProc.CPNGSaveSettings)
                                 Dim pngsvst As ITaskProc.CPNGSaveSettings = CType(dataExchange.SaveSettings, ITaskProc.CPNGSaveSettings)
                                 fResolution = CDec(pngsvst.nResolution)
@@ -190,7 +190,7 @@ Class CXPSHelper
                                 iniSaveSettings.SetInt("Image", "PixelType", pngsvst.ps.PixelType, 0, Nothing)
                                 iniSaveSettings.SetInt("Image", "PictureFormat", 902, 0, Nothing)
                             Case Else
-                                Return Utils.RC.SECE_UNEXPECTED
+                                Return Utils.RC.InternalError
                         End Select
 
                         Dim gi As New CPathGeneratorInfo(dataExchange.SaveSettings.nOverwriteExistingFile, dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
@@ -201,12 +201,12 @@ Class CXPSHelper
                         ' well.
                         If (Not CCommon.GenerateFilePath(gi, m_sLogFilePath, dataExchange.mw, sOutFile, 218)) Then
                             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
-                            Return Utils.RC.S_OK
+                            Return Utils.RC.Ok
                         End If
 
                         For Each nPage As Integer In plPages
                             If (Not StartPageCallback(m_Callback, m_cbData, 1)) Then
-                                Return Utils.RC.S_FALSE
+                                Return Utils.RC.Cancel
                             End If
 
                             ' GetPage takes a zero-based index, while plPages holds page
@@ -240,7 +240,7 @@ Class CXPSHelper
                                             ' sOutFile in list order.
                                             iniSaveSettings.SetBool("Image", "Append", True, 0)
                                             Dim rc1 As Utils.RC = GPInterface.SaveToFileViaGP(img, sOutFile, iniSaveSettings, Nothing, Nothing)
-                                            If (Utils.RC.S_OK = rc1) Then
+                                            If (Utils.RC.Ok = rc1) Then
                                                 Continue For
                                             End If
                                             Return rc1
@@ -253,10 +253,10 @@ Class CXPSHelper
                                         Dim sOutJPEGFile As String = Nothing
                                         If (Not CCommon.GenerateFilePath(gi, m_sLogFilePath, dataExchange.mw, sOutJPEGFile, 218)) Then
                                             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutJPEGFile, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
-                                            Return Utils.RC.S_OK
+                                            Return Utils.RC.Ok
                                         End If
                                         Dim rc As Utils.RC = GPInterface.SaveToFileViaGP(img, sOutJPEGFile, iniSaveSettings, Nothing, Nothing)
-                                        If (rc <> Utils.RC.S_OK) Then
+                                        If (rc <> Utils.RC.Ok) Then
                                             Return rc
                                         End If
                                         dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutJPEGFile, CFileTools.GetFileLength(sOutJPEGFile), Nothing, dataExchange.mw.Clone(), 0, Nothing))
@@ -269,18 +269,18 @@ Class CXPSHelper
                             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Nothing, dataExchange.mw.Clone(), 0, Nothing))
                         End If
                     End Using
-                    Return Utils.RC.S_OK
+                    Return Utils.RC.Ok
                 Catch ex As Exception
                     CLogging.ErrorMsgToLog(m_sLogFilePath, "CXPSHelper.ConvertFileInternal('" + dataExchange.sFile + "') throws an exception: '" + ex.Message + "'")
-                    Return Utils.RC.SECE_OPERATIONFAILED
+                    Return Utils.RC.Error
                 End Try
             Case Else
-                Return Utils.RC.SECE_UNSUPPORTEDFILETYPE
+                Return Utils.RC.UnsupportedFileType
         End Select
 
         ' Reached only when the PDF output file did not appear in time; every other path
         ' returns earlier.
-        Return Utils.RC.SECE_OPERATIONFAILED
+        Return Utils.RC.Error
     End Function
 
     ''' <summary>
@@ -321,7 +321,7 @@ Class CXPSHelper
         Using pq As PrintQueue = GetPrintQueueObject(dataExchange.PrintSettings.sPrinterName)
             If (IsNothing(pq)) Then
                 CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal(): GetPrintQueueObject() failed")
-                Return Utils.RC.SECE_OBJDISCONNECTED
+                Return Utils.RC.COMServerLost
             End If
 
             Dim pt As PrintTicket = Nothing
@@ -339,7 +339,7 @@ Class CXPSHelper
             End Try
             If (IsNothing(pt)) Then
                 CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal(): CurrentPrintTicket call failed")
-                Return Utils.RC.SECE_BADCONFIG
+                Return Utils.RC.InvalidParameter
             End If
 
             ' Each option below is written to the ticket only if these capabilities list it.
@@ -347,7 +347,7 @@ Class CXPSHelper
             Dim pc As PrintCapabilities = pq.GetPrintCapabilities(pt)
             If (IsNothing(pc)) Then
                 CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal(): GetPrintCapabilities() failed")
-                Return Utils.RC.SECE_BADCONFIG
+                Return Utils.RC.InvalidParameter
             End If
 
             ' The copy count is set as given, with no capability check.
@@ -431,13 +431,13 @@ Class CXPSHelper
 
             Dim job As PrintSystemJobInfo = pq.AddJob(CFileTools.GetFileNameExt(dataExchange.sFile), dataExchange.sFile, False)
             If (IsNothing(job)) Then
-                Return Utils.RC.SECE_PRINTFAILED
+                Return Utils.RC.PrintError
             End If
             ' For example, a 3-page job with 2 copies reports 6 printed pages.
             dataExchange.nPrintedPages = job.NumberOfPages * pt.CopyCount
         End Using
 
-        Return Utils.RC.S_OK
+        Return Utils.RC.Ok
     End Function
 
     ''' <summary>
@@ -472,17 +472,17 @@ Class CXPSHelper
 
     Public Overrides Function CalculateColorPagesQuantity(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
         m_LoadingSettings = ls
-        Return Utils.RC.SECE_NOTIMPL
+        Return Utils.RC.NotImplemented
     End Function
 
     Public Overrides Function GetEmbeddedFilesList(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
         m_LoadingSettings = ls
-        Return Utils.RC.SECE_NOTIMPL
+        Return Utils.RC.NotImplemented
     End Function
 
     Public Overrides Function ExtractEmbeddedFiles(ByRef dataExchange As ITaskProc.Extract_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
         m_LoadingSettings = ls
-        Return Utils.RC.SECE_NOTIMPL
+        Return Utils.RC.NotImplemented
     End Function
 
     Public Overrides Function PrintFile(ByRef dataExchange As ITaskProc.Print_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
@@ -491,7 +491,7 @@ Class CXPSHelper
     End Function
 
     Public Overrides Function SignFile(ByRef dataExchange As ITaskProc.PDFSign_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return Utils.RC.SECE_NOTIMPL
+        Return Utils.RC.NotImplemented
     End Function
 
     ''' <summary>
@@ -504,11 +504,11 @@ Class CXPSHelper
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Xps}
                 dataExchange.dstFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf, ITaskProc.EFileType.Jpeg, ITaskProc.EFileType.Png, ITaskProc.EFileType.Tiff}
                 dataExchange.getInfoMode = New List(Of ITaskProc.EGetInfoMode) From {ITaskProc.EGetInfoMode.GetPages}
-                Return Utils.RC.S_OK
+                Return Utils.RC.Ok
             Case ITaskProc.EProcID.Print, ITaskProc.EProcID.PrintDuplex, ITaskProc.EProcID.PrintInGrayscale, ITaskProc.EProcID.PrintInColor
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Xps}
-                Return Utils.RC.S_OK
+                Return Utils.RC.Ok
         End Select
-        Return Utils.RC.SECE_NOTIMPL
+        Return Utils.RC.NotImplemented
     End Function
 End Class

@@ -218,7 +218,7 @@ Friend Class CZebraHelper : Implements IDisposable
             Dim rc As Utils.RC = m_PDFHelper.CombineFilesList(combParams, m_LoadingSettings)
             ' If combining fails, an empty list is returned and the failure is logged.
             rv.Clear()
-            If (rc = Utils.RC.rcSuccess) Then
+            If (rc = Utils.RC.Ok) Then
                 ' Only the first output file of the combine is kept as the result.
                 rv.Add(combParams.saOutFilesList(0).m_sFileName)
             Else
@@ -242,14 +242,14 @@ Friend Class CZebraHelper : Implements IDisposable
             ' PDFs are written to the helper folder. ConvertFileInternal later moves them to
             ' the job output folder.
             pdfsList = ConvertZPL2PDF(sFile, m_sHelperFolder, mw)
-            Return Utils.RC.rcSuccess
+            Return Utils.RC.Ok
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGDIImageHelper.DownloadPDFFiles('" & sFile & "') throws an exception: '" & ex.Message & "'")
         End Try
 
         ' Any exception, including one from reading the ZPL file, is reported as
         ' rcFileLoadFailed.
-        Return Utils.RC.rcFileLoadFailed
+        Return Utils.RC.FileLoadingFailed
     End Function
 
     ''' <summary>
@@ -265,7 +265,7 @@ Friend Class CZebraHelper : Implements IDisposable
 
         ' pdfsList is passed on only on success, and it may be empty when the file holds no
         ' ^XZ.
-        If (rc <> Utils.RC.rcSuccess) Then
+        If (rc <> Utils.RC.Ok) Then
             Return rc
         Else
             'Go to process the downloaded files
@@ -292,7 +292,7 @@ Friend Class CZebraHelper : Implements IDisposable
                 Dim rc As Utils.RC = m_PDFHelper.CalculateTotalPagesQuantity(pdfInfo, m_LoadingSettings)
                 ' Files whose page count fails are skipped. The total then omits their pages,
                 ' but the call still reports success.
-                If (rc = Utils.RC.rcSuccess) Then
+                If (rc = Utils.RC.Ok) Then
                     nPages += pdfInfo.nPages
                 End If
             Next
@@ -301,10 +301,10 @@ Friend Class CZebraHelper : Implements IDisposable
             ' file separately.
             dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(nPages, dataExchange.sPageRange, 1, False)
 
-            Return Utils.RC.rcSuccess
+            Return Utils.RC.Ok
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGDIImageHelper.CalculateTotalPagesQuantity('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-            Return Utils.RC.rcInternalError
+            Return Utils.RC.InternalError
         End Try
     End Function
 
@@ -316,10 +316,10 @@ Friend Class CZebraHelper : Implements IDisposable
     ''' <returns>Return code</returns>
     Private Function ConvertFileInternal(ByRef pdfsList As List(Of String),
                                          ByRef dataExchange As ITaskProc.Convert_DataExchange) As Utils.RC
-        Dim rc As Utils.RC = Utils.RC.rcInternalError
+        Dim rc As Utils.RC = Utils.RC.InternalError
         Dim sFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
 
-        If (IsNothing(sFileExt)) Then Return Utils.RC.rcThisFileExtensionIsNotSupportedByHelper
+        If (IsNothing(sFileExt)) Then Return Utils.RC.UnsupportedFileType
 
         ' This compares the exact type, so a class derived from CPDFSaveSettings is rejected.
         If (dataExchange.SaveSettings.GetType() = GetType(ITaskProc.CPDFSaveSettings)) Then
@@ -341,9 +341,9 @@ Friend Class CZebraHelper : Implements IDisposable
                 End If
             Next
 
-            rc = Utils.RC.rcSuccess
+            rc = Utils.RC.Ok
         Else
-            rc = Utils.RC.rcThisFileExtensionIsNotSupportedByHelper
+            rc = Utils.RC.UnsupportedFileType
         End If
 
         Return rc
@@ -376,10 +376,10 @@ Friend Class CZebraHelper : Implements IDisposable
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Zpl}
                 dataExchange.dstFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf}
                 dataExchange.getInfoMode = New List(Of ITaskProc.EGetInfoMode) From {ITaskProc.EGetInfoMode.GetPages}
-                Return Utils.RC.rcSuccess
+                Return Utils.RC.Ok
 
             Case Else
-                Return Utils.RC.rcProcedureNotFound
+                Return Utils.RC.UndefinedAction
         End Select
 
     End Function

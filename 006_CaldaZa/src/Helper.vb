@@ -44,29 +44,29 @@ Public Class CDesignReviewHelper
         ' The helper program's presence is checked before the print settings, so a missing helper
         ' gives RC_APP_NOT_INSTALLED even when the settings are also invalid.
         If String.IsNullOrEmpty(sDRHelperPath) Then
-            Return RC_APP_NOT_INSTALLED
+            Return RC.ApplicationIsNotInstalled
         End If
 
         If CFileTools.IsFileExists(sDRHelperPath) = False Then
-            Return RC_APP_NOT_INSTALLED
+            Return RC.ApplicationIsNotInstalled
         End If
 
         CLogging.SpannedMsgToLog(m_sLogFilePath, "sDRHelperPath = '" & sDRHelperPath & "'")
 
         If dataExchange.PrintSettings.nCopies < 1 Then
             CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFile() failed: m_nCopiesToPrint = " & dataExchange.PrintSettings.nCopies)
-            Return RC_BAD_PRINT_SETTINGS
+            Return RC.InvalidParameter
         End If
 
         If String.IsNullOrEmpty(dataExchange.PrintSettings.sPrinterName) Then
             CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFile() failed: Invalid printer name")
-            Return RC_BAD_PRINT_SETTINGS
+            Return RC.InvalidParameter
         End If
 
         ' An empty page range is rejected even though the command line below carries no page
         ' range.
         If String.IsNullOrEmpty(dataExchange.PrintSettings.sPageRange) Then
-            Return RC_BAD_PAGE_NUMBER
+            Return RC.InvalidPageRange
         End If
 
         Const sPrintKeyName As String = "print"
@@ -92,7 +92,7 @@ Public Class CDesignReviewHelper
             ' the helper.
             dataExchange.nPrintedPages = dataExchange.PrintSettings.nCopies
 
-            Return RC_OK
+            Return RC.Ok
         End If
 
         ' A non-zero exit code lets the caller retry the job with another helper.
@@ -100,7 +100,7 @@ Public Class CDesignReviewHelper
 
         CLogging.SpannedMsgToLog(m_sLogFilePath, "CallExecutable() exit code value is: " & retVal.ToString)
 
-        Return RC_PRINT_FAILED
+        Return RC.PrintError
     End Function
 
     'Helper info filling
@@ -112,13 +112,13 @@ Public Class CDesignReviewHelper
                 dataExchange.externalAppsIDs = New List(Of EAppID) From {EAppID.DesignReview}
 
                 If dataExchange.checkInstalledApps Then
-                    Dim appInfoItem As AppsInfo.AppItemInfo = appInfo.GetAppInfo(AppId.AppDesignReview)
+                    Dim appInfoItem As AppsInfo.AppItemInfo = appInfo.GetAppInfo(AppId.DesignReview)
 
                     ' A missing entry and a status other than installed are both treated as not
                     ' installed.
                     If IsNothing(appInfoItem) OrElse
-                appInfoItem.status <> AppStatus.AppInstalled Then
-                        Return RC_APP_NOT_INSTALLED
+                appInfoItem.status <> AppStatus.CanUsed Then
+                        Return RC.ApplicationIsNotInstalled
                     End If
                 End If
 
@@ -126,10 +126,10 @@ Public Class CDesignReviewHelper
                                                                          EFileType.Dwfx}
 
             Case Else
-                Return RC_FUNC_NOT_SUPPORTED
+                Return RC.UnsupportedFeature
         End Select
 
-        Return RC_OK
+        Return RC.Ok
     End Function
 
 End Class
@@ -191,7 +191,7 @@ Friend Class CCorelDrawHelper
         Try
             appServer = CreateObject(sCOMServerID)
         Catch ex As Exception
-            Return RC_START_APP_FAILED
+            Return RC.COMServerCreationFailed
         End Try
 
         ' A server that was created but cannot be configured is reported as an internal error, not
@@ -200,10 +200,10 @@ Friend Class CCorelDrawHelper
             appServer.Visible = False
             appServer.StartupMode = 6
         Catch ex As Exception
-            Return RC_INTERNAL_ERROR
+            Return RC.InternalError
         End Try
 
-        Return RC_OK
+        Return RC.Ok
     End Function
 
     Private Function OpenFile(sFile As String, ByRef corelDoc As Object) As Utils.RC
@@ -215,12 +215,12 @@ Friend Class CCorelDrawHelper
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CCorelHelper.OpenFile('" & sFile & "') throws an exception: '" & ex.Message & "'")
 
-            Return RC_FILE_OPEN_ERROR
+            Return RC.BadOpen
         End Try
 
-        If CCOMHelper.ValidateObject(corelDoc) = False Then Return RC_FILE_OPEN_ERROR
+        If CCOMHelper.ValidateObject(corelDoc) = False Then Return RC.BadOpen
 
-        Return RC_OK
+        Return RC.Ok
     End Function
 
     Private Sub CloseDoc(ByRef corelDoc As Object)
@@ -259,13 +259,13 @@ Friend Class CCorelDrawHelper
     Private Function CalculateTotalPagesQuantity(ByRef corelDoc As Object, ByRef dataExchange As GetInfo_DataExchange) As Utils.RC
         dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(GetPagesCount(corelDoc), dataExchange.sPageRange, 1, False) ' nSheetsQuantity the same as total pages quantity for Corel document
 
-        Return RC_OK
+        Return RC.Ok
     End Function
 
     Private Function ConvertFileInternal(ByRef corelDoc As Object, ByRef dataExchange As Convert_DataExchange) As Utils.RC
         Dim sTargetFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
         If IsNothing(sTargetFileExt) Then
-            Return RC_GET_FILE_FORMAT_FAILED
+            Return RC.InvalidConversion
         End If
 
         Try
@@ -294,15 +294,15 @@ Friend Class CCorelDrawHelper
                     dataExchange.saOutFilesList.Add(New CFileData(sNewOutFile, Nothing, Nothing, dataExchange.mw.Clone, 0, Nothing))
                 End If
 
-                Return RC_OK
+                Return RC.Ok
             End If
 
-            Return RC_WRONG_FILE_FORMAT
+            Return RC.InvalidConversion
 
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CCorelHelper.ConvertFile('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
 
-            Return RC_CONVERT_FAILED
+            Return RC.FileConvertingFailed
         End Try
     End Function
 
@@ -317,14 +317,14 @@ Friend Class CCorelDrawHelper
             For Each sIdx As String In m_sCOMServersIDList
                 rc = CreateCOMServer(sIdx, m_COMSrv)
 
-                If rc = RC_OK Then
+                If rc = RC.Ok Then
                     CLogging.SpannedMsgToLog(m_sLogFilePath, "COMServersID = " & sIdx)
                     Exit For
                 End If
             Next
 
             ' If every ProgID failed, the code from the last attempt is returned.
-            If rc <> RC_OK Then
+            If rc <> RC.Ok Then
                 Return rc
             End If
         End If
@@ -332,7 +332,7 @@ Friend Class CCorelDrawHelper
         Dim corelDoc As Object = Nothing
 
         ' When opening fails, no document exists, so the callback and CloseDoc are skipped.
-        rc = OpenFile(dataExchange.sFile, corelDoc) : If rc <> RC_OK Then Return rc
+        rc = OpenFile(dataExchange.sFile, corelDoc) : If rc <> RC.Ok Then Return rc
 
         rc = fpf(corelDoc, dataExchange)
 
@@ -369,8 +369,8 @@ Friend Class CCorelDrawHelper
                     Dim appInfoItem As AppsInfo.AppItemInfo = appInfo.GetAppInfo(AppId.CorelDRAW)
 
                     If IsNothing(appInfoItem) OrElse
-                appInfoItem.status <> AppStatus.AppInstalled Then
-                        Return RC_APP_NOT_INSTALLED
+                appInfoItem.status <> AppStatus.CanUsed Then
+                        Return RC.ApplicationIsNotInstalled
                     End If
                 End If
 
@@ -384,10 +384,10 @@ Friend Class CCorelDrawHelper
                 dataExchange.getInfoMode = New List(Of EGetInfoMode) From {EGetInfoMode.GetPages}
 
             Case Else
-                Return RC_FUNC_NOT_SUPPORTED
+                Return RC.UnsupportedFeature
         End Select
 
-        Return RC_OK
+        Return RC.Ok
     End Function
 
 End Class
@@ -411,7 +411,7 @@ Friend Class CSrcFileKeeper
         ' A failed preparation leaves no usable file, so the constructor throws and stores the
         ' result code in Data("rc") for callers that need the exact code.
         Dim rc As Utils.RC = PrepareSourceFile(sNewFilePath, bUseCopyOfTheSourceFile)
-        If rc <> RC_OK Then
+        If rc <> RC.Ok Then
             Dim exPrepare As New Exception("CSrcFileKeeper.PrepareSourceFile() failed! Error code: " & rc.ToString & "; sNewFilePath = " & sNewFilePath & "; m_sLogFilePath = " & m_sLogFilePath)
             exPrepare.Data("rc") = rc
             Throw exPrepare
@@ -441,12 +441,12 @@ Friend Class CSrcFileKeeper
 
         ' URLs are passed through unchanged: there is no local file to check or copy.
         If CCommon.IsURL(sFile) Then
-            Return RC_OK
+            Return RC.Ok
         End If
 
         If CFileTools.IsFileExists(sFile) = False Then
             CLogging.ErrorMsgToLog(m_sLogFilePath, "Unable to find file: '" & sFile & "'")
-            Return RC_FILE_NOT_FOUND
+            Return RC.FileNotFound
         End If
 
         Dim bCanOpenRead As Boolean = CFileTools.CanOpenFile(sFile, CFileTools.eAccess.eRead)
@@ -467,7 +467,7 @@ Friend Class CSrcFileKeeper
             Try
                 If CFileTools.CopyFile(sFile, sNewFilePath) = False Then
                     CLogging.ErrorMsgToLog(m_sLogFilePath, "CSrcFileKeeper.PrepareSourceFile() is unable to copy file '" & sFile & "' to '" & sNewFilePath & "'")
-                    Return RC_CANT_CREATE_TEMP_FILE
+                    Return RC.CopyFileFailed
                 End If
 
             Catch ex As Exception
@@ -480,14 +480,14 @@ Friend Class CSrcFileKeeper
 
                 CLogging.ErrorMsgToLog(m_sLogFilePath, "CSrcFileKeeper.PrepareSourceFile() is unable to copy file '" & sFile & "' to '" & sNewFilePath & "'. Exception message = '" & ex.Message & "'")
 
-                Return RC_CANT_CREATE_TEMP_FILE
+                Return RC.CopyFileFailed
             End Try
 
             sFile = sNewFilePath
             CLogging.SpannedMsgToLog(m_sLogFilePath, "New source file path: " & sFile)
         End If
 
-        Return RC_OK
+        Return RC.Ok
     End Function
 
 End Class

@@ -2021,7 +2021,7 @@ Public Interface ITaskProc
         ''' </summary>
         Public saPassword As New HashSet(Of String)()
 
-        Public jobIniFile As Utils.IniFile = Nothing
+        Public jobIniFile As IniFile = Nothing
         Public mw As Utils.MacrosWrapper = New Utils.MacrosWrapper()
         Public bCanTryAnotherHelper As Boolean = True
         Public bStartNewPrintSession As Boolean = False

@@ -382,6 +382,8 @@ namespace Const
 		Autodesk_TrueView,
 		GhostPCL,
 		QT,
+		InDesign = 221,
+		KOMPAS = 222,
 
 		Unknown = -1
 	}
