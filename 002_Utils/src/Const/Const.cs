@@ -226,7 +226,7 @@ namespace Const
 		Dxf,
 
 		/// <summary>
-		/// This group spans 600 to 618.
+		/// This group spans 600 to 630.
 		/// </summary>
 		Eprt = 600,
 		Eprtx,
@@ -247,6 +247,18 @@ namespace Const
 		Xpr,
 		Asm,
 		Xas,
+		Stp,
+		Jt,
+		Prc,
+		CatPart,
+		CatProduct,
+		CatShape,
+		Cgr,
+		Dgn,
+		Ofd,
+		Model,
+		Drw,
+		ThreeDm,
 
 		Idw = 700,
 		Ipt,

@@ -6,6 +6,7 @@ using System.Windows;
 using System.Windows.Documents;
 using System.Windows.Input;
 using System.Windows.Media;
+using System.Windows.Threading;
 
 namespace Utils
 {
@@ -165,6 +166,165 @@ namespace Utils
 		{
 			return e.Key == Key.Enter || e.Key == Key.Return;
 		}
+
+		/// <summary>The nearest element of type T: the element itself or one of its ancestors; null when none.</summary>
+		public static T FindVisualAncestor<T>(this DependencyObject element) where T : DependencyObject
+		{
+			while (element != null && !(element is T))
+				element = element is Visual || element is System.Windows.Media.Media3D.Visual3D ? VisualTreeHelper.GetParent(element) : LogicalTreeHelper.GetParent(element);
+			return element as T;
+		}
+
+		/// <summary>Lets the dispatcher run what is queued (layout, input, rendering) before the caller goes on.</summary>
+		public static void DoEvents()
+		{
+			var frame = new DispatcherFrame();
+			Dispatcher.CurrentDispatcher.BeginInvoke(DispatcherPriority.Background, new DispatcherOperationCallback(f => { ((DispatcherFrame)f).Continue = false; return null; }), frame);
+			Dispatcher.PushFrame(frame);
+		}
+
+		/// <summary>The text of a return code, as its description says it.</summary>
+		public static string GetErrorCodeString(ERetcode rc)
+		{
+			return ((RC)rc).GetDescription();
+		}
+
+		#region Files and folders (long paths through Logging); true on success
+
+		public enum CopyFileMode { Overwrite, Rename }
+
+		public static bool FileExists(string path) { return !path.IsNullOrEmpty() && Logging.FileHelpers.FileExists(path); }
+		public static bool FolderExists(string path) { return !path.IsNullOrEmpty() && Logging.FileHelpers.DirectoryExists(path); }
+		/// <summary>Creates the folder and its missing parents; true also when it is there already.</summary>
+		public static bool CreateFolder(string path) { return !path.IsNullOrEmpty() && Logging.FileHelpers.TryCreateDirectory(path); }
+		/// <summary>Deletes the folder with all it holds.</summary>
+		public static bool DeleteFolder(string path) { return Logging.FileHelpers.TryDeleteDirectory(path); }
+		/// <summary>Deletes the file, read-only too; true also when there was none.</summary>
+		public static bool DeleteFile(string path) { return Logging.FileHelpers.TryDeleteFile(path); }
+		public static bool IsFileLocked(string path, bool needWriteAccess) { return Logging.FileHelpers.IsFileLocked(path, needWriteAccess); }
+
+		/// <summary>
+		/// Copies src to dst. Where dst exists, Overwrite replaces it and Rename copies to a free
+		/// name beside it ("a (1).pdf").
+		/// </summary>
+		public static bool CopyFile(string src, string dst, CopyFileMode mode)
+		{
+			try
+			{
+				if (mode == CopyFileMode.Rename)
+					dst = MakeFilenameUnique(dst);
+				Logging.FileHelper.CopyFileOverwrite(src, dst, mode == CopyFileMode.Overwrite);
+				return true;
+			}
+			catch
+			{
+				return false;
+			}
+		}
+
+		/// <summary>The path itself when no file has it, else the first free "name (n).ext".</summary>
+		public static string MakeFilenameUnique(string path) { return Logging.FileHelpers.IncrementNameSuffix(path); }
+
+		/// <summary>A new file name "prefix-XXXXXXXXXXXXXXXX.ext" in the folder that no file has yet.</summary>
+		public static string GetUniqueFilepath(string folder, string prefix, string ext) { return Logging.FileHelpers.GetUniqueFileName(folder, prefix, ext); }
+
+		public static string AppendTrailingSlash(string path) { return Logging.FileHelpers.AddTrailingSeparator(path); }
+		public static string RemoveTrailingSlash(string path) { return Logging.FileHelpers.TrimTrailingSeparators(path); }
+
+		/// <summary>A file name against a mask with * and ?; "*.*" also takes names without an extension.</summary>
+		public static bool IsMatchFilenameWithWildCards(string fileName, string mask, bool caseSensitive)
+		{
+			return Logging.FileHelpers.IsExtensionWildcardMatch(fileName, mask, caseSensitive);
+		}
+
+		/// <summary>True when the text fits one of the masks.</summary>
+		public static bool IsMatchTextWithWildCardsList(string text, List<string> masks, bool caseSensitive)
+		{
+			return masks != null && Logging.FileHelpers.IsAnyWildcardMatch(text, masks, caseSensitive);
+		}
+
+		/// <summary>The shell's icon for a file, or for its type where the file is not there; null when the shell gives none.</summary>
+		public static ImageSource GetIcon(string path, bool small)
+		{
+			try
+			{
+				var info = new NativeMethods.SHFILEINFO();
+				uint flags = NativeMethods.SHGFI_ICON | NativeMethods.SHGFI_USEFILEATTRIBUTES | (small ? NativeMethods.SHGFI_SMALLICON : NativeMethods.SHGFI_LARGEICON);
+				if (NativeMethods.SHGetFileInfo(path, NativeMethods.FILE_ATTRIBUTE_NORMAL, ref info, (uint)System.Runtime.InteropServices.Marshal.SizeOf(info), flags) == IntPtr.Zero || info.hIcon == IntPtr.Zero)
+					return null;
+				try
+				{
+					var image = System.Windows.Interop.Imaging.CreateBitmapSourceFromHIcon(info.hIcon, Int32Rect.Empty, System.Windows.Media.Imaging.BitmapSizeOptions.FromEmptyOptions());
+					image.Freeze();
+					return image;
+				}
+				finally
+				{
+					NativeMethods.DestroyIcon(info.hIcon);
+				}
+			}
+			catch
+			{
+				return null;
+			}
+		}
+		#endregion
+
+		#region Build time of the program (the time its file was written)
+
+		static DateTime BuildTime
+		{
+			get
+			{
+				var assembly = System.Reflection.Assembly.GetEntryAssembly() ?? typeof(Func).Assembly;
+				return System.IO.File.GetLastWriteTime(assembly.Location);
+			}
+		}
+
+		/// <summary>The build time in the given format, "yyyy-MM-dd HH:mm" without one.</summary>
+		public static string GetBuildTimeAsString(string format = null)
+		{
+			return BuildTime.ToString(format ?? "yyyy-MM-dd HH:mm", CultureInfo.InvariantCulture);
+		}
+
+		/// <summary>The build date as a number yyMMdd, e.g. 250314.</summary>
+		public static int GetBuildNumberAsShortTimestamp()
+		{
+			var t = BuildTime;
+			return (t.Year % 100) * 10000 + t.Month * 100 + t.Day;
+		}
+		#endregion
+
+		#region Bytes: CRC-32 and structs in their marshalled layout
+
+		/// <summary>Continues the CRC-32 of earlier data (pass 0 to start).</summary>
+		public static uint CRCUpdate(uint crc, byte[] data) { return Logging.ByteArrayHelper.Crc32(crc, data); }
+		public static T BytesToStruct<T>(byte[] data) where T : struct { return Logging.ByteArrayHelper.P<T>(data); }
+		public static byte[] StructToBytes<T>(T value) where T : struct { return Logging.ByteArrayHelper.m(value); }
+		#endregion
+
+		#region Output formats by the names the program shows ("PDF", "JPEG", ...)
+
+		static readonly Dictionary<FileType, string> formatNames = new Dictionary<FileType, string>
+		{
+			{ FileType.DocX, "DOCX" }, { FileType.Gif, "GIF" }, { FileType.Jpeg, "JPEG" }, { FileType.Pdf, "PDF" },
+			{ FileType.Png, "PNG" }, { FileType.Text, "TXT" }, { FileType.Tiff, "TIFF" }, { FileType.Xps, "XPS" },
+		};
+
+		public static string FileType2String(this FileType type)
+		{
+			return formatNames.TryGetValue(type, out string name) ? name : type.ToString().ToUpperInvariant();
+		}
+
+		/// <summary>The reverse of FileType2String; Unknown for a name it does not give.</summary>
+		public static FileType String2DocumentType(this string name)
+		{
+			foreach (var kv in formatNames)
+				if (string.Equals(kv.Value, name, StringComparison.OrdinalIgnoreCase))
+					return kv.Key;
+			return Enum.TryParse(name, true, out FileType type) ? type : FileType.Unknown;
+		}
+		#endregion
 
 		#region File types in a job INI, kept as their extension ("pdf")
 

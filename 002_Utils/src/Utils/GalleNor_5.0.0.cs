@@ -247,7 +247,12 @@ namespace Utils.Gfx
 		CMYK_64 = 83952656u,
 		CMYKA_80 = 2231436560u,
 		Unknown = 1073676288u,	//unknown bitmap pixel type
-		AutoDetect = 0				//let imageloader choose best bitmap pixel type to output
+		AutoDetect = 0,				//let imageloader choose best bitmap pixel type to output
+
+		// The names the program's colour-space choices use: black and white, 24-bit and 32-bit colour.
+		BW1 = MONO,
+		RGB8 = RGB_24,
+		ARGB8 = RGBA_32
 	};
 
 	} namespace Utils.Gfx {

@@ -199,5 +199,20 @@ namespace Utils
 		[DllImport("ole32.dll")] public static extern int StringFromCLSID([In] ref Guid rclsid, [MarshalAs(UnmanagedType.LPWStr)] ref string lplpsz);
 		[DllImport("ole32.dll", CharSet = CharSet.Unicode)] public static extern int CLSIDFromProgID(string lpszProgID, out Guid pclsid);
 		[DllImport("ole32.dll", CharSet = CharSet.Unicode)] public static extern int CLSIDFromString(string lpsz, out Guid pclsid);
+
+		// The shell's file icons (Func.GetIcon).
+		public const uint SHGFI_ICON = 0x100, SHGFI_LARGEICON = 0x0, SHGFI_SMALLICON = 0x1, SHGFI_USEFILEATTRIBUTES = 0x10;
+		public const uint FILE_ATTRIBUTE_NORMAL = 0x80;
+		[StructLayout(LayoutKind.Sequential, CharSet = CharSet.Unicode)]
+		public struct SHFILEINFO
+		{
+			public IntPtr hIcon;
+			public int iIcon;
+			public uint dwAttributes;
+			[MarshalAs(UnmanagedType.ByValTStr, SizeConst = 260)] public string szDisplayName;
+			[MarshalAs(UnmanagedType.ByValTStr, SizeConst = 80)] public string szTypeName;
+		}
+		[DllImport("shell32.dll", CharSet = CharSet.Unicode)] public static extern IntPtr SHGetFileInfo(string pszPath, uint dwFileAttributes, ref SHFILEINFO psfi, uint cbFileInfo, uint uFlags);
+		[DllImport("user32.dll", SetLastError = true)] public static extern bool DestroyIcon(IntPtr hIcon);
 	}
 }

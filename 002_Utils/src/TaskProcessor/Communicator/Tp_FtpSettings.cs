@@ -10,7 +10,8 @@ namespace TaskProcessor.Communicator
 	public class Tp_FtpSettings : Tp_Base
 	{
 		public enum ServerType { FTP = 0, SFTP = 1 }
-		public enum SFTPAuthentication { UserName_and_password = 0, UserName_password_and_SSH_private_key_file = 1, UserName_and_SSH_private_key_file = 2 }
+		public enum SFTPAuthentication { UserName_and_password = 0, UserName_password_and_SSH_private_key_file = 1, UserName_and_SSH_private_key_file = 2,
+			PasswordOrKey = UserName_and_password, KeyAndPassword = UserName_password_and_SSH_private_key_file, KeyOnly = UserName_and_SSH_private_key_file }
 
 		public string hostName = "";
 		public string userName = "";

@@ -14,9 +14,14 @@ namespace Utils.Controls
     /// out-of-range values clamp to the nearer limit; with it false, they wrap to the opposite
     /// limit.
     /// </summary>
-    public class DecimalUpDown : Control, INotifyPropertyChanged
+    public partial class DecimalUpDown : Control, INotifyPropertyChanged
     {
         TextBox Text_txt;
+
+        public DecimalUpDown()
+        {
+            InitializeComponent();
+        }
 
         public event PropertyChangedEventHandler PropertyChanged;
 

@@ -19,9 +19,10 @@ namespace Utils.Controls
     public partial class RichMsgBox : Window
     {
         /// <summary>
-        /// The gap in ButtonKind values leaves 2 unused, and YesNo follows at 4.
+        /// The gap in ButtonKind values leaves 2 unused, and YesNo follows at 4. NoYes and
+        /// NoYesCancel put No first, as the default button.
         /// </summary>
-        public enum ButtonKind { OK, OKCancel, YesNoCancel = 3, YesNo, CustomButtonClose, CustomButtonCancel }
+        public enum ButtonKind { OK, OKCancel, YesNoCancel = 3, YesNo, CustomButtonClose, CustomButtonCancel, NoYes, NoYesCancel }
         /// <summary>
         /// Result Yes=6, No=7 and Cancel=2 match MessageBoxResult's numbering; Close and
         /// CustomButton come after.
@@ -337,6 +338,18 @@ namespace Utils.Controls
                     B2_btn.IsCancel = true;
                     B3_btn.Visibility = Visibility.Collapsed;
                     break;
+                case ButtonKind.NoYes:
+                    B1_btn.Content = T._("No");
+                    B2_btn.Content = T._("Yes");
+                    B1_btn.IsCancel = true;
+                    B3_btn.Visibility = Visibility.Collapsed;
+                    break;
+                case ButtonKind.NoYesCancel:
+                    B1_btn.Content = T._("No");
+                    B2_btn.Content = T._("Yes");
+                    B3_btn.Content = T._("Cancel");
+                    B3_btn.IsCancel = true;
+                    break;
                 case ButtonKind.CustomButtonClose:
                     B1_btn.Content = customButtonText;
                     // NaN width lets the button grow to fit custom text.
@@ -387,6 +400,10 @@ namespace Utils.Controls
                 case ButtonKind.YesNo:
                     rc = Result.Yes;
                     break;
+                case ButtonKind.NoYes:
+                case ButtonKind.NoYesCancel:
+                    rc = Result.No;
+                    break;
                 case ButtonKind.CustomButtonClose:
                 case ButtonKind.CustomButtonCancel:
                     rc = Result.CustomButton;
@@ -406,6 +423,10 @@ namespace Utils.Controls
                 case ButtonKind.YesNoCancel:
                 case ButtonKind.YesNo:
                     rc = Result.No;
+                    break;
+                case ButtonKind.NoYes:
+                case ButtonKind.NoYesCancel:
+                    rc = Result.Yes;
                     break;
                 case ButtonKind.CustomButtonClose:
                     rc = Result.Close;
