@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Drawing.Imaging;
 using System.IO;
 using System.Runtime.InteropServices;
+using Logging;
 
 namespace GPInterfaceNET
 {
@@ -29,15 +30,16 @@ namespace GPInterfaceNET
         private int minWidth = 0;
         private int minHeight = 0;
         private ulong backColor = 0;
+        private decimal dpi = 96;
         private Utils.PixelType pixelType;
         private List<int> padding;
         private string outFile;
 
-        public Utils.RC Build(Utils.IniFile ini)
+        public Utils.RC Build(Logging.IniFile ini)
         {
-            List<string> inlist = ini.GetStringEntriesList("Collage", "F_");
+            List<string> inlist = ini.GetIndexedStrings("Collage", "F_");
             if (inlist.IsNullOrEmpty())
-                return Utils.RC.INVALID_ARGUMENT;
+                return Utils.RC.InvalidParameter;
 
             //count available source pages
             var pagesTotal = 0;
@@ -46,44 +48,45 @@ namespace GPInterfaceNET
             foreach (var inFile in inlist)
             {
                 using (var inImage = new GPImageWrapper())
-                    if (Utils.Succeeded(inImage.Create()))
-                        if (Utils.Succeeded(inImage.LoadFromFile(inFile)))
+                    if (inImage.Create() == Utils.RC.Ok)
+                        if (inImage.LoadFromFile(inFile) == Utils.RC.Ok)
                             pagesTotal += inImage.Info.pages.ToInt32();
             }
-            if (pagesTotal == 0) return Utils.RC.EMPTY_COLLECTION_OPERATION;
+            if (pagesTotal == 0) return Utils.RC.EmptyList;
 
             //read source collage parameters
             var buildMode = (BuildMode)ini.GetInt("Collage", "BuildMode", 1, 0);
-            Utils.Measurement measurement = new Utils.Measurement()
+            Logging.UnitConverter measurement = new Logging.UnitConverter()
             {
-                DPI = ini.GetInt("Collage", "DPI", 96),
-                ValueUnit = ini.GetEnum<Utils.Measurement.Unit>("Collage", "Unit", Utils.Measurement.Unit.inch),
+                Dpi = ini.GetInt("Collage", "DPI", 96),
+                Unit = ini.GetEnum<Logging.UnitConverter.LengthUnit>("Collage", "Unit", Logging.UnitConverter.LengthUnit.Inch),
             };
-            gapX = measurement.ToPixelInt(ini.GetInt("Collage", "GapX", 0));
-            gapY = measurement.ToPixelInt(ini.GetInt("Collage", "GapY", 0));
+            dpi = measurement.Dpi;
+            gapX = measurement.RoundToPixels(ini.GetInt("Collage", "GapX", 0));
+            gapY = measurement.RoundToPixels(ini.GetInt("Collage", "GapY", 0));
             // Padding is left, top, right, bottom; fewer than four values means no padding at all.
             padding = ini.GetIntList("Collage", "Padding");
             if (padding == null || padding.Count < 4)
                 padding = new List<int> { 0, 0, 0, 0 };
-            else for (int i = 0; i < padding.Count; i++) padding[i] = measurement.ToPixelInt(padding[i]);
+            else for (int i = 0; i < padding.Count; i++) padding[i] = measurement.RoundToPixels(padding[i]);
             collageWidth = ini.GetInt("Collage", "CollageWidth", -1);
             collageHeight = ini.GetInt("Collage", "CollageHeight", -1);
-            var paper = Utils.Paper.GetPaperByName(ini.GetString("Collage", "PaperFormat"));
+            var paper = Utils.Paper.PD.FromIni(ini, "Collage", "PaperFormat");
             // A named paper size overrides CollageWidth and CollageHeight.
-            if (paper != null && paper.format != Utils.PaperFormat.Unset)
+            if (paper != null && paper.format != Utils.Paper.Format.Default)
             {
-                var tempMsr = new Utils.Measurement()
+                var tempMsr = new Logging.UnitConverter()
                 {
-                    DPI = measurement.DPI,
-                    ValueUnit = Utils.Measurement.Unit.inch
+                    Dpi = measurement.Dpi,
+                    Unit = Logging.UnitConverter.LengthUnit.Inch
                 };
-                collageWidth = tempMsr.ToPixelInt(paper.inchX);
-                collageHeight = tempMsr.ToPixelInt(paper.inchY);
+                collageWidth = tempMsr.RoundToPixels(paper.inchX);
+                collageHeight = tempMsr.RoundToPixels(paper.inchY);
             }
             if (collageWidth < 0 || collageHeight < 0)
-                return Utils.RC.INVALID_ARGUMENT;
+                return Utils.RC.InvalidParameter;
             bool rotate = ini.GetInt("Collage", "Orientation", 1) == 2;
-            if (rotate) Utils.GenericExtensions.Swap(ref collageWidth, ref collageHeight);
+            if (rotate) RandomUtil.Swap(ref collageWidth, ref collageHeight);
 
             columns = ini.GetInt("Collage", "Columns", -1);
             rows = ini.GetInt("Collage", "Rows", -1);
@@ -92,7 +95,7 @@ namespace GPInterfaceNET
                 // Nearly square grid: 10 pages gives round(3.16) = 3 columns and 4 rows.
                 columns = (int)(Math.Sqrt(pagesTotal) + 0.5);
                 if (columns == 0)
-                    return Utils.RC.INVALID_ARGUMENT;
+                    return Utils.RC.InvalidParameter;
                 rows = (pagesTotal / columns + (pagesTotal % columns == 0 ? 0 : 1));
             }
 
@@ -103,10 +106,10 @@ namespace GPInterfaceNET
                 // Example: width 816, no padding, 3 columns and gapX 10 give (816 / 3) - 10 = 262.
                 cellWidth = (collageWidth - padding[0] - padding[2]) / columns - gapX;
                 if (cellWidth < 1)
-                    return Utils.RC.INVALID_ARGUMENT;
+                    return Utils.RC.InvalidParameter;
                 cellHeight = (collageHeight - padding[1] - padding[3]) / rows - gapY;
                 if (cellHeight < 1)
-                    return Utils.RC.INVALID_ARGUMENT;
+                    return Utils.RC.InvalidParameter;
             }
 
             // The grid needs 262 * 3 + 10 * 2 = 806 in that example; the canvas grows to fit if
@@ -120,7 +123,7 @@ namespace GPInterfaceNET
             pixelType = GPInterface.PixelFormat2PixelType(inPixelFormat);
             backColor = ini.GetULong("Collage", "BackgroundColor", ulong.MaxValue);
             var rc = Create(collageWidth, collageHeight, inPixelFormat, backColor);
-            if (Utils.Failed(rc)) return rc;
+            if (rc != Utils.RC.Ok) return rc;
 
             outFile = ini.GetString("Collage", "OutFile");
 
@@ -129,9 +132,9 @@ namespace GPInterfaceNET
             foreach (var inFile in inlist)
             {
                 rc = AddCell(inFile, ref index);
-                if (Utils.Succeeded(rc))  //sucessfull adding 
+                if (rc == Utils.RC.Ok)  //sucessfull adding 
                     addedCounter++;
-                else if (rc == Utils.RC.OUTFILE_PATH_EMPTY)
+                else if (rc == Utils.RC.BadFilename)
                     break;
                 // In mode 0 each source file ends its page, so files never share a collage page.
                 if (buildMode == BuildMode.OneMultipageImage_to_onePageCollageImage)
@@ -139,22 +142,25 @@ namespace GPInterfaceNET
             }
             // Saves the last partial page; when index is 0 nothing is written, so no empty page is
             // appended.
-            AddPage(ref index, flush: true);
-            if (addedCounter <= 0) return Utils.RC.COLLAGE_MAKING_ERRORS_OCCURED;
+            rc = AddPage(ref index, flush: true);
+            if (rc != Utils.RC.Ok) return rc;
+            if (addedCounter <= 0) return Utils.RC.SomeActionsFailed;
 
-            return Utils.RC.SUCCESS;
+            return Utils.RC.Ok;
         }
 
         public Utils.RC SaveTiffPage()
         {
-            if (outFile.IsNullOrEmpty()) return Utils.RC.OUTFILE_PATH_EMPTY;
-            var ini = new Utils.IniFile();
+            if (outFile.IsNullOrEmpty()) return Utils.RC.BadFilename;
+            var ini = new Logging.IniFile();
             ini.SetString("Image", "OutFilepath", outFile);
             ini.SetInt("Image", "PictureFormat", 901);
             ini.SetInt("Image", "PixelType", (int)pixelType);
+            ini.SetDecimal("Image", "XRes", dpi);
+            ini.SetDecimal("Image", "YRes", dpi);
             // Appending whenever the file exists adds each flushed page after the last; a file
             // left from an earlier run is extended too.
-            ini.SetBool("Image", "Append", Utils.LongFile.Exists(outFile));
+            ini.SetBool("Image", "Append", FileHelper.FileExists(outFile));
             return SaveToFile(ini);
         }
 
@@ -165,35 +171,35 @@ namespace GPInterfaceNET
             if (index >= columns * rows || (index > 0 && flush))
             {
                 var rc = SaveTiffPage();
-                if (Utils.Failed(rc)) return rc;
+                if (rc != Utils.RC.Ok) return rc;
                 rc = FillColor(backColor);
-                if (Utils.Failed(rc)) return rc;
+                if (rc != Utils.RC.Ok) return rc;
                 index = 0;
             }
-            return Utils.RC.SUCCESS;
+            return Utils.RC.Ok;
         }
 
         private Utils.RC AddCell(string filepath, ref int index)
         {
             // Starts a new page first if the previous file filled the grid.
             AddPage(ref index, false);
-            Utils.RC rc = Utils.RC.ERROR_EXCEPTION;
+            Utils.RC rc = Utils.RC.InternalError;
             GCHandle? scan0handle = null;
             try
             {
                 GPImageWrapper cell = new GPImageWrapper();
                 rc = cell.Create();
-                if (Utils.Failed(rc)) return rc;
+                if (rc != Utils.RC.Ok) return rc;
 
                 rc = cell.LoadFromFile(filepath);
-                if (Utils.Failed(rc)) return rc;
+                if (rc != Utils.RC.Ok) return rc;
 
                 for (int page = 0; page < cell.Info.pages.ToInt32(); page++)
                 {
                     if (page > 0)
                     {
                         rc = cell.SeekToPage(page);
-                        if (Utils.Failed(rc)) return rc;
+                        if (rc != Utils.RC.Ok) return rc;
                     }
 
                     // Only larger pages are scaled down to the cell; smaller ones keep their size
@@ -201,7 +207,7 @@ namespace GPInterfaceNET
                     if (cell.Width > cellWidth || cell.Height > cellHeight)
                     {
                         rc = cell.Scale(cellWidth, cellHeight);
-                        if (Utils.Failed(rc)) return rc;
+                        if (rc != Utils.RC.Ok) return rc;
                     }
 
                     var tile = new GPInterface.Data_MemoryPixmap()
@@ -221,7 +227,7 @@ namespace GPInterfaceNET
                     data.mpx.scan0 = scan0handle?.AddrOfPinnedObject() ?? IntPtr.Zero;
 
                     rc = GPInterface.ProcessImage(cell.Handle, GPInterface.TaskId.GetTile, data, out _);
-                    if (Utils.Failed(rc)) return rc;
+                    if (rc != Utils.RC.Ok) return rc;
 
                     var rawTile = new GPInterface.Data_SetRawTile()
                     {
@@ -237,13 +243,13 @@ namespace GPInterfaceNET
                         y0 = padding[1] + index / columns * (cellHeight + gapY) + (cellHeight - cell.Height) / 2 + (collageHeight - minHeight) / 2,
                     };
                     rc = GPInterface.ProcessImage(Handle, GPInterface.TaskId.SetRawTile, rawTile, out _);
-                    if (Utils.Failed(rc)) return rc;
+                    if (rc != Utils.RC.Ok) return rc;
                     // Checked after every placed page, so a file with more pages than cells spills
                     // onto the next collage page.
                     index++;
                     AddPage(ref index, false);
                 }
-                return Utils.RC.SUCCESS;
+                return Utils.RC.Ok;
             }
             catch { }
             finally

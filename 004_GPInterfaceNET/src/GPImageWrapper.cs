@@ -2,6 +2,8 @@ using System;
 using System.Drawing;
 using System.Drawing.Imaging;
 using System.Runtime.InteropServices;
+using Logging;
+using Utils;
 
 namespace GPInterfaceNET
 {
@@ -60,7 +62,7 @@ namespace GPInterfaceNET
         public Utils.RC Create(int width, int height, PixelFormat pf, ulong backgroundColor = 0)
         {
             Utils.RC rc = Create();
-            if (Utils.Failed(rc)) return rc;
+            if (rc != Utils.RC.Ok) return rc;
             // No pixel buffer is handed over (scan0 is zero), only size, pixel type and
             // backgroundColor.
             var taskData = new GPInterface.Data_CreateImage()
@@ -125,7 +127,7 @@ namespace GPInterfaceNET
 
         public Utils.RC LoadFromFile(string filepath)
         {
-            if (filepath.IsNullOrEmpty()) return Utils.RC.INVALID_ARGUMENT;
+            if (filepath.IsNullOrEmpty()) return Utils.RC.InvalidParameter;
             InvalidateInfo();
             GPInterface.Data_LoadFromFile taskData = new GPInterface.Data_LoadFromFile(filepath)
             {
@@ -143,7 +145,7 @@ namespace GPInterfaceNET
 
         public Utils.RC LoadFromMemory(byte[] filebuffer)
         {
-            if (filebuffer.IsNullOrEmpty()) return Utils.RC.INVALID_ARGUMENT;
+            if (filebuffer.IsNullOrEmpty()) return Utils.RC.InvalidParameter;
             InvalidateInfo();
             GCHandle? gch = null;
             try
@@ -167,7 +169,7 @@ namespace GPInterfaceNET
             }
             catch
             {
-                return Utils.RC.ERROR_EXCEPTION;
+                return Utils.RC.InternalError;
             }
             finally
             {
@@ -185,18 +187,18 @@ namespace GPInterfaceNET
             return GPInterface.ProcessImage(image, GPInterface.TaskId.SeekToPage, taskData, out outData);
         }
 
-        public Utils.RC SaveToFile(Utils.IniFile ini)
+        public Utils.RC SaveToFile(Logging.IniFile ini)
         {
             IntPtr ptr = IntPtr.Zero;
-            Utils.RC rc = Utils.RC.ERROR_EXCEPTION;
+            Utils.RC rc = Utils.RC.InternalError;
             try
             {
                 var taskData = new GPInterface.Data_SaveToFile(ini.GetString("Image", "OutFilepath"))
                 {
-                    pictureFormat = (ulong)Utils.Func.ToPictureFormat((Utils.FileType)ini.GetInt("Image", "PictureFormat", 901)),
+                    pictureFormat = (ulong)GPInterface.ToPictureFormat((Utils.FileType)ini.GetInt("Image", "PictureFormat", 901)),
                     pixelType = (uint)ini.GetInt("Image", "PixelType", 50397960),
-                    xres = (float)ini.GetFloat("Image", "XRes", 92.0M, 0),
-                    yres = (float)ini.GetFloat("Image", "YRes", 92.0M, 0),
+                    xres = (float)ini.GetDecimal("Image", "XRes", (decimal)Info.xres, 0),
+                    yres = (float)ini.GetDecimal("Image", "YRes", (decimal)Info.yres, 0),
                     dither = ini.GetBool("Image", "Dithering", true) ? (byte)1 : (byte)0,
                     appendToFile = ini.GetBool("Image", "Append", false) ? (byte)1 : (byte)0
                 };
@@ -232,8 +234,8 @@ namespace GPInterfaceNET
         {
             bitmap = null;
             GpBitmapData pageBd = null;
-            if (IsEmpty()) return Utils.RC.WINDOWS_INVALID_HANDLE;
-            Utils.RC rc = Utils.RC.ERROR_EXCEPTION;
+            if (IsEmpty()) return Utils.RC.InvalidParameter;
+            Utils.RC rc = Utils.RC.InternalError;
             try
             {
                 if (setOpacity)
@@ -244,7 +246,7 @@ namespace GPInterfaceNET
                     if (noAlpha && opacityPercent < 100)
                     {
                         rc = ConvertColorspace(PixelFormat.Format32bppArgb);
-                        if (Utils.Failed(rc)) return rc;
+                        if (rc != Utils.RC.Ok) return rc;
                         noAlpha = false;
                     }
                     if (!noAlpha)
@@ -253,20 +255,20 @@ namespace GPInterfaceNET
                         // gives 65535.
                         ushort alpha = (ushort)(opacityPercent * 65535.0 / 100 + 0.5);
                         rc = Opaque(alpha);
-                        if (Utils.Failed(rc)) return rc;
+                        if (rc != Utils.RC.Ok) return rc;
                     }
                 }
                 // CreateBitmap below is also given Format32bppArgb, so this conversion must stay
                 // in step with it.
                 rc = ConvertColorspace(PixelFormat.Format32bppArgb);//bitmap does not support grayscale images with bitdepth>8, set to 32bppArgb
-                if (Utils.Failed(rc)) return rc;
+                if (rc != Utils.RC.Ok) return rc;
                 rc = GetPageBitmapData(out pageBd);
-                if (Utils.Failed(rc)) return rc;
-                bitmap = Utils.Func.CreateBitmap(pageBd.Data, pageBd.Width, pageBd.Height, PixelFormat.Format32bppArgb);
+                if (rc != Utils.RC.Ok) return rc;
+                bitmap = GPInterface.CreateBitmap(pageBd.Data, pageBd.Width, pageBd.Height, PixelFormat.Format32bppArgb);
             }
             catch
             {
-                rc = Utils.RC.UNDEFINED;
+                rc = Utils.RC.UndefinedError;
             }
             finally
             {
@@ -327,7 +329,7 @@ namespace GPInterfaceNET
             Utils.RC rc = GPInterface.ProcessImage(Handle, GPInterface.TaskId.GetRawTile, taskData, out outData);
             // On failure the pin is released here; on success its ownership passes to pageBd,
             // whose Dispose frees it.
-            if (Utils.Failed(rc))
+            if (rc != Utils.RC.Ok)
             {
                 if (obj.IsAllocated) obj.Free();
                 return rc;

@@ -9,9 +9,9 @@ namespace GPInterfaceNET
     /// </summary>
     public class StrippedImage : GPImageWrapper
     {
-        private Utils.IniFile ini;
+        private Logging.IniFile ini;
 
-        public Utils.RC Create(Utils.IniFile ini)
+        public Utils.RC Create(Logging.IniFile ini)
         {
             this.ini = ini;
             return Create(
@@ -31,11 +31,11 @@ namespace GPInterfaceNET
             int numStripes = ih / ish + (ih % ish > 0 ? 1 : 0);
 
             int lastStripeHeight = ih % ish > 0 ? ih % ish : ish;
-            if (stripeIndex >= numStripes) return Utils.RC.INVALID_ARGUMENT;
+            if (stripeIndex >= numStripes) return Utils.RC.InvalidParameter;
             bool isLast = stripeIndex == (numStripes - 1);
 
             BitmapData bmpData = null;
-            Utils.RC rc = Utils.RC.ERROR_EXCEPTION;
+            Utils.RC rc = Utils.RC.InternalError;
             try
             {
                 bmpData = stripeBmp.LockBits(
