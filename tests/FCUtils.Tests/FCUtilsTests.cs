@@ -332,4 +332,16 @@ public class FCUtilsTests : IDisposable
             Assert.StartsWith($"{i + 1} 0 obj", pdf.Substring(xref[i]));
         Assert.Equal(pdf.IndexOf("xref\n"), int.Parse(pdf.Substring(pdf.IndexOf("startxref\n") + 10).Split('\n')[0]));
     }
+
+    [Fact]
+    public void FilesInfo_DetectsTypeBySignature()
+    {
+        File.WriteAllBytes(PathOf("a.bin"), Utils.Const.GetBlankPDF());
+        File.WriteAllText(PathOf("b.bin"), "plain text");
+        var info = new FilesInfo();
+        Assert.Equal(RC.Ok, info.GetFileType(PathOf("a.bin"), out FileType type, true));
+        Assert.Equal(FileType.Pdf, type);
+        info.GetFileType(PathOf("b.bin"), out type, true);
+        Assert.NotEqual(FileType.Doc, type);
+    }
 }

@@ -55,9 +55,8 @@ namespace Utils
         }
 
         /// <summary>
-        /// Fixed table read by FillList. Entries without a signature string still carry one
-        /// zero-length signature, which matches any file in GetFileTypeBySignature, so the first
-        /// such entry decides whenever no earlier signature matches.
+        /// Fixed table read by FillList. Entries without a signature string carry one zero-length
+        /// signature, which GetFileTypeBySignature skips.
         /// </summary>
         static FileItemInfo[] fileInfoList =
         {
@@ -308,16 +307,13 @@ namespace Utils
                     if (fs.Read(fileStart, 0, fileStart.Length) == 0)
                         return RC.FileHasZeroLength;
 
-                    // Table order matters: an entry with an empty signature, such as the first Doc
-                    // entry, matches any non-empty file, so only entries placed before it are ever
-                    // tested by their real signature.
+                    // Entries with an empty signature, such as the first Doc entry, are skipped.
                     foreach (var iinfo in fileTypesList)
                     {
                         foreach (var sign in iinfo.signs)
                         {
-                            // Compares the first sign.Length bytes of the file with the signature;
-                            // for a zero-length signature this compares nothing.
-                            if (Func.ByteArrayCompare(fileStart, 0, sign, 0, sign.Length))
+                            // Compares the first sign.Length bytes of the file with the signature.
+                            if (sign.Length > 0 && Func.ByteArrayCompare(fileStart, 0, sign, 0, sign.Length))
                             {
                                 result = iinfo.type;
                                 return RC.Ok;
