@@ -41,6 +41,7 @@ Namespace Rebex.Net
         Implements IDisposable
 
         Private ReadOnly m_client As New Pop3Client()
+        Private m_uids As IList(Of String)
 
         ''' <summary>On the standard port: 995 with TLS, 110 without.</summary>
         Public Sub Connect(serverName As String, useSsl As Boolean)
@@ -72,7 +73,10 @@ Namespace Rebex.Net
 
         ''' <summary>The number of the message with this unique ID (UIDL); an unknown ID throws.</summary>
         Public Function GetMessageSequenceNumber(uniqueId As String) As Integer
-            Dim index As Integer = m_client.GetMessageUids().IndexOf(uniqueId)
+            ' The IDs as the session found them: the numbers hold for the whole session, and a
+            ' server leaves the messages marked deleted out of a later UIDL.
+            If m_uids Is Nothing Then m_uids = m_client.GetMessageUids()
+            Dim index As Integer = m_uids.IndexOf(uniqueId)
             If index < 0 Then Throw New InvalidOperationException("No message has the unique ID '" & uniqueId & "'.")
             Return index + 1
         End Function
