@@ -67,12 +67,12 @@ Class LongFilePathIO
             ' On a sharing violation the source is checked for a locking process first, then
             ' the destination; the first non-empty report is added to the message.
             If (CWINAPI.ERROR_SHARING_VIOLATION = n) Then
-                Dim sWho = Utils.Win32.WhoIsLockingAsString(src)
+                Dim sWho = CFileTools.WhoIsLockingAsString(src)
                 If Not (sWho.IsNullOrEmpty) Then
                     eRC = RC.FileIsLocked
                     sMsg &= vbLf & sWho
                 Else
-                    sWho = Utils.Win32.WhoIsLockingAsString(dst)
+                    sWho = CFileTools.WhoIsLockingAsString(dst)
                     If Not (sWho.IsNullOrEmpty) Then
                         eRC = RC.FileIsLocked
                         sMsg &= vbLf & sWho
@@ -98,6 +98,13 @@ Public Class CFileTools
     ''' </summary>
     Public Const m_nMaxPathLen = 218
 
+    ''' <summary>
+    ''' Access asked of CanOpenFile; the values are those of FileAccess.
+    ''' </summary>
+    Public Enum eAccess
+        eRead = FileAccess.Read
+    End Enum
+
     Public Shared Function CombinePath(ByVal sPath1 As String, ByVal sPath2 As String) As String
         ' Either argument being Nothing yields Nothing, not an exception.
         If IsNothing(sPath1) Or IsNothing(sPath2) Then
@@ -106,7 +113,7 @@ Public Class CFileTools
 
         ' An empty first part gets no separator, so the result is just the second part.
         If sPath1.Any Then
-            sPath1 = sPath1.AppendTrailingSlash
+            sPath1 = Utils.Func.AppendTrailingSlash(sPath1)
         End If
         If sPath2.Any Then
             sPath2 = sPath2.TrimStart(New Char() {"\"c, "/"c}) '$ system.path.C.. returns filename if second path starts with "\" or "/" !!!
@@ -152,7 +159,7 @@ Public Class CFileTools
         ' A random name can match an existing folder, so a new one is drawn until it is free.
         Do
             sFolder = CombinePath(sTmpDir, sHelperID & "-" & System.IO.Path.GetRandomFileName())
-        Loop While (sFolder.FolderExists)
+        Loop While (Utils.Func.FolderExists(sFolder))
 
         CreateFolder(sFolder)
 
@@ -161,7 +168,7 @@ Public Class CFileTools
 
 
     Public Shared Sub CreateFolder(ByVal sFolderPath As String)
-        If Not (sFolderPath.CreateFolder) Then
+        If Not (Utils.Func.CreateFolder(sFolderPath)) Then
             Throw New Exception("CreateFolder() is unable to create folder '" & sFolderPath & "'")
         End If
     End Sub
@@ -178,12 +185,33 @@ Public Class CFileTools
         Directory.Exists(sFolderPath)
     End Sub
 
+    ''' <summary>
+    ''' Names the processes that hold the file open (through the Restart Manager), or "" when
+    ''' none is found or the query fails.
+    ''' </summary>
+    Public Shared Function WhoIsLockingAsString(ByVal sFilePath As String) As String
+        Dim lockers As List(Of Process) = Nothing
+        Dim sError As String = Nothing
+        If (Not Logging.WindowsHelper.FindFileLockers(sFilePath, lockers, sError)) OrElse (lockers.Count = 0) Then
+            Return ""
+        End If
+        Dim names As New List(Of String)
+        For Each p As Process In lockers
+            Try
+                names.Add(p.ProcessName & " (PID " & p.Id.ToString() & ")")
+            Catch ex As Exception
+                names.Add("PID " & p.Id.ToString())
+            End Try
+        Next
+        Return "'" & sFilePath & "' is locked by: " & String.Join(", ", names)
+    End Function
+
     Public Shared Function GetFileLength(ByVal sFilePath As String) As Long
-        Return sFilePath.GetFileLength
+        Return FSExtensions.GetFileSize(sFilePath)
     End Function
 
     Public Shared Function IsFileExists(ByVal sSrcPath As String) As Boolean
-        Return sSrcPath.FileExists
+        Return Utils.Func.FileExists(sSrcPath)
     End Function
 
     ''' <summary>
@@ -220,9 +248,9 @@ Public Class CFileTools
             Return (Nothing)
         End If
 
-        ' Only backslash counts as a separator; with none, LastIndexOf gives -1 and the whole
-        ' string is returned.
-        Return sSrcPath.Substring(sSrcPath.LastIndexOf("\") + 1)
+        ' Backslash and slash both separate, as on Windows; with neither, LastIndexOfAny gives -1
+        ' and the whole string is returned.
+        Return sSrcPath.Substring(sSrcPath.LastIndexOfAny({"\"c, "/"c}) + 1)
     End Function
 
     Public Shared Function GetFileDirectory(ByVal sSrcPath As String) As String
@@ -230,7 +258,7 @@ Public Class CFileTools
             Return ("")
         End If
 
-        Dim idx = sSrcPath.LastIndexOf("\")
+        Dim idx = sSrcPath.LastIndexOfAny({"\"c, "/"c})
         If (0 > idx) Then
             Return ("")
         End If
@@ -243,7 +271,7 @@ Public Class CFileTools
             Return ("")
         End If
 
-        Dim idx = sSrcPath.LastIndexOf("\")
+        Dim idx = sSrcPath.LastIndexOfAny({"\"c, "/"c})
         If (0 <= idx) Then
             sSrcPath = sSrcPath.Substring(idx + 1)
         End If

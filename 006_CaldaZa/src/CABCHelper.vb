@@ -2062,7 +2062,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
         Select Case m_PrintSettings.nPaperSizeID
             ' Best fit asks the printer for a media size matching the source page. Any failure
             ' while applying it is ignored, and the ticket keeps its earlier media.
-            Case ITaskProc.EPaperSizeId.svco_SvcoPaperSizeBestFit
+            Case ITaskProc.EPaperSizeId.PageSizeBased
                 Dim pms = m_PrintersAbilities.FindPageMediaSize(m_PrintSettings.sPrinterName, New SizeF(CType(m_fSrcPageWidth, Single), CType(m_fSrcPageHeight, Single)))
                 If Not IsNothing(pms) Then
                     Try

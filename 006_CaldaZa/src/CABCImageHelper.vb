@@ -60,12 +60,12 @@ Class CABCImageHelper
 
     Public Function FillHelperInfo(appInfo As AppsInfo, dataExchange As ITaskProc.CHelperInfo, ls As ITaskProc.CLoadingSettings) As RC
         Select Case dataExchange.procedureID
-            Case EProcID.peCreatePdfPages
+            Case EProcID.GetDocInfo, EProcID.ConvertFile
                 dataExchange.srcFilesList = New List(Of EFileType) From {EFileType.Swf, EFileType.Ps}
                 dataExchange.getInfoMode = New List(Of EGetInfoMode) From {EGetInfoMode.GetPages}
                 Return (RC.Ok)
 
-            ' Every procedure except peCreatePdfPages is reported as having nothing to process.
+            ' Every procedure except GetDocInfo and ConvertFile is reported as having nothing to process.
             Case Else
                 Return (RC.NoErr_NothingToDo)
         End Select

@@ -638,7 +638,7 @@ Friend Class CAsposeCellsHelper
 	Private Function PrintWorkSheet(ByVal ws As Worksheet, ByVal dataExchange As ITaskProc.Print_DataExchange, ByVal ps As PrinterSettings) As Utils.RC
 		CLogging.SpannedMsgToLog(m_sLogFilePath, "CAsposeCellsHelper.PrintWorkSheet() entry")
 
-		Dim wsPS As ITaskProc.CPrinterSettings = dataExchange.PrintSettings
+		Dim wsPS As ITaskProc.CPrintSettings = dataExchange.PrintSettings
 		' The setup must come before SheetRender for the same reason: the page count depends
 		' on it.
 		ChangeWSPageSetup(ws, wsPS.sPrinterName, wsPS.nPaperSizeID, wsPS.nPageOrientation, wsPS.nScaleMode, wsPS.nZoomPercent, wsPS.nColorMode)

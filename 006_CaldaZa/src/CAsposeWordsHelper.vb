@@ -305,8 +305,8 @@ Partial Public Class CAsposeWordsHelper
 				' AsInPrinter leaves Collate at the printer's default.
 				Case ITaskProc.ECollationMode.AsInPrinter
 					' nothing to do
-				Case ITaskProc.ECollationMode.CollationOn, ITaskProc.ECollationMode.CollationOff
-					printerSettings.Collate = ITaskProc.ECollationMode.CollationOn = dataExchange.PrintSettings.nCollate
+				Case ITaskProc.ECollationMode.ByDocuments, ITaskProc.ECollationMode.ByPages
+					printerSettings.Collate = ITaskProc.ECollationMode.ByDocuments = dataExchange.PrintSettings.nCollate
 			End Select
 			printerSettings.Duplex = m_PrintersAbilities.GetDuplex(printerSettings.PrinterName, dataExchange.PrintSettings.nDuplexMode)
 			For Each _section As Aspose.Words.Section In myDoc.Sections
@@ -420,6 +420,51 @@ Partial Public Class CAsposeWordsHelper
 			}
 		}
 		Return 0
+	End Function
+
+	''' <summary>
+	''' Saves the document as the save settings ask: PDF (PDF/A-1a on request, with the user
+	''' password when one is given), DOCX, TIFF or plain text.
+	''' </summary>
+	Private Function ConvertFileInternal(ByRef myDoc As Aspose.Words.Document, ByRef dataExchange As ITaskProc.Convert_DataExchange) As Utils.RC
+		CLogging.SpannedMsgToLog(m_sLogFilePath, "CAsposeWordsHelper.ConvertFileInternal() entry")
+		Dim sOutFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
+		If IsNothing(sOutFileExt) Then
+			Return Utils.RC.InvalidParameter
+		End If
+		Dim so As Aspose.Words.Saving.SaveOptions
+		Select Case dataExchange.SaveSettings.GetType()
+			Case GetType(ITaskProc.CPDFSaveSettings)
+				Dim pdfSettings As ITaskProc.CPDFSaveSettings = DirectCast(dataExchange.SaveSettings, ITaskProc.CPDFSaveSettings)
+				Dim pdfOptions As Aspose.Words.Saving.PdfSaveOptions = DirectCast(Aspose.Words.Saving.SaveOptions.CreateSaveOptions(Aspose.Words.SaveFormat.Pdf), Aspose.Words.Saving.PdfSaveOptions)
+				pdfOptions.Compliance = If(ITaskProc.PDFType.pdfa = pdfSettings.nPDFType, Aspose.Words.Saving.PdfCompliance.PdfA1a, Aspose.Words.Saving.PdfCompliance.Pdf17)
+				If Not String.IsNullOrEmpty(pdfSettings.sDstPassword) Then
+					pdfOptions.EncryptionDetails = New Aspose.Words.Saving.PdfEncryptionDetails(pdfSettings.sDstPassword, Nothing)
+				End If
+				so = pdfOptions
+			Case GetType(ITaskProc.CDOCXSaveSettings)
+				so = Aspose.Words.Saving.SaveOptions.CreateSaveOptions(Aspose.Words.SaveFormat.Docx)
+			Case GetType(ITaskProc.CTIFFSaveSettings)
+				so = Aspose.Words.Saving.SaveOptions.CreateSaveOptions(Aspose.Words.SaveFormat.Tiff)
+			Case GetType(ITaskProc.CTEXTSaveSettings)
+				so = Aspose.Words.Saving.SaveOptions.CreateSaveOptions(Aspose.Words.SaveFormat.Text)
+			Case Else
+				Return Utils.RC.InvalidParameter
+		End Select
+		Dim sOutFile As String = Nothing
+		' When no new path is generated, the target is listed with size 0 and nothing is written.
+		If Not CCommon.GenerateFilePath(New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, ""), m_sLogFilePath, dataExchange.mw, sOutFile, 218) Then
+			dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
+			Return Utils.RC.Ok
+		End If
+		Try
+			myDoc.Save(sOutFile, so)
+		Catch objException As Exception
+			CLogging.ErrorMsgToLog(m_sLogFilePath, "CAsposeWordsHelper.ConvertFileInternal('" & dataExchange.sFile & "') throws an exception: '" & objException.Message & "'")
+			Return Utils.RC.FileSavingFailed
+		End Try
+		dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Nothing, dataExchange.mw.Clone, 0, Nothing))
+		Return Utils.RC.Ok
 	End Function
 
 	Public Overrides Function ConvertFile(ByRef dataExchange As ITaskProc.Convert_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC

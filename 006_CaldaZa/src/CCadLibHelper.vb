@@ -736,7 +736,7 @@ Friend Class CCadLibHelper
     Public Overrides Function FillHelperInfo(ByVal appInfo As Utils.AppsInfo, ByVal dataExchange As ITaskProc.CHelperInfo, ByVal ls As CLoadingSettings) As RC
         Select Case dataExchange.procedureID
             ' Only page counting and conversion of DXF or DWG into PDF are offered.
-            Case ITaskProc.EProcID.GetFilePagesQuantity, ITaskProc.EProcID.ConvertFile
+            Case ITaskProc.EProcID.GetDocInfo, ITaskProc.EProcID.ConvertFile
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Dxf, ITaskProc.EFileType.Dwg}
                 dataExchange.dstFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf}
                 dataExchange.getInfoMode = New List(Of ITaskProc.EGetInfoMode) From {ITaskProc.EGetInfoMode.GetPages}

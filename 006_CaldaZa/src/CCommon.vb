@@ -27,7 +27,8 @@ Public Class CCommon
 		' The path and handler are set on the clone rather than on dataExchange.mw.
 		Dim mw As MacrosWrapper = dataExchange.mw.Clone()
 		mw.srcFilepath = srcFilepath
-		mw.AdditionalMacroshandler = Function(macro As String, param As String) As String
+		mw.AdditionalMacroshandler = Function(macro As String, params As String()) As String
+			Dim param As String = If(params?.Length > 0, params(0), Nothing)
 			Select Case macro.ToLowerInvariant()
 				Case "sppgroup"
 					' The part suffix appears only when pages are split into more than one group.
@@ -281,21 +282,21 @@ not_add_char:
 		' are not used.
 		If (saIncludeMasks.Count = 1 AndAlso saIncludeMasks.First.StartsWith("(_|_)<*>")) Then
 			Dim sMask As String = saIncludeMasks.First.Substring("(_|_)<*>".Length)
-			Dim b As Boolean = sFile.IsMatchFilepathWithWildCards(sMask)
+			Dim b As Boolean = FSExtensions.IsPathWildcardMatch(sFile, sMask)
 			Return b
 		End If
 
 		' Apart from that case, only the file name is matched. Exclude masks are checked only
 		' after an include mask matches.
-		sFile = LongPath.GetFileName(sFile)
+		sFile = LongPath.GetFileNameOnly(sFile)
 
 		For Each sIn As String In saIncludeMasks
-			If (sFile.IsMatchFilenameWithWildCards(sIn)) Then
+			If (Utils.Func.IsMatchFilenameWithWildCards(sFile, sIn, False)) Then
 
 				If (IsNothing(saExcludeMasks)) Then Return True
 
 				For Each sOut In saExcludeMasks
-					If (sFile.IsMatchFilenameWithWildCards(sOut)) Then Return False
+					If (Utils.Func.IsMatchFilenameWithWildCards(sFile, sOut, False)) Then Return False
 				Next
 
 				Return True

@@ -82,7 +82,7 @@ Partial Public Class CDIHelper
                     ' Duplex is used only when the helper reports rcSUCCESS for PrintDuplex. In
                     ' every other case the sheet count is for one-sided printing.
                     Dim bDuplexPrinting As Boolean = If(Not IsNothing(obj), Utils.RC.Ok = obj.FillHelperInfo(ai, hi, ls), False)
-                    dataExchange.nPaperSheets = CCommon.GetPaperSheetsQuantity(dataExchange.nPages, If(bDuplexPrinting, dataExchange.nDuplexMode, ITaskProc.EDuplexMode.eNone), dataExchange.sPrinterName, Me.GetPrintersAbilities())
+                    dataExchange.nPaperSheets = CCommon.GetPaperSheetsQuantity(dataExchange.nPages, If(bDuplexPrinting, dataExchange.nDuplexMode, ITaskProc.EDuplexMode.Simplex), dataExchange.sPrinterName, Me.GetPrintersAbilities())
                 End If
 
             End If

@@ -40,7 +40,7 @@ Partial Public Class CDIHelper
     Private Function GetFileTypeByExt(ByRef dataExchange As ITaskProc.GetInfo_DataExchange) As RC
 
         ' A missing FilesInfo yields eIncorrectData instead of an exception.
-        Dim rc As RC = If(GetFileInfo()?.GetFileType(dataExchange.sFile, dataExchange.nFileType), RC.BadData)
+        Dim rc As RC = If(GetFileInfo()?.GetFileType(dataExchange.sFile, dataExchange.nFileType, False), RC.BadData)
         If (rc = RC.Ok) Then
 
             Return rc
@@ -344,7 +344,7 @@ Partial Public Class CDIHelper
 
         ' The type is detected into a local variable, so dataExchange.nFileType is left
         ' unchanged by this method.
-        rc = If(GetFileInfo()?.GetFileType(dataExchange.sFile, nFileType), RC.BadData)
+        rc = If(GetFileInfo()?.GetFileType(dataExchange.sFile, nFileType, False), RC.BadData)
         If (rc = RC.Ok) Then
 
             Try
@@ -357,25 +357,25 @@ Partial Public Class CDIHelper
                                 RC.BadData)
                     Case _
                         FileType.Dwg,
-                        FileType.eStp,
-                        FileType.eJt,
-                        FileType.ePrc,
-                        FileType.eCatPart,
-                        FileType.eCatProduct,
-                        FileType.eCatShape,
-                        FileType.eCgr,
-                        FileType.eDgn,
+                        FileType.Stp,
+                        FileType.Jt,
+                        FileType.Prc,
+                        FileType.CatPart,
+                        FileType.CatProduct,
+                        FileType.CatShape,
+                        FileType.Cgr,
+                        FileType.Dgn,
                         FileType.Ipt,
-                        FileType.eOfd,
+                        FileType.Ofd,
                         FileType.Asm,
-                        FileType.eModel,
-                        FileType.eDrw,
-                        FileType.e3dm
+                        FileType.Model,
+                        FileType.Drw,
+                        FileType.ThreeDm
                         rc = If(GetHelper(ITaskProc.EHelperID.GPHelper)?.GetFileMetadata(dataExchange, ls),
                                 RC.BadData)
                     Case _
                         FileType.Doc,
-                        FileType.ePps,
+                        FileType.Ppt,
                         FileType.Xls,
                         FileType.Rtf
                         rc = If(GetHelper(ITaskProc.EHelperID.Rebex)?.GetFileMetadata(dataExchange, ls),
@@ -402,7 +402,7 @@ Partial Public Class CDIHelper
     Private Function GetDocumentIdMetadata(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ls As ITaskProc.CLoadingSettings) As RC
 
         Dim nFileType As FileType = FileType.Unknown
-        Dim rc As RC = If(GetFileInfo()?.GetFileType(dataExchange.sFile, nFileType), RC.BadData)
+        Dim rc As RC = If(GetFileInfo()?.GetFileType(dataExchange.sFile, nFileType, False), RC.BadData)
         ' When detection fails, the method returns without clearing the helper folder.
         If (rc <> RC.Ok) Then
 

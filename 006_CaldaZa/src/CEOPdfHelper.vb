@@ -125,11 +125,11 @@ Public Class CEOPdfHelper
 							 ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
 		' Windows Server needs 2012 or later, and client Windows needs Windows 7 or later.
 		If OSVersionInfo.IsServer() Then
-			If OSVersionInfo.VersionNumber < Utils.EWindowsVersion.eWin8_2012 Then
+			If New Version(OSVersionInfo.MajorVersion, OSVersionInfo.MinorVersion) < New Version(6, 2) Then
 				Return Utils.RC.UnsupportedFeature
 			End If
 		Else
-			If OSVersionInfo.VersionNumber < Utils.EWindowsVersion.eWin7 Then
+			If New Version(OSVersionInfo.MajorVersion, OSVersionInfo.MinorVersion) < New Version(6, 1) Then
 				Return Utils.RC.UnsupportedFeature
 			End If
 		End If
@@ -322,10 +322,10 @@ Public Class CEOPdfHelper
 			' AsInPrinter leaves the printer's collation setting as it is.
 			Case ITaskProc.ECollationMode.AsInPrinter
 
-			Case ITaskProc.ECollationMode.Off
+			Case ITaskProc.ECollationMode.ByPages
 				printerSettings.Collate = False
 
-			Case ITaskProc.ECollationMode.On
+			Case ITaskProc.ECollationMode.ByDocuments
 				printerSettings.Collate = True
 		End Select
 
@@ -350,7 +350,7 @@ Public Class CEOPdfHelper
 		' after the wait so the reused view does not collect handlers.
 		AddHandler browser.AfterPrint, AddressOf WebView_AfterPrint
 
-		Select Case FSExtensions.GetExtLower(dataExchange.sFile)
+		Select Case IO.Path.GetExtension(dataExchange.sFile).TrimStart("."c).ToLowerInvariant()
 			' MHT and MHTML keep their document title. Other files get the print job name as
 			' their title.
 			Case "mht", "mhtml"

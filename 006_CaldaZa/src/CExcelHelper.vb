@@ -790,7 +790,7 @@ Partial Class CExcelHelper
           pageSetup.BlackAndWhite = True
         Case EPrinterColorMode.Color
           pageSetup.BlackAndWhite = False
-        Case EPrinterColorMode.AsInDocument
+        Case EPrinterColorMode.AsInPrinter
       End Select
       Dim printHeadings As Object = m_LoadingSettings.GetValue("XLS.PrintHeadings")
       pageSetup.PrintHeadings = printHeadings
@@ -830,6 +830,68 @@ Partial Class CExcelHelper
     Catch ex As Exception
     End Try
     Return True
+  End Function
+
+  ''' <summary>
+  ''' Prints the pages of the print range (its even/odd selection and order applied) of a workbook or
+  ''' a worksheet on the requested printer, one PrintOut per run of consecutive pages.
+  ''' </summary>
+  Private Function PrintOutPages(ByVal target As Object, ByVal nTotalPages As Integer, ByRef dataExchange As Print_DataExchange) As RC
+    Dim ps As CPrintSettings = dataExchange.PrintSettings
+    Dim lstPages As List(Of Integer) = CCommon.GetPagesListFromRanges(nTotalPages, ps.sPageRange, ps.nReverseOrder <> EPrintOrder.Direct, ps.nPageRangeSelection, 1, CBool(m_LoadingSettings.GetValue("SkipRepeatedPages")))
+    If IsNothing(lstPages) OrElse Not lstPages.Any() Then
+      Return RC.EmptyRange
+    End If
+    Try
+      For Each run As CRange In GetPageRuns(lstPages)
+        ' From, To, Copies, Preview, ActivePrinter, PrintToFile, Collate; AsInPrinter leaves Collate out.
+        If ECollationMode.AsInPrinter = ps.nCollate Then
+          target.PrintOut(run.m_nFirst, run.m_nLast, ps.nCopies, False, ps.sPrinterName, False)
+        Else
+          target.PrintOut(run.m_nFirst, run.m_nLast, ps.nCopies, False, ps.sPrinterName, False, ECollationMode.ByDocuments = ps.nCollate)
+        End If
+      Next
+    Catch ex As Exception
+      CLogging.ErrorMsgToLog(m_sLogFilePath, "CExcelHelper.PrintOutPages('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
+      dataExchange.bCanTryAnotherHelper = True
+      Return RC.PrintError
+    End Try
+    dataExchange.nPrintedPages += lstPages.Count * ps.nCopies
+    Return RC.Ok
+  End Function
+
+  Private Function PrintWorkSheet(ByVal ws As Object, ByRef dataExchange As Print_DataExchange) As RC
+    CLogging.SpannedMsgToLog(m_sLogFilePath, "CExcelHelper.PrintWorkSheet() entry")
+    Dim ps As CPrintSettings = dataExchange.PrintSettings
+    ' The page setup comes first: the page count depends on paper, orientation and scaling.
+    ChangeWSPageSetup(ws, ps.sPrinterName, ps.nPaperSizeID, ps.nPageOrientation, ps.nScaleMode, ps.nZoomPercent, ps.nColorMode)
+    Dim nTotalPages As Integer = 0
+    Try
+      nTotalPages = ws.PageSetup.Pages.Count
+    Catch ex As Exception
+      CLogging.ErrorMsgToLog(m_sLogFilePath, "CExcelHelper.PrintWorkSheet('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
+      Return RC.GetPageInfoFailed
+    End Try
+    Return PrintOutPages(ws, nTotalPages, dataExchange)
+  End Function
+
+  Private Function PrintWorkBook(ByVal excelDoc As Object, ByRef dataExchange As Print_DataExchange) As RC
+    CLogging.SpannedMsgToLog(m_sLogFilePath, "CExcelHelper.PrintWorkBook() entry")
+    Dim ps As CPrintSettings = dataExchange.PrintSettings
+    ChangeWBPageSetup(excelDoc, ps.sPrinterName, ps.nPaperSizeID, ps.nPageOrientation, ps.nScaleMode, ps.nZoomPercent, ps.nColorMode)
+    ' The workbook's pages are those of its visible sheets, in sheet order.
+    Dim nTotalPages As Integer = 0
+    Try
+      For Each ws In excelDoc.Worksheets
+        If -1 = ws.Visible Then
+          nTotalPages += ws.PageSetup.Pages.Count
+        End If
+      Next
+    Catch ex As Exception
+      CLogging.ErrorMsgToLog(m_sLogFilePath, "CExcelHelper.PrintWorkBook('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
+      Return RC.GetPageInfoFailed
+    End Try
+    Return PrintOutPages(excelDoc, nTotalPages, dataExchange)
   End Function
 
   Private Function PrintFileInternal(ByRef excelDoc As Object, ByRef dataExchange As Print_DataExchange) As RC
@@ -889,7 +951,7 @@ Partial Class CExcelHelper
       ' header entry in lowercase. For example, with headers {"#File*", "Name"}, the title
       ' "#FilePath" gives "#filepath" and "NAME" gives "name". With no headers, the title is
       ' returned unchanged.
-      If item.Contains("*") AndAlso sTitle.IsMatchTextWithWildCards(item, False) Then
+      If item.Contains("*") AndAlso Logging.FileHelpers.IsWildcardMatch(sTitle, item, False) Then
         Return sTitle.ToLowerInvariant()
       End If
       If String.Equals(sTitle, item, StringComparison.InvariantCultureIgnoreCase) Then

@@ -567,7 +567,7 @@ Partial Friend Class CGPHelper
             Using bc
                 Dim iniFile = New IniFile
                 iniFile.SetInt("Image", "PictureFormat", Utils.FileType.PNG, 0, Nothing)
-                iniFile.SetInt("Image", "PixelType", Utils.PixelType.SEP, 0, Nothing)
+                iniFile.SetInt("Image", "PixelType", Utils.PixelType.AutoDetect, 0, Nothing)
                 nRes = GPInterfaceNET.GPInterface.SaveToFileViaGP(bc, sFileName, iniFile, Nothing, Nothing)
 
                 If nRes <> 0 Then
@@ -593,7 +593,7 @@ Partial Friend Class CGPHelper
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGPImageHelper.Page_AddBarcodeWatermark() throws an exception: '" & ex.Message & "'")
         Finally
-            sFileName.DeleteFile()
+            CFileTools.RemoveFile(sFileName)
         End Try
 
         Return CType(1178814049UI, Utils.RC)

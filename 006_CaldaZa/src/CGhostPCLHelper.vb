@@ -73,7 +73,7 @@ Public Class CGhostPCLHelper
 
             ' Paper size is only forced for ".plt" files whose dimensions could be read; otherwise
             ' the converter's default page size applies.
-            If (FSExtensions.GetExtLower(dataExchange.sFile) = "plt" AndAlso
+            If (IO.Path.GetExtension(dataExchange.sFile).TrimStart("."c).ToLowerInvariant() = "plt" AndAlso
                 FileFormatExtensions.TryGetPLTFileDimensionInDecipoints(dataExchange.sFile, paperWidth, paperLength, errorDescription) = True) Then
                 sAddParams &= String.Format(" -J""@PJL Set PAPERWIDTH={0}"" -J""@PJL Set PAPERLENGTH={1}""", paperWidth, paperLength)
             End If

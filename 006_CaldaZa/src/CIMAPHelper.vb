@@ -188,7 +188,7 @@ Class CIMAPHelper
             End If
             If Not IsNothing(dataExchange.saBodyContains) Then
                 Dim bodyParameters As New Generic.List(Of ImapSearchParameter)
-                For Each str In dataExchange.saBodyContains.saStrings
+                For Each str As String In dataExchange.saBodyContains.saStrings
                     bodyParameters.Add(ImapSearchParameter.Body(str))
                 Next
                 ' A mode other than eAnd or eOr adds no body filter at all.
@@ -201,7 +201,7 @@ Class CIMAPHelper
             End If
             If Not IsNothing(dataExchange.saBodyNotContains) Then
                 Dim bodyParameters As New Generic.List(Of ImapSearchParameter)
-                For Each str In dataExchange.saBodyNotContains.saStrings
+                For Each str As String In dataExchange.saBodyNotContains.saStrings
                     bodyParameters.Add(ImapSearchParameter.Body(str))
                 Next
                 Select Case dataExchange.saBodyNotContains.nConcatenationMode

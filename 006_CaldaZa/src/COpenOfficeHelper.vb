@@ -432,7 +432,7 @@ Friend Class COpenOfficeHelper
     ''' </summary>
     Public Function FillHelperInfo(ByVal appInfo As Utils.AppsInfo, ByVal dataExchange As CHelperInfo, ByVal ls As CLoadingSettings) As RC
         Select Case dataExchange.procedureID
-            Case EProcID.GetInfo, EProcID.Convert, EProcID.Print
+            Case EProcID.GetDocInfo, EProcID.ConvertFile, EProcID.Print
             Case Else
                 Return RC.InternalError
         End Select

@@ -116,9 +116,10 @@ Public Class CPDFiumCommon
 
   Public Shared Function GDIBitmap2PDFBitmap_GP(gpImg As GPInterfaceNET.GPImageWrapper, ByRef rc As Utils.RC, pdfFormat As BitmapFormats, pal As Integer()) As PdfBitmap
     Dim pdfBmp As PdfBitmap = Nothing
-    Using bmpData As New GPInterfaceNET.GpBitmapData()
-      rc = Utils.RC.InternalError
-      rc = gpImg.GetPageBitmapData(bmpData)
+    Dim bmpData As GPInterfaceNET.GpBitmapData = Nothing
+    rc = Utils.RC.InternalError
+    rc = gpImg.GetPageBitmapData(bmpData)
+    Using bmpData
       ' On failure rc carries the status from GetPageBitmapData and Nothing is returned.
       If rc <> Utils.RC.Ok Then
         Return Nothing

@@ -149,7 +149,7 @@ Friend Class CPDFiumHelperList
             For i As Integer = m_PRN_sActualFilePositionInList To itemsList.Count - 1
                 CloseDoc(m_PRN_pdfiumDoc, m_sLogFilePath)
                 m_itemsList(i).nPrintedPages = 0
-                CLogging.TraceMsgToLog(m_sLogFilePath, "File: '" & FSExtensions.ShortenPathUsingMacros(m_itemsList(i).sFilePath) & "'")
+                CLogging.TraceMsgToLog(m_sLogFilePath, "File: '" & m_itemsList(i).sFilePath & "'")
                 retcode = CPDFiumHelper.OpenEncriptedPDF(m_itemsList(i).sFilePath, m_LoadingSettings, saPasswords, m_PRN_pdfiumDoc, mw, m_sSrcPwdValue, m_sLogFilePath, m_sHelperFolder, AddressOf GenerateContentCallback, m_Callback, m_cbData)
                 If retcode = Utils.RC.Ok Then
                     ' One holder per opened document, disposed by CloseDoc.
@@ -247,6 +247,10 @@ Friend Class CPDFiumHelperList
         dataExchange.itemsList = expandedItemsList
 
         For Each grainItem As ITaskProc.CListItemData In dataExchange.itemsList
+            ' A file that is not a PDF is first turned into one, which takes a grain of its own.
+            If Utils.FileType.Pdf <> CPDFiumHelper.GetFileType(grainItem.sFilePath) Then
+                m_cbData.grains.Add(New ITaskProc.CDataCallback.CGrain() With {.pid = ITaskProc.EProcID.ConvertFile, .duration = 0.5D})
+            End If
             If m_ph.IsPagesCollageConfigured(grainItem.PrintSettings) Then
                 ' Progress weights: a collage file splits its share between conversion and
                 ' printing, 0.5 each, while a plain file gives all of it to printing.
@@ -463,7 +467,7 @@ Friend Class CPDFiumHelperList
     ''' </summary>
     Public Overrides Function FillHelperInfo(appInfo As Utils.AppsInfo, dataExchange As ITaskProc.CHelperInfo, ls As ITaskProc.CLoadingSettings) As Utils.RC
         Select Case dataExchange.procedureID
-            Case ITaskProc.EProcID.Print, ITaskProc.EProcID.PrintFile, ITaskProc.EProcID.PrintPages, ITaskProc.EProcID.PrintAsCollage, ITaskProc.EProcID.PrintList
+            Case ITaskProc.EProcID.Print, ITaskProc.EProcID.PrintAsCollage, ITaskProc.EProcID.PrintList
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf, ITaskProc.EFileType.Png, ITaskProc.EFileType.Gif, ITaskProc.EFileType.Tiff, ITaskProc.EFileType.Bmp, ITaskProc.EFileType.Jpeg, ITaskProc.EFileType.Wmf}
                 Return Utils.RC.Ok
             Case Else

@@ -261,7 +261,7 @@ Public Class CPDFiumHelper
             Select Case ex.GetType()
                 Case GetType(System.IO.IOException)
                     If (CType(ex, IOException).GetHResult() And &HFFFF) = 32 Then
-                        Dim busy_msg As String = Utils.Win32.WhoIsLockingAsString(sFile)
+                        Dim busy_msg As String = CFileTools.WhoIsLockingAsString(sFile)
                         If Not busy_msg.IsNullOrEmpty() Then
                             CLogging.ErrorMsgToLog(sLogFilePath, busy_msg)
                         End If
@@ -409,7 +409,6 @@ Public Class CPDFiumHelper
                     Call paramIniFile.SetInt("Image", "PixelType", ss.ts.PixelType, 0, Nothing)
                     Call paramIniFile.SetInt("Image", "PictureFormat", 901, 0, Nothing)
                     Call paramIniFile.SetInt("Image", "TiffCompression", ss.ts.Compression, 0, Nothing)
-                    Call paramIniFile.SetInt("Image", "Dithering", CInt(ss.ts.Dithering), 0, Nothing)
                 Case GetType(ITaskProc.CJPEGSaveSettings)
                     Dim ss As ITaskProc.CJPEGSaveSettings = CType(dataExchange.SaveSettings, ITaskProc.CJPEGSaveSettings)
                     bIsAlphaSupported = False
@@ -510,7 +509,7 @@ Public Class CPDFiumHelper
                                 Return nRes
                             End If
 
-                            If 1 = nActualPagesCounter Then
+                            If pages.Count = nActualPagesCounter Then
                                 dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
                             End If
                         Else
@@ -1231,8 +1230,8 @@ Public Class CPDFiumHelper
 
 
             Call CPDFiumCommon.InsertRoundRect(pdfiumPage, left, bottom, right, top, _
-                                               CCommon.Color2FSColor(action.brushColor.ToSystemDrawingColor()), penWidth, _
-                                               CCommon.Color2FSColor(action.penColor.ToSystemDrawingColor()), penRoundRadius, _
+                                               CCommon.Color2FSColor(Color.FromArgb(CMath.Uint2Int(action.brushColor))), penWidth, _
+                                               CCommon.Color2FSColor(Color.FromArgb(CMath.Uint2Int(action.penColor))), penRoundRadius, _
                                                action.bZOrderForeground)
 
             Dim bRet As Boolean = Pdfium.FPDFPage_GenerateContentEx(pdfiumPage.Handle, IntPtr.Zero, _

@@ -43,7 +43,12 @@ Public Class CPdfSharpHelper
             End If
 
             ' If the helper gives back no file name, the original XPS file is converted as is.
-            Dim sFile As String = CXPSHelper.XPS2MSXPS(dataExchange.sFile, m_sHelperFolder)
+            ' Where WPF's XPS classes can't be loaded (Mono), the call throws instead of returning Nothing.
+            Dim sFile As String = Nothing
+            Try
+                sFile = CXPSHelper.XPS2MSXPS(dataExchange.sFile, m_sHelperFolder)
+            Catch ex As Exception
+            End Try
             If String.IsNullOrEmpty(sFile) Then
                 sFile = dataExchange.sFile
             End If

@@ -101,7 +101,7 @@ Partial Friend Class CPowerPointHelper
         Try
             ' The trailing zeros open the file with no window.
             pptDoc = m_COMSrv.Presentations.Open(sFile, 0, 0, 0)
-            If Not IsComObject(pptDoc) Then
+            If Not CCOMHelper.ValidateObject(pptDoc) Then
                 Return 1179403873
             End If
 
@@ -268,6 +268,62 @@ Partial Friend Class CPowerPointHelper
         Return rc
     End Function
 
+    ''' <summary>
+    ''' Prints the slides of the print range (even/odd selection and order applied) through the
+    ''' presentation's PrintOptions: the requested printer, copies, collation, colour, fit to page and,
+    ''' by the PPT.PrintNotes setting, notes pages; the slides go in as slide-number ranges.
+    ''' </summary>
+    Private Function PrintFileInternal(ByRef pptDoc As Object, ByRef dataExchange As ITaskProc.Print_DataExchange) As Utils.RC
+        CLogging.SpannedMsgToLog(m_sLogFilePath, "CPowerPointHelper.PrintFileInternal() entry")
+        dataExchange.nPrintedPages = 0
+        Dim ps As ITaskProc.CPrintSettings = dataExchange.PrintSettings
+        If ps.nCopies < 1 OrElse String.IsNullOrEmpty(ps.sPrinterName) Then
+            CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal() failed: copies = " & ps.nCopies & ", printer = '" & ps.sPrinterName & "'")
+            Return Utils.RC.InvalidParameter
+        End If
+        If String.IsNullOrEmpty(ps.sPageRange) Then
+            Return Utils.RC.EmptyRange
+        End If
+        Try
+            Dim nSlides As Integer = pptDoc.Slides.Count
+            Dim lstPages As List(Of Integer) = CCommon.GetPagesListFromRanges(nSlides, ps.sPageRange, ps.nReverseOrder <> ITaskProc.EPrintOrder.Direct,
+                                                                              ps.nPageRangeSelection, 1, CBool(m_LoadingSettings.GetValue("SkipRepeatedPages")))
+            If 0 = nSlides OrElse IsNothing(lstPages) OrElse Not lstPages.Any() Then
+                Return Utils.RC.EmptyRange
+            End If
+            Dim po As Object = pptDoc.PrintOptions
+            po.ActivePrinter = ps.sPrinterName
+            po.PrintInBackground = False
+            po.NumberOfCopies = ps.nCopies
+            If ps.nCollate <> ITaskProc.ECollationMode.AsInPrinter Then
+                po.Collate = (ps.nCollate = ITaskProc.ECollationMode.ByDocuments)
+            End If
+            If ps.nColorMode <> ITaskProc.EPrinterColorMode.AsInPrinter Then
+                po.PrintColorType = If(ps.nColorMode = ITaskProc.EPrinterColorMode.Grayscale, Constants.PpPrintColorType.ppPrintBlackAndWhite, Constants.PpPrintColorType.ppPrintColor)
+            End If
+            po.FitToPage = (ps.nScaleMode <> ITaskProc.EScaleMode.AsIs)
+            Select Case CType(m_LoadingSettings.GetValue("PPT.PrintNotes"), ITaskProc.EPPTNotesMode)
+                Case ITaskProc.EPPTNotesMode.pptPrintNotes
+                    po.OutputType = Constants.PpPrintOutputType.ppPrintOutputNotesPages
+                Case ITaskProc.EPPTNotesMode.pptSkipNotes
+                    po.OutputType = Constants.PpPrintOutputType.ppPrintOutputSlides
+            End Select
+            po.RangeType = ppPrintSlideRange
+            po.Ranges.ClearAll()
+            ' The ranges take slide numbers, which start at the presentation's first slide number.
+            For Each run As CRange In CCOMHelper.GetPageRuns(lstPages)
+                po.Ranges.Add(pptDoc.Slides.Item(run.m_nFirst).SlideNumber, pptDoc.Slides.Item(run.m_nLast).SlideNumber)
+            Next
+            pptDoc.PrintOut()
+            dataExchange.nPrintedPages = lstPages.Count * ps.nCopies
+        Catch ex As Exception
+            CLogging.ErrorMsgToLog(m_sLogFilePath, "CPowerPointHelper.PrintFileInternal('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
+            dataExchange.bCanTryAnotherHelper = True
+            Return Utils.RC.PrintError
+        End Try
+        Return Utils.RC.Ok
+    End Function
+
     Public Function CalculateTotalPagesQuantity(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
         m_LoadingSettings = ls
         Return ProcessFile(dataExchange, AddressOf CalculateTotalPagesQuantity)
@@ -285,7 +341,7 @@ Partial Friend Class CPowerPointHelper
 
     Public Function FillHelperInfo(appInfo As Utils.AppsInfo, dataExchange As ITaskProc.CHelperInfo, ls As ITaskProc.CLoadingSettings) As Utils.RC
         Select Case dataExchange.procedureID
-            Case ITaskProc.EProcID.GetPagesQty, ITaskProc.EProcID.Convert, ITaskProc.EProcID.Print, ITaskProc.EProcID.PrintInGrayscale
+            Case ITaskProc.EProcID.GetDocInfo, ITaskProc.EProcID.ConvertFile, ITaskProc.EProcID.Print, ITaskProc.EProcID.PrintInGrayscale
                 dataExchange.externalAppsIDs = New List(Of ITaskProc.EAppID) From {ITaskProc.EAppID.PowerPoint}
                 If dataExchange.checkInstalledApps Then
                     Dim aii As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.PowerPoint)

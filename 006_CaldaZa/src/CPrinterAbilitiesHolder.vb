@@ -200,14 +200,19 @@ Friend MustInherit Class CPrinterAbilitiesHolder
 
 #Region "Public must implement methods"
   Public MustOverride Sub Dispose() Implements IDisposable.Dispose
-  Public MustOverride Function FindPageMediaSize(size As System.Drawing.SizeF) As System.Printing.PageMediaSize
+  ''' <summary>
+  ''' This and GetPrintTicket/GetPrintCapabilities give the System.Printing objects as Object: Mono
+  ''' has no System.Printing, and an override naming its types there stops the holder from loading,
+  ''' System.Drawing printing included.
+  ''' </summary>
+  Public MustOverride Function FindPageMediaSize(size As System.Drawing.SizeF) As Object
   ''' <summary>
   ''' Returns PaperSource object by Task spesified EPaperSourceID
   ''' </summary>
   Public MustOverride Function GetPaperSource(nSourceTrayID As ITaskProc.ESourceTrayId) As PaperSource
   Public MustOverride Function GetLandscape(nPageOrientation As ITaskProc.EPageOrientation) As Boolean
   Public MustOverride Function GetDuplex(nDuplexMode As ITaskProc.EDuplexMode) As Duplex
-  Public MustOverride Function GetResolution(nResolutionID As Integer) As PrinterResolution
+  Public MustOverride Function GetResolution(nResolutionID As Integer) As System.Drawing.Printing.PrinterResolution
   Public MustOverride Function GetPageSettingsStorage(ev As QueryPageSettingsEventArgs) As CPageSettingsStorage
   Public MustOverride Function GetPageSettingsStorage(pageSize As PaperSize) As CPageSettingsStorage
   ''' <summary>
@@ -217,8 +222,8 @@ Friend MustInherit Class CPrinterAbilitiesHolder
   Public MustOverride Sub ChangePrinterSettings(prnSettings As ITaskProc.CPrintSettings, sPrintJobName As String, setPageSourceHandlers As SetPageSourceDelegate)
   Public MustOverride Function Print(qpsHanhler As System.Drawing.Printing.QueryPageSettingsEventHandler, ppeHanhler As System.Drawing.Printing.PrintPageEventHandler) As RC
   Public MustOverride Function Print(sPrintJobName As String, sTempXpsFile As String) As RC
-  Public MustOverride Function GetPrintTicket() As System.Printing.PrintTicket
-  Public MustOverride Function GetPrintCapabilities() As System.Printing.PrintCapabilities
+  Public MustOverride Function GetPrintTicket() As Object
+  Public MustOverride Function GetPrintCapabilities() As Object
   Public MustOverride Function GetDefaultPaperSize() As PaperSize
 
 #End Region

@@ -263,6 +263,42 @@ Partial Friend Class CPublisherHelper
         Return rc
     End Function
 
+    ''' <summary>
+    ''' Prints the pages of the print range (even/odd selection and order applied) on the requested
+    ''' printer, which becomes Publisher's active printer, one PrintOut per run of consecutive pages.
+    ''' </summary>
+    Private Function PrintFileInternal(ByRef pubDoc As Object, ByRef dataExchange As Print_DataExchange) As RC
+        CLogging.SpannedMsgToLog(m_sLogFilePath, "CPublisherHelper.PrintFileInternal() entry")
+        dataExchange.nPrintedPages = 0
+        Dim ps As CPrintSettings = dataExchange.PrintSettings
+        If (ps.nCopies < 1) OrElse String.IsNullOrEmpty(ps.sPrinterName) Then
+            CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal() failed: copies = " & ps.nCopies & ", printer = '" & ps.sPrinterName & "'")
+            Return RC.InvalidParameter
+        End If
+        If String.IsNullOrEmpty(ps.sPageRange) Then
+            Return RC.EmptyRange
+        End If
+        Try
+            Dim lstPages As List(Of Integer) = CCommon.GetPagesListFromRanges(pubDoc.Pages.Count, ps.sPageRange, ps.nReverseOrder <> EPrintOrder.Direct,
+                                                                              ps.nPageRangeSelection, 1, CBool(m_LoadingSettings.GetValue("SkipRepeatedPages")))
+            If IsNothing(lstPages) OrElse Not lstPages.Any() Then
+                Return RC.EmptyRange
+            End If
+            m_COMSrv.ActivePrinter = ps.sPrinterName
+            For Each run As CRange In CCOMHelper.GetPageRuns(lstPages)
+                ' From, To, PrintToFile, Copies, Collate
+                pubDoc.PrintOut(run.m_nFirst, run.m_nLast, False, ps.nCopies, ps.nCollate <> ECollationMode.ByPages)
+            Next
+            dataExchange.nPrintedPages = lstPages.Count * ps.nCopies
+        Catch ex As Exception
+            CLogging.ErrorMsgToLog(m_sLogFilePath,
+                                   "CPublisherHelper.PrintFile('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
+            dataExchange.bCanTryAnotherHelper = True
+            Return RC.PrintError
+        End Try
+        Return RC.OK
+    End Function
+
     Public Function CalculateTotalPagesQuantity(ByRef dataExchange As GetInfo_DataExchange, ls As CLoadingSettings) As RC
         m_LoadingSettings = ls
         ' AddressOf binds to the private two-argument overload that matches
@@ -291,7 +327,7 @@ Partial Friend Class CPublisherHelper
         Dim procId As EProcID = dataExchange.procedureID
 
         Select Case procId
-            Case EProcID.ConvertFile, EProcID.GetInfo, EProcID.Print
+            Case EProcID.ConvertFile, EProcID.GetDocInfo, EProcID.Print
                 dataExchange.externalAppsIDs = New List(Of EAppID) From {EAppID.Publisher}
 
                 ' Without checkInstalledApps, the lists are filled with no check that

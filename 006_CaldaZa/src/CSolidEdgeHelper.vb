@@ -309,7 +309,7 @@ Class CSolidEdgeHelper
     ''' </summary>
     Public Function FillHelperInfo(appInfo As Utils.AppsInfo, dataExchange As ITaskProc.CHelperInfo, ls As ITaskProc.CLoadingSettings) As Utils.RC
         Select Case dataExchange.procedureID
-            Case ITaskProc.EProcID.GetInfo, ITaskProc.EProcID.Convert
+            Case ITaskProc.EProcID.GetDocInfo, ITaskProc.EProcID.ConvertFile
 
                 dataExchange.externalAppsIDs = New List(Of ITaskProc.EAppID) From {ITaskProc.EAppID.SolidEdge}
                 ' The installation check runs only when requested. Otherwise the lists below

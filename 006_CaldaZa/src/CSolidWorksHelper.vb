@@ -218,6 +218,50 @@ Partial Friend Class CSolidWorksHelper
 
         Return retVal
     End Function
+    ''' <summary>
+    ''' Prints the sheets of the print range (even/odd selection and order applied) on the requested
+    ''' printer through PrintOut2; a part or an assembly, which has no sheets, prints as one page.
+    ''' </summary>
+    Private Function PrintFileInternal(ByRef swDoc As Object, ByRef dataExchange As ITaskProc.Print_DataExchange) As Utils.RC
+        CLogging.SpannedMsgToLog(m_sLogFilePath, "CSolidWorksHelper.PrintFileInternal() entry")
+        dataExchange.nPrintedPages = 0
+        Dim ps As ITaskProc.CPrintSettings = dataExchange.PrintSettings
+        If (ps.nCopies < 1) OrElse String.IsNullOrEmpty(ps.sPrinterName) Then
+            CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal() failed: copies = " & ps.nCopies & ", printer = '" & ps.sPrinterName & "'")
+            Return Utils.RC.InvalidParameter
+        End If
+        If String.IsNullOrEmpty(ps.sPageRange) Then
+            Return Utils.RC.EmptyRange
+        End If
+        Dim nSheets As Integer = 1
+        Try
+            nSheets = GetSheetCount(swDoc)
+        Catch ex As Exception
+        End Try
+        Dim lstPages As List(Of Integer) = CCommon.GetPagesListFromRanges(nSheets, ps.sPageRange, ps.nReverseOrder <> ITaskProc.EPrintOrder.Direct,
+                                                                          ps.nPageRangeSelection, 1, CBool(m_LoadingSettings.GetValue("SkipRepeatedPages")))
+        If IsNothing(lstPages) OrElse Not lstPages.Any() Then
+            Return Utils.RC.EmptyRange
+        End If
+        Try
+            If ps.nColorMode <> ITaskProc.EPrinterColorMode.AsInPrinter Then
+                m_COMSrv.SetUserPreferenceIntegerValue(swPageSetupPrinterDrawingColor,
+                    If(ps.nColorMode = ITaskProc.EPrinterColorMode.Grayscale, swPageSetup_BlackAndWhite, swPageSetup_AutomaticDrawingColor))
+            End If
+        Catch ex As Exception
+            CLogging.WarningMsgToLog(m_sLogFilePath, "CSolidWorksHelper.PrintFileInternal() colour setup throws an exception: '" & ex.Message & "'")
+        End Try
+        Try
+            ' PageArray, Copies, Collate, Printer, PrintFileName
+            swDoc.PrintOut2(lstPages.ToArray(), ps.nCopies, ps.nCollate <> ITaskProc.ECollationMode.ByPages, ps.sPrinterName, "")
+            dataExchange.nPrintedPages = lstPages.Count * ps.nCopies
+        Catch ex As Exception
+            CLogging.ErrorMsgToLog(m_sLogFilePath, "CSolidWorksHelper.PrintFile('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
+            dataExchange.bCanTryAnotherHelper = True
+            Return Utils.RC.PrintError
+        End Try
+        Return Utils.RC.Ok
+    End Function
     Public Function CalculateTotalPagesQuantity(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
         m_LoadingSettings = ls
         ' AddressOf picks the private overload whose signature matches FileProcessingFunc.
@@ -233,7 +277,7 @@ Partial Friend Class CSolidWorksHelper
     End Function
     Public Function FillHelperInfo(ByVal appInfo As Utils.AppsInfo, ByVal dataExchange As ITaskProc.CHelperInfo, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
         Select Case dataExchange.procedureID
-            Case ITaskProc.EProcID.GetInfo, ITaskProc.EProcID.Convert, ITaskProc.EProcID.Print
+            Case ITaskProc.EProcID.GetDocInfo, ITaskProc.EProcID.ConvertFile, ITaskProc.EProcID.Print
                 dataExchange.externalAppsIDs = New List(Of ITaskProc.EAppID) From {ITaskProc.EAppID.SolidWorks}
                 ' The installation is checked only on request; a missing entry or a status other
                 ' than Exist gives rcApplicationNotFound.

@@ -346,7 +346,7 @@ Public Class CTEXTHelper
         ' between lines.
         Dim lineSpacing As Decimal = ls.GetValue("TEXT.LineSpacing") * fontSize
         Dim logFnt As CLogFont = ls.GetValue("TEXT.LogFont")
-        Dim bItalic As Boolean = (logFnt.nFlags And CLogFont.EFlags.IsItalic) = CLogFont.EFlags.IsItalic
+        Dim bItalic As Boolean = (logFnt.nFlags And CLogFont.FontFlags.PDFFONT_ITALIC) = CLogFont.FontFlags.PDFFONT_ITALIC
         ' Weights above 400, which is normal weight, are drawn as bold.
         Dim bBold As Boolean = logFnt.nWeight > 400
         Dim codePage As Integer = ls.GetValue("TEXT.CodePage")

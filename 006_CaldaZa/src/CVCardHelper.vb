@@ -516,7 +516,7 @@ Friend Class CVCardHelper
 			saveOptions.UseHighQualityRendering = True
 			saveOptions.UseAntiAliasing = True
 			'Save to File
-			If CCommon.GenerateFilePath(pathGeneratorInfo, m_sLogFilePath, dataExchange.mw, sDstFilePath, LogMessageCodes.TI_INF_END_CONV_FILE_PDF) Then
+			If CCommon.GenerateFilePath(pathGeneratorInfo, m_sLogFilePath, dataExchange.mw, sDstFilePath, 218) Then
 				doc.Save(sDstFilePath, saveOptions)
 				dataExchange.saOutFilesList.Add(New CFileData(sDstFilePath, CFileTools.GetFileLength(sDstFilePath), Nothing, dataExchange.mw.Clone(), 0, Nothing))
 			Else

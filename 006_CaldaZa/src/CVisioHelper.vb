@@ -318,6 +318,43 @@ Partial Class CVisioHelper
 	''' Loading settings are kept on the instance, so concurrent calls on one helper overwrite
 	''' each other's settings.
 	''' </summary>
+	''' <summary>
+	''' Prints the drawing pages of the print range (even/odd selection and order applied) on the
+	''' requested printer, one PrintOut per run of consecutive pages; grayscale prints colours as black.
+	''' </summary>
+	Private Function PrintFileInternal(ByRef visioDoc As Object, ByRef dataExchange As Print_DataExchange) As RC
+		CLogging.SpannedMsgToLog(m_sLogFilePath, "CVisioHelper.PrintFileInternal() entry")
+		dataExchange.nPrintedPages = 0
+		Dim ps As CPrintSettings = dataExchange.PrintSettings
+		If (ps.nCopies < 1) OrElse String.IsNullOrEmpty(ps.sPrinterName) Then
+			CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal() failed: copies = " & ps.nCopies & ", printer = '" & ps.sPrinterName & "'")
+			Return RC.InvalidParameter
+		End If
+		If String.IsNullOrEmpty(ps.sPageRange) Then
+			Return RC.EmptyRange
+		End If
+		Try
+			Dim lstPages As List(Of Integer) = CCommon.GetPagesListFromRanges(visioDoc.Pages.Count, ps.sPageRange, ps.nReverseOrder <> EPrintOrder.Direct, _
+																			  ps.nPageRangeSelection, 1, CBool(m_LoadingSettings.GetValue("SkipRepeatedPages")))
+			If IsNothing(lstPages) OrElse Not lstPages.Any() Then
+				Return RC.EmptyRange
+			End If
+			For Each run As CRange In CCOMHelper.GetPageRuns(lstPages)
+				visioDoc.PrintOut(PrintRange:=visPrintFromTo, FromPage:=run.m_nFirst, ToPage:=run.m_nLast, _
+								  ScaleCurrentViewToPaper:=(ps.nScaleMode <> EScaleMode.AsIs), PrinterName:=ps.sPrinterName, _
+								  Copies:=ps.nCopies, Collate:=(ps.nCollate <> ECollationMode.ByPages), _
+								  ColorAsBlack:=(ps.nColorMode = EPrinterColorMode.Grayscale))
+			Next
+			dataExchange.nPrintedPages = lstPages.Count * ps.nCopies
+		Catch excp As Exception
+			CLogging.ErrorMsgToLog(m_sLogFilePath, _
+									"CVisioHelper.PrintFile('" + dataExchange.sFile + "') throws an exception: '" + excp.Message + "'")
+			dataExchange.bCanTryAnotherHelper = True
+			Return RC.PrintError
+		End Try
+		Return RC.Ok
+	End Function
+
 	Public Function CalculateTotalPagesQuantity(ByRef dataExchange As GetInfo_DataExchange, ByVal ls As CLoadingSettings) As RC
 		m_LoadingSettings = ls
 		Return ProcessFile(dataExchange, New CCOMHelper.FileProcessingFunc(AddressOf CalculateTotalPagesQuantity))
@@ -337,7 +374,7 @@ Partial Class CVisioHelper
 								   ByVal dataExchange As CHelperInfo, _
 								   ByVal ls As CLoadingSettings) As RC
 		Select Case dataExchange.procedureID
-			Case ITaskProc.EProcID.Convert, ITaskProc.EProcID.GetInfo, _
+			Case ITaskProc.EProcID.ConvertFile, ITaskProc.EProcID.GetDocInfo, _
 					ITaskProc.EProcID.Print, ITaskProc.EProcID.PrintInGrayscale
 				dataExchange.externalAppsIDs = New List(Of ITaskProc.EAppID)(New ITaskProc.EAppID() {ITaskProc.EAppID.Visio})
 				If dataExchange.checkInstalledApps Then

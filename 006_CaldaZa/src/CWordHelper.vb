@@ -721,6 +721,133 @@ Friend Class CWordHelper
         Return Utils.RC.Ok
     End Function
 
+    ''' <summary>
+    ''' Saves the document as the save settings ask: PDF (PDF/A on request) or XPS through
+    ''' ExportAsFixedFormat (the first range of the page range), DOCX or Unicode text through SaveAs2.
+    ''' A mail message's MHT gets its header on top and the page size set for mail first.
+    ''' </summary>
+    Private Function ConvertFileInternal(ByRef wordDoc As Object, ByRef dataExchange As ITaskProc.Convert_DataExchange) As Utils.RC
+        CLogging.SpannedMsgToLog(m_sLogFilePath, "CWordHelper.ConvertFileInternal() entry")
+
+        Dim sOutFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
+        If IsNothing(sOutFileExt) Then
+            Return Utils.RC.InvalidConversion
+        End If
+
+        Dim sOutFile As String = Nothing
+        If Not CCommon.GenerateFilePath(New CPathGeneratorInfo(dataExchange.SaveSettings.nOverwriteExistingFile, dataExchange.sFile, sOutFileExt, 0,
+                                                               dataExchange.SaveSettings.sOutFolder, 0, ""), m_sLogFilePath, dataExchange.mw, sOutFile, 218) Then
+            dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
+            Return Utils.RC.Ok
+        End If
+
+        AddMessageHeader(wordDoc, dataExchange._sMessageHeader)
+        If TypeOf dataExchange.SaveSettings Is ITaskProc.CMultipageSaveSettings Then
+            ' The page creation size is in inches, Word's page size in points.
+            With DirectCast(dataExchange.SaveSettings, ITaskProc.CMultipageSaveSettings)
+                If .pageCreationWidth > 0 OrElse .pageCreationHeight > 0 Then
+                    ChangeCanwasSize(wordDoc, CSng(.pageCreationWidth * 72), CSng(.pageCreationHeight * 72))
+                End If
+            End With
+        End If
+
+        Try
+            Select Case dataExchange.SaveSettings.GetType()
+                Case GetType(ITaskProc.CPDFSaveSettings), GetType(ITaskProc.CXPSSaveSettings)
+                    Dim bPDF As Boolean = TypeOf dataExchange.SaveSettings Is ITaskProc.CPDFSaveSettings
+                    Dim bPdfA As Boolean = bPDF AndAlso ITaskProc.PDFType.pdfa = dataExchange.SaveSettings.nPDFType
+                    Dim nRange As Integer = wdExportAllDocument
+                    Dim nFrom As Integer = 1
+                    Dim nTo As Integer = 1
+                    Dim sPageRange As String = dataExchange.SaveSettings.sPageRange
+                    If Not String.IsNullOrEmpty(sPageRange) AndAlso String.Compare(sPageRange, sAllPages, True) <> 0 Then
+                        Dim ranges As New CRangesCollection()
+                        ranges.Add(CCommon.GetAdoptedPageRange(sPageRange, GetPagesCount(wordDoc), 1, CBool(m_LoadingSettings.GetValue("SkipRepeatedPages"))))
+                        If ranges.GetItemsQuantity() < 1 Then
+                            Return Utils.RC.EmptyRange
+                        End If
+                        nRange = wdExportFromTo
+                        nFrom = ranges.GeItem(0).m_nFirst
+                        nTo = ranges.GeItem(0).m_nLast
+                    End If
+                    ' OutputFileName, ExportFormat, OpenAfterExport, OptimizeFor, Range, From, To, Item,
+                    ' IncludeDocProps, KeepIRM, CreateBookmarks, DocStructureTags, BitmapMissingFonts, UseISO19005_1
+                    wordDoc.ExportAsFixedFormat(sOutFile, If(bPDF, wdExportFormatPDF, wdExportFormatXPS), False, wdExportOptimizeForPrint,
+                                                nRange, nFrom, nTo, wdExportDocumentContent, True, True,
+                                                CInt(m_LoadingSettings.GetValue("DOC.ExportCreateBookmarks")), True, True, bPdfA)
+                Case GetType(ITaskProc.CDOCXSaveSettings)
+                    wordDoc.SaveAs2(sOutFile, wdFormatDocumentDefault)
+                Case GetType(ITaskProc.CTEXTSaveSettings)
+                    Const wdFormatUnicodeText As Integer = 7
+                    wordDoc.SaveAs2(sOutFile, wdFormatUnicodeText)
+                Case Else
+                    Return Utils.RC.InvalidConversion
+            End Select
+        Catch ex As Exception
+            CLogging.ErrorMsgToLog(m_sLogFilePath, "CWordHelper.ConvertFileInternal('" + dataExchange.sFile + "') throws an exception: '" + ex.Message + "'")
+            Return Utils.RC.FileConvertingFailed
+        End Try
+
+        dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Nothing, dataExchange.mw.Clone(), 0, Nothing))
+        Return Utils.RC.Ok
+    End Function
+
+    ''' <summary>
+    ''' Prints the pages of the print range (even/odd selection applied) on the requested printer,
+    ''' which becomes Word's active printer, through the document's PrintOut.
+    ''' </summary>
+    Private Function PrintFileInternal(ByRef wordDoc As Object, ByRef dataExchange As ITaskProc.Print_DataExchange) As Utils.RC
+        CLogging.SpannedMsgToLog(m_sLogFilePath, "CWordHelper.PrintFileInternal() entry")
+        dataExchange.nPrintedPages = 0
+        Dim ps As ITaskProc.CPrintSettings = dataExchange.PrintSettings
+        If ps.nCopies < 1 Then
+            CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal() failed: m_nCopiesToPrint = " & ps.nCopies)
+            Return Utils.RC.InvalidParameter
+        End If
+        If String.IsNullOrEmpty(ps.sPrinterName) Then
+            CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal() failed: Invalid printer name")
+            Return Utils.RC.InvalidParameter
+        End If
+        If String.IsNullOrEmpty(ps.sPageRange) Then
+            Return Utils.RC.EmptyRange
+        End If
+
+        Try
+            m_COMSrv.ActivePrinter = ps.sPrinterName
+        Catch ex As Exception
+            CLogging.ErrorMsgToLog(m_sLogFilePath, "CWordHelper.PrintFileInternal(): ActivePrinter = '" + ps.sPrinterName + "' failed: '" + ex.Message + "'")
+            Return Utils.RC.InvalidPrinterName
+        End Try
+
+        Try
+            If ps.nPageOrientation <> ITaskProc.EPageOrientation.AsInDocument Then
+                wordDoc.PageSetup.Orientation = If(m_PrintersAbilities.GetLandscape(ps.sPrinterName, ps.nPageOrientation), wdOrientLandscape, wdOrientPortrait)
+            End If
+            m_COMSrv.Options.PrintReverse = (ps.nReverseOrder <> ITaskProc.EPrintOrder.Direct)
+        Catch ex As Exception
+            CLogging.WarningMsgToLog(m_sLogFilePath, "CWordHelper.PrintFileInternal() page setup throws an exception: '" + ex.Message + "'")
+        End Try
+
+        Dim lstPages As List(Of Integer) = CCommon.GetPagesListFromRanges(GetPagesCount(wordDoc), ps.sPageRange, False, ps.nPageRangeSelection, 1,
+                                                                          CBool(m_LoadingSettings.GetValue("SkipRepeatedPages")))
+        If IsNothing(lstPages) OrElse Not lstPages.Any() Then
+            Return Utils.RC.EmptyRange
+        End If
+
+        Try
+            ' Word takes the pages as its Pages text ("1,3,4,5"); only ByPages prints uncollated, as Word's own default is collated.
+            wordDoc.PrintOut(Background:=False, Range:=wdPrintRangeOfPages, Copies:=ps.nCopies, Pages:=CCommon.ListToString(lstPages),
+                             PageType:=wdPrintAllPages, Collate:=(ps.nCollate <> ITaskProc.ECollationMode.ByPages))
+        Catch ex As Exception
+            CLogging.ErrorMsgToLog(m_sLogFilePath, "CWordHelper.PrintFileInternal('" + dataExchange.sFile + "') throws an exception: '" + ex.Message + "'")
+            dataExchange.bCanTryAnotherHelper = True
+            Return Utils.RC.PrintError
+        End Try
+
+        dataExchange.nPrintedPages = lstPages.Count * ps.nCopies
+        Return Utils.RC.Ok
+    End Function
+
     Public Function CalculateTotalPagesQuantity(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ByVal ls As ITaskProc.CLoadingSettings) As Utils.RC
         m_LoadingSettings = ls
         Return ProcessFile(dataExchange, AddressOf CalculateTotalPagesQuantity)

@@ -354,7 +354,7 @@ Class CXPSHelper
             pt.CopyCount = dataExchange.PrintSettings.nCopies
 
             Select Case (dataExchange.PrintSettings.nCollate)
-                Case ITaskProc.ECollationMode.None
+                Case ITaskProc.ECollationMode.ByPages
                     If (pc.CollationCapability.Contains(Collation.Uncollated)) Then
                         pt.Collation = Collation.Uncollated
                     End If

@@ -372,7 +372,7 @@ Friend Class CZebraHelper : Implements IDisposable
     Public Function FillHelperInfo(ByVal appInfo As Utils.AppsInfo, ByVal dataExchange As ITaskProc.CHelperInfo, ByVal ls As CLoadingSettings) As Utils.RC
         ' Only page counting and conversion to PDF are served by this helper.
         Select Case dataExchange.procedureID
-            Case ITaskProc.EProcID.getFilesQty, ITaskProc.EProcID.convertFileToPDF
+            Case ITaskProc.EProcID.GetDocInfo, ITaskProc.EProcID.ConvertFile
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Zpl}
                 dataExchange.dstFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf}
                 dataExchange.getInfoMode = New List(Of ITaskProc.EGetInfoMode) From {ITaskProc.EGetInfoMode.GetPages}

@@ -15,6 +15,11 @@ Public Class Constants
 	''' </summary>
 	Public Const nTimeoutDefault As Integer = 600000 ' milliseconds
 
+	''' <summary>
+	''' Separates the arguments of a helper program's command line.
+	''' </summary>
+	Public Const COMMAND_LINE_SEPARATOR As String = " "
+
 #Region "MS Office Constants"
 
 	Public Const msoFalse As Integer = 0

@@ -362,7 +362,7 @@ Friend Class CCorelDrawHelper
         ' output only, and page count as the only information mode.
         Select Case dataExchange.procedureID
 
-            Case EProcID.Convert, EProcID.GetInfo
+            Case EProcID.ConvertFile, EProcID.GetDocInfo
                 dataExchange.externalAppsIDs = New List(Of EAppID) From {EAppID.CorelDRAW}
 
                 If dataExchange.checkInstalledApps Then

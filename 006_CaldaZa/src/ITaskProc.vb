@@ -278,6 +278,10 @@ Public Interface ITaskProc
         eOr = 1
     End Enum
 
+    Enum EConvertSubDocsToFiles
+        eNone = 0
+    End Enum
+
     Enum EDOCExportCreateBookmarks
         wdExportCreateNoBookmarks = 0
         wdExportCreateHeadingBookmarks = 1
@@ -3073,7 +3077,7 @@ Public Interface ITaskProc
              {MSG_HeaderFontName, "Arial"},
              {MsgExtractAttachmentsHelperId, EHelperID.Rebex},
              {MSG_PageBreakAfterMessageHeader, False},
-             {RasterImageHelperId, Utils.RasterImageHelperId.Undefined},
+             {RasterImageHelperId, CType(-1, Utils.RasterImageHelperId)},
              {RebexMHT2PDFHelperId, EHelperID.AsposeWords},
              {SkipRepeatedPages, False},
              {SharePointIDReaderHelper, EHelperID.AsposeWords},
