@@ -396,6 +396,7 @@ namespace Const
 		QT,
 		InDesign = 221,
 		KOMPAS = 222,
+		Local_XIP = 223,	// the local OCR engine whose service pack DocuFreezer's load report checks
 
 		Unknown = -1
 	}

@@ -188,6 +188,10 @@ namespace Utils
 		{
 			return ((RC)rc).GetDescription();
 		}
+		public static string GetErrorCodeString(RC rc)
+		{
+			return rc.GetDescription();
+		}
 
 		#region Files and folders (long paths through Logging); true on success
 

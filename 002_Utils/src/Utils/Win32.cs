@@ -627,6 +627,53 @@ namespace Utils
 			Process.Start(new ProcessStartInfo(fileOrUrl) { UseShellExecute = true });
 		}
 
+		/// <summary>Opens Explorer on the file's folder with the file selected.</summary>
+		public static void ExploreFile(IntPtr owner, string filePath)
+		{
+			try { Process.Start("explorer.exe", "/select,\"" + filePath + "\""); } catch { }
+		}
+
+		[DllImport("kernel32.dll", CharSet = CharSet.Unicode, SetLastError = true)]
+		private static extern uint GetLongPathNameW(string shortPath, StringBuilder longPath, uint bufferSize);
+
+		/// <summary>The path with its short (8.3) names made long; the path as given when that fails.</summary>
+		public static string GetLongPathName(string path)
+		{
+			try
+			{
+				var buffer = new StringBuilder(32768);
+				uint length = GetLongPathNameW(path, buffer, (uint)buffer.Capacity);
+				if (length > 0 && length < buffer.Capacity)
+					return buffer.ToString();
+			}
+			catch { }
+			return path;
+		}
+
+		/// <summary>A registry value from the 64-bit view, else from the 32-bit one; defaultValue when neither holds it.</summary>
+		public static object RegGetValue_32_64(RegistryHive hive, string path, string name, object defaultValue)
+		{
+			return RegGetValue(hive, path, name, null, RegistryView.Registry64) ?? RegGetValue(hive, path, name, defaultValue, RegistryView.Registry32);
+		}
+
+		/// <summary>
+		/// Picks a folder (BrowseFolderDialog) with a box for the file types to take from it
+		/// (e.g. "*.doc; *.pdf"; empty means allFiles, "*.*"). False when cancelled.
+		/// </summary>
+		public static bool BrowseForFolderDialog(IntPtr owner, out string folder, string filter, ref string fileTypes, string fileTypesLabel, string initialFolder, string title, string allFiles)
+		{
+			folder = null;
+			var dlg = new BrowseFolderDialog { Parent = owner, DialogTitle = title, Description = fileTypesLabel, AddFileTypesControl = true,
+											   FileTypes = string.IsNullOrEmpty(fileTypes) ? "*.*" : fileTypes };
+			if (!string.IsNullOrEmpty(initialFolder))
+				dlg.SelectedPath = initialFolder;
+			if (!dlg.ShowDialog())
+				return false;
+			folder = dlg.SelectedPath;
+			fileTypes = string.IsNullOrEmpty(dlg.FileTypes) ? "*.*" : dlg.FileTypes;
+			return true;
+		}
+
 		/// <summary>
 		/// Ends a process. True when it had to be killed and ended; false with afterCloseMsg when it
 		/// had already ended on its own (after a close request), false with errorDetails when it

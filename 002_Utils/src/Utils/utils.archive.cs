@@ -20,6 +20,7 @@ namespace Utils
             public long size;
             public DateTime lastModifiedTime;
             public DateTime mailDeliveryTime; // of a mail attachment (GetAttachments)
+            public int duplicateIndex = -1; // which of several same-named entries of one archive
             public List<Entry> extra;
         }
 

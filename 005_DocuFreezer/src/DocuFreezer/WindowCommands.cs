@@ -1,6 +1,6 @@
 using System.Windows.Input;
 
-namespace DocuFreezer
+namespace DocuFreezer.Expressions
 {
     /// <summary>
     /// Routed commands for the main window, each owned by the window type so the window can bind
@@ -18,43 +18,54 @@ namespace DocuFreezer
 
         public static RoutedCommand EditIniFile_Command
         {
-            get => null;
-            set { }
+            get => m_FilterStruct;
+            set { m_FilterStruct = value; }
         }
 
         public static RoutedCommand DisableMock()
         {
-            return null;
+            return _ParamStruct;
         }
 
         public static void PrepareMock(RoutedCommand value)
         {
+            _ParamStruct = value;
         }
+
+        /// <summary>The low-level settings editor (accessors DisableMock/PrepareMock).</summary>
+        public static RoutedCommand EditLowLevelSettings_Command
+        {
+            get => DisableMock();
+            set => PrepareMock(value);
+        }
+
+        /// <summary>Shows or hides the engine's window: the ShowTaskLauncher command.</summary>
+        public static RoutedCommand SwitchVisibility_Command => ShowTaskLauncher_Command;
 
         public static RoutedCommand ViewLog_Command
         {
-            get => null;
-            set { }
+            get => m_FacadeStruct;
+            set { m_FacadeStruct = value; }
         }
         public static RoutedCommand ShowTaskLauncher_Command
         {
-            get => null;
-            set { }
+            get => m_DecoratorStruct;
+            set { m_DecoratorStruct = value; }
         }
         public static RoutedCommand RemoveSelected_Command
         {
-            get => null;
-            set { }
+            get => _ReaderStruct;
+            set { _ReaderStruct = value; }
         }
         public static RoutedCommand Debug_Command
         {
-            get => null;
-            set { }
+            get => _ProxyStruct;
+            set { _ProxyStruct = value; }
         }
         public static RoutedCommand PasteFiles_Command
         {
-            get => null;
-            set { }
+            get => factoryStruct;
+            set { factoryStruct = value; }
         }
 
         /// <summary>
@@ -63,28 +74,31 @@ namespace DocuFreezer
         /// </summary>
         static WindowCommands()
         {
-            EditIniFile_Command = new RoutedCommand("EditIniFile_Command", typeof(DocuFreezer.Windows.ScreenStruct));
+            EditIniFile_Command = new RoutedCommand("EditIniFile_Command", typeof(Status));
             // Alt+Ctrl is used for each tool command so that it does not clash with common
             // Ctrl-only shortcuts.
             EditIniFile_Command.InputGestures.Add(new KeyGesture(Key.I, ModifierKeys.Alt | ModifierKeys.Control));
 
-            ViewLog_Command = new RoutedCommand("ViewLog_Command", typeof(DocuFreezer.Windows.ScreenStruct));
+            ViewLog_Command = new RoutedCommand("ViewLog_Command", typeof(Status));
             ViewLog_Command.InputGestures.Add(new KeyGesture(Key.L, ModifierKeys.Alt | ModifierKeys.Control));
 
-            ShowTaskLauncher_Command = new RoutedCommand("ShowTaskLauncher_Command", typeof(DocuFreezer.Windows.ScreenStruct));
+            ShowTaskLauncher_Command = new RoutedCommand("ShowTaskLauncher_Command", typeof(Status));
             ShowTaskLauncher_Command.InputGestures.Add(new KeyGesture(Key.T, ModifierKeys.Alt | ModifierKeys.Control));
 
             // No key gesture is added, so this command can only be invoked from a bound control.
-            RemoveSelected_Command = new RoutedCommand("RemoveSelected_Command", typeof(DocuFreezer.Windows.ScreenStruct));
+            RemoveSelected_Command = new RoutedCommand("RemoveSelected_Command", typeof(Status));
 
-            Debug_Command = new RoutedCommand("Debug_Command", typeof(DocuFreezer.Windows.ScreenStruct));
+            Debug_Command = new RoutedCommand("Debug_Command", typeof(Status));
             Debug_Command.InputGestures.Add(new KeyGesture(Key.D, ModifierKeys.Alt | ModifierKeys.Control));
 
-            PasteFiles_Command = new RoutedCommand("PasteFiles_Command", typeof(DocuFreezer.Windows.ScreenStruct));
+            PasteFiles_Command = new RoutedCommand("PasteFiles_Command", typeof(Status));
             // Ctrl+V and Shift+Insert are both added so that either standard paste key pastes
             // files.
             PasteFiles_Command.InputGestures.Add(new KeyGesture(Key.V, ModifierKeys.Control));
             PasteFiles_Command.InputGestures.Add(new KeyGesture(Key.Insert, ModifierKeys.Shift));
+
+            EditLowLevelSettings_Command = new RoutedCommand("EditLowLevelSettings_Command", typeof(Status));
+            EditLowLevelSettings_Command.InputGestures.Add(new KeyGesture(Key.S, ModifierKeys.Alt | ModifierKeys.Control));
         }
     }
 }

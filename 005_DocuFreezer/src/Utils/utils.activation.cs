@@ -422,7 +422,7 @@ namespace Utils
 
         public string GetUrl()
         {
-            string winName = OSVersionInfo.Name + (Environment.Is64BitOperatingSystem ? "x64" : "x32");
+            string winName = OSVersionInfo.ProductName + (Environment.Is64BitOperatingSystem ? "x64" : "x32");
             // Serial and AuthID are inserted without URL encoding. The default grouping of 6 is
             // used for the serial.
             return "https://activation.example/activation.php?RegKey=" + GetSerial() + "&AuthID=" + GetAuthID() + "&WinVer=" + winName;
@@ -514,7 +514,7 @@ namespace Utils
         /// </summary>
         public static string GetUserAgent(string title, int verMajor, int verMinor, string liсense, int custom_data, string regkey)
         {
-            string winName = OSVersionInfo.Name + (Environment.Is64BitOperatingSystem ? "x64" : "x32");
+            string winName = OSVersionInfo.ProductName + (Environment.Is64BitOperatingSystem ? "x64" : "x32");
             string format = "{0} {1}.{2}.{3} ({4}; {5}; {6}{7}) {8}";
             return string.Format(format, title, verMajor, verMinor,
                 GetHardwareCRCAsString(), winName, CultureInfo.CurrentCulture.Name, liсense, custom_data, regkey?? "");

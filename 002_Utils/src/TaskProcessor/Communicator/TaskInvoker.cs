@@ -173,6 +173,8 @@ namespace TaskProcessor.Communicator
 
 // Settings UI
 
+		/// <summary>What happens to a source file after processing; the numbers of Tp_PostProcessFilesAction.Action.</summary>
+		public enum PostProcessFilesAction { LeaveInPlace = 0, Delete = 1, Move = 2, Copy = 3 }
         public Tp_PostProcessFilesAction passedFilesAction = new Tp_PostProcessFilesAction();
         public Tp_PostProcessFilesAction failedFilesAction = new Tp_PostProcessFilesAction();
 

@@ -12,9 +12,14 @@ namespace Utils.Localization
 		/// </summary>
 		public static Localization Catalog;
 
+		/// <summary>
+		/// False leaves texts as written (e.g. while settings are logged); true translates them.
+		/// </summary>
+		public static bool Enabled = true;
+
 		public static string _(string text, string context = "")
 		{
-			return Catalog?.GetString(text, context ?? "") ?? text;
+			return (Enabled ? Catalog?.GetString(text, context ?? "") : null) ?? text;
 		}
 	}
 }

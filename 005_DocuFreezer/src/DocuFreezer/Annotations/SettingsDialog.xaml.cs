@@ -91,8 +91,8 @@ namespace DocuFreezer.Annotations
             // Only these languages are offered, each keyed by its enum name.
             OCRLanguage[] languages = new[]
                                           {
-                                              OCRLanguage.Chinese, OCRLanguage.Japanese, OCRLanguage.English, OCRLanguage.French,
-                                              OCRLanguage.German, OCRLanguage.Italian, OCRLanguage.Protuguese, OCRLanguage.Spanish,
+                                              OCRLanguage.ChineseSimplified, OCRLanguage.Japanese, OCRLanguage.English, OCRLanguage.French,
+                                              OCRLanguage.German, OCRLanguage.Italian, OCRLanguage.Portuguese, OCRLanguage.Spanish,
                                               OCRLanguage.Turkish
                                           };
             foreach (OCRLanguage ocrLanguage in languages)
@@ -112,7 +112,7 @@ namespace DocuFreezer.Annotations
                 valueService.product.MoveProccesor();
                 // m_CollectionService is the working set every tab edits; _InfoService holds the
                 // defaults that Reset to default loads from.
-                m_CollectionService = valueService.product.Clone();
+                m_CollectionService = valueService.product.CloneFiltered();
                 _InfoService = valueService.product.PopProccesor(valueService);
                 CustomizeSingleton();
                 // The tab handler is attached only after the first load, so the remembered tab
@@ -183,25 +183,25 @@ namespace DocuFreezer.Annotations
             // Types without a panel of their own show the generic one.
             switch (m_BridgeService)
             {
-                case FileType.PDF:
+                case FileType.Pdf:
                     pdf.Visibility = Visibility.Visible;
                     break;
                 case FileType.Jpeg:
                     jpg.Visibility = Visibility.Visible;
                     break;
-                case FileType.PNG:
+                case FileType.Png:
                     png.Visibility = Visibility.Visible;
                     break;
-                case FileType.TIFF:
+                case FileType.Tiff:
                     tiff.Visibility = Visibility.Visible;
                     break;
-                case FileType.DOCX:
+                case FileType.DocX:
                     docX.Visibility = Visibility.Visible;
                     break;
-                case FileType.TXT:
+                case FileType.Text:
                     text.Visibility = Visibility.Visible;
                     break;
-                case FileType.XPS:
+                case FileType.Xps:
                     xps.Visibility = Visibility.Visible;
                     break;
                 default:
@@ -419,7 +419,7 @@ namespace DocuFreezer.Annotations
             m_BridgeService = (FileType)(-1);
             SelectedDocumentType =
                 m_CollectionService.GetFileType(
-                    "Convert", "OutFormat", ((TaskInvoker)valueService._Task).fileInfo).FileType2String();
+                    "Convert", "OutFormat", ((TaskInvoker)valueService._Task).fileInfo, 0, FileType.Pdf).FileType2String();
 
             #region Jpeg
             string section = "OutFormat_Jpeg";
@@ -466,7 +466,7 @@ namespace DocuFreezer.Annotations
                 // SpanishInverted is never shown here; saving adds it back whenever English is
                 // selected.
                 foreach (OCRLanguage language in from language in list
-                                                 where language != OCRLanguage.SpanishInverted
+                                                 where language != OCRLanguage.SpanishOld
                                                  select language)
                 {
                     m_UtilsService.Add(
@@ -476,7 +476,7 @@ namespace DocuFreezer.Annotations
             // A missing or empty list falls back to Chinese.
             if (m_UtilsService.IsNullOrEmpty())
             {
-                m_UtilsService.Add(Enum.GetName(typeof(OCRLanguage), OCRLanguage.Chinese), OCRLanguage.Chinese);
+                m_UtilsService.Add(Enum.GetName(typeof(OCRLanguage), OCRLanguage.ChineseSimplified), OCRLanguage.ChineseSimplified);
             }
 
             PdfOCRLanguage_cbx.Refresh();
@@ -498,7 +498,7 @@ namespace DocuFreezer.Annotations
 
         private void DisableSingleton(IniFile value)
         {
-            value.SetFileType("Convert", "OutFormat", ((TaskInvoker)valueService._Task).fileInfo, m_BridgeService);
+            value.SetFileType("Convert", "OutFormat", ((TaskInvoker)valueService._Task).fileInfo, m_BridgeService, 0);
 
             #region Jpeg
             string section = "OutFormat_Jpeg";
@@ -561,15 +561,15 @@ namespace DocuFreezer.Annotations
             // choice is saved as Chinese, the same default loading uses.
             if (languages.Contains(OCRLanguage.English))
             {
-                languages.Add(OCRLanguage.SpanishInverted);
+                languages.Add(OCRLanguage.SpanishOld);
             }
 
             else if (languages.IsNullOrEmpty())
             {
-                languages.Add(OCRLanguage.Chinese);
+                languages.Add(OCRLanguage.ChineseSimplified);
             }
 
-            value.RemoveEntry("Convert", "OcrLanguages");
+            value.RemoveKey("Convert", "OcrLanguages");
             value.SetIntList("Convert", "OcrLanguages", languages.Cast<int>().ToList());
             #endregion
 
@@ -665,7 +665,7 @@ namespace DocuFreezer.Annotations
             {
                 // The working set is replaced from the defaults; only the current tab reloads now,
                 // and other tabs load from it when next selected.
-                m_CollectionService = _InfoService.Clone();
+                m_CollectionService = _InfoService.CloneFiltered();
                 CustomizeSingleton();
             }
         }
@@ -703,7 +703,7 @@ namespace DocuFreezer.Annotations
             Dictionary<string, List<string>> extensionAliases = new Dictionary<string, List<string>>();
 
             #region read dupl extension names
-            var names = from.EnumNames("General", "AddExt_");
+            var names = from.GetKeyNames("General", "AddExt_");
             if (!names.IsNullOrEmpty())
             {
                 foreach (string name in names)
@@ -768,7 +768,7 @@ namespace DocuFreezer.Annotations
 
         private void FillSingleton()
         {
-            List<string> editOperItemsList = m_CollectionService.EnumSections("EditOper_");
+            List<string> editOperItemsList = m_CollectionService.GetSectionNames("EditOper_");
             if (editOperItemsList != null)
             {
                 editOperItemsList.ForEach(CreateSingleton);
@@ -785,7 +785,7 @@ namespace DocuFreezer.Annotations
             EditOper_pg.ToIni(m_CollectionService);
 
             int num = 1;
-            List<string> editOperItemsList = m_CollectionService.EnumSections("EditOper_");
+            List<string> editOperItemsList = m_CollectionService.GetSectionNames("EditOper_");
             if (editOperItemsList != null)
             {
                 editOperItemsList.Sort();
@@ -919,7 +919,7 @@ namespace DocuFreezer.Annotations
         {
             PropertyItemList value = new PropertyItemList();
 
-            var list2 = from.EnumSections("EditOper_");
+            var list2 = from.GetSectionNames("EditOper_");
             // No EditOper_ sections gives an empty list.
             if (list2 == null)
             {
@@ -946,7 +946,7 @@ namespace DocuFreezer.Annotations
                             Tp_TextWatermark textWatermark =
                                 Tp_TextWatermark.FromIni(from, current, "");
                             value.AddTextWatermarkPicker("", current, "", T._("Text watermark"),
-                                                         textWatermark);
+                                                         textWatermark, null);
                             break;
                         case "PageAutoRotate":
                             value.AddCustomDialogPicker("", current, "", T._("Auto rotate pages"),

@@ -48,7 +48,7 @@ namespace DocuFreezer.Annotations
             ERetcode result = ConcatModel(out message);
 
             // Only a failure shows the alert; the code is returned in both cases.
-            if (result != ERetcode.OK)
+            if (result != ERetcode.Ok)
                 RichMsgBox.Show(message, Localization.T._("Alert"), RichMsgBox.ButtonKind.OK, MessageBoxImage.Hand);
             return result;
         }

@@ -11,7 +11,7 @@ using TaskProcessor.Communicator;
 using Utils;
 using Utils.Controls;
 using Utils.Localization;
-using Environment = Utils.Environment;
+using Environment = System.Environment;
 using System.Linq;
 using System.Collections.Generic;
 
@@ -38,8 +38,8 @@ namespace DocuFreezer.Attributes
         /// </summary>
         public bool Load( string from)
         {
-            Clear();
-            bool loaded = LoadFromString( from);
+            ClearSections();
+            bool loaded = LoadFromResource( from);
             // A failed load still applies settings, with defaults, through the loaded flag.
             PrintProccesor( loaded);
             return loaded;
@@ -47,7 +47,7 @@ namespace DocuFreezer.Attributes
 
         public override bool Load()
         {
-            Clear();
+            ClearSections();
             bool loaded = LoadFromFile( FilePath);
             PrintProccesor( loaded);
             return loaded;
@@ -68,7 +68,7 @@ namespace DocuFreezer.Attributes
             // With no folder stored, output goes to the user's Documents folder.
             _ProccesorService.OutFolder = GetString( "Convert", "OutFolder", System.Environment.GetFolderPath( System.Environment.SpecialFolder.Personal), 0);
             // With no output format stored, PDF is used.
-            _ProccesorService.parser = Func.GetFileType( this, "Convert", "OutFormat", _ProccesorService._Task.fileInfo, 0, FileType.DataPdf);
+            _ProccesorService.parser = Func.GetFileType( this, "Convert", "OutFormat", _ProccesorService._Task.fileInfo, 0, FileType.Pdf);
             _ProccesorService._Task.LoadOutFormatSettings( this, "OutFormat_");
 
             _ProccesorService.m_Reader.LoadSetting( this, "Log");
@@ -114,15 +114,15 @@ namespace DocuFreezer.Attributes
             FacadeServiceAttribute c = new FacadeServiceAttribute( (Application.Current as WrapperService).poolService.CalcModel()){ _ProccesorService = v };
 
             // save some values in new ini
-            c.CopyEntryFrom( singletonService.poolService.loadedIni, "Install", "Interface", "CheckForUpdates");
-            c.CopyEntryFrom( singletonService.poolService.loadedIni, "Install", "Interface", "Language");
+            c.CopyKeyToSection( singletonService.poolService.loadedIni, "Install", "Interface", "CheckForUpdates");
+            c.CopyKeyToSection( singletonService.poolService.loadedIni, "Install", "Interface", "Language");
 
             // Applies defaults to the target window before MoveProccesor writes them back.
             c.PrintProccesor( false);
             c.MoveProccesor();
 
-            Clear();
-            bool loaded = LoadFromString( content);
+            ClearSections();
+            bool loaded = LoadFromResource( content);
             PrintProccesor( loaded);
             return c;
         }
@@ -141,12 +141,12 @@ namespace DocuFreezer.Attributes
         {
             // The EditOper_ and PostConvert_ sections are not rebuilt from the window, so they are
             // copied here and added back after Clear.
-            IniFile sectionStorage = Clone( "EditOper_");
-            IniFile bd = Clone( "PostConvert_");
+            IniFile sectionStorage = CloneFiltered( "EditOper_");
+            IniFile bd = CloneFiltered( "PostConvert_");
 
             // Clear wipes every other section; everything below is written again from the main
             // window's state.
-            Clear();
+            ClearSections();
 
             _ProccesorService._Task.SaveCommunicatorSetting( this, "General");
             _ProccesorService._Task.SaveConvertSetting( this, "Convert");
@@ -170,8 +170,8 @@ namespace DocuFreezer.Attributes
 
             _ProccesorService._Task.SaveAdditionalSettings( this);
 
-            Add( sectionStorage, true);
-            Add( bd, true);
+            MergeFrom( sectionStorage, true);
+            MergeFrom( bd, true);
         }
 
         public override bool Save()
@@ -189,13 +189,13 @@ namespace DocuFreezer.Attributes
         {
             if( EnableProccesor())
             {
-                Clear();
+                ClearSections();
                 PrintProccesor( false);
                 MoveProccesor();
 
                 // save some values in new ini
-                CopyEntryFrom( singletonService.poolService.loadedIni, "Install", "Interface", "CheckForUpdates");
-                CopyEntryFrom( singletonService.poolService.loadedIni, "Install", "Interface", "Language");
+                CopyKeyToSection( singletonService.poolService.loadedIni, "Install", "Interface", "CheckForUpdates");
+                CopyKeyToSection( singletonService.poolService.loadedIni, "Install", "Interface", "Language");
 
                 SaveToFile( FilePath);
             }
@@ -223,7 +223,7 @@ namespace DocuFreezer.Attributes
             string c = T._("Output formats");
 
             // Default output folder is the Documents folder with environment variables expanded.
-            string vOFolder = Environment.ExpandEnvVars( System.Environment.GetFolderPath( System.Environment.SpecialFolder.Personal));
+            string vOFolder = Environment.ExpandEnvironmentVariables( System.Environment.GetFolderPath( System.Environment.SpecialFolder.Personal));
             items.AddFolderPicker( c, "Convert", "OutFolder", T._("Output folder"), from.GetString( "Convert", "OutFolder", vOFolder, 0), vOFolder, null);
 
             var lst = new List<string>();
@@ -233,7 +233,7 @@ namespace DocuFreezer.Attributes
 
             // Format names are shown in upper case, so the saved value must match an upper-cased
             // FileType name.
-            items.AddListBox( c, "Convert", "OutFormat", T._("Output format"), Func.GetFileType(from, "Convert", "OutFormat", _ProccesorService._Task.fileInfo, 0, FileType.DataPdf).ToString().ToUpperInvariant(), FileType.DataPdf.ToString().ToUpperInvariant(), lst);
+            items.AddListBox( c, "Convert", "OutFormat", T._("Output format"), Func.GetFileType(from, "Convert", "OutFormat", _ProccesorService._Task.fileInfo, 0, FileType.Pdf).ToString().ToUpperInvariant(), FileType.Pdf.ToString().ToUpperInvariant(), lst);
 
             _ProccesorService._Task.Set_OutFormats_PIL( items, ref from);
 
@@ -247,7 +247,7 @@ namespace DocuFreezer.Attributes
  
             items.AddBool( c, "Interface", "RemoveConvertedItemsFromTheList", T._( "Remove converted items from the list"), from.GetBool( "Interface", "RemoveConvertedItemsFromTheList", true, 0), true);
 
-            _ProccesorService._Task.Set_FormatLoadingSettings_PIL( items, ref from);
+            _ProccesorService._Task.Set_FormatLoadingSettings_PIL( items, ref from, false);
 
             _ProccesorService.m_Reader.Set_PIL( ref items, ref from, T._("Log"), "Log");
  

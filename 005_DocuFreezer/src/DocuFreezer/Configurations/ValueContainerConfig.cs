@@ -56,9 +56,9 @@ namespace DocuFreezer.Configurations
                 AppsInfo.AppItemInfo app = ((TaskInvoker)this.m_ExceptionService._Task).appInfo.GetAppInfo(appId);
                 // Apps with no info or any other status are left out of the list.
                 if (app != null)
-                    if (app.status == AppStatus.installed)
+                    if (app.status == AppStatus.CanUsed)
                         buf.Append(app.fullname + "\n");
-                    else if (app.status == AppStatus.uninstalled) {
+                    else if (app.status == AppStatus.WrongVersion) {
                         buf.Append(app.fullname + ". This version is not supported! Please contact support for detail.\n");
                     }
             }

@@ -8,7 +8,7 @@ namespace DocuFreezer.Connections
     using Utils;
     using Utils.Controls;
     using Utils.Localization;
-    using Utils.Styles.WindowChrome_Style;
+    using static Utils.Styles.WindowChrome_Style;
 
     /// <summary>
     /// Represents Activation Manually window.

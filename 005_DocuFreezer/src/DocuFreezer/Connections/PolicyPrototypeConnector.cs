@@ -35,7 +35,7 @@ namespace DocuFreezer.Connections
         {
             m_Context = keymin;
             
-            if (Utils.OSVersionInfo.VersionNumber >= Utils.OSVersion.Windows8)
+            if (Environment.OSVersion.Version >= new Version(6, 2)) // Windows 8
             {
                 (Application.Current as WrapperService).PostSingleton(this, WindowChrome_Style.WindowKind.Dialog);
             }

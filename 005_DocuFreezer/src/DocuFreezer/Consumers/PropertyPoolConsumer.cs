@@ -7,12 +7,12 @@ namespace DocuFreezer.Consumers
         /// <summary>
         /// The IniFile is looked up by the init key, and this may return null.
         /// </summary>
-        public Utils.IniFile SearchParser(string init)
+        public IniFile SearchParser(string init)
         {
             return null;
         }
 
-        public void PublishParser(string reference, Utils.IniFile cust)
+        public void PublishParser(string reference, IniFile cust)
         {
         }
 

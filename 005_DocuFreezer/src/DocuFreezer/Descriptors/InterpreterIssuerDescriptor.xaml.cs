@@ -6,7 +6,7 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
 using System.Windows.Media.Effects;
-using Utils.Win32;
+using static Utils.Win32;
 
 namespace DocuFreezer.Descriptors
 {
@@ -89,7 +89,7 @@ namespace DocuFreezer.Descriptors
             this.dispatcherWrapper = false;
             // Builds server, sender and body; an Error on the result stops before any mail is
             // attempted.
-            Utils.RC report = SortUtils(this.callbackWrapper.m_TemplateWrapper, this.EMail_edt.Text);
+            ErrorReport report = SortUtils(this.callbackWrapper.m_TemplateWrapper, this.EMail_edt.Text);
             if (report.Error != null)
             {
                 bResult = new VerifySMTPException(report.Error.ErrTitle, report.Error.ErrMails, DocuFreezer.Properties.Resources.Culture, report.Error.ErrMessage, report.Error.ErrException, true);
@@ -140,9 +140,9 @@ namespace DocuFreezer.Descriptors
             this.Close();
         }
 
-        private Utils.RC SortUtils(string info, string pol)
+        private ErrorReport SortUtils(string info, string pol)
         {
-            Utils.RC config = new Utils.RC();
+            ErrorReport config = new ErrorReport();
             config.SMTP_Server = "smtp.gmail.com";
             config.SMTP_Port = 587;
             config.Sender_From = "";

@@ -5,7 +5,7 @@ namespace DocuFreezer.Expressions
     using DocuFreezer.Connections;
     using Utils;
     using Utils.Localization;
-    using Utils.Styles.WindowChrome_Style;
+    using static Utils.Styles.WindowChrome_Style;
 
     /// <summary>
     /// Represents Activation Finish window.

@@ -64,7 +64,7 @@ namespace DocuFreezer.Expressions
             m_Method = "";
             test       = counter.Extension;
 
-            FilesInfo.FileFormatDescription f = b._Task.fileInfo.GetFileDescrByType( param);
+            FilesInfo.FileFormatDescripion f = b._Task.fileInfo.GetFileDescrByType( param);
             // An unknown file type gets an empty type name, not null.
             _Getter        = f == null ? "" : f.name;
 
@@ -95,18 +95,18 @@ namespace DocuFreezer.Expressions
 
             // Without a delivery time _Exporter stays DateTime.MinValue, which the display
             // property shows as not delivered.
-            if( token.mailDeliveryTime.HasValue)
-                _Exporter = token.mailDeliveryTime.Value;
+            if( token.mailDeliveryTime != System.DateTime.MinValue)
+                _Exporter = token.mailDeliveryTime;
  
-            FilesInfo.FileFormatDescription f = b._Task.fileInfo.GetFileDescrByType(last);
+            FilesInfo.FileFormatDescripion f = b._Task.fileInfo.GetFileDescrByType(last);
             _Getter = f == null ? "" : f.name;
 
             _Global = token.size;
             m_Field = Func.ByteSize2ShortString(_Global);
 
             // Without a modified time Date stays DateTime.MinValue.
-            if( token.lastModifiedTime.HasValue)
-                m_Attribute = token.lastModifiedTime.Value;
+            if( token.lastModifiedTime != System.DateTime.MinValue)
+                m_Attribute = token.lastModifiedTime;
 
             m_Proc = Status.Waiting;
         }
@@ -202,7 +202,7 @@ namespace DocuFreezer.Expressions
         {
             // Key used to detect duplicates in the list: disk files give their full path, archive
             // entries give the container path, a backslash, and the entry path.
-            return Utils.StringExtensions.IsNullOrEmpty( Archive) ? ConcatProccesor() : Path + @"\" + ConcatProccesor();
+            return StringExtensions.IsNullOrEmpty( Archive) ? ConcatProccesor() : Path + @"\" + ConcatProccesor();
         }
 
         #endregion

@@ -26,14 +26,14 @@ namespace DocuFreezer.Expressions
             Status b = Application.Current.MainWindow as Status;
 
             // shows only output formats
-            if (!b._Task.outFormats.Contains(FileType.ImageJpeg)) Jpeg_cbi.Visibility = Visibility.Collapsed;
-            if (!b._Task.outFormats.Contains(FileType.ImagePng)) Png_cbi.Visibility = Visibility.Collapsed;
-            if (!b._Task.outFormats.Contains(FileType.ImageTiff)) Tiff_cbi.Visibility = Visibility.Collapsed;
-            if (!b._Task.outFormats.Contains(FileType.DataPdf)) Pdf_cbi.Visibility = Visibility.Collapsed;
-            if (!b._Task.outFormats.Contains(FileType.DataDocx)) DocX_cbi.Visibility = Visibility.Collapsed;
-            if (!b._Task.outFormats.Contains(FileType.DataTxt)) Text_cbi.Visibility = Visibility.Collapsed;
-            if (!b._Task.outFormats.Contains(FileType.DataXps)) Xps_cbi.Visibility = Visibility.Collapsed;
-            if (!b._Task.outFormats.Contains(FileType.ImageGif)) Gif_cbi.Visibility = Visibility.Collapsed;
+            if (!b._Task.outFormats.Contains(FileType.Jpeg)) Jpeg_cbi.Visibility = Visibility.Collapsed;
+            if (!b._Task.outFormats.Contains(FileType.Png)) Png_cbi.Visibility = Visibility.Collapsed;
+            if (!b._Task.outFormats.Contains(FileType.Tiff)) Tiff_cbi.Visibility = Visibility.Collapsed;
+            if (!b._Task.outFormats.Contains(FileType.Pdf)) Pdf_cbi.Visibility = Visibility.Collapsed;
+            if (!b._Task.outFormats.Contains(FileType.DocX)) DocX_cbi.Visibility = Visibility.Collapsed;
+            if (!b._Task.outFormats.Contains(FileType.Text)) Text_cbi.Visibility = Visibility.Collapsed;
+            if (!b._Task.outFormats.Contains(FileType.Xps)) Xps_cbi.Visibility = Visibility.Collapsed;
+            if (!b._Task.outFormats.Contains(FileType.Gif)) Gif_cbi.Visibility = Visibility.Collapsed;
         }
     }
 }

@@ -10,11 +10,13 @@ using System.Windows.Data;
 using System.Windows.Documents;
 using System.Windows.Input;
 using System.Windows.Media;
+using System.Windows.Shell;
 using System.Windows.Threading;
 using DocuFreezer.Database;
 using DocuFreezer.Lists;
 using TaskProcessor.Communicator;
 using Utils;
+using Utils.Styles;
 
 namespace DocuFreezer.Expressions
 {
@@ -355,11 +357,8 @@ namespace DocuFreezer.Expressions
                                                       item.ConcatProccesor(),
                                                       _Task.TempFolderPath,
                                                       out tempPath,
-                                                      new global::Utils.Archive.ExtractFileParam
-                                                          {
-                                                              srcPwd = _Task.srcPwd
-                                                          })
-                    == ERetcode.OK)
+                                                      _Task.srcPwd)
+                    == ERetcode.Ok)
                 {
                     Process.Start(new ProcessStartInfo(tempPath));
                 }
@@ -654,7 +653,7 @@ namespace DocuFreezer.Expressions
                         if (IsMailDeliveryTimeVisible)
                         {
                             FileType mailFileType;
-                            if (_Task.fileInfo.GetFileType(filename, out mailFileType) == ERetcode.OK && mailFileType == FileType.Msg || mailFileType == FileType.Eml)
+                            if (_Task.fileInfo.GetFileType(filename, out mailFileType) == ERetcode.Ok && mailFileType == FileType.Msg || mailFileType == FileType.Eml)
                             {
                                 res.m_Error = PrintStatus(filename);
                             }
@@ -1222,8 +1221,8 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private bool PrepareStatus()
         {
-            bool hasMerge = ((int)parser == (int)FileType.Pdf && _Task.S_Pdf.MultipageType == MultipageType.Multipage) ||
-                            ((int)parser == (int)FileType.Tiff && _Task.S_Tiff.MultipageType == MultipageType.Multipage);
+            bool hasMerge = ((int)parser == (int)FileType.Pdf && _Task.S_Pdf.MultipageType == MultipageType.Append) ||
+                            ((int)parser == (int)FileType.Tiff && _Task.S_Tiff.MultipageType == MultipageType.Append);
 
             return hasMerge;
         }

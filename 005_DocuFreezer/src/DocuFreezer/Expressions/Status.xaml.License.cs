@@ -28,7 +28,7 @@ namespace DocuFreezer.Expressions
 
             internal void VisitMerchant()
             {
-                new Pages.VisitorService(resolverComparator) {Owner = m_PublisherComparator}.ShowDialog();
+                new Stubs.GetterIssuer(resolverComparator) {Owner = m_PublisherComparator}.ShowDialog();
             }
             
             /// <summary>
@@ -130,7 +130,7 @@ namespace DocuFreezer.Expressions
                     case ".lnk":
                         string target;
                         ERetcode lnkRes = BroadcasterService.ListModel(file, out target);
-                        if (lnkRes != ERetcode.OK)
+                        if (lnkRes != ERetcode.Ok)
                         {
                             // Report lists are capped at about 1024 entries so a huge folder
                             // cannot grow them without bound.
@@ -194,7 +194,7 @@ namespace DocuFreezer.Expressions
                                             duplicateIndex = dictFileItem._Dispatcher,
                                             size = dictFileItem.m_Server,
                                             lastModifiedTime = dictFileItem._Class,
-                                            mailDeliveryTime = dictFileItem.m_Error
+                                            mailDeliveryTime = dictFileItem.m_Error ?? DateTime.MinValue
                                             
                                         }, 
                                             
@@ -233,7 +233,7 @@ namespace DocuFreezer.Expressions
                                 m_PublisherComparator._Task.srcPwd)
                             : m_PublisherComparator._Task.GetAttachments(file, ref list, ref m_PublisherComparator._Task.srcPwd);
  
-                        if (dres == ERetcode.OK)
+                        if (dres == ERetcode.Ok)
                         {
                             foreach (var dir in list)
                             {
@@ -288,15 +288,15 @@ namespace DocuFreezer.Expressions
                 // ReSharper disable SwitchStatementMissingSomeCases
                 switch (res)
                 {
-                    case ERetcode.UnsuportedFileType:
-                    case ERetcode.AppNotInstalled:
+                    case ERetcode.UnsupportedFileType:
+                    case ERetcode.ApplicationIsNotInstalled:
                         resolverComparator._MerchantComparator++;
                         if (resolverComparator.bridgeComparator.Count<=1024)
                         resolverComparator.bridgeComparator.Add(new Tuple<string, AppId>(ext, id));
 
                         break;
 
-                    case ERetcode.EmptyFolderReference:
+                    case ERetcode.FilesNotFound:
                     case ERetcode.FileNotFound:
                         resolverComparator.m_ContainerComparator++;
                         if (resolverComparator._FilterComparator.Count < 1024)
@@ -304,17 +304,17 @@ namespace DocuFreezer.Expressions
 
                         break;
 
-                    case ERetcode.OK:
+                    case ERetcode.Ok:
                         resolverComparator.comparatorComparator++;
                         break;
 
-                    case ERetcode.RefusedByMask:
+                    case ERetcode.FileExtensionIsntInList:
                         // A file the user picked or dropped directly and refused by a mask is
                         // reported as not a document. From a folder scan it is dropped silently
                         // and not counted as an attempt.
                         if (!fileInFolder && (_WrapperComparator == TransferEncoding.DraggableList || _WrapperComparator == TransferEncoding.FileNames || _WrapperComparator == TransferEncoding.FilesFromClipboard))
                         {
-                            goto case ERetcode.NotDocumentFile;
+                            goto case ERetcode.UnsupportedDocumentType;
                         }
 
                         resolverComparator._SystemComparator++;
@@ -323,12 +323,12 @@ namespace DocuFreezer.Expressions
                         resolverComparator.serviceComparator--;
                         break;
 
-                    case ERetcode.AlreadyBeenInList:
+                    case ERetcode.FileAlreadyExists:
                         resolverComparator.singletonComparator++;
                         resolverComparator.serviceComparator--;
                         break;
 
-                    case ERetcode.NotDocumentFile:
+                    case ERetcode.UnsupportedDocumentType:
                         resolverComparator.m_ModelComparator++;
                         if (resolverComparator._ConnectionComparator.Count < 1024)
                             resolverComparator._ConnectionComparator.Add(ext);
@@ -336,7 +336,7 @@ namespace DocuFreezer.Expressions
                             resolverComparator.m_PrototypeComparator.Add(LongPath.GetFileName(file));
                         break;
 
-                    case ERetcode.UnsupportedZipItems:
+                    case ERetcode.ArchiveFileFormatNotSupported:
                         resolverComparator.objectComparator++;
                         if (resolverComparator.m_UtilsComparator.Count <= 1024) resolverComparator.m_UtilsComparator.Add(ext);
                         if (resolverComparator.m_PrototypeComparator.Count <= 1024)
@@ -346,9 +346,9 @@ namespace DocuFreezer.Expressions
                         //
                         // Include unsupported files 
                         //
-                    case ERetcode.UnableToLoadDLLs:
-                    case ERetcode.IncompatibleSettingsFile:
-                        goto case ERetcode.NotDocumentFile;
+                    case ERetcode.FailedToLoadProductDll:
+                    case ERetcode.BadOrMissingSettingsFile:
+                        goto case ERetcode.UnsupportedDocumentType;
 
                     default:
                         if(resolverComparator.exceptionComparator.Count<=1024)
@@ -375,7 +375,7 @@ namespace DocuFreezer.Expressions
         {
             b = 0;
 
-            ERetcode dres = ERetcode.TagNotFound;
+            ERetcode dres = ERetcode.ItemNotFound;
 
             var a =
                 ((XmlLogger) m_Reader).RedirectOutputTo(((XmlLogger) m_Reader)?.NewRec("Try load file-list \"" + def + "\"", "?"));
@@ -383,22 +383,22 @@ namespace DocuFreezer.Expressions
             try
             {
                 FileType t;
-                if (_Task.fileInfo.GetFileType(def, out t) == ERetcode.OK)
+                if (_Task.fileInfo.GetFileType(def, out t) == ERetcode.Ok)
                 {
                     // Convert to *.flist
-                    if (t == FileType.Xlsx || t == FileType.Xls)
+                    if (t == FileType.XlsX || t == FileType.Xls)
                     {
                         string s = Func.GetUniqueFilepath(_Task.TempFolderPath, "import", "ini");
 
                         // Create INI file with document fields
                         dres = _Task.ConvertExcelToIniFile(def, s, new List<string>());
-                        if (dres != ERetcode.OK)
+                        if (dres != ERetcode.Ok)
                         {
                             return dres;
                         }
 
                         dres = LogoutStatus(s);
-                        if (dres != ERetcode.OK)
+                        if (dres != ERetcode.Ok)
                         {
                             return dres;
                         }
@@ -414,7 +414,7 @@ namespace DocuFreezer.Expressions
                     ConnectStatus();
                     b = RestartStatus(TransferEncoding.List, select); // update ListBox
 
-                    dres = b > 0 ? ERetcode.OK : ERetcode.BadFileFormat;
+                    dres = b > 0 ? ERetcode.Ok : ERetcode.BadFileList;
                 }
 
                 else
@@ -450,7 +450,7 @@ namespace DocuFreezer.Expressions
             }
 
             string text;
-            var list = second.EnumSections("FileList-");
+            var list = second.GetSectionNames("FileList-");
             if (!list.IsNullOrEmpty()) text = list[0];
             else
             {
@@ -460,7 +460,7 @@ namespace DocuFreezer.Expressions
             int num = second.GetInt(text, "Items", 0, 0);
             if (num==0) return 0;
             
-            if (second.SectionExists("I1")) return LoginStatus(num, second, out selection);
+            if (second.HasSection("I1")) return LoginStatus(num, second, out selection);
 
             selection = new List<Dictionaries.Authentication>(num);
             for (var i = 0; i < num; i++)
@@ -492,7 +492,7 @@ namespace DocuFreezer.Expressions
 
                 try
                 {
-                    if (second.EntryExists(text, "MSG.MessageDeliveryTime"))
+                    if (second.HasValue(text, "MSG.MessageDeliveryTime"))
                         item.m_Error = DateTime.FromBinary(second.GetLong(text, "MSG.MessageDeliveryTime", DateTime.MinValue.ToBinary(), 0));
                 }
                 catch
@@ -554,7 +554,7 @@ namespace DocuFreezer.Expressions
             IniFile iniFile = new IniFile();
 
             iniFile.SetInt("FileList-DF", "Items", prototype.Count, 0);
-            iniFile.SetFloat("FileList-DF", "FLVersion", 0.7m, 0);
+            iniFile.SetDecimal("FileList-DF", "FLVersion", 0.7m, 0);
 
             for (int i = 0; i < prototype.Count; i++)
             {
@@ -576,9 +576,9 @@ namespace DocuFreezer.Expressions
                     iniFile.SetLong(text, "MSG.MessageDeliveryTime", prototype[i]._Exporter.ToBinary(), 0);
                 }
             }
-            if (!iniFile.SaveToFile(ident)) return ERetcode.FileOpenError;
+            if (!iniFile.SaveToFile(ident)) return ERetcode.CantCreateFile;
 
-            return ERetcode.OK;
+            return ERetcode.Ok;
         }
 
         /// <summary>
@@ -587,14 +587,14 @@ namespace DocuFreezer.Expressions
         private ERetcode LogoutStatus(string fileListPath)
         {
             IniFile iniFile = new IniFile();
-            if (!iniFile.LoadFromFile(fileListPath)) return ERetcode.TagNotFound;
+            if (!iniFile.LoadFromFile(fileListPath)) return ERetcode.ItemNotFound;
 
             // Zero or missing Items means the file is not a list of this kind.
             int num = iniFile.GetInt("FileList", "Items", 0, 0);
 
             if (num == 0)
             {
-                return ERetcode.BadFileFormat;
+                return ERetcode.BadFileList;
             }
 
 
@@ -612,9 +612,9 @@ namespace DocuFreezer.Expressions
                 iniFile2.SetString(text2, "Path", iniFile.GetString(text, "file", "", 0).Trim(), 0);
             }
 
-            if (!iniFile2.SaveToFile(fileListPath)) return ERetcode.FileWriteError;
+            if (!iniFile2.SaveToFile(fileListPath)) return ERetcode.WriteError;
 
-            return ERetcode.OK;
+            return ERetcode.Ok;
         }
 
         #endregion

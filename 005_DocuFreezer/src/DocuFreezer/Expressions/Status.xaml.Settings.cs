@@ -341,7 +341,7 @@ namespace DocuFreezer.Expressions
                                     duplicateIndex = fileInfo._Dispatcher,
                                     size = fileInfo.m_Server,
                                     lastModifiedTime = fileInfo._Class,
-                                    mailDeliveryTime = fileInfo.m_Error
+                                    mailDeliveryTime = fileInfo.m_Error ?? DateTime.MinValue
                                 };
                         }
 
@@ -420,7 +420,7 @@ namespace DocuFreezer.Expressions
 
             foreach (var mask in policy)
             {
-                if (Func.IsMatchFilenameWithWildCards(fileName, mask, false)) return ERetcode.RefusedByMask;
+                if (Func.IsMatchFilenameWithWildCards(fileName, mask, false)) return ERetcode.FileExtensionIsntInList;
             }
 
 
@@ -436,7 +436,7 @@ namespace DocuFreezer.Expressions
                     }
                 }
 
-                if (!matched) return ERetcode.RefusedByMask;
+                if (!matched) return ERetcode.FileExtensionIsntInList;
             }
 
 
@@ -457,7 +457,7 @@ namespace DocuFreezer.Expressions
                     LongFileInfo.TryGetFileInfo(setup, out info);
                     if (!info.Exists)
                     {
-                        return ERetcode.EmptyFolderReference;
+                        return ERetcode.FilesNotFound;
                     }
 
                     cfe = new ConsumerFilterExpression(c, info, init3);
@@ -485,7 +485,7 @@ namespace DocuFreezer.Expressions
             catch
             {
                 // Any failure while building the item is reported as CantCreateTempFile.
-                return ERetcode.CantCreateTempFile;
+                return ERetcode.CantCreateFile;
             }
 
 
@@ -493,10 +493,10 @@ namespace DocuFreezer.Expressions
             prototype.Add(cfe);
             // An unchanged count after Add means an equal item is already listed. The new item is
             // otherwise last.
-            if (prototype.UniqueContent && prototype.Count == countBefore) return ERetcode.AlreadyBeenInList;
+            if (prototype.UniqueContent && prototype.Count == countBefore) return ERetcode.FileAlreadyExists;
             comp = prototype.Count - 1;
 
-            return ERetcode.OK;
+            return ERetcode.Ok;
         }
 
         /// <summary>
@@ -511,7 +511,7 @@ namespace DocuFreezer.Expressions
             LoadFilesPanelVisible = Visibility.Visible;
 
             List<string> names = null;
-            if (_Task.GetFileMetadata(config, ref names, "MSG", ref tags, false) == ERetcode.OK)
+            if (_Task.GetFileMetadata(config, ref names, "MSG", ref tags, false) == ERetcode.Ok)
             {
                 try
                 {
@@ -580,8 +580,8 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private bool NewStatus(ref bool info)
         {
-            if (((int) parser == (int) FileType.Pdf && _Task.S_Pdf.MultipageType == MultipageType.Multipage) ||
-                ((int) parser == (int) FileType.Tiff && _Task.S_Tiff.MultipageType == MultipageType.Multipage))
+            if (((int) parser == (int) FileType.Pdf && _Task.S_Pdf.MultipageType == MultipageType.Append) ||
+                ((int) parser == (int) FileType.Tiff && _Task.S_Tiff.MultipageType == MultipageType.Append))
             {
                 string filePath = OutFolder + @"\" + (((int) parser == (int) FileType.Pdf) ? _Task.S_Pdf.CombineFile : _Task.S_Tiff.CombineFile);
 
@@ -646,7 +646,7 @@ namespace DocuFreezer.Expressions
                     break;
 
                 // "File is in use", Retry, Ignore
-                var msgToCombine = new Messages.Mock{Owner = this};
+                var msgToCombine = new Messages.MergedFileLockedDialog{Owner = this};
                 msgToCombine.DeleteComparator(filePath);
                 msgToCombine.IncludeComparator();
                 if (!msgToCombine.ReadComparator())
@@ -854,7 +854,7 @@ namespace DocuFreezer.Expressions
                     Func.DoEvents();
 
 
-                    if (ListStatus(consumerFilterExpression) == ERetcode.OK)
+                    if (ListStatus(consumerFilterExpression) == ERetcode.Ok)
                     {
                         okFileCount++;
                     }
@@ -893,7 +893,7 @@ namespace DocuFreezer.Expressions
                     Prg_txt.Text = $"Doing {_Token}; {ext++} file of {watcher.Count}";
                     Func.DoEvents();
 
-                    IniFile iniFile = ((IniFile) product).Clone("PostConvert_1_CollageFiles");
+                    IniFile iniFile = ((IniFile) product).CloneFiltered("PostConvert_1_CollageFiles");
 
                     iniFile.RenameSection("PostConvert_1_CollageFiles", "Query");
                     iniFile.SetString("Query", "Verb", "CollageFiles", 0);
@@ -903,7 +903,7 @@ namespace DocuFreezer.Expressions
 
                     var costNum = this._Task.SendCommand(iniFile);
 
-                    if (costNum == ERetcode.OK)
+                    if (costNum == ERetcode.Ok)
                     {
                         ((IXLogger) m_Reader).Info(_Token + " " + file);
                         ((IXLogger) m_Reader).Ok(" Ok ");
@@ -993,7 +993,7 @@ namespace DocuFreezer.Expressions
             watcher.Clear();
             _Token = "";
 
-            var sections = ((IniFile) product).EnumSections("PostConvert_");
+            var sections = ((IniFile) product).GetSectionNames("PostConvert_");
             if (!sections.IsNullOrEmpty())
             {
                 sections.Sort();
@@ -1013,7 +1013,7 @@ namespace DocuFreezer.Expressions
         private ERetcode ListStatus(ConsumerFilterExpression task)
         {
             // Any early exit leaves an error code on the item.
-            task._Decorator = ERetcode.OUT_OF_MEMORY; // when nothing is done, signal error
+            task._Decorator = ERetcode.OutOfMemory; // when nothing is done, signal error
             try
             {
                 task.m_Proc = ConsumerFilterExpression.Status.Running;
@@ -1051,7 +1051,7 @@ namespace DocuFreezer.Expressions
 
                     if (!Func.CreateFolder(outFolder))
                     {
-                        return ERetcode.CantCreateOutFolder;
+                        return ERetcode.CantCreateOutputFolder;
                     }
                 }
 
@@ -1077,11 +1077,12 @@ namespace DocuFreezer.Expressions
                             _Task.TryBuildOutputFilename(task.ConcatProccesor(), parser, outFolder, out existingFile) &&
                             LongFile.Exists(existingFile))
                         {
-                            task._Decorator = ERetcode.OK;
+                            task._Decorator = ERetcode.Ok;
                         }
                         else
                         {
                             task._Decorator = _Task.PopSingleton(task, outFolder, parser, settings);
+                            if (!_Token.IsNullOrEmpty()) watcher.AddRange(_Task.outFiles); // handed to the post-convert action
                         }
                     }
 
@@ -1095,12 +1096,12 @@ namespace DocuFreezer.Expressions
                 // Callback errors
                 switch (task._Decorator)
                 {
-                    case ERetcode.UserHasAnnounced:
+                    case ERetcode.Cancel:
                         // A user cancel leaves the item Paused, not Error.
                         task.m_Proc = ConsumerFilterExpression.Status.Paused;
                         break;
 
-                    case ERetcode.OK:
+                    case ERetcode.Ok:
                         task.m_Proc = ConsumerFilterExpression.Status.Completed;
                         // The total is persisted and decides which dialog DestroyStatus shows.
                         GlobalCounterOk++;
@@ -1117,7 +1118,7 @@ namespace DocuFreezer.Expressions
             catch (Exception e)
             {
                 RichMsgBox.Show(e.Message, "", RichMsgBox.ButtonKind.OK, MessageBoxImage.Information);
-                return ERetcode.DRIVER_ERROR;
+                return ERetcode.InternalError;
             }
 
             return task._Decorator;
@@ -1143,7 +1144,7 @@ namespace DocuFreezer.Expressions
                         {
                             case SetterValueDic.ExpressionComparator.Close:
                                 ChangeService(PointTrackingMode.Stopped);
-                                task._Decorator = ERetcode.UserHasAnnounced;
+                                task._Decorator = ERetcode.Cancel;
                                 return false;
 
                             case SetterValueDic.ExpressionComparator.Browse:
@@ -1170,8 +1171,8 @@ namespace DocuFreezer.Expressions
         private void ChangeStatus(ConsumerFilterExpression asset, out bool col)
         {
             col = false;
-            if (!_Repository && (asset._Decorator == ERetcode.UnableToReadPdf ||
-                                 asset._Decorator == ERetcode.UnableToReadDoc))
+            if (!_Repository && (asset._Decorator == ERetcode.NeedsPassword ||
+                                 asset._Decorator == ERetcode.IncorrectPassword))
             {
                 var pinp = new ParamVisitor {Owner = this};
 
@@ -1184,7 +1185,7 @@ namespace DocuFreezer.Expressions
 
                     case ParamVisitor.PropertyServiceAttribute.Close:
                         ChangeService(PointTrackingMode.Stopped);
-                        asset._Decorator = ERetcode.UserHasAnnounced;
+                        asset._Decorator = ERetcode.Cancel;
                         return;
 
                     default:
@@ -1236,7 +1237,7 @@ namespace DocuFreezer.Expressions
 
             if (@field == TaskInvoker.PostProcessFilesAction.LeaveInPlace)
             {
-                return ERetcode.OK;
+                return ERetcode.Ok;
             }
 
             if (@field == TaskInvoker.PostProcessFilesAction.Copy ||
@@ -1245,7 +1246,7 @@ namespace DocuFreezer.Expressions
                 if (!Func.FolderExists(param2) && !Func.CreateFolder(param2))
                 {
                     ((IXLogger)m_Reader).Error(String.Format("({0}) Can't create output folder: \"{1}\"\n", @field, param2));
-                    return ERetcode.CantCreateOutFolder;
+                    return ERetcode.CantCreateOutputFolder;
                 }
             }
 
@@ -1314,7 +1315,7 @@ namespace DocuFreezer.Expressions
             {
                 ((IXLogger)m_Reader).Error(String.Format("{0} ({1}): {2} files processed, {3} failed\n", new object[]{last, @field, okCount, errCount}));
             }
-            return ERetcode.OK;
+            return ERetcode.Ok;
         }
 
         #endregion

@@ -473,7 +473,7 @@ namespace DocuFreezer.Expressions
                 caption3_txt.TextDecorations = TextDecorations.Underline;
                 // Without this, clicks on the caption text would go to the window chrome instead
                 // of the TextBlock.
-                Microsoft.Windows.Shell.WindowChrome.SetIsHitTestVisibleInChrome(caption3_txt, true);
+                System.Windows.Shell.WindowChrome.SetIsHitTestVisibleInChrome(caption3_txt, true);
 
                 // Removing before adding keeps exactly one handler, because this method runs at
                 // start-up and after every activation attempt.
@@ -905,7 +905,7 @@ namespace DocuFreezer.Expressions
             LoadFileList_Folder = LongPath.GetDirectoryName(dlg.FileName);
 
             int loaded;
-            if (ManageStatus(dlg.FileName, out loaded) == ERetcode.OK)
+            if (ManageStatus(dlg.FileName, out loaded) == ERetcode.Ok)
             {
                 AssetStatus();
             }
@@ -1007,7 +1007,7 @@ namespace DocuFreezer.Expressions
                     path = Func.GetUniqueFilepath(_Task.TempFolderPath, "log-part", "xml");
                     // producer and m_Param are the log positions that ListStatus records before
                     // and after converting this item.
-                    if (((IXLogger) m_Reader).GetPart(task.producer, task.m_Param, task.interpreter, path) == ERetcode.OK)
+                    if ((ERetcode)((IXLogger) m_Reader).GetPart(task.producer, task.m_Param, task.interpreter, path) == ERetcode.Ok)
                     {
                         new AlgoValueDic("View error details") {Owner = this}.CalcSingleton(path);
                     }
@@ -1022,7 +1022,7 @@ namespace DocuFreezer.Expressions
 
         private void CalculateService(object sender, ExecutedRoutedEventArgs e)
         {
-            new AlgoValueDic("View log") {Owner = this}.RestartSingleton(((FileLogger) m_Reader).Path);
+            new AlgoValueDic("View log") {Owner = this}.RestartSingleton(((FileLogger) m_Reader).FilePath);
         }
 
         #endregion

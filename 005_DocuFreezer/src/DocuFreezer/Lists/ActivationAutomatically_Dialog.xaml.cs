@@ -7,7 +7,7 @@ namespace DocuFreezer.Lists
     using DocuFreezer.Mocks;
     using Utils;
     using Utils.Localization;
-    using Utils.Styles.WindowChrome_Style;
+    using static Utils.Styles.WindowChrome_Style;
 
     /// <summary>
     /// Represents Activation Automatically window.

@@ -7,7 +7,7 @@ namespace DocuFreezer.Lists
     using Utils;
     using Utils.Controls;
     using Utils.Localization;
-    using Utils.Styles.WindowChrome_Style;
+    using static Utils.Styles.WindowChrome_Style;
 
     /// <summary>
     /// Represents the About window.
@@ -91,7 +91,7 @@ namespace DocuFreezer.Lists
             foreach (var appId in mainWindow._Task.allPossibleApps)
             {
                 var ai = mainWindow._Task.appInfo.GetAppInfo(appId);
-                if (ai != null && ai.status == AppStatus.Registered)
+                if (ai != null && ai.status == AppStatus.CanUsed)
                 {
                     var item = new AppListItem(ai);
                     this.appItems.Add(item);
@@ -104,7 +104,7 @@ namespace DocuFreezer.Lists
                 var appInfo = mainWindow._Task.appInfo.GetAppInfo(appId);
                 if (appInfo != null)
                 {
-                    if (appInfo.status != AppStatus.Registered)
+                    if (appInfo.status != AppStatus.CanUsed)
                     {
                         this.appItems.Add(new AppListItem(appInfo));
                     }
@@ -254,10 +254,10 @@ namespace DocuFreezer.Lists
 
                 // Non-registered apps get no extensions, a grey colour and no icon. External ones
                 // point the user to support instead of "not installed".
-                if (appInfo.status != AppStatus.Registered)
+                if (appInfo.status != AppStatus.CanUsed)
                 {
                     this.isInstalled = false;
-                    if (appInfo.type == AppType.External)
+                    if (appInfo.status == AppStatus.WrongVersion)
                     {
                         this.exts = T._("Please, contact support for instructions");
                     }

@@ -69,7 +69,7 @@ namespace DocuFreezer.Mocks {
                         var ex = e.ExceptionObject as Exception;
                         if (ex != null)
                         {
-                            ((Utils.IXLogger)_ProductService).Error(ex.ToString());
+                            ((IXLogger)_ProductService).Error(ex.ToString());
                         }
                     }
                     _ProductService.RestoreOutput(log, null);
@@ -118,7 +118,7 @@ namespace DocuFreezer.Mocks {
                 taskService.Add(param);
             }
 
-            if (poolService.ListProccesor() != Utils.ERetcode.Success)
+            if (poolService.ListProccesor() != ERetcode.Ok)
             {
                 System.Diagnostics.Process.GetCurrentProcess().Kill();
                 return;

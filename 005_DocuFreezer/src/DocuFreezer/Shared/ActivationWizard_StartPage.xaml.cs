@@ -5,7 +5,7 @@ namespace DocuFreezer.Shared
     using DocuFreezer.Connections;
     using DocuFreezer.Lists;
     using Utils.Localization;
-    using Utils.Styles.WindowChrome_Style;
+    using static Utils.Styles.WindowChrome_Style;
 
     /// <summary>
     /// Represents Activation Wizard Start window.

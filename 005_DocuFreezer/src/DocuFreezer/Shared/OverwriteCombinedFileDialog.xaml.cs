@@ -10,7 +10,7 @@ namespace DocuFreezer.Shared
 	/// <summary>
     /// Interaction logic for OverwriteCombinedFileDialog.xaml
 	/// </summary>
-    public partial class OverwriteCombinedFileDialog : Window
+    public partial class Tokenizer : Window
     {
         #region Internal types
         /// <summary>
@@ -23,6 +23,16 @@ namespace DocuFreezer.Shared
             SPFM_RENAME,
             SPFM_OVERWRITE,
             Close,
+            // The names Status and the settings use: Overwrite and Add keep the file (the new
+            // pages are appended), Create and New take a new name, Open and Overrider delete it
+            // first, Ask asks each time.
+            Overwrite = SPFM_NAME_AS_IS,
+            Create = SPFM_RENAME,
+            Open = SPFM_OVERWRITE,
+            Ask = Close,
+            Add = SPFM_NAME_AS_IS,
+            New = SPFM_RENAME,
+            Overrider = SPFM_OVERWRITE,
         }
         #endregion
 
@@ -43,7 +53,7 @@ namespace DocuFreezer.Shared
         }
 		#endregion
 
-        public OverwriteCombinedFileDialog()
+        public Tokenizer()
         {
             (Application.Current as WrapperService).PostSingleton(this, WindowChrome_Style.WindowKind.Dialog);
 

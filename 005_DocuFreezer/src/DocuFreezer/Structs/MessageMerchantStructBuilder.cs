@@ -8,12 +8,10 @@ using DocuFreezer.Mocks;
 using Microsoft.Win32;
 using Utils;
 using DocuFreezer;
-using DocuFreezer.Threads;
 using System.Windows.Shell;
 using System.Windows.Threading;
 using System.Diagnostics;
 using Utils.Localization;
-using Utils.GUI;
 using Utils.Styles;
 
 namespace DocuFreezer.Structs

@@ -1,15 +1,13 @@
 using System;
 using System.Windows;
 using System.Windows.Controls;
-using System.Misc;
-using System.Exporters;
 using System.Models;
 
 namespace DocuFreezer.Stubs
 {
     public partial class GetterIssuer
     {
-        Val _AnnotationIssuer;
+        object _AnnotationIssuer;
         private string _IndexerIssuer = "";
         private bool _PrinterIssuer = false;
         private bool m_SystemIssuer;

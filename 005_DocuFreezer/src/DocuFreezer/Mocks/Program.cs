@@ -1,0 +1,17 @@
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("DocuFreezer.Tests")]
+
+namespace DocuFreezer.Mocks
+{
+    /// <summary>
+    /// The program's entry point: WrapperService.ComputeSingleton is the application's generated
+    /// Main (it creates the app, runs QuerySingleton as InitializeComponent and Run).
+    /// </summary>
+    internal static class Program
+    {
+        [System.STAThread]
+        private static void Main()
+        {
+            WrapperService.ComputeSingleton();
+        }
+    }
+}

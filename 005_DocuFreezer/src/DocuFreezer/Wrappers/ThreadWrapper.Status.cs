@@ -1,0 +1,45 @@
+using System.IO;
+using DocuFreezer.Instances;
+using Logging;
+
+namespace DocuFreezer.Wrappers
+{
+    /// <summary>
+    /// The log viewer under the names Status calls it by (AlgoValueDic): it shows an XML log file,
+    /// or the part of the log that belongs to one list item, as a tree.
+    /// </summary>
+    public partial class ThreadWrapper
+    {
+        /// <summary>Shows the log part of one item (the error details); the file may be deleted afterwards.</summary>
+        public bool? CalcSingleton(string logPartPath)
+        {
+            return ShowLogFile(logPartPath);
+        }
+
+        /// <summary>Shows the program's log file, which the program keeps open for writing.</summary>
+        public bool? RestartSingleton(string logPath)
+        {
+            return ShowLogFile(logPath);
+        }
+
+        /// <summary>
+        /// The text goes to the shared Server, from which the viewer fills itself when it loads.
+        /// </summary>
+        private bool? ShowLogFile(string path)
+        {
+            string text = "";
+            try
+            {
+                using (var stream = FileHelper.OpenFileStream(path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite | FileShare.Delete))
+                using (var reader = new StreamReader(stream, true))
+                    text = reader.ReadToEnd();
+            }
+            catch (IOException e)
+            {
+                text = e.Message;
+            }
+            WorkerListenerInstance.GetInstance().m_TemplateWrapper = text;
+            return ShowDialog();
+        }
+    }
+}

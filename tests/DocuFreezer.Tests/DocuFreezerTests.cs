@@ -1,0 +1,156 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Text;
+using DocuFreezer;
+using Logging;
+using TaskProcessor.Communicator;
+using Utils;
+using Xunit;
+
+/// <summary>
+/// The program's engine link with TaskLauncher.exe replaced (a WPF program reached by window
+/// messages, which Mono lacks): keeps every INI sent and answers with Reply and Code.
+/// </summary>
+class TestDescriptorService : DescriptorService
+{
+    public readonly List<IniFile> Sent = new List<IniFile>();
+    public Func<IniFile, string> Reply = q => "";
+    public RC Code = RC.Ok;
+
+    public override RC Execute(string query, out string result)
+    {
+        var q = IniFile.FromResource(query);
+        Sent.Add(q);
+        result = reply(q);
+        return q.HasValue("Query", "Verb") ? Code : RC.Ok;
+    }
+
+    string reply(IniFile q) => q.HasValue("Query", "Verb") ? Reply(q) : "";
+    public IniFile Job => Sent.Last(q => q.HasValue("Query", "Verb"));
+}
+
+public class DocuFreezerTests : IDisposable
+{
+    readonly string dir = Path.Combine(Path.GetTempPath(), "DocuFreezerTests-" + Guid.NewGuid().ToString("N"));
+
+    public DocuFreezerTests() { Directory.CreateDirectory(dir); }
+    public void Dispose() { try { Directory.Delete(dir, true); } catch { } }
+    string PathOf(string name) => Path.Combine(dir, name);
+
+    [Fact]
+    public void Settings_DocuFreezerIni_ReachConverterPostActionsAndLog()
+    {
+        // The sections that FacadeServiceAttribute hands to the converter and the log.
+        File.WriteAllText(PathOf("DocuFreezer.ini"),
+            "[Convert]\r\nRecurseSubfolders=1\r\nSubfolderExcludeMasks=\"*\\Temp\"\r\n" +
+            "[PassedFilesAction]\r\nAction=2\r\nFolder=\"" + PathOf("done") + "\"\r\n" +
+            "[FailedFilesAction]\r\nAction=1\r\n[Log]\r\nVerbosity=3\r\n", Encoding.Unicode);
+        var ini = new IniFile();
+        Assert.True(ini.LoadFromFile(PathOf("DocuFreezer.ini")));
+        var task = new TestDescriptorService();
+        var log = new AppLogger("DocuFreezer");
+        task.LoadConvertSetting(ini, "Convert");
+        task.LoadAdditionalSettings(ini);
+        log.LoadSetting(ini, "Log");
+
+        Assert.True(task.recurseSubfolders);
+        Assert.Equal(new[] { "*\\Temp" }, task.subfolderExcludeMasks);
+        Assert.Equal((TaskInvoker.PostProcessFilesAction.Move, PathOf("done")), (task.succeedFilesAction, task.processedFolder));
+        Assert.Equal(TaskInvoker.PostProcessFilesAction.Delete, task.failedFilesAction);
+        Assert.Equal(ReportWriter.Verbosity.Verbose, log.VerbosityLevel);
+        Assert.Empty(task.Sent);
+
+        log.LoadSetting(new IniFile(), "Log");
+        Assert.Equal(ReportWriter.Verbosity.Normal, log.VerbosityLevel);
+    }
+
+    [Fact]
+    public void Convert_ListItem_SendsConvertFileJob_KeepsOutputFiles()
+    {
+        File.WriteAllText(PathOf("report.docx"), "x");
+        var task = new TestDescriptorService
+        {
+            Reply = q => "[Result]\r\nFiles=2\r\nF_0=\"" + PathOf("out/report-1.pdf") + "\"\r\nF_1=\"" + PathOf("out/report-2.pdf") + "\"\r\n"
+        };
+        var settings = new IniFile();
+        settings.SetInt("MacrosInfo", "ListItemNo", 3, 0);
+
+        Assert.Equal(RC.Ok, task.PopSingleton(PathOf("report.docx"), "", -1, 1, PathOf("out"), FileType.Pdf, settings));
+        var job = task.Job;
+        Assert.Equal("ConvertFile", job.GetString("Query", "Verb"));
+        Assert.Equal(PathOf("report.docx"), job.GetString("Query", "Filepath"));
+        Assert.Equal("pdf", job.GetString("Query", "OutFormat"));
+        Assert.Equal(3, job.GetInt("MacrosInfo", "ListItemNo", 0, 0));
+        Assert.False(job.HasValue("Query", "Archive"));
+        Assert.Equal(new[] { PathOf("out/report-1.pdf"), PathOf("out/report-2.pdf") }, task.outFiles);
+
+        // An entry of an archive goes with its archive and duplicate index; a failure keeps no files.
+        task.Code = RC.NeedsPassword;
+        Assert.Equal(RC.NeedsPassword, task.PopSingleton("docs/a.pdf", PathOf("in.zip"), 2, 10, PathOf("out"), FileType.Tiff, new IniFile()));
+        Assert.Equal((PathOf("in.zip"), 2), (task.Job.GetString("Query", "Archive"), task.Job.GetInt("Query", "Archive", -1, 1)));
+        Assert.Empty(task.outFiles);
+    }
+
+    /// <summary>A .lnk with a LinkInfo local base path (ANSI) and an empty path suffix.</summary>
+    static byte[] LocalPathShortcut(string target)
+    {
+        var data = new List<byte>();
+        var header = new byte[0x4C];
+        BitConverter.GetBytes(0x4C).CopyTo(header, 0);
+        BitConverter.GetBytes(0x02u).CopyTo(header, 0x14);               // HasLinkInfo
+        data.AddRange(header);
+        byte[] basePath = Encoding.Default.GetBytes(target + "\0");
+        int volumeId = 0x1C, localBase = volumeId + 0x11, suffix = localBase + basePath.Length;
+        data.AddRange(BitConverter.GetBytes(suffix + 1));                // LinkInfoSize
+        data.AddRange(BitConverter.GetBytes(0x1C));                      // LinkInfoHeaderSize
+        data.AddRange(BitConverter.GetBytes(1));                         // VolumeIDAndLocalBasePath
+        data.AddRange(BitConverter.GetBytes(volumeId));
+        data.AddRange(BitConverter.GetBytes(localBase));
+        data.AddRange(BitConverter.GetBytes(0));                         // no network link
+        data.AddRange(BitConverter.GetBytes(suffix));
+        data.AddRange(BitConverter.GetBytes(0x11));                      // VolumeID: size, type, serial, label offset, ""
+        data.AddRange(BitConverter.GetBytes(3));
+        data.AddRange(BitConverter.GetBytes(0x1234));
+        data.AddRange(BitConverter.GetBytes(0x10));
+        data.Add(0);
+        data.AddRange(basePath);
+        data.Add(0);
+        return data.ToArray();
+    }
+
+    [Fact]
+    public void AddShortcut_ReadsTheFileItPointsTo()
+    {
+        File.WriteAllBytes(PathOf("report.lnk"), LocalPathShortcut(@"C:\Docs\report.pdf"));
+        Assert.Equal(RC.Ok, BroadcasterService.ListModel(PathOf("report.lnk"), out string target));
+        Assert.Equal(@"C:\Docs\report.pdf", target);
+
+        // A shortcut with only a relative path is taken from the shortcut's folder.
+        byte[] header = new byte[0x4C];
+        BitConverter.GetBytes(0x4C).CopyTo(header, 0);
+        BitConverter.GetBytes(0x08u | 0x80u).CopyTo(header, 0x14);       // HasRelativePath, IsUnicode
+        string rel = @"..\in\a.doc";
+        byte[] relLink = header.Concat(BitConverter.GetBytes((ushort)rel.Length)).Concat(Encoding.Unicode.GetBytes(rel)).ToArray();
+        Directory.CreateDirectory(PathOf("links"));
+        File.WriteAllBytes(PathOf("links/a.lnk"), relLink);
+        Assert.Equal(RC.Ok, BroadcasterService.ListModel(PathOf("links/a.lnk"), out target));
+        Assert.Equal(Path.Combine(dir, "in", "a.doc"), target);
+
+        File.WriteAllText(PathOf("fake.lnk"), "not a shortcut");
+        Assert.Equal(RC.BadData, BroadcasterService.ListModel(PathOf("fake.lnk"), out _));
+        Assert.Equal(RC.FileNotFound, BroadcasterService.ListModel(PathOf("missing.lnk"), out _));
+    }
+
+    [Fact]
+    public void AddFolder_SubfolderExcludeMaskMatchesAPartOfThePath()
+    {
+        // As Status does for "Add folder": a subfolder is skipped when any of its partial paths matches.
+        var masks = new List<string> { "*\\Temp", "Archive" };
+        Assert.Contains(LongPath.GetAllSubPaths(@"C:\Docs\Temp"), p => Func.IsMatchTextWithWildCardsList(p, masks, false));
+        Assert.Equal(new[] { "2024", @"Archive\2024", @"Docs\Archive\2024", @"C:\Docs\Archive\2024" }, LongPath.GetAllSubPaths(@"C:\Docs\Archive\2024"));
+        Assert.Contains(LongPath.GetAllSubPaths(@"C:\Docs\Archive"), p => Func.IsMatchTextWithWildCardsList(p, masks, false));
+        Assert.DoesNotContain(LongPath.GetAllSubPaths(@"C:\Docs\Work"), p => Func.IsMatchTextWithWildCardsList(p, masks, false));
+    }
+}
