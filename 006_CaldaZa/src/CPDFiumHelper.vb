@@ -409,6 +409,7 @@ Public Class CPDFiumHelper
                     Call paramIniFile.SetInt("Image", "PixelType", ss.ts.PixelType, 0, Nothing)
                     Call paramIniFile.SetInt("Image", "PictureFormat", 901, 0, Nothing)
                     Call paramIniFile.SetInt("Image", "TiffCompression", ss.ts.Compression, 0, Nothing)
+                    Call paramIniFile.SetInt("Image", "Dithering", CInt(ss.ts.Dithering), 0, Nothing)
                 Case GetType(ITaskProc.CJPEGSaveSettings)
                     Dim ss As ITaskProc.CJPEGSaveSettings = CType(dataExchange.SaveSettings, ITaskProc.CJPEGSaveSettings)
                     bIsAlphaSupported = False

@@ -782,7 +782,7 @@ static uint32_t save_gif(const page_t *p, const char *path)
 
 uint32_t save_page(gp_image *img, const Data_SaveToFile *d)
 {
-    char *path = utf16_to_utf8(d->filePath);
+    char *path = unix_path(utf16_to_utf8(d->filePath));
     if (!path || !*path) { free(path); return RC_INVALID_PARAMETER; }
     page_t c;
     uint32_t rc = page_copy(&c, &img->pg);

@@ -383,7 +383,7 @@ static uint32_t load(gp_image *img, Data_LoadFromFile *d)
         img->srclen = d->io.bufferSize;
         rc = RC_OK;
     } else {
-        if (!(path = utf16_to_utf8(d->filePath)) || !*path) { free(path); return RC_INVALID_PARAMETER; }
+        if (!(path = unix_path(utf16_to_utf8(d->filePath))) || !*path) { free(path); return RC_INVALID_PARAMETER; }
         rc = read_file(path, &img->src, &img->srclen);
     }
     img->opt.autorotate = d->autoRotateByExifOrientationTag != 0;
@@ -436,7 +436,7 @@ GPAPI void *CreateImage(void)
 GPAPI int32_t GetInfoFromFile(const wchar16 *filepath, Data_GetInfo *d)
 {
     if (!d) return (int32_t)RC_INVALID_PARAMETER;
-    char *path = utf16_to_utf8(filepath);
+    char *path = unix_path(utf16_to_utf8(filepath));
     if (!path || !*path) { free(path); return (int32_t)RC_INVALID_PARAMETER; }
     uint8_t *buf = NULL; size_t len = 0; uint64_t fmt = 0; int pages = 0;
     loadopt_t o = { 1, 0, 0 };
@@ -463,7 +463,7 @@ GPAPI int32_t ProcessImage(void *handle, int32_t task, void *data)
     uint32_t rc = RC_OK;
     switch (task) {
     case TASK_SET_CALLBACK: { Data_SetCallback *d = data; img->clb = d->clbFun; img->clbParam = d->clbParam; break; }
-    case TASK_IMAGE_SETTINGS: free(img->spool); img->spool = utf16_to_utf8(((Data_ImageSettings *)data)->spoolFilePath); break;
+    case TASK_IMAGE_SETTINGS: free(img->spool); img->spool = unix_path(utf16_to_utf8(((Data_ImageSettings *)data)->spoolFilePath)); break;
     case TASK_LOAD_FROM_FILE: rc = load(img, data); break;
     case TASK_GET_INFO: rc = get_info(img, data); break;
     case TASK_SEEK_TO_PAGE: {

@@ -197,4 +197,6 @@ uint32_t op_filter(page_t *p, int task, const void *data);
 uint32_t op_exif_orient(page_t *p, int orientation);
 /* text.c */
 uint32_t op_watermark(gp_image *img, const Data_AddWatermark *d);
+/* The engine builds Windows paths ("\\" between folders): file paths get "/" instead. */
+static inline char *unix_path(char *p) { if (p) for (char *q = p; *q; q++) if (*q == '\\') *q = '/'; return p; }
 #endif

@@ -120,7 +120,7 @@ uint32_t op_watermark(gp_image *img, const Data_AddWatermark *d)
         loadopt_t o = { 1, 0, 0 };
         char *path = NULL;
         if (!buf) {
-            if (!(path = utf16_to_utf8(d->filePath))) return RC_OUT_OF_MEMORY;
+            if (!(path = unix_path(utf16_to_utf8(d->filePath)))) return RC_OUT_OF_MEMORY;
             rc = read_file(path, &buf, &len);
             free(path);
             if (rc) return rc;

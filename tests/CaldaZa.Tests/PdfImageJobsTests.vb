@@ -22,6 +22,7 @@ Public Class PdfImageJobsTests
         m_sDir = Path.Combine(Path.GetTempPath(), "CaldaZaPdfImage-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(m_sDir)
         m_tp = New CTaskProc()
+        ' The engine takes a log path as Windows writes it (it splits folders at "\").
         m_tp.Init(New ITaskProc.CGlobalSettings With {
             .m_sLogFilePath = Path.Combine(m_sDir, "engine.log").Replace("/"c, "\"c),
             .m_sTempFolderPath = m_sDir,
@@ -30,7 +31,6 @@ Public Class PdfImageJobsTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         m_tp.Release()
-        If Environment.GetEnvironmentVariable("KEEPB") = "1" Then Return
         Try
             Directory.Delete(m_sDir, True)
         Catch
@@ -131,17 +131,25 @@ Public Class PdfImageJobsTests
             .imageSizePercentOfPageSize = 30, .nHorPosition = ITaskProc.EHAlign.Left, .nVertPosition = ITaskProc.EVAlign.Top}
     End Function
 
-    ''' <summary>A new, completely written PDF file in the cups-pdf output folder within the timeout, or Nothing.</summary>
-    Private Shared Function WaitForPrintedPdf(before As HashSet(Of String)) As String
-        Dim sOut As String = If(Environment.GetEnvironmentVariable("CUPS_PDF_OUT"), "/var/spool/cups-pdf/out")
+    ''' <summary>
+    ''' Waits for a new, completely written PDF of nPages pages in the cups-pdf output folder (another
+    ''' program may print at the same time, so other new files are passed over).
+    ''' </summary>
+    Private Shared Function WaitForPrintedPdf(before As HashSet(Of String), nPages As Integer) As Boolean
         For i As Integer = 1 To 150
-            If Directory.Exists(sOut) Then
-                Dim f As String = Directory.GetFiles(sOut, "*.pdf").FirstOrDefault(Function(x) Not before.Contains(x))
-                If Not IsNothing(f) AndAlso File.ReadAllText(f).TrimEnd().EndsWith("%%EOF") Then Return f
-            End If
+            For Each f As String In PrintedPdfs().Where(Function(x) Not before.Contains(x))
+                Try
+                    If File.ReadAllText(f).TrimEnd().EndsWith("%%EOF") Then
+                        Using doc As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(f, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
+                            If doc.PageCount = nPages Then Return True
+                        End Using
+                    End If
+                Catch ex As Exception
+                End Try
+            Next
             Threading.Thread.Sleep(200)
         Next
-        Return Nothing
+        Return False
     End Function
 
     Private Shared Function PrintedPdfs() As HashSet(Of String)
@@ -337,11 +345,7 @@ Public Class PdfImageJobsTests
         dx.mw.srcFilepath = dx.sFile
         Assert.Equal(Utils.RC.Ok, m_tp.PrintFile(dx))
         Assert.Equal(2, dx.nPrintedPages)
-        Dim sPrinted As String = WaitForPrintedPdf(before)
-        Assert.NotNull(sPrinted)
-        Using doc As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(sPrinted, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
-            Assert.Equal(2, doc.PageCount)
-        End Using
+        Assert.True(WaitForPrintedPdf(before, 2))
     End Sub
 
     <Fact>
@@ -354,11 +358,7 @@ Public Class PdfImageJobsTests
                 New ITaskProc.CListItemData With {.sFilePath = MakePng("two.png"), .PrintSettings = PrintSettings()}}}
         Assert.Equal(Utils.RC.Ok, m_tp.PrintFiles(dx))
         Assert.Equal(3, dx.nPrintedPages)
-        Dim sPrinted As String = WaitForPrintedPdf(before)
-        Assert.NotNull(sPrinted)
-        Using doc As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(sPrinted, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
-            Assert.Equal(3, doc.PageCount)
-        End Using
+        Assert.True(WaitForPrintedPdf(before, 3))
     End Sub
 
 #End Region

@@ -46,6 +46,7 @@ namespace TaskProcessor.Communicator
 		/// are true.
 		/// </summary>
 		public bool LeaveSrcColorspaceAsIs { get; set; } = true;
+		public bool Dithering { get; set; } = true;
 		#endregion 
 		
 		public Tiff_SaveSettings()
@@ -81,6 +82,7 @@ namespace TaskProcessor.Communicator
 			MultiStrip = ini.GetBool(section, nameof(MultiStrip), true);
 			LZW_Flate_Predictor = ini.GetBool(section, nameof(LZW_Flate_Predictor), true);
 			LeaveSrcColorspaceAsIs = ini.GetBool(section, nameof(LeaveSrcColorspaceAsIs), false);
+			Dithering = ini.GetBool(section, nameof(Dithering), true);
 		}
 
 
@@ -102,6 +104,7 @@ namespace TaskProcessor.Communicator
 			ini.SetBool(section, nameof(MultiStrip), MultiStrip);
 			ini.SetBool(section, nameof(LZW_Flate_Predictor), LZW_Flate_Predictor);
 			ini.SetBool(section, nameof(LeaveSrcColorspaceAsIs), LeaveSrcColorspaceAsIs);
+			ini.SetBool(section, nameof(Dithering), Dithering);
 		}
 
 
