@@ -2,8 +2,13 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Reflection;
 using System.Text;
+using System.Threading;
 using DocuFreezer;
+using DocuFreezer.Visitors;
 using Logging;
 using TaskProcessor.Communicator;
 using Utils;
@@ -29,6 +34,20 @@ class TestDescriptorService : DescriptorService
 
     string reply(IniFile q) => q.HasValue("Query", "Verb") ? Reply(q) : "";
     public IniFile Job => Sent.Last(q => q.HasValue("Query", "Verb"));
+}
+
+/// <summary>An editor over a string, in place of the INI editor's RichTextBox (CreatorService).</summary>
+class StringEditor : AdvisorVisitor
+{
+    public string Text { get; private set; }
+    public (int start, int length) Selection;
+    public StringEditor(string text) { Text = text; }
+    public int StartAdapter() => Selection.start;
+    public int InsertAdapter() => Selection.length;
+    public void PostAdapter() { }
+    public void QueryAdapter() { }
+    public void ComputeAdapter(int start, int length) { Selection = (start, length); }
+    public void Replace(int start, int length, string with) { Text = Text.Substring(0, start) + with + Text.Substring(start + length); }
 }
 
 public class DocuFreezerTests : IDisposable
@@ -152,5 +171,125 @@ public class DocuFreezerTests : IDisposable
         Assert.Equal(new[] { "2024", @"Archive\2024", @"Docs\Archive\2024", @"C:\Docs\Archive\2024" }, LongPath.GetAllSubPaths(@"C:\Docs\Archive\2024"));
         Assert.Contains(LongPath.GetAllSubPaths(@"C:\Docs\Archive"), p => Func.IsMatchTextWithWildCardsList(p, masks, false));
         Assert.DoesNotContain(LongPath.GetAllSubPaths(@"C:\Docs\Work"), p => Func.IsMatchTextWithWildCardsList(p, masks, false));
+    }
+
+    static int FreePort()
+    {
+        var l = new TcpListener(IPAddress.Loopback, 0);
+        l.Start();
+        int port = ((IPEndPoint)l.LocalEndpoint).Port;
+        l.Stop();
+        return port;
+    }
+
+    [Fact]
+    public void Activation_MadeUpSerialAndActivationKey_AreRefused()
+    {
+        var activation = new VisitorExceptionMock("DocuFreezer", 4, 0, false, false);
+        // No serial installed (the installer writes it to HKLM): no key activates.
+        Assert.Equal(VisitorExceptionMock.ServerProcessing.BadOrMissingKey, activation.MapModel("3F2A-91C4-77D0-5E1B", 6));
+        Assert.False(activation.RevertSystem());
+
+        // The checks behind MapModel, with the AuthID given: Mono has no system volume to read it from.
+        const string authId = "0000000000000000-1A2B3C4D-5E6F7081-92A3B4C5", serial = "K7M2P9-Q4R8T3-V6W1N5-H3J8A2";
+        var doCheck = typeof(Activation).GetMethod("DoCheck", BindingFlags.Instance | BindingFlags.NonPublic);
+        var keyFits = typeof(Activation).GetMethod("CheckActivationKey", BindingFlags.Instance | BindingFlags.NonPublic);
+        Activation.RC Check(string s, string key) => (Activation.RC)doCheck.Invoke(activation, new object[] { s, authId, key });
+        bool KeyFits(string key) => (bool)keyFits.Invoke(activation, new object[] { key, serial, authId });
+
+        Assert.Equal(Activation.RC.BadOrMissingKey, Check(serial, "3F2A91C4"));                       // its CRC does not match
+        Assert.Equal(Activation.RC.BadOrMissingKey, Check("K7M2P9-Q4R8T3", ""));                      // shorter than the header
+        Assert.Equal(Activation.RC.BadOrMissingKey, Check("K7M2P9-Q4R8T3-V6W1N5-H3J8A!", ""));        // not base 33
+        string plainSerialHex = string.Concat(Encoding.ASCII.GetBytes(serial.Replace("-", "")).Select(b => b.ToString("X2")));
+        Assert.False(KeyFits(plainSerialHex));                                                     // not enciphered with the AuthID
+        Assert.False(KeyFits("3F2A-91C4-77D0-5E1B-A0C2-D4E6-F809-1B2D-3F4A-5C6E-7E80-92A4"));
+        Assert.False(KeyFits("3F2A91C"));
+        Assert.False(KeyFits(""));
+    }
+
+    [Fact]
+    public void Activation_RequestToTheLocalServer_IsRefused()
+    {
+        using (var server = new ActivationServer(FreePort()))
+        {
+            var activation = new VisitorExceptionMock("DocuFreezer", 4, 0, false, false) { ActivationUrl = server.Url };
+            // GetUrl's request (its AuthID needs the system volume, which Mono lacks), sent as the wizard sends it.
+            string request = activation.ActivationUrl + "?RegKey=K7M2P9-Q4R8T3-V6W1N5-H3J8A2&AuthID=0000000000000000-1A2B3C4D-5E6F7081-92A3B4C5&WinVer=Win10x64";
+            Assert.True(new WebClientEx().GetFile(out string reply, request, "DocuFreezer 4.0"));
+            Assert.False(reply.StartsWith("OK"));
+            Assert.Equal(VisitorExceptionMock.FallbackState.Identity, (VisitorExceptionMock.FallbackState)int.Parse(reply.Substring(3, 1)));
+
+            Assert.True(new WebClientEx().GetFile(out reply, activation.ActivationUrl + "?RegKey=&AuthID=", null));
+            Assert.Equal(VisitorExceptionMock.FallbackState.Value, (VisitorExceptionMock.FallbackState)int.Parse(reply.Substring(3, 1)));
+        }
+    }
+
+    [Fact]
+    public void UpdateCheck_VersionFileOnThisMachine_TellsNewerFromEqual()
+    {
+        int port = FreePort();
+        string url = "http://127.0.0.1:" + port + "/docufreezer-version-info.txt", versionFile = "4,1 http://127.0.0.1/get";
+        var listener = new HttpListener();
+        listener.Prefixes.Add("http://127.0.0.1:" + port + "/");
+        listener.Start();
+        new Thread(() =>
+        {
+            while (true)
+            {
+                HttpListenerContext c;
+                try { c = listener.GetContext(); } catch { return; }
+                byte[] body = Encoding.UTF8.GetBytes(versionFile);
+                c.Response.OutputStream.Write(body, 0, body.Length);
+                c.Response.Close();
+            }
+        }) { IsBackground = true }.Start();
+        try
+        {
+            Assert.True(RefExceptionMock.CheckForNewVersion(url, "DocuFreezer 4.0", 4m, out string version, out string page, out string error));
+            Assert.Equal(("4.1", "http://127.0.0.1/get", (string)null), (version, page, error));
+            versionFile = "4.0 http://127.0.0.1/get";
+            Assert.False(RefExceptionMock.CheckForNewVersion(url, null, 4m, out version, out _, out error));
+            Assert.Equal(("4.0", (string)null), (version, error));
+            versionFile = "no version here";
+            Assert.Null(RefExceptionMock.CheckForNewVersion(url, null, 4m, out _, out _, out error));
+            Assert.Null(error);
+        }
+        finally
+        {
+            listener.Close();
+        }
+        Assert.Null(RefExceptionMock.CheckForNewVersion(url, null, 4m, out _, out _, out string failed));
+        Assert.NotNull(failed);
+    }
+
+    [Fact]
+    public void FindReplace_InTheEditorsText()
+    {
+        var editor = new StringEditor("[Interface]\r\nLanguage=en\r\nlanguage=EN\r\n");
+        var search = new EditorSearch { CurrentEditor = editor, TextToFind = "language", ReplacementText = "Lang" };
+
+        Assert.True(search.FindNext(false));
+        Assert.Equal((13, 8), editor.Selection);
+        Assert.True(search.FindNext(false));
+        Assert.Equal((26, 8), editor.Selection);
+        Assert.True(search.FindNext(false));                    // wraps to the first
+        Assert.Equal((13, 8), editor.Selection);
+        Assert.True(search.FindNext(true));                     // Shift+F3: back to the second, wrapping
+        Assert.Equal((26, 8), editor.Selection);
+
+        search.Replace();                                       // the selected match, then the next one is selected
+        Assert.Equal("[Interface]\r\nLanguage=en\r\nLang=EN\r\n", editor.Text);
+        Assert.Equal((13, 8), editor.Selection);
+        editor.Selection = (0, 3);
+        search.Replace();                                       // a selection that is no match stays
+        Assert.StartsWith("[Interface]\r\nLanguage", editor.Text);
+
+        search.CaseSensitive = true;
+        search.TextToFind = "en";
+        search.ReplacementText = "de";
+        Assert.Equal(1, search.ReplaceAll(false));
+        Assert.Equal("[Interface]\r\nLanguage=de\r\nLang=EN\r\n", editor.Text);
+        search.TextToFind = "Spanish";
+        Assert.False(search.FindNext(false));
     }
 }

@@ -425,8 +425,11 @@ namespace Utils
             string winName = OSVersionInfo.ProductName + (Environment.Is64BitOperatingSystem ? "x64" : "x32");
             // Serial and AuthID are inserted without URL encoding. The default grouping of 6 is
             // used for the serial.
-            return "https://activation.example/activation.php?RegKey=" + GetSerial() + "&AuthID=" + GetAuthID() + "&WinVer=" + winName;
+            return ActivationUrl + "?RegKey=" + GetSerial() + "&AuthID=" + GetAuthID() + "&WinVer=" + winName;
         }
+
+        /// <summary>The activation server's address (the setting ActivationUrl of the program).</summary>
+        public string ActivationUrl { get; set; } = "https://activation.example/activation.php";
 
         public string GetAuthID()
         {

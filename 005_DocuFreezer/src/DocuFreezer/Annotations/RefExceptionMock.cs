@@ -123,14 +123,15 @@ namespace DocuFreezer
         }
 
         /// <summary>
-        /// -install: writes the install INI for the current interface language, then opens the
-        /// welcome page unless silent.
+        /// -install: writes the install INI (scope, update check, the current interface language),
+        /// then opens the welcome page. The scope and update check come in the order of
+        /// OnInstallImpl's flags.
         /// </summary>
-        public RC FlushModel(bool silent, bool allUsers, string welcomeUrl)
+        public RC FlushModel(bool allUsers, bool checkForUpdates, string welcomeUrl)
         {
             var mode = allUsers ? UserResourceShareMode.AllUsers : UserResourceShareMode.CurrentUser;
-            RC rc = OnInstallImpl(null, allUsers, true, System.Globalization.CultureInfo.CurrentUICulture.TwoLetterISOLanguageName, mode, mode, silent);
-            if (rc == RC.Ok && !silent)
+            RC rc = OnInstallImpl(null, allUsers, checkForUpdates, System.Globalization.CultureInfo.CurrentUICulture.TwoLetterISOLanguageName, mode, mode, false);
+            if (rc == RC.Ok)
                 OpenUrl(welcomeUrl);
             return rc;
         }
@@ -146,6 +147,43 @@ namespace DocuFreezer
             loadedIni = new IniFile();
             OpenUrl(uninstallUrl.IsNullOrEmpty() ? versionInfoUrl : uninstallUrl);
             return RC.Ok;
+        }
+
+        /// <summary>
+        /// The update check: the version-info file at versionInfoUrl holds "version page" (e.g.
+        /// "4.1 https://.../download"); a comma may stand for the point. Null when the file can't be
+        /// had (error tells why) or isn't of that form; else whether its version is above current.
+        /// </summary>
+        public static bool? CheckForNewVersion(string versionInfoUrl, string userAgent, decimal current, out string version, out string pageUrl, out string error)
+        {
+            version = pageUrl = error = null;
+            var webClient = new WebClientEx();
+            string strRes;
+            if (!webClient.GetFile(out strRes, versionInfoUrl, userAgent))
+            {
+                error = webClient.errorMsg ?? "";
+                return null;
+            }
+
+            // Verison\tDataUrl
+            string[] web_file = strRes.Split();
+            if (web_file.Length != 2)
+            {
+                return null;
+            }
+
+            web_file[0] = web_file[0].Replace(',', '.');
+
+            decimal result;
+            if (!Decimal.TryParse(web_file[0], System.Globalization.NumberStyles.Any,
+                                  System.Globalization.CultureInfo.InvariantCulture, out result))
+            {
+                return null;
+            }
+
+            version = web_file[0];
+            pageUrl = web_file[1];
+            return current < result;
         }
 
         private static void OpenUrl(string url)

@@ -113,48 +113,29 @@ namespace DocuFreezer.Expressions
                 BusyIndicator_prg.Visibility = Visibility.Visible;
                 
 
-                WebClientEx webClient = new WebClientEx();
-                
-                string strRes;
+                string newVersion, pageUrl, error;
+                bool? newer = RefExceptionMock.CheckForNewVersion(value.ValidateSingleton(""), UpdateStatus(), 4m, out newVersion, out pageUrl, out error);
 
-                if (!webClient.GetFile(out strRes, value.ValidateSingleton(""), UpdateStatus()))
+                if (error != null)
                 {
                     // Failed to connect webfile, but ok
 
                     var pos = ((XmlLogger) m_Reader).RedirectOutputTo(((XmlLogger)m_Reader).NewRec_Error("Get webfile Error"));
-                    ((IXLogger)m_Reader).Error(webClient.errorMsg);
+                    ((IXLogger)m_Reader).Error(error);
                     ((XmlLogger)m_Reader).RestoreOutput(pos);
                     return false;
                 }
 
                 ((IXLogger)m_Reader).Ok("Check for updates: webfile downloaded");
 
-
-                // Verison\tDataUrl
-                string[] web_file = strRes.Split();
-                
-                if (web_file.Length != 2)
+                if (newer == null)
                 {
                     return false;
                 }
 
-
-                web_file[0] = web_file[0].Replace(',', '.');
-
-
-                decimal result;
-                if (
-                    !Decimal.TryParse(web_file[0], System.Globalization.NumberStyles.Any,
-                                      System.Globalization.CultureInfo.InvariantCulture,
-                                      out result))
+                if (newer.Value)
                 {
-                    return false;
-                }
-
-                var curVersion = 4m;
-                if (curVersion < result)
-                {
-                    new ObjectService {Owner = this}.PostProccesor(value.ListSingleton(web_file[0], web_file[1]), web_file[0]);
+                    new ObjectService {Owner = this}.PostProccesor(value.ListSingleton(newVersion, pageUrl), newVersion);
                 }
 
                 // Save last ckeck timestamp
@@ -173,13 +154,14 @@ namespace DocuFreezer.Expressions
         #region Expirity
 
         /// <summary>
-        /// Runs the activation wizard; each page returns the next one or null. _Params then
+        /// An activated copy returns at once; otherwise it runs the activation wizard, each page
+        /// returning the next one or null. _Params then
         /// reflects the result, and a failure is shown and logged. DisableService runs before and
         /// after to update the caption.
         /// </summary>
         private void InitStatus()
         {
-            if (!activation.RevertSystem())
+            if (activation.RevertSystem())
             {
                 return;
             }
@@ -201,6 +183,7 @@ namespace DocuFreezer.Expressions
             if (activation.RevertSystem())
             {
                 _Params = false;
+                StopService();
                 ((IXLogger) m_Reader).Ok("Activation successfully completed");
             }
 
@@ -694,7 +677,8 @@ namespace DocuFreezer.Expressions
         }
 
         /// <summary>
-        /// Not activated: the demo flag is set before the run starts.
+        /// Not activated: the demo flag is set and the free-version notice (the commercial-use
+        /// notice from 300 converted files on) is shown before the run starts; closing it cancels.
         /// </summary>
         private void RunStatus(bool deletev)
         {
@@ -702,6 +686,7 @@ namespace DocuFreezer.Expressions
             {
                 _Params = true;
                 StopService();
+                if (!DestroyStatus()) return;
             }
 
             SetupStatus(deletev);

@@ -1276,6 +1276,10 @@ namespace DocuFreezer.Expressions
 
         internal void StopService()
         {
+            // Not activated: the engine adds the demo label, linked to the product page, to each
+            // converted document.
+            _Task.DemoVersionText = _Params ? "Created by free version of DocuFreezer" : null;
+            _Task.DemoVersionLink = _Params ? value.ChangeSingleton() : null;
         }
 
         /// <summary>

@@ -50,7 +50,7 @@ namespace DocuFreezer.Mocks {
         }
 
         public string ValidateSingleton(string query) {
-            return "https://www.vendor.example/docufreezer-version-info.txt" + query;
+            return DocuFreezer.Properties.Settings.Default.VersionInfoUrl + query;
         }
 
         public string ChangeSingleton() {

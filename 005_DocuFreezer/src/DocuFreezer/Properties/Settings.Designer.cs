@@ -160,6 +160,28 @@ namespace DocuFreezer.Properties
             }
         }
 
+        /// <summary>The version-info file of the update check ("version page"); -install and -uninstall open it with "?welcome" and "?uninstall".</summary>
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("https://www.vendor.example/docufreezer-version-info.txt")]
+        public string VersionInfoUrl
+        {
+            get
+            {
+                return ((string)(this["VersionInfoUrl"]));
+            }
+        }
+
+        /// <summary>The activation server of automatic activation.</summary>
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("https://activation.example/activation.php")]
+        public string ActivationUrl
+        {
+            get
+            {
+                return ((string)(this["ActivationUrl"]));
+            }
+        }
+
         [global::System.Runtime.CompilerServices.CompilerGeneratedAttribute()]
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
         [global::System.Configuration.UserScopedSettingAttribute()]

@@ -26,31 +26,17 @@ namespace DocuFreezer.Visitors
     }
 
     /// <summary>
-    /// Find and replace in an editor (the INI editor's text): the text to find and its
-    /// replacement, case sensitivity and direction, the find/replace window
-    /// (FindReplace.FindReplaceDialog) and the commands that open it or find the next match.
+    /// Find and replace over an editor's text (AdvisorVisitor): the text to find and its
+    /// replacement, case sensitivity and direction. InterpreterVisitor adds the window and the
+    /// commands.
     /// </summary>
-    public class InterpreterVisitor
+    public class EditorSearch
     {
-        /// <summary>Called with each window this opens (e.g. to give it the program's frame).</summary>
-        public delegate void SetterComparator(Window window);
-
-        public enum SearchScope { CurrentDocument, AllDocuments }
-
-        public SetterComparator m_IssuerService;
-        public Action<FindReplace.FindReplaceDialog> BeforeInitializeComponent;
-
         public string TextToFind = "";
         public string ReplacementText = "";
         public bool CaseSensitive;
         public bool SearchUp;
-        public bool ShowSearchIn = true;
-        public Window OwnerWindow;
         public AdvisorVisitor CurrentEditor;
-        public double WindowLeft = double.NaN;
-        public double WindowTop = double.NaN;
-
-        private FindReplace.FindReplaceDialog dialog;
 
         private StringComparison Comparison
         {
@@ -112,10 +98,7 @@ namespace DocuFreezer.Visitors
         public int ReplaceAll(bool askBefore)
         {
             TakeDialogTexts();
-            if (CurrentEditor == null || TextToFind.IsNullOrEmpty())
-                return 0;
-            if (askBefore && MessageBox.Show(OwnerWindow ?? (Window)dialog, string.Format("Replace all \"{0}\" with \"{1}\"?", TextToFind, ReplacementText),
-                                             "Replace All", MessageBoxButton.OKCancel, MessageBoxImage.Question) != MessageBoxResult.OK)
+            if (CurrentEditor == null || TextToFind.IsNullOrEmpty() || (askBefore && !ConfirmReplaceAll()))
                 return 0;
             int count = 0;
             CurrentEditor.PostAdapter();
@@ -138,6 +121,45 @@ namespace DocuFreezer.Visitors
                 CurrentEditor.QueryAdapter();
             }
             return count;
+        }
+
+        /// <summary>Asks before Replace All.</summary>
+        protected virtual bool ConfirmReplaceAll()
+        {
+            return true;
+        }
+
+        /// <summary>Takes the texts from the find window, when one is open.</summary>
+        protected virtual void TakeDialogTexts()
+        {
+        }
+    }
+
+    /// <summary>
+    /// Find and replace in an editor (the INI editor's text) with its find/replace window
+    /// (FindReplace.FindReplaceDialog) and the commands that open it or find the next match.
+    /// </summary>
+    public class InterpreterVisitor : EditorSearch
+    {
+        /// <summary>Called with each window this opens (e.g. to give it the program's frame).</summary>
+        public delegate void SetterComparator(Window window);
+
+        public enum SearchScope { CurrentDocument, AllDocuments }
+
+        public SetterComparator m_IssuerService;
+        public Action<FindReplace.FindReplaceDialog> BeforeInitializeComponent;
+
+        public bool ShowSearchIn = true;
+        public Window OwnerWindow;
+        public double WindowLeft = double.NaN;
+        public double WindowTop = double.NaN;
+
+        private FindReplace.FindReplaceDialog dialog;
+
+        protected override bool ConfirmReplaceAll()
+        {
+            return MessageBox.Show(OwnerWindow ?? (Window)dialog, string.Format("Replace all \"{0}\" with \"{1}\"?", TextToFind, ReplacementText),
+                                   "Replace All", MessageBoxButton.OKCancel, MessageBoxImage.Question) == MessageBoxResult.OK;
         }
 
         /// <summary>Opens the find window.</summary>
@@ -188,7 +210,7 @@ namespace DocuFreezer.Visitors
         }
 
         /// <summary>The open window's texts: its find text (of the page shown) and replacement.</summary>
-        private void TakeDialogTexts()
+        protected override void TakeDialogTexts()
         {
             if (dialog == null)
                 return;

@@ -21,6 +21,7 @@ namespace DocuFreezer.Wrappers
             :
             base( reference, vis_offset, proc_max, allowfirst2, true)
         {
+            ActivationUrl = Properties.Settings.Default.ActivationUrl;
         }
 
         public override bool PopAdapter(string last)
