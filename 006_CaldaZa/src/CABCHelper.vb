@@ -324,7 +324,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
     ''' <summary>
     ''' Calculates the color and gray pages in the page range.
     ''' </summary>
-    Private Function CalculateColorPagesQuantityInternal(abcDoc As WebSupergoo.ABCpdf10.Doc, sPageRange As String, ByRef nColorPages As Integer, ByRef nGrayPages As Integer, minColorPixelsQtyPercentThresold As Decimal, minColorChannelsDifferencePercentThresold As Decimal) As Utils.RC
+    Private Function CalculateColorPagesQuantityInternal(abcDoc As WebSupergoo.ABCpdf10.Doc, sPageRange As String, ByRef nColorPages As Integer, ByRef nGrayPages As Integer, minColorPixelsQtyPercentThresold As Decimal, minColorChannelsDifferencePercentThresold As Decimal, Optional colorInfoPageList As List(Of Tuple(Of Integer, Boolean)) = Nothing) As Utils.RC
         nColorPages = 0
         nGrayPages = 0
         Dim ht As New Hashtable()
@@ -364,6 +364,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
             Else
                 nGrayPages += 1
             End If
+            colorInfoPageList?.Add(Tuple.Create(nPageForTest, CBool(ht(nPageForTest))))
 
         Next
 
@@ -496,7 +497,8 @@ Friend Class CABCHelper : Inherits CPrintingBase
         dataExchange.nGrayPages = 0
         dataExchange.nPages = 0
         Try
-            Return CalculateColorPagesQuantityInternal(abcDoc, dataExchange.sPageRange, dataExchange.nColorPages, dataExchange.nGrayPages, dataExchange.minColorPixelsQtyPercentThreshold, dataExchange.minColorChannelsDifferencePercentThreshold)
+            dataExchange.colorInfoPageList = New List(Of Tuple(Of Integer, Boolean))
+            Return CalculateColorPagesQuantityInternal(abcDoc, dataExchange.sPageRange, dataExchange.nColorPages, dataExchange.nGrayPages, dataExchange.minColorPixelsQtyPercentThreshold, dataExchange.minColorChannelsDifferencePercentThreshold, dataExchange.colorInfoPageList)
 
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper.CalculateColorPagesQuantityInternal('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")

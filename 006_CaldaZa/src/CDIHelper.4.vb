@@ -162,6 +162,9 @@ Partial Public Class CDIHelper
             If (dataExchange.nMode And ITaskProc.EGetInfoMode.GetDocumentIdMetadata) <> 0 Then
                 iRet = Me.GetDocumentIdMetadata(dataExchange, ls)
             End If
+            If (dataExchange.nMode And ITaskProc.EGetInfoMode.GetBookmarkList) <> 0 Then
+                iRet = Me.GetBookmarkList(dataExchange)
+            End If
 
         End Using 'src
         Me.ClearHelperFolder()
@@ -170,6 +173,31 @@ Partial Public Class CDIHelper
         Return iRet
     End Function
 
+    ''' <summary>
+    ''' The outline titles of a PDF, depth first (PDFsharp); other formats have none the engine reads.
+    ''' </summary>
+    Private Function GetBookmarkList(ByRef dataExchange As ITaskProc.GetInfo_DataExchange) As Utils.RC
+        If CFileTools.GetFileExt(dataExchange.sFile).ToLowerInvariant() <> ".pdf" Then
+            Return Utils.RC.UnsupportedFileType
+        End If
+        Try
+            Using doc As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(dataExchange.sFile, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
+                dataExchange.bookmarkList = New List(Of String)
+                AddOutlineTitles(doc.Outlines, dataExchange.bookmarkList)
+            End Using
+            Return Utils.RC.Ok
+        Catch ex As Exception
+            CLogging.ErrorMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetBookmarkList() exception: " & ex.Message)
+            Return Utils.RC.BadOpen
+        End Try
+    End Function
+
+    Private Shared Sub AddOutlineTitles(outlines As PdfSharp.Pdf.PdfOutlineCollection, titles As List(Of String))
+        For Each o As PdfSharp.Pdf.PdfOutline In outlines
+            titles.Add(o.Title)
+            AddOutlineTitles(o.Outlines, titles)
+        Next
+    End Sub
 #End Region
 
 #Region "ConvertFile"

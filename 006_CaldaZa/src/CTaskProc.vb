@@ -176,6 +176,11 @@ Public Class CTaskProc
     End Sub
 
     Public Property LoadingSettings As ITaskProc.CLoadingSettings Implements ITaskProc.LoadingSettings
+    ''' <summary>
+    ''' The host's expander of file-name templates (007 adds its Exif macros to MacrosWrapper's);
+    ''' Nothing where the host has none.
+    ''' </summary>
+    Public Property ExpandMacro As Func(Of String, Utils.MacrosWrapper, String)
 
     ''' <summary>
     ''' A second call does nothing, because the helper is set to Nothing after disposal. Init may be
@@ -326,6 +331,27 @@ Public Class CTaskProc
             Return Utils.RC.InvalidParameter
         End If
         Return m_DIHelper.PrintFiles(dataExchange, LoadingSettings)
+    End Function
+
+    ''' <summary>
+    ''' Prints the list as one print list whose common settings carry the collage.
+    ''' </summary>
+    Public Function PrintFiles(ByRef dataExchange As ITaskProc.CombineAndPrintList_DataExchange) As Utils.RC
+        If IsNothing(dataExchange) Then
+            Return Utils.RC.InvalidParameter
+        End If
+        Dim list As New ITaskProc.PrintList_DataExchange With {
+            .helperID = dataExchange.helperID,
+            .mw = dataExchange.mw,
+            .sPrintJobName = dataExchange.sPrintJobName,
+            .CommonPrintSettings = dataExchange.PrintSettings,
+            .bStartNewPrintSession = dataExchange.bStartNewPrintSession,
+            .itemsList = dataExchange.itemsList,
+            .saPasswords = dataExchange.saPasswords}
+        Dim rc As Utils.RC = PrintFiles(list)
+        dataExchange.nPrintedPages = list.nPrintedPages
+        dataExchange.nPrintedFiles = list.nPrintedFiles
+        Return rc
     End Function
 
     Public Function CheckIMAPConnection(ByRef dataExchange As ITaskProc.IMAP_CheckConnection_DataExchange) As Utils.RC Implements ITaskProc.CheckIMAPConnection

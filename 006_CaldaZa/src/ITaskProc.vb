@@ -458,6 +458,8 @@ Public Interface ITaskProc
         GetPageSizes = 4
         GetNotEmptyPages = 8
         GetBarcodes = 16
+        ConvertPageRange = 32
+        GetBookmarkList = 64
         GetEmbeddedFilesList = 256
         GetFileTypeByExt = 65536
         GetFileTypeBySignature = 131072
@@ -1546,6 +1548,32 @@ Public Interface ITaskProc
             MyBase.New(x)
         End Sub
     End Class 'CaddTextOnPageWatermark
+    ''' <summary>
+    ''' A text printed on each sheet (Tp_PrintTextWatermark): font, brushes, turn, place and offset
+    ''' in the host's terms.
+    ''' </summary>
+    Class CPrintTextWatermark
+        Public sTemplate As String = Nothing
+        Public sFontName As String = "Arial"
+        Public nFontSize As Integer = 10
+        Public fontBrush As Brush = Brushes.Black
+        Public backgroundBrush As Brush = Nothing
+        Public nRotAngle As Integer = 0
+        Public nHorPosition As Utils.Position = Utils.Position.super
+        Public nVertPosition As Utils.Position = Utils.Position.super
+        Public nHorOffset As Integer = 0
+        Public nVerOffset As Integer = 0
+        Public bIgnoreHardMarginsOnPage As Boolean = False
+
+        Public Sub SetFontBrush(c As Color)
+            fontBrush = New SolidBrush(c)
+        End Sub
+
+        ''' <summary>A fully transparent colour leaves the background unpainted.</summary>
+        Public Sub SetBackgroundBrush(c As Color)
+            backgroundBrush = If(c.A = 0, Nothing, New SolidBrush(c))
+        End Sub
+    End Class
 
 #End Region
 #Region "CaddTextOnPageAnnotation"
@@ -2096,6 +2124,10 @@ Public Interface ITaskProc
         ' INPUT for the DIR.TPP
         Public saPagesWithBarcodes As List(Of Tuple(Of Integer, List(Of String))) = Nothing
         Public naAcceptableBarcodeFormats As List(Of Integer) = Nothing
+        ' OUTPUT of GetBookmarkList: the outline titles, depth first
+        Public bookmarkList As List(Of String) = Nothing
+        ' OUTPUT of GetColorPages: (page number, page is colour) per page counted
+        Public colorInfoPageList As List(Of Tuple(Of Integer, Boolean)) = Nothing
 
         ''' <summary>
         ''' A copy takes only the fields assigned below. helperID, getPageSizeUnits,
@@ -2344,6 +2376,21 @@ Public Interface ITaskProc
         Public sPrintJobName As String = "Solid print job"
         Public CommonPrintSettings As CPrintSettings = Nothing
         Public bPrintExtraEmptyEvenPageInDuplex As Boolean = False
+        Public bStartNewPrintSession As Boolean = False
+        Public itemsList As List(Of CListItemData)
+        Public saPasswords As HashSet(Of String) = Nothing
+        Public nPrintedPages As Integer = 0
+        Public nPrintedFiles As Integer = 0
+    End Class
+    ''' <summary>
+    ''' A file list printed onto shared sheets: PrintSettings (with its PagesCollage) holds for the
+    ''' whole list.
+    ''' </summary>
+    Class CombineAndPrintList_DataExchange
+        Public helperID As EHelperID = EHelperID.Unknown
+        Public mw As Utils.MacrosWrapper = New Utils.MacrosWrapper
+        Public sPrintJobName As String = "Solid print job"
+        Public PrintSettings As CPrintSettings = Nothing
         Public bStartNewPrintSession As Boolean = False
         Public itemsList As List(Of CListItemData)
         Public saPasswords As HashSet(Of String) = Nothing

@@ -1,7 +1,6 @@
 using System;
 using System.Windows;
 using System.Windows.Interop;
-using FC;
 using Utils;
 using System.Diagnostics.Eventing.Reader;
 using System.Windows.Threading;

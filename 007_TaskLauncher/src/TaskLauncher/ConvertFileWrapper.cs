@@ -4,10 +4,11 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Text;
-using CaldaZa.ITaskProc;
+using static CaldaZa.ITaskProc;
 using TaskProcessor.Communicator;
 using Utils;
-using Utils.Archive;
+using static Utils.Archive;
+using OCRLanguage = CaldaZa.ITaskProc.OCRLanguage;
 
 namespace TaskLauncher
 {
@@ -51,20 +52,20 @@ namespace TaskLauncher
 
             CHelperInfo hi_1 = new CHelperInfo();
 
-            hi_1.procedureID = EProcID.epidConvert;
+            hi_1.procedureID = EProcID.ConvertFile;
             foreach (EHelperID hid in Enum.GetValues(typeof(EHelperID)))
             {
-                if (hid == EHelperID.ehidNone || tlc.disabledHelpers.Contains(hid))
+                if (hid == EHelperID.Unknown || tlc.disabledHelpers.Contains(hid))
                 { continue; }
 
-                RC rcRes = RC.RCInvalidData;
+                RC rcRes = RC.BadData;
                 try
                 {
-                    hi_1.procedureID = EProcID.epidConvert;
+                    hi_1.procedureID = EProcID.ConvertFile;
                     rcRes = tlc.tpImpl.GetHelperInfo(hid, ref hi_1);
-                    if (rcRes == RC.IDERR_BADPROCID)
+                    if (rcRes == RC.UndefinedAction || rcRes == RC.InvalidOperation) // the OCR helper's answer for another procedure
                     {
-                        hi_1.procedureID = EProcID.epidOCR;
+                        hi_1.procedureID = EProcID.OCR;
                         rcRes = tlc.tpImpl.GetHelperInfo(hid, ref hi_1);
                     }
                 }
@@ -74,7 +75,7 @@ namespace TaskLauncher
                     continue;
                 }
 
-                if (rcRes == RC.RCOk)
+                if (rcRes == RC.Ok)
                 {
                     if (!hi_1.srcFilesList.IsNullOrEmpty() && hi_1.dstFilesList != null)
                     {
@@ -100,33 +101,33 @@ namespace TaskLauncher
             p_extractedFiles = null;
 
             bool existingFileActions = ini.GetInt("Query", "ExistingFileActions", 0) == 1;
-            FileType dstf = Func.GetFileType(ini, "Query", "OutFormat", this.tlc.fileInfo);
+            FileType dstf = Func.GetFileType(ini, "Query", "OutFormat", this.tlc.fileInfo, 0, FileType.Unknown);
             String section = "OutFormat_" + dstf.ToString();
             bool extraCondition = false;
-            if (dstf == FileType.pdf || dstf == FileType.tiff)
+            if (dstf == FileType.Pdf || dstf == FileType.Tiff)
             {
                 extraCondition = ini.GetInt(section, "MultipageType", 2) == 3;
             }
 
-            if (ta == TreatAttachments.under || ta == TreatAttachments.over)
+            if (ta == TreatAttachments.Combine || ta == TreatAttachments.Combine_BeforeMainDocument)
             {
                 extraCondition = true;
             }
 
             // Get attachments (directly) into folder
-            string folder = FSExtensions.GetUniqueFolder(tlc.tempFolderPath, "att", true);
+            string folder = FSExtensions.GetUniqueFolderName(tlc.tempFolderPath, "att", true);
 
-            RC rc = RC.RCOk;
+            RC rc = RC.Ok;
             try
             {
                 IniFile iniExtr = new IniFile();
                 iniExtr.SetString("Query", "Filepath", filepath);
                 iniExtr.SetString("Query", "OutFolder", folder);
-                iniExtr.CopyEntryFrom(ini, "Query", "ExtractIncludeMask");
-                iniExtr.CopyEntryFrom(ini, "Query", "ExtractExcludeMask");
-                iniExtr.CopyEntryFrom(ini, "Query", "SrcPwd");
-                iniExtr.CopyEntryFrom(ini, "Query", "SortAttachments");
-                iniExtr.CopyEntryFrom(ini, "Query", "PutMainDocFilenameBeforeItsAttachmentsInList");
+                iniExtr.CopyKey(ini, "Query", "ExtractIncludeMask");
+                iniExtr.CopyKey(ini, "Query", "ExtractExcludeMask");
+                iniExtr.CopyKey(ini, "Query", "SrcPwd");
+                iniExtr.CopyKey(ini, "Query", "SortAttachments");
+                iniExtr.CopyKey(ini, "Query", "PutMainDocFilenameBeforeItsAttachmentsInList");
                 iniExtr.SetBool("Query", "ExtractNestedArchives", true);
                 iniExtr.SetBool("Query", "ExtractAttachments", true);
 
@@ -134,12 +135,12 @@ namespace TaskLauncher
                 rc = tlc.ExtractContent(iniExtr, out extractedFiles);
                 // When extraction fails, the attachments are skipped and the main conversion still
                 // counts as successful.
-                if (rc == RC.ExtractionFailed)
+                if (rc == RC.ArchiveFileError)
                 {
-                    return (RC.RCOk);
+                    return (RC.Ok);
                 }
 
-                if (rc != RC.RCOk)
+                if (rc != RC.Ok)
                 {
                     return (rc);
                 }
@@ -147,13 +148,13 @@ namespace TaskLauncher
                 if (extractedFiles.IsNullOrEmpty())
                 {
                     // Nothing extracted from the attachments
-                    return (RC.RCOk);
+                    return (RC.Ok);
                 }
 
                 UnknownAttachmentAction uaa = (UnknownAttachmentAction)ini.GetInt("Query", "UnknownAttachmentAction", 0); // 0='Ignore', 1='Replace with placeholders', 2='Cancel processing'
                 // For cancel_processing no filtering is done, so unknown attachments reach
                 // Convert1 and fail there.
-                if (uaa != UnknownAttachmentAction.cancel_processing)
+                if (uaa != UnknownAttachmentAction.TryToProcess)
                 {
                     List<Entry> f = new List<Entry>();
                     // Processing Unknown file types
@@ -166,9 +167,9 @@ namespace TaskLauncher
                             {
                                 // The file has no known extension, add the detected one
                                 String addExt = e.path + "." + noExtFmtStr;
-                                if (!(Utils.FSExtensions.RenameFile_Logged(e.path, addExt, ExistingFileMode.Overwrite, log)))
+                                if (!(FSExtensions.RenameFileLogged(e.path, addExt, Logging.Alignment.Overwrite, log)))
                                 {
-                                    return RC.IOError;
+                                    return RC.FileIOError;
                                 }
                                 e.path = addExt;
                             }
@@ -176,7 +177,7 @@ namespace TaskLauncher
                             continue;
                         }
 
-                        if (uaa == UnknownAttachmentAction.replace_with_placeholder)
+                        if (uaa == UnknownAttachmentAction.ReplaceWithPlaceholder)
                         {
                             String placeholder_filepath = ini.GetString("Query", "PlaceholderPath", "");
                             if (!String.IsNullOrEmpty(placeholder_filepath))
@@ -191,13 +192,13 @@ namespace TaskLauncher
                                 }
                                 else
                                 {
-                                    placeholder_filepath = LongPath.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) +
+                                    placeholder_filepath = LongPath.GetParentDirectory(System.Reflection.Assembly.GetExecutingAssembly().Location) +
                                         "\\AttachmentPlaceholders\\" + placeholder_filepath + ".placeholder";
                                 }
 
                                 String placeholderPdfFilepath;
                                 rc = CreatePlaceholderThatReplacesAttachment(e.path, placeholder_filepath, out placeholderPdfFilepath, ref errorDetails);
-                                if (rc == RC.RCOk)
+                                if (rc == RC.Ok)
                                 {
                                     f.Add(new Entry() { path = placeholderPdfFilepath });
                                 }
@@ -207,11 +208,11 @@ namespace TaskLauncher
                                 }
                             }
 
-                            log.Warning("\"" + e.path.ShortenPathUsingMacros() + "\" unknown file format attachment will be replaced with placeholder");
+                            log.Warning("\"" + e.path.ToTempVariablePath() + "\" unknown file format attachment will be replaced with placeholder");
                         }
                         else
                         {
-                            log.Warning("\"" + e.path.ShortenPathUsingMacros() + "\" was ignored as unknown file format");
+                            log.Warning("\"" + e.path.ToTempVariablePath() + "\" was ignored as unknown file format");
                         }
                     }
 
@@ -225,7 +226,7 @@ namespace TaskLauncher
                 int attBasePagesCount = -1;
                 // The page count is taken before any attachment is merged. It is the base that the
                 // insert positions are counted from, and -1 turns the offsets off.
-                if (ta == TreatAttachments.over)
+                if (ta == TreatAttachments.Combine_BeforeMainDocument)
                 {
                     attBasePagesCount = tlc.Fiwr.FastGetPagesCount(combineFile);
                 }
@@ -233,7 +234,7 @@ namespace TaskLauncher
                 int attNo = 1;
                 foreach (Entry fi in extractedFiles)
                 {
-                    IniFile iniConvert = ini.Clone();
+                    IniFile iniConvert = ini.CloneFiltered();
                     iniConvert.SetString("Query", "Filepath", fi.path);
                     if (extraCondition)
                     {
@@ -243,11 +244,11 @@ namespace TaskLauncher
                         iniConvert.SetInt("Query", "ExistingFileActions", 0);
                     }
 
-                    if (ta == TreatAttachments.under || ta == TreatAttachments.over)
+                    if (ta == TreatAttachments.Combine || ta == TreatAttachments.Combine_BeforeMainDocument)
                     {
                         iniConvert.SetInt(section, "MultipageType", 3);
-                        iniConvert.SetString(section, "CombineFile", LongPath.GetFileName(combineFile));
-                        if (ta == TreatAttachments.over)
+                        iniConvert.SetString(section, "CombineFile", LongPath.GetFileNameOnly(combineFile));
+                        if (ta == TreatAttachments.Combine_BeforeMainDocument)
                         {
                             iniConvert.SetInt(section, "InsertTo", 0);
                             // For 'over', the first attachment is inserted at page 0. Each
@@ -272,17 +273,17 @@ namespace TaskLauncher
                     // Only the first attachment of an 'only' run overwrites an existing file when
                     // the user requested overwriting. Later attachments must append to that result
                     // and not replace it.
-                    bool overwriteFirst = attNo == 1 && existingFileActions == true && extraCondition == true && ta == TreatAttachments.only;
+                    bool overwriteFirst = attNo == 1 && existingFileActions == true && extraCondition == true && ta == TreatAttachments.ConvertOnlyAttachments;
                     if (overwriteFirst)
                     {
-                        iniConvert.SetInt("Query", "ExistingFileActions", (int)ExistingFileActions.eatOverwrite);
+                        iniConvert.SetInt("Query", "ExistingFileActions", (int)ExistingFileActions.Overwrite);
                     }
                     iniConvert.SetInt("MacrosInfo", "AttNo", attNo++);
 
                     List<String> outFilesList = new List<String>();
                     rc = this.Convert1(iniConvert, fi.path, ref errorDetails, outFilesList);
 
-                    if (rc != RC.RCOk)
+                    if (rc != RC.Ok)
                     {
                         return rc;
                     }
@@ -291,7 +292,7 @@ namespace TaskLauncher
                     // because every attachment gets a fresh clone of ini.
                     if (overwriteFirst)
                     {
-                        iniConvert.SetInt("Query", "ExistingFileActions", (int)ExistingFileActions.eatEnumerateFilenames);
+                        iniConvert.SetInt("Query", "ExistingFileActions", (int)ExistingFileActions.CreateNewFile);
                     }
 
                     commonOutFilesList.AddRange(outFilesList);
@@ -315,8 +316,8 @@ namespace TaskLauncher
                 // OutFolder of the job, not into this folder.
                 if (String.IsNullOrEmpty(folder) == false)
                 {
-                    log.Trace("TL.Delete temp folder: \"" + FSExtensions.ShortenPathUsingMacros(folder) + "\"");
-                    FSExtensions.DeleteFolder(folder);
+                    log.Trace("TL.Delete temp folder: \"" + FSExtensions.ToTempVariablePath(folder) + "\"");
+                    FSExtensions.TryDeleteDirectory(folder);
                 }
             }
 
@@ -327,10 +328,10 @@ namespace TaskLauncher
             out List<Entry> extractedFiles)
         {
             extractedFiles = null;
-            if (!FilesInfo.CanHasAttachments(srcf)) { return RC.RCOk; }
+            if (!FilesInfo.CanHasAttachments(srcf)) { return RC.Ok; }
 
             // GET ALL ATTACHMENTS AND CONTAINED FILES
-            RC rc = RC.RCOk;
+            RC rc = RC.Ok;
             try
             {
                 IniFile iniExtr = new IniFile();
@@ -338,17 +339,17 @@ namespace TaskLauncher
                 iniExtr.SetString("Query", "OutFolder", outFolder);
 
                 iniExtr.SetString("Query", "ExtractIncludeMask", "*.*");
-                iniExtr.CopyEntryFrom(ini, "Query", "SrcPwd");
-                iniExtr.CopyEntryFrom(ini, "Query", "SortAttachments");
-                iniExtr.CopyEntryFrom(ini, "Query", "PutMainDocFilenameBeforeItsAttachmentsInList");
+                iniExtr.CopyKey(ini, "Query", "SrcPwd");
+                iniExtr.CopyKey(ini, "Query", "SortAttachments");
+                iniExtr.CopyKey(ini, "Query", "PutMainDocFilenameBeforeItsAttachmentsInList");
 
                 iniExtr.SetBool("Query", "ExtractNestedArchives", false);
                 iniExtr.SetBool("Query", "ExtractAttachments", true);
 
                 rc = this.tlc.ExtractContent(iniExtr, out extractedFiles);
-                if (rc == RC.ExtractionFailed)
+                if (rc == RC.ArchiveFileError)
                 {
-                    return (RC.RCOk);
+                    return (RC.Ok);
                 }
             }
             catch (Exception e)
@@ -371,21 +372,21 @@ namespace TaskLauncher
             if (!dp.IsNullOrEmpty())
             {
                 ini.SetString(sn_FileReducingSettings, "DstPwd", dp);
-                ini.RemoveEntry("Query", "DstPwd");
-                ini.AddStringList("Query", "SrcPwd", new List<string>(1) { dp });
+                ini.RemoveKey("Query", "DstPwd");
+                ini.AppendStringList("Query", "SrcPwd", new List<string>(1) { dp });
             }
 
-            FileType dstf = Func.GetFileType(ini, "Query", "OutFormat", this.tlc.fileInfo);
+            FileType dstf = Func.GetFileType(ini, "Query", "OutFormat", this.tlc.fileInfo, 0, FileType.Unknown);
             String dstFileExtSection = "OutFormat_" + dstf.ToString();
             // Per-format settings from OutFormat_<fmt> are copied into Query, where the codecs
             // read them.
-            ini.CopyEntryFrom(ini, dstFileExtSection, "Query", "Ocr");
-            ini.CopyEntryFrom(ini, dstFileExtSection, "Query", "MultipageType");
-            ini.CopyEntryFrom(ini, dstFileExtSection, "Query", "SplitMode");
-            ini.CopyEntryFrom(ini, dstFileExtSection, "Query", "SplitStep");
-            ini.CopyEntryFrom(ini, dstFileExtSection, "Query", "BookmarkForSplit");
-            ini.CopyEntryFrom(ini, dstFileExtSection, "Query", "InsertTo");
-            ini.CopyEntryFrom(ini, dstFileExtSection, "Query", "CombineFile");
+            ini.CopyKeyToSection(ini, dstFileExtSection, "Query", "Ocr");
+            ini.CopyKeyToSection(ini, dstFileExtSection, "Query", "MultipageType");
+            ini.CopyKeyToSection(ini, dstFileExtSection, "Query", "SplitMode");
+            ini.CopyKeyToSection(ini, dstFileExtSection, "Query", "SplitStep");
+            ini.CopyKeyToSection(ini, dstFileExtSection, "Query", "BookmarkForSplit");
+            ini.CopyKeyToSection(ini, dstFileExtSection, "Query", "InsertTo");
+            ini.CopyKeyToSection(ini, dstFileExtSection, "Query", "CombineFile");
 
             // Multipage target formats get page range and multipage mode from the file reducing settings
             if (FilesInfo.CanBeMultipage(dstf))
@@ -396,15 +397,15 @@ namespace TaskLauncher
                 if (pageRange != "all")
                 {
                     ini.SetString(sn_FileReducingSettings, "PageRange", pageRange);
-                    ini.RemoveEntry("Query", "PageRange");
+                    ini.RemoveKey("Query", "PageRange");
                 }
                 EMultipageMode dstf_mmt = (EMultipageMode)ini.GetInt("Query", "MultipageType", 2);
                 // Any multipage mode other than pages-as-is is likewise deferred to the reducing
                 // step.
-                if (dstf_mmt != EMultipageMode.tfPagesAsIs)
+                if (dstf_mmt != EMultipageMode.AsIs)
                 {
                     ini.SetInt(sn_FileReducingSettings, "MultipageType", (int)dstf_mmt);
-                    ini.RemoveEntry("Query", "MultipageType");
+                    ini.RemoveKey("Query", "MultipageType");
                 }
             }
         }
@@ -412,7 +413,7 @@ namespace TaskLauncher
         public RC Convert(IniFile ini, String filepath, ref string errorDetails, List<String> commonOutFilesList, out List<Entry> extractedFiles)
         {
             extractedFiles = null;
-            RC rc = RC.RCInvalidData;
+            RC rc = RC.BadData;
             try
             {
                 PrepareIniForConvert(ini);
@@ -420,20 +421,20 @@ namespace TaskLauncher
                 mainDocFilepath = filepath;
 
                 TreatAttachments ta = (TreatAttachments)ini.GetInt("Query", "ConvertAttachments", 1);
-                FileType dstf = Func.GetFileType(ini, "Query", "OutFormat", this.tlc.fileInfo);
+                FileType dstf = Func.GetFileType(ini, "Query", "OutFormat", this.tlc.fileInfo, 0, FileType.Unknown);
 
                 string combineFile = "";
-                if (ta == TreatAttachments.only)
+                if (ta == TreatAttachments.ConvertOnlyAttachments)
                 {
-                    combineFile = LongPath.GetFileNameWithoutExtension(filepath) + "." + dstf.ToString();
-                    rc = RC.RCOk;
+                    combineFile = LongPath.GetFileStem(filepath) + "." + dstf.ToString();
+                    rc = RC.Ok;
                 }
                 else
                 {
                     ini.SetBool("Query", "ThisIsMainDocument", true);
                     rc = Convert1(ini, filepath, ref errorDetails, commonOutFilesList);
-                    ini.RemoveEntry("Query", "ThisIsMainDocument");
-                    if (rc != RC.RCOk) { return rc; }
+                    ini.RemoveKey("Query", "ThisIsMainDocument");
+                    if (rc != RC.Ok) { return rc; }
 
                     // For non-'only' modes the first output of the main document becomes the file
                     // that attachments are combined into.
@@ -441,22 +442,22 @@ namespace TaskLauncher
                 }
 
                 // Allow converting main content of a file and ignoring its attachments
-                if (ta == TreatAttachments.ignore)
+                if (ta == TreatAttachments.Ignore)
                 {
-                    return (RC.RCOk);
+                    return (RC.Ok);
                 }
 
                 // Attachments can be put inside one output file only for a single multipage output
-                if (ta == TreatAttachments.under || ta == TreatAttachments.over)
+                if (ta == TreatAttachments.Combine || ta == TreatAttachments.Combine_BeforeMainDocument)
                 {
-                    if (commonOutFilesList.Count > 1 || (dstf != FileType.pdf && dstf != FileType.tiff))
+                    if (commonOutFilesList.Count > 1 || (dstf != FileType.Pdf && dstf != FileType.Tiff))
                     {
-                        ta = TreatAttachments.sepfiles;
+                        ta = TreatAttachments.Separate;
                     }
                 }
 
                 FileType srcf;
-                tlc.fileInfo.GetFileType(filepath, out srcf, checkFileContent: false);
+                tlc.fileInfo.GetFileType(filepath, out srcf, bySignature: false);
 
                 int attCount = 0;
                 if (FilesInfo.CanHasAttachments(srcf))
@@ -470,9 +471,9 @@ namespace TaskLauncher
 
                 // GetBool works as the on/off switch, and the same key is then read again as a
                 // date value. Timestamps are applied only on success.
-                if (rc == RC.RCOk && ini.GetBool("Query", "KeepOriginalDateTime", false))
+                if (rc == RC.Ok && ini.GetBool("Query", "KeepOriginalDateTime", false))
                 {
-                    DateTime? dateTime = ini.GetDateTime("Query", "KeepOriginalDateTime", null, 1);
+                    DateTime? dateTime = ini.GetNullableDateTime("Query", "KeepOriginalDateTime", null, 1);
                     if (dateTime.HasValue)
                     {
                         foreach (string filePath in commonOutFilesList)
@@ -490,10 +491,10 @@ namespace TaskLauncher
             {
                 // On failure the outputs are deleted only if KeepOutputFilesOnAnyError is
                 // explicitly false. The default true keeps partial results.
-                if (rc != RC.RCOk && !ini.GetBool("Query", "KeepOutputFilesOnAnyError", true)
+                if (rc != RC.Ok && !ini.GetBool("Query", "KeepOutputFilesOnAnyError", true)
                     && !commonOutFilesList.IsEmpty())
                 {
-                    commonOutFilesList.ForEach(f => FSExtensions.DeleteFile(f));
+                    commonOutFilesList.ForEach(f => FSExtensions.TryDeleteFile(f));
                     commonOutFilesList.Clear();
                     log.Warning("All output files removed");
                 }
@@ -507,16 +508,16 @@ namespace TaskLauncher
             RC rc;
 
             FileType srcf;
-            rc = tlc.fileInfo.GetFileType(filepath, out srcf, checkFileContent: false);
-            if (rc != RC.RCOk)
+            rc = tlc.fileInfo.GetFileType(filepath, out srcf, bySignature: false);
+            if (rc != RC.Ok)
             {
                 return rc;
             }
 
-            FileType dstf = Func.GetFileType(ini, "Query", "OutFormat", this.tlc.fileInfo);
+            FileType dstf = Func.GetFileType(ini, "Query", "OutFormat", this.tlc.fileInfo, 0, FileType.Unknown);
             if ((int)dstf == -1)
             {
-                return (RC.IDERR_BADPARSINGDATA);
+                return (RC.BadData);
             }
 
             //  Metadata/prop saving
@@ -531,13 +532,13 @@ namespace TaskLauncher
                 {
                     List<FileMetadataBase> props;
                     rc = this.tlc.GetFileMetadata(ini, out props, ref errorDetails);
-                    if (rc == RC.RCOk)
+                    if (rc == RC.Ok)
                     {
                         if (!props.IsNullOrEmpty())
                         {
                             // Each metadata kind is kept only if it was requested. A null request
                             // list drops EXIF, IPTC and XMP.
-                            if (metadataTypesList?.Contains(MetadataType.mtEXIF) != true)
+                            if (metadataTypesList?.Contains(MetadataType.Exif) != true)
                             {
                                 FileMetadataBase m;
                                 if ((m = props.Find(x => x is FileMetadataExif)) != null)
@@ -546,7 +547,7 @@ namespace TaskLauncher
                                 }
                             }
 
-                            if (metadataTypesList?.Contains(MetadataType.mtIptc) != true)
+                            if (metadataTypesList?.Contains(MetadataType.Iptc) != true)
                             {
                                 FileMetadataBase m;
                                 if ((m = props.Find(x => x is FileMetadataIptc)) != null)
@@ -555,7 +556,7 @@ namespace TaskLauncher
                                 }
                             }
 
-                            if (metadataTypesList?.Contains(MetadataType.mtXmp) != true)
+                            if (metadataTypesList?.Contains(MetadataType.Xmp) != true)
                             {
                                 FileMetadataBase m;
                                 if ((m = props.Find(x => x is FileMetadataXmp)) != null)
@@ -588,7 +589,7 @@ namespace TaskLauncher
             if (ini.GetBool("Query", "RemoveBlankPages", false) && FilesInfo.CanBeMultipage(srcf))
             {
                 string pageRange, page_range;
-                if (ini.EntryExists(sn_FileReducingSettings, "PageRange"))
+                if (ini.HasValue(sn_FileReducingSettings, "PageRange"))
                 {
                     page_range = ini.GetString(sn_FileReducingSettings, "PageRange", "all");
                 }
@@ -599,15 +600,15 @@ namespace TaskLauncher
 
                 // Default thresholds are 0.5 for pixels and 4 for the channel. They are decimals
                 // read from FileInfo.
-                decimal threshold_pixels = ini.GetFloat("FileInfo", "EmptyPage_PixelThreshold", 0.5M);
-                decimal threshold_channel = ini.GetFloat("FileInfo", "EmptyPage_ChannelThreshold", 4);
+                decimal threshold_pixels = ini.GetDecimal("FileInfo", "EmptyPage_PixelThreshold", 0.5M);
+                decimal threshold_channel = ini.GetDecimal("FileInfo", "EmptyPage_ChannelThreshold", 4);
                 rc = tlc.Fiwr.GetNotEmptyPages(filepath, page_range, threshold_channel, threshold_pixels, null, out pageRange, out _);
-                if (rc == RC.RCOk)
+                if (rc == RC.Ok)
                 {
                     if (!pageRange.IsNullOrEmpty() && pageRange != "all")
                     {
                         ini.SetString(sn_FileReducingSettings, "PageRange", pageRange);
-                        ini.RemoveEntry("Query", "PageRange");
+                        ini.RemoveKey("Query", "PageRange");
                     }
                 }
                 else
@@ -621,7 +622,7 @@ namespace TaskLauncher
             List<List<List<Codec>>> chainList = new List<List<List<Codec>>>();
 
             rc = BuildCodecChain(ini, chainList, srcf, dstf);
-            if (rc != RC.RCOk)
+            if (rc != RC.Ok)
             {
                 return rc;
             }
@@ -629,7 +630,7 @@ namespace TaskLauncher
             //  Codec chaining
             List<Codec> tempFolders = new List<Codec>();
             List<CFileData> currFiles = null;
-            rc = RC.ProcessingError;
+            rc = RC.Error;
             try
             {
                 MacrosWrapper m1 = new MacrosWrapper()
@@ -640,7 +641,7 @@ namespace TaskLauncher
 
                 // Intermediate steps name their files after OriginalFilepath when one is given.
                 // This keeps names stable when the input is a renamed copy.
-                if (ini.EntryExists("Query", "OriginalFilepath"))
+                if (ini.HasValue("Query", "OriginalFilepath"))
                 {
                     m1.srcFilepath = ini.GetString("Query", "OriginalFilepath", "");
                 }
@@ -648,7 +649,7 @@ namespace TaskLauncher
                 MacrosWrapper m2 = new MacrosWrapper()
                 {
                     srcFilepath = filepath,
-                    containerName = LongPath.GetFileNameWithoutExtension(mainDocFilepath),
+                    containerName = LongPath.GetFileStem(mainDocFilepath),
                     outFileNameTemplate = ini.GetString("Query", "OutFileNameTemplate", "{*SrcFilename}{*WorksheetName}{*SrcFileMPageNo}.{*DstFileExt}"),
                     listItemNo = ini.GetInt("MacrosInfo", "ListItemNo", -1),
                     attNo = ini.GetInt("MacrosInfo", "AttNo", -1),
@@ -726,14 +727,14 @@ namespace TaskLauncher
                                 Codec codec = codecChain[index];
 
                                 rc = codec.Fill_DE(fd, ini, lastStepInChain);
-                                if (rc != RC.RCOk)
+                                if (rc != RC.Ok)
                                 {
                                     con.Error("Fill_DE error: " + rc.GetDescription() + "\n");
                                     continue;
                                 }
 
                                 rc = codec.SetOutput(tlc.tempFolderPath, ini.GetString("Query", "OutFolder", ""), lastStepInChain);
-                                if (rc != RC.RCOk)
+                                if (rc != RC.Ok)
                                 {
                                     con.Error("SetOutput error: " + rc.GetDescription());
                                     continue;
@@ -761,12 +762,12 @@ namespace TaskLauncher
                                 this.tlc.CleanupConsoleCallback();
 
                                 // Log conversion success
-                                if (rc == RC.RCOk)
+                                if (rc == RC.Ok)
                                 {
                                     log.TryAppendFromTPHelperLog_IfVerbose(rc, false);
 
                                     // Log brief info
-                                    if (codec.helperId == EHelperID.ehidNone)
+                                    if (codec.helperId == EHelperID.Unknown)
                                     {
                                         log.Info(string.Format("{0}: Ok", codec.procId));
                                     }
@@ -786,7 +787,7 @@ namespace TaskLauncher
                                         if (FilesInfo.CanHasWorksheets(srcf))
                                         {
                                             CMultipageSaveSettings cms = codec.cde.SaveSettings as CMultipageSaveSettings;
-                                            if (cms != null && cms.nMultipageMode != EMultipageMode.tfSplit)
+                                            if (cms != null && cms.nMultipageMode != EMultipageMode.Split)
                                             {
                                                 currFiles.ForEach(x =>
                                                 {
@@ -850,7 +851,7 @@ namespace TaskLauncher
                                 }
                             }
 
-                            if (rc != RC.RCOk)
+                            if (rc != RC.Ok)
                             {
                                 failed = true;
                                 break;
@@ -866,7 +867,7 @@ namespace TaskLauncher
                     // A failed link sets failed, so alternative chains are not tried after a codec
                     // error. Only a chain that produced no error and no success (for example an
                     // empty one) falls through to the next alternative.
-                    if (failed || rc == RC.RCOk)
+                    if (failed || rc == RC.Ok)
                     {
                         break;
                     }
@@ -875,7 +876,7 @@ namespace TaskLauncher
             catch (Exception ex)
             {
                 errorDetails += "\n" + ex.Message;
-                rc = RC.UnexpectedError;
+                rc = RC.InternalError;
                 log.TryAppendFromTPHelperLog(rc, true, "TP exception log:");
             }
             finally
@@ -886,7 +887,7 @@ namespace TaskLauncher
             }
 
             //  Finishing on successful conversion
-            if (rc == RC.RCOk)
+            if (rc == RC.Ok)
             {
                 // Only the files from the final link are reported as outputs.
                 currFiles.ForEach(x => { commonOutFilesList.Add(x.m_sFileName); });
@@ -898,7 +899,7 @@ namespace TaskLauncher
         private RC BuildCodecChain(IniFile ini, List<List<List<Codec>>> chainList, FileType src, FileType dst)
         {
             RC rc = BuildCodecChain1(ini, chainList, src, dst, logDetails: true);
-            if (rc != RC.RCOk)
+            if (rc != RC.Ok)
             {
                 return rc;
             }
@@ -920,56 +921,56 @@ namespace TaskLauncher
             }
 
             // Add OCR step if requested for PDF output
-            if (dst == FileType.pdf && ini.GetBool("Query", "Ocr", false))
+            if (dst == FileType.Pdf && ini.GetBool("Query", "Ocr", false))
             {
                 // For PDF output with OCR, an OCR link is appended to every alternative chain.
                 chainList.ForEach(lst => { AddOCRStep(lst); });
             }
 
             // Additional save stuff
-            List<string> wmrcs = ini.EnumSections("EditOper_");
+            List<string> wmrcs = ini.GetSectionNames("EditOper_");
             // EnumSections returning non-null, even for an empty list, triggers the extra save
             // step.
-            if (wmrcs != null || ini.SectionExists(sn_FileReducingSettings) || ConsiderAttachmentsWhenSaving(ini, dst))
+            if (wmrcs != null || ini.HasSection(sn_FileReducingSettings) || ConsiderAttachmentsWhenSaving(ini, dst))
             {
                 List<Codec> clist = new List<Codec>();
                 switch (dst)
                 {
-                    case FileType.xps:
-                    case FileType.docx:
-                    case FileType.rtf:
-                    case FileType.txt:
-                    case FileType.dxf:
+                    case FileType.Xps:
+                    case FileType.DocX:
+                    case FileType.Rtf:
+                    case FileType.Text:
+                    case FileType.Dxf:
                         // These formats have no post-save codec. With a single chain, the reducing
                         // settings are folded back into Query, so the conversion itself applies
                         // them.
-                        if (chainList.Count == 1 && ini.SectionExists(sn_FileReducingSettings))
+                        if (chainList.Count == 1 && ini.HasSection(sn_FileReducingSettings))
                         {
-                            IniFile ifrs = ini.Clone(sn_FileReducingSettings);
+                            IniFile ifrs = ini.CloneFiltered(sn_FileReducingSettings);
                             ifrs.RenameSection(sn_FileReducingSettings, "Query");
-                            ini.Add(ifrs, true);
+                            ini.MergeFrom(ifrs, true);
                             ini.RemoveSection(sn_FileReducingSettings);
                         }
                         break;
 
-                    case FileType.pdf:
+                    case FileType.Pdf:
                         // Process watermarks
                         EHelperID pr;
                         object value = tlc.tpImpl.LoadingSettings.GetValue("PDF.PdfPageResizeHelperId");
                         // The page-resize helper defaults to ABCpdf when the setting is absent. It
                         // is forced to Nitro when ABC is disabled.
-                        if (value is EHelperID) pr = (EHelperID)value; else pr = EHelperID.ehidABCpdf;
+                        if (value is EHelperID) pr = (EHelperID)value; else pr = EHelperID.ABCPDF;
 
-                        if (!tlc.tpImpl.m_DIHelper.m_gs.m_bUseABC)
-                            pr = EHelperID.ehidNitroProDirectAPI;
+                        if (!tlc.globalSettings.m_bUseABC)
+                            pr = EHelperID.PatagamesPdfium;
 
-                        if (wmrcs != null && pr == EHelperID.ehidABCpdf)
+                        if (wmrcs != null && pr == EHelperID.ABCPDF)
                         {
                             int rccc = 0;
                             foreach (string wmrc in wmrcs)
                             {
                                 ProcId pid;
-                                if (EditOperationsHelper.TryGetProcId(wmrc, out pid) && pid == ProcId.pidImageWatermark)
+                                if (EditOperationsHelper.TryGetProcId(wmrc, out pid) && pid == ProcId.AddImageWatermark)
                                 {
                                     rccc++;
                                 }
@@ -978,25 +979,25 @@ namespace TaskLauncher
                             // Any other operation routes to Nitro.
                             if (wmrcs.Count == rccc)
                             {
-                                AddCodec(clist, EHelperID.ehidABCpdf, FileType.pdf, FileType.pdf);
+                                AddCodec(clist, EHelperID.ABCPDF, FileType.Pdf, FileType.Pdf);
                             }
                             else
                             {
-                                AddCodec(clist, EHelperID.ehidNitroProDirectAPI, FileType.pdf, FileType.pdf);
+                                AddCodec(clist, EHelperID.PatagamesPdfium, FileType.Pdf, FileType.Pdf);
                             }
                         }
                         else
                         {
-                            AddCodec(clist, EHelperID.ehidNitroProDirectAPI, FileType.pdf, FileType.pdf);
+                            AddCodec(clist, EHelperID.PatagamesPdfium, FileType.Pdf, FileType.Pdf);
                         }
                         break;
 
-                    case FileType.jpeg:
-                    case FileType.tiff:
-                    case FileType.png:
-                    case FileType.gif:
-                    case FileType.bmp:
-                        AddCodec(clist, EHelperID.ehidWindowsImaging, dst, dst);
+                    case FileType.Jpeg:
+                    case FileType.Tiff:
+                    case FileType.Png:
+                    case FileType.Gif:
+                    case FileType.Bmp:
+                        AddCodec(clist, EHelperID.GDIImage, dst, dst);
                         break;
                 }
 
@@ -1010,16 +1011,16 @@ namespace TaskLauncher
             }
 
             // Combine the result with an existing file
-            if (ini.GetInt("Query", "MultipageType", 2) == (int)EMultipageMode.tfToCurrent)
+            if (ini.GetInt("Query", "MultipageType", 2) == (int)EMultipageMode.Append)
             {
-                if (dst == FileType.pdf || dst == FileType.tiff)
+                if (dst == FileType.Pdf || dst == FileType.Tiff)
                 {
                     List<Codec> clist = new List<Codec>();
 
                     switch (dst)
                     {
-                        case FileType.pdf: AddCodec(clist, EHelperID.ehidNitroProDirectAPI, FileType.pdf, FileType.pdf); break;
-                        case FileType.tiff: AddCodec(clist, EHelperID.ehidWindowsImaging, FileType.tiff, FileType.tiff); break;
+                        case FileType.Pdf: AddCodec(clist, EHelperID.PatagamesPdfium, FileType.Pdf, FileType.Pdf); break;
+                        case FileType.Tiff: AddCodec(clist, EHelperID.GDIImage, FileType.Tiff, FileType.Tiff); break;
                     }
 
                     if (!clist.IsNullOrEmpty())
@@ -1029,7 +1030,7 @@ namespace TaskLauncher
                 }
             }
 
-            return (RC.RCOk);
+            return (RC.Ok);
         }
 
         /// <summary>
@@ -1061,7 +1062,7 @@ namespace TaskLauncher
             // Plain copy of the source file
             void AddCopyCodec()
             {
-                clist.Add(new Codec(EProcID.epidCopy));
+                clist.Add(new Codec(EProcID.CopyFile));
             }
 
             // Adds a separate one-link chain built from the given helpers
@@ -1098,9 +1099,9 @@ namespace TaskLauncher
                 try
                 {
                     CHelperInfo helperInfo = new CHelperInfo();
-                    helperInfo.procedureID = EProcID.epidConvert;
+                    helperInfo.procedureID = EProcID.ConvertFile;
                     helperInfo.checkInstalledApps = false;
-                    if (tlc.tpImpl.GetHelperInfo(hid, ref helperInfo) == RC.RCOk && !helperInfo.externalAppsIDs.IsNullOrEmpty())
+                    if (tlc.tpImpl.GetHelperInfo(hid, ref helperInfo) == RC.Ok && !helperInfo.externalAppsIDs.IsNullOrEmpty())
                     {
                         foreach (AppId appId in helperInfo.externalAppsIDs)
                         {
@@ -1123,466 +1124,370 @@ namespace TaskLauncher
 
             switch (dst)
             {
-                case FileType.docx:
+                case FileType.DocX:
                     switch (src)
                     {
-                        case FileType.doc:
-                        case FileType.docx:
-                        case FileType.odt:
-                        case FileType.htm:
-                        case FileType.mht:
-                        case FileType.xml:
-                            AddOrMissing(EHelperID.ehidAsposeWords, src, dst);
-                            AddOrMissing(EHelperID.ehidMSWord, src, dst);
+                        case FileType.Doc:
+                        case FileType.DocX:
+                        case FileType.Odt:
+                        case FileType.Html:
+                        case FileType.Mht:
+                        case FileType.Xml:
+                            AddOrMissing(EHelperID.AsposeWords, src, dst);
+                            AddOrMissing(EHelperID.Word, src, dst);
                             break;
 
                         // MSG reaches DOCX in two steps, through RTF.
-                        case FileType.msg:
+                        case FileType.Msg:
                             // Via RTF
-                            rc = BuildCodecChain1(ini, chainList, src, FileType.rtf, logDetails);
-                            if (rc != RC.RCOk)
+                            rc = BuildCodecChain1(ini, chainList, src, FileType.Rtf, logDetails);
+                            if (rc != RC.Ok)
                             {
                                 return rc;
                             }
-                            AppendToLastChain(Tuple.Create(EHelperID.ehidAsposeWords, FileType.rtf, dst));
+                            AppendToLastChain(Tuple.Create(EHelperID.AsposeWords, FileType.Rtf, dst));
                             break;
 
-                        case FileType.one:
-                        case FileType.onetoc2:
-                        case FileType.onepkg:
-                            AddOrMissing(EHelperID.ehidMSOneNote, src, dst);
-                            AddOrMissing(EHelperID.ehidAsposeNote, src, dst);
+                        case FileType.One:
+                            AddOrMissing(EHelperID.Unknown, src, dst);
+                            AddOrMissing(EHelperID.Unknown, src, dst);
                             break;
 
-                        case FileType.onenote:
-                            AddOrMissing(EHelperID.ehidAsposeNote, src, dst);
+                        case FileType.Wpd:
+                            AddOrMissing(EHelperID.Word, src, dst);
                             break;
 
-                        case FileType.wpd:
-                            AddOrMissing(EHelperID.ehidMSWord, src, dst);
+                        case FileType.Pdf:
+                            AddOrMissing(EHelperID.Unknown, src, dst);
                             break;
 
-                        case FileType.wri:
-                            AddOrMissing(EHelperID.ehidAsposeWords, src, dst);
+                        case FileType.Rtf:
+                        case FileType.Text:
+                            AddOrMissing(EHelperID.AsposeWords, src, dst);
+                            AddOrMissing(EHelperID.Word, src, dst);
+                            AddOrMissing(EHelperID.Unknown, src, dst);
                             break;
 
-                        case FileType.pdf:
-                            AddOrMissing(EHelperID.ehidAbbyyFineReader, src, dst);
-                            break;
-
-                        case FileType.rtf:
-                        case FileType.txt:
-                            AddOrMissing(EHelperID.ehidAsposeWords, src, dst);
-                            AddOrMissing(EHelperID.ehidMSWord, src, dst);
-                            AddOrMissing(EHelperID.ehidAbbyyFineReader, src, dst);
-                            break;
-
-                        case FileType.jpeg:
-                        case FileType.tiff:
-                        case FileType.png:
-                        case FileType.gif:
-                        case FileType.bmp:
-                            AddOrMissing(EHelperID.ehidAbbyyFineReader, src, dst);
+                        case FileType.Jpeg:
+                        case FileType.Tiff:
+                        case FileType.Png:
+                        case FileType.Gif:
+                        case FileType.Bmp:
+                            AddOrMissing(EHelperID.Unknown, src, dst);
                             break;
                     }
                     break;
 
-                case FileType.rtf:
+                case FileType.Rtf:
                     switch (src)
                     {
-                        case FileType.msg:
-                            AddOrMissing(EHelperID.ehidAsposeEmail, src, dst);
+                        case FileType.Msg:
+                            AddOrMissing(EHelperID.Rebex, src, dst);
                             break;
 
-                        case FileType.odt:
-                            AddOrMissing(EHelperID.ehidLibreOffice, src, dst);
+                        case FileType.Odt:
+                            AddOrMissing(EHelperID.OpenOffice, src, dst);
                             break;
                     }
                     break;
 
-                case FileType.pdf:
+                case FileType.Pdf:
                     switch (src)
                     {
-                        case FileType.mobi:
-                        case FileType.azw3:
-                        case FileType.fb2:
-                            AddOrMissing(EHelperID.ehidCalibre, src, dst);
+                        case FileType.Doc:
+                        case FileType.DocX:
+                        case FileType.Odt:
+                        case FileType.Rtf:
+                            AddOrMissing(EHelperID.AsposeWords, src, dst);
+                            AddOrMissing(EHelperID.Word, src, dst);
+                            AddOrMissing(EHelperID.OpenOffice, src, dst);
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
                             break;
 
-                        case FileType.tex:
-                            AddOrMissing(EHelperID.ehidLaTeX, src, dst);
+                        case FileType.Text:
+                            AddOrMissing(EHelperID.AsposeWords, src, dst);
+                            AddOrMissing(EHelperID.OpenOffice, src, dst);
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
+                            AddOrMissing(EHelperID.TEXT, src, dst);
+                            AddOrMissing(EHelperID.Word, src, dst);
                             break;
 
-                        case FileType.doc:
-                        case FileType.docx:
-                        case FileType.odt:
-                        case FileType.rtf:
-                            AddOrMissing(EHelperID.ehidAsposeWords, src, dst);
-                            AddOrMissing(EHelperID.ehidMSWord, src, dst);
-                            AddOrMissing(EHelperID.ehidLibreOffice, src, dst);
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
+                        case FileType.Csv:
+                            AddOrMissing(EHelperID.Excel, src, dst);
+                            AddOrMissing(EHelperID.AsposeCells, src, dst);
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
                             break;
 
-                        case FileType.wri:
-                            AddOrMissing(EHelperID.ehidAsposeWords, src, dst);
-                            AddOrMissing(EHelperID.ehidLibreOffice, src, dst);
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
+                        case FileType.Xls:
+                        case FileType.XlsX:
+                        case FileType.Ods:
+                            AddOrMissing(EHelperID.Excel, src, dst);
+                            AddOrMissing(EHelperID.AsposeCells, src, dst);
+                            AddOrMissing(EHelperID.OpenOffice, src, dst);
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
                             break;
 
-                        case FileType.txt:
-                            AddOrMissing(EHelperID.ehidAsposeWords, src, dst);
-                            AddOrMissing(EHelperID.ehidLibreOffice, src, dst);
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
-                            AddOrMissing(EHelperID.ehidTextProcessor, src, dst);
-                            AddOrMissing(EHelperID.ehidMSWord, src, dst);
+                        case FileType.Ppt:
+                        case FileType.PptX:
+                            AddOrMissing(EHelperID.Unknown, src, dst);
+                            AddOrMissing(EHelperID.OpenOffice, src, dst);
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
                             break;
 
-                        case FileType.csv:
-                            AddOrMissing(EHelperID.ehidMSExcel, src, dst);
-                            AddOrMissing(EHelperID.ehidAsposeCells, src, dst);
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
+                        case FileType.Pdf:
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
+                            AddOrMissing(EHelperID.PatagamesPdfium, src, dst);
+                            AddOrMissing(EHelperID.Unknown, src, dst);
                             break;
 
-                        case FileType.xls:
-                        case FileType.xlsx:
-                        case FileType.ods:
-                            AddOrMissing(EHelperID.ehidMSExcel, src, dst);
-                            AddOrMissing(EHelperID.ehidAsposeCells, src, dst);
-                            AddOrMissing(EHelperID.ehidLibreOffice, src, dst);
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
+                        case FileType.Svg:
+                            AddOrMissing(EHelperID.Unknown, src, dst);
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
                             break;
 
-                        case FileType.ppt:
-                        case FileType.pptx:
-                            AddOrMissing(EHelperID.ehidAsposeSlides, src, dst);
-                            AddOrMissing(EHelperID.ehidLibreOffice, src, dst);
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
+                        case FileType.Jpeg:
+                        case FileType.Tiff:
+                        case FileType.Png:
+                        case FileType.Gif:
+                        case FileType.Bmp:
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
+                            AddOrMissing(EHelperID.PatagamesPdfium, src, dst);
+                            AddOrMissing(EHelperID.Unknown, src, dst);
+                            AddOrMissing(EHelperID.OpenOffice, src, dst);
                             break;
 
-                        case FileType.pdf:
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
-                            AddOrMissing(EHelperID.ehidNitroProDirectAPI, src, dst);
-                            AddOrMissing(EHelperID.ehidAbbyyFineReader, src, dst);
+                        case FileType.Dwg:
+                        case FileType.Dxf:
+                            AddOrMissing(EHelperID.Unknown, src, dst);
+                            AddOrMissing(EHelperID.Unknown, src, dst);
+                            AddOrMissing(EHelperID.Unknown, src, dst);
+                            AddOrMissing(EHelperID.CCadLibHelper, src, dst);
                             break;
 
-                        case FileType.svg:
-                            AddOrMissing(EHelperID.ehidInkscape, src, dst);
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
+                        case FileType.Html:
+                            AddOrMissing(EHelperID.ChromeHelper, src, dst);
+                            AddOrMissing(EHelperID.WBHelper, src, dst);
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
+                            AddOrMissing(EHelperID.AsposeWords, src, dst);
+                            AddOrMissing(EHelperID.Word, src, dst);
                             break;
 
-                        case FileType.jpeg:
-                        case FileType.tiff:
-                        case FileType.png:
-                        case FileType.gif:
-                        case FileType.bmp:
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
-                            AddOrMissing(EHelperID.ehidNitroProDirectAPI, src, dst);
-                            AddOrMissing(EHelperID.ehidAbbyyFineReader, src, dst);
-                            AddOrMissing(EHelperID.ehidLibreOffice, src, dst);
+                        case FileType.Odp:
+                        case FileType.Odg:
+                        case FileType.Odf:
+                            AddOrMissing(EHelperID.OpenOffice, src, dst);
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
                             break;
 
-                        case FileType.dwg:
-                        case FileType.dxf:
-                            AddOrMissing(EHelperID.ehidOdaFileConverter, src, dst);
-                            AddOrMissing(EHelperID.ehidAutoCAD, src, dst);
-                            AddOrMissing(EHelperID.ehidCADExchanger, src, dst);
-                            AddOrMissing(EHelperID.ehidAsposeCAD, src, dst);
+                        case FileType.Ps:
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
                             break;
 
-                        case FileType.obj:
-                        case FileType.fbx:
-                        case FileType.dae:
-                        case FileType.gltf:
-                            AddOrMissing(EHelperID.ehidCADExchanger, src, dst);
-                            break;
-
-                        case FileType.htm:
-                            AddOrMissing(EHelperID.ehidChromium, src, dst);
-                            AddOrMissing(EHelperID.ehidWkHtmlToPdf, src, dst);
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
-                            AddOrMissing(EHelperID.ehidAsposeWords, src, dst);
-                            AddOrMissing(EHelperID.ehidMSWord, src, dst);
-                            break;
-
-                        case FileType.odp:
-                        case FileType.odg:
-                        case FileType.odf:
-                            AddOrMissing(EHelperID.ehidLibreOffice, src, dst);
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
-                            break;
-
-                        case FileType.eps:
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
-                            break;
-
-                        case FileType.oxps:
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
-                            AddOrMissing(EHelperID.ehidAsposePage, src, dst);
-                            break;
-
-                        case FileType.xps:
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
-                            AddOrMissing(EHelperID.ehidAsposePage, src, dst);
-                            AddOrMissing(EHelperID.ehidGhostXPS, src, dst);
+                        case FileType.Xps:
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
+                            AddOrMissing(EHelperID.Unknown, src, dst);
+                            AddOrMissing(EHelperID.XPSHelper, src, dst);
                             break;
 
                         // JP2 is tried directly with ABCpdf as a separate chain first, then
                         // through TIFF.
-                        case FileType.jp2:
-                            AddAlternativeChain(src, dst, EHelperID.ehidABCpdf);
+                        case FileType.J2k:
+                            AddAlternativeChain(src, dst, EHelperID.ABCPDF);
                             // Via TIFF
-                            rc = BuildCodecChain1(ini, chainList, src, FileType.tiff, logDetails);
-                            if (rc != RC.RCOk)
+                            rc = BuildCodecChain1(ini, chainList, src, FileType.Tiff, logDetails);
+                            if (rc != RC.Ok)
                             {
                                 return rc;
                             }
                             AppendToLastChain(
-                                Tuple.Create(EHelperID.ehidNitroProDirectAPI, FileType.tiff, dst),
-                                Tuple.Create(EHelperID.ehidAbbyyFineReader, FileType.tiff, dst),
-                                Tuple.Create(EHelperID.ehidLibreOffice, FileType.tiff, dst));
+                                Tuple.Create(EHelperID.PatagamesPdfium, FileType.Tiff, dst),
+                                Tuple.Create(EHelperID.Unknown, FileType.Tiff, dst),
+                                Tuple.Create(EHelperID.OpenOffice, FileType.Tiff, dst));
                             break;
 
-                        case FileType.webarchive:
-                        case FileType.web:
-                            // Via XPS
-                            rc = BuildCodecChain1(ini, chainList, src, FileType.xps, logDetails);
-                            if (rc != RC.RCOk)
-                            {
-                                return rc;
-                            }
-                            AppendToLastChain(
-                                Tuple.Create(EHelperID.ehidABCpdf, FileType.xps, dst),
-                                Tuple.Create(EHelperID.ehidAsposePage, FileType.xps, dst),
-                                Tuple.Create(EHelperID.ehidGhostXPS, FileType.xps, dst));
+                        case FileType.Zip:
+                        case FileType.Rar:
+                        case FileType.SevenZip:
+                            AddOrMissing(EHelperID.SharpCompress, src, dst);
                             break;
 
-                        case FileType.md:
-                            AddOrMissing(EHelperID.ehidMarkdown, src, dst);
+                        case FileType.One:
+                            AddOrMissing(EHelperID.Unknown, src, dst);
+                            AddOrMissing(EHelperID.Unknown, src, dst);
                             break;
 
-                        case FileType.zip:
-                        case FileType.rar:
-                        case FileType.sevenzip:
-                            AddOrMissing(EHelperID.ehidArchiveCombiner, src, dst);
+                        case FileType.Eml:
+                            AddOrMissing(EHelperID.Rebex, src, dst);
                             break;
 
-                        case FileType.one:
-                        case FileType.onetoc2:
-                        case FileType.onepkg:
-                            AddOrMissing(EHelperID.ehidMSOneNote, src, dst);
-                            AddOrMissing(EHelperID.ehidAsposeNote, src, dst);
+                        case FileType.Xml:
+                            AddOrMissing(EHelperID.AsposeWords, src, dst);
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
+                            AddOrMissing(EHelperID.Word, src, dst);
                             break;
 
-                        case FileType.onenote:
-                            AddOrMissing(EHelperID.ehidAsposeNote, src, dst);
-                            AddOrMissing(EHelperID.ehidOneNoteExporter, src, dst);
+                        case FileType.Dgn:
+                        case FileType.Dwf:
+                        case FileType.Dwfx:
+                        case FileType.Stl:
+                        case FileType.Hpgl:
+                        case FileType.Stp:
+                        case FileType.Cgm:
+                            AddOrMissing(EHelperID.Unknown, src, dst);
+                            AddOrMissing(EHelperID.CCadLibHelper, src, dst);
                             break;
 
-                        case FileType.eml:
-                            AddOrMissing(EHelperID.ehidEmlRenderer, src, dst);
+                        case (FileType)EFileType.Epub:
+                            AddOrMissing(EHelperID.ChromeHelper, src, dst);
+                            AddOrMissing(EHelperID.OpenOffice, src, dst);
+                            AddOrMissing(EHelperID.Unknown, src, dst);
                             break;
 
-                        case FileType.xml:
-                            AddOrMissing(EHelperID.ehidAsposeWords, src, dst);
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
-                            AddOrMissing(EHelperID.ehidMSWord, src, dst);
-                            break;
-
-                        case FileType.dgn:
-                        case FileType.dwf:
-                        case FileType.dwfx:
-                        case FileType.ifc:
-                        case FileType.stl:
-                        case FileType.igs:
-                        case FileType.plt:
-                        case FileType.hpgl:
-                        case FileType.cf2:
-                        case FileType.dwt:
-                        case FileType.stp:
-                        case FileType.dxb:
-                        case FileType.rvt:
-                        case FileType.rfa:
-                        case FileType.cgm:
-                        case FileType.ig4:
-                        case FileType.dws:
-                        case FileType.jww:
-                        case FileType.jwc:
-                        case FileType.ifczip:
-                            AddOrMissing(EHelperID.ehidAutoCAD, src, dst);
-                            AddOrMissing(EHelperID.ehidAsposeCAD, src, dst);
-                            break;
-
-                        case FileType.epub:
-                            AddOrMissing(EHelperID.ehidChromium, src, dst);
-                            AddOrMissing(EHelperID.ehidLibreOffice, src, dst);
-                            AddOrMissing(EHelperID.ehidCalibre, src, dst);
-                            break;
-
-                        case FileType.psd:
-                        case FileType.tga:
-                            AddAlternativeChain(src, dst, EHelperID.ehidLibreOffice);
+                        case FileType.Psd:
+                        case FileType.Tga:
+                            AddAlternativeChain(src, dst, EHelperID.OpenOffice);
                             // Via TIFF
-                            rc = BuildCodecChain1(ini, chainList, src, FileType.tiff, logDetails);
-                            if (rc != RC.RCOk)
+                            rc = BuildCodecChain1(ini, chainList, src, FileType.Tiff, logDetails);
+                            if (rc != RC.Ok)
                             {
                                 return rc;
                             }
-                            AppendToLastChain(Tuple.Create(EHelperID.ehidNitroProDirectAPI, FileType.tiff, dst));
+                            AppendToLastChain(Tuple.Create(EHelperID.PatagamesPdfium, FileType.Tiff, dst));
                             break;
 
-                        case FileType.wmf:
-                        case FileType.ico:
-                        case FileType.jfif:
-                        case FileType.dib:
-                        case FileType.pcx:
-                        case FileType.wdp:
-                        case FileType.avif:
+                        case FileType.Wmf:
+                        case FileType.Pcx:
                             // Via TIFF
-                            rc = BuildCodecChain1(ini, chainList, src, FileType.tiff, logDetails);
-                            if (rc != RC.RCOk)
+                            rc = BuildCodecChain1(ini, chainList, src, FileType.Tiff, logDetails);
+                            if (rc != RC.Ok)
                             {
                                 return rc;
                             }
-                            AppendToLastChain(Tuple.Create(EHelperID.ehidNitroProDirectAPI, FileType.tiff, dst));
+                            AppendToLastChain(Tuple.Create(EHelperID.PatagamesPdfium, FileType.Tiff, dst));
                             break;
 
                         // On newer OS versions HEIC goes through the system imaging path into
                         // TIFF, with LibHeif as a direct alternative. Older versions use LibHeif
                         // only.
-                        case FileType.heic:
-                            if ((int)OSVersionInfo.VersionNumber >= MinOSVersionForSystemImaging)
+                        case (FileType)EFileType.Heif:
+                            if ((int)OSVersionInfo.Release >= MinOSVersionForSystemImaging)
                             {
                                 // Via TIFF
-                                rc = BuildCodecChain1(ini, chainList, src, FileType.tiff, logDetails);
-                                if (rc != RC.RCOk)
+                                rc = BuildCodecChain1(ini, chainList, src, FileType.Tiff, logDetails);
+                                if (rc != RC.Ok)
                                 {
                                     return rc;
                                 }
-                                AppendToLastChain(Tuple.Create(EHelperID.ehidNitroProDirectAPI, FileType.tiff, dst));
-                                AddAlternativeChain(src, dst, EHelperID.ehidLibHeif);
+                                AppendToLastChain(Tuple.Create(EHelperID.PatagamesPdfium, FileType.Tiff, dst));
+                                AddAlternativeChain(src, dst, EHelperID.Unknown);
                             }
                             else
                             {
-                                AddOrMissing(EHelperID.ehidLibHeif, src, dst);
+                                AddOrMissing(EHelperID.Unknown, src, dst);
                             }
                             break;
 
-                        case FileType.mpp:
-                            AddOrMissing(EHelperID.ehidAsposeTasks, src, dst);
+                        case FileType.Mpp:
+                            AddOrMissing(EHelperID.Unknown, src, dst);
                             break;
 
-                        case FileType.msg:
-                            AddOrMissing(EHelperID.ehidAsposeEmail, src, dst);
+                        case FileType.Msg:
+                            AddOrMissing(EHelperID.Rebex, src, dst);
                             break;
 
-                        case FileType.vsd:
-                        case FileType.vsdx:
-                            AddOrMissing(EHelperID.ehidAsposeDiagram, src, dst);
+                        case FileType.Vsd:
+                        case FileType.VsdX:
+                            AddOrMissing(EHelperID.Unknown, src, dst);
                             break;
 
-                        case FileType.emf:
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
-                            AddOrMissing(EHelperID.ehidNitroProDirectAPI, src, dst);
-                            AddOrMissing(EHelperID.ehidLibreOffice, src, dst);
+                        case FileType.Mht:
+                            AddOrMissing(EHelperID.AsposeWords, src, dst);
+                            AddOrMissing(EHelperID.Word, src, dst);
+                            AddOrMissing(EHelperID.TEXT, src, dst);
                             break;
 
-                        case FileType.mht:
-                            AddOrMissing(EHelperID.ehidAsposeWords, src, dst);
-                            AddOrMissing(EHelperID.ehidMSWord, src, dst);
-                            AddOrMissing(EHelperID.ehidTextProcessor, src, dst);
+                        case FileType.Wpd:
+                            AddOrMissing(EHelperID.Word, src, dst);
                             break;
 
-                        case FileType.wpd:
-                            AddOrMissing(EHelperID.ehidMSWord, src, dst);
-                            break;
-
-                        case FileType.chm:
-                            AddOrMissing(EHelperID.ehidHtmlHelp, src, dst);
-                            break;
-
-                        case FileType.djvu:
-                            AddOrMissing(EHelperID.ehidDjVuLibre, src, dst);
-                            break;
                     }
                     break;
 
                 // Text extraction
-                case FileType.txt:
+                case FileType.Text:
                     // When OCR is requested, or the source is raster, text is recognized on a PDF.
                     // The result is src→PDF, then OCR, then PDF→text.
                     if (ini?.GetBool("Query", "Ocr", false) == true || FilesInfo.IsRaster(src))
                     {
                         // Text recognition on PDF
-                        rc = BuildCodecChain1(ini, chainList, src, FileType.pdf, logDetails);
-                        if (rc != RC.RCOk)
+                        rc = BuildCodecChain1(ini, chainList, src, FileType.Pdf, logDetails);
+                        if (rc != RC.Ok)
                         {
                             return rc;
                         }
                         rc = AddOCRStep(chainList.Last());
-                        if (rc != RC.RCOk)
+                        if (rc != RC.Ok)
                         {
                             return rc;
                         }
-                        AppendToLastChain(Tuple.Create(EHelperID.ehidNitroProDirectAPI, FileType.pdf, dst));
+                        AppendToLastChain(Tuple.Create(EHelperID.PatagamesPdfium, FileType.Pdf, dst));
                     }
                     else
                     {
                         switch (src)
                         {
-                            case FileType.doc:
-                            case FileType.docx:
-                            case FileType.odt:
-                            case FileType.rtf:
-                            case FileType.wri:
-                                AddOrMissing(EHelperID.ehidAsposeWords, src, dst);
-                                AddOrMissing(EHelperID.ehidLibreOffice, src, dst);
-                                AddOrMissing(EHelperID.ehidABCpdf, src, dst);
+                            case FileType.Doc:
+                            case FileType.DocX:
+                            case FileType.Odt:
+                            case FileType.Rtf:
+                                AddOrMissing(EHelperID.AsposeWords, src, dst);
+                                AddOrMissing(EHelperID.OpenOffice, src, dst);
+                                AddOrMissing(EHelperID.ABCPDF, src, dst);
                                 break;
 
-                            case FileType.pdf:
-                                AddOrMissing(EHelperID.ehidABCpdf, src, dst);
-                                AddOrMissing(EHelperID.ehidNitroProDirectAPI, src, dst);
+                            case FileType.Pdf:
+                                AddOrMissing(EHelperID.ABCPDF, src, dst);
+                                AddOrMissing(EHelperID.PatagamesPdfium, src, dst);
                                 break;
 
-                            case FileType.mht:
-                                AddOrMissing(EHelperID.ehidHtmlTextExtractor, src, dst);
-                                AddOrMissing(EHelperID.ehidAsposeWords, src, dst);
-                                AddOrMissing(EHelperID.ehidMSWord, src, dst);
+                            case FileType.Mht:
+                                AddOrMissing(EHelperID.Unknown, src, dst);
+                                AddOrMissing(EHelperID.AsposeWords, src, dst);
+                                AddOrMissing(EHelperID.Word, src, dst);
                                 break;
 
-                            case FileType.wpd:
-                                AddOrMissing(EHelperID.ehidMSWord, src, dst);
+                            case FileType.Wpd:
+                                AddOrMissing(EHelperID.Word, src, dst);
                                 break;
 
-                            case FileType.xps:
-                            case FileType.oxps:
-                                AddAlternativeChain(src, dst, EHelperID.ehidABCpdf);
+                            case FileType.Xps:
+                                AddAlternativeChain(src, dst, EHelperID.ABCPDF);
                                 // Via PDF
-                                rc = BuildCodecChain1(ini, chainList, src, FileType.pdf, logDetails);
-                                if (rc != RC.RCOk)
+                                rc = BuildCodecChain1(ini, chainList, src, FileType.Pdf, logDetails);
+                                if (rc != RC.Ok)
                                 {
                                     return rc;
                                 }
                                 AppendToLastChain(
-                                    Tuple.Create(EHelperID.ehidABCpdf, FileType.pdf, dst),
-                                    Tuple.Create(EHelperID.ehidNitroProDirectAPI, FileType.pdf, dst));
+                                    Tuple.Create(EHelperID.ABCPDF, FileType.Pdf, dst),
+                                    Tuple.Create(EHelperID.PatagamesPdfium, FileType.Pdf, dst));
                                 break;
 
-                            case FileType.msg:
-                                AddOrMissing(EHelperID.ehidAsposeEmail, src, dst);
+                            case FileType.Msg:
+                                AddOrMissing(EHelperID.Rebex, src, dst);
                                 break;
 
-                            case FileType.htm:
-                            case FileType.xml:
-                                AddOrMissing(EHelperID.ehidAsposeWords, src, dst);
-                                AddOrMissing(EHelperID.ehidABCpdf, src, dst);
+                            case FileType.Html:
+                            case FileType.Xml:
+                                AddOrMissing(EHelperID.AsposeWords, src, dst);
+                                AddOrMissing(EHelperID.ABCPDF, src, dst);
                                 break;
 
-                            case FileType.txt:
+                            case FileType.Text:
                                 // Plain text to text is a copy, unless it is split into parts.
-                                if ((ini?.GetInt(sn_FileReducingSettings, "MultipageType", 2) ?? 2) == (int)EMultipageMode.tfSplit)
+                                if ((ini?.GetInt(sn_FileReducingSettings, "MultipageType", 2) ?? 2) == (int)EMultipageMode.Split)
                                 {
-                                    AddOrMissing(EHelperID.ehidTextProcessor, src, dst);
+                                    AddOrMissing(EHelperID.TEXT, src, dst);
                                 }
                                 else
                                 {
@@ -1590,327 +1495,273 @@ namespace TaskLauncher
                                 }
                                 break;
 
-                            case FileType.xls:
-                            case FileType.ppt:
-                            case FileType.one:
-                            case FileType.onetoc2:
-                            case FileType.xlsx:
-                            case FileType.pptx:
-                            case FileType.onepkg:
-                            case FileType.ods:
-                            case FileType.odp:
-                            case FileType.odg:
-                            case FileType.odf:
-                            case FileType.dwg:
-                            case FileType.dxf:
-                            case FileType.plt:
-                            case FileType.hpgl:
-                            case FileType.cf2:
-                            case FileType.epub:
-                            case FileType.svg:
-                            case FileType.webarchive:
-                            case FileType.web:
-                            case FileType.eml:
+                            case FileType.Xls:
+                            case FileType.Ppt:
+                            case FileType.One:
+                            case FileType.XlsX:
+                            case FileType.PptX:
+                            case FileType.Ods:
+                            case FileType.Odp:
+                            case FileType.Odg:
+                            case FileType.Odf:
+                            case FileType.Dwg:
+                            case FileType.Dxf:
+                            case FileType.Hpgl:
+                            case (FileType)EFileType.Epub:
+                            case FileType.Svg:
+                            case FileType.Eml:
                                 // Via PDF
-                                rc = BuildCodecChain1(ini, chainList, src, FileType.pdf, logDetails);
-                                if (rc != RC.RCOk)
+                                rc = BuildCodecChain1(ini, chainList, src, FileType.Pdf, logDetails);
+                                if (rc != RC.Ok)
                                 {
                                     return rc;
                                 }
                                 AppendToLastChain(
-                                    Tuple.Create(EHelperID.ehidABCpdf, FileType.pdf, dst),
-                                    Tuple.Create(EHelperID.ehidNitroProDirectAPI, FileType.pdf, dst));
+                                    Tuple.Create(EHelperID.ABCPDF, FileType.Pdf, dst),
+                                    Tuple.Create(EHelperID.PatagamesPdfium, FileType.Pdf, dst));
                                 break;
                         }
                     }
                     break;
 
-                case FileType.xps:
+                case FileType.Xps:
                     switch (src)
                     {
-                        case FileType.emf:
-                        case FileType.jpeg:
-                        case FileType.tiff:
-                        case FileType.png:
-                        case FileType.gif:
-                        case FileType.bmp:
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
+                        case FileType.Wmf:
+                        case FileType.Jpeg:
+                        case FileType.Tiff:
+                        case FileType.Png:
+                        case FileType.Gif:
+                        case FileType.Bmp:
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
                             break;
 
-                        case FileType.mht:
-                            AddOrMissing(EHelperID.ehidAsposeWords, src, dst);
+                        case FileType.Mht:
+                            AddOrMissing(EHelperID.AsposeWords, src, dst);
                             break;
 
-                        case FileType.webarchive:
-                        case FileType.web:
-                            AddOrMissing(EHelperID.ehidXpsDocumentWriter, src, dst);
+                        case FileType.Doc:
+                        case FileType.DocX:
+                        case FileType.Odt:
+                        case FileType.Html:
+                        case FileType.Xml:
+                        case FileType.Rtf:
+                        case FileType.Text:
+                            AddOrMissing(EHelperID.AsposeWords, src, dst);
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
                             break;
 
-                        case FileType.doc:
-                        case FileType.docx:
-                        case FileType.odt:
-                        case FileType.htm:
-                        case FileType.xml:
-                        case FileType.rtf:
-                        case FileType.wri:
-                        case FileType.txt:
-                            AddOrMissing(EHelperID.ehidAsposeWords, src, dst);
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
+                        case FileType.Xls:
+                        case FileType.XlsX:
+                        case FileType.Ods:
+                        case FileType.Csv:
+                            AddOrMissing(EHelperID.AsposeCells, src, dst);
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
                             break;
 
-                        case FileType.xls:
-                        case FileType.xlsx:
-                        case FileType.ods:
-                        case FileType.csv:
-                            AddOrMissing(EHelperID.ehidAsposeCells, src, dst);
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
+                        case FileType.Ppt:
+                        case FileType.PptX:
+                            AddOrMissing(EHelperID.Unknown, src, dst);
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
                             break;
 
-                        case FileType.ppt:
-                        case FileType.pptx:
-                            AddOrMissing(EHelperID.ehidAsposeSlides, src, dst);
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
+                        case FileType.Msg:
+                            AddOrMissing(EHelperID.Rebex, src, dst);
                             break;
 
-                        case FileType.msg:
-                            AddOrMissing(EHelperID.ehidAsposeEmail, src, dst);
+                        case FileType.One:
+                            AddOrMissing(EHelperID.Unknown, src, dst);
+                            AddOrMissing(EHelperID.Unknown, src, dst);
                             break;
 
-                        case FileType.one:
-                        case FileType.onetoc2:
-                        case FileType.onepkg:
-                            AddOrMissing(EHelperID.ehidMSOneNote, src, dst);
-                            AddOrMissing(EHelperID.ehidAsposeNote, src, dst);
-                            break;
-
-                        case FileType.onenote:
-                            AddAlternativeChain(src, dst, EHelperID.ehidAsposeNote, EHelperID.ehidOneNoteExporter);
-                            // Via PDF
-                            rc = BuildCodecChain1(ini, chainList, src, FileType.pdf, logDetails);
-                            if (rc != RC.RCOk)
-                            {
-                                return rc;
-                            }
-                            AppendToLastChain(Tuple.Create(EHelperID.ehidABCpdf, FileType.pdf, dst));
-                            break;
-
-                        case FileType.xps:
+                        case FileType.Xps:
                             AddCopyCodec();
                             break;
 
-                        case FileType.odp:
-                        case FileType.odg:
-                        case FileType.odf:
-                        case FileType.pdf:
-                        case FileType.svg:
-                        case FileType.jp2:
-                        case FileType.eps:
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
+                        case FileType.Odp:
+                        case FileType.Odg:
+                        case FileType.Odf:
+                        case FileType.Pdf:
+                        case FileType.Svg:
+                        case FileType.J2k:
+                        case FileType.Ps:
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
                             break;
                     }
                     break;
 
-                case FileType.gif:
-                case FileType.bmp:
+                case FileType.Gif:
+                case FileType.Bmp:
                     switch (src)
                     {
-                        case FileType.emf:
-                        case FileType.jpeg:
-                        case FileType.tiff:
-                        case FileType.png:
-                        case FileType.gif:
-                        case FileType.bmp:
-                            AddOrMissing(EHelperID.ehidWindowsImaging, src, dst);
+                        case FileType.Wmf:
+                        case FileType.Jpeg:
+                        case FileType.Tiff:
+                        case FileType.Png:
+                        case FileType.Gif:
+                        case FileType.Bmp:
+                            AddOrMissing(EHelperID.GDIImage, src, dst);
                             break;
 
-                        case FileType.heic:
-                            if ((int)OSVersionInfo.VersionNumber >= MinOSVersionForSystemImaging)
+                        case (FileType)EFileType.Heif:
+                            if ((int)OSVersionInfo.Release >= MinOSVersionForSystemImaging)
                             {
-                                AddOrMissing(EHelperID.ehidWindowsImaging, src, dst);
+                                AddOrMissing(EHelperID.GDIImage, src, dst);
                             }
-                            AddOrMissing(EHelperID.ehidLibHeif, src, dst);
+                            AddOrMissing(EHelperID.Unknown, src, dst);
                             break;
 
                         default:
                             // Via TIFF
-                            rc = BuildCodecChain1(ini, chainList, src, FileType.tiff, logDetails);
-                            if (rc != RC.RCOk)
+                            rc = BuildCodecChain1(ini, chainList, src, FileType.Tiff, logDetails);
+                            if (rc != RC.Ok)
                             {
                                 return rc;
                             }
-                            AppendToLastChain(Tuple.Create(EHelperID.ehidWindowsImaging, FileType.tiff, dst));
+                            AppendToLastChain(Tuple.Create(EHelperID.GDIImage, FileType.Tiff, dst));
                             break;
                     }
                     break;
 
-                case FileType.jpeg:
-                case FileType.tiff:
-                case FileType.png:
+                case FileType.Jpeg:
+                case FileType.Tiff:
+                case FileType.Png:
                     switch (src)
                     {
-                        case FileType.doc:
-                        case FileType.xls:
-                        case FileType.ppt:
-                        case FileType.oxps:
-                        case FileType.docx:
-                        case FileType.xlsx:
-                        case FileType.pptx:
-                        case FileType.odt:
-                        case FileType.ods:
-                        case FileType.odp:
-                        case FileType.odg:
-                        case FileType.odf:
-                        case FileType.htm:
-                        case FileType.xml:
-                        case FileType.rtf:
-                        case FileType.wri:
-                        case FileType.txt:
-                        case FileType.csv:
-                        case FileType.svg:
-                        case FileType.eps:
-                            AddAlternativeChain(src, dst, EHelperID.ehidABCpdf);
+                        case FileType.Doc:
+                        case FileType.Xls:
+                        case FileType.Ppt:
+                        case FileType.DocX:
+                        case FileType.XlsX:
+                        case FileType.PptX:
+                        case FileType.Odt:
+                        case FileType.Ods:
+                        case FileType.Odp:
+                        case FileType.Odg:
+                        case FileType.Odf:
+                        case FileType.Html:
+                        case FileType.Xml:
+                        case FileType.Rtf:
+                        case FileType.Text:
+                        case FileType.Csv:
+                        case FileType.Svg:
+                        case FileType.Ps:
+                            AddAlternativeChain(src, dst, EHelperID.ABCPDF);
                             // Via PDF
-                            rc = BuildCodecChain1(ini, chainList, src, FileType.pdf, logDetails);
-                            if (rc != RC.RCOk)
+                            rc = BuildCodecChain1(ini, chainList, src, FileType.Pdf, logDetails);
+                            if (rc != RC.Ok)
                             {
                                 return rc;
                             }
                             AppendToLastChain(
-                                Tuple.Create(EHelperID.ehidABCpdf, FileType.pdf, dst),
-                                Tuple.Create(EHelperID.ehidNitroProDirectAPI, FileType.pdf, dst));
+                                Tuple.Create(EHelperID.ABCPDF, FileType.Pdf, dst),
+                                Tuple.Create(EHelperID.PatagamesPdfium, FileType.Pdf, dst));
                             break;
 
-                        case FileType.xps:
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
-                            AddOrMissing(EHelperID.ehidGhostXPS, src, dst);
+                        case FileType.Xps:
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
+                            AddOrMissing(EHelperID.XPSHelper, src, dst);
                             break;
 
-                        case FileType.pdf:
-                            AddOrMissing(EHelperID.ehidNitroProDirectAPI, src, dst);
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
-                            AddOrMissing(EHelperID.ehidLibHeif, src, dst);
+                        case FileType.Pdf:
+                            AddOrMissing(EHelperID.PatagamesPdfium, src, dst);
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
+                            AddOrMissing(EHelperID.Unknown, src, dst);
                             break;
 
-                        case FileType.emf:
-                        case FileType.jpeg:
-                        case FileType.tiff:
-                        case FileType.png:
-                        case FileType.gif:
-                        case FileType.bmp:
-                            AddOrMissing(EHelperID.ehidWindowsImaging, src, dst);
-                            AddOrMissing(EHelperID.ehidImageMagick, src, dst);
-                            AddOrMissing(EHelperID.ehidNitroProDirectAPI, src, dst);
-                            AddOrMissing(EHelperID.ehidABCpdf, src, dst);
+                        case FileType.Jpeg:
+                        case FileType.Tiff:
+                        case FileType.Png:
+                        case FileType.Gif:
+                        case FileType.Bmp:
+                            AddOrMissing(EHelperID.GDIImage, src, dst);
+                            AddOrMissing(EHelperID.GPHelper, src, dst);
+                            AddOrMissing(EHelperID.PatagamesPdfium, src, dst);
+                            AddOrMissing(EHelperID.ABCPDF, src, dst);
                             break;
 
-                        case FileType.wmf:
-                        case FileType.ico:
-                        case FileType.psd:
-                        case FileType.tga:
-                        case FileType.jfif:
-                        case FileType.dib:
-                        case FileType.pcx:
-                        case FileType.wdp:
-                            AddOrMissing(EHelperID.ehidWindowsImaging, src, dst);
+                        case FileType.Wmf:
+                        case FileType.Psd:
+                        case FileType.Tga:
+                        case FileType.Pcx:
+                            AddOrMissing(EHelperID.GDIImage, src, dst);
                             break;
 
-                        case FileType.heic:
-                            if ((int)OSVersionInfo.VersionNumber >= MinOSVersionForSystemImaging)
+                        case (FileType)EFileType.Heif:
+                            if ((int)OSVersionInfo.Release >= MinOSVersionForSystemImaging)
                             {
-                                AddOrMissing(EHelperID.ehidWindowsImaging, src, dst);
+                                AddOrMissing(EHelperID.GDIImage, src, dst);
                             }
-                            AddOrMissing(EHelperID.ehidLibHeif, src, dst);
+                            AddOrMissing(EHelperID.Unknown, src, dst);
                             break;
 
-                        case FileType.avif:
-                            AddOrMissing(EHelperID.ehidLibHeif, src, dst);
+                        case FileType.J2k:
+                            AddOrMissing(EHelperID.GDIImage, src, dst);
+                            AddAlternativeChain(src, dst, EHelperID.ABCPDF);
                             break;
 
-                        case FileType.jp2:
-                            AddOrMissing(EHelperID.ehidWindowsImaging, src, dst);
-                            AddAlternativeChain(src, dst, EHelperID.ehidABCpdf);
-                            break;
-
-                        case FileType.msg:
-                        case FileType.vsd:
-                        case FileType.one:
-                        case FileType.onetoc2:
-                        case FileType.onenote:
-                        case FileType.vsdx:
-                        case FileType.onepkg:
-                        case FileType.mht:
-                        case FileType.wpd:
-                        case FileType.dwg:
-                        case FileType.dxf:
-                        case FileType.plt:
-                        case FileType.hpgl:
-                        case FileType.cf2:
-                        case FileType.epub:
-                        case FileType.chm:
-                        case FileType.webarchive:
-                        case FileType.web:
-                        case FileType.eml:
+                        case FileType.Msg:
+                        case FileType.Vsd:
+                        case FileType.One:
+                        case FileType.VsdX:
+                        case FileType.Mht:
+                        case FileType.Wpd:
+                        case FileType.Dwg:
+                        case FileType.Dxf:
+                        case FileType.Hpgl:
+                        case (FileType)EFileType.Epub:
+                        case FileType.Eml:
                             // Via PDF
-                            rc = BuildCodecChain1(ini, chainList, src, FileType.pdf, logDetails);
-                            if (rc != RC.RCOk)
+                            rc = BuildCodecChain1(ini, chainList, src, FileType.Pdf, logDetails);
+                            if (rc != RC.Ok)
                             {
                                 return rc;
                             }
                             AppendToLastChain(
-                                Tuple.Create(EHelperID.ehidNitroProDirectAPI, FileType.pdf, dst),
-                                Tuple.Create(EHelperID.ehidABCpdf, FileType.pdf, dst));
+                                Tuple.Create(EHelperID.PatagamesPdfium, FileType.Pdf, dst),
+                                Tuple.Create(EHelperID.ABCPDF, FileType.Pdf, dst));
                             break;
 
-                        case FileType.djvu:
-                        case FileType.fb2:
-                            // Via PDF
-                            rc = BuildCodecChain1(ini, chainList, src, FileType.pdf, logDetails);
-                            if (rc != RC.RCOk)
-                            {
-                                return rc;
-                            }
-                            AppendToLastChain(Tuple.Create(EHelperID.ehidNitroProDirectAPI, FileType.pdf, dst));
-                            break;
                     }
                     break;
 
-                case FileType.xlsx:
+                case FileType.XlsX:
                     switch (src)
                     {
-                        case FileType.xls:
-                            AddOrMissing(EHelperID.ehidAsposeCells, src, dst);
-                            AddOrMissing(EHelperID.ehidMSExcel, src, dst);
+                        case FileType.Xls:
+                            AddOrMissing(EHelperID.AsposeCells, src, dst);
+                            AddOrMissing(EHelperID.Excel, src, dst);
                             break;
 
-                        case FileType.xlsx:
-                        case FileType.ods:
-                            AddOrMissing(EHelperID.ehidMSExcel, src, dst);
+                        case FileType.XlsX:
+                        case FileType.Ods:
+                            AddOrMissing(EHelperID.Excel, src, dst);
                             break;
 
-                        case FileType.csv:
-                            AddOrMissing(EHelperID.ehidMSExcel, src, dst);
-                            AddOrMissing(EHelperID.ehidAsposeCells, src, dst);
+                        case FileType.Csv:
+                            AddOrMissing(EHelperID.Excel, src, dst);
+                            AddOrMissing(EHelperID.AsposeCells, src, dst);
                             break;
                     }
                     break;
 
-                case FileType.ods:
-                case FileType.csv:
+                case FileType.Ods:
+                case FileType.Csv:
                     switch (src)
                     {
-                        case FileType.xls:
-                        case FileType.xlsx:
-                        case FileType.ods:
-                        case FileType.csv:
-                            AddOrMissing(EHelperID.ehidMSExcel, src, dst);
+                        case FileType.Xls:
+                        case FileType.XlsX:
+                        case FileType.Ods:
+                        case FileType.Csv:
+                            AddOrMissing(EHelperID.Excel, src, dst);
                             break;
                     }
                     break;
 
-                case FileType.dxf:
-                    if (src == FileType.dwg)
+                case FileType.Dxf:
+                    if (src == FileType.Dwg)
                     {
-                        AddOrMissing(EHelperID.ehidOdaFileConverter, src, dst);
+                        AddOrMissing(EHelperID.Unknown, src, dst);
                     }
                     break;
 
@@ -1927,9 +1778,9 @@ namespace TaskLauncher
                 {
                     // HTML→PDF and any XLSX output keep their listed order even when internal
                     // engines are preferred.
-                    if (src != FileType.htm || dst != FileType.pdf)
+                    if (src != FileType.Html || dst != FileType.Pdf)
                     {
-                        if (dst != FileType.xlsx)
+                        if (dst != FileType.XlsX)
                         {
                             for (int i = 1; i < clist.Count; i++)
                             {
@@ -1980,7 +1831,7 @@ namespace TaskLauncher
                 // Add current chainlink
                 elist.Add(clist);
                 chainList.Add(elist);
-                return (RC.RCOk);
+                return (RC.Ok);
             }
 
             // Missing helpers are reported only for the top-level call with logDetails. If no
@@ -2037,28 +1888,28 @@ namespace TaskLauncher
             List<Codec> l = new List<Codec>();
 
             // OCR Helper
-            EHelperID EHelperID_OcrDefault = EHelperID.ehidTesseract;
+            EHelperID EHelperID_OcrDefault = EHelperID.PatagamesOCR;
             object value = tlc.tpImpl.LoadingSettings.GetValue("OcrHelperId");
             if (value is EHelperID)
             {
                 EHelperID OEHelperID_OcrDefault_iniDefined = (EHelperID)value;
                 // The configured OCR helper is honored only for Tesseract or ABBYY. ABBYY is used
                 // only if it is present, otherwise Tesseract is used.
-                if (OEHelperID_OcrDefault_iniDefined == EHelperID.ehidTesseract || OEHelperID_OcrDefault_iniDefined == EHelperID.ehidAbbyyFineReader)
+                if (OEHelperID_OcrDefault_iniDefined == EHelperID.PatagamesOCR || OEHelperID_OcrDefault_iniDefined == EHelperID.Unknown)
                 {
-                    EHelperID_OcrDefault = tlc.IsHelperPresent(EProcID.epidConvert, EHelperID.ehidAbbyyFineReader) && OEHelperID_OcrDefault_iniDefined == EHelperID.ehidAbbyyFineReader ?
-                        EHelperID.ehidAbbyyFineReader : EHelperID.ehidTesseract;
+                    EHelperID_OcrDefault = tlc.IsHelperPresent(EProcID.ConvertFile, EHelperID.Unknown) && OEHelperID_OcrDefault_iniDefined == EHelperID.Unknown ?
+                        EHelperID.Unknown : EHelperID.PatagamesOCR;
                 }
             }
 
-            if (AddCodec(l, EHelperID_OcrDefault, FileType.pdf, FileType.pdf))
+            if (AddCodec(l, EHelperID_OcrDefault, FileType.Pdf, FileType.Pdf))
             {
-                l.ForEach(x => x.procId = EProcID.epidOCR);
+                l.ForEach(x => x.procId = EProcID.OCR);
                 chain.Add(l);
             }
 
             // InvalidConversion means that the OCR helper is unavailable for PDF→PDF.
-            return l.Count > 0 ? RC.RCOk : RC.InvalidConversion;
+            return l.Count > 0 ? RC.Ok : RC.InvalidConversion;
         }
 
         public List<EHelperID> GetConvertHelpers(FileType src, FileType dst)
@@ -2094,7 +1945,7 @@ namespace TaskLauncher
         {
             chainList = new List<List<List<Codec>>>();
             RC rc = BuildCodecChain1(null, chainList, src, dst, false);
-            if (rc == RC.RCOk) { return true; }
+            if (rc == RC.Ok) { return true; }
 
             return false;
         }
@@ -2120,8 +1971,8 @@ namespace TaskLauncher
 
             // srcFormats always has one list per requested format, so the result is RCOk unless
             // dstFormats is empty.
-            if (!srcFormats.IsEmpty()) { return (RC.RCOk); }
-            return (RC.FrfxNotImplementedYet);
+            if (!srcFormats.IsEmpty()) { return (RC.Ok); }
+            return (RC.NotImplemented);
         }
 
 
@@ -2148,8 +1999,8 @@ namespace TaskLauncher
                 }
             }
 
-            if (srcFormats != null) { return (RC.RCOk); }
-            return (RC.FrfxNotImplementedYet);
+            if (srcFormats != null) { return (RC.Ok); }
+            return (RC.NotImplemented);
         }
 
         public RC GetConversionsForFormat(out List<Tuple<FileType, List<List<List<Codec>>>>> cnv, FileType dst)
@@ -2166,8 +2017,8 @@ namespace TaskLauncher
                 }
             }
 
-            if (cnv != null) { return (RC.RCOk); }
-            return (RC.FrfxNotImplementedYet);
+            if (cnv != null) { return (RC.Ok); }
+            return (RC.NotImplemented);
         }
 
 
@@ -2176,7 +2027,7 @@ namespace TaskLauncher
             // Helper preferences per conversion:
             //  ConvertSettings | SetHelper_[SRCTYPE]_[DSTTYPE] = list of helper IDs
             userPreferences.Clear();
-            var a = ini.EnumNames("ConvertSettings", "SetHelper_");
+            var a = ini.GetKeyNames("ConvertSettings", "SetHelper_");
             if (a != null)
             {
                 foreach (String key in a)
@@ -2192,8 +2043,8 @@ namespace TaskLauncher
                             FileType src, dst;
                             // A dummy file name with the key's extension lets the normal extension
                             // lookup resolve the format.
-                            if (tlc.fileInfo.GetFileType("A." + strs[0], out src, false) == RC.RCOk &&
-                                tlc.fileInfo.GetFileType("A." + strs[1], out dst, false) == RC.RCOk)
+                            if (tlc.fileInfo.GetFileType("A." + strs[0], out src, false) == RC.Ok &&
+                                tlc.fileInfo.GetFileType("A." + strs[1], out dst, false) == RC.Ok)
                             {
                                 List<EHelperID> helpers = new List<EHelperID>();
                                 int L = 0;
@@ -2204,8 +2055,8 @@ namespace TaskLauncher
                                 {
                                     String val = ini.GetString("ConvertSettings", key, "", L);
                                     if (String.IsNullOrEmpty(val)) { break; }
-                                    EHelperID hid = val.TryEnumParse(EHelperID.ehidNone, true);
-                                    if (hid != EHelperID.ehidNone) { helpers.Add(hid); }
+                                    EHelperID hid = val.ToEnumOrDefault(EHelperID.Unknown, true);
+                                    if (hid != EHelperID.Unknown) { helpers.Add(hid); }
                                     L++;
                                 }
                                 if (helpers.Count > 0)
@@ -2229,7 +2080,7 @@ namespace TaskLauncher
             placeholderPdfFilepath = null;
             string placeholderPdfTempFilepath = null;
 
-            RC rc = RC.RCInvalidData;
+            RC rc = RC.BadData;
             try
             {
                 // Read ini (so that we use built-in ini integrity checks)
@@ -2245,7 +2096,7 @@ namespace TaskLauncher
                     else
                     {
                         errorDetails += ("Placeholder file is not in the correct format");
-                        return (RC.IDERR_BADINIVALUE);
+                        return (RC.InvalidParameter);
                     }
                 }
 
@@ -2254,7 +2105,7 @@ namespace TaskLauncher
                     placeholder.GetBool("General", "Placeholder", false) == false)
                 {
                     errorDetails += ("Placeholder file is not in the correct format");
-                    return (RC.IDERR_BADINIVALUE);
+                    return (RC.InvalidParameter);
                 }
 
                 MacrosWrapper mw = new MacrosWrapper()
@@ -2265,7 +2116,7 @@ namespace TaskLauncher
                 //  Expand macros in template
                 EditOperationsHelper.EnumAllEditOperations(placeholder, (pid, sect, idx, baseWmrk) =>
                 {
-                    if (pid == ProcId.pidPageTemplate)
+                    if (pid == ProcId.AddTextWatermark)
                     {
                         placeholder.SetBool(sect, "ForPrinting", false);
                         placeholder.SetString(sect, "Template", mw.Expand(placeholder.GetString(sect, "Template", ""), null));
@@ -2273,39 +2124,39 @@ namespace TaskLauncher
                 }, false);
 
                 IniFile wmrc = new IniFile();
-                wmrc.Add(placeholder, true);
+                wmrc.MergeFrom(placeholder, true);
 
                 // Craft output folder
-                string outFolder = LongPath.GetDirectoryName(attachmentFilepath);
+                string outFolder = LongPath.GetParentDirectory(attachmentFilepath);
 
                 // Blank PDF named after the attachment, the placeholder template is applied to it
-                placeholderPdfTempFilepath = LongPath.Combine(this.tlc.tempFolderPath, LongPath.GetFileNameWithoutExtension(attachmentFilepath) + ".pdf");
-                LongFile.WriteAllBytes(placeholderPdfTempFilepath, Const.BlankA4_PDF);
+                placeholderPdfTempFilepath = LongPath.CombineTwo(this.tlc.tempFolderPath, LongPath.GetFileStem(attachmentFilepath) + ".pdf");
+                LongFile.WriteBytes(placeholderPdfTempFilepath, Utils.Const.BlankA4_PDF);
 
                 wmrc.SetString("Query", "Verb", "ConvertFile");
                 wmrc.SetString("Query", "Filepath", placeholderPdfTempFilepath);
                 wmrc.SetString("Query", "OutFolder", outFolder);
-                Func.SetFileType(wmrc, "Query", "OutFormat", this.tlc.fileInfo, FileType.pdf);
-                wmrc.SetInt("Query", "ExistingFileActions", (int)ExistingFileActions.eatEnumerateFilenames);
+                Func.SetFileType(wmrc, "Query", "OutFormat", this.tlc.fileInfo, FileType.Pdf, 0);
+                wmrc.SetInt("Query", "ExistingFileActions", (int)ExistingFileActions.CreateNewFile);
                 wmrc.SetInt("Query", "RasterizationResolution", 54);
                 // Pages-as-is and ignored attachments keep this nested conversion from merging
                 // into the user's combined output or recursing into attachments.
-                wmrc.SetInt("Query", "MultipageType", (int)EMultipageMode.tfPagesAsIs); // Avoid adding these files to existing multipage files
-                wmrc.SetInt("Query", "ConvertAttachments", (int)TreatAttachments.ignore);
+                wmrc.SetInt("Query", "MultipageType", (int)EMultipageMode.AsIs); // Avoid adding these files to existing multipage files
+                wmrc.SetInt("Query", "ConvertAttachments", (int)TreatAttachments.Ignore);
                 wmrc.SetBool("Query", "ExtractNestedArchives", false);
                 wmrc.SetBool("Query", "ExtractAttachments", false);
 
-                log.Info("Placeholder-Cnv2PDF \"" + attachmentFilepath.ShortenPathUsingMacros() + "\", out folder: \"" + outFolder.ShortenPathUsingMacros() + "\"");
+                log.Info("Placeholder-Cnv2PDF \"" + attachmentFilepath.ToTempVariablePath() + "\", out folder: \"" + outFolder.ToTempVariablePath() + "\"");
 
                 List<String> placeholderPdfFiles = new List<string>();
                 List<Entry> f;
                 rc = this.tlc.ConvertFile(wmrc, placeholderPdfFiles, ref errorDetails, out f);
-                if (rc == RC.RCOk && placeholderPdfFiles.IsNullOrEmpty())
+                if (rc == RC.Ok && placeholderPdfFiles.IsNullOrEmpty())
                 {
-                    rc = RC.FcInternalError;
+                    rc = RC.InternalError;
                 }
 
-                if (rc == RC.RCOk)
+                if (rc == RC.Ok)
                 {
                     placeholderPdfFilepath = placeholderPdfFiles[0];
                 }
@@ -2313,11 +2164,11 @@ namespace TaskLauncher
             catch (Exception ex)
             {
                 errorDetails += String.Format("{0}\n", ex);
-                rc = RC.ProcessingError;
+                rc = RC.Error;
             }
             finally
             {
-                FSExtensions.DeleteFile(placeholderPdfTempFilepath);
+                FSExtensions.TryDeleteFile(placeholderPdfTempFilepath);
             }
 
             return rc;
@@ -2331,23 +2182,23 @@ namespace TaskLauncher
         {
             // Only for a PDF main document: existing attachments require a save step when they are
             // kept, or when they are merged and a non-PDF source has attachments.
-            if (dstf == FileType.pdf && ini.GetBool("Query", "ThisIsMainDocument", false))
+            if (dstf == FileType.Pdf && ini.GetBool("Query", "ThisIsMainDocument", false))
             {
-                WhatToDoWithExistingAttachments waToDoWithOriginalAttachments = FormatSaveSettings.FromIni<Pdf_SaveSettings>(ini).whatToDoWithExistingAttachments;
+                Tp_WhatToDoWithExistingAttachments waToDoWithOriginalAttachments = FormatSaveSettings.FromIni<Pdf_SaveSettings>(ini).whatToDoWithExistingAttachments;
 
                 switch (waToDoWithOriginalAttachments.action)
                 {
-                    case Tp_WhatToDoWithExistingAttachments.Action.DeleteExisting:
+                    case Tp_WhatToDoWithExistingAttachments.Action.DeleteAll:
                         break;
-                    case Tp_WhatToDoWithExistingAttachments.Action.MergeExistingAndNew:
+                    case Tp_WhatToDoWithExistingAttachments.Action.Ignore:
                         FileType srcf;
-                        if (tlc.fileInfo.GetFileType(this.mainDocFilepath, out srcf, checkFileContent: false) == RC.RCOk &&
-                            srcf != FileType.pdf && FilesInfo.CanHasAttachments(srcf) && tlc.Fiwr.GetAttachmentsCount(this.mainDocFilepath, ini) > 0)
+                        if (tlc.fileInfo.GetFileType(this.mainDocFilepath, out srcf, bySignature: false) == RC.Ok &&
+                            srcf != FileType.Pdf && FilesInfo.CanHasAttachments(srcf) && tlc.Fiwr.GetAttachmentsCount(this.mainDocFilepath, ini) > 0)
                         {
                             return true;
                         }
                         break;
-                    case Tp_WhatToDoWithExistingAttachments.Action.KeepExisting:
+                    case Tp_WhatToDoWithExistingAttachments.Action.Keep:
                         return true;
                 }
             }
@@ -2374,7 +2225,7 @@ namespace TaskLauncher
             public Convert_DataExchange cde;
             public OCR_DataExchange ocr;
             private readonly TLCore tlc = TLCore.Instance;
-            public EProcID procId = EProcID.epidConvert;
+            public EProcID procId = EProcID.ConvertFile;
 
             private const int DetailedLogVerbosity = 4;
 
@@ -2388,7 +2239,7 @@ namespace TaskLauncher
             public Codec(EProcID procId)
             {
                 this.procId = procId;
-                helperId = EHelperID.ehidNone;
+                helperId = EHelperID.Unknown;
             }
 
             /// <summary>
@@ -2406,8 +2257,8 @@ namespace TaskLauncher
             {
                 void DeleteFolder(string folderpath)
                 {
-                    tlc.log.Trace("TL.Delete temp folder: \"" + FSExtensions.ShortenPathUsingMacros(folderpath) + "\"");
-                    FSExtensions.DeleteFolder(folderpath);
+                    tlc.log.Trace("TL.Delete temp folder: \"" + FSExtensions.ToTempVariablePath(folderpath) + "\"");
+                    FSExtensions.TryDeleteDirectory(folderpath);
                 }
 
                 // The extra attachment folders are deleted but stay in the list, so repeated calls
@@ -2429,16 +2280,16 @@ namespace TaskLauncher
             public RC Fill_DE(CFileData fd, IniFile ini, bool lastStepInChain)
             {
                 cini = ini;
-                RC rc = RC.IDERR_BADPROCID;
+                RC rc = RC.UndefinedAction;
                 switch (procId)
                 {
-                    case EProcID.epidConvert:
+                    case EProcID.ConvertFile:
                         rc = Fill_Convert(fd, lastStepInChain);
                         break;
-                    case EProcID.epidCopy:
+                    case EProcID.CopyFile:
                         rc = Fill_Copy(fd);
                         break;
-                    case EProcID.epidOCR:
+                    case EProcID.OCR:
                         rc = Fill_OCR(fd);
                         break;
                 }
@@ -2450,7 +2301,7 @@ namespace TaskLauncher
                 cde = null;
                 FileType srcType;
                 RC rc = tlc.fileInfo.GetFileType(fd.m_sFileName, out srcType, false);
-                if (rc != RC.RCOk)
+                if (rc != RC.Ok)
                 {
                     return rc;
                 }
@@ -2461,10 +2312,10 @@ namespace TaskLauncher
                     jobIniFile = cini,
                     mw = fd.m_MacrosWrapper,
                 };
-                cde.saPassword.UnionWithCheckNull(cini.GetStringList("Query", "SrcPwd", null));
+                cde.saPassword.AddAll(cini.GetStringList("Query", "SrcPwd", null));
 
                 rc = Fill_FormatSaveSettings(cde, lastStepInChain, fd.m_sFileName, srcType);
-                if (rc != RC.RCOk)
+                if (rc != RC.Ok)
                 {
                     return rc;
                 }
@@ -2474,7 +2325,7 @@ namespace TaskLauncher
                 {
                     AddEditOpers();
                 }
-                return RC.RCOk;
+                return RC.Ok;
             }
 
             private RC Fill_Copy(CFileData fd)
@@ -2487,7 +2338,7 @@ namespace TaskLauncher
                     mw = fd.m_MacrosWrapper,
                 };
                 (cde.SaveSettings as CCopySettings).nOverwriteExistingFile = (ExistingFileActions)cini.GetInt("Query", "ExistingFileActions", 0);
-                return RC.RCOk;
+                return RC.Ok;
             }
 
             private RC Fill_OCR(CFileData fd)
@@ -2495,23 +2346,19 @@ namespace TaskLauncher
                 ocr = null;
                 FileType srcType;
                 RC rc = tlc.fileInfo.GetFileType(fd.m_sFileName, out srcType, false);
-                if (rc != RC.RCOk)
+                if (rc != RC.Ok)
                 {
                     return rc;
                 }
 
                 ocr = new OCR_DataExchange()
                 {
-                    sPageRange = cini.GetString("Query", "OcrPageRange", "all"),
                     sFile = fd.m_sFileName,
                     nOCRResolution = cini.GetInt("Query", "OCRRasterizationResolution", 300),
-                    nOCRTaskNumberLimit = cini.GetInt("Query", "OCRTaskNumberLimit", 10),
-                    removeNoise = cini.GetBool("Query", "OCRRemoveNoise", false),
-                    simdEnabled = cini.GetBool("Query", "OCRSimdEnabled", true),
                     jobIniFile = cini,
                     mw = fd.m_MacrosWrapper,
                 };
-                ocr.saPassword.UnionWithCheckNull(cini.GetStringList("Query", "SrcPwd", null));
+                ocr.saPassword.AddAll(cini.GetStringList("Query", "SrcPwd", null));
 
                 ocr.OCRLanguages = new HashSet<OCRLanguage>();
                 List<int> languages = cini.GetIntList("Query", "OcrLanguages");
@@ -2527,7 +2374,7 @@ namespace TaskLauncher
                 };
                 ocr.SaveSettings = saveSettings;
                 saveSettings.nOverwriteExistingFile = (ExistingFileActions)cini.GetInt("Query", "ExistingFileActions", 0);
-                return RC.RCOk;
+                return RC.Ok;
             }
 
             private RC Fill_FormatSaveSettings(Convert_DataExchange cde, bool lastStepInChain, string srcFilepath, FileType srcf)
@@ -2536,30 +2383,27 @@ namespace TaskLauncher
                 EMultipageMode multipageMode;
                 switch (dstf)
                 {
-                    case FileType.docx:
+                    case FileType.DocX:
                         saveSettings = new CDOCXSaveSettings() { ds = FormatSaveSettings.FromIni<DocX_SaveSettings>(cini) };
                         break;
-                    case FileType.ods:
-                        saveSettings = new CODSSaveSettings() { os = FormatSaveSettings.FromIni<Ods_SaveSettings>(cini) };
+                    case FileType.XlsX:
+                        saveSettings = new CXLSXSaveSettings();
                         break;
-                    case FileType.xlsx:
-                        saveSettings = new CXLSXSaveSettings() { ds = FormatSaveSettings.FromIni<XlsX_SaveSettings>(cini) };
-                        break;
-                    case FileType.gif:
+                    case FileType.Gif:
                         saveSettings = new CGIFSaveSettings() { gs = FormatSaveSettings.FromIni<Gif_SaveSettings>(cini) };
                         break;
-                    case FileType.jpeg:
+                    case FileType.Jpeg:
                         saveSettings = new CJPEGSaveSettings() { js = FormatSaveSettings.FromIni<Jpeg_SaveSettings>(cini) };
                         break;
-                    case FileType.pdf:
+                    case FileType.Pdf:
                         CPDFSaveSettings pdfSettings = new CPDFSaveSettings()
                         {
                             ps = FormatSaveSettings.FromIni<Pdf_SaveSettings>(cini),
                             bGrayScale = cini.GetBool("Query", "Grayscale", false),
                         };
-                        pdfSettings.nPDFFileVersion = pdfSettings.ps.PdfFileVersion;
-                        pdfSettings.nPDFType = pdfSettings.ps.PdfA ? PDFType.PdfA : PDFType.Pdf;
-                        pdfSettings.bMinSize = pdfSettings.ps.MinSize.Value;
+                        pdfSettings.nPDFFileVersion = (EPDFFileVersion)pdfSettings.ps.PdfFileVersion;
+                        pdfSettings.nPDFType = pdfSettings.ps.PdfA ? PDFType.pdfa : PDFType.regular;
+                        pdfSettings.bMinSize = pdfSettings.ps.MinSize > 0;
                         pdfSettings.bText2Curves = pdfSettings.ps.Text2Curves;
                         pdfSettings.pageCreationWidth = pdfSettings.ps.PageCreationWidth;
                         pdfSettings.pageCreationHeight = pdfSettings.ps.PageCreationHeight;
@@ -2569,61 +2413,55 @@ namespace TaskLauncher
                         // document, so intermediate PDFs carry no attachments.
                         if (lastStepInChain && cini.GetBool("Query", "ThisIsMainDocument", false))
                         {
-                            pdfSettings.filesForAttaching = pdfSettings.ps.filesForAttaching;
-                            pdfSettings.whatToDoWithExistingAttachments = pdfSettings.ps.whatToDoWithExistingAttachments;
 
                             // Attachments of a non-PDF main document are merged with the new ones
                             FileType mainDocType;
-                            if (pdfSettings.whatToDoWithExistingAttachments.action == Tp_WhatToDoWithExistingAttachments.Action.MergeExistingAndNew &&
-                                tlc.fileInfo.GetFileType(tlc.Cfw.mainDocFilepath, out mainDocType, false) == RC.RCOk &&
-                                mainDocType != FileType.pdf && FilesInfo.CanHasAttachments(mainDocType) &&
+                            if (pdfSettings.ps.whatToDoWithExistingAttachments.action == Tp_WhatToDoWithExistingAttachments.Action.Ignore &&
+                                tlc.fileInfo.GetFileType(tlc.Cfw.mainDocFilepath, out mainDocType, false) == RC.Ok &&
+                                mainDocType != FileType.Pdf && FilesInfo.CanHasAttachments(mainDocType) &&
                                 tlc.Fiwr.GetAttachmentsCount(tlc.Cfw.mainDocFilepath, cini) > 0)
                             {
                                 // The extraction folder is recorded for FreeResources. The
                                 // extracted files must exist until the helper has attached them.
-                                string attFolder = FSExtensions.GetUniqueFolder(tlc.tempFolderPath, "att", true);
+                                string attFolder = FSExtensions.GetUniqueFolderName(tlc.tempFolderPath, "att", true);
                                 (_additionalTempFolders ?? (_additionalTempFolders = new List<string>())).Add(attFolder);
                                 List<Entry> attachments;
-                                if (tlc.Cfw.ExtractAllTopContentToFolder(cini, tlc.Cfw.mainDocFilepath, mainDocType, attFolder, out attachments) == RC.RCOk &&
+                                if (tlc.Cfw.ExtractAllTopContentToFolder(cini, tlc.Cfw.mainDocFilepath, mainDocType, attFolder, out attachments) == RC.Ok &&
                                     !attachments.IsNullOrEmpty())
                                 {
-                                    if (pdfSettings.filesForAttaching == null)
+                                    if (pdfSettings.ps.filesForAttaching == null)
                                     {
-                                        pdfSettings.filesForAttaching = new List<Tp_FileForAttachmentData>();
+                                        pdfSettings.ps.filesForAttaching = new List<Tp_FileForAttachmentData>();
                                     }
                                     foreach (Entry attachment in attachments)
                                     {
-                                        pdfSettings.filesForAttaching.Add(new Tp_FileForAttachmentData() { filePath = attachment.path });
+                                        pdfSettings.ps.filesForAttaching.Add(new Tp_FileForAttachmentData() { filePath = attachment.path });
                                     }
                                 }
                             }
                         }
                         saveSettings = pdfSettings;
                         break;
-                    case FileType.bmp:
+                    case FileType.Bmp:
                         saveSettings = new CBMPSaveSettings() { bs = FormatSaveSettings.FromIni<Bmp_SaveSettings>(cini) };
                         break;
-                    case FileType.png:
+                    case FileType.Png:
                         saveSettings = new CPNGSaveSettings() { ps = FormatSaveSettings.FromIni<Png_SaveSettings>(cini) };
                         break;
-                    case FileType.rtf:
+                    case FileType.Rtf:
                         saveSettings = new CRTFSaveSettings();
                         break;
-                    case FileType.txt:
+                    case FileType.Text:
                         saveSettings = new CTEXTSaveSettings();
                         break;
-                    case FileType.tiff:
+                    case FileType.Tiff:
                         saveSettings = new CTIFFSaveSettings() { ts = FormatSaveSettings.FromIni<Tiff_SaveSettings>(cini) };
                         break;
-                    case FileType.xps:
+                    case FileType.Xps:
                         saveSettings = new CXPSSaveSettings() { xs = FormatSaveSettings.FromIni<Xps_SaveSettings>(cini) };
                         break;
-                    case FileType.dxf:
-                        saveSettings = new CDXFSaveSettings();
-                        break;
-                    case FileType.csv:
-                        saveSettings = new CCSVSaveSettings();
-                        break;
+                    case FileType.Dxf:
+                    case FileType.Csv:
                     default:
                         return RC.FileFormatNotSupported;
                 }
@@ -2632,7 +2470,7 @@ namespace TaskLauncher
 
                 // With a reducing section, only the codec flagged with applyEditOpers applies
                 // range and mode. Other codecs convert all pages as-is.
-                if (cini.SectionExists(sn_FileReducingSettings))
+                if (cini.HasSection(sn_FileReducingSettings))
                 {
                     if (applyEditOpers)
                     {
@@ -2647,7 +2485,7 @@ namespace TaskLauncher
                     else
                     {
                         saveSettings.sPageRange = "all";
-                        multipageMode = EMultipageMode.tfPagesAsIs;
+                        multipageMode = EMultipageMode.AsIs;
                     }
                 }
                 else
@@ -2656,9 +2494,9 @@ namespace TaskLauncher
                     // The Query range and mode are consumed here, which removes them from the
                     // shared ini. The next codec or link then falls back to the defaults 'all' and
                     // 2.
-                    cini.RemoveEntry("Query", "PageRange");
+                    cini.RemoveKey("Query", "PageRange");
                     multipageMode = (EMultipageMode)cini.GetInt("Query", "MultipageType", 2);
-                    cini.RemoveEntry("Query", "MultipageType");
+                    cini.RemoveKey("Query", "MultipageType");
                 }
 
                 saveSettings.sOutFolder = cini.GetString("Query", "OutFolder", "");
@@ -2667,15 +2505,13 @@ namespace TaskLauncher
                 if (multipageSettings != null)
                 {
                     // Combining with an existing file is only done by the last step
-                    if (!lastStepInChain && multipageMode == EMultipageMode.tfToCurrent)
+                    if (!lastStepInChain && multipageMode == EMultipageMode.Append)
                     {
-                        multipageMode = EMultipageMode.tfPagesAsIs;
+                        multipageMode = EMultipageMode.AsIs;
                     }
                     multipageSettings.nMultipageMode = multipageMode;
-                    multipageSettings.splitMode = (ESplitMode)cini.GetInt("Query", "SplitMode", 0);
-                    multipageSettings.bookmarkForSplit = cini.GetStringList("Query", "BookmarkForSplit", null);
                     multipageSettings.splitStep = cini.GetInt("Query", "SplitStep", 1);
-                    if (multipageMode == EMultipageMode.tfToCurrent)
+                    if (multipageMode == EMultipageMode.Append)
                     {
                         // In combine mode the output name becomes the combine file, by default
                         // Combine.<ext>.
@@ -2692,31 +2528,31 @@ namespace TaskLauncher
                 }
 
                 cde.SaveSettings = saveSettings;
-                return RC.RCOk;
+                return RC.Ok;
             }
 
             public RC ProcessFile(List<CFileData> outFilesList)
             {
-                RC rc = RC.IDERR_BADPROCID;
+                RC rc = RC.UndefinedAction;
                 switch (procId)
                 {
-                    case EProcID.epidConvert:
+                    case EProcID.ConvertFile:
                         rc = Convert();
-                        if (rc == RC.RCOk)
+                        if (rc == RC.Ok)
                         {
                             outFilesList.AddRange(cde.saOutFilesList);
                         }
                         break;
-                    case EProcID.epidCopy:
+                    case EProcID.CopyFile:
                         rc = Copy();
-                        if (rc == RC.RCOk)
+                        if (rc == RC.Ok)
                         {
                             outFilesList.AddRange(cde.saOutFilesList);
                         }
                         break;
-                    case EProcID.epidOCR:
+                    case EProcID.OCR:
                         rc = OCR();
-                        if (rc == RC.RCOk)
+                        if (rc == RC.Ok)
                         {
                             outFilesList.AddRange(ocr.saOutFilesList);
                         }
@@ -2730,17 +2566,17 @@ namespace TaskLauncher
                 cde.helperID = helperId;
                 RC rc = tlc.tpImpl.ConvertFile(ref cde);
                 // A reported success with no output files is treated as an internal error.
-                if (rc == RC.RCOk && cde.saOutFilesList.IsEmpty())
+                if (rc == RC.Ok && cde.saOutFilesList.IsEmpty())
                 {
-                    rc = RC.FcInternalError;
+                    rc = RC.InternalError;
                 }
 
-                if (rc == RC.RCOk && (int)tlc.log.VerbosityLevel >= DetailedLogVerbosity)
+                if (rc == RC.Ok && (int)tlc.log.Level >= DetailedLogVerbosity)
                 {
                     string str = string.Format("Codec \"{0}\" converted {1} file(s):\n", helperId, cde.saOutFilesList.Count);
                     foreach (CFileData fd in cde.saOutFilesList)
                     {
-                        str += string.Format("\t\"{0}\", file size: {1}\n", LongPath.GetFileName(fd.m_sFileName), fd.m_nFileSize);
+                        str += string.Format("\t\"{0}\", file size: {1}\n", LongPath.GetFileNameOnly(fd.m_sFileName), fd.m_nFileSize);
                     }
                     tlc.log.Trace(str);
                 }
@@ -2755,25 +2591,25 @@ namespace TaskLauncher
                     CCopySettings copySettings = (CCopySettings)cde.SaveSettings;
                     // The copy keeps the source file name inside the output folder. Existing files
                     // are renamed unless overwrite or skip was chosen.
-                    string dstFilepath = LongPath.Combine(LongPath.GetFullPath(copySettings.sOutFolder), LongPath.GetFileName(cde.sFile));
+                    string dstFilepath = LongPath.CombineTwo(LongPath.GetLongFullPath(copySettings.sOutFolder), LongPath.GetFileNameOnly(cde.sFile));
 
-                    FSExtensions.CopyFileMode mode;
+                    FSExtensions.CopyCollisionMode mode;
                     switch (copySettings.nOverwriteExistingFile)
                     {
-                        case ExistingFileActions.eatOverwrite:
-                            mode = FSExtensions.CopyFileMode.Overwrite;
+                        case ExistingFileActions.Overwrite:
+                            mode = FSExtensions.CopyCollisionMode.Overwrite;
                             break;
-                        case ExistingFileActions.eatSkip:
-                            mode = FSExtensions.CopyFileMode.Skip;
+                        case ExistingFileActions.Skip:
+                            mode = FSExtensions.CopyCollisionMode.Skip;
                             break;
                         default:
-                            mode = FSExtensions.CopyFileMode.Rename;
+                            mode = FSExtensions.CopyCollisionMode.Rename;
                             break;
                     }
 
-                    FSExtensions.CopyFile(cde.sFile, dstFilepath, mode);
+                    FSExtensions.TryCopyFile(cde.sFile, dstFilepath, mode);
                     cde.saOutFilesList.Add(new CFileData() { m_sFileName = dstFilepath });
-                    rc = RC.RCOk;
+                    rc = RC.Ok;
                 }
                 catch
                 {
@@ -2785,17 +2621,17 @@ namespace TaskLauncher
             {
                 ocr.helperID = helperId;
                 RC rc = tlc.tpImpl.OCRFile(ref ocr);
-                if (rc == RC.RCOk && ocr.saOutFilesList.IsEmpty())
+                if (rc == RC.Ok && ocr.saOutFilesList.IsEmpty())
                 {
-                    rc = RC.FcInternalError;
+                    rc = RC.InternalError;
                 }
 
-                if (rc == RC.RCOk && (int)tlc.log.VerbosityLevel >= DetailedLogVerbosity)
+                if (rc == RC.Ok && (int)tlc.log.Level >= DetailedLogVerbosity)
                 {
                     string str = string.Format("Codec \"{0}\" OCRed {1} file(s):\n", helperId, ocr.saOutFilesList.Count);
                     foreach (CFileData fd in ocr.saOutFilesList)
                     {
-                        str += string.Format("\t\"{0}\", file size: {1}\n", LongPath.GetFileName(fd.m_sFileName), fd.m_nFileSize);
+                        str += string.Format("\t\"{0}\", file size: {1}\n", LongPath.GetFileNameOnly(fd.m_sFileName), fd.m_nFileSize);
                     }
                     tlc.log.Trace(str);
                 }
@@ -2807,18 +2643,18 @@ namespace TaskLauncher
                 CSaveSettings saveSettings = null;
                 switch (procId)
                 {
-                    case EProcID.epidConvert:
-                    case EProcID.epidCopy:
+                    case EProcID.ConvertFile:
+                    case EProcID.CopyFile:
                         saveSettings = cde.SaveSettings as CSaveSettings;
                         break;
-                    case EProcID.epidOCR:
+                    case EProcID.OCR:
                         saveSettings = ocr.SaveSettings as CSaveSettings;
                         break;
                 }
 
                 if (saveSettings == null)
                 {
-                    return RC.IDERR_BADPARSINGDATA;
+                    return RC.BadData;
                 }
 
                 // Only the last step writes to the user's folder. Each intermediate run gets a new
@@ -2830,10 +2666,10 @@ namespace TaskLauncher
                 else
                 {
                     // Intermediate results go into a temp folder
-                    _tempFolder = FSExtensions.GetUniqueFolder(tempFolder, "cvc", true);
+                    _tempFolder = FSExtensions.GetUniqueFolderName(tempFolder, "cvc", true);
                     saveSettings.sOutFolder = _tempFolder;
                 }
-                return RC.RCOk;
+                return RC.Ok;
             }
 
             public bool HasConversion(FileType srcFileType, FileType dstFileType)

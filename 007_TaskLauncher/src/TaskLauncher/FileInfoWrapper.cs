@@ -6,7 +6,7 @@ using System.Linq;
 using System.Text;
 using TaskProcessor.Communicator;
 using Utils;
-using Utils.Archive;
+using static Utils.Archive;
 
 namespace TaskLauncher
 {
@@ -27,7 +27,7 @@ namespace TaskLauncher
 		{
 			IniFile par = new IniFile();
 			par.SetString("Query", "Filepath", filepath);
-			par.SetString("Query", "Verb", nameof(ITPCore_ConsoleApp_COM.EKeysEx.PagesCount));
+			par.SetString("Query", "Verb", "PagesCount");
 			par.SetBool("Query", "PagesNumber_ExactButSlowly", false);
 
 			string sResult = ""; string errorDetails = "";
@@ -35,7 +35,7 @@ namespace TaskLauncher
 			// mode is always used.
 			if(GetPageCount(par, ref sResult, ref errorDetails) == RC.Ok)
 			{
-				if(par.LoadFromString(sResult))
+				if(par.LoadFromResource(sResult))
 				{
 					return par.GetInt("Result", "PagesCount", -1);
 				}
@@ -45,9 +45,9 @@ namespace TaskLauncher
 
 		internal int GetAttachmentsCount(string filepath, IniFile ini)
 		{
-			var dx = new ITaskProc.GetInfo_DataExchange { jobIniFile = ini, nMode = ITaskProc.EGetInfoMode.GetInfoEmbeddedFiles, sFile = filepath };
+			var dx = new ITaskProc.GetInfo_DataExchange { jobIniFile = ini, nMode = ITaskProc.EGetInfoMode.GetEmbeddedFilesList, sFile = filepath };
 			// task params
-			dx.saPassword.UnionWithCheckNull(ini.GetStringList("Query", "SrcPwd"));
+			dx.saPassword.AddAll(ini.GetStringList("Query", "SrcPwd"));
 			int retVal = -1;
 			try
 			{
@@ -65,12 +65,12 @@ namespace TaskLauncher
 
 		internal RC GetPageCount(IniFile ini, ref string result, ref string errorDetails)
 		{
-			CaldaZa.ITaskProc.EGetInfoMode mode = ITaskProc.EGetInfoMode.GetInfoPagesCount;
+			CaldaZa.ITaskProc.EGetInfoMode mode = ITaskProc.EGetInfoMode.GetPages;
 			// task params
 			string sFile = ini.GetString("Query", "Filepath");
-			if(sFile.IsNullOrEmpty()) { return RC.WrongJobIni; }
+			if(sFile.IsNullOrEmpty()) { return RC.InvalidParameter; }
 
-			RC retcode = RC.AssertionFailed;
+			RC retcode = RC.InternalError;
 			string sPageRange = ini.GetString("Query", "PageRange", "all");
 			int pages = -1;
 			FileType sd;
@@ -86,27 +86,27 @@ namespace TaskLauncher
 			{
 				// A single-page format counts as one page, so the result depends only on how the
 				// range applies to a one-page document.
-				pages = PageRangeWrapper.CalculateTotalPages(sPageRange, 1);
+				pages = Logging.RangeParser.CountPages(sPageRange, 1);
 				retcode = RC.Ok;
 			}
 			else
 			{
 				if(!FormatsAndHelpers_GetPagesCount.ContainsKey(sd))
 				{
-					return RC.WrongJobIni;
+					return RC.InvalidParameter;
 				}
 				var hids = FormatsAndHelpers_GetPagesCount[sd];
 				Dictionary<FileType, List<HelperId>> formatHelperConfig = null;
 				// DMR input keeps its own helper list unless embedded files are counted; any other
 				// format switches to the conversion route only when PageSizesProvider is already
 				// among its helpers.
-				if(exactButSlowly && (sd != FileType.DMR ? hids.Contains(HelperId.PageSizesProvider) : considerEmbeddedFiles))
+				if(exactButSlowly && (sd != FileType.Pdf ? hids.Contains(PageSizesProvider) : considerEmbeddedFiles))
 				{
 					// Exact mode drops every other helper, so the count comes only from converting
 					// the file and counting pages of the result.
-					hids = new List<HelperId> { HelperId.PageSizesProvider };
+					hids = new List<HelperId> { PageSizesProvider };
 				}
-				else if(HelperListWrapper.Get(ref ini, "FileInfo", "SetPagesCountHelper_", tlc.fileInfo, ref formatHelperConfig) && formatHelperConfig.ContainsKey(sd))
+				else if(HelperListWrapper.Get(ref ini, "FileInfo", "SetPagesCountHelper_", tlc.fileInfo, out formatHelperConfig) && formatHelperConfig.ContainsKey(sd))
 				{
 					// Copies the list first because hids still refers to the shared list in
 					// FormatsAndHelpers_GetPagesCount, which must not be reordered here.
@@ -133,14 +133,14 @@ namespace TaskLauncher
 
 				var dx = new ITaskProc.GetInfo_DataExchange { jobIniFile = ini, nMode = mode, sFile = sFile, sPageRange = sPageRange };
 				// task params
-				dx.saPassword.UnionWithCheckNull(ini.GetStringList("Query", "SrcPwd"));
+				dx.saPassword.AddAll(ini.GetStringList("Query", "SrcPwd"));
 
 				tlc.con.Print($"Processing: {sFile}\n");
 				// Helpers are tried in order and the first RC.Ok wins; a failing helper's code is
 				// kept only until the next one runs, so the last failure is what gets reported.
 				foreach(var hid in hids)
 				{
-					if(hid == HelperId.PageSizesProvider)
+					if(hid == PageSizesProvider)
 					{
 						retcode = TryGetPagesCountViaPDF(sFile, sPageRange, considerEmbeddedFiles, ini, ref errorDetails, out pages);
 						if(retcode == RC.Ok)
@@ -164,10 +164,10 @@ namespace TaskLauncher
 						catch(Exception ex)
 						{
 							errorDetails = $"{errorDetails}\n{ex.Message}";
-							log.TryAppendFromTPHelperLog(RC.TPException);
+							log.TryAppendFromTPHelperLog(RC.InternalError);
 							// An exception ends the search at once instead of falling through to
 							// the next helper.
-							return RC.TPException;
+							return RC.InternalError;
 						}
 					}
 				}
@@ -178,7 +178,7 @@ namespace TaskLauncher
 				tlc.con.Ok($"Ok. Pages: {pages}\n");
 				// The request INI is reused as the reply: it is cleared and only Result keys are
 				// written back.
-				ini.Clear();
+				ini.ClearSections();
 				ini.SetInt("Result", "Retcode", (int)retcode);
 				ini.SetInt("Result", "PagesCount", pages);
 				result = ini.ToString();
@@ -193,17 +193,17 @@ namespace TaskLauncher
 
 		internal RC GetPageColors(IniFile ini, ref string result, ref string errorDetails)
 		{
-			CaldaZa.ITaskProc.EGetInfoMode mode = ITaskProc.EGetInfoMode.GetInfoPageColors;
+			CaldaZa.ITaskProc.EGetInfoMode mode = ITaskProc.EGetInfoMode.GetColorPages;
 			// task params
 			string sFile = ini.GetString("Query", "Filepath");
-			if(sFile.IsNullOrEmpty()) { return RC.WrongJobIni; }
+			if(sFile.IsNullOrEmpty()) { return RC.InvalidParameter; }
 
-			RC retcode = RC.AssertionFailed;
+			RC retcode = RC.InternalError;
 			string sPageRange = ini.GetString("Query", "PageRange", "all");
 
 			var dx = new ITaskProc.GetInfo_DataExchange { jobIniFile = ini, nMode = mode, sFile = sFile, sPageRange = sPageRange };
 			// task params
-			dx.saPassword.UnionWithCheckNull(ini.GetStringList("Query", "SrcPwd"));
+			dx.saPassword.AddAll(ini.GetStringList("Query", "SrcPwd"));
 
 			tlc.con.Print($"Processing: {sFile}\n");
 
@@ -215,8 +215,8 @@ namespace TaskLauncher
 			catch(Exception ex)
 			{
 				errorDetails = $"{errorDetails}\n{ex.Message}";
-				log.TryAppendFromTPHelperLog(RC.TPException);
-				return RC.TPException;
+				log.TryAppendFromTPHelperLog(RC.InternalError);
+				return RC.InternalError;
 			}
 
 			// An Ok reply with no page entries is treated as a failure so callers never get an
@@ -237,7 +237,7 @@ namespace TaskLauncher
 					}
 				}
 
-				ini.Clear();
+				ini.ClearSections();
 				ini.SetInt("Result", "Retcode", (int)retcode);
 				ini.SetInt("Result", "PagesCount", dx.colorInfoPageList.Count);
 				int i = 0;
@@ -262,37 +262,37 @@ namespace TaskLauncher
 
 		internal RC GetPageSizes(IniFile ini, ref string result, ref string errorDetails)
 		{
-			CaldaZa.ITaskProc.EGetInfoMode mode = ITaskProc.EGetInfoMode.GetInfoPageSizes;
+			CaldaZa.ITaskProc.EGetInfoMode mode = ITaskProc.EGetInfoMode.GetPageSizes;
 			// task params
 			string sFile = ini.GetString("Query", "Filepath");
-			if(sFile.IsNullOrEmpty()) { return RC.WrongJobIni; }
+			if(sFile.IsNullOrEmpty()) { return RC.InvalidParameter; }
 
-			RC retcode = RC.AssertionFailed;
+			RC retcode = RC.InternalError;
 
 			FileType sdfile; tlc.fileInfo.GetFileType(sFile, out sdfile, false);
 
 			string tmp_folder = null;
-			if(!sdfile.IsRaster() && sdfile != FileType.DMR)
+			if(!sdfile.IsRaster() && sdfile != FileType.Pdf)
 			{
 				// Non-raster inputs other than DMR are converted to DMR first, so sizes are
 				// measured on the converted file, not the original.
-				retcode = Convert2PDF_TIFF(FileType.DMR, sFile, false, ini, ref errorDetails, out tmp_folder);
+				retcode = Convert2PDF_TIFF(FileType.Pdf, sFile, false, ini, ref errorDetails, out tmp_folder);
 				if(retcode != RC.Ok) { return retcode; }
 				// The conversion result is a file path, despite the variable name; the folder that
 				// holds it is deleted in the finally block below.
 				sFile = tmp_folder;
-				sdfile = FileType.DMR;
+				sdfile = FileType.Pdf;
 			}
 
 			string sPageRange = ini.GetString("Query", "PageRange", "all");
 
 			var dx = new ITaskProc.GetInfo_DataExchange { jobIniFile = ini, nMode = mode, sFile = sFile, sPageRange = sPageRange };
 			// task params
-			dx.saPassword.UnionWithCheckNull(ini.GetStringList("Query", "SrcPwd"));
+			dx.saPassword.AddAll(ini.GetStringList("Query", "SrcPwd"));
 			// Raster sources report sizes in pixels; otherwise the default units of the data
 			// exchange are kept.
 			if(sdfile.IsRaster())
-			{ dx.getPageSizeUnits = ITaskProc.EUnitMeasure.unitPX; }
+			{ dx.getPageSizeUnits = ITaskProc.EUnitMeasure.pixels; }
 
 			tlc.con.Print($"Processing: {sFile}\n");
 
@@ -304,14 +304,14 @@ namespace TaskLauncher
 			catch(Exception ex)
 			{
 				errorDetails = $"{errorDetails}\n{ex.Message}";
-				log.TryAppendFromTPHelperLog(RC.TPException);
-				return RC.TPException;
+				log.TryAppendFromTPHelperLog(RC.InternalError);
+				return RC.InternalError;
 			}
 			finally
 			{
 				// Runs on success and on exception alike. When no conversion happened, tmp_folder
 				// is null.
-				LongPath.GetDirectoryName(tmp_folder).DeleteFolder();
+				LongPath.GetParentDirectory(tmp_folder).DeleteFolder();
 			}
 
 			if(retcode == RC.Ok && dx.pageSizesList.IsNullOrEmpty())
@@ -326,14 +326,14 @@ namespace TaskLauncher
 				{
 					foreach(var x in dx.pageSizesList)
 					{
-						if(dx.getPageSizeUnits == ITaskProc.EUnitMeasure.unitPX)
+						if(dx.getPageSizeUnits == ITaskProc.EUnitMeasure.pixels)
 						{ tlc.con.Print($"page: {x.Item1}, size: {x.Item2.Width} x {x.Item2.Height} px\n"); }
 						else
 						{ tlc.con.Print($"page: {x.Item1}, size: {x.Item2.Width}\" x {x.Item2.Height}\"\n"); }
 					}
 				}
 
-				ini.Clear();
+				ini.ClearSections();
 				ini.SetInt("Result", "Retcode", (int)retcode);
 				ini.SetInt("Result", "Units", (int)dx.getPageSizeUnits);
 				// Units are written so the reader knows whether the width and height values are
@@ -346,8 +346,8 @@ namespace TaskLauncher
 					// Page numbers come back 1-based from the helper and are stored 0-based.
 					// Example: page 1 is written as 0.
 					ini.SetInt("Result", page, x.Item1 - 1);
-					ini.SetFloat("Result", page, (decimal)x.Item2.Width, 1);
-					ini.SetFloat("Result", page, (decimal)x.Item2.Height, 2);
+					ini.SetDecimal("Result", page, (decimal)x.Item2.Width, 1);
+					ini.SetDecimal("Result", page, (decimal)x.Item2.Height, 2);
 				}
 				result = ini.ToString();
 			}
@@ -364,19 +364,19 @@ namespace TaskLauncher
 		{
 			// task params
 			string sFile = ini.GetString("Query", "Filepath");
-			if(sFile.IsNullOrEmpty()) { return RC.WrongJobIni; }
+			if(sFile.IsNullOrEmpty()) { return RC.InvalidParameter; }
 
 			RC retcode;
 			// Defaults when the job INI gives no values: channel threshold 4, pixel threshold 0.5.
-			decimal ct = ini.GetFloat("FileInfo", "EmptyPage_ChannelThreshold", 4m);
-			decimal pt = ini.GetFloat("FileInfo", "EmptyPage_PixelThreshold", 0.5m);
+			decimal ct = ini.GetDecimal("FileInfo", "EmptyPage_ChannelThreshold", 4m);
+			decimal pt = ini.GetDecimal("FileInfo", "EmptyPage_PixelThreshold", 0.5m);
 
 			retcode = GetNotEmptyPages(sFile, ini.GetString("Query", "PageRange", "all")
 				, ct, pt , ini.GetStringList("Query", "SrcPwd")
 				, out string r, out errorDetails);
 			if(retcode == RC.Ok)
 			{
-				ini.Clear();
+				ini.ClearSections();
 				ini.SetInt("Result", "Retcode", (int)retcode);
 				ini.SetString("Result", "NotEmptyPages", r);
 				result = ini.ToString();
@@ -408,33 +408,33 @@ namespace TaskLauncher
 			// Empty-page detection prefers the CvDetectImageType helper on DMR input. When it is
 			// absent, non-raster files are rasterized first and checked with the Rasterizer
 			// helper.
-			bool openCVPresent = tlc.IsHelperPresent(ITaskProc.EProcID.TPPF, ITaskProc.EHelperID.CvDetectImageType);
+			bool openCVPresent = tlc.IsHelperPresent(ITaskProc.EProcID.GetDocInfo, ITaskProc.EHelperID.Unknown);
 			ITaskProc.EHelperID helperID;
 			if(fileType.IsRaster())
 			{
-				helperID = ITaskProc.EHelperID.Rasterizer;
+				helperID = ITaskProc.EHelperID.ABCPDF;
 			}
 			else if(openCVPresent)
 			{
-				helperID = ITaskProc.EHelperID.CvDetectImageType;
-				if(fileType != FileType.DMR)
+				helperID = ITaskProc.EHelperID.Unknown;
+				if(fileType != FileType.Pdf)
 				{
-					rc = Convert2PDF_TIFF(FileType.DMR, filepath, false, null, ref errorDetails, out tmp_folder);
+					rc = Convert2PDF_TIFF(FileType.Pdf, filepath, false, null, ref errorDetails, out tmp_folder);
 					if(rc != RC.Ok) { return rc; }
 					filepath = tmp_folder;
 				}
 			}
 			else
 			{
-				helperID = ITaskProc.EHelperID.Rasterizer;
-				rc = Convert2PDF_TIFF(FileType.rawRaster, filepath, false, null, ref errorDetails, out tmp_folder);
+				helperID = ITaskProc.EHelperID.ABCPDF;
+				rc = Convert2PDF_TIFF(FileType.Tiff, filepath, false, null, ref errorDetails, out tmp_folder);
 				if(rc != RC.Ok) { return rc; }
 				filepath = tmp_folder;
 			}
 
-			var dx = new ITaskProc.GetInfo_DataExchange { helperID = helperID, jobIniFile = null, nMode = ITaskProc.EGetInfoMode.GetInfoEmptyPage, sFile = filepath, sPageRange = pageRange
+			var dx = new ITaskProc.GetInfo_DataExchange { helperID = helperID, jobIniFile = null, nMode = ITaskProc.EGetInfoMode.GetNotEmptyPages, sFile = filepath, sPageRange = pageRange
 				, minColorChannelsDifferencePercentThreshold = ct, minEmptyPagePixelsQtyPercentThreshold = pt };
-			dx.saPassword.UnionWithCheckNull(srcPwd);
+			dx.saPassword.AddAll(srcPwd);
 
 
 			tlc.con.Print($"Processing: {filepath}\n");
@@ -447,12 +447,12 @@ namespace TaskLauncher
 			catch(Exception ex)
 			{
 				log.Error($"{ex.ToString()}\n");
-				log.TryAppendFromTPHelperLog(RC.TPException);
-				return RC.TPException;
+				log.TryAppendFromTPHelperLog(RC.InternalError);
+				return RC.InternalError;
 			}
 			// Skipped when the helper throws, because that path returns before it. tmp_folder
 			// stays an empty string when nothing was converted.
-			LongPath.GetDirectoryName(tmp_folder).DeleteFolder();
+			LongPath.GetParentDirectory(tmp_folder).DeleteFolder();
 
 			if(rc == RC.Ok)
 			{
@@ -471,25 +471,25 @@ namespace TaskLauncher
 
 		internal RC GetPagesWithBarcodes(IniFile ini, ref string result, ref string errorDetails)
 		{
-			CaldaZa.ITaskProc.EGetInfoMode mode = ITaskProc.EGetInfoMode.GetInfoBarcodes;
+			CaldaZa.ITaskProc.EGetInfoMode mode = ITaskProc.EGetInfoMode.GetBarcodes;
 			// task params
 			string sFile = ini.GetString("Query", "Filepath");
-			if(sFile.IsNullOrEmpty()) { return RC.WrongJobIni; }
+			if(sFile.IsNullOrEmpty()) { return RC.InvalidParameter; }
 
 			var dx = new ITaskProc.GetInfo_DataExchange {
-				helperID = ITaskProc.EHelperID.CvDetectImageType,
+				helperID = ITaskProc.EHelperID.Unknown,
 				nMode = mode, jobIniFile = ini,
 				sFile = sFile,
 				sPageRange = ini.GetString("Query", "PageRange", "all"),
 				naAcceptableBarcodeFormats = ini.GetIntList("Query", "AcceptableBarcodeFormats")
 			};
 			// task params
-			dx.saPassword.UnionWithCheckNull(ini.GetStringList("Query", "SrcPwd"));
+			dx.saPassword.AddAll(ini.GetStringList("Query", "SrcPwd"));
 
 
 			tlc.con.Print($"Processing: {sFile}\n");
 
-			RC retcode = RC.AssertionFailed;
+			RC retcode = RC.InternalError;
 			try
 			{
 				retcode = tlc.tpImpl.GetFileInfo(ref dx);
@@ -498,15 +498,15 @@ namespace TaskLauncher
 			catch(Exception ex)
 			{
 				errorDetails = $"{errorDetails}\n{ex.Message}";
-				log.TryAppendFromTPHelperLog(RC.TPException);
-				return RC.TPException;
+				log.TryAppendFromTPHelperLog(RC.InternalError);
+				return RC.InternalError;
 			}
 
 			if(retcode == RC.Ok)
 			{
 				tlc.con.Ok($"Ok\n");
 
-				ini.Clear();
+				ini.ClearSections();
 				ini.SetInt("Result", "Retcode", (int)retcode);
 				// Each page with barcodes gets its own section P_0, P_1 and so on. Data is written
 				// only when barcode text was found.
@@ -532,10 +532,10 @@ namespace TaskLauncher
 
 		internal RC GetColorBWPageCount(IniFile ini, ref string result, ref string errorDetails)
 		{
-			CaldaZa.ITaskProc.EGetInfoMode mode = ITaskProc.EGetInfoMode.GetInfoColorBW;
+			CaldaZa.ITaskProc.EGetInfoMode mode = ITaskProc.EGetInfoMode.GetColorPages;
 			// task params
 			string sFile = ini.GetString("Query", "Filepath");
-			if(sFile.IsNullOrEmpty()) { return RC.WrongJobIni; }
+			if(sFile.IsNullOrEmpty()) { return RC.InvalidParameter; }
 
 			tlc.fileInfo.GetFileType(sFile, out var sdfile, false);
 
@@ -543,16 +543,16 @@ namespace TaskLauncher
 				nMode = mode,
 				sFile = sFile,
 				sPageRange = ini.GetString("Query", "PageRange", "all"),
-				minColorPixelsQtyPercentThreshold = ini.GetFloat("FileInfo", "ColorPage_PixelThreshold"),
-				minColorChannelsDifferencePercentThreshold = ini.GetFloat("FileInfo", "ColorPage_ChannelThreshold"),
+				minColorPixelsQtyPercentThreshold = ini.GetDecimal("FileInfo", "ColorPage_PixelThreshold", 0),
+				minColorChannelsDifferencePercentThreshold = ini.GetDecimal("FileInfo", "ColorPage_ChannelThreshold", 0),
 				jobIniFile = ini
 			};
 			// task params
-			dx.saPassword.UnionWithCheckNull(ini.GetStringList("Query", "SrcPwd"));
+			dx.saPassword.AddAll(ini.GetStringList("Query", "SrcPwd"));
 
 			tlc.con.Print($"Processing: {sFile}\n");
 
-			RC retcode = RC.AssertionFailed;
+			RC retcode = RC.InternalError;
 			try
 			{
 				retcode = tlc.tpImpl.GetDocInfo(ref dx);
@@ -561,15 +561,15 @@ namespace TaskLauncher
 			catch(Exception ex)
 			{
 				errorDetails = $"{errorDetails}\n{ex.Message}";
-				log.TryAppendFromTPHelperLog(RC.TPException);
-				return RC.TPException;
+				log.TryAppendFromTPHelperLog(RC.InternalError);
+				return RC.InternalError;
 			}
 
 			if(retcode == RC.Ok)
 			{
 				tlc.con.Ok($"Ok\n");
 
-				ini.Clear();
+				ini.ClearSections();
 				ini.SetInt("Result", "Retcode", (int)retcode);
 
 				ini.SetInt("Result", "PagesCount", dx.nPages);
@@ -588,12 +588,12 @@ namespace TaskLauncher
 
 		internal RC GetEmbeddedFileList(IniFile ini, ref string result, ref string errorDetails)
 		{
-			CaldaZa.ITaskProc.EGetInfoMode mode = ITaskProc.EGetInfoMode.GetInfoEmbeddedFiles;
+			CaldaZa.ITaskProc.EGetInfoMode mode = ITaskProc.EGetInfoMode.GetEmbeddedFilesList;
 			// task params
 			string sFile = ini.GetString("Query", "Filepath");
-			if(sFile.IsNullOrEmpty()) { return RC.WrongJobIni; }
+			if(sFile.IsNullOrEmpty()) { return RC.InvalidParameter; }
 
-			RC retcode = RC.AssertionFailed;
+			RC retcode = RC.InternalError;
 			string sPageRange = ini.GetString("Query", "PageRange", "all");
 
 			tlc.fileInfo.GetFileType(sFile, out var sdfile, false);
@@ -602,13 +602,13 @@ namespace TaskLauncher
 
 			if(!correctFormat)
 			{
-				retcode = RC.UnsupportedImgFmt;
+				retcode = RC.FileFormatNotSupported;
 			}
 			else
 			{
 				var dx = new ITaskProc.GetInfo_DataExchange { jobIniFile = ini, nMode = mode, sFile = sFile, sPageRange = sPageRange };
 				// task params
-				dx.saPassword.UnionWithCheckNull(ini.GetStringList("Query", "SrcPwd"));
+				dx.saPassword.AddAll(ini.GetStringList("Query", "SrcPwd"));
 
 				tlc.con.Print($"Processing: {sFile}\n");
 
@@ -620,7 +620,7 @@ namespace TaskLauncher
 					{
 						// The flag is read before Clear, which wipes the request keys.
 						bool saveFileList = ini.GetBool("Query", "GetAttachmentsFileList", false);
-						ini.Clear();
+						ini.ClearSections();
 						ini.SetInt("Result", "Retcode", (int)retcode);
 						ini.SetInt("Result", "AttachmentsCount", dx.saEmbeddedFilesList.Count);
 						if(saveFileList)
@@ -647,8 +647,8 @@ namespace TaskLauncher
 				catch(Exception ex)
 				{
 					errorDetails = errorDetails + "\n" + ex.Message;
-					log.TryAppendFromTPHelperLog(RC.TPException);
-					return RC.TPException;
+					log.TryAppendFromTPHelperLog(RC.InternalError);
+					return RC.InternalError;
 				}
 			}
 
@@ -687,17 +687,17 @@ namespace TaskLauncher
 			RC rc;
 			// When embedded files are counted, attachments are converted too, so their pages add
 			// to the total.
-			rc = Convert2PDF_TIFF(FileType.DMR, filepath, considerEmbeddedFiles, ini, ref errorDetails, out var tmpPDF);
+			rc = Convert2PDF_TIFF(FileType.Pdf, filepath, considerEmbeddedFiles, ini, ref errorDetails, out var tmpPDF);
 			if(rc != RC.Ok) { return rc; }
 			try
 			{
-				var dx = new ITaskProc.GetInfo_DataExchange { jobIniFile = ini, nMode = ITaskProc.EGetInfoMode.GetInfoPagesCount, sFile = tmpPDF, sPageRange = pageRange };
+				var dx = new ITaskProc.GetInfo_DataExchange { jobIniFile = ini, nMode = ITaskProc.EGetInfoMode.GetPages, sFile = tmpPDF, sPageRange = pageRange };
 				// task params
-				dx.saPassword.UnionWithCheckNull(ini.GetStringList("Query", "SrcPwd"));
+				dx.saPassword.AddAll(ini.GetStringList("Query", "SrcPwd"));
 
 				// Counts pages of the converted DMR file with the DMR helper list, trying each
 				// helper until one returns Ok.
-				foreach(var hid in FormatsAndHelpers_GetPagesCount[FileType.DMR])
+				foreach(var hid in FormatsAndHelpers_GetPagesCount[FileType.Pdf])
 				{
 					dx.helperID = (ITaskProc.EHelperID)hid;
 					try
@@ -713,15 +713,15 @@ namespace TaskLauncher
 					catch(Exception ex)
 					{
 						errorDetails = $"{errorDetails}\n{ex.Message}";
-						log.TryAppendFromTPHelperLog(RC.TPException);
-						return RC.TPException;
+						log.TryAppendFromTPHelperLog(RC.InternalError);
+						return RC.InternalError;
 					}
 				}
 			}
 			finally
 			{
 				// Deletes the whole temporary output folder, not just the file.
-				LongPath.GetDirectoryName(tmpPDF).DeleteFolder();
+				LongPath.GetParentDirectory(tmpPDF).DeleteFolder();
 			}
 			return rc;
 		}
@@ -738,15 +738,15 @@ namespace TaskLauncher
 
 			var tasks = new IniFile();
 
-			tasks.SetString("Query", "Verb", nameof(ITPCore_ConsoleApp_COM.EKeysEx.ConvertFile));
+			tasks.SetString("Query", "Verb", TLCore.VERB_ConvertFile);
 			tasks.SetString("Query", "OutFolder", outf);
 			tasks.SetString("Query", "Filepath", filepath);
 			if(from != null)
 			{
 				// Only the source password is passed through from the caller's request.
-				tasks.CopyEntryFrom(from, "Query", "SrcPwd");
+				tasks.CopyKey(from, "Query", "SrcPwd");
 			}
-			Func.SetFileType(tasks, "Query", "OutFormat", tlc.fileInfo, dstf);
+			Func.SetFileType(tasks, "Query", "OutFormat", tlc.fileInfo, dstf, 0);
 			tasks.SetInt("Query", "ExistingFileActions", 0);
 			tasks.SetInt("Query", "RasterizationResolution", 54); // set small for speed
 			tasks.SetInt("Query", "MultipageType", 2); // make sure we convert only the 1st page
@@ -757,7 +757,7 @@ namespace TaskLauncher
 			tasks.SetBool("Query", "ExtractAttachments", false); // do not extract embedded files if this embedded into archive file otherwise the name will differ between multipages
 			
 
-			log.Info($"Info-Cnv2PDF \"{filepath.ShortenPathUsingMacros()}\", out folder: \"{outf.ShortenPathUsingMacros()}\"");
+			log.Info($"Info-Cnv2PDF \"{filepath.ToTempVariablePath()}\", out folder: \"{outf.ToTempVariablePath()}\"");
 
 			var outFiles = new List<string>();
 			RC rc = tlc.ConvertFile(tasks, outFiles, ref errorDetails, out List<Entry> unpackedFiles);

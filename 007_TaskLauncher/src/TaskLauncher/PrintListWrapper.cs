@@ -19,7 +19,7 @@ namespace TaskLauncher
     /// file as one job, and on success replaces the whole ini with a "Result" section that is also
     /// returned through result.
     /// </summary>
-    internal RC PrintFileList(Utils.IniFile ini, ref string result, ref string errorDetails)
+    internal RC PrintFileList(IniFile ini, ref string result, ref string errorDetails)
     {
       var startTime = DateTime.Now;
 
@@ -27,16 +27,16 @@ namespace TaskLauncher
       // list never reaches the print call.
       var listItems = ini.GetInt("Query", "FileListItems", 0);
       if (listItems == 0)
-        return RC.T_BAD_FILELIST;
+        return RC.BadFileList;
 
-      var rc = RC.T_ERROR;
+      var rc = RC.Error;
       try
       {
         // "PrintFileList_DataExchange" is exchanging data between launcher and TaskProc_client.dll
         var printListParams = new CaldaZa.ITaskProc.PrintList_DataExchange
         {
           CommonPrintSettings = PrintWrapper.GetPrintSettingsFromIni(ini),
-          helperID = CaldaZa.ITaskProc.EHelperID.PrintListToTPHelper,
+          helperID = CaldaZa.ITaskProc.EHelperID.PatagamesPdfiumList,
           bPrintExtraEmptyEvenPageInDuplex = ini.GetBool("Query", "PrintExtraEmptyEvenPageInDuplex", true),
           bStartNewPrintSession = ini.GetBool("Query", "StartPrintSession", false),
           itemsList = new List<CaldaZa.ITaskProc.CListItemData>()
@@ -44,11 +44,11 @@ namespace TaskLauncher
         // Checked after the job settings are read and before any file section is parsed, so a job
         // with no printer fails without touching the file list.
         if (printListParams.CommonPrintSettings.sPrinterName.IsNullOrEmpty())
-          return RC.T_PRINTER_NOT_SELECTED;
+          return RC.InvalidPrinterName;
 
         var sDefaultPrintJobName = ini.GetString("Query", "PrintJobName");
         if (!sDefaultPrintJobName.IsNullOrEmpty())
-          printListParams.sPrintJobName = sDefaultPrintJobName.MakeSafeFilename('_');
+          printListParams.sPrintJobName = sDefaultPrintJobName.ReplaceInvalidFileNameChars('_');
 
         // Sections must run without gaps from F_0 to F_(count-1); the first one missing a Path
         // aborts the whole job rather than skipping that file.
@@ -81,10 +81,10 @@ namespace TaskLauncher
             {
               // TrayIdForPages and ColorModeForPages come from "Query", not from the file section,
               // so every ordinary file gets the same maps.
-              var tyaysActiveTrays = ini.Get_StringIntPairsDict("Query", "TrayIdForPages");
+              var tyaysActiveTrays = ini.ReadDictionary("Query", "TrayIdForPages", null);
               if (!tyaysActiveTrays.IsNullOrEmpty()) listItem.PrintSettings.TrayIDForPages = tyaysActiveTrays;
 
-              var dict = ini.Get_StringIntPairsDict("Query", "ColorModeForPages");
+              var dict = ini.ReadDictionary("Query", "ColorModeForPages", null);
               if (!dict.IsNullOrEmpty())
                 foreach (var pair in dict)
                   listItem.PrintSettings.ColorModeForPages[pair.Key] = (CaldaZa.ITaskProc.EPrinterColorMode)pair.Value;
@@ -125,7 +125,7 @@ namespace TaskLauncher
 
             // Page-numbering macros are added only when the section has that entry, so without it
             // ConsecutivePageNo and TotalPages are simply absent.
-            if (ini.EntryExists(isec, "PrintPageNumbering", -1))
+            if (ini.HasValue(isec, "PrintPageNumbering", -1))
             {
               var printPageNumbering = TaskProcessor.Communicator.Tp_PrintPageNumbering.FromIni(ini, isec, "");
               listItem.fileMacros["ConsecutivePageNo"] = printPageNumbering.startNumber.ToString();
@@ -137,7 +137,7 @@ namespace TaskLauncher
           else
           {
             log.Error("TL.Internal data exchange error");
-            return RC.T_DATAEXCHANGE_FAILED;
+            return RC.InvalidDataExchangePtr;
           }
         }
 
@@ -145,11 +145,11 @@ namespace TaskLauncher
         printListParams.CommonPrintSettings.nCopies = ini.GetInt("Query", "PrintListTimes", 1);
         // PrintListTimes repeats the whole list, and collation keeps each repeat as a complete
         // ordered set of the files.
-        printListParams.CommonPrintSettings.nCollate = CaldaZa.ITaskProc.ECollationMode.Collate;
+        printListParams.CommonPrintSettings.nCollate = CaldaZa.ITaskProc.ECollationMode.ByDocuments;
 
         // LUA hook
         if (!tlc.TryRunScript("OnStartSPJFileListPrinting", printListParams))
-          return RC.T_CANCEL;
+          return RC.Cancel;
 
         // And then call TP...
         log.ClearTPHelperLog();
@@ -160,13 +160,13 @@ namespace TaskLauncher
         // Cleared after the call so a reuse of these parameters does not start another session.
         printListParams.bStartNewPrintSession = false;
 
-        if (rc == RC.T_OK)
+        if (rc == RC.Ok)
         {
           tlc.con.Ok(" Ok \n");
           log.Info(string.Format("TL.Time spent: {0:hh\\:mm\\:ss\\.fff}", DateTime.Now - startTime));
           // The request sections are removed before results are written, so the returned text
           // holds only the "Result" section.
-          ini.Clear();
+          ini.ClearSections();
           ini.SetInt("Result", "Retcode", (int)rc);
           ini.SetInt("Result", "Files", printListParams.itemsList.Count);
 
@@ -179,7 +179,7 @@ namespace TaskLauncher
             // Each F_<j> value is a list: source path built from the printed file's folder and
             // SrcFileName, then file type, printed pages, print return code and 0-based list index
             // as fields 1 to 4.
-            ini.SetString("Result", sSec, LongPath.Combine(LongPath.GetDirectoryName(fileResult.sFilePath), fileResult.fileMacros["SrcFileName"]));
+            ini.SetString("Result", sSec, LongPath.CombineTwo(LongPath.GetParentDirectory(fileResult.sFilePath), fileResult.fileMacros["SrcFileName"]));
             ini.SetInt("Result", sSec, (int)ft, 1);
             ini.SetInt("Result", sSec, fileResult.nPrintedPages, 2);
             ini.SetInt("Result", sSec, (int)fileResult.printRetcode, 3);
@@ -195,8 +195,8 @@ namespace TaskLauncher
         // Exception text is added to any details already present, and the fixed exception code is
         // returned instead of rc.
         errorDetails = errorDetails + "\n" + ex.Message;
-        log.TryAppendFromTPHelperLog((RC)(EUserReturnCode)CLegacyErrorCode.TP_EXCEPTION, true, "TP exception log:");
-        return (RC)(EUserReturnCode)CLegacyErrorCode.TP_EXCEPTION;
+        log.TryAppendFromTPHelperLog(RC.InternalError, true, "TP exception log:");
+        return RC.InternalError;
       }
 
       // Reached on success and on a failed print call, but not on the early returns above.
@@ -208,31 +208,31 @@ namespace TaskLauncher
     /// Same ini contract as PrintFileList, but the files are combined onto shared sheets by the CPA
     /// helper, there is no start script hook, and additional pages keep their sheet layout.
     /// </summary>
-    internal RC PrintFileListAsCollage(Utils.IniFile ini, ref string result, ref string errorDetails)
+    internal RC PrintFileListAsCollage(IniFile ini, ref string result, ref string errorDetails)
     {
       var startTime = DateTime.Now;
 
       var listItems = ini.GetInt("Query", "FileListItems", 0);
       if (listItems == 0)
-        return RC.T_BAD_FILELIST;
+        return RC.BadFileList;
 
-      var rc = RC.T_ERROR;
+      var rc = RC.Error;
       try
       {
         // "PrintFileList_DataExchange" is exchanging data between launcher and TaskProc_client.dll
         var printListParams = new CaldaZa.ITaskProc.CombineAndPrintList_DataExchange
         {
           PrintSettings = PrintWrapper.GetPrintSettingsFromIni(ini),
-          helperID = CaldaZa.ITaskProc.EHelperID.CPAPrintListToTPHelper,
+          helperID = CaldaZa.ITaskProc.EHelperID.PatagamesPdfiumList,
           bStartNewPrintSession = ini.GetBool("Query", "StartPrintSession", false),
           itemsList = new List<CaldaZa.ITaskProc.CListItemData>()
         };
         if (printListParams.PrintSettings.sPrinterName.IsNullOrEmpty())
-          return RC.T_PRINTER_NOT_SELECTED;
+          return RC.InvalidPrinterName;
 
         var sDefaultPrintJobName = ini.GetString("Query", "PrintJobName");
         if (!sDefaultPrintJobName.IsNullOrEmpty())
-          printListParams.sPrintJobName = sDefaultPrintJobName.MakeSafeFilename('_');
+          printListParams.sPrintJobName = sDefaultPrintJobName.ReplaceInvalidFileNameChars('_');
 
         for (var i = 0; i < listItems; ++i)
         {
@@ -254,10 +254,10 @@ namespace TaskLauncher
             // tray and colour maps are skipped.
             if (!isAddPage)
             {
-              var tyaysActiveTrays = ini.Get_StringIntPairsDict("Query", "TrayIdForPages");
+              var tyaysActiveTrays = ini.ReadDictionary("Query", "TrayIdForPages", null);
               if (!tyaysActiveTrays.IsNullOrEmpty()) listItem.PrintSettings.TrayIDForPages = tyaysActiveTrays;
 
-              var dict = ini.Get_StringIntPairsDict("Query", "ColorModeForPages");
+              var dict = ini.ReadDictionary("Query", "ColorModeForPages", null);
               if (!dict.IsNullOrEmpty())
                 foreach (var pair in dict)
                   listItem.PrintSettings.ColorModeForPages[pair.Key] = (CaldaZa.ITaskProc.EPrinterColorMode)pair.Value;
@@ -289,7 +289,7 @@ namespace TaskLauncher
             listItem.fileMacros["ListItemNo"] = ini.GetInt(isec, "ListItemNo", -1).ToString();
             listItem.fileMacros["SetNo"] = ini.GetInt(isec, "SetNo", 1).ToString();
             listItem.fileMacros["SetNumber"] = ini.GetInt(isec, "SetNumber", 1).ToString();
-            if (ini.EntryExists(isec, "PrintPageNumbering", -1))
+            if (ini.HasValue(isec, "PrintPageNumbering", -1))
             {
               var printPageNumbering = TaskProcessor.Communicator.Tp_PrintPageNumbering.FromIni(ini, isec, "");
               listItem.fileMacros["ConsecutivePageNo"] = printPageNumbering.startNumber.ToString();
@@ -301,13 +301,13 @@ namespace TaskLauncher
           else
           {
             log.Error("TL.Internal data exchange error");
-            return RC.T_DATAEXCHANGE_FAILED;
+            return RC.InvalidDataExchangePtr;
           }
         }
 
         // before printing!
         printListParams.PrintSettings.nCopies = ini.GetInt("Query", "PrintListTimes", 1);
-        printListParams.PrintSettings.nCollate = CaldaZa.ITaskProc.ECollationMode.Collate;
+        printListParams.PrintSettings.nCollate = CaldaZa.ITaskProc.ECollationMode.ByDocuments;
 
         // And then call TP...
         log.ClearTPHelperLog();
@@ -317,11 +317,11 @@ namespace TaskLauncher
         log.TryAppendFromTPHelperLog(rc, true);
         printListParams.bStartNewPrintSession = false;
 
-        if (rc == RC.T_OK)
+        if (rc == RC.Ok)
         {
           tlc.con.Ok(" Ok \n");
           log.Info(string.Format("TL.Time spent: {0:hh\\:mm\\:ss\\.fff}", DateTime.Now - startTime));
-          ini.Clear();
+          ini.ClearSections();
           ini.SetInt("Result", "Retcode", (int)rc);
           ini.SetInt("Result", "Files", printListParams.itemsList.Count);
 
@@ -331,7 +331,7 @@ namespace TaskLauncher
             FileType ft;
             tlc.fileInfo.GetFileType(fileResult.fileMacros["SrcFileName"], out ft);
             var sSec = string.Format("F_{0}", j++);
-            ini.SetString("Result", sSec, LongPath.Combine(LongPath.GetDirectoryName(fileResult.sFilePath), fileResult.fileMacros["SrcFileName"]));
+            ini.SetString("Result", sSec, LongPath.CombineTwo(LongPath.GetParentDirectory(fileResult.sFilePath), fileResult.fileMacros["SrcFileName"]));
             ini.SetInt("Result", sSec, (int)ft, 1);
             ini.SetInt("Result", sSec, fileResult.nPrintedPages, 2);
             ini.SetInt("Result", sSec, (int)fileResult.printRetcode, 3);
@@ -345,8 +345,8 @@ namespace TaskLauncher
       catch (Exception ex)
       {
         errorDetails = errorDetails + "\n" + ex.Message;
-        log.TryAppendFromTPHelperLog((RC)(EUserReturnCode)CLegacyErrorCode.TP_EXCEPTION, true, "TP exception log:");
-        return (RC)(EUserReturnCode)CLegacyErrorCode.TP_EXCEPTION;
+        log.TryAppendFromTPHelperLog(RC.InternalError, true, "TP exception log:");
+        return RC.InternalError;
       }
 
       tlc.tlapp.ForceRefreshUI();
@@ -357,7 +357,7 @@ namespace TaskLauncher
     /// Starts from the job-wide settings and overrides only the entries present in the file
     /// section; an absent entry keeps the job value.
     /// </summary>
-    private static CaldaZa.ITaskProc.CPrintSettings AddItemPrintSettingsFromIni(Utils.IniFile ini, string section)
+    private static CaldaZa.ITaskProc.CPrintSettings AddItemPrintSettingsFromIni(IniFile ini, string section)
     {
       //order of settings, i.e. setting PageOrientation can change PageSize so SourceTray settings needs to be set after this.
       //2015-09-22 Added submission of more settings through Spooler SubmitJob command
@@ -365,7 +365,7 @@ namespace TaskLauncher
       var printSettings = PrintWrapper.GetPrintSettingsFromIni(ini);
 
       // New covering tray, Covering sheet
-      if (ini.GetBool(section, "ThisIsAdditionalPage", false) && ini.EntryExists(section, "CoverPageType", -1))
+      if (ini.GetBool(section, "ThisIsAdditionalPage", false) && ini.HasValue(section, "CoverPageType", -1))
       {
         // For an additional page with a cover type, the cover tray comes from a "Query" key chosen
         // by type; -3 means none is set and the job tray stays.
@@ -373,11 +373,11 @@ namespace TaskLauncher
         unchecked { var tray = (CaldaZa.ITaskProc.ESourceTrayId)(-3);
           switch (cpType)
           {
-            case CoverPageType.RequestCover:
-            case CoverPageType.SetSeparator: tray = (CaldaZa.ITaskProc.ESourceTrayId)ini.GetInt("Query", "CoversTrayID", -3); break;
-            case CoverPageType.AllAttachmentCover: tray = (CaldaZa.ITaskProc.ESourceTrayId)ini.GetInt("Query", "AllAttachmentCoverTrayID", -3); break;
-            case CoverPageType.DocumentCover:
-            case CoverPageType.ServicePage: tray = (CaldaZa.ITaskProc.ESourceTrayId)ini.GetInt("Query", "AttachmentCoverTrayID", -3); break;
+            case CoverPageType.Cover:
+            case CoverPageType.EndCover: tray = (CaldaZa.ITaskProc.ESourceTrayId)ini.GetInt("Query", "CoversTrayID", -3); break;
+            case CoverPageType.AllAttachments: tray = (CaldaZa.ITaskProc.ESourceTrayId)ini.GetInt("Query", "AllAttachmentCoverTrayID", -3); break;
+            case CoverPageType.AttachmentCover:
+            case CoverPageType.AttachmentEndCover: tray = (CaldaZa.ITaskProc.ESourceTrayId)ini.GetInt("Query", "AttachmentCoverTrayID", -3); break;
             case CoverPageType.FolderCover: tray = (CaldaZa.ITaskProc.ESourceTrayId)ini.GetInt("Query", "FolderCoverTrayID", -3); break; }
           // A type not listed in the switch also leaves -3, so its tray is not changed.
           if (tray != (CaldaZa.ITaskProc.ESourceTrayId)(-3)) printSettings.nSourceTrayID = (int)tray;
@@ -388,7 +388,7 @@ namespace TaskLauncher
 
       // A section with no entries yields an empty list and the job-wide settings come back
       // unchanged.
-      var names = ini.EnumNames(section) ?? new List<string>();
+      var names = ini.GetKeyNames(section) ?? new List<string>();
       // Entries are applied in file order, so when two keys act on the same setting the one
       // written later in the section wins.
       foreach (var sEntry in names)
@@ -400,9 +400,9 @@ namespace TaskLauncher
           case "VectorizeText": printSettings.bVectorizeText = ini.GetBool(section, sEntry, false); break;
           case "ReverseOrder": printSettings.nReverseOrder = (CaldaZa.ITaskProc.EPrintOrder)ini.GetInt(section, sEntry, 0); break;
           case "Copies": printSettings.nCopies = ini.GetInt(section, sEntry, 1); break;
-          case "PageOrientation": printSettings.nPageOrientation = (CaldaZa.ITaskProc.EPageOrientation)ini.GetInt(section, sEntry, (int)CaldaZa.ITaskProc.EPageOrientation.DefaultOrientation); break; //Default orientation
+          case "PageOrientation": printSettings.nPageOrientation = (CaldaZa.ITaskProc.EPageOrientation)ini.GetInt(section, sEntry, (int)CaldaZa.ITaskProc.EPageOrientation.AsInDocument); break; //Default orientation
           case "DuplexMode":
-            printSettings.nDuplexMode = (CaldaZa.ITaskProc.EDuplexMode)ini.GetInt(section, sEntry, (int)CaldaZa.ITaskProc.EDuplexMode.DefaultDuplexMode); //Default mode
+            printSettings.nDuplexMode = (CaldaZa.ITaskProc.EDuplexMode)ini.GetInt(section, sEntry, (int)CaldaZa.ITaskProc.EDuplexMode.AsInPrinter); //Default mode
             break;
           case "PaperSizeID":
             printSettings.nPaperSizeID = ini.GetInt(section, sEntry, -2); break; //2015-09-24 Default size didn't work in L156
@@ -410,14 +410,13 @@ namespace TaskLauncher
           case "SourceTrayID":
             printSettings.nSourceTrayID = ini.GetInt(section, sEntry, -2); break;
           case "ResolutionID": printSettings.nResolutionID = ini.GetInt(section, sEntry, -999); break; //Default printer resolution
-          case "AutoRotate": printSettings.nAutoRotate = (CaldaZa.ITaskProc.EAutoRotation)ini.GetInt(section, sEntry, (int)CaldaZa.ITaskProc.EAutoRotation.AutoRotateWholeDocument); break;
+          case "AutoRotate": printSettings.nAutoRotate = (CaldaZa.ITaskProc.EAutoRotation)ini.GetInt(section, sEntry, (int)CaldaZa.ITaskProc.EAutoRotation.Clockwise); break;
           case "HorAlign": printSettings.nHorAlign = (CaldaZa.ITaskProc.EHAlign)ini.GetInt(section, sEntry, (int)CaldaZa.ITaskProc.EHAlign.Left); break;
           case "VerAlign": printSettings.nVerAlign = (CaldaZa.ITaskProc.EVAlign)ini.GetInt(section, sEntry, (int)CaldaZa.ITaskProc.EVAlign.Top); break;
-          case "ScaleMode": printSettings.nScaleMode = (CaldaZa.ITaskProc.EScaleMode)ini.GetInt(section, sEntry, (int)CaldaZa.ITaskProc.EScaleMode.NoneScaling); break;
+          case "ScaleMode": printSettings.nScaleMode = (CaldaZa.ITaskProc.EScaleMode)ini.GetInt(section, sEntry, (int)CaldaZa.ITaskProc.EScaleMode.AsIs); break;
           case "ZoomLevel": printSettings.nZoomPercent = ini.GetInt(section, sEntry, 100); break;
           case "HorOffset": printSettings.nHorOffset = ini.GetInt(section, sEntry, 0); break;
           case "VerOffset": printSettings.nVerOffset = ini.GetInt(section, sEntry, 0); break;
-          case "IgnoreHardMargins": printSettings.bIgnoreHardMargins = ini.GetBool(section, sEntry, false); break;
           case "PrintCutMarks": printSettings.bPrintCutMarks = ini.GetBool(section, sEntry, false); break;
           //2015-09-22 Added to give more control over the printing through Spooler SubmitJob Command
           case "Overprint": printSettings.bOverprint = ini.GetBool(section, sEntry, false); break;

@@ -5,7 +5,7 @@ using System.IO;
 using System.Linq;
 using System.Text;
 using global::TaskProcessor.Communicator;
-using TaskLauncher.TaskProcessor.Communicator;
+using Paper = Utils.Paper;
 
 using CaldaZa;
 using Utils;
@@ -70,13 +70,13 @@ namespace TaskLauncher
                 printerSettings.PrinterName = printerName;
 
             printCoverPage = ini.GetBool("Query", "PrintCoverPage", false);
-            coverPageTemplate = printCoverPage ? ini.GetBlobRef("Query", "CoverPageTemplate")?.ToUnicodeString("") : null;
+            coverPageTemplate = printCoverPage ? ini.GetBytes("Query", "CoverPageTemplate")?.FromUnicodeBytes("") : null;
             printEndCoverPage = ini.GetBool("Query", "PrintEndCoverPage", false);
-            endCoverPageTemplate = printEndCoverPage ? ini.GetBlobRef("Query", "EndCoverPageTemplate")?.ToUnicodeString("") : null;
+            endCoverPageTemplate = printEndCoverPage ? ini.GetBytes("Query", "EndCoverPageTemplate")?.FromUnicodeBytes("") : null;
             printCoverPageBeforeAttachments = ini.GetBool("Query", "PrintCoverPageBeforeAttachments", false);
-            attachmentsCoverPagePageTemplate = printCoverPageBeforeAttachments ? ini.GetBlobRef("Query", "AttachmentsCoverPagePageTemplate")?.ToUnicodeString("") : null;
+            attachmentsCoverPagePageTemplate = printCoverPageBeforeAttachments ? ini.GetBytes("Query", "AttachmentsCoverPagePageTemplate")?.FromUnicodeBytes("") : null;
 
-            PrintAttachments printAttachments = (PrintAttachments)ini.GetInt("Query", "PrintAttachments", (int)PrintAttachments.PrintFileAndAttachments);
+            PrintAttachments printAttachments = (PrintAttachments)ini.GetInt("Query", "PrintAttachments", (int)PrintAttachments.AfterMainDocument);
             string filepath = ini.GetString("Query", "Filepath", "");
             string origialFilepath = ini.GetString("Query", "OriginalFilepath");
             if (origialFilepath == null) origialFilepath = filepath;
@@ -86,28 +86,28 @@ namespace TaskLauncher
             // detected format the mode is turned off and the file prints normally.
             if (pm.enabled && !pm.allFormats && !pm.selectedFormats.IsNullOrEmpty())
             {
-                if (tlc.fileInfo.GetFileType(filepath, out FileType ft) == RC.Success && !pm.selectedFormats.Contains(ft))
+                if (tlc.fileInfo.GetFileType(filepath, out FileType ft) == RC.Ok && !pm.selectedFormats.Contains(ft))
                     pm.enabled = false;
             }
             // When only service pages are printed, attachments are never printed and the main file
             // is skipped further below.
             if (pm.enabled)
-                printAttachments = PrintAttachments.No;
+                printAttachments = PrintAttachments.DoNotPrint;
 
             copies = ini.GetInt("Query", "Copies", 1);
-            cpm = (CoverPageMode)ini.GetInt("Query", "CoverPageMode", (int)CoverPageMode.AllFilesFromTheSameTask);
+            cpm = (CoverPageMode)ini.GetInt("Query", "CoverPageMode", (int)CoverPageMode.AddCoverPagesPerDocument);
 
             // Separate per-file cover handling is needed only when there are several copies and at
             // least one cover template is present. In every other case covers go around the whole
             // task once.
-            if (cpm == CoverPageMode.EachFileSeparately && (copies == 1 || (!printCoverPage && !printEndCoverPage) || (coverPageTemplate.IsNullOrEmpty() && endCoverPageTemplate.IsNullOrEmpty())))
-                cpm = CoverPageMode.AllFilesFromTheSameTask;
+            if (cpm == CoverPageMode.AddCoverPagesPerCopy && (copies == 1 || (!printCoverPage && !printEndCoverPage) || (coverPageTemplate.IsNullOrEmpty() && endCoverPageTemplate.IsNullOrEmpty())))
+                cpm = CoverPageMode.AddCoverPagesPerDocument;
 
             // save original
-            originalIni = ini.Clone();
+            originalIni = ini.CloneFiltered();
             // OriginalFilepath is removed from the working request so attachments and covers do
             // not inherit it. PrintMainFile copies it back in just for the main file.
-            ini.RemoveEntry("Query", "OriginalFilepath");
+            ini.RemoveKey("Query", "OriginalFilepath");
 
             var stat = new List<Tuple<string, FileType, int>>();
             // A value of -1 means attachments were not counted yet. The attachments-after-file
@@ -115,28 +115,28 @@ namespace TaskLauncher
             int attCount = -1;
 
             RC rc = RC.Cancel;
-            if (printAttachments == PrintAttachments.PrintAttachmentsAndFile ||
-                printAttachments == PrintAttachments.OnlyPrintAttachments)
+            if (printAttachments == PrintAttachments.BeforeMainDocument ||
+                printAttachments == PrintAttachments.AttachmentsOnly)
             {
                 rc = TryPrintAttachments(ini, stat, ref errorDetails, out attCount);
-                if (rc != RC.Success) return rc;
+                if (rc != RC.Ok) return rc;
                 // TryPrintAttachments rewrites Filepath and Copies in the request it is given, so
                 // the main file starts again from a fresh copy of the saved request.
-                ini = originalIni.Clone();
+                ini = originalIni.CloneFiltered();
             }
-            if (printAttachments == PrintAttachments.OnlyPrintAttachments)
+            if (printAttachments == PrintAttachments.AttachmentsOnly)
             {
                 // If the container has no attachments in print-only-attachments mode, the task
                 // fails as having nothing to print instead of reporting success.
                 if (attCount == 0)
                 {
                     log.Warning("With the \"Print only attachments\" setting set, no attachments are found and there is nothing to print");
-                    return RC.NoFilesInJob;
+                    return RC.FileListIsEmpty;
                 }
                 return rc;
             }
 
-            if ((printCoverPage || printEndCoverPage) && cpm == CoverPageMode.EachFileSeparately)
+            if ((printCoverPage || printEndCoverPage) && cpm == CoverPageMode.AddCoverPagesPerCopy)
             {
                 // In per-file cover mode each copy is printed as its own cover, file and end page
                 // sequence, so the engine must print a single copy per pass. The count is restored
@@ -146,19 +146,19 @@ namespace TaskLauncher
                 {
                     if (printCoverPage)
                     {
-                        rc = PrintCoverPage(filepath, origialFilepath, CoverPageType.File, stat, ref errorDetails);
-                        if (rc != RC.Success) return rc;
+                        rc = PrintCoverPage(filepath, origialFilepath, CoverPageType.Cover, stat, ref errorDetails);
+                        if (rc != RC.Ok) return rc;
                     }
                     if (!pm.enabled)
                     {
                         rc = PrintMainFile(ini, stat, ref errorDetails);
-                        if (rc != RC.Success) return rc;
+                        if (rc != RC.Ok) return rc;
                     }
 
                     if (printEndCoverPage)
                     {
-                        rc = PrintCoverPage(filepath, origialFilepath, CoverPageType.FileEnd, stat, ref errorDetails);
-                        if (rc != RC.Success) return rc;
+                        rc = PrintCoverPage(filepath, origialFilepath, CoverPageType.EndCover, stat, ref errorDetails);
+                        if (rc != RC.Ok) return rc;
                     }
                 }
                 // Copies is put back so the attachment pass that follows sees the user's count.
@@ -168,22 +168,22 @@ namespace TaskLauncher
             {
                 if (printCoverPage)
                 {
-                    rc = PrintCoverPage(filepath, origialFilepath, CoverPageType.File, stat, ref errorDetails);
-                    if (rc != RC.Success) return rc;
+                    rc = PrintCoverPage(filepath, origialFilepath, CoverPageType.Cover, stat, ref errorDetails);
+                    if (rc != RC.Ok) return rc;
                 }
                 if (!pm.enabled)
                 {
-                    rc = PrintMainFile(ini, stat, ref errorDetails);                if (rc != RC.Success) return rc;
+                    rc = PrintMainFile(ini, stat, ref errorDetails);                if (rc != RC.Ok) return rc;
                 }
 
                 if (printEndCoverPage)
                 {
-                    rc = PrintCoverPage(filepath, origialFilepath, CoverPageType.FileEnd, stat, ref errorDetails);
-                    if (rc != RC.Success) return rc;
+                    rc = PrintCoverPage(filepath, origialFilepath, CoverPageType.EndCover, stat, ref errorDetails);
+                    if (rc != RC.Ok) return rc;
                 }
             }
 
-            if (printAttachments == PrintAttachments.PrintFileAndAttachments)
+            if (printAttachments == PrintAttachments.AfterMainDocument)
             {
                 // The attachment count is computed only when attachments were not already printed
                 // before the file.
@@ -197,7 +197,7 @@ namespace TaskLauncher
                     catch (Exception err)
                     {
                         log.Error(err + "\n");
-                        return RC.TaskProcessorError;
+                        return RC.PluginInternalError;
                     }
                 }
                 if (attCount > 0)
@@ -207,20 +207,20 @@ namespace TaskLauncher
                     // missing.
                     if (ini.GetBool("Query", "PrintCoverPageBeforeAttachments", false))
                     {
-                        rc = PrintCoverPage(filepath, origialFilepath, CoverPageType.FileAttachments, stat, ref errorDetails);
-                        if (rc != RC.Success) return rc;
+                        rc = PrintCoverPage(filepath, origialFilepath, CoverPageType.AllAttachments, stat, ref errorDetails);
+                        if (rc != RC.Ok) return rc;
                     }
 
                     // attCount is overwritten here with the count found during the actual
                     // printing.
                     rc = TryPrintAttachments(ini, stat, ref errorDetails, out attCount);
-                    if (rc != RC.Success) return rc;
+                    if (rc != RC.Ok) return rc;
                 }
             }
 
             // The request object is reused as the reply. The query is wiped and replaced by the
             // return code and one F_n section per printed file.
-            ini.Clear();
+            ini.ClearSections();
             ini.SetInt("Result", "Retcode", (int)rc);
             ini.SetInt("Result", "PrintedFiles", stat.Count);
             int sectidx = 0;
@@ -232,13 +232,13 @@ namespace TaskLauncher
                 if (filepath == t.Item1)
                     ini.SetString(sec, "Path", t.Item1);
                 else
-                    ini.SetString(sec, "Path", LongPath.Combine(LongPath.GetDirectoryName(filepath), LongPath.GetFileName(t.Item1)));
+                    ini.SetString(sec, "Path", LongPath.CombineTwo(LongPath.GetParentDirectory(filepath), LongPath.GetFileNameOnly(t.Item1)));
                 ini.SetInt(sec, "Type", (int)t.Item2);
                 ini.SetInt(sec, "Pages", t.Item3);
             }
             result = ini.ToString();
 
-            return RC.Success;
+            return RC.Ok;
 
             RC PrintMainFile(IniFile ini2, List<Tuple<string, FileType, int>> stat2, ref string errorDetails2)
             {
@@ -252,24 +252,24 @@ namespace TaskLauncher
                     // cover path both are the same object.
                     string srcFilepath = ini.GetString("Query", "Filepath", "");
                     if (srcFilepath.IsNullOrEmpty())
-                        return RC.InvalidInArgs;
+                        return RC.InvalidParameter;
 
                     tlc.fileInfo.GetFileType(srcFilepath, out FileType srcFmt);
-                    if (srcFmt == FileType.DOC || srcFmt == FileType.DOCX)
+                    if (srcFmt == FileType.Doc || srcFmt == FileType.DocX)
                     {
                         var gide = new CaldaZa.ITaskProc.GetInfo_DataExchange(null)
                         {
                             sFile = srcFilepath,
                             nMode = CaldaZa.ITaskProc.EGetInfoMode.ConvertPageRange,
                             sPageRange = pageRange,
-                            helperID = CaldaZa.ITaskProc.EHelperID.WDWord2
+                            helperID = CaldaZa.ITaskProc.EHelperID.AsposeWords
                         };
-                        gide.saPassword.UnionWithCheckNull(ini.GetStringList("Query", "SrcPwd"));
+                        gide.saPassword.AddAll(ini.GetStringList("Query", "SrcPwd"));
                         try
                         {
                             log.Info("Try to transform Page Range: \"" + pageRange + "\"");
                             RC grc = tlc.tpImpl.GetDocInfo(ref gide);
-                            if (grc == RC.Success)
+                            if (grc == RC.Ok)
                             {
                                 log.Info("Page Range transformed: \"" + pageRange + "\" -> \"" + gide.sPageRange + "\"");
                                 ini2.SetString("Query", "PageRange", gide.sPageRange);
@@ -289,16 +289,16 @@ namespace TaskLauncher
                     }
                     else
                     {
-                        log.Error("MsWord style Page Range applicable for .DOC and .DOCX files only! \"" + LongPath.GetFileName(srcFilepath) + "\"");
+                        log.Error("MsWord style Page Range applicable for .DOC and .DOCX files only! \"" + LongPath.GetFileNameOnly(srcFilepath) + "\"");
                         return RC.InvalidPageRange;
                     }
                 }
 
                 // The main file's original path is visible to the print engine only during this
                 // call. It is removed afterwards so covers and attachments never see it.
-                ini2.CopyEntryFrom(originalIni, "Query", "OriginalFilepath");
+                ini2.CopyKey(originalIni, "Query", "OriginalFilepath");
                 RC prc = PrintFile1(ini2, stat2, ref errorDetails2);
-                ini2.RemoveEntry("Query", "OriginalFilepath");
+                ini2.RemoveKey("Query", "OriginalFilepath");
                 return prc;
             }
         }
@@ -308,20 +308,20 @@ namespace TaskLauncher
             string cpTemplate;
             switch (coverPageType)
             {
-                case CoverPageType.File:
-                case CoverPageType.CopyOfFileAttachment:
+                case CoverPageType.Cover:
+                case CoverPageType.AttachmentCover:
                     // A cover type returns success without printing when its switch is off or its
                     // template is empty, so callers can call this without checking first.
-                    if (!printCoverPage || coverPageTemplate.IsNullOrEmpty()) return RC.Success;
+                    if (!printCoverPage || coverPageTemplate.IsNullOrEmpty()) return RC.Ok;
                     cpTemplate = coverPageTemplate; break;
-                case CoverPageType.FileEnd:
-                case CoverPageType.CopyOfFileAttachmentEnd:
-                    if (!printEndCoverPage || endCoverPageTemplate.IsNullOrEmpty()) return RC.Success;
+                case CoverPageType.EndCover:
+                case CoverPageType.AttachmentEndCover:
+                    if (!printEndCoverPage || endCoverPageTemplate.IsNullOrEmpty()) return RC.Ok;
                     cpTemplate = endCoverPageTemplate; break;
-                case CoverPageType.FileAttachments:
-                    if (!printCoverPageBeforeAttachments || attachmentsCoverPagePageTemplate.IsNullOrEmpty()) return RC.Success;
+                case CoverPageType.AllAttachments:
+                    if (!printCoverPageBeforeAttachments || attachmentsCoverPagePageTemplate.IsNullOrEmpty()) return RC.Ok;
                     cpTemplate = attachmentsCoverPagePageTemplate; break;
-                default: return RC.InvalidInArgs;
+                default: return RC.InvalidParameter;
             }
 
             var mrs = new MacrosWrapper
@@ -334,7 +334,7 @@ namespace TaskLauncher
                 printPageNumbering = Tp_PrintPageNumbering.FromIni(originalIni, "MacrosInfo", "")
             };
 
-            RC rc = RC.TaskProcessorError;
+            RC rc = RC.PluginInternalError;
             string tmpFile = null;
             try
             {
@@ -346,10 +346,10 @@ namespace TaskLauncher
                     string ext = cpFilepath.GetExtLower();
                     if (ext == "cover")
                         return PrintCoverPage_Cover(cpFilepath, ref errorDetails);
-                    else if (tlc.fileInfo.GetFileType(ext, out FileType ft) == RC.Success && ft != FileType.Unknown)
+                    else if (tlc.fileInfo.GetFileType(ext, out FileType ft) == RC.Ok && ft != FileType.Unknown)
                         return PrintCoverPage_RawFile(cpFilepath, ref errorDetails);
                     else
-                        cpTemplate = LongFile.ReadAllText(cpFilepath);
+                        cpTemplate = LongFile.ReadUtf8Text(cpFilepath);
                 }
 
                 // cover template is new style (INI)
@@ -359,8 +359,8 @@ namespace TaskLauncher
                 // cover template is old style (HTML)
                 string result = mrs.Expand(cpTemplate);
 
-                string coverfilepath = LongPath.Combine(tlc.tempFolderPath, Printer.MakeCoverFilename(LongPath.GetFileNameWithoutExtension(filepath), coverPageType, "html"));
-                LongFile.WriteAllText(coverfilepath, result, Encoding.UTF8);
+                string coverfilepath = LongPath.CombineTwo(tlc.tempFolderPath, Printer.MakeCoverFilename(LongPath.GetFileStem(filepath), coverPageType, "html"));
+                LongFile.WriteText(coverfilepath, result, Encoding.UTF8);
                 tmpFile = coverfilepath;
                 var cover = new IniFile();
                 cover.SetString("Query", "Filepath", coverfilepath);
@@ -368,11 +368,11 @@ namespace TaskLauncher
                 // Cover pages always print page 1 only. ThisIsAdditionalPage keeps empty-page
                 // filtering off and makes conversion use the additional paper size.
                 cover.SetString("Query", "PageRange", "1");
-                cover.CopyEntryFrom(originalIni, "Query", "PrinterName");
-                cover.CopyEntryFrom(originalIni, "Query", "PrinterRawDevmode");
+                cover.CopyKey(originalIni, "Query", "PrinterName");
+                cover.CopyKey(originalIni, "Query", "PrinterRawDevmode");
                 
                 SetSourceTrayIdForCoverPage(cover);
-                cover.CopyEntryFrom(originalIni, "Query", "AdditionalPaperSize");
+                cover.CopyKey(originalIni, "Query", "AdditionalPaperSize");
 
                 return PrintFile1(cover, stat, ref errorDetails);
             }
@@ -394,19 +394,19 @@ namespace TaskLauncher
             {
                 // Each cover kind has its own tray setting, and -3 is read as not set. When it is
                 // not set, the cover uses the main SourceTrayID, which defaults to -2 here.
-                SourceTrayId sti = SourceTrayId.NotSet;
+                SourceTrayId sti = SourceTrayId.AsInDocument;
                 switch (coverPageType)
                 {
-                    case CoverPageType.File:
-                    case CoverPageType.FileEnd:
+                    case CoverPageType.Cover:
+                    case CoverPageType.EndCover:
                         sti = (SourceTrayId)originalIni.GetInt("Query", "CoversTrayID", -3); break;
-                    case CoverPageType.FileAttachments:
+                    case CoverPageType.AllAttachments:
                         sti = (SourceTrayId)originalIni.GetInt("Query", "AllAttachmentCoverTrayID", -3); break;
-                    case CoverPageType.CopyOfFileAttachment:
-                    case CoverPageType.CopyOfFileAttachmentEnd:
+                    case CoverPageType.AttachmentCover:
+                    case CoverPageType.AttachmentEndCover:
                         sti = (SourceTrayId)originalIni.GetInt("Query", "AttachmentCoverTrayID", -3); break;
                 }
-                if (sti == SourceTrayId.NotSet)
+                if (sti == SourceTrayId.AsInDocument)
                     to.SetInt("Query", "SourceTrayID", originalIni.GetInt("Query", "SourceTrayID", -2));
                 else
                     to.SetInt("Query", "SourceTrayID", (int)sti);
@@ -425,40 +425,40 @@ namespace TaskLauncher
                             return RC.FileNotFound;
                         }
                         errorDetails1 += "The cover page file is not in the correct format";
-                        return RC.IncorrectFileFormat;
+                        return RC.FileFormatNotSupported;
                     }
                     // An INI file is accepted as a cover only when its General section marks it as
                     // CoverPage or Placeholder.
                     if (!cover.GetBool("General", "CoverPage", false) && !cover.GetBool("General", "Placeholder", false))
                     {
                         errorDetails1 += "The cover page file is not in the correct format";
-                        return RC.IncorrectFileFormat;
+                        return RC.FileFormatNotSupported;
                     }
                 }
                 else
-                    cover = IniFile.FromString(body);
+                    cover = IniFile.FromResource(body);
 
-                coverfilepath = LongPath.Combine(tlc.tempFolderPath, Printer.MakeCoverFilename(LongPath.GetFileNameWithoutExtension(filepath), coverPageType, "pdf"));
+                coverfilepath = LongPath.CombineTwo(tlc.tempFolderPath, Printer.MakeCoverFilename(LongPath.GetFileStem(filepath), coverPageType, "pdf"));
 
                 var addPaperSize = Utils.Paper.PD.FromIni(originalIni, "Query", "AdditionalPaperSize", "Default");
                 // Default or unknown sizes fall back to the regional default paper. A custom size
                 // uses the stored blank A4 page instead of a generated one.
-                if (addPaperSize.format == Paper.Format.Default || addPaperSize.format == Paper.Format.Unknown)
-                    addPaperSize = Paper.GetDefaultPaperForRegion().Clone();
+                if (addPaperSize.format == Paper.Format.Default)
+                    addPaperSize = DefaultPaperForRegion().Clone();
                 if (addPaperSize.format != Paper.Format.Custom)
-                    LongFile.WriteAllBytes(coverfilepath, Const.GetBlankPDF(addPaperSize.inchX, addPaperSize.inchY));
+                    LongFile.WriteBytes(coverfilepath, Utils.Const.GetBlankPDF(addPaperSize.inchX, addPaperSize.inchY));
                 else
-                    LongFile.WriteAllBytes(coverfilepath, Const.BlankA4_PDF);
+                    LongFile.WriteBytes(coverfilepath, Utils.Const.BlankA4_PDF);
 
                 tmpFile = coverfilepath;
                 cover.SetString("Query", "Filepath", coverfilepath);
                 cover.SetBool("Query", "ThisIsAdditionalPage", true);
                 cover.SetString("Query", "PageRange", "1");
-                cover.CopyEntryFrom(originalIni, "Query", "PrinterName");
-                cover.CopyEntryFrom(originalIni, "Query", "PrinterRawDevmode");
+                cover.CopyKey(originalIni, "Query", "PrinterName");
+                cover.CopyKey(originalIni, "Query", "PrinterRawDevmode");
                 
                 SetSourceTrayIdForCoverPage(cover);
-                cover.CopyEntryFrom(originalIni, "Query", "AdditionalPaperSize");
+                cover.CopyKey(originalIni, "Query", "AdditionalPaperSize");
 
                 // The cover's watermarks are marked ForPrinting so the print engine draws them
                 // onto the blank page. Text templates have their macros expanded using the source
@@ -467,16 +467,16 @@ namespace TaskLauncher
                 {
                     switch (pid)
                     {
-                        case ProcId.Tp_TextWatermarkItem:
+                        case ProcId.AddTextWatermark:
                             cover.SetBool(sect, "ForPrinting", true);
                             cover.SetString(sect, "Template", mrs.Expand(cover.GetString(sect, "Template", "")));
                             break;
-                        case ProcId.Tp_ImageWatermarkItem:
-                        case ProcId.Tp_BarcodeWatermarkItem:
+                        case ProcId.AddImageWatermark:
+                        case ProcId.AddBarcode:
                             cover.SetBool(sect, "ForPrinting", true);
                             break;
                     }
-                }, readOnly: false);
+                });
 
                 return PrintFile1(cover, stat, ref errorDetails1);
             }
@@ -484,19 +484,19 @@ namespace TaskLauncher
             {
                 // The ready-made cover is copied to a temp file named after the cover type, so the
                 // finally block in PrintCoverPage deletes the copy and leaves the source alone.
-                tmpFile = LongPath.Combine(tlc.tempFolderPath, Printer.MakeCoverFilename(LongPath.GetFileNameWithoutExtension(coverfilepath), coverPageType, LongPath.GetExtension(coverfilepath)));
-                if (!FSExtensions.CopyFile(coverfilepath, tmpFile))
-                    return RC.TaskProcessorError;
+                tmpFile = LongPath.CombineTwo(tlc.tempFolderPath, Printer.MakeCoverFilename(LongPath.GetFileStem(coverfilepath), coverPageType, LongPath.GetFileExtension(coverfilepath)));
+                if (!FSExtensions.TryCopyFile(coverfilepath, tmpFile))
+                    return RC.PluginInternalError;
 
                 var cover = new IniFile();
                 cover.SetString("Query", "Filepath", tmpFile);
                 cover.SetBool("Query", "ThisIsAdditionalPage", true);
                 cover.SetString("Query", "PageRange", "1");
-                cover.CopyEntryFrom(originalIni, "Query", "PrinterName");
-                cover.CopyEntryFrom(originalIni, "Query", "PrinterRawDevmode");
+                cover.CopyKey(originalIni, "Query", "PrinterName");
+                cover.CopyKey(originalIni, "Query", "PrinterRawDevmode");
 
                 SetSourceTrayIdForCoverPage(cover);
-                cover.CopyEntryFrom(originalIni, "Query", "AdditionalPaperSize");
+                cover.CopyKey(originalIni, "Query", "AdditionalPaperSize");
 
                 return PrintFile1(cover, stat, ref errorDetails1);
             }
@@ -508,11 +508,11 @@ namespace TaskLauncher
 
             // This re-reads the mode from the request it was given. A request with no value counts
             // as printing the file and then its attachments.
-            PrintAttachments printAttachments = (PrintAttachments)ini.GetInt("Query", "PrintAttachments", (int)PrintAttachments.PrintFileAndAttachments);
-            if (printAttachments == PrintAttachments.No)
-                return RC.Success;
+            PrintAttachments printAttachments = (PrintAttachments)ini.GetInt("Query", "PrintAttachments", (int)PrintAttachments.AfterMainDocument);
+            if (printAttachments == PrintAttachments.DoNotPrint)
+                return RC.Ok;
 
-            RC rc = RC.Success;
+            RC rc = RC.Ok;
             string attOutFolder = null;
             try
             {
@@ -523,16 +523,15 @@ namespace TaskLauncher
                     if (attCount > 0)
                     {
                         rc = tlc.ExtractContentToTempFolder(filepath, ini.GetStringList("Query", "SrcPwd"), out attOutFolder, out List<Archive.Entry> attFiles,
-                            includeMask: ini.GetStringList("Query", "ExtractIncludeMask"), excludeMask: ini.GetStringList("Query", "ExtractExcludeMask"),
-                            sortAttachments: (SortAttachments)ini.GetInt("Query", "SortAttachments", (int)SortAttachments.ByExtensionNaturalNameSize),
-                            justExtractOnce: printAttachments != PrintAttachments.PrintAttachmentsAndFile);
+                            extractIncludeMask: ini.GetStringList("Query", "ExtractIncludeMask"), extractExcludeMask: ini.GetStringList("Query", "ExtractExcludeMask"),
+                            sortAttachments: (SortAttachments)ini.GetInt("Query", "SortAttachments", (int)SortAttachments.Type));
                         // A failed extraction returns that failure. An empty extraction returns
                         // success with nothing printed.
-                        if (rc != RC.Success || attFiles.IsNullOrEmpty())
+                        if (rc != RC.Ok || attFiles.IsNullOrEmpty())
                             return rc;
 
                         // Only printable files
-                        if (ini.GetInt("Query", "UnknownAttachmentAction", (int)UnknownAttachmentAction.Ignore) != (int)UnknownAttachmentAction.AttemptToPrint)
+                        if (ini.GetInt("Query", "UnknownAttachmentAction", (int)UnknownAttachmentAction.Ignore) != (int)UnknownAttachmentAction.TryToProcess)
                         {
                             var attFilesFlt = new List<Archive.Entry>();
                             foreach (var item in attFiles)
@@ -542,14 +541,14 @@ namespace TaskLauncher
                                     if (!newExt.IsNullOrEmpty())
                                     {
                                         var newFilename = item.path + "." + newExt;
-                                        if (!FSExtensions.RenameFile_Logged(item.path, newFilename, ExistingFileMode.Overwrite, log))
+                                        if (!FSExtensions.RenameFileLogged(item.path, newFilename, Logging.Alignment.Overwrite, log))
                                             return RC.WriteError;
                                         item.path = newFilename;
                                     }
                                     attFilesFlt.Add(item);
                                 }
                                 else
-                                    log.Warning("\"" + item.path.ShortenPathUsingMacros() + "\" was ignored as unknown file format");
+                                    log.Warning("\"" + item.path.ToTempVariablePath() + "\" was ignored as unknown file format");
                             }
                             // When no attachment is printable, the method returns success.
                             // attCount still holds the number found.
@@ -562,10 +561,10 @@ namespace TaskLauncher
                         string origialFilepath = originalIni.GetString("Query", "OriginalFilepath") ?? filepath;
                         foreach (var item in attFiles)
                         {
-                            string origialAttFilepath = LongPath.Combine(origialFilepath, LongPath.GetFileName(item.path));
+                            string origialAttFilepath = LongPath.CombineTwo(origialFilepath, LongPath.GetFileNameOnly(item.path));
                             if (printCoverPage || printEndCoverPage)
                             {
-                                if (cpm == CoverPageMode.EachFileSeparately)
+                                if (cpm == CoverPageMode.AddCoverPagesPerCopy)
                                 {
                                     // The loop runs the copies itself, so the engine prints one
                                     // copy per pass. Copies is restored before moving to the next
@@ -575,18 +574,18 @@ namespace TaskLauncher
                                     {
                                         if (printCoverPage)
                                         {
-                                            rc = PrintCoverPage(item.path, origialAttFilepath, CoverPageType.CopyOfFileAttachment, stat, ref errorDetails);
-                                            if (rc != RC.Success) return rc;
+                                            rc = PrintCoverPage(item.path, origialAttFilepath, CoverPageType.AttachmentCover, stat, ref errorDetails);
+                                            if (rc != RC.Ok) return rc;
                                         }
 
                                         ini.SetString("Query", "Filepath", item.path);
                                         rc = PrintFile1(ini, stat, ref errorDetails);
-                                        if (rc != RC.Success) return rc;
+                                        if (rc != RC.Ok) return rc;
 
                                         if (printEndCoverPage)
                                         {
-                                            rc = PrintCoverPage(item.path, origialAttFilepath, CoverPageType.CopyOfFileAttachmentEnd, stat, ref errorDetails);
-                                            if (rc != RC.Success) return rc;
+                                            rc = PrintCoverPage(item.path, origialAttFilepath, CoverPageType.AttachmentEndCover, stat, ref errorDetails);
+                                            if (rc != RC.Ok) return rc;
                                         }
                                     }
                                     ini.SetInt("Query", "Copies", copies);
@@ -596,18 +595,18 @@ namespace TaskLauncher
 
                             if (printCoverPage)
                             {
-                                rc = PrintCoverPage(item.path, origialAttFilepath, CoverPageType.CopyOfFileAttachment, stat, ref errorDetails);
-                                if (rc != RC.Success) return rc;
+                                rc = PrintCoverPage(item.path, origialAttFilepath, CoverPageType.AttachmentCover, stat, ref errorDetails);
+                                if (rc != RC.Ok) return rc;
                             }
 
                             ini.SetString("Query", "Filepath", item.path);
                             rc = PrintFile1(ini, stat, ref errorDetails);
-                            if (rc != RC.Success) return rc;
+                            if (rc != RC.Ok) return rc;
 
                             if (printEndCoverPage)
                             {
-                                rc = PrintCoverPage(item.path, origialAttFilepath, CoverPageType.CopyOfFileAttachmentEnd, stat, ref errorDetails);
-                                if (rc != RC.Success) return rc;
+                                rc = PrintCoverPage(item.path, origialAttFilepath, CoverPageType.AttachmentEndCover, stat, ref errorDetails);
+                                if (rc != RC.Ok) return rc;
                             }
                         }
                     }
@@ -616,13 +615,13 @@ namespace TaskLauncher
             catch(Exception err)
             {
                 log.Error(err + "\n");
-                rc = RC.TaskProcessorError;
+                rc = RC.PluginInternalError;
             }
             finally
             {
                 // The extraction folder is deleted on every exit path, including early returns and
                 // exceptions.
-                FSExtensions.DeleteFolder(attOutFolder);
+                FSExtensions.TryDeleteDirectory(attOutFolder);
             }
             return rc;
         }
@@ -643,10 +642,10 @@ namespace TaskLauncher
                         // Watermarks marked for printing can be drawn by the print engine itself.
                         // Any other edit operation, or an unmarked watermark, needs conversion
                         // before printing.
-                        case ProcId.Tp_TextWatermarkItem: case ProcId.Tp_ImageWatermarkItem: case ProcId.Tp_BarcodeWatermarkItem:
+                        case ProcId.AddTextWatermark: case ProcId.AddImageWatermark: case ProcId.AddBarcode:
                             {
                                 var wmr = new Tp_WatermarkBase();
-                                wmr.Get(ini, executedEditOper);
+                                wmr.Get(ini, executedEditOper, "");
                                 if (wmr.forPrinting) continue;
                                 return true;
                             }
@@ -687,13 +686,11 @@ namespace TaskLauncher
                             return false;
                         switch (procId)
                         {
-                            case ProcId.Tp_RotatePages:
+                            case ProcId.PageRotate:
                                 var rp = global::TaskProcessor.Communicator.Tp_RotatePages.FromIni(ini, executedEditOper);
                                 if (rp == null || IsRightAngle(rp.angle)) continue;
                                 return false;
-                            case ProcId.Tp_PageInverter: case ProcId.Tp_Tp_MirrorEdit: case ProcId.Tp_TextWatermarkItem: case ProcId.Tp_ImageWatermarkItem:
-                            case ProcId.Tp_VectorOnlyGrayscale: case ProcId.Tp_RemoveSelectedPages: case ProcId.Tp_WatermarkOpacity: case ProcId.Tp_DeskewPages:
-                            case ProcId.Tp_PrintPageNumbering: case ProcId.Tp_PagesCollage: case ProcId.Tp_PrintServicePagesOnly:
+                            case ProcId.AddTextWatermark: case ProcId.AddImageWatermark:
                                 continue;
                             default: return false;
                         }
@@ -715,20 +712,20 @@ namespace TaskLauncher
                 // Get file type
                 string filepath = ini.GetString("Query", "Filepath", "");
                 if (filepath.IsNullOrEmpty())
-                    return RC.InvalidInArgs;
+                    return RC.InvalidParameter;
 
                 tlc.fileInfo.GetFileType(filepath, out FileType srcFmt);
                 rc = GetHelperListForFormat(ini, srcFmt, out List<HelperId> helperList, out bool autoSelectMostSuitableEngine);
 
-                if (rc != RC.Success)
+                if (rc != RC.Ok)
                 {
-                    log.Warning("TL.\"" + LongPath.GetFileName(filepath) + "\" can't detect print engine");
+                    log.Warning("TL.\"" + LongPath.GetFileNameOnly(filepath) + "\" can't detect print engine");
                     return rc;
                 }
                 if (helperList.IsNullOrEmpty())
-                    return RC.NoConversionHelpers;
+                    return RC.UnknownOrDisabledHelper;
 
-                log.Info(string.Format("TL.Print \"{0}\" on \"{1}\", Helper={2}", filepath.ShortenPathUsingMacros(), ini.GetString("Query", "PrinterName", "?"), helperList[0]));
+                log.Info(string.Format("TL.Print \"{0}\" on \"{1}\", Helper={2}", filepath.ToTempVariablePath(), ini.GetString("Query", "PrinterName", "?"), helperList[0]));
 
                 // Prepare print settings
                 var pde = new CaldaZa.ITaskProc.Print_DataExchange
@@ -746,10 +743,10 @@ namespace TaskLauncher
                 {
                     // The pixel threshold is a percentage with a default of 0.5. The channel
                     // threshold defaults to 4.
-                    var apt = ini.GetFloat("FileInfo", "EmptyPage_PixelThreshold", 0.5M); // %
-                    var act = ini.GetFloat("FileInfo", "EmptyPage_ChannelThreshold", 4);
+                    var apt = ini.GetDecimal("FileInfo", "EmptyPage_PixelThreshold", 0.5M); // %
+                    var act = ini.GetDecimal("FileInfo", "EmptyPage_ChannelThreshold", 4);
                     rc = tlc.Fiwr.GetNotEmptyPages(filepath, pde.PrintSettings.sPageRange, act, apt, lstPassw, out string notEmptyRange, out string trimmedRange);
-                    if (rc != RC.Success)
+                    if (rc != RC.Ok)
                     {
                         log.Error("Get not empty pages failed: " + rc.GetDescription());
                         return rc;
@@ -758,26 +755,26 @@ namespace TaskLauncher
                         pde.PrintSettings.sPageRange = notEmptyRange;
                 }
 
-                pde.saPassword.UnionWithCheckNull(lstPassw);
+                pde.saPassword.AddAll(lstPassw);
 
                 var archiveFilepath = ini.GetString("Query", "Archive", "");
                 // Macros for files extracted from an archive see the archive path joined with the
                 // file name.
-                pde.mw.srcFilepath = archiveFilepath.IsNullOrEmpty() ? filepath : LongPath.Combine(archiveFilepath, LongPath.GetFileName(filepath));
+                pde.mw.srcFilepath = archiveFilepath.IsNullOrEmpty() ? filepath : LongPath.CombineTwo(archiveFilepath, LongPath.GetFileNameOnly(filepath));
                 pde.mw.customText = ini.GetString("Query", "CustomText", "");
                 pde.mw.customTexts = MacrosWrapper.CustomTextsFromIni(ini, "Query");
                 pde.mw.copies = copies;
                 pde.mw.listItemNo = originalIni.GetInt("MacrosInfo", "ListItemNo", -1);
                 pde.mw.printPageNumbering = Tp_PrintPageNumbering.FromIni(originalIni, "MacrosInfo", "");
                 pde.mw.setNo = originalIni.GetInt("MacrosInfo", "SetNo", 1);
-                pde.mw.containerName = LongPath.GetFileNameWithoutExtension(originalIni.GetString("Query", "Filepath", ""));
+                pde.mw.containerName = LongPath.GetFileStem(originalIni.GetString("Query", "Filepath", ""));
                 pde.mw.langId = originalIni.GetString("Localization", "Language", "en");
 
-                var ntldTrayId = ini.Get_StringIntPairsDict("Query", "TrayIdForPages");
+                var ntldTrayId = ini.ReadDictionary("Query", "TrayIdForPages", null);
                 if (!ntldTrayId.IsNullOrEmpty())
                     pde.PrintSettings.TrayIDForPages = ntldTrayId;
 
-                var pagesColor = ini.Get_StringIntPairsDict("Query", "ColorModeForPages");
+                var pagesColor = ini.ReadDictionary("Query", "ColorModeForPages", null);
                 if (!pagesColor.IsNullOrEmpty())
                 {
                     foreach (var item in pagesColor)
@@ -785,19 +782,19 @@ namespace TaskLauncher
                 }
 
                 if (pde.PrintSettings.sPrinterName.IsNullOrEmpty())
-                    return RC.PrinterNotFound;
+                    return RC.InvalidPrinterName;
 
                 //-----------------------
-                var editOpers = ini.EnumSections("EditOper_");
+                var editOpers = ini.GetSectionNames("EditOper_");
                 // When edit operations exist that the engine cannot apply while printing, or the
                 // first engine cannot save as PDF, a conversion step is moved to the front. Raster
                 // sources always go through the image converter.
                 if (!editOpers.IsNullOrEmpty() &&
-                    (HasNotInPrintOperation(editOpers, ini) || !HasFeatureForFormat(helperList[0], CaldaZa.ITaskProc.EProcID.SaveAsPDF, srcFmt)))
+                    (HasNotInPrintOperation(editOpers, ini) || !HasFeatureForFormat(helperList[0], CaldaZa.ITaskProc.EProcID.ConvertFile, srcFmt)))
                 {
                     HelperId pdfHelper = Utils.FilesInfo.IsRaster(srcFmt)
-                    ? HelperId.Tp_ConvertToImage_ImageEx
-                    : (ApplicableForSaveToPDF(editOpers, ini) ? HelperId.Tp_ConvertToPDF_PDFLibSop : HelperId.Tp_ConvertToImage_ImageEx);
+                    ? Tp_ConvertToImage_ImageEx
+                    : (ApplicableForSaveToPDF(editOpers, ini) ? Tp_ConvertToPDF_PDFLibSop : Tp_ConvertToImage_ImageEx);
                     if (helperList.Contains(pdfHelper))
                         OrderByUserSelectedPriority(helperList, pdfHelper);
                     else
@@ -806,9 +803,9 @@ namespace TaskLauncher
 
                 // Splitting output into several print jobs always starts with the PDF conversion
                 // route.
-                if (pde.PrintSettings.m_nPagesPerPrintJob > 0 && helperList[0] != HelperId.Tp_ConvertToPDF_PDFLibSop)
+                if (pde.PrintSettings.m_nPagesPerPrintJob > 0 && helperList[0] != Tp_ConvertToPDF_PDFLibSop)
                     // Workaround of DirectPrinter error: 'A LightImage used in PrinterJob is no longer valid (disposed)'
-                    helperList.Insert(0, HelperId.Tp_ConvertToPDF_PDFLibSop);
+                    helperList.Insert(0, Tp_ConvertToPDF_PDFLibSop);
                 //-----------------------
 
                 int i = 0;
@@ -817,24 +814,24 @@ namespace TaskLauncher
                     ++i;
                     // The two conversion helpers are not print engines. They convert the file and
                     // print each result through that format's own engine chain.
-                    if (hlp == HelperId.Tp_ConvertToPDF_PDFLibSop || hlp == HelperId.Tp_ConvertToImage_ImageEx)
+                    if (hlp == Tp_ConvertToPDF_PDFLibSop || hlp == Tp_ConvertToImage_ImageEx)
                     {
                         log.Info(string.Format("({0})Try print using {1}\n", i, hlp));
                         rc = PrintFile2(filepath, pde, srcFmt, hlp);
-                        if (rc != RC.Success) { continue; }
+                        if (rc != RC.Ok) { continue; }
                         else break;
                     }
 
                     pde.helperID = (CaldaZa.ITaskProc.EHelperID)hlp;
                     // If we want to print on excel's printer -> we make PrintScaleMode and PrintZoomPercent be used by Excel.
-                    if (pde.helperID == CaldaZa.ITaskProc.EHelperID.XLExcel || pde.helperID == CaldaZa.ITaskProc.EHelperID.XLExcel2)
+                    if (pde.helperID == CaldaZa.ITaskProc.EHelperID.Excel || pde.helperID == CaldaZa.ITaskProc.EHelperID.AsposeCells)
                     {
-                        pde.PrintSettings.nScaleMode = (PrintZoomMode)ini.GetInt("EXCEL", "ScaleMode", (int)PrintZoomMode.SCALEFITPAGE);
+                        pde.PrintSettings.nScaleMode = (PrintZoomMode)ini.GetInt("EXCEL", "ScaleMode", (int)PrintZoomMode.Fit);
                         pde.PrintSettings.nZoomPercent = ini.GetInt("EXCEL", "ZoomLevel", 100);
                     }
                     else
                     {
-                        pde.PrintSettings.nScaleMode = (PrintZoomMode)ini.GetInt("Query", "ScaleMode", (int)PrintZoomMode.SCALENONE);
+                        pde.PrintSettings.nScaleMode = (PrintZoomMode)ini.GetInt("Query", "ScaleMode", (int)PrintZoomMode.AsIs);
                         pde.PrintSettings.nZoomPercent = ini.GetInt("Query", "ZoomLevel", 100);
                     }
 
@@ -842,7 +839,7 @@ namespace TaskLauncher
                     log.ClearTPHelperLog();
                     rc = Tp_Print(ref pde);
                     log.TryAppendFromTPHelperLog(rc);
-                    if (rc == RC.Success)
+                    if (rc == RC.Ok)
                     {
                         stat.Add(new Tuple<string, FileType, int>(filepath, srcFmt, pde.nPrintedPages));
                         break;
@@ -850,7 +847,7 @@ namespace TaskLauncher
                     // The fallback stops when a helper app cannot be reached, when the engine
                     // forbids another try, or when the chain is used up. Otherwise the next engine
                     // is tried.
-                    if (rc == RC.CantEstablishConnectionToHelperApp || rc == RC.CantEstablishConnectionToUniConverter || !pde.bCanTryAnotherHelper || hlp == helperList.Last())
+                    if (rc == RC.PluginLaunchError || rc == RC.PluginLaunchError || !pde.bCanTryAnotherHelper || hlp == helperList.Last())
                     {
                         break;
                     }
@@ -863,15 +860,15 @@ namespace TaskLauncher
                 // An exception ends the call at once, so the console report and UI refresh below
                 // are skipped.
                 errorDetails += "\n" + err.Message;
-                log.TryAppendFromTPHelperLog(RC.TaskProcessorException, caption: "TP exception log:");
-                return RC.TaskProcessorException;
+                log.TryAppendFromTPHelperLog(RC.InternalError, titleText: "TP exception log:");
+                return RC.InternalError;
             }
             finally
             {
-                tempFolders.ForEach(x => FSExtensions.DeleteFolder(x));
+                tempFolders.ForEach(x => FSExtensions.TryDeleteDirectory(x));
             }
 
-            if (rc == RC.Success)
+            if (rc == RC.Ok)
             {
                 tlc.con.Ok(" Ok \n");
                 log.Info(string.Format("TL.Time spent: {0:hh\\:mm\\:ss\\.fff}\n", DateTime.Now - dt0));
@@ -884,7 +881,7 @@ namespace TaskLauncher
 
             RC PrintFile2(string filepath, CaldaZa.ITaskProc.Print_DataExchange pde, FileType srcf, HelperId cnvHelper)
             {
-                var fmt = cnvHelper == HelperId.Tp_ConvertToPDF_PDFLibSop ? FileType.PDF : FileType.TIFF;
+                var fmt = cnvHelper == Tp_ConvertToPDF_PDFLibSop ? FileType.Pdf : FileType.Tiff;
                 IniFile sav = new IniFile();
                 // Printable watermarks are removed from the request before conversion, so they are
                 // not baked into the converted file. They are put back afterwards so the print
@@ -893,23 +890,23 @@ namespace TaskLauncher
                 {
                     switch (procId)
                     {
-                        case ProcId.Tp_TextWatermarkItem:
-                        case ProcId.Tp_ImageWatermarkItem:
-                        case ProcId.Tp_BarcodeWatermarkItem:
-                            sav.Add(ini, sect, true);
+                        case ProcId.AddTextWatermark:
+                        case ProcId.AddImageWatermark:
+                        case ProcId.AddBarcode:
+                            sav.MergeSection(ini, sect, true);
                             ini.RemoveSection(sect);
                             break;
                     }
-                }, readOnly: false);
+                });
 
                 RC rc2 = Subprint_ConvertFile(pde.sFile, fmt, out List<string> outFiles);
-                if (rc2 != RC.Success) return rc2;
-                ini.Add(sav, true);
+                if (rc2 != RC.Ok) return rc2;
+                ini.MergeFrom(sav, true);
 
                 rc2 = GetHelperListForFormat(ini, fmt, out List<HelperId> hlpList, out bool _, "2");
-                if (rc2 != RC.Success)
+                if (rc2 != RC.Ok)
                 {
-                    log.Warning("TL.\"" + LongPath.GetFileName(filepath) + "\" can't detect print engine-PDF-TIFF\n");
+                    log.Warning("TL.\"" + LongPath.GetFileNameOnly(filepath) + "\" can't detect print engine-PDF-TIFF\n");
                     return rc2;
                 }
 
@@ -922,8 +919,8 @@ namespace TaskLauncher
                         pde.sFile = outFile;
                         log.ClearTPHelperLog();
                         rc2 = Tp_Print(ref pde);
-                        log.TryAppendFromTPHelperLog(rc2, upLevel: false);
-                        if (rc2 == RC.Success)
+                        log.TryAppendFromTPHelperLog(rc2, tpLogMustExists: false);
+                        if (rc2 == RC.Ok)
                         {
                             stat.Add(new Tuple<string, FileType, int>(pde.sFile, srcf, pde.nPrintedPages));
                             break;
@@ -943,32 +940,32 @@ namespace TaskLauncher
 
                 // Output goes to a new unique temp folder, which PrintFile1 deletes in its finally
                 // block.
-                string outFolder = FSExtensions.GetUniqueFolder(tlc.tempFolderPath, "prn", true);
+                string outFolder = FSExtensions.GetUniqueFolderName(tlc.tempFolderPath, "prn", true);
                 tempFolders.Add(outFolder);
 
                 var subIni = new IniFile();
                 subIni.SetString("Query", "Verb", "ConvertFile");
                 subIni.SetString("Query", "OutFolder", outFolder);
-                subIni.SetFileType("Query", "OutFormat", tlc.fileInfo, dstf);
+                subIni.SetFileType("Query", "OutFormat", tlc.fileInfo, dstf, 0);
                 subIni.SetInt("Query", "ExistingFileActions", (int)default(ExistingFileMode));
-                subIni.CopyEntryFrom(ini, "Query", "RasterizationResolution");
-                subIni.CopyEntryFrom(ini, "Query", "SrcPwd");
-                subIni.CopyEntryFrom(ini, "Query", "ExtractIncludeMask");
-                subIni.CopyEntryFrom(ini, "Query", "ExtractExcludeMask");
-                subIni.CopyEntryFrom(ini, "Query", "SortAttachments");
-                subIni.SetInt("Query", "ConvertAttachments", (int)ConvertAttachments.No);
+                subIni.CopyKey(ini, "Query", "RasterizationResolution");
+                subIni.CopyKey(ini, "Query", "SrcPwd");
+                subIni.CopyKey(ini, "Query", "ExtractIncludeMask");
+                subIni.CopyKey(ini, "Query", "ExtractExcludeMask");
+                subIni.CopyKey(ini, "Query", "SortAttachments");
+                subIni.SetInt("Query", "ConvertAttachments", (int)TreatAttachments.Ignore);
                 subIni.SetString("Query", "Filepath", filepath);
                 // Grayscale printing is applied at conversion time, so the converted pages are
                 // already gray.
-                subIni.SetBool("Query", "Grayscale", ini.GetInt("Query", "ColorMode", (int)PrinterColorMode.ColorModeUnknown) == (int)PrinterColorMode.ColorModeGrayscale);
+                subIni.SetBool("Query", "Grayscale", ini.GetInt("Query", "ColorMode", (int)PrinterColorMode.AsInPrinter) == (int)PrinterColorMode.Grayscale);
 
                 // Covers are converted onto pages of the additional paper size, with the regional
                 // default used when it is unset.
                 if (ini.GetBool("Query", "ThisIsAdditionalPage", false))
                 {
                     var ps = Utils.Paper.PD.FromIni(ini, "Query", "AdditionalPaperSize", "Default");
-                    if (ps.format == Paper.Format.Default || ps.format == Paper.Format.Unknown)
-                        ps = Paper.GetDefaultPaperForRegion().Clone();
+                    if (ps.format == Paper.Format.Default)
+                        ps = DefaultPaperForRegion().Clone();
 
                     // Saving page dimension for any file format
                     var pdfSaveSettings = new Pdf_SaveSettings
@@ -981,18 +978,18 @@ namespace TaskLauncher
 
                 // Every EditOper_ section is copied so that conversion applies the operations the
                 // print engine cannot.
-                subIni.Add(ini.Clone("EditOper_"), true);
+                subIni.MergeFrom(ini.CloneFiltered("EditOper_"), true);
 
                 outFiles = new List<string>();
                 string redir = "";
-                log.Info(string.Format("Print-Convert2{0} \"{1}\", out folder: \"{2}\"\n", dstf, filepath.ShortenPathUsingMacros(), outFolder.ShortenPathUsingMacros()));
+                log.Info(string.Format("Print-Convert2{0} \"{1}\", out folder: \"{2}\"\n", dstf, filepath.ToTempVariablePath(), outFolder.ToTempVariablePath()));
                 rc = tlc.ConvertFile(subIni, outFiles, ref redir, out List<Archive.Entry> _);
-                if (rc != RC.Success)
+                if (rc != RC.Ok)
                     return rc;
 
                 if (outFiles.IsNullOrEmpty())
-                    return RC.NoneFilesToConvert;
-                return RC.Success;
+                    return RC.FileListIsEmpty;
+                return RC.Ok;
             }
         }
         RC GetHelperListForFormat(IniFile ini, FileType srcf, out List<HelperId> hlpList, out bool autoSelectMostSuitableEngine, string suffix = "")
@@ -1000,8 +997,8 @@ namespace TaskLauncher
             hlpList = null;
             autoSelectMostSuitableEngine = true;
             // Get forced helper for input format
-            HelperId userSelect = HelperId.FirstForcedID;
-            var setHlpList = ini.EnumNames("Query", "SetHelper_");
+            HelperId userSelect = HelperId.Unknown;
+            var setHlpList = ini.GetKeyNames("Query", "SetHelper_");
             if (setHlpList != null)
             {
                 foreach (var entry_name in setHlpList)
@@ -1011,7 +1008,7 @@ namespace TaskLauncher
                     // auto-selection on or off.
                     if (srcf.ToString().Equals(entry_name.Substring(10), StringComparison.InvariantCultureIgnoreCase))
                     {
-                        userSelect = ini.GetEnum("Query", entry_name, HelperId.FirstForcedID);
+                        userSelect = ini.GetEnum("Query", entry_name, HelperId.Unknown);
                         autoSelectMostSuitableEngine = ini.GetBool("Query", entry_name, true, 1);
                         break;
                     }
@@ -1027,7 +1024,7 @@ namespace TaskLauncher
             if (!FormatsAndHelpers.ContainsKey(fileType))
             {
                 // file is not supported by any engine
-                return RC.NoConversionHelpers;
+                return RC.UnknownOrDisabledHelper;
             }
             result = new List<HelperId>();
             if (autoSelectMostSuitableEngine)
@@ -1036,7 +1033,7 @@ namespace TaskLauncher
                 foreach (var hid in FormatsAndHelpers[fileType])
                 {
                     // The PDF conversion helper is always accepted without any feature checks.
-                    if (hid == HelperId.Tp_ConvertToPDF_PDFLibSop)
+                    if (hid == Tp_ConvertToPDF_PDFLibSop)
                     {
                         log.Info(string.Format("PrintHelper{0} \"{1}\" accepted\n", suffix, hid));
                         result.Add(hid);
@@ -1044,12 +1041,12 @@ namespace TaskLauncher
                     }
 
                     // Skip engine if Duplex mode is not supported
-                    var duplexMode = (PrintDuplexMode)ini.GetInt("Query", "DuplexMode", (int)PrintDuplexMode.DEFAULTDUPLEX);
+                    var duplexMode = (PrintDuplexMode)ini.GetInt("Query", "DuplexMode", (int)PrintDuplexMode.AsInPrinter);
                     // An engine is postponed only when the requested duplex differs from the
                     // printer's current setting and the engine cannot set duplex.
-                    if (duplexMode != PrintDuplexMode.DEFAULTDUPLEX)
+                    if (duplexMode != PrintDuplexMode.AsInPrinter)
                     {
-                        if ((int)printerSettings.Duplex != (int)duplexMode && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.PrintDuplexMode, fileType))
+                        if ((int)printerSettings.Duplex != (int)duplexMode && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.PrintDuplex, fileType))
                         {
                             postponed.Add(hid);
                             log.Warning(string.Format("PrintHelper{0} \"{1}\" postponed due to: Duplex\n", suffix, hid));
@@ -1066,8 +1063,8 @@ namespace TaskLauncher
                     }
 
                     // Skip engine if engine can't print with selecting paper format option
-                    var paperSizeID = (PaperSizeId)ini.GetInt("Query", "PaperSizeID", (int)PaperSizeId.PrintWithoutChangingPageSize);
-                    if (paperSizeID != PaperSizeId.PrintWithoutChangingPageSize && paperSizeID != PaperSizeId.Custom && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.PrintPageSize, fileType))
+                    var paperSizeID = (PaperSizeId)ini.GetInt("Query", "PaperSizeID", (int)PaperSizeId.AsInPrinter);
+                    if (paperSizeID != PaperSizeId.AsInPrinter && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.PrintPaperSizeID, fileType))
                     {
                         postponed.Add(hid);
                         log.Warning(string.Format("PrintHelper{0} \"{1}\" postponed due to: PaperSizeID\n", suffix, hid));
@@ -1075,10 +1072,10 @@ namespace TaskLauncher
                     }
 
                     // Skip engine if engine can't print with selecting paper source option
-                    var sourceTrayID = ini.GetInt("Query", "SourceTrayID", (int)SourceTrayId.Unknown);
+                    var sourceTrayID = ini.GetInt("Query", "SourceTrayID", (int)SourceTrayId.PageSizeBased);
                     // An unknown tray means the tray is chosen by paper size, so the engine must
                     // support that.
-                    if (sourceTrayID == (int)SourceTrayId.Unknown && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.SelectSrcTrayByPaperSize, fileType))
+                    if (sourceTrayID == (int)SourceTrayId.PageSizeBased && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.PrintSelectSrcTrayByPaperSize, fileType))
                     {
                         postponed.Add(hid);
                         log.Warning(string.Format("PrintHelper{0} \"{1}\" postponed due to: SelectSrcTrayByPaperSize\n", suffix, hid));
@@ -1086,7 +1083,7 @@ namespace TaskLauncher
                     }
                     // A specific tray that differs from the printer's default tray needs an engine
                     // able to select trays.
-                    if (sourceTrayID != (int)SourceTrayId.Unknown && sourceTrayID != (int)SourceTrayId.Auto && sourceTrayID != printerSettings.DefaultPageSettings.PaperSource.RawKind && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.SelectSrcTray, fileType))
+                    if (sourceTrayID != (int)SourceTrayId.PageSizeBased && sourceTrayID != (int)SourceTrayId.AsInPrinter && sourceTrayID != printerSettings.DefaultPageSettings.PaperSource.RawKind && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.PrintSelectSrcTray, fileType))
                     {
                         postponed.Add(hid);
                         log.Warning(string.Format("PrintHelper{0} \"{1}\" postponed due to: SelectSrcTray\n", suffix, hid));
@@ -1094,7 +1091,7 @@ namespace TaskLauncher
                     }
 
                     // Skip engine if engine can't print on different source trays option
-                    if (ini.EntryExists("Query", "TrayIdForPages", -1) && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.PrintOnSeveralSrcTrays, fileType))
+                    if (ini.HasValue("Query", "TrayIdForPages", -1) && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.PrintOnSeveralSrcTrays, fileType))
                     {
                         postponed.Add(hid);
                         log.Warning(string.Format("PrintHelper{0} \"{1}\" postponed due to: PrintOnSeveralSrcTrays\n", suffix, hid));
@@ -1102,14 +1099,14 @@ namespace TaskLauncher
                     }
 
                     // Skip engine if engine can't print with selecting color option
-                    var colorMode = (CaldaZa.ITaskProc.EPrinterColorMode)ini.GetInt("Query", "ColorMode", (int)CaldaZa.ITaskProc.EPrinterColorMode.ColorModeUnknown);
-                    if (colorMode == CaldaZa.ITaskProc.EPrinterColorMode.ColorModeGrayscale && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.PrintInGrayscale, fileType))
+                    var colorMode = (CaldaZa.ITaskProc.EPrinterColorMode)ini.GetInt("Query", "ColorMode", (int)CaldaZa.ITaskProc.EPrinterColorMode.AsInPrinter);
+                    if (colorMode == CaldaZa.ITaskProc.EPrinterColorMode.Grayscale && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.PrintInGrayscale, fileType))
                     {
                         postponed.Add(hid);
                         log.Warning(string.Format("PrintHelper{0} \"{1}\" postponed due to: PrintInGrayscale\n", suffix, hid));
                         continue;
                     }
-                    if (colorMode == CaldaZa.ITaskProc.EPrinterColorMode.ColorModeColor && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.PrintInColor, fileType))
+                    if (colorMode == CaldaZa.ITaskProc.EPrinterColorMode.Color && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.PrintInColor, fileType))
                     {
                         postponed.Add(hid);
                         log.Warning(string.Format("PrintHelper{0} \"{1}\" postponed due to: PrintInColor\n", suffix, hid));
@@ -1117,7 +1114,7 @@ namespace TaskLauncher
                     }
 
                     // Skip engine if engine can't print with differnet color mode option for different pages option
-                    if (ini.EntryExists("Query", "ColorModeForPages", -1) && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.PrintDifferentPagesInDifferentColorMode, fileType))
+                    if (ini.HasValue("Query", "ColorModeForPages", -1) && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.PrintDifferentPagesInDifferentColorMode, fileType))
                     {
                         postponed.Add(hid);
                         log.Warning(string.Format("PrintHelper{0} \"{1}\" postponed due to: PrintDifferentPagesInDifferentColorMode\n", suffix, hid));
@@ -1125,7 +1122,7 @@ namespace TaskLauncher
                     }
 
                     // Skip engine if engine can't print with PagesCollage option
-                    if (Tp_PagesCollage.FromIni(ini, "PagesCollage").enabled && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.PagesCollage, fileType))
+                    if (Tp_PagesCollage.FromIni(ini, "PagesCollage", "").enabled && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.PrintAsCollage, fileType))
                     {
                         postponed.Add(hid);
                         log.Warning(string.Format("PrintHelper{0} \"{1}\" postponed due to: PagesCollage\n", suffix, hid));
@@ -1133,7 +1130,7 @@ namespace TaskLauncher
                     }
 
                     // Skip engine if engine can't print with selecting zoom level
-                    if (ini.GetInt("Query", "ScaleMode", (int)PrintZoomMode.SCALENONE) == (int)PrintZoomMode.SCALECUSTOM && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.PrintZoomLevel, fileType))
+                    if (ini.GetInt("Query", "ScaleMode", (int)PrintZoomMode.AsIs) == (int)PrintZoomMode.ZoomLevel && !HasFeatureForFormat(hid, CaldaZa.ITaskProc.EProcID.PrintZoomLevel, fileType))
                     {
                         postponed.Add(hid);
                         log.Warning(string.Format("PrintHelper{0} \"{1}\" postponed due to: PrintZoomLevel\n", suffix, hid));
@@ -1162,7 +1159,7 @@ namespace TaskLauncher
             foreach (var item in result)
                 s += string.Format("\"{0}\" ", item);
             log.Info(s);
-            return RC.Success;
+            return RC.Ok;
         }
         bool HasFeatureForFormat(HelperId hid, CaldaZa.ITaskProc.EProcID pid, FileType ft)
         {
@@ -1171,8 +1168,8 @@ namespace TaskLauncher
                 procedureID = pid,
                 checkInstalledApps = true
             };
-            if (tlc.tpImpl.GetHelperInfo((CaldaZa.ITaskProc.EHelperID)hid, ref hi) == RC.Success)
-                return hi.srcFilesList?.Contains(ft) ?? false;
+            if (tlc.tpImpl.GetHelperInfo((CaldaZa.ITaskProc.EHelperID)hid, ref hi) == RC.Ok)
+                return hi.srcFilesList?.Contains((CaldaZa.ITaskProc.EFileType)ft) ?? false;
             return false;
         }
         //-------------------------------------------------------------
@@ -1203,7 +1200,7 @@ namespace TaskLauncher
                 for (int i = 1; i < hids.Count; i++)
                 {
                     var curu = hids[i];
-                    if (curu == HelperId.WDWord2 || curu == HelperId.XLExcel2)
+                    if (curu == HelperId.AsposeWords || curu == HelperId.AsposeCells)
                     {
                         var x = hids[i];
                         hids.RemoveAt(i);
@@ -1219,35 +1216,35 @@ namespace TaskLauncher
             var appIdHs = new HashSet<AppId>();
             var hi = new CaldaZa.ITaskProc.CHelperInfo
             {
-                procedureID = CaldaZa.ITaskProc.EProcID.Convert,
+                procedureID = CaldaZa.ITaskProc.EProcID.ConvertFile,
                 checkInstalledApps = false
             };
             foreach (CaldaZa.ITaskProc.EHelperID hidT in Enum.GetValues(typeof(CaldaZa.ITaskProc.EHelperID)))
             {
-                if (hidT == CaldaZa.ITaskProc.EHelperID.UNKNOWN) continue;
+                if (hidT == CaldaZa.ITaskProc.EHelperID.Unknown) continue;
                 try
                 {
                     rc = tlc.tpImpl.GetHelperInfo(hidT, ref hi);
-                    if (rc == RC.Success)
+                    if (rc == RC.Ok)
                     {
                         if (hi.externalAppsIDs != null) foreach (var appid in hi.externalAppsIDs)
-                                appIdHs.Add(appid);
+                                appIdHs.Add((AppId)appid);
                         continue;
                     }
                     // Special checking for Pdf printer
-                    if (rc == RC.NoOutFilesForHelper)
+                    if (rc == RC.FileListIsEmpty)
                     {
                         var hi2 = new CaldaZa.ITaskProc.CHelperInfo
                         {
-                            procedureID = CaldaZa.ITaskProc.EProcID.Tp_ExportImage,
+                            procedureID = CaldaZa.ITaskProc.EProcID.ConvertFile,
                             checkInstalledApps = false
                         };
                         rc = tlc.tpImpl.GetHelperInfo(hidT, ref hi2);
-                        if (rc == RC.Success)
-                            if (hi2.dstFilesList.Contains(CaldaZa.ITaskProc.EFileType.PDF) || hi2.dstFilesList.Contains(CaldaZa.ITaskProc.EFileType.EPS))
+                        if (rc == RC.Ok)
+                            if (hi2.dstFilesList.Contains(CaldaZa.ITaskProc.EFileType.Pdf) || hi2.dstFilesList.Contains(CaldaZa.ITaskProc.EFileType.Ps))
                             {
                                 if (hi2.externalAppsIDs != null) foreach (var appid in hi2.externalAppsIDs)
-                                        appIdHs.Add(appid);
+                                        appIdHs.Add((AppId)appid);
                                 continue;
                             }
                     }
@@ -1259,12 +1256,12 @@ namespace TaskLauncher
             }
             // Success depends only on whether any format has an engine. Per-engine errors are
             // logged and otherwise ignored.
-            rc = FormatsAndHelpers.IsEmpty() ? RC.InvalidInArgs : RC.Success;
-            if (rc == RC.Success)
+            rc = FormatsAndHelpers.IsEmpty() ? RC.InvalidParameter : RC.Ok;
+            if (rc == RC.Ok)
             {
                 tlc.con.Ok(" Ok \n");
 
-                ini.Clear();
+                ini.ClearSections();
                 ini.SetInt("Result", "Retcode", (int)rc);
                 foreach (var fh in FormatsAndHelpers)
                     ini.SetEnumList("Result", "F_" + fh.Key.ToString(), fh.Value);
@@ -1282,18 +1279,18 @@ namespace TaskLauncher
         {
             string filepath = ini.GetString("Query", "Filepath", "");
             if (filepath.IsNullOrEmpty())
-                return RC.InvalidInArgs;
+                return RC.InvalidParameter;
 
             RC rc = tlc.GetFileType(filepath, out FileType ft, out bool forcedFormatRecognition);
-            if (rc == RC.Success)
+            if (rc == RC.Ok)
             {
                 rc = GetHelperListForFormat(ini, ft, out List<HelperId> helperList, out bool autoSelectMostSuitableEngine);
-                if (rc != RC.Success) return rc;
+                if (rc != RC.Ok) return rc;
 
                 if (helperList.IsNullOrEmpty())
-                    return RC.NoConversionHelpers;
+                    return RC.UnknownOrDisabledHelper;
 
-                ini.Clear();
+                ini.ClearSections();
                 ini.SetInt("Result", "Retcode", (int)rc);
                 ini.SetInt("Result", "HelperId", (int)helperList[0]);
                 // The second field of HelperId carries the auto-select flag, the same layout
@@ -1306,12 +1303,12 @@ namespace TaskLauncher
         public bool CanPrintFile(string filepath, out string correctExtension)
         {
             correctExtension = null;
-            if (tlc.GetFileType(filepath, out FileType ft, out bool forcedFormatRecognition) == RC.Success)
+            if (tlc.GetFileType(filepath, out FileType ft, out bool forcedFormatRecognition) == RC.Ok)
             {
                 if (FormatsAndHelpers.ContainsKey(ft))
                 {
                     // EML is refused on OS versions below 19.
-                    if (ft == FileType.EML && (int)OSVersionInfo.VersionNumber < 19)
+                    if (ft == FileType.Eml && (int)OSVersionInfo.Release < 19)
                         return false;
                     // When the format came from content rather than extension, the format name is
                     // returned as the extension the file must be given.
@@ -1327,36 +1324,32 @@ namespace TaskLauncher
             var ps = new CaldaZa.ITaskProc.CPrintSettings(null)
             {
                 sPrinterName = ini.GetString("Query", "PrinterName", ""),
-                nColorMode = (PrinterColorMode)ini.GetInt("Query", "ColorMode", (int)PrinterColorMode.ColorModeUnknown),
+                nColorMode = (PrinterColorMode)ini.GetInt("Query", "ColorMode", (int)PrinterColorMode.AsInPrinter),
                 bPrintAsImage = ini.GetBool("Query", "PrintAsImage", false),
-                rasterizationResolution = ini.GetInt("Query", "RasterizationResolution", 300),
                 bVectorizeText = ini.GetBool("Query", "VectorizeText", false),
                 sPageRange = ini.GetString("Query", "PageRange", "all"),
-                nPageRangeSelection = (PageSelection)ini.GetInt("Query", "PageRangeSelection", (int)PageSelection.AllPages),
-                nReverseOrder = (PrintOrder)ini.GetInt("Query", "ReverseOrder", (int)PrintOrder.FROMINIFILE),
-                nCollate = (CollationMode)ini.GetInt("Query", "Collate", (int)CollationMode.COLLATE),
+                nPageRangeSelection = (PageSelection)ini.GetInt("Query", "PageRangeSelection", (int)PageSelection.All),
+                nReverseOrder = (PrintOrder)ini.GetInt("Query", "ReverseOrder", (int)PrintOrder.Direct),
+                nCollate = (CollationMode)ini.GetInt("Query", "Collate", (int)CollationMode.ByDocuments),
                 nCopies = ini.GetInt("Query", "Copies", 1),
-                nPageOrientation = (PageOrientation)ini.GetInt("Query", "PageOrientation", (int)PageOrientation.OF_AUTO),
-                nDuplexMode = (PrintDuplexMode)ini.GetInt("Query", "DuplexMode", (int)PrintDuplexMode.DEFAULTDUPLEX),
-                nPaperSizeID = ini.GetInt("Query", "PaperSizeID", (int)PaperSizeId.PrintWithoutChangingPageSize),
-                nSourceTrayID = ini.GetInt("Query", "SourceTrayID", (int)SourceTrayId.Unknown),
+                nPageOrientation = (PageOrientation)ini.GetInt("Query", "PageOrientation", (int)PageOrientation.AsInDocument),
+                nDuplexMode = (PrintDuplexMode)ini.GetInt("Query", "DuplexMode", (int)PrintDuplexMode.AsInPrinter),
+                nPaperSizeID = ini.GetInt("Query", "PaperSizeID", (int)PaperSizeId.AsInPrinter),
+                nSourceTrayID = ini.GetInt("Query", "SourceTrayID", (int)SourceTrayId.PageSizeBased),
                 nResolutionID = ini.GetInt("Query", "ResolutionID", -999),
-                nAutoRotate = (AutoRotation)ini.GetInt("Query", "AutoRotate", (int)AutoRotation.NoRotate),
-                nHorAlign = (HAlign)ini.GetInt("Query", "HorAlign", (int)HAlign.ALIGN_LEFT),
-                nVerAlign = (VAlign)ini.GetInt("Query", "VerAlign", (int)VAlign.ALIGN_TOP),
-                nScaleMode = (PrintZoomMode)ini.GetInt("Query", "ScaleMode", (int)PrintZoomMode.SCALENONE),
+                nAutoRotate = (AutoRotation)ini.GetInt("Query", "AutoRotate", (int)AutoRotation.None),
+                nHorAlign = (HAlign)ini.GetInt("Query", "HorAlign", (int)HAlign.Left),
+                nVerAlign = (VAlign)ini.GetInt("Query", "VerAlign", (int)VAlign.Top),
+                nScaleMode = (PrintZoomMode)ini.GetInt("Query", "ScaleMode", (int)PrintZoomMode.AsIs),
                 nZoomPercent = ini.GetInt("Query", "ZoomLevel", 100),
                 nHorOffset = ini.GetInt("Query", "HorOffset", 0),
                 nVerOffset = ini.GetInt("Query", "VerOffset", 0),
-                bIgnoreHardMargins = ini.GetBool("Query", "IgnoreHardMargins", false),
                 bPrintCutMarks = ini.GetBool("Query", "PrintCutMarks", false),
                 bOverprint = ini.GetBool("Query", "Overprint", false),
                 m_nPagesPerPrintJob = ini.GetInt("Query", "PrintEveryNPagesAsNewPrintJob", 0),
-                minColorPixelsQtyPercentThreshold = ini.GetFloat("FileInfo", "ColorPage_PixelThreshold", 0),
-                minColorChannelsDifferencePercentThreshold = ini.GetFloat("FileInfo", "ColorPage_ChannelThreshold", 0),
             };
 
-            var pc = Tp_PagesCollage.FromIni(ini, "PagesCollage");
+            var pc = Tp_PagesCollage.FromIni(ini, "PagesCollage", "");
             if (pc.enabled)
             {
                 ps.PagesCollage.nHorPagesOnTheSheet = pc.horPagesOnTheSheet;
@@ -1365,15 +1358,14 @@ namespace TaskLauncher
                 ps.PagesCollage.verSpace = pc.verSpace;
                 ps.PagesCollage.bDrawFrameRect = pc.drawFrameRect;
                 ps.PagesCollage.sbFrameRectBrush = new System.Drawing.SolidBrush(pc.frameRectColor.ToSystemDrawingColor());
-                ps.bBookletMode = pc.bookletMode;
+                if (pc.bookletMode) ps.nScaleMode = PrintZoomMode.Booklet;
                 // Booklet mode always prints 2 by 1 pages per sheet, whatever collage layout is
                 // set.
-                if (ps.bBookletMode)
+                if (pc.bookletMode)
                 {
                     ps.PagesCollage.nHorPagesOnTheSheet = 2;
                     ps.PagesCollage.nVerPagesOnTheSheet = 1;
                 }
-                ps.bookletBinding = pc.bookletBinding;
                 if (pc.printTextWatermark.enabled)
                 {
                     if (ps.PagesCollage.printInWatermarks == null)
@@ -1389,7 +1381,7 @@ namespace TaskLauncher
             {
                 switch (procId)
                 {
-                    case ProcId.Tp_TextWatermarkItem:
+                    case ProcId.AddTextWatermark:
                         if (tpObj is Tp_TextWatermark twm && twm.forPrinting)
                         {
                             var txtwmr = new TextOnPageWatermark(null);
@@ -1397,7 +1389,7 @@ namespace TaskLauncher
                             perPageWatermrks.Add(txtwmr);
                         }
                         break;
-                    case ProcId.Tp_ImageWatermarkItem:
+                    case ProcId.AddImageWatermark:
                         if (tpObj is Tp_ImageWatermark iwm && iwm.forPrinting)
                         {
                             var imgwmr = new ImageFileOnPageWatermark(null);
@@ -1405,7 +1397,7 @@ namespace TaskLauncher
                             perPageWatermrks.Add(imgwmr);
                         }
                         break;
-                    case ProcId.Tp_BarcodeWatermarkItem:
+                    case ProcId.AddBarcode:
                         if (tpObj is Tp_BarcodeWatermark bwm && bwm.forPrinting)
                         {
                             var barwmr = new BarcodeOnPageWatermark(null);
@@ -1414,7 +1406,7 @@ namespace TaskLauncher
                         }
                         break;
                 }
-            }, readOnly: false);
+            });
             // printInWatermarks stays at its default when no watermark is marked for printing.
             if (!perPageWatermrks.IsEmpty())
                 ps.printInWatermarks = perPageWatermrks;
@@ -1452,7 +1444,7 @@ namespace TaskLauncher
                     prepareJobsRetCode = tlc.tpImpl.PrintFile(ref pde);
                     // The first failing job stops the loop. The pages of the jobs already sent
                     // still count, and the failing code is returned.
-                    if (prepareJobsRetCode != RC.Success)
+                    if (prepareJobsRetCode != RC.Ok)
                         break;
                     printedPages += pde.nPrintedPages;
                 }

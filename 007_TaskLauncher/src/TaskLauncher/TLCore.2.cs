@@ -9,7 +9,7 @@ using System.Threading.Tasks;
 
 using CaldaZa;
 using TaskProcessor.Communicator;
-using TaskProcessor.Communicator.CommunicatorBase;
+using System.Drawing;
 using Utils;
 
 namespace TaskLauncher
@@ -122,7 +122,7 @@ namespace TaskLauncher
 		{
 			List<Process> Lockers;
 			string errmsg;
-			if(Win32.WhoIsLocking(filepath, out Lockers, out errmsg))
+			if(Logging.WindowsHelper.FindFileLockers(filepath, out Lockers, out errmsg))
 			{
 				con.Print("Who is locking \"" + filepath + "\"?\n", Color.White);
 				con.Print(string.Format("{0} locking process(es) found:\n", Lockers.Count), Color.White);
@@ -158,7 +158,7 @@ namespace TaskLauncher
 			string s = "?\n";
 			switch(cbData.ps)
 			{
-			case ITaskProc.CDataCallback.EProcStage.Start:
+			case ITaskProc.CDataCallback.EProcStage.BeginDoc:
 				string sgrains = "";
 				foreach(ITaskProc.CDataCallback.CGrain g in cbData.grains)
 				{
@@ -170,18 +170,18 @@ namespace TaskLauncher
 				}
 				con.Debug(s = string.Format("{0}, grains={1} {2}\n", cbData.ps, cbData.grains.Count, sgrains.IsEmpty() ? "" : "[" + sgrains + "]"));
 				break;
-			case ITaskProc.CDataCallback.EProcStage.End:
+			case ITaskProc.CDataCallback.EProcStage.EndDoc:
 				con.Debug(s = string.Format("{0}\n", cbData.ps));
 				break;
 
-			case ITaskProc.CDataCallback.EProcStage.InProcessItem:
+			case ITaskProc.CDataCallback.EProcStage.Alive:
 				con.Debug(s = string.Format("\t{0}\n", cbData.ps));
 				break;
-			case ITaskProc.CDataCallback.EProcStage.InProcessItem_Grain:
+			case ITaskProc.CDataCallback.EProcStage.StartGrain:
 				// nActualGrain is zero-based. It is shown one-based, for example "2 of 5".
 				con.Debug(s = string.Format("\t{0} {1} of {2}\n", cbData.ps, cbData.nActualGrain + 1, cbData.grains.Count));
 				break;
-			case ITaskProc.CDataCallback.EProcStage.InProcessItem_Grain_Progress:
+			case ITaskProc.CDataCallback.EProcStage.InProcess:
 				var g2 = cbData.grains[cbData.nActualGrain];
 				con.Debug(s = string.Format("\t\t{0}, grain={1}: {2}, progressIsValid={3}; unit={4} of {5}\n", cbData.ps, cbData.nActualGrain + 1, g2.pid, g2.bProgressIsValid, g2.nActual, g2.nTotal));
 				break;
@@ -213,10 +213,10 @@ namespace TaskLauncher
 					for(int i = 0; i < cd.grains.Count; ++i)
 					{
 						ITaskProc.CDataCallback.CGrain g = cd.grains[i];
-						double ww = 16 * g.duration;
+						double ww = 16 * (double)g.duration;
 						if(i == cd.nActualGrain)
 						{
-							if(g.bProgressIsValid)
+							if((bool)g.bProgressIsValid)
 							{
 								string sd = "";
 								// This is the number of filled cells, rounded. With ww = 4,
@@ -255,19 +255,19 @@ namespace TaskLauncher
 				}
 				switch(cbData.ps)
 				{
-				case ITaskProc.CDataCallback.EProcStage.Start:
+				case ITaskProc.CDataCallback.EProcStage.BeginDoc:
 					con.Progress(" ");
 					Draw(cbData);
 					break;
-				case ITaskProc.CDataCallback.EProcStage.End:
+				case ITaskProc.CDataCallback.EProcStage.EndDoc:
 					con.CR();
 					// At End, the bar is replaced by 16 solid cells of the first glyph set.
 					con.Progress(new string(SolidRect[0], 16) + "\n");
 					break;
-				case ITaskProc.CDataCallback.EProcStage.InProcessItem_Grain:
+				case ITaskProc.CDataCallback.EProcStage.StartGrain:
 					Draw(cbData);
 					break;
-				case ITaskProc.CDataCallback.EProcStage.InProcessItem_Grain_Progress:
+				case ITaskProc.CDataCallback.EProcStage.InProcess:
 					// Per-unit progress events are drawn at most 255 times. The counter is never
 					// reset in this method, so later events are ignored. On the 255th draw a note
 					// is queued once for display after the callback.
@@ -288,20 +288,20 @@ namespace TaskLauncher
 		{
 			string filepath = ini.GetString("Query", "Filepath", "");
 			bool gs = ini.GetBool("Query", "UseGhostScript");
-			log.Info(string.Format("Convert 2 CMYK: {0}; using: {1}; timeout: {2}\n", filepath.GetFileName(), gs ? "GhostScript" : "ABCPDF",TimeSpan.FromMilliseconds(tpImpl.m_DIHelper.m_gs.nTimeoutInMilliseconds)));
+			log.Info(string.Format("Convert 2 CMYK: {0}; using: {1}; timeout: {2}\n", LongPath.GetFileNameOnly(filepath), gs ? "GhostScript" : "ABCPDF",TimeSpan.FromMilliseconds(globalSettings.nTimeoutInMilliseconds)));
 			RC rc;
 			try
 			{
 				if(gs)
 				{
-					rc = ConvertCmykPdf2Tiff_GS(filepath, ini, tpImpl.m_DIHelper.m_gs.nTimeoutInMilliseconds, out errorDetails);
+					rc = ConvertCmykPdf2Tiff_GS(filepath, ini, globalSettings.nTimeoutInMilliseconds, out errorDetails);
 				}
 				else
 				{
 					rc = ABCCMYKHelper.PDFToCMYK(filepath,
 											ini.GetString("Query", "DstFilepath", ""),
 											ini.GetString("Query", "PageRange", "all"),
-											ini.GetFloat("Query", "RasterizationResolution", 300),
+											ini.GetDecimal("Query", "RasterizationResolution", 300),
 											ini.GetBool("Query", "SaveAlpha"),
 											ini.GetString("Query", "ExternalIccProfile", ""),
 											this.log,
@@ -313,15 +313,15 @@ namespace TaskLauncher
 			{
 				// Exception text is appended to errorDetails, so earlier details are kept.
 				errorDetails += "\n" + ex.Message;
-				return RC.i_Exception;
+				return RC.InternalError;
 			}
 
-			if(rc == RC.i_OK)
+			if(rc == RC.Ok)
 			{
 				con.Ok("Ok\n");
 				// On success the request ini is reused as the reply. It is cleared so that only
 				// Result/Retcode goes back to the caller.
-				ini.Clear();
+				ini.ClearSections();
 				ini.SetInt("Result", "Retcode", (int)rc, 0);
 				result = ini.ToString();
 			}
@@ -348,19 +348,19 @@ namespace TaskLauncher
 			if(GhostScriptExePath.IsNullOrEmpty())
 			{
 				log.Error("GhostScript is not installed");
-				return RC.i_FileNotFound;
+				return RC.FileNotFound;
 			}
 
-			string tempFolder = LongPath.Combine(tempFolderPath, "GS2");
+			string tempFolder = LongPath.CombineTwo(tempFolderPath, "GS2");
 			if (!tempFolder.CreateFolder())
 			{
 				log.Error("Create \"" + tempFolder + "\" failed");
-				return RC.i_CreateFolderFailed;
+				return RC.CantCreateFolder;
 			}
 
 			string dstFilepath = ini.GetString("Query", "DstFilepath", "");
 			string externalIccProfile = ini.GetString("Query", "ExternalIccProfile", "");
-			int resolution = (int)ini.GetFloat("Query", "RasterizationResolution", 300);
+			int resolution = (int)ini.GetDecimal("Query", "RasterizationResolution", 300);
 			string cmdline = string.Format("-q -dNOPAUSE -sDEVICE=tiff32nc -dTextAlphaBits=4 -dDOINTERPOLATE -sOutputICCProfile=\"{0}\" -sOutputFile=\"{1}\" -r{2} \"{3}\" -c quit", StripQuotes(externalIccProfile), StripQuotes(dstFilepath), resolution, StripQuotes(pdfFilepath));
 			string err = null;
 			try
@@ -387,21 +387,21 @@ namespace TaskLauncher
 				// timeout apart from a normal exit.
 				if(!p.HasExited)
 				{
-					return RC.i_Timeout;
+					return RC.PluginTimeout;
 				}
-				RC rc = p.ExitCode == 0 ? RC.i_OK : RC.i_Error;
+				RC rc = p.ExitCode == 0 ? RC.Ok : RC.Error;
 
-				if(rc == RC.i_OK)
+				if(rc == RC.Ok)
 				{
 					List<string> outFiles;
 					// The Ghostscript TIFF is recompressed through ConvertFile into the temp
 					// folder. The first output file then overwrites dstFilepath.
 					rc = Convert2Tiff(dstFilepath, out outFiles, tempFolder);
-					if(rc == RC.i_OK)
+					if(rc == RC.Ok)
 					{
-						if(!outFiles[0].CopyFile_Logged(dstFilepath, FSExtensions.CopyFileMode.Overwrite, log))
+						if(!FSExtensions.CopyFileLogged(outFiles[0], dstFilepath, FSExtensions.CopyCollisionMode.Overwrite, log))
 						{
-							rc = RC.pdfiumHelper_copy_failed;
+							rc = RC.CopyFileFailed;
 						}
 					}
 				}
@@ -418,7 +418,7 @@ namespace TaskLauncher
 				// text always reach errorDetails.
 				errorDetails += err;
 			}
-			return RC.i_Error;
+			return RC.Error;
 		}
 
 		RC Convert2Tiff(string filepath, out List<string> outFiles, string tempFolder)
@@ -427,17 +427,17 @@ namespace TaskLauncher
 			IniFile cfg = new IniFile();
 			cfg.SetString("Query", "Verb", "ConvertFile");
 			cfg.SetString("Query", "OutFolder", tempFolder);
-			cfg.SetFileType("Query", "OutFormat", fileInfo, FileType.FT_TIFF);
+			cfg.SetFileType("Query", "OutFormat", fileInfo, FileType.Tiff, 0);
 			// Output goes into the temp folder, and a clashing name is changed instead of
 			// overwritten.
-			cfg.SetInt("Query", "ExistingFileActions", (int)LongPath.ExistingFileAction.ChangeNameToFitExistenceCondition);
+			cfg.SetInt("Query", "ExistingFileActions", (int)ITaskProc.ExistingFileActions.CreateNewFile);
 			cfg.SetString("Query", "Filepath", filepath);
 			cfg.SetBool("Query", "SaveIccProfile", true);
 			// The source colour space is kept and the pixel type is forced to 8-bit CMYK, so the
 			// CMYK data from Ghostscript is not converted back.
 			cfg.SetBool("OutFormat_Tiff", "LeaveSrcColorspaceAsIs", true);
 			cfg.SetBool("OutFormat_Tiff", "LZW_Flate_Predictor", true);
-			cfg.SetInt("OutFormat_Tiff", "PixelType", (int)PixelType.FPIX_CMYK8);
+			cfg.SetInt("OutFormat_Tiff", "PixelType", (int)PixelType.CMYK_32);
 
 			List<string> rawOutFileList = new List<string>();
 			log.Info("Try to recompress TIFF\n");
@@ -445,7 +445,7 @@ namespace TaskLauncher
 			List<Archive.Entry> extractedFiles;
 			RC rc = ConvertFile(cfg, rawOutFileList, ref errorDetails, out extractedFiles);
 
-			if(rc != RC.i_OK)
+			if(rc != RC.Ok)
 			{
 				log.Error("Recompress failed: " + rc.GetDescription());
 				return rc;
@@ -454,11 +454,11 @@ namespace TaskLauncher
 			// A success code with no output files is treated as a conversion failure.
 			if(rawOutFileList.IsNullOrEmpty())
 			{
-				return RC.i_ConvertFail;
+				return RC.FileConvertingFailed;
 			}
 
 			outFiles = rawOutFileList;
-			return RC.i_OK;
+			return RC.Ok;
 		}
 
 		RC ConvertExcelToIniFile(IniFile ini, ref string result, ref string errorDetails)
@@ -469,14 +469,14 @@ namespace TaskLauncher
 				sINIFilePath = ini.GetString("Query", "OutIniFilepath", ""),
 				headers = new HashSet<string>()
 			};
-			gld.headers.UnionWithCheckNull(ini.GetStringList("Query", "Headers"));
+			gld.headers.AddAll(ini.GetStringList("Query", "Headers"));
 			bool msaccessInstalled = false;
 			ITaskProc.CHelperInfo hi = new ITaskProc.CHelperInfo
 			{
-				procedureID = ITaskProc.EProcID.pid_ExcelToSqliteDb,
+				procedureID = ITaskProc.EProcID.FilesList2INI,
 				checkInstalledApps = true
 			};
-			if(tpImpl.GetHelperInfo(ITaskProc.EHelperID.HI_FileList2Ini_MicrosoftAccess, ref hi) == RC.i_OK)
+			if(tpImpl.GetHelperInfo(ITaskProc.EHelperID.Excel, ref hi) == RC.Ok)
 			{
 				msaccessInstalled = true;
 			}
@@ -486,30 +486,30 @@ namespace TaskLauncher
 			if(filelist2inihelperid is ITaskProc.EHelperID)
 			{
 				ITaskProc.EHelperID f2iid = (ITaskProc.EHelperID)filelist2inihelperid;
-				if(f2iid == ITaskProc.EHelperID.HI_FileList2Ini_MicrosoftAccess || f2iid == ITaskProc.EHelperID.HI_FileList2Ini_SQLite)
+				if(f2iid == ITaskProc.EHelperID.Excel || f2iid == ITaskProc.EHelperID.AsposeCells)
 				{
-					gld.helperID = msaccessInstalled && f2iid == ITaskProc.EHelperID.HI_FileList2Ini_MicrosoftAccess ? ITaskProc.EHelperID.HI_FileList2Ini_MicrosoftAccess : ITaskProc.EHelperID.HI_FileList2Ini_SQLite;
+					gld.helperID = msaccessInstalled && f2iid == ITaskProc.EHelperID.Excel ? ITaskProc.EHelperID.Excel : ITaskProc.EHelperID.AsposeCells;
 				}
 				else
 				{
-					gld.helperID = msaccessInstalled ? ITaskProc.EHelperID.HI_FileList2Ini_MicrosoftAccess : ITaskProc.EHelperID.HI_FileList2Ini_SQLite;
+					gld.helperID = msaccessInstalled ? ITaskProc.EHelperID.Excel : ITaskProc.EHelperID.AsposeCells;
 				}
 			}
 			else
 			{
-				gld.helperID = msaccessInstalled ? ITaskProc.EHelperID.HI_FileList2Ini_MicrosoftAccess : ITaskProc.EHelperID.HI_FileList2Ini_SQLite;
+				gld.helperID = msaccessInstalled ? ITaskProc.EHelperID.Excel : ITaskProc.EHelperID.AsposeCells;
 			}
 
 			if(gld.sFile.IsNullOrEmpty())
 			{
-				return RC.i_InvalidArguments;
+				return RC.InvalidParameter;
 			}
 
 			con.Print("Processing: " + gld.sFile + "\n", Color.White);
 
 			// This value is always replaced by GetFilesList or the catch block before it is
 			// returned.
-			RC rc = RC.pdfiumHelper_exception;
+			RC rc = RC.InternalError;
 			try
 			{
 				rc = tpImpl.GetFilesList(ref gld);
@@ -517,15 +517,15 @@ namespace TaskLauncher
 			catch(Exception ex)
 			{
 				errorDetails += "\n" + ex.Message;
-				log.TryAppendFromTPHelperLog(RC.i_Exception, true, "TP exception log:");
-				return RC.i_Exception;
+				log.TryAppendFromTPHelperLog(RC.InternalError, true, "TP exception log:");
+				return RC.InternalError;
 			}
 
-			if(rc == RC.i_OK)
+			if(rc == RC.Ok)
 			{
 				con.Ok("Ok\n");
 				log.TryAppendFromTPHelperLog_IfVerbose(rc, true);
-				ini.Clear();
+				ini.ClearSections();
 				ini.SetInt("Result", "Retcode", (int)rc, 0);
 				result = ini.ToString();
 			}
@@ -553,14 +553,14 @@ namespace TaskLauncher
 			con.Print("SetConvertSettings\n", Color.White);
 			Cfw.SetConvertSettings(ini, ref result, ref errorDetails);
 			tlapp.ForceRefreshUI();
-			return RC.i_OK;
+			return RC.Ok;
 		}
 		RC ConvertFile(IniFile ini, ref string result, ref string errorDetails)
 		{
 			List<string> commonOutFilesList = new List<string>();
 			List<Archive.Entry> archiveEntries;
 			RC rc =ConvertFile(ini, commonOutFilesList, ref errorDetails, out archiveEntries);
-			if(rc == RC.i_OK)
+			if(rc == RC.Ok)
 			{
 				result = GetOutFilesAsString_IfSuccess(commonOutFilesList);
 			}
@@ -574,11 +574,11 @@ namespace TaskLauncher
 			string filepath = ini.GetString("Query", "Filepath", "");
 			if(filepath.IsNullOrEmpty())
 			{
-				return RC.i_InvalidArguments;
+				return RC.InvalidParameter;
 			}
-			con.Print(string.Format("Convert \"{0}\" to {1}\n", filepath, ini.GetFileType("Query", "OutFormat", fileInfo)), Color.White);
+			con.Print(string.Format("Convert \"{0}\" to {1}\n", filepath, ini.GetFileType("Query", "OutFormat", fileInfo, 0, FileType.Unknown)), Color.White);
 			RC rc = Cfw.Convert(ini, filepath, ref errorDetails, commonOutFilesList, out extractedFiles);
-			if(rc == RC.i_OK)
+			if(rc == RC.Ok)
 			{
 				con.Ok(" Ok \n");
 			}
@@ -599,7 +599,7 @@ namespace TaskLauncher
 			correctExtension = null;
 			FileType filetype;
 			bool wrongext;
-			if(GetFileType(filepath, out filetype, out wrongext) == RC.i_OK)
+			if(GetFileType(filepath, out filetype, out wrongext) == RC.Ok)
 			{
 				if(wrongext)
 				{
@@ -632,10 +632,10 @@ namespace TaskLauncher
 
 			List<List<FileType>> srcfs;
 			RC rc = Cfw.GetConversionsForFormatList(dstfs, out srcfs);
-			if(rc == RC.i_OK)
+			if(rc == RC.Ok)
 			{
 				con.Ok(" Ok \n");
-				ini.Clear();
+				ini.ClearSections();
 				ini.SetInt("Result", "Retcode", (int)rc, 0);
 				int i = 0;
 				foreach(List<FileType> s in srcfs)
@@ -654,19 +654,19 @@ namespace TaskLauncher
 				// collects all apps that are possible, not only the installed ones.
 				ITaskProc.CHelperInfo hi = new ITaskProc.CHelperInfo
 				{
-					procedureID = ITaskProc.EProcID.pid_DataConvert,
+					procedureID = ITaskProc.EProcID.ConvertFile,
 					checkInstalledApps = false
 				};
 				foreach(object e in Enum.GetValues(typeof(ITaskProc.EHelperID)))
 				{
 					ITaskProc.EHelperID hid = (ITaskProc.EHelperID)e;
-					if(hid == ITaskProc.EHelperID.HI_NONE)
+					if(hid == ITaskProc.EHelperID.Unknown)
 					{
 						continue;
 					}
 					try
 					{
-						if(tpImpl.GetHelperInfo(hid, ref hi) == RC.i_OK)
+						if(tpImpl.GetHelperInfo(hid, ref hi) == RC.Ok)
 						{
 							if(hi.externalAppsIDs != null)
 							{
@@ -715,14 +715,14 @@ namespace TaskLauncher
 		{
 			accessToken = "";
 			// Mailboxes without OAuth 2.0 succeed with an empty token.
-			if(ims.authentication != Authentication.AODAUTH2)
+			if(ims.authentication != AuthenticationData.Authentication.OAuth20)
 			{
-				return RC.i_OK;
+				return RC.Ok;
 			}
 
 			Process p = null;
-			string tempFile = LongPath.Combine(tempFolderPath, "token.ini");
-			RC rcreal = RC.i_FileNotFound;
+			string tempFile = LongPath.CombineTwo(tempFolderPath, "token.ini");
+			RC rcreal = RC.FileNotFound;
 			try
 			{
 				IniFile tempini = new IniFile();
@@ -732,7 +732,7 @@ namespace TaskLauncher
 
 				// fctools.exe is expected next to this assembly. It reads the request from the ini
 				// file and writes its result back into the same file.
-				p = Process.Start(new ProcessStartInfo(LongPath.Combine(LongPath.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "fctools.exe"), @"""" + tempFile + @"""")
+				p = Process.Start(new ProcessStartInfo(LongPath.CombineTwo(LongPath.GetParentDirectory(Assembly.GetExecutingAssembly().Location), "fctools.exe"), @"""" + tempFile + @"""")
 				{
 					WindowStyle = ProcessWindowStyle.Hidden
 				});
@@ -742,24 +742,24 @@ namespace TaskLauncher
 				rcreal = (RC)p.ExitCode;
 
 				// If the user cancels, this still returns OK, with an empty token.
-				if(rcreal == RC.i_UserCancelled)
+				if(rcreal == RC.Cancel)
 				{
-					return RC.i_OK;
+					return RC.Ok;
 				}
 
-				tempini.Clear();
+				tempini.ClearSections();
 				// An unreadable result file turns even a zero exit code into i_InvalidArguments.
 				if(!tempini.LoadFromFile(tempFile))
 				{
-					rcreal = RC.i_InvalidArguments;
+					rcreal = RC.InvalidParameter;
 				}
-				if(rcreal == RC.i_OK)
+				if(rcreal == RC.Ok)
 				{
 					accessToken = tempini.GetString("Result", "Token", "");
 					// A blank token counts as a failure, even if the exit code was OK.
 					if(string.IsNullOrWhiteSpace(accessToken))
 					{
-						rcreal = RC.i_InvalidArguments;
+						rcreal = RC.InvalidParameter;
 					}
 				}
 				else
@@ -774,12 +774,12 @@ namespace TaskLauncher
 			catch(FileNotFoundException ex)
 			{
 				errorDetails += "\nGenerateOAuth20Token failed: " + ex.ToString();
-				rcreal = RC.i_ProcessRestartFail;
+				rcreal = RC.PluginLaunchError;
 			}
 			catch(Exception ex)
 			{
 				errorDetails += "\nGenerateOAuth20Token failed: " + ex.ToString();
-				rcreal = RC.TLCore_GenerateOAuth20Token_exception;
+				rcreal = RC.ConnectFailed;
 			}
 			finally
 			{

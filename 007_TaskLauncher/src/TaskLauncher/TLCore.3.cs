@@ -22,7 +22,7 @@ namespace TaskLauncher
     RC CheckMailBoxSettings(IniFile ini, ref string result, ref string errorDetails)
     {
       var warnings = default(string);
-      var rc = (RC)RC.NotYetImplemented;
+      var rc = (RC)RC.NotImplemented;
       var isTPLogAppended = false;
       var iMails = default(int);
 
@@ -33,16 +33,16 @@ namespace TaskLauncher
         string oauth20AccessToken;
         // All three incoming-mail actions need the token before connecting. Failure returns
         // without touching ini or result.
-        if (TryGenerateOAuth20Token(ims, ref errorDetails, out oauth20AccessToken) != RC.OK)
+        if (TryGenerateOAuth20Token(ims, ref errorDetails, out oauth20AccessToken) != RC.Ok)
         {
-          return RC.CoreError_GenerateOAuth20Token_Failed;
+          return RC.ConnectFailed;
         }
 
-        if (ims.serverType == TaskProcessor.Communicator.Tp_IncomingEMailSettings.ServerType.Pop3)
+        if (ims.serverType == TaskProcessor.Communicator.Tp_IncomingEMailSettings.Type.POP3)
         {
           var popwrk = new POP3_CheckMailBoxSettings_DataExchange
           {
-            authentication = ims.authentication,
+            authentication = (EImapAuthentication)ims.authentication,
             sAccessToken = oauth20AccessToken,
             sUserName = ims.userName,
             sPassword = ims.password,
@@ -51,7 +51,7 @@ namespace TaskLauncher
             ssl = ims.ResolveAutoSsl()
           };
           rc = tpImpl.CheckPOP3MailBoxSettings(ref popwrk);
-          if (rc == RC.OK)
+          if (rc == RC.Ok)
             iMails = popwrk.totalMessageCount;
           else
           {
@@ -66,7 +66,7 @@ namespace TaskLauncher
         {
           var imapwrk = new IMAP_CheckConnection_DataExchange
           {
-            authentication = ims.authentication,
+            authentication = (EImapAuthentication)ims.authentication,
             sAccessToken = oauth20AccessToken,
             sUserName = ims.userName,
             sPassword = ims.password,
@@ -84,7 +84,7 @@ namespace TaskLauncher
 
           if (!imapwrk.connectionWarning.IsNullOrEmpty())
             warnings += imapwrk.connectionWarning;
-          if (rc != RC.OK)
+          if (rc != RC.Ok)
           {
             if (!errorDetails.IsEmpty())
               errorDetails += "\n";
@@ -95,21 +95,21 @@ namespace TaskLauncher
       catch (Exception ex)
       {
         errorDetails += "\n" + ex.Message;
-        log.TryAppendFromTPHelperLog(RC.CoreError_CallingUnmanagedCode, true, "TP exception log:");
+        log.TryAppendFromTPHelperLog(RC.InternalError, true, "TP exception log:");
         isTPLogAppended = true;
-        return RC.CoreError_CallingUnmanagedCode;
+        return RC.InternalError;
       }
       finally
       {
         // The finally block also runs on the early returns. A failed token call leaves rc at
         // NotYetImplemented, so the error branch reports it. result is only written when rc is OK.
-        if (rc == RC.OK)
+        if (rc == RC.Ok)
         {
           con.Ok(string.Format("Ok; {0} message(s) found\n", iMails));
 
           // The input INI is reused as the output, so all query entries are cleared before the
           // Result section is written.
-          ini.Clear();
+          ini.ClearSections();
           ini.SetInt("Result", "Retcode", (int)rc);
           ini.SetInt("Result", "MsgCount", iMails);
           if (!warnings.IsNullOrEmpty())
@@ -138,7 +138,7 @@ namespace TaskLauncher
     /// </summary>
     RC GetEMailMessages(IniFile ini, ref string result, ref string errorDetails)
     {
-      var rc = (RC)RC.NotYetImplemented;
+      var rc = (RC)RC.NotImplemented;
       List<CMessageFileData> mffd = null;
       var isTPLogAppended = false;
 
@@ -147,16 +147,16 @@ namespace TaskLauncher
         var ims = TaskProcessor.Communicator.Tp_IncomingEMailSettings.FromIni(ini, "IncomingEMail");
 
         string oauth20AccessToken;
-        if (TryGenerateOAuth20Token(ims, ref errorDetails, out oauth20AccessToken) != RC.OK)
+        if (TryGenerateOAuth20Token(ims, ref errorDetails, out oauth20AccessToken) != RC.Ok)
         {
-          return RC.CoreError_GenerateOAuth20Token_Failed;
+          return RC.ConnectFailed;
         }
 
-        if (ims.serverType == TaskProcessor.Communicator.Tp_IncomingEMailSettings.ServerType.Pop3)
+        if (ims.serverType == TaskProcessor.Communicator.Tp_IncomingEMailSettings.Type.POP3)
         {
           var popwrkMFL = new POP3_MessageInfoList_DataExchange
           {
-            authentication = ims.authentication,
+            authentication = (EImapAuthentication)ims.authentication,
             sAccessToken = oauth20AccessToken,
             sUserName = ims.userName,
             sPassword = ims.password,
@@ -173,17 +173,17 @@ namespace TaskLauncher
           };
 
           rc = tpImpl.GetPOP3MessageInfoList(ref popwrkMFL);
-          if (rc != RC.OK)
+          if (rc != RC.Ok)
             return rc;
 
           // An empty match list returns OK with rc already OK. The finally block then reports zero
           // messages and writes MessagesCount=0.
           if (popwrkMFL.messageInfoList.IsNullOrEmpty())
-            return RC.OK;
+            return RC.Ok;
 
           var popwrkFF = new POP3_Messages_DataExchange
           {
-            authentication = ims.authentication,
+            authentication = (EImapAuthentication)ims.authentication,
             sAccessToken = oauth20AccessToken,
             sUserName = ims.userName,
             sPassword = ims.password,
@@ -191,7 +191,7 @@ namespace TaskLauncher
             nServerPort = ims.port,
             ssl = ims.ResolveAutoSsl(),
             sOutFolder = ini.GetString("Query", "OutFolder"),
-            nOverwriteExistingFile = ExistingFileActions.GenerateUnique,
+            nOverwriteExistingFile = ExistingFileActions.CreateNewFile,
             mw = new MacrosWrapper { outFileNameTemplate = @"{SrcFileName}.{DstFileExt}" },
             filters = new MailInputFilters
             {
@@ -207,14 +207,14 @@ namespace TaskLauncher
             popwrkFF.saMessageUniqueIDs.Add(mi.sUniqueID);
 
           rc = tpImpl.GetPOP3Messages(ref popwrkFF);
-          if (rc == RC.OK)
+          if (rc == RC.Ok)
             mffd = popwrkFF.saOutFilesList;
         }
         else
         {
           var imapwrkML = new IMAP_MessagesList_DataExchange
           {
-            authentication = ims.authentication,
+            authentication = (EImapAuthentication)ims.authentication,
             sAccessToken = oauth20AccessToken,
             sUserName = ims.userName,
             sPassword = ims.password,
@@ -245,7 +245,7 @@ namespace TaskLauncher
               // A message matches if it contains any of these words.
               imapwrkML.saBodyContains = new CSearchParameter
               {
-                nConcatenationMode = EConcatenationMode.cmOr,
+                nConcatenationMode = EConcatenationMode.eOr,
                 saStrings = ims.hasTheWords
               };
               log.Info("\"hasTheWords\" present");
@@ -261,7 +261,7 @@ namespace TaskLauncher
               // A message is excluded only when it contains every one of these words.
               imapwrkML.saBodyNotContains = new CSearchParameter
               {
-                nConcatenationMode = EConcatenationMode.cmAnd,
+                nConcatenationMode = EConcatenationMode.eAnd,
                 saStrings = ims.doesntHaveWords
               };
               log.Info("\"doesntHaveWords\" present");
@@ -269,14 +269,14 @@ namespace TaskLauncher
           }
 
           rc = tpImpl.GetIMAPMessagesList(ref imapwrkML);
-          if (rc != RC.OK)
+          if (rc != RC.Ok)
             return rc;
 
           if (imapwrkML.messagesList.IsNullOrEmpty())
           {
             log.Info("no email(s) found");
             // rc is OK here, so the finally block still writes a result with a count of zero.
-            return RC.OK;
+            return RC.Ok;
           }
 
           /*
@@ -311,7 +311,7 @@ namespace TaskLauncher
 
           var imapwrkF = new IMAP_Messages_DataExchange
           {
-            authentication = ims.authentication,
+            authentication = (EImapAuthentication)ims.authentication,
             sAccessToken = oauth20AccessToken,
             sUserName = ims.userName,
             sPassword = ims.password,
@@ -320,7 +320,7 @@ namespace TaskLauncher
             nServerPort = ims.port,
             ssl = ims.ResolveAutoSsl(),
             sOutFolder = ini.GetString("Query", "OutFolder"),
-            nOverwriteExistingFile = ExistingFileActions.GenerateUnique,
+            nOverwriteExistingFile = ExistingFileActions.CreateNewFile,
             mw = new MacrosWrapper { outFileNameTemplate = @"{SrcFileName}.{DstFileExt}" },
             bKeepMessageUnread = ims.processedMarkAsRead == false || ims.failedMarkAsRead == false
           };
@@ -336,21 +336,6 @@ namespace TaskLauncher
               if (mi.bHasAttachment != hasAttachment)
                 continue;
             }
-            // A size of -1 turns the size filter off. A message whose length equals the size
-            // passes in either direction.
-            if (ims.size != -1)
-            {
-              if (ims.sizeGreatherThan)
-              {
-                if (mi.nLength < ims.size)
-                  continue;
-              }
-              else
-              {
-                if (mi.nLength > ims.size)
-                  continue;
-              }
-            }
             imapwrkF.saMessageUniqueIDs.Add(mi.sUniqueID);
           }
           // iLeft still holds the count after the date filter, so only a drop caused by this loop
@@ -362,27 +347,27 @@ namespace TaskLauncher
           }
 
           rc = tpImpl.GetIMAPMessages(ref imapwrkF);
-          if (rc == RC.OK)
+          if (rc == RC.Ok)
             mffd = imapwrkF.saOutFilesList;
         }
       }
       catch (Exception ex)
       {
         errorDetails += "\n" + ex.Message;
-        log.TryAppendFromTPHelperLog(RC.CoreError_CallingUnmanagedCode, true, "TP exception log:");
+        log.TryAppendFromTPHelperLog(RC.InternalError, true, "TP exception log:");
         isTPLogAppended = true;
-        return RC.CoreError_CallingUnmanagedCode;
+        return RC.InternalError;
       }
       finally
       {
-        if (rc == RC.OK)
+        if (rc == RC.Ok)
         {
           if (!mffd.IsNullOrEmpty())
             con.Ok(string.Format("Ok; {0} message(s) received\n", mffd.Count));
           else
             con.Ok("Ok\n");
 
-          ini.Clear();
+          ini.ClearSections();
           ini.SetInt("Result", "Retcode", (int)rc);
           // mffd stays null when the download fails or nothing matched, so the count falls back to
           // 0.
@@ -391,8 +376,8 @@ namespace TaskLauncher
           {
             // File names and message IDs are written as parallel lists under the same F_ prefix.
             // The trailing argument sets the two lists apart.
-            ini.SetStringEntriesList(mffd.Select(x => x.m_sFileName).ToList(), "Query", "F_");
-            ini.SetStringEntriesList(mffd.Select(x => x.m_sMessageUniqueID).ToList(), "Query", "F_", 1);
+            ini.SetIndexedStrings(mffd.Select(x => x.m_sFileName).ToList(), "Query", "F_");
+            ini.SetIndexedStrings(mffd.Select(x => x.m_sMessageUniqueID).ToList(), "Query", "F_", 1);
           }
           result = ini.ToString();
         }
@@ -416,7 +401,7 @@ namespace TaskLauncher
     /// </summary>
     RC DoEMailMessagesAction(IniFile ini, ref string result, ref string errorDetails)
     {
-      var rc = (RC)RC.NotYetImplemented;
+      var rc = (RC)RC.NotImplemented;
       var isTPLogAppended = false;
 
       try
@@ -424,16 +409,16 @@ namespace TaskLauncher
         var ims = TaskProcessor.Communicator.Tp_IncomingEMailSettings.FromIni(ini, "IncomingEMail");
 
         string oauth20AccessToken;
-        if (TryGenerateOAuth20Token(ims, ref errorDetails, out oauth20AccessToken) != RC.OK)
+        if (TryGenerateOAuth20Token(ims, ref errorDetails, out oauth20AccessToken) != RC.Ok)
         {
-          return RC.CoreError_GenerateOAuth20Token_Failed;
+          return RC.ConnectFailed;
         }
 
-        if (ims.serverType == TaskProcessor.Communicator.Tp_IncomingEMailSettings.ServerType.Pop3)
+        if (ims.serverType == TaskProcessor.Communicator.Tp_IncomingEMailSettings.Type.POP3)
         {
           var wrk = new POP3_MessagesDelete_DataExchange
           {
-            authentication = ims.authentication,
+            authentication = (EImapAuthentication)ims.authentication,
             sAccessToken = oauth20AccessToken,
             sUserName = ims.userName,
             sPassword = ims.password,
@@ -462,7 +447,7 @@ namespace TaskLauncher
         {
           var wrk = new IMAP_MessagesActions_DataExchange
           {
-            authentication = ims.authentication,
+            authentication = (EImapAuthentication)ims.authentication,
             sAccessToken = oauth20AccessToken,
             sUserName = ims.userName,
             sPassword = ims.password,
@@ -486,11 +471,11 @@ namespace TaskLauncher
             // Mark-as-read can be combined with one other action. Delete and move are mutually
             // exclusive, and delete wins.
             if (pm.markAsRead)
-              ca.acts[EMessageAction.maMarkAsRead] = "";
+              ca.acts[EMessageAction.eMarkAsRead] = "";
             if (pm.action == TaskProcessor.Communicator.Tp_IncomingEMailSettings.PostProcessAction.Delete)
-              ca.acts[EMessageAction.maDelete] = "";
+              ca.acts[EMessageAction.eRemove] = "";
             else if (pm.action == TaskProcessor.Communicator.Tp_IncomingEMailSettings.PostProcessAction.Move)
-              ca.acts[EMessageAction.maMove] = pm.folder;
+              ca.acts[EMessageAction.eMoveToServersFolder] = pm.folder;
 
             wrk.msgsActions.Add(ca);
           }
@@ -502,17 +487,17 @@ namespace TaskLauncher
       catch (Exception ex)
       {
         errorDetails += "\n" + ex.Message;
-        log.TryAppendFromTPHelperLog(RC.CoreError_CallingUnmanagedCode, true, "TP exception log:");
+        log.TryAppendFromTPHelperLog(RC.InternalError, true, "TP exception log:");
         isTPLogAppended = true;
-        return RC.CoreError_CallingUnmanagedCode;
+        return RC.InternalError;
       }
       finally
       {
-        if (rc == RC.OK)
+        if (rc == RC.Ok)
         {
           con.Ok("Ok\n");
 
-          ini.Clear();
+          ini.ClearSections();
           ini.SetInt("Result", "Retcode", (int)rc);
           result = ini.ToString();
         }
@@ -536,7 +521,7 @@ namespace TaskLauncher
     /// </summary>
     RC CheckSmtpSettings(IniFile ini, ref string result, ref string errorDetails)
     {
-      var rc = (RC)RC.NotYetImplemented;
+      var rc = (RC)RC.NotImplemented;
       var isTPLogAppended = false;
 
       try
@@ -546,16 +531,15 @@ namespace TaskLauncher
         var wrk = new SMTP_SendMessages_DataExchange
         {
           sServerName = ssets.server,
-          ssl = ssets.ResolveAutoSsl(),
-          authentication = ssets.authentication,
+          ssl = (ITaskProc.SslMode)ssets.ResolveAutoSsl(),
+          authentication = (ESmtpAuthentication)ssets.authentication,
           nServerPort = ssets.port,
-          timeout = ssets.timeout,
           sUserName = ssets.userName,
           sPassword = ssets.password
         };
 
         rc = tpImpl.CheckSMTPConnection(ref wrk);
-        if (rc != RC.OK)
+        if (rc != RC.Ok)
         {
           if (!errorDetails.IsEmpty())
             errorDetails += "\n";
@@ -565,16 +549,16 @@ namespace TaskLauncher
       catch (Exception ex)
       {
         errorDetails += "\n" + ex.Message;
-        log.TryAppendFromTPHelperLog(RC.CoreError_CallingUnmanagedCode, true, "TP exception log:");
+        log.TryAppendFromTPHelperLog(RC.InternalError, true, "TP exception log:");
         isTPLogAppended = true;
-        return RC.CoreError_CallingUnmanagedCode;
+        return RC.InternalError;
       }
 
-      if (rc == RC.OK)
+      if (rc == RC.Ok)
       {
         con.Ok("Ok\n");
 
-        ini.Clear();
+        ini.ClearSections();
         ini.SetInt("Result", "Retcode", (int)rc);
         result = ini.ToString();
       }

@@ -31,10 +31,9 @@ namespace TaskLauncher
 		        var dx = new ITaskProc.SMTP_SendMessages_DataExchange
                 {
                     sServerName = rrs.server,
-                    ssl = rrs.ResolveAutoSsl(),
-                    authentication = rrs.authentication,
+                    ssl = (ITaskProc.SslMode)rrs.ResolveAutoSsl(),
+                    authentication = (ITaskProc.ESmtpAuthentication)rrs.authentication,
                     nServerPort = rrs.port,
-                    timeout = rrs.timeout,
                     sUserName = rrs.userName,
                     sPassword = rrs.password,
 
@@ -49,10 +48,9 @@ namespace TaskLauncher
                         {
                             targets = new List<ITaskProc.CMailMSGAddress>(),
                             sSubject = rrs.subject,
-                            sMessageBody = rrs.body,
-                            bodyInTextFormat = rrs.bodyInTextFormat,
-                            sMessageBodyFilePath = rrs.body_textOrHtmlFilepath,
-                            saAttachments = ini.GetStringEntriesList("Attachments",  @"F_")
+                            sMessageTXTBody = rrs.body,
+                            sMessageFilePath = rrs.body_textOrHtmlFilepath,
+                            saAttachments = ini.GetIndexedStrings("Attachments",  @"F_")
                         }
                     }
                 }; // SMTP_SendMessages_DataExchange
@@ -70,7 +68,7 @@ namespace TaskLauncher
 		        }
 
 		        rc = tpImpl.SendSMTPMessages(ref dx);
-		        if (rc != RC.RC_SUCCESS)
+		        if (rc != RC.Ok)
 		        {
 			        // A newline is added only when errorDetails already holds text, so a first
 			        // message has no leading blank line.
@@ -84,17 +82,17 @@ namespace TaskLauncher
             catch (Exception exi)
             {
                 errorDetails += "\n" + exi.Message;
-                log.TryAppendFromTPHelperLog(RC.CORE_UNKNOWN_EXCEPTION, true, "TP exception log:");
+                log.TryAppendFromTPHelperLog(RC.InternalError, true, "TP exception log:");
                 isTPHelpersFault = true;
-                return RC.CORE_UNKNOWN_EXCEPTION;
+                return RC.InternalError;
             }
 
-	        if (rc == RC.RC_SUCCESS)
+	        if (rc == RC.Ok)
 	        {
 		        con.Ok("Ok\n");
 		        // The reply holds only the Retcode, because the query ini is cleared before the
 		        // result is written.
-		        ini.Clear();
+		        ini.ClearSections();
 		        ini.SetInt("Result", "Retcode", (int)rc);
 		        result = ini.ToString();
 	        }
@@ -116,9 +114,9 @@ namespace TaskLauncher
             // result is written only on RC_SUCCESS. For all-skipped or error codes, the caller's
             // string is left unchanged.
             var rc = ExtractContent(ini, out extractedFiles);
-            if (rc == RC.RC_SUCCESS)
+            if (rc == RC.Ok)
             {
-                ini.Clear();
+                ini.ClearSections();
                 ini.SetInt("Result", "Retcode", (int)rc);
                 ini.SetInt("Result", "Files", extractedFiles.Count);
                 // Extracted paths are written as F_0 … F_{n-1}, alongside the Files count.
@@ -138,11 +136,11 @@ namespace TaskLauncher
             // it.
             RC rc = Ecw.ExtractContent(ini, ref extractedFiles);
             
-            if (rc == RC.RC_SUCCESS)
+            if (rc == RC.Ok)
             {
                 con.Ok(" Ok \n");
             }
-            else if (rc == RC.RC_ALL_ITEMS_SKIPPED)
+            else if (rc == RC.NoErr_NothingToDo)
             {
                 con.Warning(rc.GetDescription() + "\n");
             }
@@ -154,12 +152,12 @@ namespace TaskLauncher
             return rc;
         }
 
-        public RC ExtractContentToTempFolder(string filepath, List<string> srcPwd, out string tempFolder, out List<Archive.Entry> extractedFiles, List<string> extractIncludeMask = null, List<string> extractExcludeMask = null, SortAttachments sortAttachments = SortAttachments.Alphabetical, bool putMainDocFilenameBeforeItsAttachmentsInList = true)
+        public RC ExtractContentToTempFolder(string filepath, List<string> srcPwd, out string tempFolder, out List<Archive.Entry> extractedFiles, List<string> extractIncludeMask = null, List<string> extractExcludeMask = null, SortAttachments sortAttachments = SortAttachments.Name, bool putMainDocFilenameBeforeItsAttachmentsInList = true)
         {
             extractedFiles = null;
             // A new unique folder under tempFolderPath is created for each call. It is returned to
             // the caller and is not removed here.
-            tempFolder =  FSExtensions.GetUniqueFolder(tempFolderPath, "att", true);
+            tempFolder =  FSExtensions.GetUniqueFolderName(tempFolderPath, "att", true);
             
             var ini = new IniFile();
             ini.SetString("Query", "Filepath", filepath);
@@ -175,8 +173,8 @@ namespace TaskLauncher
 
             // A run where every item was skipped counts as success here, so extractedFiles may be
             // null or empty when this returns RC_SUCCESS.
-            return rc == RC.RC_ALL_ITEMS_SKIPPED
-                ? RC.RC_SUCCESS
+            return rc == RC.NoErr_NothingToDo
+                ? RC.Ok
                 : rc;
         }
 
@@ -195,13 +193,13 @@ namespace TaskLauncher
             ini.SetBool("Query", "ExtractAttachments", true);
             List<Archive.Entry> extractedFiles;
             var rc = ExtractContent(ini, out extractedFiles);
-            if (rc == RC.RC_SUCCESS)
+            if (rc == RC.Ok)
             {
                 // A successful extraction that yields no entries means the inner file was not
                 // present.
                 if (extractedFiles.IsNullOrEmpty())
                 {
-                    rc = RC.CORE_FILE_NOT_FOUND;
+                    rc = RC.FileNotFound;
                 }
                 else
                 {
@@ -211,8 +209,8 @@ namespace TaskLauncher
 
             // All-skipped is mapped to success, and then resultFilepath stays "", so callers must
             // check the path as well as the code.
-            return rc == RC.RC_ALL_ITEMS_SKIPPED
-                ? RC.RC_SUCCESS
+            return rc == RC.NoErr_NothingToDo
+                ? RC.Ok
                 : rc;
         }
 
@@ -220,11 +218,11 @@ namespace TaskLauncher
         {
             var filepath = ini.GetString("Query", "Filepath", "");
             if (filepath.IsNullOrEmpty())
-                return RC.CORE_MISSING_FILENAME;
+                return RC.BadFilename;
 
             var dx = new ITaskProc.GetInfo_DataExchange(null) {
                                         sFile = filepath,
-                                        nMode = ITaskProc.EGetInfoMode.GIM_GET_BOOKMARK_LIST,
+                                        nMode = ITaskProc.EGetInfoMode.GetBookmarkList,
                                         jobIniFile = ini
                                     };
             con.Print("Get bookmark list: " + filepath + "\n", 0xFFFFFFFF, 0xFF000000);
@@ -236,15 +234,15 @@ namespace TaskLauncher
             catch (Exception exi)
             {
                 errorDetails += "\n" + exi.Message;
-                log.TryAppendFromTPHelperLog(RC.CORE_UNKNOWN_EXCEPTION, true, "TP exception log:");
-                return RC.CORE_UNKNOWN_EXCEPTION;
+                log.TryAppendFromTPHelperLog(RC.InternalError, true, "TP exception log:");
+                return RC.InternalError;
             }
 
-            if (rc == RC.RC_SUCCESS)
+            if (rc == RC.Ok)
             {
                 con.Ok("Ok\n");
 
-                ini.Clear();
+                ini.ClearSections();
                 ini.SetInt("Result", "Retcode", (int)rc);
                 // Count is always written, as 0 when no bookmark list came back, so readers can
                 // rely on the key.
@@ -253,7 +251,7 @@ namespace TaskLauncher
                 else
                 {
                     ini.SetInt("Result", "Count", dx.bookmarkList.Count);
-                    ini.SetStringEntriesList(dx.bookmarkList, "Result", @"Bookmark_");
+                    ini.SetIndexedStrings(dx.bookmarkList, "Result", @"Bookmark_");
                 }
                 result = ini.ToString();
             }
@@ -289,15 +287,15 @@ namespace TaskLauncher
 
             var filepath = ini.GetString("Query", "Filepath", "");
             if (filepath.IsNullOrEmpty())
-                return RC.CORE_MISSING_FILENAME;
+                return RC.BadFilename;
 
             ide = new ITaskProc.GetInfo_DataExchange(null) {
                                         sFile = filepath,
-                                        nMode = ITaskProc.EGetInfoMode.GIM_GET_FILE_METADATA,
+                                        nMode = ITaskProc.EGetInfoMode.GetFileMetadata,
                                         jobIniFile = ini
                                     };
             con.Print("Get metadata: " + filepath + "\n", 0xFFFFFFFF, 0xFF000000);
-            var rc = RC.CORE_UNKNOWN_ERROR;
+            var rc = RC.UndefinedError;
             try
             {
                 rc = tpImpl.GetDocInfo(ref ide);
@@ -305,11 +303,11 @@ namespace TaskLauncher
             catch (Exception exi)
             {
                 errorDetails += "\n" + exi.Message;
-                log.TryAppendFromTPHelperLog(RC.CORE_UNKNOWN_EXCEPTION, true, "TP exception log:");
-                return RC.CORE_UNKNOWN_EXCEPTION;
+                log.TryAppendFromTPHelperLog(RC.InternalError, true, "TP exception log:");
+                return RC.InternalError;
             }
 
-            if (rc == RC.RC_SUCCESS)
+            if (rc == RC.Ok)
             {
                 con.Ok("Ok\n");
             }
@@ -326,7 +324,7 @@ namespace TaskLauncher
             result = null;
             ITaskProc.GetInfo_DataExchange ide;
             var rc = GetFileMetadata(ini, out ide, ref errorDetails);
-            if (rc == RC.RC_SUCCESS)
+            if (rc == RC.Ok)
             {
                 // metadataList is taken as returned and may be null or empty on success.
                 result = ide.metadataList;
@@ -345,11 +343,11 @@ namespace TaskLauncher
             // is read before the ini is cleared for the reply.
             var rc = GetFileMetadata(ini, out ITaskProc.GetInfo_DataExchange dx, ref errorDetails);
 
-            if (rc == RC.RC_SUCCESS)
+            if (rc == RC.Ok)
             {
                 // The query ini is reused for the reply. Clearing it keeps query keys out of the
                 // result text.
-                ini.Clear();
+                ini.ClearSections();
                 ini.SetInt("Result", "Retcode", (int)rc);
                 if (dx.metadataList.IsNullOrEmpty())
                     ini.SetInt("Result", "Count", 0);
@@ -359,7 +357,7 @@ namespace TaskLauncher
                     foreach (var md in dx.metadataList)
                     {
                         var mdt = ResolveMDT(md);
-                        if (mdt == MetadataType.PDF)
+                        if (mdt == MetadataType.Pdf)
                         {
                             var pdfMd = md as ITaskProc.FileMetadataPdf;
                             foreach (var it in pdfMd.info)
@@ -369,7 +367,7 @@ namespace TaskLauncher
                             }
                             continue;
                         }
-                        else if (mdt == MetadataType.MSG)
+                        else if (md is ITaskProc.FileMetadataMSG)
                         {
                             var msgMd = md as ITaskProc.FileMetadataMSG;
                             foreach (var it in msgMd.info)
@@ -384,12 +382,12 @@ namespace TaskLauncher
                         if (editExternaBinaries)
                         {
                             if (mdt == MetadataType.Exif)
-                                ini.LoadFromString(Encoding.Unicode.GetString(md.binaryData));
+                                ini.LoadFromResource(Encoding.Unicode.GetString(md.binaryData));
                             continue;
                         }
                         // An unrecognised type resolves to (MetadataType)(-1), which formats as
                         // the key "-1".
-                        ini.SetBlob("Result", $"{mdt}", md.binaryData);
+                        ini.SetBytes("Result", $"{mdt}", md.binaryData);
                     }
                 }
                 result = ini.ToString();
@@ -412,9 +410,9 @@ namespace TaskLauncher
             else if (obj.GetType() == typeof(ITaskProc.FileMetadataXmp))
                 return MetadataType.Xmp;
             else if (obj.GetType() == typeof(ITaskProc.FileMetadataPdf))
-                return MetadataType.PDF;
+                return MetadataType.Pdf;
             else if (obj.GetType() == typeof(ITaskProc.FileMetadataMSG))
-                return MetadataType.MSG;
+                return MetadataType.Unknown;
             // -1 is the marker for an unknown kind, and callers fall through to the blob branch
             // with it.
             return (MetadataType)(-1);
@@ -422,28 +420,28 @@ namespace TaskLauncher
 
         public RC AppendExtraBlankPage(string filepath)
         {
-            log.Info($"Try {nameof(AppendExtraBlankPage)}: " + LongPath.GetFileName(filepath));
+            log.Info($"Try {nameof(AppendExtraBlankPage)}: " + LongPath.GetFileNameOnly(filepath));
             if (filepath.IsNullOrEmpty())
-                return RC.CORE_MISSING_FILENAME;
+                return RC.BadFilename;
             FileType fileType;
             var rcTemp1 = fileInfo.GetFileType(filepath, out fileType);
             // A failed type lookup does not stop the operation. Only a type that was detected and
             // cannot be multipage is rejected.
-            if (rcTemp1 == RC.RC_SUCCESS && !FilesInfo.CanBeMultipage(fileType))
+            if (rcTemp1 == RC.Ok && !FilesInfo.CanBeMultipage(fileType))
             {
-                return RC.CORE_FILE_TYPE_INCOMPATIBLE;
+                return RC.UnsupportedFileType;
             }
 
             var pagesCount = Fiwr.FastGetPagesCount(filepath);
             // A page count of -1 is reported as a missing file, not as a separate error.
             if (pagesCount == -1)
-                return RC.CORE_MISSING_FILENAME;
+                return RC.BadFilename;
             
-            var rc = RC.CORE_UNKNOWN_ERROR;
+            var rc = RC.UndefinedError;
             var outFolder = "";
             try
             {
-                outFolder = FSExtensions.GetUniqueFolder(tempFolderPath, "aebp");
+                outFolder = FSExtensions.GetUniqueFolderName(tempFolderPath, "aebp");
                 var dx = new ITaskProc.Convert_DataExchange
                              {
                                  sFile = filepath,
@@ -472,27 +470,27 @@ namespace TaskLauncher
 
                                                                   }
                                                           },
-                                 helperID = ITaskProc.EHelperID.HELPER_MUPDF,
+                                 helperID = ITaskProc.EHelperID.PatagamesPdfium,
                                  SaveSettings = new ITaskProc.CPDFSaveSettings
                                  {
                                      sPageRange = "all",
-                                     nMultipageMode = ITaskProc.EMultipageMode.MPM_MERGE_MULTIPAGE,
+                                     nMultipageMode = ITaskProc.EMultipageMode.AsIs,
                                      sOutFolder = outFolder
                                  }
                              };
                 rc = tpImpl.ConvertFile(ref dx);
-                if (rc == RC.RC_SUCCESS && dx.saOutFilesList.IsNullOrEmpty())
+                if (rc == RC.Ok && dx.saOutFilesList.IsNullOrEmpty())
                 {
-                    rc = RC.CORE_OUT_FILE_NOT_FOUND;
+                    rc = RC.FileNotFound;
                 }
                 
-                if (rc == RC.RC_SUCCESS)
+                if (rc == RC.Ok)
                 {
                     // The original file is overwritten only after the conversion reported success
                     // and produced at least one output. Only the first output file is used.
-                    rc = FSExtensions.CopyFile(dx.saOutFilesList[0].m_sFileName, filepath, FSExtensions.CopyFileMode.Overwrite)
-                        ? RC.RC_SUCCESS
-                        : RC.CORE_FAILED_TO_COPY_FILE;
+                    rc = FSExtensions.TryCopyFile(dx.saOutFilesList[0].m_sFileName, filepath, FSExtensions.CopyCollisionMode.Overwrite)
+                        ? RC.Ok
+                        : RC.CopyFileFailed;
                 }
             }
             catch
@@ -503,7 +501,7 @@ namespace TaskLauncher
             {
                 // The temporary output folder is removed on every path, including failures.
                 // outFolder is still "" if GetUniqueFolder threw.
-                FSExtensions.DeleteFolder(outFolder);
+                FSExtensions.TryDeleteDirectory(outFolder);
                 log.Info($"{nameof(AppendExtraBlankPage)}: " + rc.GetDescription());
             }
 
@@ -516,7 +514,7 @@ namespace TaskLauncher
         {
             var filepath = ini.GetString("Query", "Filepath", "");
             if (filepath.IsNullOrEmpty())
-                return RC.CORE_MISSING_FILENAME;
+                return RC.BadFilename;
             // CheckBySign switches the request to the signature-check mode. Otherwise the plain
             // file-type query is used.
             var checkBySign = ini.GetBool("Query", "CheckBySign", false);
@@ -524,12 +522,12 @@ namespace TaskLauncher
             var dx = new ITaskProc.GetInfo_DataExchange(null) {
                                         sFile = filepath,
                                         nMode = checkBySign
-                                            ? ITaskProc.EGetInfoMode.GIM_CHECK_BY_SIGN
-                                            : ITaskProc.EGetInfoMode.GIM_GET_FILE_TYPE,
+                                            ? ITaskProc.EGetInfoMode.GetFileTypeBySignature
+                                            : ITaskProc.EGetInfoMode.GetFileTypeByExt,
                                         jobIniFile = ini
                                     };
             con.Print("Processing: " + filepath + "\n", 0xFFFFFFFF, 0xFF000000);
-            var rc = RC.RC_ERROR;
+            var rc = RC.Error;
             try
             {
                 rc = tpImpl.GetDocInfo(ref dx);
@@ -537,15 +535,15 @@ namespace TaskLauncher
             catch (Exception exi)
             {
                 errorDetails += "\n" + exi.Message;
-                log.TryAppendFromTPHelperLog(RC.CORE_UNKNOWN_EXCEPTION, true, "TP exception log:");
-                return RC.CORE_UNKNOWN_EXCEPTION;
+                log.TryAppendFromTPHelperLog(RC.InternalError, true, "TP exception log:");
+                return RC.InternalError;
             }
 
-            if (rc == RC.RC_SUCCESS)
+            if (rc == RC.Ok)
             {
                 con.Ok("Ok\n");
 
-                ini.Clear();
+                ini.ClearSections();
                 ini.SetInt("Result", "Retcode", (int)rc);
                 // The file type is reported as the numeric value of the enum.
                 ini.SetInt("Result", "FileType", (int)dx.nFileType);
@@ -560,13 +558,13 @@ namespace TaskLauncher
         RC GetFtpItemsList(Tp_FtpSettings fts, out List<string> list, ref string errorDetails)
         {
             list = null;
-            var rc = RC.CORE_UNKNOWN_ERROR;
+            var rc = RC.UndefinedError;
             List<ITaskProc.CFTPItemData> itemsList = null;
             try
             {
                 // SFTP receives the whole settings object in addition to the individual fields.
                 // The FTP branch always uses passive mode and does not accept all certificates.
-                if (fts.type == Tp_FtpSettings.ProtocolType.SFTP)
+                if (fts.type == Tp_FtpSettings.ServerType.SFTP)
                 {
                     var dx = new ITaskProc.SFTP_ItemsList_DataExchange
                     {
@@ -581,7 +579,7 @@ namespace TaskLauncher
                     // On failure, the engine's login details are appended to errorDetails before
                     // returning.
                     rc = tpImpl.GetSFTPItemsList(ref dx);
-                    if (rc != RC.RC_SUCCESS)
+                    if (rc != RC.Ok)
                     {
                         if (!String.IsNullOrEmpty(errorDetails))
                         {
@@ -601,14 +599,14 @@ namespace TaskLauncher
                         sUserName = fts.userName,
                         sPassword = fts.password,
                         nServerPort = fts.port,
-                        ssl = fts.sslMode,
+                        ssl = (ITaskProc.SslMode)fts.sslMode,
                         bSslAcceptAllCertificates = false,
-                        nTransferMode = ITaskProc.EFtpTransferMode.FM_PASSIVE,
+                        nTransferMode = ITaskProc.EFtpTransferMode.Stream,
                         sActualDir = fts.startFolder,
                         bRecurseSubFolders = fts.recurseSubFolders
                     };
                     rc = tpImpl.GetFTPItemsList(ref dx);
-                    if (rc != RC.RC_SUCCESS)
+                    if (rc != RC.Ok)
                     {
                         if (!String.IsNullOrEmpty(errorDetails))
                         {
@@ -624,14 +622,14 @@ namespace TaskLauncher
             catch (Exception exi)
             {
                 errorDetails += "\n" + exi.Message;
-                log.TryAppendFromTPHelperLog(RC.CORE_UNKNOWN_EXCEPTION, true, "TP exception log:");
-                return RC.CORE_UNKNOWN_EXCEPTION;
+                log.TryAppendFromTPHelperLog(RC.InternalError, true, "TP exception log:");
+                return RC.InternalError;
             }
             finally
             {
                 // The finally block also runs after the early returns inside try, so failures from
                 // either protocol branch are printed and logged here.
-                if (rc == RC.RC_SUCCESS)
+                if (rc == RC.Ok)
                 {
                     con.Ok("Ok\n");
                     if (!itemsList.IsNullOrEmpty())
@@ -645,22 +643,22 @@ namespace TaskLauncher
                         // gives Combine(Combine("/in","a"),"b.txt").
                         void Recurse(ITaskProc.CFTPItemData fid, string path1)
                         {
-                            if (fid.nType == ITaskProc.EFTPItemType.FIT_DIRECTORY)
+                            if (fid.nType == ITaskProc.EFTPItemType.isDirectory)
                             {
                                 if (fid.subitemsList != null)
                                 {
                                     // path1 is a by-value parameter, so extending it here only
                                     // affects this directory's subtree and not its siblings.
-                                    path1 = LongPath.Combine(path1, fid.sName);
+                                    path1 = LongPath.CombineTwo(path1, fid.sName);
                                     foreach (var subItem in fid.subitemsList)
                                     {
                                         Recurse(subItem, path1);
                                     }
                                 }
                             }
-                            else if (fid.nType == ITaskProc.EFTPItemType.FIT_FILE)
+                            else if (fid.nType == ITaskProc.EFTPItemType.isFile)
                             {
-                                path1 = LongPath.Combine(path1, fid.sName);
+                                path1 = LongPath.CombineTwo(path1, fid.sName);
                                 tl.Add(path1);
                             }
                         }
@@ -695,14 +693,14 @@ namespace TaskLauncher
         {
             var fts = Tp_FtpSettings.FromIni(ini, "Query");
             var rc = GetFtpItemsList(fts, out List<string> list, ref errorDetails);
-            if (rc == RC.RC_SUCCESS)
+            if (rc == RC.Ok)
             {
-                ini.Clear();
+                ini.ClearSections();
                 ini.SetInt("Result", "Retcode", (int)rc);
                 // Files is 0 when the listing succeeded but found no files, since list is null
                 // then.
                 ini.SetInt("Result", "Files", list?.Count ?? 0);
-                ini.SetStringEntriesList(list, "Result", @"F_");
+                ini.SetIndexedStrings(list, "Result", @"F_");
                 result = ini.ToString();
             }
             return rc;

@@ -12,7 +12,7 @@ using TaskProcessor.Communicator;
 using Utils;
 using static Utils.Win32;
 using static Utils.NativeMethods;
-using static Utils.XmlLogger;
+using static Logging.XmlLogWriter;
 using static Utils.FileType;
 using CaldaZa;
 
@@ -152,7 +152,7 @@ namespace TaskLauncher
 			}
 			else
 			{
-				PostMessage(ownerHWND, 1125, thisHWND, IntPtr.Zero);
+				PostMessage(ownerHWND, 1125, (int)thisHWND, 0);
 			}
 		}
 
@@ -161,20 +161,20 @@ namespace TaskLauncher
 		{
 			try
 			{
-				var oldOutput = log.RedirectOutputTo(log.NewRec_Fatal("TL.An unhandled exception occurred. TaskLauncher crashed"));
-				log.TryAppendFromTPHelperLog(RC.bUnknownError, true, "TP Crash log:");
+				var oldOutput = log.PushEntry(log.CreateFatal("TL.An unhandled exception occurred. TaskLauncher crashed"));
+				log.TryAppendFromTPHelperLog(RC.UndefinedError, true, "TP Crash log:");
 				var e = args.ExceptionObject as Exception;
 				if (e != null)
 				{
 					((IXLogger)log).Error(e.ToString());
 				}
-				log.RestoreOutput(oldOutput);
+				log.PopEntry(oldOutput);
 
 				if (!IsStandalone)
 				{
 					IniFile result = new IniFile();
-					result.SetInt(TLResult, RESULT_Retcode, (int)RC.bTaskProcessorCrash);
-					SendResultToOwner(result.ToString(), RC.bTaskProcessorCrash, true);
+					result.SetInt(TLResult, RESULT_Retcode, (int)RC.PluginTerminatedUnexpectedly);
+					SendResultToOwner(result.ToString(), RC.PluginTerminatedUnexpectedly, true);
 				}
 
 				tpImpl?.Release();
@@ -228,23 +228,23 @@ namespace TaskLauncher
 			// 1) Make a list of items to be downloaded
 
 			var rc = GetFtpItemsList(ftpSettings, out List<string> foundItemsList, ref errorDetails);
-			if (rc != RC.bSuccess)
+			if (rc != RC.Ok)
 				return rc;
 
 			if (foundItemsList.IsNullOrEmpty())
-				return RC.bSuccess;
+				return RC.Ok;
 
 			// 2) Filter items according to "include" and "exclude" masks
 
-			if (ftpSettings.HasIncludeMasks)
+			if (!ftpSettings.includeMasks.IsNullOrEmpty())
 			{
 				var newList = new List<string>();
 				foreach (var itemPath in foundItemsList)
 				{
-					string item = LongPath.GetFileName(itemPath);
+					string item = LongPath.GetFileNameOnly(itemPath);
 					foreach (var mask in ftpSettings.includeMasks)
 					{
-						if (item.IsMatchFilenameWithWildCards(mask))
+						if (FSExtensions.IsWildcardMatch(item, mask))
 						{
 							newList.Add(itemPath);
 							break;
@@ -253,21 +253,21 @@ namespace TaskLauncher
 				}
 
 				if (newList.IsNullOrEmpty())
-					return RC.bSuccess;
+					return RC.Ok;
 
 				foundItemsList = newList;
 			}
 
-			if (ftpSettings.HasExcludeMasks)
+			if (!ftpSettings.excludeMasks.IsNullOrEmpty())
 			{
 				var newList = new List<string>();
 				foreach (var itemPath in foundItemsList)
 				{
-					string item = LongPath.GetFileName(itemPath);
+					string item = LongPath.GetFileNameOnly(itemPath);
 					bool excluded = false;
 					foreach (var mask in ftpSettings.excludeMasks)
 					{
-						if (item.IsMatchFilenameWithWildCards(mask))
+						if (FSExtensions.IsWildcardMatch(item, mask))
 						{
 							excluded = true;
 							break;
@@ -278,7 +278,7 @@ namespace TaskLauncher
 				}
 
 				if (newList.IsNullOrEmpty())
-					return RC.bSuccess;
+					return RC.Ok;
 
 				foundItemsList = newList;
 			}
@@ -286,12 +286,12 @@ namespace TaskLauncher
 			List<ITaskProc.CFileData> saOutFilesList = null;
 			try
 			{
-				var traversalMode = ITaskProc.ETraversalMode.None;
+				var traversalMode = ITaskProc.ETraversalMode.NonRecursive;
 				var transferMethod = ftpSettings.moveFiles ? ITaskProc.ETransferMethod.Move : ITaskProc.ETransferMethod.Copy;
 				var keepOriginalSubfolders = ftpSettings.keepOriginalSubfolders;
-				var nMoveMode = ftpSettings.deleteEmptySubfolders ? ITaskProc.EMoveMode.CheckSrcDiskFreeSpace : ITaskProc.EMoveMode.IgnoreSrcDiskFreeSpace;
+				var nMoveMode = ftpSettings.deleteEmptySubfolders ? ITaskProc.EMoveMode.All : ITaskProc.EMoveMode.FilesOnly;
 
-				if (ftpSettings.type == Tp_FtpSettings.ProtocolType.SFTP)
+				if (ftpSettings.type == Tp_FtpSettings.ServerType.SFTP)
 				{
 					var itemsIn = new ITaskProc.SFTP_Items_DataExchange
 					{
@@ -315,16 +315,16 @@ namespace TaskLauncher
 							sMaskToFindItems = item.Replace(@"\", "/"),
 							nTransferMethod = transferMethod,
 							nTraversalMode = traversalMode,
-							nOverwriteExistingFile = ftpSettings.existingFileMode
+							nOverwriteExistingFile = (ITaskProc.ExistingFileActions)ftpSettings.existingFileMode
 						};
 						if (keepOriginalSubfolders)
-							ci.sOutFolder = LongPath.Join(itemsIn.sOutFolder, LongPath.GetDirectoryName(item));
+							ci.sOutFolder = LongPath.CombineTwo(itemsIn.sOutFolder, LongPath.GetParentDirectory(item));
 
 						itemsIn.itemsList.Add(ci);
 					}
 
 					rc = tpImpl.GetSFTPItems(ref itemsIn);
-					if (rc != RC.bSuccess)
+					if (rc != RC.Ok)
 						return rc;
 
 					saOutFilesList = itemsIn.saOutFilesList;
@@ -340,16 +340,15 @@ namespace TaskLauncher
 						sPassword = ftpSettings.password,
 						nServerPort = ftpSettings.port,
 
-						ssl = ftpSettings.sslMode,
+						ssl = (ITaskProc.SslMode)ftpSettings.sslMode,
 						bSslAcceptAllCertificates = false,
-						nTransferMode = ITaskProc.EFtpTransferMode.Binary,
+						nTransferMode = ITaskProc.EFtpTransferMode.Stream,
 
 						sOutFolder = ini.GetString(TLQuery, "OutFolder", ""),
 
 						// What to download
 						itemsList = new List<ITaskProc.CFTPItem>(),
 						nMoveMode = nMoveMode,
-						deleteEmptySubfolders = ftpSettings.deleteEmptySubfolders,
 					};
 					foreach (var item in foundItemsList)
 					{
@@ -358,16 +357,16 @@ namespace TaskLauncher
 							sMaskToFindItems = item.Replace(@"\", "/"),
 							nTransferMethod = transferMethod,
 							nTraversalMode = traversalMode,
-							nOverwriteExistingFile = ftpSettings.existingFileMode
+							nOverwriteExistingFile = (ITaskProc.ExistingFileActions)ftpSettings.existingFileMode
 						};
 						if (keepOriginalSubfolders)
-							ci.sOutFolder = LongPath.Join(itemsIn.sOutFolder, LongPath.GetDirectoryName(item));
+							ci.sOutFolder = LongPath.CombineTwo(itemsIn.sOutFolder, LongPath.GetParentDirectory(item));
 
 						itemsIn.itemsList.Add(ci);
 					}
 				
 					rc = tpImpl.GetFTPItems(ref itemsIn);
-					if (rc != RC.bSuccess)
+					if (rc != RC.Ok)
 						return rc;
 
 					saOutFilesList = itemsIn.saOutFilesList;
@@ -376,22 +375,22 @@ namespace TaskLauncher
 			catch (Exception e)
 			{
 				errorDetails += $"\n{e.Message}";
-				log.TryAppendFromTPHelperLog(RC.bTaskProcessorCrash, true, "TP exception log:");
-				rc = RC.bTaskProcessorCrash;
-				return RC.bTaskProcessorCrash;
+				log.TryAppendFromTPHelperLog(RC.PluginTerminatedUnexpectedly, true, "TP exception log:");
+				rc = RC.PluginTerminatedUnexpectedly;
+				return RC.PluginTerminatedUnexpectedly;
 			}
 			finally
 			{
-				if (rc == RC.bSuccess)
+				if (rc == RC.Ok)
 				{
 					con.Ok($"Ok. Downloaded: {saOutFilesList.Count} file(s)\n");
 					log.TryAppendFromTPHelperLog(rc, true);
 
-					ini.Clear();
+					ini.ClearSections();
 						
 					ini.SetInt(TLResult, RESULT_Retcode, (int)rc);
 					ini.SetInt(TLResult, RESULT_Files, saOutFilesList.Count);
-					ini.SetStringEntriesList(saOutFilesList.Select(x => x.m_sFileName).ToList(), TLResult, RESULT_F_);
+					ini.SetIndexedStrings(saOutFilesList.Select(x => x.m_sFileName).ToList(), TLResult, RESULT_F_);
 
 					result = ini.ToString();
 				}
@@ -407,7 +406,7 @@ namespace TaskLauncher
 
 		public virtual RC UploadFilesToFtp(IniFile ini, ref string result, ref string errorDetails)
 		{
-			RC rc = RC.bUploadingToFtpFailed;
+			RC rc = RC.FtpError;
 			List<ITaskProc.CFTPUploadItem> saOutFilesList = null;
 			var ftpSettings = Tp_FtpSettings.FromIni(ini, TLQuery);
 			try
@@ -429,11 +428,11 @@ namespace TaskLauncher
 				// Проверярем список на наличие файлов для выгрузки
 				if (filesToUpload.IsNullOrEmpty())
 				{
-					return RC.bCommunicatorMissedFiles;
+					return RC.FilesNotFound;
 				}
 
 				// Заполняем стстуру данных для выгрузки файлов на FTP
-				if (ftpSettings.type == Tp_FtpSettings.ProtocolType.SFTP)
+				if (ftpSettings.type == Tp_FtpSettings.ServerType.SFTP)
 				{
 					var itemsIn = new ITaskProc.SFTP_UploadItems_DataExchange
 					{
@@ -454,7 +453,7 @@ namespace TaskLauncher
 								fullOutPath = "/";
 							else
 							{
-								if (!fullOutPath.EndsWith('/'))
+								if (!fullOutPath.EndsWithChar('/'))
 									fullOutPath += "/";
 							}
 							fullOutPath += item.subfolder;
@@ -464,15 +463,15 @@ namespace TaskLauncher
 						{
 							sMaskToFindLocalItems = item.filepath,
 							sDirOnServer = fullOutPath,
-							nOverwriteExistingFile = ftpSettings.existingFileMode,
+							nOverwriteExistingFile = (ITaskProc.ExistingFileActions)ftpSettings.existingFileMode,
 
 							nTransferMethod = ITaskProc.ETransferMethod.Copy,
-							nTraversalMode = ITaskProc.ETraversalMode.None
+							nTraversalMode = ITaskProc.ETraversalMode.NonRecursive
 						});
 					}
 
 					rc = tpImpl.UploadSFTPItems(ref itemsIn);
-					if (rc != RC.bSuccess)
+					if (rc != RC.Ok)
 					{
 						if (!errorDetails.IsEmpty())
 							errorDetails += "\n";
@@ -491,9 +490,9 @@ namespace TaskLauncher
 						sPassword = ftpSettings.password,
 						nServerPort = ftpSettings.port,
 
-						ssl = ftpSettings.sslMode,
+						ssl = (ITaskProc.SslMode)ftpSettings.sslMode,
 						bSslAcceptAllCertificates = false,
-						nTransferMode = ITaskProc.EFtpTransferMode.Binary,
+						nTransferMode = ITaskProc.EFtpTransferMode.Stream,
 
 						itemsList = new List<ITaskProc.CFTPUploadItem>()
 					};
@@ -507,7 +506,7 @@ namespace TaskLauncher
 								fullOutPath = "/";
 							else
 							{
-								if (!fullOutPath.EndsWith('/'))
+								if (!fullOutPath.EndsWithChar('/'))
 									fullOutPath += "/";
 							}
 							fullOutPath += item.subfolder;
@@ -517,15 +516,15 @@ namespace TaskLauncher
 						{
 							sMaskToFindLocalItems = item.filepath,
 							sDirOnServer = fullOutPath,
-							nOverwriteExistingFile = ftpSettings.existingFileMode,
+							nOverwriteExistingFile = (ITaskProc.ExistingFileActions)ftpSettings.existingFileMode,
 
 							nTransferMethod = ITaskProc.ETransferMethod.Copy,
-							nTraversalMode = ITaskProc.ETraversalMode.None
+							nTraversalMode = ITaskProc.ETraversalMode.NonRecursive
 						});
 					}
 
 					rc = tpImpl.UploadFTPItems(ref itemsIn);
-					if (rc != RC.bSuccess)
+					if (rc != RC.Ok)
 					{
 						if (!errorDetails.IsEmpty())
 							errorDetails += "\n";
@@ -539,20 +538,20 @@ namespace TaskLauncher
 			catch (Exception e)
 			{
 				errorDetails += $"\n{e.Message}";
-				log.TryAppendFromTPHelperLog(RC.bTaskProcessorCrash, true, "TP exception log:");
-				return RC.bTaskProcessorCrash;
+				log.TryAppendFromTPHelperLog(RC.PluginTerminatedUnexpectedly, true, "TP exception log:");
+				return RC.PluginTerminatedUnexpectedly;
 			}
 			finally
 			{
-				if (rc == RC.bSuccess)
+				if (rc == RC.Ok)
 				{
 					con.Ok($"Ok\n");
 				
-					ini.Clear();
+					ini.ClearSections();
 						
 					ini.SetInt(TLResult, RESULT_Retcode, (int)rc);
 					ini.SetInt(TLResult, RESULT_Files, saOutFilesList.Count);
-					ini.SetStringEntriesList(saOutFilesList.Select(x => x.sMaskToFindLocalItems).ToList(), TLQuery, RESULT_F_);
+					ini.SetIndexedStrings(saOutFilesList.Select(x => x.sMaskToFindLocalItems).ToList(), TLQuery, RESULT_F_);
 				
 					result = ini.ToString();
 				}
@@ -571,7 +570,7 @@ namespace TaskLauncher
 		{
 			try
 			{
-				if (ini.EntryExists(TLInterface, "SwitchVisibility"))
+				if (ini.HasValue(TLInterface, "SwitchVisibility"))
 				{
 					if (!tlapp.IsMainWindowVisible)
 					{
@@ -599,36 +598,36 @@ namespace TaskLauncher
 		{
 			var path = ini.GetString(TLQuery, QUERY_Filepath);
 			if (path.IsNullOrEmpty())
-				return RC.bInvalidQueryParam;
+				return RC.InvalidParameter;
 			con.Print("GetDocumentPreview: " + path + "\n", 0xFFFFFFFF, 0xFF000000);
 
 			var subIni = new IniFile();
 
 			subIni.SetString(TLQuery, QUERY_Verb, VERB_ConvertFile);
 			subIni.SetString(TLQuery, QUERY_Filepath, path);
-			subIni.CopyEntryFrom(ini, TLQuery, QUERY_OutFolder);
+			subIni.CopyKey(ini, TLQuery, QUERY_OutFolder);
 
-			subIni.SetFileType(TLQuery, QUERY_OutFormat, fileInfo, FileType.ofPng);
-			subIni.SetInt(TLQuery, QUERY_ExistingFileActions, (int)ExistingFileActions.Overwrite);
-			subIni.CopyEntryFrom(ini, TLQuery, QUERY_OutFileNameTemplate);
+			subIni.SetFileType(TLQuery, QUERY_OutFormat, fileInfo, FileType.Png, 0);
+			subIni.SetInt(TLQuery, QUERY_ExistingFileActions, (int)ITaskProc.ExistingFileActions.Overwrite);
+			subIni.CopyKey(ini, TLQuery, QUERY_OutFileNameTemplate);
 			subIni.SetString(TLQuery, QUERY_PageRange, "1");
 			subIni.SetInt(TLQuery, QUERY_RasterizationResolution, 96);
-			subIni.CopyEntryFrom(ini, TLQuery, QUERY_SrcPwd);
+			subIni.CopyKey(ini, TLQuery, QUERY_SrcPwd);
 			subIni.SetInt(TLQuery, QUERY_ConvertAttachments, 0);
 
-			subIni.Add(ini.Clone("EditOper_"), true);
-			subIni.Add(ini.Clone("OutFormat_"), true);
+			subIni.MergeFrom(ini.CloneFiltered("EditOper_"), true);
+			subIni.MergeFrom(ini.CloneFiltered("OutFormat_"), true);
 
 			var imjobs = new List<string>();
 			var rc = ConvertFile(subIni, imjobs, ref errorDetails, out List<Archive.Entry> __ /* unimportant */);
 
-			if (rc == RC.bSuccess && imjobs.IsEmpty())
-				rc = RC.bCommunicatorMissedFiles;
+			if (rc == RC.Ok && imjobs.IsEmpty())
+				rc = RC.FilesNotFound;
 
-			if (rc == RC.bSuccess)
+			if (rc == RC.Ok)
 			{
 				con.Ok("Ok\n");
-				ini.Clear();
+				ini.ClearSections();
 
 				ini.SetInt(TLResult, RESULT_Retcode, (int)rc);
 				ini.SetString(TLResult, RESULT_Filepath, imjobs[0]);
@@ -644,7 +643,7 @@ namespace TaskLauncher
 
 		RC RunJob(string job, out string p_errorDetails)
 		{
-			RC rc = RC.bTLCrash;
+			RC rc = RC.PluginTerminatedUnexpectedly;
 			string result = "";
 			var errorDetails = "";
 			string guiReport = "";
@@ -657,7 +656,7 @@ namespace TaskLauncher
 			catch (Exception e)
 			{
 				errorDetails += $"\n{e}";
-				rc = RC.bTLCrash;
+				rc = RC.PluginTerminatedUnexpectedly;
 			}
 			finally
 			{
@@ -668,24 +667,24 @@ namespace TaskLauncher
 						IniFile r = new IniFile();
 						r.SetInt(TLResult, RESULT_Retcode, (int)rc);
 						if (!errorDetails.IsNullOrEmpty())
-							r.SetBlob(TLResult, RESULT_ErrorDetails, errorDetails.ToUtf16ByteArray());
+							r.SetBytes(TLResult, RESULT_ErrorDetails, errorDetails.ToUnicodeBytes());
 
 						if (!guiReport.IsNullOrEmpty())
-							r.SetBlob(TLResult, "DebugMsg", guiReport.ToUtf16ByteArray());
+							r.SetBytes(TLResult, "DebugMsg", guiReport.ToUnicodeBytes());
 
 						result = r.ToString();
 					}
 
-					else if (rc != RC.bSuccess && !errorDetails.IsNullOrEmpty())
+					else if (rc != RC.Ok && !errorDetails.IsNullOrEmpty())
 					{
-						IniFile r = IniFile.FromString(result) ?? new IniFile();
-						if (r.EntryExists(TLResult, RESULT_ErrorDetails))
+						IniFile r = IniFile.FromResource(result) ?? new IniFile();
+						if (r.HasValue(TLResult, RESULT_ErrorDetails))
 						{
-							var old = r.GetBlobRef(TLResult, RESULT_ErrorDetails)?.ToUnicodeString();
-							r.SetBlob(TLResult, RESULT_ErrorDetails, ((old ?? "") + "\n" + errorDetails).ToUtf16ByteArray());
+							var old = r.GetBytes(TLResult, RESULT_ErrorDetails)?.FromUnicodeBytes();
+							r.SetBytes(TLResult, RESULT_ErrorDetails, ((old ?? "") + "\n" + errorDetails).ToUnicodeBytes());
 						}
 						else
-							r.SetBlob(TLResult, RESULT_ErrorDetails, errorDetails.ToUtf16ByteArray());
+							r.SetBytes(TLResult, RESULT_ErrorDetails, errorDetails.ToUnicodeBytes());
 						result = r.ToString();
 					}
 
@@ -732,34 +731,34 @@ namespace TaskLauncher
 
 					switch (cbData.ps)
 					{
-					case ITaskProc.CDataCallback.EProcStage._2_BeginDoc:
+					case ITaskProc.CDataCallback.EProcStage.BeginDoc:
 						res.SetBool("Callback", "BeginDoc", true);
 						break;
-					case ITaskProc.CDataCallback.EProcStage._5_EndDoc:
+					case ITaskProc.CDataCallback.EProcStage.EndDoc:
 						res.SetBool("Callback", "EndDoc", true);
 						break;
-					case ITaskProc.CDataCallback.EProcStage._4_DoGrain:
+					case ITaskProc.CDataCallback.EProcStage.InProcess:
 						if (!cbData.grains.IsNullOrEmpty())
 						{
 							var currGrain = cbData.grains[grain];
 
 							decimal total = currGrain.nTotal == 0 ? 1 : currGrain.nTotal;
-							decimal pos = currGrain.bProgressIsValid ? (decimal)currGrain.nActual / total : -1;
-							res.SetFloat("Callback", "Pos", pos);
+							decimal pos = (bool)currGrain.bProgressIsValid ? (decimal)currGrain.nActual / total : -1;
+							res.SetDecimal("Callback", "Pos", pos);
 							res.SetInt("Callback", "Pid", (int)currGrain.pid);
 						}
 						else
 						{
-							res.SetFloat("Callback", "Pos", -1);
+							res.SetDecimal("Callback", "Pos", -1);
 							res.SetInt("Callback", "Pid", -1);
 						}
 						break;
-					case ITaskProc.CDataCallback.EProcStage._3_DoEditAppOnDocument:
-						res.SetFloat("Callback", "Pos", 0);
+					case ITaskProc.CDataCallback.EProcStage.StartGrain:
+						res.SetDecimal("Callback", "Pos", 0);
 						break;
 					}
 
-					SendResultToOwner(res.ToString(), RC.bContinue, false);
+					SendResultToOwner(res.ToString(), RC.NoErr_CallbackData, false);
 				}
 			}
 

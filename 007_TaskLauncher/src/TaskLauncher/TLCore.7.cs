@@ -4,7 +4,6 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
-using TaskLauncher.TaskProcessor.Communicator;
 using TaskProcessor.Communicator;
 using Utils;
 
@@ -21,10 +20,10 @@ namespace TaskLauncher
 		private Utils.RC Call_TaskProcessor(string job, ref string result, ref string errorDetails, ref string debugMsg, out bool closeTL)
 		{
 			closeTL = false;
-			Utils.IniFile ini = new Utils.IniFile();
-			if (!ini.LoadFromString(job))
+			IniFile ini = new IniFile();
+			if (!ini.LoadFromResource(job))
 			{
-				return 1231976016u;
+				return RC.InvalidParameter;
 			}
 			// The first script received only initializes the task processor and is not run as a
 			// job.
@@ -43,7 +42,7 @@ namespace TaskLauncher
 			{
 				try
 				{
-					string uniqueFilepath = Utils.FSExtensions.GetUniqueFilepath(this.tempFolderPath, "script", "tscript");
+					string uniqueFilepath = FSExtensions.GetUniqueFileName(this.tempFolderPath, "script", "tscript");
 					File.WriteAllText(uniqueFilepath, job);
 					Process.Start("notepad.exe", uniqueFilepath);
 				}
@@ -52,17 +51,17 @@ namespace TaskLauncher
 				}
 			}
 			int handledSections = 0;
-			if (ini.SectionExists("LoadingSettings"))
+			if (ini.HasSection("LoadingSettings"))
 			{
 				this.SetLoadingSettings(ini);
 				handledSections++;
 			}
-			if (ini.SectionExists("ConvertSettings"))
+			if (ini.HasSection("ConvertSettings"))
 			{
 				Utils.RC result2 = this.SetConvertSettings(ini, ref result, ref errorDetails);
 				// A settings-only script returns right after applying its settings. When it also
 				// has a Query section, processing goes on into the job dispatch below.
-				if (!ini.SectionExists("Query"))
+				if (!ini.HasSection("Query"))
 				{
 					return result2;
 				}
@@ -72,9 +71,9 @@ namespace TaskLauncher
 			if (!this.log.Setup(out string setupError, out string logFilepath))
 			{
 				errorDetails += string.Format("{0}\nFilepath: {1}", setupError, logFilepath);
-				return 1179209541u;
+				return RC.FileIOError;
 			}
-			if (ini.SectionExists("Interface"))
+			if (ini.HasSection("Interface"))
 			{
 				this.Interface(ini);
 				handledSections++;
@@ -92,16 +91,16 @@ namespace TaskLauncher
 					text = "Combined";
 					flag = false;
 				}
-				string fileNameWithoutExtension = Utils.LongPath.GetFileNameWithoutExtension(text);
+				string fileNameWithoutExtension = LongPath.GetFileStem(text);
 				if (fileNameWithoutExtension.IsNullOrEmpty())
 				{
 					fileNameWithoutExtension = "Combined";
 					flag = false;
 				}
-				string text2 = Utils.LongPath.GetExtension(text);
+				string text2 = LongPath.GetFileExtension(text);
 				if (text2.IsNullOrEmpty())
 				{
-					Utils.FileType type = Utils.Func.GetFileType(ini, "Query", "OutFormat", this.fileInfo, 0u, Utils.FileType.TYPE_UNKNOWN);
+					Utils.FileType type = Utils.Func.GetFileType(ini, "Query", "OutFormat", this.fileInfo, 0, Utils.FileType.Unknown);
 					text2 = "." + this.fileInfo.GetFileExtensionByType(type, "ext");
 					flag = false;
 				}
@@ -120,7 +119,7 @@ namespace TaskLauncher
 			{
 				return val;
 			}
-			if (ini.EntryExists("Query", "Job", -1))
+			if (ini.HasValue("Query", "Job", -1))
 			{
 				List<string> jobs = ini.GetStringList("Query", "Job", null);
 				string finalOutFolder = ini.GetString("Query", "OutFolder", string.Empty, 0u);
@@ -133,13 +132,13 @@ namespace TaskLauncher
 					// Each job runs on a copy of its own section renamed to "Query", so the
 					// handlers read their settings from "Query" exactly as they do for a
 					// single-verb script; macro info is merged in from the parent script.
-					Utils.IniFile iniFile = ini.Clone(jobName);
+					IniFile iniFile = ini.CloneFiltered(jobName);
 					iniFile.RenameSection(jobName, "Query");
-					iniFile.Add(ini, "MacrosInfo", true);
+					iniFile.MergeSection(ini, "MacrosInfo", true);
 					foreach (string inputFile in inputFiles)
 					{
 						iniFile.SetString("Query", "Filepath", inputFile, 0u);
-						iniFile.CopyEntryFrom(ini, "Query", "ExistingFileActions");
+						iniFile.CopyKey(ini, "Query", "ExistingFileActions");
 						string outFolder;
 						// Every job but the last writes into a fresh temp folder, which is deleted
 						// after the chain; only the last job writes into the caller's OutFolder.
@@ -147,7 +146,7 @@ namespace TaskLauncher
 						// writes to the final folder.
 						if (jobName != jobs.Last())
 						{
-							outFolder = Utils.FSExtensions.GetUniqueFolder(this.tempFolderPath, "job-" + jobName, true);
+							outFolder = FSExtensions.GetUniqueFolderName(this.tempFolderPath, "job-" + jobName, true);
 							tempFolders.Add(outFolder);
 						}
 						else
@@ -164,22 +163,22 @@ namespace TaskLauncher
 							// them again.
 							if (jobName == jobs.First())
 							{
-								iniFile.Add(ini.Clone("EditOper_"), true);
-								iniFile.Add(ini.Clone("OutFormat_"), true);
+								iniFile.MergeFrom(ini.CloneFiltered("EditOper_"), true);
+								iniFile.MergeFrom(ini.CloneFiltered("OutFormat_"), true);
 							}
-							iniFile.Add(ini.Clone("FileInfo"), true);
+							iniFile.MergeFrom(ini.CloneFiltered("FileInfo"), true);
 							val = this.ConvertFile(iniFile, outFiles, ref errorDetails, out extractedEntries);
 							break;
 						case "AddWatermark":
-							iniFile.Add(ini.Clone("Watermark_"), true);
-							iniFile.CopyEntryFrom(ini, "Query", "MultipageType");
-							iniFile.CopyEntryFrom(ini, "Query", "InsertTo");
-							iniFile.CopyEntryFrom(ini, "Query", "CombineFile");
-							iniFile.Add(ini.Clone("OutFormat_"), true);
+							iniFile.MergeFrom(ini.CloneFiltered("Watermark_"), true);
+							iniFile.CopyKey(ini, "Query", "MultipageType");
+							iniFile.CopyKey(ini, "Query", "InsertTo");
+							iniFile.CopyKey(ini, "Query", "CombineFile");
+							iniFile.MergeFrom(ini.CloneFiltered("OutFormat_"), true);
 							val = this.AddWatermark(iniFile, ini, outFiles, ref errorDetails);
 							break;
 						default:
-							val = 1229288050u;
+							val = RC.InternalError;
 							this.con.Warning("Illegal job item: " + jobName + "\n");
 							break;
 						}
@@ -204,7 +203,7 @@ namespace TaskLauncher
 					// listed.
 					if (ini.GetBool("Query", "GetDetailedInfo", false, 0u) && !extractedEntries.IsNullOrEmpty())
 					{
-						Utils.IniFile iniFile2 = new Utils.IniFile();
+						IniFile iniFile2 = new IniFile();
 						iniFile2.SetInt("Result", "ExtractedFiles", extractedEntries.Count, 0u, null);
 						for (int i = 0; i < extractedEntries.Count; i++)
 						{
@@ -218,7 +217,7 @@ namespace TaskLauncher
 				}
 				foreach (string tempFolder in tempFolders)
 				{
-					this.log.Trace("TL.Delete temp folder: \"" + tempFolder.ShortenPathUsingMacros() + "\"\n");
+					this.log.Trace("TL.Delete temp folder: \"" + tempFolder.ToTempVariablePath() + "\"\n");
 					tempFolder.DeleteFolder();
 				}
 			}
@@ -332,15 +331,15 @@ namespace TaskLauncher
 					val = this.ConvertToCmyk(ini, ref result, ref errorDetails);
 					break;
 				case "CsScript":
-					val = 1433301830u;
+					val = RC.UnsupportedFeature;
 					break;
 				case "Restart":
-					val = 1347572337u;
+					val = RC.PluginRestartRequest;
 					break;
 				default:
 					// An unknown or empty Verb is still a success when the script carried
 					// LoadingSettings or Interface sections that were applied.
-					val = ((handledSections > 0) ? 0u : 1433301830u);
+					val = ((handledSections > 0) ? RC.Ok : RC.UnsupportedFeature);
 					break;
 				}
 			}
@@ -364,14 +363,14 @@ namespace TaskLauncher
 			if (memoryOverhead > this.leaksLimit)
 			{
 				this.log.Warning($"TL.Memory leaks limit exceeded: {Func.ByteSize2ShortString(memoryOverhead)} > {Func.ByteSize2ShortString(this.leaksLimit)}. TL will be reload");
-				Utils.IniFile iniFile3 = new Utils.IniFile();
+				IniFile iniFile3 = new IniFile();
 				if (!result.IsNullOrEmpty())
 				{
-					iniFile3.LoadFromString(result);
+					iniFile3.LoadFromResource(result);
 				}
 				iniFile3.SetInt("Result", "Retcode", (int)val, 0u, null);
 				result = iniFile3.ToString();
-				val = 1347572337u;
+				val = RC.PluginRestartRequest;
 			}
 			else if (memoryOverhead > 0)
 			{
@@ -380,17 +379,17 @@ namespace TaskLauncher
 			// The job counter counts every call, but a settings-loading script never triggers the
 			// job-count restart itself. As above, the real return code is kept in the result
 			// before the restart code replaces it.
-			if (++this.jobCount >= this.restartAfterJobs && !ini.SectionExists("LoadingSettings"))
+			if (++this.jobCount >= this.restartAfterJobs && !ini.HasSection("LoadingSettings"))
 			{
 				this.log.Warning($"TL.Maximum job count ({this.jobCount}) exceeded. TL will be reload\n");
-				Utils.IniFile iniFile4 = new Utils.IniFile();
+				IniFile iniFile4 = new IniFile();
 				if (!result.IsNullOrEmpty())
 				{
-					iniFile4.LoadFromString(result);
+					iniFile4.LoadFromResource(result);
 				}
 				iniFile4.SetInt("Result", "Retcode", (int)val, 0u, null);
 				result = iniFile4.ToString();
-				val = 1347572337u;
+				val = RC.PluginRestartRequest;
 			}
 			return val;
 		}
@@ -415,7 +414,7 @@ namespace TaskLauncher
 		/// </summary>
 		internal string GetOutFilesAsString_IfSuccess(List<string> commonOutFilesList)
 		{
-			Utils.IniFile iniFile = new Utils.IniFile();
+			IniFile iniFile = new IniFile();
 			iniFile.SetInt("Result", "Retcode", 0, 0u, null);
 			iniFile.SetInt("Result", "Files", commonOutFilesList.Count, 0u, null);
 			for (int i = 0; i < commonOutFilesList.Count; i++)
@@ -441,13 +440,13 @@ namespace TaskLauncher
 		{
 			// Lists every helper ID except HLP_UNKNOWN and those listed in disabledHelpers.
 			return (from ITaskProc.EHelperID x in Enum.GetValues(typeof(ITaskProc.EHelperID)).OfType<ITaskProc.EHelperID>()
-				where x != ITaskProc.EHelperID.HLP_UNKNOWN && !this.disabledHelpers.Contains(x)
+				where x != ITaskProc.EHelperID.Unknown && !this.disabledHelpers.Contains(x)
 				select x).ToList();
 		}
 
 		internal static bool IsAspose(ITaskProc.EHelperID hid)
 		{
-			if (hid == ITaskProc.EHelperID.HLP_ASPOSE || hid == ITaskProc.EHelperID.HLP_ASPOSE2)
+			if (hid == ITaskProc.EHelperID.AsposeWords || hid == ITaskProc.EHelperID.AsposeCells)
 			{
 				return true;
 			}
@@ -477,12 +476,12 @@ namespace TaskLauncher
 
 		internal Utils.RC GetFileType(string filepath, out Utils.FileType result, out bool wrongExtension)
 		{
-			result = Utils.FileType.TYPE_UNKNOWN;
+			result = Utils.FileType.Unknown;
 			wrongExtension = false;
 			string extLower = filepath.GetExtLower();
 			if (extLower == null)
 			{
-				return 1231976016u;
+				return RC.InvalidParameter;
 			}
 			// Extensions mapped in additionalExts are replaced by their mapped type and flagged as
 			// wrong. When the extension is unknown, the file content is probed and a match there
@@ -503,7 +502,7 @@ namespace TaskLauncher
 				wrongExtension = true;
 				return fileType;
 			}
-			return 1433880148u;
+			return RC.UnsupportedFileType;
 		}
 
 		private string ExpandMacro(string template, Utils.MacrosWrapper mw)
@@ -553,8 +552,8 @@ namespace TaskLauncher
 				this.con.Print("itestconf: Out folder: \"" + TaskLauncher.TpTest.OutFolder + "\", Sample folder: \"" + TaskLauncher.TpTest.SampleFolder + "\"\n");
 				return;
 			}
-			TaskLauncher.TpTest.OutFolder = argv[1].Trim("'");
-			TaskLauncher.TpTest.SampleFolder = argv[2].Trim("'");
+			TaskLauncher.TpTest.OutFolder = argv[1].Trim('\'');
+			TaskLauncher.TpTest.SampleFolder = argv[2].Trim('\'');
 			this.con.Print("set itest config: Out folder: \"" + TaskLauncher.TpTest.OutFolder + "\", Sample folder: \"" + TaskLauncher.TpTest.SampleFolder + "\"\n");
 		}
 
@@ -564,13 +563,13 @@ namespace TaskLauncher
 			{
 				return;
 			}
-			this.SetLoadingSettings(new Utils.IniFile());
+			this.SetLoadingSettings(new IniFile());
 			this.disableConsoleCallback = true;
 			new TaskLauncher.TpTest().TestAllMethods(argv);
 			this.disableConsoleCallback = false;
 		}
 
-		private Utils.RC AddWatermark(Utils.IniFile ini, ref string result, ref string errorDetails)
+		private Utils.RC AddWatermark(IniFile ini, ref string result, ref string errorDetails)
 		{
 			List<string> list = new List<string>();
 			Utils.RC num = this.AddWatermark(ini, ini, list, ref errorDetails);
@@ -581,56 +580,56 @@ namespace TaskLauncher
 			return num;
 		}
 
-		private Utils.RC AddWatermark(Utils.IniFile ini, Utils.IniFile jobIniFile, List<string> commonOutFilesList, ref string errorDetails)
+		private Utils.RC AddWatermark(IniFile ini, IniFile jobIniFile, List<string> commonOutFilesList, ref string errorDetails)
 		{
 			string @string = ini.GetString("Query", "Filepath", "", 0u);
 			if (@string.IsNullOrEmpty())
 			{
-				return 1229288050u;
+				return RC.InternalError;
 			}
 			this.fileInfo.GetFileType(@string, out Utils.FileType type, false);
 			// Only PDF, JPEG, PNG and TIFF can be watermarked. Other types are logged and return
 			// success with no output files, which in a job chain leaves the next job without
 			// input.
-			if (type != Utils.FileType.TYPE_PDF && type != Utils.FileType.TYPE_JPEG && type != Utils.FileType.TYPE_PNG && type != Utils.FileType.TYPE_TIFF)
+			if (type != Utils.FileType.Pdf && type != Utils.FileType.Jpeg && type != Utils.FileType.Png && type != Utils.FileType.Tiff)
 			{
 				this.log.Warning($"Watermark on {type} not supported yet");
 				return 0u;
 			}
 			// The output format is forced to the source type, so the watermarked file keeps the
 			// format of its source.
-			Func.SetFileType(ini, "Query", "OutFormat", this.fileInfo, type, 0u);
+			Func.SetFileType(ini, "Query", "OutFormat", this.fileInfo, type, 0);
 			ITaskProc.Convert_DataExchange convert_DataExchange = new ITaskProc.Convert_DataExchange
 			{
 				sFile = @string,
 				jobIniFile = jobIniFile,
-				helperID = ((type != Utils.FileType.TYPE_PDF) ? ITaskProc.EHelperID.HLP_AW_IMAGEMAGICK : ITaskProc.EHelperID.HLP_WM_MUPDF)
+				helperID = ((type != Utils.FileType.Pdf) ? ITaskProc.EHelperID.GPHelper : ITaskProc.EHelperID.PatagamesPdfium)
 			};
 			convert_DataExchange.mw.srcFilepath = @string;
 			convert_DataExchange.mw.outFileNameTemplate = ini.GetString("Query", "OutFileNameTemplate", "{*SrcFilename}{*WorksheetName}{*SrcFileMPageNo}.{*DstFileExt}", 0u);
-			convert_DataExchange.saPassword.UnionWithCheckNull(ini.GetStringList("Query", "SrcPwd", null));
+			convert_DataExchange.saPassword.AddAll(ini.GetStringList("Query", "SrcPwd", null));
 			switch (type)
 			{
-			case Utils.FileType.TYPE_PDF:
+			case Utils.FileType.Pdf:
 				convert_DataExchange.SaveSettings = new ITaskProc.CPDFSaveSettings
 				{
 					ps = FormatSaveSettings.FromIni<Pdf_SaveSettings>(ini)
 				};
 				break;
-			case Utils.FileType.TYPE_JPEG:
+			case Utils.FileType.Jpeg:
 				convert_DataExchange.SaveSettings = new ITaskProc.CJPEGSaveSettings
 				{
 					js = FormatSaveSettings.FromIni<Jpeg_SaveSettings>(ini)
 				};
 				break;
-			case Utils.FileType.TYPE_PNG:
+			case Utils.FileType.Png:
 				convert_DataExchange.SaveSettings = new ITaskProc.CPNGSaveSettings
 				{
 					ps = FormatSaveSettings.FromIni<Png_SaveSettings>(ini),
 					nResolution = ini.GetInt("Query", "RasterizationResolution", 300, 0u)
 				};
 				break;
-			case Utils.FileType.TYPE_TIFF:
+			case Utils.FileType.Tiff:
 				convert_DataExchange.SaveSettings = new ITaskProc.CTIFFSaveSettings
 				{
 					ts = FormatSaveSettings.FromIni<Tiff_SaveSettings>(ini),
@@ -646,7 +645,7 @@ namespace TaskLauncher
 				if (cSaveSettings is ITaskProc.CMultipageSaveSettings cMultipageSaveSettings)
 				{
 					ITaskProc.EMultipageMode nMultipageMode = (cMultipageSaveSettings.nMultipageMode = (ITaskProc.EMultipageMode)ini.GetInt("Query", "MultipageType", 2, 0u));
-					if (nMultipageMode == ITaskProc.EMultipageMode.MPM_COMBINE_TO_FILE)
+					if (nMultipageMode == ITaskProc.EMultipageMode.Append)
 					{
 						// When pages are combined, CombineFile replaces the per-page name
 						// template. It defaults to "Combine." plus the extension of the source
@@ -657,7 +656,7 @@ namespace TaskLauncher
 			}
 			// Watermark sections are read in order from Watermark_1 and the loop stops at the
 			// first missing number, so a gap drops every later section.
-			for (int i = 0; ini.SectionExists($"Watermark_{i + 1}"); i++)
+			for (int i = 0; ini.HasSection($"Watermark_{i + 1}"); i++)
 			{
 				string text = $"Watermark_{i + 1}";
 				ITaskProc.CPerPageWatermark cPerPageWatermark;
@@ -666,17 +665,17 @@ namespace TaskLauncher
 				if (!ini.GetString(text, "ImagePath", "", 0u).IsNullOrEmpty())
 				{
 					cPerPageWatermark = new ITaskProc.CImageFileOnPageWatermark();
-					Tp_Data_Extensions.To_CImageFileOnPageWatermark(Tp_ImageWatermark.FromIni(ini, text), (ITaskProc.CImageFileOnPageWatermark)(object)cPerPageWatermark, (ITaskProc.CImageFileOnPageWatermark x, Utils.MacrosWrapper y) => this.PrepareImageWatermark(x, y));
+					Tp_Data_Extensions.To_CImageFileOnPageWatermark(Tp_ImageWatermark.FromIni(ini, text, ""), (ITaskProc.CImageFileOnPageWatermark)(object)cPerPageWatermark, (ITaskProc.CImageFileOnPageWatermark x, Utils.MacrosWrapper y) => this.PrepareImageWatermark(x, y));
 				}
 				else
 				{
 					cPerPageWatermark = new ITaskProc.CTextOnPageWatermark();
-					Tp_Data_Extensions.To_CTextOnPageWatermark(Tp_TextWatermark.FromIni(ini, text), (ITaskProc.CTextOnPageWatermark)(object)cPerPageWatermark);
+					Tp_Data_Extensions.To_CTextOnPageWatermark(Tp_TextWatermark.FromIni(ini, text, ""), (ITaskProc.CTextOnPageWatermark)(object)cPerPageWatermark);
 				}
 				convert_DataExchange.EditOperationsList.Add((ITaskProc.CPerPageAction)cPerPageWatermark);
 			}
 			this.con.Print("Adding watermark: " + convert_DataExchange.sFile + "\n");
-			Utils.RC rc = 1u;
+			Utils.RC rc = RC.Error;
 			try
 			{
 				this.log.ClearTPHelperLog();
@@ -685,14 +684,14 @@ namespace TaskLauncher
 				// A successful return that produced no output files is still treated as an error.
 				if (rc == 0 && convert_DataExchange.saOutFilesList.IsEmpty())
 				{
-					rc = 1179404613u;
+					rc = RC.FileListIsEmpty;
 				}
 			}
 			catch (Exception ex)
 			{
 				errorDetails = errorDetails + "\n" + ex.Message;
-				this.log.TryAppendFromTPHelperLog(1347240516u, true, "TP exception log:");
-				return 1347240516u;
+				this.log.TryAppendFromTPHelperLog(RC.PluginMayBeDamaged, true, "TP exception log:");
+				return RC.PluginMayBeDamaged;
 			}
 			if (rc == 0)
 			{
@@ -735,10 +734,10 @@ namespace TaskLauncher
 			// embedded image overwrites it.
 			if (wmr.embedImage && !((IEnumerable<byte>)wmr.embeddedImageData).IsNullOrEmpty())
 			{
-				wmr.sImageFilePath = Utils.LongPath.Combine(this.tempFolderPath, "EmbeddedImage" + Utils.LongPath.GetExtension(wmr.sImageFilePath));
+				wmr.sImageFilePath = LongPath.CombineTwo(this.tempFolderPath, "EmbeddedImage" + LongPath.GetFileExtension(wmr.sImageFilePath));
 				try
 				{
-					LongFile.WriteAllBytes(wmr.sImageFilePath, wmr.embeddedImageData);
+					LongFile.WriteBytes(wmr.sImageFilePath, wmr.embeddedImageData);
 				}
 				catch
 				{
@@ -758,21 +757,18 @@ namespace TaskLauncher
 			return true;
 		}
 
-		internal Utils.RC GetWebFile(Utils.IniFile ini, ref string result, ref string errorDetails)
+		internal Utils.RC GetWebFile(IniFile ini, ref string result, ref string errorDetails)
 		{
 			string @string = ini.GetString("Query", "Url", string.Empty, 0u);
 			string string2 = ini.GetString("Query", "OutFolder", string.Empty, 0u);
 			string string3 = ini.GetString("Query", "UserAgent", string.Empty, 0u);
 			if (@string.IsNullOrEmpty() || string2.IsNullOrEmpty())
 			{
-				return 1231976016u;
+				return RC.InvalidParameter;
 			}
-			Utils.WebClientEx webClientEx = new Utils.WebClientEx
-			{
-				timeout = ini.GetInt("Query", "Timeout", 300000, 0u)
-			};
+			Utils.WebClientEx webClientEx = new Utils.WebClientEx();
 			this.con.Print("Downloading: " + @string + "\n");
-			Utils.RC rC = 1u;
+			Utils.RC rC = RC.Error;
 			if (webClientEx.SaveFileToFolder(string2, @string, string3, out string fileName))
 			{
 				rC = 0u;
@@ -780,7 +776,7 @@ namespace TaskLauncher
 			}
 			else
 			{
-				rC = 1179209541u;
+				rC = RC.FileIOError;
 				errorDetails = errorDetails + "\n" + webClientEx.errorMsg;
 				this.con.Error(" Error: " + Utils.RCExtensions.GetDescription(rC) + "\n" + errorDetails + "\n");
 			}

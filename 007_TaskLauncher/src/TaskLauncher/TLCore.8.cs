@@ -9,7 +9,6 @@ using System.Windows.Forms;
 using System.Drawing.Imaging;
 
 using Utils;
-using FCEngine;
 using CaldaZa;
 
 namespace TaskLauncher
@@ -21,9 +20,9 @@ namespace TaskLauncher
 			// The value may be "outer*inner/inner2": each name after '*' is an archive nested in
 			// the previous one, and Filepath is looked up in the innermost.
 			string archive = a.ini.GetString("Query", "Archive", "", 0);
-			if (archive.IsNullOrEmpty()) return RC.Success;
+			if (archive.IsNullOrEmpty()) return RC.Ok;
 
-			RC rc = RC.Success;
+			RC rc = RC.Ok;
 			List<string> nestedTempFolders = null;
 			try
 			{
@@ -44,12 +43,12 @@ namespace TaskLauncher
 					string extracted = "";
 					foreach (string nested in nestedArchives)
 					{
-						rc = Archive.ExtractFileToTemp(container, nested, tempFolderPath, out extracted, new Archive.ExtractFileParam() { srcPwd = srcPwd });
+						rc = Archive.ExtractFileToTemp(container, nested, tempFolderPath, out extracted, srcPwd);
 						// The folder is recorded before rc is checked, so the finally block also
 						// removes it when this extraction step fails.
 						if (nestedTempFolders == null) nestedTempFolders = new List<string>();
-						nestedTempFolders.Add(LongPath.GetDirectoryName(extracted));
-						if (rc != RC.Success) return rc;
+						nestedTempFolders.Add(LongPath.GetParentDirectory(extracted));
+						if (rc != RC.Ok) return rc;
 						container = extracted;
 					}
 					// From here on the innermost nested archive is the container for Filepath.
@@ -57,29 +56,23 @@ namespace TaskLauncher
 				}
 
 				string filepath;
-				var param = new Archive.ExtractFileParam()
-				{
-					srcPwd = srcPwd,
-					duplicateIndex = a.ini.GetInt("Query", "Archive", -1, 1),
-				};
-				rc = FilesInfo.IsArchive(archive)
-					? Archive.ExtractFileToTemp(archive, a.ini.GetString("Query", "Filepath", "", 0), tempFolderPath, out filepath, param)
+				rc = Archive.IsArchivePath(archive)
+					? Archive.ExtractFileToTemp(archive, a.ini.GetString("Query", "Filepath", "", 0), tempFolderPath, out filepath, srcPwd)
 					: ExtractFile(archive, a.ini.GetString("Query", "Filepath", "", 0), tempFolderPath, out filepath, srcPwd);
 
 				// The final file's folder goes to garbage rather than being deleted in finally,
 				// because the job still needs the file. It is registered even when extraction
 				// failed.
-				if (!filepath.IsNullOrEmpty()) AddToGarbage(LongPath.GetDirectoryName(filepath));
+				if (!filepath.IsNullOrEmpty()) AddToGarbage(LongPath.GetParentDirectory(filepath));
 
 				// On success Filepath is replaced by the extracted copy, so later steps work on
 				// the temp file.
-				if (rc == RC.Success) a.ini.SetString("Query", "Filepath", filepath, 0);
-				else if (!param.errorDetails.IsNullOrEmpty()) errorDetails1 = param.errorDetails;
+				if (rc == RC.Ok) a.ini.SetString("Query", "Filepath", filepath, 0);
 			}
 			catch
 			{
 				// Any exception is reported as access denied.
-				rc = RC.EFileAccessDenied;
+				rc = RC.FileAccessDenied;
 			}
 			finally
 			{
@@ -97,7 +90,7 @@ namespace TaskLauncher
 		/// </summary>
 		private RC ApplyAdditionalExt(ref l a)
 		{
-			if (a.ini.GetBool("Query", "DisableAdditionalExts", false, 0)) return RC.Success;
+			if (a.ini.GetBool("Query", "DisableAdditionalExts", false, 0)) return RC.Ok;
 
 			string filepath = a.ini.GetString("Query", "Filepath", "", 0);
 			if (!filepath.IsNullOrEmpty())
@@ -106,33 +99,33 @@ namespace TaskLauncher
 				FileType ft;
 				if (additionalExts.ContainsKey(ext))
 				{
-					string folder = FSExtensions.GetUniqueFolder(tempFolderPath, "addext", true);
+					string folder = FSExtensions.GetUniqueFolderName(tempFolderPath, "addext", true);
 					AddToGarbage(folder);
 					// folder is reused here as the full path of the copy.
-					if (!FSExtensions.CopyFile(filepath, folder = LongPath.Combine(folder, LongPath.GetFileName(filepath) + "." + additionalExts[ext]), FSExtensions.CopyFileMode.Overwrite))
-						return RC.WriteFileError;
+					if (!FSExtensions.TryCopyFile(filepath, folder = LongPath.CombineTwo(folder, LongPath.GetFileNameOnly(filepath) + "." + additionalExts[ext]), FSExtensions.CopyCollisionMode.Overwrite))
+						return RC.WriteError;
 
 					a.ini.SetString("Query", "Filepath", folder, 0);
 					a.ini.SetString("Query", "OriginalFilepath", filepath, 0);
-					return RC.Success;
+					return RC.Ok;
 				}
 
 				// Unknown extension, but the content is recognized - append its type as extension
-				if (fileInfo.GetFileType(ext, out ft) != RC.Success && fileInfo.GetFileType(filepath, out ft, true) == RC.Success)
+				if (fileInfo.GetFileType(ext, out ft) != RC.Ok && fileInfo.GetFileType(filepath, out ft, true) == RC.Ok)
 				{
 					// Reached only when the extension is unknown but the content is recognized.
 					// The FileType name is used as the extension.
-					string folder = FSExtensions.GetUniqueFolder(tempFolderPath, "defext", true);
+					string folder = FSExtensions.GetUniqueFolderName(tempFolderPath, "defext", true);
 					AddToGarbage(folder);
-					if (!FSExtensions.CopyFile(filepath, folder = LongPath.Combine(folder, LongPath.GetFileName(filepath) + "." + ft.ToString()), FSExtensions.CopyFileMode.Overwrite))
-						return RC.WriteFileError;
+					if (!FSExtensions.TryCopyFile(filepath, folder = LongPath.CombineTwo(folder, LongPath.GetFileNameOnly(filepath) + "." + ft.ToString()), FSExtensions.CopyCollisionMode.Overwrite))
+						return RC.WriteError;
 
 					a.ini.SetString("Query", "Filepath", folder, 0);
 					a.ini.SetString("Query", "OriginalFilepath", filepath, 0);
 				}
 			}
 
-			return RC.Success;
+			return RC.Ok;
 		}
 
 
@@ -156,7 +149,7 @@ namespace TaskLauncher
 		private RC ConvertImageFile(string filepath, out string outFile, ref n a)
 		{
 			outFile = null;
-			string outFolder = FSExtensions.GetUniqueFolder(tempFolderPath, "iwmr", true);
+			string outFolder = FSExtensions.GetUniqueFolderName(tempFolderPath, "iwmr", true);
 			AddToGarbage(outFolder);
 
 			// Images should be converted to PNG format which preserves transparency and higher resolution than Window's bitmap BMP
@@ -164,7 +157,7 @@ namespace TaskLauncher
 			cnvrIni.SetString("Query", "Verb", "ConvertFile", 0);
 			cnvrIni.SetString("Query", "Filepath", filepath, 0);
 			cnvrIni.SetString("Query", "OutFolder", outFolder, 0);
-			Func.SetFileType(cnvrIni, "Query", "OutFormat", fileInfo, FileType.Image_PNG, 0);
+			Func.SetFileType(cnvrIni, "Query", "OutFormat", fileInfo, FileType.Png, 0);
 			cnvrIni.SetInt("Query", "ExistingFileActions", 1, 0);
 			cnvrIni.SetInt("Query", "RasterizationResolution", 200, 0);
 			cnvrIni.SetString("Query", "PageRange", "1", 0);
@@ -172,20 +165,20 @@ namespace TaskLauncher
 			cnvrIni.SetBool("Query", "UseInternalEnginesWheneverPossible", true, 0);
 
 			List<string> saOutputFileNameLst = new List<string>();
-			log.Info(string.Format("ImageWatermark-Convert2PNG \"{0}\", out folder: \"{1}\"", FSExtensions.ShortenPathUsingMacros(filepath), FSExtensions.ShortenPathUsingMacros(outFolder)));
+			log.Info(string.Format("ImageWatermark-Convert2PNG \"{0}\", out folder: \"{1}\"", FSExtensions.ToTempVariablePath(filepath), FSExtensions.ToTempVariablePath(outFolder)));
 			string errorDetails = "";
 			List<Archive.Entry> extractedEntries;
 			RC rc = ConvertFile(cnvrIni, saOutputFileNameLst, ref errorDetails, out extractedEntries);
-			if (rc != RC.Success)
+			if (rc != RC.Ok)
 			{
 				return rc;
 			}
 			// A conversion that succeeds but produces nothing means the input was not an image.
-			if (saOutputFileNameLst.IsNullOrEmpty()) return RC.InputFileIsNotAnImage;
+			if (saOutputFileNameLst.IsNullOrEmpty()) return RC.FileFormatNotSupported;
 
 			// One file only expected, take it
 			outFile = saOutputFileNameLst[0];
-			return RC.Success;
+			return RC.Ok;
 		}
 
 		#endregion
@@ -215,14 +208,14 @@ namespace TaskLauncher
 				tlc.fileInfo.GetFileType(srcFilepath, out fi, false);
 				if((fi == FileType.Unknown) ||
 					(!FilesInfo.IsArchive(fi) && !FilesInfo.CanHasAttachments(fi)))
-					return RC.NothingToDo;
+					return RC.NoErr_NothingToDo;
 
 				var outFolder = ini.GetString("Query", "OutFolder", "", 0);
 				if (outFolder.IsNullOrEmpty()) return RC.InvalidParameter;
-				if (!outFolder.CreateFolder()) return RC.CreateFolderError;
+				if (!outFolder.CreateFolder()) return RC.CantCreateFolder;
 				sortAttachments = (SortAttachments)ini.GetInt("Query", "SortAttachments", 1, 0);
 
-				var param = new Archive.ExtractFilesParam()
+				var param = new ExtractFilesParam()
 				{
 					extractIncludeMask = ini.GetStringList("Query", "ExtractIncludeMask", null),
 					extractExcludeMask = ini.GetStringList("Query", "ExtractExcludeMask", null),
@@ -239,15 +232,15 @@ namespace TaskLauncher
 				{
 					// The source is copied into outFolder because attachments are extracted next
 					// to the file being processed, i.e. into its directory.
-					var filepath = LongPath.Combine(outFolder, LongPath.GetFileName(srcFilepath));
-					if(!srcFilepath.CopyFile(filepath, FSExtensions.CopyFileMode.Overwrite))
-						return RC.EFileAccessDenied;
+					var filepath = LongPath.CombineTwo(outFolder, LongPath.GetFileNameOnly(srcFilepath));
+					if(!srcFilepath.CopyFile(filepath, FSExtensions.CopyCollisionMode.Overwrite))
+						return RC.FileAccessDenied;
 
 					var root_rc = new Archive.Entry() { path = filepath };
 					rc = RecursiveExtractContent(root_rc, param);
 					// Only the flattened descendants in root_rc.extra are returned; the copied
 					// root file itself is never put in the list.
-					if (rc == RC.Success) extractedFiles = root_rc.extra;
+					if (rc == RC.Ok) extractedFiles = root_rc.extra;
 				}
 				else
 				{
@@ -261,7 +254,7 @@ namespace TaskLauncher
 					outFolder.DeleteFolder();
 
 					// But if archive or email is empty - than its not an error
-					if (rc == RC.Success) rc = RC.NothingToDo;
+					if (rc == RC.Ok) rc = RC.NoErr_NothingToDo;
 				}
 
 				return rc;
@@ -273,19 +266,19 @@ namespace TaskLauncher
 			/// attachments, otherwise after them. Archives and container-but-not-archive files are
 			/// deleted from disk and never listed.
 			/// </summary>
-			private RC RecursiveExtractContent(Archive.Entry file, Archive.ExtractFilesParam param)
+			private RC RecursiveExtractContent(Archive.Entry file, ExtractFilesParam param)
 			{
-				RC rc = RC.Success;
+				RC rc = RC.Ok;
 				FileType file_info;
 				tlc.fileInfo.GetFileType(file.path, out file_info, false);
 
 				if (FilesInfo.CanHasAttachments(file_info))
 				{
-					rc = ExtractAttachments(file.path, LongPath.GetDirectoryName(file.path), file_info, out var childFiles, param);
+					rc = ExtractAttachments(file.path, LongPath.GetParentDirectory(file.path), file_info, out var childFiles, param);
 					// A null list means the helper found no attachments, so Success is returned
 					// and file.extra stays unchanged.
-					if (rc != RC.Success || childFiles == null) return rc;
-					childFiles = Archive.SortBy(childFiles, sortAttachments);
+					if (rc != RC.Ok || childFiles == null) return rc;
+					childFiles = SortBy(childFiles, sortAttachments);
 
 					if (!param.extractNestedArchives)
 					{
@@ -306,9 +299,9 @@ namespace TaskLauncher
 							// A nested archive is unpacked into the folder of the archive file,
 							// its entries are merged flat, and the archive file itself is then
 							// deleted and not listed.
-							rc = Archive.ExtractFilesByMaskTo(child.path, LongPath.GetDirectoryName(child.path), out var childFiles2, param);
-							if (rc != RC.Success) return rc;
-							childFiles2 = Archive.SortBy(childFiles2, sortAttachments);
+							rc = Archive.ExtractFilesByMaskTo(child.path, LongPath.GetParentDirectory(child.path), out var childFiles2, param);
+							if (rc != RC.Ok) return rc;
+							childFiles2 = SortBy(childFiles2, sortAttachments);
 
 							MergeChildFilesList(file.extra, childFiles2);
 							child.path.DeleteFile();
@@ -320,11 +313,11 @@ namespace TaskLauncher
 							    file.extra.Add(child);
 
 							rc = RecursiveExtractContent(child, param);
-							if (rc != RC.Success) return rc;
+							if (rc != RC.Ok) return rc;
 
 							if (child.extra != null)
 							{
-								child.extra = Archive.SortBy(child.extra, sortAttachments);
+								child.extra = SortBy(child.extra, sortAttachments);
 								MergeChildFilesList(file.extra, child.extra);
 								// Cleared so the entries are not merged a second time through the
 								// child.
@@ -353,7 +346,7 @@ namespace TaskLauncher
 			{
 				addToResultList = true;
 
-				return RecursiveExtractContent(file, param);
+				return RecursiveExtractContent(file, (ExtractFilesParam)param);
 			}
 
 			/// <summary>
@@ -378,10 +371,10 @@ namespace TaskLauncher
 			/// is an EHelperID. Unlisted types return UnsupportedFileType. filesList stays null
 			/// when nothing was extracted, and exceptions become ExtractError.
 			/// </summary>
-			private RC ExtractAttachments(string filepath, string outFolder, FileType srcfileType, out List<Archive.Entry> filesList, Archive.ExtractFilesParam param)
+			private RC ExtractAttachments(string filepath, string outFolder, FileType srcfileType, out List<Archive.Entry> filesList, ExtractFilesParam param)
 			{
 				filesList = null;
-				RC rc = RC.UnknownError;
+				RC rc = RC.UndefinedError;
 				try
 				{
 					ITaskProc.EHelperID helperId;
@@ -389,24 +382,22 @@ namespace TaskLauncher
 					// Set correct Helper
 					switch (srcfileType)
 					{
-						case FileType.Ebook_PDF:
+						case FileType.Pdf:
 							object helper = tlc.tpImpl.LoadingSettings.GetValue("PDF.ExtractAttachmentsHelperId");
-							var idPdf = helper is ITaskProc.EHelperID ? (ITaskProc.EHelperID) helper : ITaskProc.EHelperID.PdfDetachAttachments;
+							var idPdf = helper is ITaskProc.EHelperID ? (ITaskProc.EHelperID) helper : ITaskProc.EHelperID.PatagamesPdfium;
 							helperId = idPdf;
 							break;
-						case FileType.Email_MSG:
-						case FileType.Email_MSGUNICODE:
-						case FileType.Email_OFT:
+						case FileType.Msg:
+						case FileType.Eml:
 							object helper2 = tlc.tpImpl.LoadingSettings.GetValue("MsgExtractAttachmentsHelperId");
-							var idMsg = helper2 is ITaskProc.EHelperID ? (ITaskProc.EHelperID) helper2 : ITaskProc.EHelperID.MsgDetachAttachments;
+							var idMsg = helper2 is ITaskProc.EHelperID ? (ITaskProc.EHelperID) helper2 : ITaskProc.EHelperID.Rebex;
 							helperId = idMsg;
 							break;
-						case FileType.Document_DOCX:
-						case FileType.Document_DOCM:
-							helperId = ITaskProc.EHelperID.DocxDetachAttachments;
+						case FileType.DocX:
+							helperId = ITaskProc.EHelperID.AsposeWords;
 							break;
-						case FileType.Container_7Z:
-							helperId = ITaskProc.EHelperID.ArchiveExtract7z;
+						case FileType.SevenZip:
+							helperId = ITaskProc.EHelperID.SharpCompress;
 							break;
 						default:
 							return RC.UnsupportedFileType;
@@ -417,8 +408,8 @@ namespace TaskLauncher
 					{
 						sFile = filepath,
 						helperID = helperId,
-						saAttachmentFilesIncludeMasks = param.extractIncludeMask.ToHashSetDefaulted(),
-						saAttachmentFilesExcludeMasks = param.extractExcludeMask.ToHashSetDefaulted(),
+						saAttachmentFilesIncludeMasks = Logging.CollectionExtensions.ToHashSet(param.extractIncludeMask),
+						saAttachmentFilesExcludeMasks = Logging.CollectionExtensions.ToHashSet(param.extractExcludeMask),
 						sOutFolder = outFolder,
 						jobIniFile = this.ini,
 					};
@@ -426,7 +417,7 @@ namespace TaskLauncher
 					wmr.srcFilepath = filepath;
 					wmr.outFileNameTemplate
 						= this.ini.GetString("Query", "OutFileNameTemplate", "{*SrcFilename}{*WorksheetName}{*SrcFileMPageNo}.{*DstFileExt}", 0);
-					ExtractData.saPassword.UnionWithCheckNull(param.srcPwd);
+					ExtractData.saPassword.AddAll(param.srcPwd);
 
 					// Cleared first so only this run's helper output is appended to the log.
 					log.ClearTPHelperLog();
@@ -435,7 +426,7 @@ namespace TaskLauncher
 
 					log.TryAppendFromTPHelperLog(rc, true);
 
-					if (rc == RC.Success)
+					if (rc == RC.Ok)
 					{
 						if (ExtractData.saExtractedFilesList.IsNullOrEmpty()) this.log.Info(filepath + ": has no attachments\n");
 						else
@@ -463,7 +454,7 @@ namespace TaskLauncher
 				{
 					this.log.Error(string.Format("Extract error: \"{0}\"\n", e1));
 
-					return RC.ExtractError;
+					return RC.ArchiveFileError;
 				}
 			}
 

@@ -52,31 +52,31 @@ namespace TaskLauncher
 
 		public RC CollageFiles(IniFile ini, ref string result, ref string errorDetails)
 		{
-			var rc = RC.S_OK;
+			var rc = RC.Ok;
 			string tempFolderForRasterize = null;
 			try {
 				con.Print("Collage files:\n");
-				var outType = ini.GetFileType("Query", "OutFormat", fileInfo, 0, FileType.UNDEFINED);
+				var outType = ini.GetFileType("Query", "OutFormat", fileInfo, 0, FileType.Unknown);
 				ITaskProc.EHelperID helperID;
 				switch (outType) {
-				case FileType.PDF: helperID = ITaskProc.EHelperID.MuPdf_PDF_Collage; break;
-				case FileType.IMAGEMAGICK: helperID = ITaskProc.EHelperID.ImageMagick_Collage; break;
-				default: return RC.E_NOTIMPL;
+				case FileType.Pdf: helperID = ITaskProc.EHelperID.PatagamesPdfium; break;
+				case FileType.Tiff: helperID = ITaskProc.EHelperID.GPHelper; break;
+				default: return RC.NotImplemented;
 				}
-				var saFilesList_orig = ini.GetStringEntriesList("Query", "F_");
+				var saFilesList_orig = ini.GetIndexedStrings("Query", "F_");
 				if (saFilesList_orig.IsNullOrEmpty()) {
-					return RC.E_EMPTY_DATA;
+					return RC.FileListIsEmpty;
 				}
 				var callbacks = new List<ITaskProc.CDataCallback.CGrain>();
 				callbacks.Add(new ITaskProc.CDataCallback.CGrain() {
-					pid = ITaskProc.EProcID.Tlauncher,
+					pid = ITaskProc.EProcID.Undefined,
 					duration = 1,
 					nActual = 0,
 					nTotal = saFilesList_orig.Count,
                     bProgressIsValid = true
 				});
 				var callbackData = new ITaskProc.CDataCallback() {
-					ps = ITaskProc.CDataCallback.EProcStage.Collage
+					ps = ITaskProc.CDataCallback.EProcStage.Alive
 				};
 
 				int buildMode = ini.GetInt("Query", "BuildMode", 0);
@@ -86,17 +86,17 @@ namespace TaskLauncher
 				var convIni = new IniFile();
 				convIni.SetString("Query", "Verb", "ConvertFile");
 				convIni.SetString("Query", "OutFolder", tempFolderForRasterize);
-				convIni.SetFileType("Query", "OutFormat", fileInfo, FileType.BMP_SESSION_TLAUNCHER);
+				convIni.SetFileType("Query", "OutFormat", fileInfo, FileType.Bmp, 0);
 				convIni.SetInt("Query", "ExistingFileActions", 0);
 				convIni.SetInt("Query", "MultipageType", 2);
-				convIni.CopyEntryFrom(ini, "Query", "RasterizationResolution");
-				convIni.CopyEntryFrom(ini, "Query", "SrcPwd");
+				convIni.CopyKey(ini, "Query", "RasterizationResolution");
+				convIni.CopyKey(ini, "Query", "SrcPwd");
 				List<Archive.Entry> tmp_file_lst;
 				foreach (var it in saFilesList_orig) {
 					// A false return from the callback ends the job as escaped. The finally block
 					// still removes the temporary folder.
 					if (!CallbackImpl(ref callbackData))
-						return RC.S_ESCAPED;
+						return RC.Cancel;
 					var filepath = it;
 					FileType ft;
 					fileInfo.GetFileType(filepath, out ft);
@@ -110,14 +110,14 @@ namespace TaskLauncher
 					ConvertFile(convIni, saFilesList_forCollage, ref image_path, out tmp_file_lst);
 				}
 				if (saFilesList_forCollage.IsNullOrEmpty())
-					return RC.E_EMPTY_DATA;
+					return RC.FileListIsEmpty;
 
 				//Prepare inifile
-				var clgIni = ini.Clone("Query");
+				var clgIni = ini.CloneFiltered("Query");
 				clgIni.RenameSection("Query", "Collage");
 				// The F_ entries copied from the query are removed, so the collage job only sees
 				// the list set below for the chosen mode.
-				clgIni.EnumNames("Collage", "F_")?.ForEach(x => clgIni.RemoveEntry("Collage", x));
+				clgIni.GetKeyNames("Collage", "F_")?.ForEach(x => clgIni.RemoveKey("Collage", x));
 
 				var saDataEx = new ITaskProc.Collage_DataExchange() {
 					saFilesList = saFilesList_forCollage.ToArray(),
@@ -128,42 +128,42 @@ namespace TaskLauncher
 					},
 				};
 
-				saDataEx.mw.outFileNameTemplate = ini.GetString("Query", "OutFileNameTemplate", "Collaged.{*DFExt}");
+				saDataEx.mw.outFileNameTemplate = ini.GetString("Query", "OutFileNameTemplate", "Collaged.{*DstFileExt}");
 
 				// In mode 0 each file makes its own collage, named after that file. Any other mode
 				// makes one collage from all gathered files in a single call.
 				if (buildMode == 0) { 
 					foreach (var filepath in saFilesList_forCollage) {
 						if (!CallbackImpl(ref callbackData))
-							return RC.S_ESCAPED;
+							return RC.Cancel;
 						con.Print(filepath + "\n");
 						saDataEx.mw.outFileNameTemplate = Path.GetFileName(filepath);
 						saDataEx.jobIniFile.SetString("Collage", "F_0", filepath);
 						rc = tpImpl.CollageFilesList(ref saDataEx);
 
-						if (rc == RC.S_OK && saDataEx.saOutFilesList.IsEmpty())
-							rc = RC.E_EMPTY_DATA;
-						if (rc != RC.S_OK)
+						if (rc == RC.Ok && saDataEx.saOutFilesList.IsEmpty())
+							rc = RC.FileListIsEmpty;
+						if (rc != RC.Ok)
 							break;
 					}
 				} 
 				else {
 					if (!CallbackImpl(ref callbackData))
-						return RC.S_ESCAPED;
-					saDataEx.jobIniFile.SetStringEntriesList(saFilesList_forCollage, "Collage", "F_");
+						return RC.Cancel;
+					saDataEx.jobIniFile.SetIndexedStrings(saFilesList_forCollage, "Collage", "F_");
 					rc = tpImpl.CollageFilesList(ref saDataEx);
 				}
 				// This applies to both modes: a successful return that produced no output files
 				// still counts as empty data.
-				if (rc == RC.S_OK && saDataEx.saOutFilesList.IsEmpty())
-						rc = RC.E_EMPTY_DATA;
+				if (rc == RC.Ok && saDataEx.saOutFilesList.IsEmpty())
+						rc = RC.FileListIsEmpty;
 
-				if (rc == RC.S_OK) {
+				if (rc == RC.Ok) {
 					con.Ok(" Ok \n");
 					// The query ini is reused for the reply. It is cleared and then holds only the
 					// Result section.
-					ini.Clear();
-					ini.SetInt("Result", "Retcode", (int)RC.S_OK);
+					ini.ClearSections();
+					ini.SetInt("Result", "Retcode", (int)RC.Ok);
 					ini.SetInt("Result", "Files", saDataEx.saOutFilesList.Count);
 					for (int i = 0; i < saDataEx.saOutFilesList.Count; i++)
 						ini.SetString("Result", "F_" + i, saDataEx.saOutFilesList[i].m_sFileName);
@@ -176,33 +176,33 @@ namespace TaskLauncher
 			}
 			catch(Exception e) {
 				errorDetails += "\n" + e.Message;
-				log.TryAppendFromTPHelperLog(RC.E_FAIL, true, "TP exception log:");
-				return RC.E_FAIL;
+				log.TryAppendFromTPHelperLog(RC.Error, true, "TP exception log:");
+				return RC.Error;
 			}
 			finally {
-				FSExtensions.DeleteFolder(tempFolderForRasterize);
+				FSExtensions.TryDeleteDirectory(tempFolderForRasterize);
 			}
 		}
 
 		public RC CombineFiles(IniFile ini, ref string result, ref string errorDetails)
 		{
-			RC rc = RC.S_OK;
+			RC rc = RC.Ok;
 			var helper = new ITaskProc.CHelperInfo();
 			try {
-				helper.procedureID = ITaskProc.EProcID.Tlauncher;
+				helper.procedureID = ITaskProc.EProcID.CombineList;
 				helper.checkInstalledApps = true;
 				// This fills helper.srcFilesList, which the loop below uses to sort the input
 				// files.
-				tpImpl.GetHelperInfo (ITaskProc.EHelperID.PDFsam_Combine, ref helper);
+				tpImpl.GetHelperInfo (ITaskProc.EHelperID.PatagamesPdfium, ref helper);
 			}
 			catch(Exception pe) {
 				((IXLogger)log)?.Error(pe.ToString());
-				log.TryAppendFromTPHelperLog(RC.E_FILE_OPEN, true, "TP exception log:");
-				return RC.E_FILE_OPEN;
+				log.TryAppendFromTPHelperLog(RC.BadOpen, true, "TP exception log:");
+				return RC.BadOpen;
 			}
 
 			var result1 = new List<string>();
-			var saFilesList_in = new List<ITaskProc.Combine_DataExchange.InputFileInfo>();
+			var saFilesList_in = new List<string>();
 			// Entries are read as F_0, F_1 and so on until the first missing or empty one. Any
 			// entries after a gap are ignored.
 			for (int i = 0; ; ++i) {
@@ -215,25 +215,25 @@ namespace TaskLauncher
 				fileInfo.GetFileType(path, out ft);
 				// Only types listed by the helper are combined. All other paths are returned
 				// unchanged as Result F_ entries.
-				if (helper.srcFilesList != null && helper.srcFilesList.Contains(ft))
-					saFilesList_in.Add(new ITaskProc.Combine_DataExchange.InputFileInfo() { filepath = path });
+				if (helper.srcFilesList != null && helper.srcFilesList.Contains((ITaskProc.EFileType)ft))
+					saFilesList_in.Add(path);
 				else
 					result1.Add(path);
 			}
 
 			if (saFilesList_in.IsNullOrEmpty())
-				return RC.E_EMPTY_DATA;
+				return RC.FileListIsEmpty;
 			con.Print($"CombineFiles: {saFilesList_in.Count}\n");
 			var saDataEx = new ITaskProc.Combine_DataExchange() {
-				helperID = ITaskProc.EHelperID.PDFsam_Combine,
-				saFilesList = saFilesList_in,
+				helperID = ITaskProc.EHelperID.PatagamesPdfium,
+				saFilesList = saFilesList_in.ToArray(),
 				SaveSettings = new ITaskProc.CPDFSaveSettings {
 					sPageRange = "all",
 					sOutFolder = ini.GetString("Query", "OutFolder", ""),
 					nOverwriteExistingFile = (ITaskProc.ExistingFileActions) ini.GetInt("Query", "ExistingFileActions", 0),
 				},
 			};
-			saDataEx.mw.outFileNameTemplate = ini.GetString("Query", "OutFileNameTemplate", "Combined.{*DFExt}");
+			saDataEx.mw.outFileNameTemplate = ini.GetString("Query", "OutFileNameTemplate", "Combined.{*DstFileExt}");
 
 			// The helper log is cleared first, so the log appended below covers only this combine
 			// call.
@@ -245,17 +245,17 @@ namespace TaskLauncher
 				errorDetails = $"{ex}\n";
 			}
 
-			if (rc == RC.S_OK && saDataEx.saOutFilesList.IsEmpty())
-				rc = RC.E_EMPTY_DATA;
+			if (rc == RC.Ok && saDataEx.saOutFilesList.IsEmpty())
+				rc = RC.FileListIsEmpty;
 
-			if (rc == RC.S_OK) {
+			if (rc == RC.Ok) {
 				con.Ok(" Ok \n");
 				log.TryAppendFromTPHelperLog_IfVerbose(rc, true);
-				ini.Clear();
+				ini.ClearSections();
 				ini.SetInt("Result", "Retcode", (int)rc);
 				// Only the first output file is reported as OutFile.
 				ini.SetString("Result", "OutFile", saDataEx.saOutFilesList[0].m_sFileName);
-				ini.SetStringEntriesList(result1, "Result", "F_");
+				ini.SetIndexedStrings(result1, "Result", "F_");
 				result = ini.ToString();
 			}
 			else {
@@ -434,13 +434,13 @@ namespace TaskLauncher
 				"\nUseABC=0" +
 				"\nUseOCR=1" +
 				"\nLogVerbosity=\"Verbose\"\n";
-			var rc = Init_TaskProc(IniFile.FromString(sUserConfig), ref result, ref errorDetails);
-			if (rc != RC.S_OK)
+			var rc = Init_TaskProc(IniFile.FromResource(sUserConfig), ref result, ref errorDetails);
+			if (rc != RC.Ok)
 				con.Error($"Init-TP failed: {rc.GetDescription()}\n{result}\n");
 
 			// Cfw is read and discarded so its getter runs now, before console commands use it.
 			_ = Cfw;
-			return rc == RC.S_OK;
+			return rc == RC.Ok;
 		}
 
 		private void HelpersList()
@@ -453,15 +453,15 @@ namespace TaskLauncher
 			// the name is highlighted. The second lists every procedure id the helper answers for,
 			// without checking apps.
 			foreach (ITaskProc.EHelperID helperID in Enum.GetValues(typeof(ITaskProc.EHelperID))) {
-				if (helperID == ITaskProc.EHelperID.UNKNOWN)
+				if (helperID == ITaskProc.EHelperID.Unknown)
 					continue;
 				bool idIsValid = false;
 				try {
 					// info is reused across helpers, so both fields are set again before each
 					// query.
-					info.procedureID = ITaskProc.EProcID.Tlauncher;
+					info.procedureID = ITaskProc.EProcID.ConvertFile;
 					info.checkInstalledApps = true;
-					if (tpImpl.GetHelperInfo(helperID, ref info) == RC.S_OK)
+					if (tpImpl.GetHelperInfo(helperID, ref info) == RC.Ok)
 						idIsValid = true;
 				} catch (Exception e) {
 					con.Error($"{e}\n");
@@ -476,7 +476,7 @@ namespace TaskLauncher
 					foreach (ITaskProc.EProcID procID in Enum.GetValues(typeof(ITaskProc.EProcID))) {
 						info.procedureID = procID;
 						info.checkInstalledApps = false;
-						if (tpImpl.GetHelperInfo(helperID, ref info) == RC.S_OK)
+						if (tpImpl.GetHelperInfo(helperID, ref info) == RC.Ok)
 							con.Print($" {procID}");
 					}
 				} catch (Exception e) {
@@ -494,7 +494,7 @@ namespace TaskLauncher
 
 			// The name is matched ignoring case. An unrecognised name becomes UNKNOWN and is still
 			// recorded below.
-			ITaskProc.EHelperID hid = helperName.TryEnumParse(ITaskProc.EHelperID.UNKNOWN, true);
+			ITaskProc.EHelperID hid = helperName.ToEnumOrDefault(ITaskProc.EHelperID.Unknown, true);
 			con.Print($"dh {hid}: " +
 				$"{(Cfw.codecs.RemoveAll(x => x.helperId == hid) > 0 ? "Helper disabled" : "Helper not found")}\n");
 			disabledHelpers.Add(hid);
@@ -525,7 +525,7 @@ namespace TaskLauncher
 					con.Print($"Run script {i + 1} of {nRepeat}\n");
 
 				RC rc = RunJob(script, out string errorDetails);
-				if (rc != RC.S_OK)
+				if (rc != RC.Ok)
 					con.Error($"RunScript-rc={rc.GetDescription()}\n{errorDetails}\n");
 				tlapp.ForceRefreshUI();
 			}
@@ -540,11 +540,11 @@ namespace TaskLauncher
 			fileInfo.GetFileType($"A.{from}", out FileType ft_from);
 			fileInfo.GetFileType($"A.{to}", out FileType ft_to);
 
-			if (ft_from == FileType.UNDEFINED) {
+			if (ft_from == FileType.Unknown) {
 				con.Error($"Unknown file type \"{from}\"\n");
 				return;
 			}
-			if (ft_to == FileType.UNDEFINED) {
+			if (ft_to == FileType.Unknown) {
 				con.Error($"Unknown file type \"{to}\"\n");
 				return;
 			}
@@ -570,13 +570,13 @@ namespace TaskLauncher
 
 			fileInfo.GetFileType($"A.{to}", out FileType ft);
 			con.Print($"dst: {ft}\n");
-			if (ft == FileType.UNDEFINED) {
+			if (ft == FileType.Unknown) {
 				con.Error($"Unknown file type!\n");
 				return;
 			}
 
 			RC rc = Cfw.GetConversionsForFormat(ft, out var cnvs);
-			if (rc == RC.S_OK) {
+			if (rc == RC.Ok) {
 				// Shorter helper lists come first. Lists of equal length are ordered by their
 				// first helper id, and identical lists compare as equal.
 				cnvs.Sort((a, b) => 
@@ -608,20 +608,20 @@ namespace TaskLauncher
 
 			fileInfo.GetFileType($"A.{to}", out FileType ft_to);
 			con.Print($"dst: {ft_to}\n");
-			if (ft_to == FileType.UNDEFINED) {
+			if (ft_to == FileType.Unknown) {
 				con.Error($"Unknown file type!\n");
 				return;
 			}
-			FileType ft_from = FileType.UNDEFINED;
+			FileType ft_from = FileType.Unknown;
 			if (from != null)
 				fileInfo.GetFileType($"A.{from}", out ft_from);
 
 			RC rc = Cfw.GetConversionsForFormat(out var cnvs, ft_to);
-			if (rc == RC.S_OK) {
+			if (rc == RC.Ok) {
 				foreach (var x in cnvs) {
 					// With no source format, or one that was not recognised, chains from every
 					// source are shown.
-					if (ft_from != FileType.UNDEFINED)
+					if (ft_from != FileType.Unknown)
 						if (x.Item1 != ft_from)
 							continue;
 					string sCnv = "";

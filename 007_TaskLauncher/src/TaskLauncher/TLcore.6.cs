@@ -14,7 +14,7 @@ namespace TaskLauncher
 {
     internal partial class TLCore
     {
-        private RC Init_TaskProc(Utils.IniFile ini, ref string errorDetails, ref string debugMsg)
+        private RC Init_TaskProc(IniFile ini, ref string errorDetails, ref string debugMsg)
         {
             if (tpImpl == null)
             {
@@ -35,7 +35,7 @@ namespace TaskLauncher
                     // named after the application.
                     if (tempFolderPath.IsNullOrEmpty())
                     {
-                        tempFolderPath = Utils.FSExtensions.GetUniqueFolder(LongPath.GetTempPath(), AppName, true);
+                        tempFolderPath = FSExtensions.GetUniqueFolderName(LongPath.GetTempDirectory(), AppName, true);
                     }
 
                     log.TPPath = ini?.GetString("Settings", "LogFilePath", "");
@@ -54,11 +54,10 @@ namespace TaskLauncher
                     }
                     // A present INI with no LogVerbosity entry gives Info, while a null INI gives
                     // Debug.
-                    log.VerbosityLevel = ini?.GetEnum<Utils.IXLogger.Verbosity>("Settings", "LogVerbosity", Utils.IXLogger.Verbosity.Info) ?? Utils.IXLogger.Verbosity.Debug;
+                    log.Level = ini?.GetEnum<IXLogger.Verbosity>("Settings", "LogVerbosity", IXLogger.Verbosity.Normal) ?? IXLogger.Verbosity.Debug2;
 
-                    var settings = new ITaskProc.CGlobalSettings
+                    var settings = globalSettings = new ITaskProc.CGlobalSettings
                     {
-                        log = log,
                         Callback = null,
                         m_sTempFolderPath = tempFolderPath,
                         m_sLogFilePath = log.HelperLogPath,
@@ -66,7 +65,6 @@ namespace TaskLauncher
                         m_bUseABC = ini?.GetBool("Settings", "UseABC", false) ?? false,
                         m_bUseTesseract = ini?.GetBool("Settings", "UseOCR", false) ?? false,
                         m_bUseCopyOfTheSourceFile = ini?.GetBool("Settings", "UseCopyOfTheSourceFile", false) ?? false,
-                        m_bTryUseActiveComInstance = ini?.GetBool("Settings", "TryUseActiveComInstance", false) ?? false,
                     };
                     // The callback is set only when EnableCallback is on, which is the default, so
                     // a disabled setting leaves it null.
@@ -87,7 +85,7 @@ namespace TaskLauncher
                     tpImpl.Init(settings);
 
                     // If Ghostscript is not found, the path passed is null.
-                    tpImpl.LoadingSettings.SetValue("PCL.GhostPCLPath", appInfo.GetAppInfo(Utils.AppId.GHOSTSCRIPT)?.exePath);
+                    tpImpl.LoadingSettings.SetValue("PCL.GhostPCLPath", appInfo.GetAppInfo(Utils.AppId.GhostScript)?.exePath);
 
                     stageX = "Get settings part2";
                     // The font folder list combines folders found for installed CAD software with
@@ -111,18 +109,18 @@ namespace TaskLauncher
                     // The helper executables are expected next to the running assembly.
                     tpImpl.LoadingSettings.SetValue(
                         "CAD.IVHelperPath", 
-                        LongPath.GetDirectoryName(Assembly.GetExecutingAssembly().Location) + @"\IVHelper.exe");
+                        LongPath.GetParentDirectory(Assembly.GetExecutingAssembly().Location) + @"\IVHelper.exe");
                     tpImpl.LoadingSettings.SetValue(
                         "KOMPAS.ExecutablePath", 
-                        appInfo.GetAppInfo(Utils.AppId.KOMPAS_3D)?.exePath);
+                        appInfo.GetAppInfo(Utils.AppId.KOMPAS)?.exePath);
                     tpImpl.LoadingSettings.SetValue(
                         "CAD.DRHelperPath", 
-                        LongPath.GetDirectoryName(Assembly.GetExecutingAssembly().Location) + @"\DRHelper.exe");
+                        LongPath.GetParentDirectory(Assembly.GetExecutingAssembly().Location) + @"\DRHelper.exe");
 
                     stageX = "PostSetup";
                     // The build info line shows the process bitness from the pointer size: 8 bytes
                     // is x64.
-                    tlapp.SetBuildInfoText($"Config: {Utils.Win32.GetAssemblyTargetFramework(null)} {(IntPtr.Size == 8 ? "x64" : "x32")}, ABC: {settings.m_bUseABC}, OCR: {settings.m_bUseTesseract}");
+                    tlapp.SetBuildInfoText($"Config: {AppDomain.CurrentDomain.SetupInformation.TargetFrameworkName} {(IntPtr.Size == 8 ? "x64" : "x32")}, ABC: {settings.m_bUseABC}, OCR: {settings.m_bUseTesseract}");
                     con.Ok("Init Ok\n");
 
                     // This memory reading is taken after engine init, so it serves as a baseline.
@@ -141,7 +139,7 @@ namespace TaskLauncher
                             newErrMsg += $"\n\nTry to delete locked logfile\n";
                             List<Tuple<string, bool, string>> blockers;
                             {
-                                bool res = triedFilename.TryDeleteLockedFile(out blockers);
+                                bool res = FSExtensions.KillLocksAndDeleteFileReport(triedFilename, out blockers);
                                 // Each blocker entry holds a process description, whether it was
                                 // stopped, and a detail text.
                                 if (!blockers.IsNullOrEmpty())
@@ -162,14 +160,14 @@ namespace TaskLauncher
                         if (!log.Setup(out errMsg1, out triedFilename))
                         {
                             errorDetails += newErrMsg;
-                            return RC.CantCreateTPLogFile;
+                            return RC.CantCreateLogFile;
                         }
                     }
 
                     log.Trace("TL.Started=" + tm1.ToString("yyyy-MM-dd HH:mm:ss.fff") + "\nTL.ctor-exit=" + tm2.ToString("yyyy-MM-dd HH:mm:ss.fff") + "\nTL.SendMsg=" + tm3.ToString("yyyy-MM-dd HH:mm:ss.fff"));
 
                     // This merges the helper log into the main log after a successful init.
-                    log.TryAppendFromTPHelperLog(RC.I_OK, true, "TL.TaskProc initialized! ");
+                    log.TryAppendFromTPHelperLog(RC.Ok, true, "TL.TaskProc initialized! ");
                 }
                 catch (Exception ex1)
                 {
@@ -178,7 +176,7 @@ namespace TaskLauncher
                     errorDetails += "\n" + stageX + ": " + ex1.ToString() + "\n";
                     errorDetails += "TL.Started=" + tm1.ToString("yyyy-MM-dd HH:mm:ss.fff") + "\nTL.ctor-exit=" + tm2.ToString("yyyy-MM-dd HH:mm:ss.fff") + "\nTL.SendMsg=" + tm3.ToString("yyyy-MM-dd HH:mm:ss.fff");
                     con.Error(errorDetails + "\n");
-                    return RC.TaskProc_Init_Exception;
+                    return RC.TaskProcInitFailed;
                 }
             }
             // When the engine already exists, nothing is read again and the result is 0.
@@ -190,14 +188,14 @@ namespace TaskLauncher
         /// 827; 11.695 in gives 1170.
         /// </summary>
         int InchToHundredthsOfInchI(decimal inches) => (int)(100 * inches + 0.5m);
-        decimal MMToHundredthsOfInch(decimal mm) => 100 * Utils.Measurement.Convert(96, Utils.Measurement.Unit.mm, mm, Utils.Measurement.Unit.Inch);
+        decimal MMToHundredthsOfInch(decimal mm) => 100 * Measurement.ConvertValue(96, Measurement.LengthUnit.Millimetre, mm, Measurement.LengthUnit.Inch);
         decimal Inch2MM(decimal inch) => inch * 25.4m;
 
         /// <summary>
         /// This needs Init_TaskProc to have created tpImpl and needs a non-null INI, since ini is
         /// used here without null checks.
         /// </summary>
-        private void SetLoadingSettings(Utils.IniFile ini)
+        private void SetLoadingSettings(IniFile ini)
         {
             tpImpl.LoadingSettings.SetValue("DOC.UpdateFields", ini.GetBool("LoadingSettings", "DOC.UpdateFields", false));
             tpImpl.LoadingSettings.SetValue("DOC.MarkupMode", ini.GetInt("LoadingSettings", "DOC.MarkupMode", -1));
@@ -211,7 +209,7 @@ namespace TaskLauncher
             tpImpl.LoadingSettings.SetValue("DOC.DownscaleShapesToPageSize", ini.GetBool("LoadingSettings", "DOC.DownscaleShapesToPageSize", false));
             tpImpl.LoadingSettings.SetValue("DOC.MailMerge", ini.GetBool("LoadingSettings", "DOC.MailMerge", false));
             tpImpl.LoadingSettings.SetValue("DOC.MailMergeDataSource", ini.GetString("LoadingSettings", "DOC.MailMergeDataSource", ""));
-            tpImpl.LoadingSettings.SetValue("CAD.PrintModelView", (TaskInvoker.CadPrintModelView)ini.GetInt("LoadingSettings", "CAD.PrintModelView", (int)TaskInvoker.CadPrintModelView.Stamp));
+            tpImpl.LoadingSettings.SetValue("CAD.PrintModelView", (TaskInvoker.CadPrintModelView)ini.GetInt("LoadingSettings", "CAD.PrintModelView", (int)TaskInvoker.CadPrintModelView.Print));
             tpImpl.LoadingSettings.SetValue("CAD.FontsToBold", ini.GetBool("LoadingSettings", "CAD.FontsToBold", false));
             tpImpl.LoadingSettings.SetValue("CAD.WorksheetName", ini.GetString("LoadingSettings", "CAD.WorksheetName", "*all*"));
             tpImpl.LoadingSettings.SetValue("CAD.SplitWorksheets", ini.GetBool("LoadingSettings", "CAD.SplitWorksheets", false));
@@ -230,22 +228,22 @@ namespace TaskLauncher
                 // defaults of 25, 20, 25 and 20. The same pattern appears for TEXT, HTML and MSG.
                 decimal[] xm = new decimal[]
                 {
-                    ini.GetFloat("LoadingSettings", "CAD.PageMargins", 25m, 0),
-                    ini.GetFloat("LoadingSettings", "CAD.PageMargins", 20m, 1),
-                    ini.GetFloat("LoadingSettings", "CAD.PageMargins", 25m, 2),
-                    ini.GetFloat("LoadingSettings", "CAD.PageMargins", 20m, 3)
+                    ini.GetDecimal("LoadingSettings", "CAD.PageMargins", 25m, 0),
+                    ini.GetDecimal("LoadingSettings", "CAD.PageMargins", 20m, 1),
+                    ini.GetDecimal("LoadingSettings", "CAD.PageMargins", 25m, 2),
+                    ini.GetDecimal("LoadingSettings", "CAD.PageMargins", 20m, 3)
                 };
                 tpImpl.LoadingSettings.SetValue("CAD.PageMargins", new ITaskProc.CPageMargins(xm[0], xm[1], xm[2], xm[3]));
             }
             {
-                var eDrX = appInfo.GetAppInfo(Utils.AppId.EDRAWINGS);
+                var eDrX = appInfo.GetAppInfo(Utils.AppId.EDrawings);
                 // The 64-bit helper path includes the detected product name as a subfolder, while
                 // the 32-bit helper uses one fixed folder.
                 if (eDrX != null && !eDrX.fullname.IsNullOrEmpty())
                     tpImpl.LoadingSettings.SetValue("CAD.eDrawingsHelperPath",
-                        eDrX.x64
-                            ? LongPath.GetDirectoryName(Assembly.GetExecutingAssembly().Location) + @"\ed64\" + eDrX.fullname + @"\eDrawingsX64Helper.exe"
-                            : LongPath.GetDirectoryName(Assembly.GetExecutingAssembly().Location) + @"\ed32\eDrawingsX32Helper.exe");
+                        Environment.Is64BitOperatingSystem
+                            ? LongPath.GetParentDirectory(Assembly.GetExecutingAssembly().Location) + @"\ed64\" + eDrX.fullname + @"\eDrawingsX64Helper.exe"
+                            : LongPath.GetParentDirectory(Assembly.GetExecutingAssembly().Location) + @"\ed32\eDrawingsX32Helper.exe");
             }
             tpImpl.LoadingSettings.SetValue("PCL.LinesPerPage", ini.GetInt("LoadingSettings", "PCL.LinesPerPage", -1));
             tpImpl.LoadingSettings.SetValue("PCL.DetectPLTFileDimension", ini.GetBool("LoadingSettings", "PCL.DetectPLTFileDimension", true));
@@ -259,16 +257,16 @@ namespace TaskLauncher
             tpImpl.LoadingSettings.SetValue("TEXT.CodePage", ini.GetInt("LoadingSettings", "TEXT.CodePage", -1));
             // Several TEXT values share the single key "TEXT.Font" by index: 0 is the face name, 1
             // the size, 2 the weight, 3 italic, 5 the color, and 7 the charset.
-            tpImpl.LoadingSettings.SetValue("TEXT.FontSize", (double)ini.GetFloat("LoadingSettings", "TEXT.Font", 11.0m, 1));
+            tpImpl.LoadingSettings.SetValue("TEXT.FontSize", (double)ini.GetDecimal("LoadingSettings", "TEXT.Font", 11.0m, 1));
             // The default color has alpha FF and RGB 0, so it is opaque black.
             tpImpl.LoadingSettings.SetValue("TEXT.Color", ini.GetUInt("LoadingSettings", "TEXT.Font", 0XFF000000, 5).ToSystemDrawingColor());
             // The default line spacing is 15/100, which is 0.15.
-            tpImpl.LoadingSettings.SetValue("TEXT.LineSpacing", (double)ini.GetFloat("LoadingSettings", "TEXT.LineSpacing", 15m / 100));
+            tpImpl.LoadingSettings.SetValue("TEXT.LineSpacing", (double)ini.GetDecimal("LoadingSettings", "TEXT.LineSpacing", 15m / 100));
             tpImpl.LoadingSettings.SetValue("TEXT.LogFont", new CLogFont()
             {
                 sFaceName = ini.GetString("LoadingSettings", "TEXT.Font", "Consolas"),
                 nWeight = (CLogFont.FontWeight)ini.GetInt("LoadingSettings", "TEXT.Font", (int)CLogFont.FontWeight.FW_NORMAL, 2),
-                nFlags = ini.GetBool("LoadingSettings", "TEXT.Font", false, 3) ? CLogFont.FontFlags.FF_ITALIC : CLogFont.FontFlags.FF_NONE,
+                nFlags = ini.GetBool("LoadingSettings", "TEXT.Font", false, 3) ? CLogFont.FontFlags.PDFFONT_ITALIC : 0,
                 nCharSet = (CLogFont.FontCharSet)ini.GetInt("LoadingSettings", "TEXT.Font", (int)CLogFont.FontCharSet.DEFAULT_CHARSET, 7)
             });
             {
@@ -282,10 +280,10 @@ namespace TaskLauncher
             {
                 decimal[] xm = new decimal[]
                 {
-                    ini.GetFloat("LoadingSettings", "TEXT.PageMargins", 25m, 0),
-                    ini.GetFloat("LoadingSettings", "TEXT.PageMargins", 20m, 1),
-                    ini.GetFloat("LoadingSettings", "TEXT.PageMargins", 25m, 2),
-                    ini.GetFloat("LoadingSettings", "TEXT.PageMargins", 20m, 3)
+                    ini.GetDecimal("LoadingSettings", "TEXT.PageMargins", 25m, 0),
+                    ini.GetDecimal("LoadingSettings", "TEXT.PageMargins", 20m, 1),
+                    ini.GetDecimal("LoadingSettings", "TEXT.PageMargins", 25m, 2),
+                    ini.GetDecimal("LoadingSettings", "TEXT.PageMargins", 20m, 3)
                 };
                 tpImpl.LoadingSettings.SetValue("TEXT.PageMargins", new ITaskProc.CPageMargins(xm[0], xm[1], xm[2], xm[3]));
             }
@@ -297,7 +295,7 @@ namespace TaskLauncher
             tpImpl.LoadingSettings.SetValue("XLS.ExportZoomPercent", ini.GetInt("LoadingSettings", "XLS.ExportZoomPercent", 100));
             tpImpl.LoadingSettings.SetValue("XLS.PrintHeadings", ini.GetBool("LoadingSettings", "XLS.PrintHeadings", false));
             tpImpl.LoadingSettings.SetValue("XLS.PrintComments", (Constants.XlPrintLocation)ini.GetInt("LoadingSettings", "XLS.PrintComments", (int)Constants.XlPrintLocation.xlPrintSheetEnd));
-            tpImpl.LoadingSettings.SetValue("XLS.ExportPageOrientation", (ITaskProc.EPageOrientation)ini.GetInt("LoadingSettings", "XLS.ExportPageOrientation", (int)ITaskProc.EPageOrientation.Unset));
+            tpImpl.LoadingSettings.SetValue("XLS.ExportPageOrientation", (ITaskProc.EPageOrientation)ini.GetInt("LoadingSettings", "XLS.ExportPageOrientation", (int)ITaskProc.EPageOrientation.AsInDocument));
             tpImpl.LoadingSettings.SetValue("XLS.Gridlines", ini.GetBool("LoadingSettings", "XLS.Gridlines", false));
 
             tpImpl.LoadingSettings.SetValue("CSV.Separator", ini.GetString("LoadingSettings", "CSV.Separator", ";"));
@@ -307,8 +305,8 @@ namespace TaskLauncher
             tpImpl.LoadingSettings.SetValue("ZPL.dpmm", ini.GetInt("LoadingSettings", "ZPL.dpmm", 8));
             // The label size is set in inches and stored in millimetres: the 4 by 6 inch default
             // becomes 101.6 by 152.4 mm.
-            tpImpl.LoadingSettings.SetValue("ZPL.Width", Inch2MM(ini.GetFloat("LoadingSettings", "ZPL.Width", 4)));
-            tpImpl.LoadingSettings.SetValue("ZPL.Height", Inch2MM(ini.GetFloat("LoadingSettings", "ZPL.Height", 6)));
+            tpImpl.LoadingSettings.SetValue("ZPL.Width", Inch2MM(ini.GetDecimal("LoadingSettings", "ZPL.Width", 4)));
+            tpImpl.LoadingSettings.SetValue("ZPL.Height", Inch2MM(ini.GetDecimal("LoadingSettings", "ZPL.Height", 6)));
             tpImpl.LoadingSettings.SetValue("ZPL.ProxyHost", ini.GetString("LoadingSettings", "ZPL.ProxyHost", null));
             tpImpl.LoadingSettings.SetValue("ZPL.ProxyPort", ini.GetInt("LoadingSettings", "ZPL.ProxyPort", 0));
             tpImpl.LoadingSettings.SetValue("ZPL.MaxLabelsPerRequest", ini.GetInt("LoadingSettings", "ZPL.MaxLabelsPerRequest", 30));
@@ -318,27 +316,27 @@ namespace TaskLauncher
                 {
                     decimal[] xm = new decimal[]
                     {
-                        ini.GetFloat("LoadingSettings", "HTML.PageMargins", 25m, 0),
-                        ini.GetFloat("LoadingSettings", "HTML.PageMargins", 20m, 1),
-                        ini.GetFloat("LoadingSettings", "HTML.PageMargins", 25m, 2),
-                        ini.GetFloat("LoadingSettings", "HTML.PageMargins", 20m, 3)
+                        ini.GetDecimal("LoadingSettings", "HTML.PageMargins", 25m, 0),
+                        ini.GetDecimal("LoadingSettings", "HTML.PageMargins", 20m, 1),
+                        ini.GetDecimal("LoadingSettings", "HTML.PageMargins", 25m, 2),
+                        ini.GetDecimal("LoadingSettings", "HTML.PageMargins", 20m, 3)
                     };
                     tpImpl.LoadingSettings.SetValue("HTML.PageMargins", new ITaskProc.CPageMargins(xm[0], xm[1], xm[2], xm[3]));
                 }
                 // The default is decimal zero, which becomes 0.0.
-                tpImpl.LoadingSettings.SetValue("HTML.ZoomLevel", (double)ini.GetFloat("LoadingSettings", "HTML.ZoomLevel", default));
-                tpImpl.LoadingSettings.SetValue("HTML.AutoFitX", (ITaskProc.EHtmlToPdfAutoFitMode)ini.GetInt("LoadingSettings", "HTML.AutoFitX", (int)ITaskProc.EHtmlToPdfAutoFitMode.SuggestedImageWidthIsApplied));
-                tpImpl.LoadingSettings.SetValue("HTML.AutoFitY", (ITaskProc.EHtmlToPdfAutoFitMode)ini.GetInt("LoadingSettings", "HTML.AutoFitY", (int)ITaskProc.EHtmlToPdfAutoFitMode.NoAutoFit));
+                tpImpl.LoadingSettings.SetValue("HTML.ZoomLevel", (double)ini.GetDecimal("LoadingSettings", "HTML.ZoomLevel", default));
+                tpImpl.LoadingSettings.SetValue("HTML.AutoFitX", (ITaskProc.EHtmlToPdfAutoFitMode)ini.GetInt("LoadingSettings", "HTML.AutoFitX", (int)ITaskProc.EHtmlToPdfAutoFitMode.ShrinkToFit));
+                tpImpl.LoadingSettings.SetValue("HTML.AutoFitY", (ITaskProc.EHtmlToPdfAutoFitMode)ini.GetInt("LoadingSettings", "HTML.AutoFitY", (int)ITaskProc.EHtmlToPdfAutoFitMode.None));
                 tpImpl.LoadingSettings.SetValue("HTML.AllowProprietaryMediaFormats", ini.GetBool("LoadingSettings", "HTML.AllowProprietaryMediaFormats", true));
                 tpImpl.LoadingSettings.SetValue("MSG.DateCulture", ini.GetString("LoadingSettings", "MSG.DateCulture", null));
                 tpImpl.LoadingSettings.SetValue("MSG.PageBreakAfterMessageHeader", ini.GetBool("LoadingSettings", "MSG.PageBreakAfterMessageHeader", false));
                 {
                     decimal[] xm = new decimal[]
                     {
-                        ini.GetFloat("LoadingSettings", "MSG.PageMargins", 25m, 0),
-                        ini.GetFloat("LoadingSettings", "MSG.PageMargins", 20m, 1),
-                        ini.GetFloat("LoadingSettings", "MSG.PageMargins", 25m, 2),
-                        ini.GetFloat("LoadingSettings", "MSG.PageMargins", 20m, 3)
+                        ini.GetDecimal("LoadingSettings", "MSG.PageMargins", 25m, 0),
+                        ini.GetDecimal("LoadingSettings", "MSG.PageMargins", 20m, 1),
+                        ini.GetDecimal("LoadingSettings", "MSG.PageMargins", 25m, 2),
+                        ini.GetDecimal("LoadingSettings", "MSG.PageMargins", 20m, 3)
                     };
                     tpImpl.LoadingSettings.SetValue("MSG.PageMargins", new ITaskProc.CPageMargins(xm[0], xm[1], xm[2], xm[3]));
                 }
@@ -346,19 +344,19 @@ namespace TaskLauncher
             }
             tpImpl.LoadingSettings.SetValue("Visio.PauseAfterLoadingFile", ini.GetInt("LoadingSettings", "Visio.PauseAfterLoadingFile", 3));
             {
-                tpImpl.LoadingSettings.SetValue("ImageRaster.ColorProfileAction", (Utils.Gfx.ColorProfileAction)ini.GetInt("LoadingSettings", "ImageRaster.ColorProfileAction", (int)Utils.Gfx.ColorProfileAction.uncalibrate));
+                tpImpl.LoadingSettings.SetValue("ImageRaster.ColorProfileAction", (Utils.Gfx.ColorProfileAction)ini.GetInt("LoadingSettings", "ImageRaster.ColorProfileAction", (int)Utils.Gfx.ColorProfileAction.IgnoreProfile));
                 var x = ini.GetInt("LoadingSettings", "RasterImageHelperId", 0);
                 tpImpl.LoadingSettings.SetValue("RasterImageHelperId", (Utils.RasterImageHelperId)x);
             }
-            tpImpl.LoadingSettings.SetValue("RebexMHT2PDFHelperId", (ITaskProc.EHelperID)ini.GetInt("LoadingSettings", "RebexMHT2PDFHelperId", (int)ITaskProc.EHelperID.Mht2Pdf_Rebex));
+            tpImpl.LoadingSettings.SetValue("RebexMHT2PDFHelperId", (ITaskProc.EHelperID)ini.GetInt("LoadingSettings", "RebexMHT2PDFHelperId", (int)ITaskProc.EHelperID.AsposeWords));
             // The INI keys for these helper ids are not the same as the setting names they set.
-            tpImpl.LoadingSettings.SetValue("PDF.ExtractAttachmentsHelperId", (ITaskProc.EHelperID)ini.GetInt("LoadingSettings", "PdfExtractAttachmentsHelperId", (int)ITaskProc.EHelperID.PdfExtractAttachments));
-            tpImpl.LoadingSettings.SetValue("PDF.PdfPageResizeHelperId", (ITaskProc.EHelperID)ini.GetInt("LoadingSettings", "PdfPageResizeHelperId", (int)ITaskProc.EHelperID.PdfPageResize));
-            tpImpl.LoadingSettings.SetValue("MsgExtractAttachmentsHelperId", (ITaskProc.EHelperID)ini.GetInt("LoadingSettings", "MsgExtractAttachmentsHelperId", (int)ITaskProc.EHelperID.MsgExtractAttachments));
-            tpImpl.LoadingSettings.SetValue("FileList2IniHelperId", (ITaskProc.EHelperID)ini.GetInt("LoadingSettings", "FileList2IniHelperId", (int)ITaskProc.EHelperID.FileList2Ini));
-            tpImpl.LoadingSettings.SetValue("OcrHelperId", (ITaskProc.EHelperID)ini.GetInt("LoadingSettings", "OcrHelperId", (int)ITaskProc.EHelperID.OCR_Tesseract));
+            tpImpl.LoadingSettings.SetValue("PDF.ExtractAttachmentsHelperId", (ITaskProc.EHelperID)ini.GetInt("LoadingSettings", "PdfExtractAttachmentsHelperId", (int)ITaskProc.EHelperID.PatagamesPdfium));
+            tpImpl.LoadingSettings.SetValue("PDF.PdfPageResizeHelperId", (ITaskProc.EHelperID)ini.GetInt("LoadingSettings", "PdfPageResizeHelperId", (int)ITaskProc.EHelperID.ABCPDF));
+            tpImpl.LoadingSettings.SetValue("MsgExtractAttachmentsHelperId", (ITaskProc.EHelperID)ini.GetInt("LoadingSettings", "MsgExtractAttachmentsHelperId", (int)ITaskProc.EHelperID.Rebex));
+            tpImpl.LoadingSettings.SetValue("FileList2IniHelperId", (ITaskProc.EHelperID)ini.GetInt("LoadingSettings", "FileList2IniHelperId", (int)ITaskProc.EHelperID.Excel));
+            tpImpl.LoadingSettings.SetValue("OcrHelperId", (ITaskProc.EHelperID)ini.GetInt("LoadingSettings", "OcrHelperId", (int)ITaskProc.EHelperID.PatagamesOCR));
             tpImpl.LoadingSettings.SetValue("SkipRepeatedPages", ini.GetBool("LoadingSettings", "SkipRepeatedPages", false));
-            tpImpl.LoadingSettings.SetValue("CorruptFileAction", (Utils.CorruptFileAction)ini.GetInt("LoadingSettings", "CorruptFileAction", (int)Utils.CorruptFileAction.abort));
+            tpImpl.LoadingSettings.SetValue("CorruptFileAction", (Utils.CorruptFileAction)ini.GetInt("LoadingSettings", "CorruptFileAction", (int)Utils.CorruptFileAction.Skip));
 
             enableCustomScripts = ini.GetBool("LoadingSettings", "EnableCustomScripts", true);
             // The helper and extension collections are cleared before refilling, so a repeated
@@ -369,7 +367,7 @@ namespace TaskLauncher
             // Each "AddExt_<name>" entry maps its listed extensions, in lower case, to the
             // lower-case name after the seven-character prefix. A key that is only the prefix is
             // skipped, and when an extension repeats, the last mapping wins.
-            var x2 = ini.EnumNames("LoadingSettings", "AddExt_");
+            var x2 = ini.GetKeyNames("LoadingSettings", "AddExt_");
             if (!x2.IsNullOrEmpty())
                 foreach (var x in x2)
                 {
@@ -381,6 +379,14 @@ namespace TaskLauncher
                             additionalExts[v.ToLowerInvariant()] = x4;
                     }
                 }
+
+            // A page size entry of the LoadingSettings section in the engine's form; "Default", or
+            // no entry, leaves both sides at -1 and the engine's own choice.
+            ITaskProc.CPageSize du(string key)
+            {
+                var ps = Utils.Paper.PD.FromIni(ini, "LoadingSettings", key);
+                return new ITaskProc.CPageSize { width = ps.inchX, height = ps.inchY };
+            }
         }
     }
 }

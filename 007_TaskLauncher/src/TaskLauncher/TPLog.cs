@@ -18,9 +18,8 @@ namespace TaskLauncher
     internal TPLog(TLCore tlc)
     {
       this.tlc = tlc;
-      WriteMLFormatHeaders = false;
-      Loc = Location.JOB_FOLDER;
-      DupFilenameMode = DuplicateFilenameMode.Overwrite;
+      LogLocation = LogLocation2.CustomFile;
+      ExistingFileAction = ExistingFileAction2.Delete;
     }
 
     internal bool Setup(out string errorDetails, out string errorFilepath)
@@ -37,13 +36,13 @@ namespace TaskLauncher
     /// Below Debug verbosity nothing is appended and this returns true, so the helper log file is
     /// left on disk.
     /// </summary>
-    internal bool TryAppendFromTPHelperLog_IfVerbose(RC rc, bool tpLogMustExists)
+    internal bool TryAppendFromTPHelperLog_IfVerbose(RC rc, bool tpLogMustExists = true)
     {
       // Appends the helper's XML log as a record only at Debug verbosity or higher.
-      return VerbosityLevel < Verbosity.Debug || TryAppendFromTPHelperLog(rc, tpLogMustExists);
+      return Level < Verbosity.Debug2 || TryAppendFromTPHelperLog(rc, tpLogMustExists);
     }
 
-    internal bool TryAppendFromTPHelperLog(RC rc, bool tpLogMustExists, string titleText = null)
+    internal bool TryAppendFromTPHelperLog(RC rc, bool tpLogMustExists = true, string titleText = null)
     {
       bool appenedWell = false;
 
@@ -52,30 +51,30 @@ namespace TaskLauncher
         string sXmlBody, sError;
         // Only while this log is open; in every case the helper log file is deleted before
         // returning.
-        if (appenedWell = ReadXmlLogBody(HelperLogPath, out sXmlBody, out sError))
+        if (appenedWell = TryReadRecords(HelperLogPath, out sXmlBody, out sError))
         {
-          var sLogTitle = titleText + " From: \"" + FSExtensions.ShortenPathUsingMacros(HelperLogPath) + "\"";
+          var sLogTitle = titleText + " From: \"" + FSExtensions.ToTempVariablePath(HelperLogPath) + "\"";
 
-          var rec = RedirectOutputTo(NewRec(sLogTitle, rc == RC.T_OK ? "exo" : "exe"));
+          var rec = PushEntry(NewEntry(sLogTitle, rc == RC.Ok ? "exo" : "exe"));
 
           // Above Debug the body is added as raw text; at Debug it is wrapped in a Log root and
           // parsed as a sub-log, falling back to raw text if it is not well-formed.
-          if (VerbosityLevel > Verbosity.Debug)
-            rec.AddRaw(sXmlBody);
+          if (Level > Verbosity.Debug2)
+            rec.AddChildWithCode(sXmlBody);
           else
           {
             try
             {
-              using (var ms = new MemoryStream(("<?xml version=\"1.0\" encoding=\"utf-8\"?><Log>\n" + sXmlBody + "</Log>").ToUtf8ByteArray()))
-                rec.AddSublogXml(ms);
+              using (var ms = new MemoryStream(("<?xml version=\"1.0\" encoding=\"utf-8\"?><Log>\n" + sXmlBody + "</Log>").ToUtf8Bytes()))
+                rec.AddSubLogStream(ms);
             }
             catch
             {
-              rec.AddRaw(sXmlBody);
+              rec.AddChildWithCode(sXmlBody);
             }
           }
 
-          RestoreOutput(rec);
+          PopEntry(rec);
 
           // Only in standalone mode is the body also printed to the console with tags removed,
           // green-tinted on success and red-tinted otherwise; console errors are ignored.
@@ -83,8 +82,8 @@ namespace TaskLauncher
           {
             try
             {
-              sXmlBody = sXmlBody.ReplaceBetween('<', '>', "");
-              if (rc == RC.T_OK) con.Print(sXmlBody + "\n", 0xFFEEFFEE, 0xFF000000);
+              sXmlBody = sXmlBody.RemoveDelimitedSections('<', '>', "");
+              if (rc == RC.Ok) con.Print(sXmlBody + "\n", 0xFFEEFFEE, 0xFF000000);
               else con.Print(sXmlBody + "\n", 0xFFFFEEEE, 0xFF000000);
             }
             catch { }
@@ -101,7 +100,7 @@ namespace TaskLauncher
     internal void ClearTPHelperLog()
     {
       // It should be always removed by TP
-      FSExtensions.DeleteFile(HelperLogPath);
+      FSExtensions.TryDeleteFile(HelperLogPath);
     }
 
     public override void Ok(string text)
@@ -139,7 +138,7 @@ namespace TaskLauncher
     {
       // Adds a single newline only when one is missing, so console lines never get doubled line
       // breaks.
-      if (!txt.EndsWith('\n')) return txt + '\n';
+      if (!txt.EndsWithChar('\n')) return txt + '\n';
       return txt;
     }
 
@@ -150,8 +149,6 @@ namespace TaskLauncher
       Cleanup();
       string err, errFilepath;
       Open("c:/out/ShutdownLog.xml", out err, out errFilepath);
-      WriteMLFormatHeaders = true;
-      WriteRawHeader();
       Info("TL.Shutdown command recieved");
     }
   }

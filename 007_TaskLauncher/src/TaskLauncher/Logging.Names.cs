@@ -1,0 +1,20 @@
+// FCUtils' names for the classes that the Logging library (008) holds under other names, as in 002 Utils/Logging.Names.cs.
+global using IniFile = Logging.IniFile;
+global using XmlLogger = Logging.XmlLogWriter;
+global using IXLogger = Logging.ReportWriter;
+global using FileLogger = Logging.FileLogger;
+global using FSExtensions = Logging.FileHelpers;
+global using LongPath = Logging.PathHelper;
+global using LongFile = Logging.FileHelper;
+global using LongDirectory = Logging.DirectoryHelper;
+global using Measurement = Logging.UnitConverter;
+global using OSVersionInfo = Logging.WindowsVersion;
+global using StringExtensions = Logging.StringExtensions;
+global using static Logging.StringExtensions;
+global using static Logging.CollectionExtensions;
+global using static Logging.FileHelpers;
+global using static Logging.KeyValueStoreExtensions;
+global using IniFileEx = Logging.IniFileEx;
+global using Logger = Logging.ReportWriter;
+global using static Logging.NumericHelpers;
+global using static Logging.StreamExtensions;
