@@ -623,6 +623,10 @@ not_add_char:
 		psi.ErrorDialog = False
 
 		Try
+			' Windows finds a bare program name in the program's own folder too; Mono looks only in the
+			' current folder and PATH.
+			Dim sBeside As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, sExecutablePath)
+			If Path.GetFileName(sExecutablePath) = sExecutablePath AndAlso File.Exists(sBeside) Then psi.FileName = sBeside
 			Using p As Process = Process.Start(psi)
 				If IsNothing(p) Then Return -1
 				' WaitForInputIdle throws for a process without a message loop, and reading
