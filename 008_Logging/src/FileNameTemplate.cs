@@ -275,7 +275,7 @@ namespace Logging
 				if (FilePrefix == null)
 					FilePrefix = containerPath + ".";
 				else
-					FilePrefix = FilePrefix + "." + containerPath + ".";
+					FilePrefix = FilePrefix + containerPath + ".";
 			}
 
 			// This combines onto the previous CurrentFilePath, so successive calls nest the file

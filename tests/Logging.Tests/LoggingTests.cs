@@ -164,6 +164,9 @@ public class LoggingTests : IDisposable
         Assert.Equal("x-x {not closed", template.Expand2("{Unknown}-{*Copies} {not closed", "x"));
         template.CurrentFilePath = "C:\\Jobs\\2024\\a.pdf";
         Assert.Equal("Jobs/2024/", template.Expand2("{*SrcFileFullpath(1)}/{*SrcFileFullpath(2)}/{*SrcFileFullpath(9)}"));
+        var nested = new FileNameTemplate { FileNameTemplate2 = "{*ContainerName}{*SrcFileName}", CurrentFilePath = "/in" };
+        Assert.Equal("a.x", nested.ExpandForFile("/in/a.zip", "x.pdf"));
+        Assert.Equal("a.b.y", nested.ExpandForFile("/in/b.zip", "y.pdf"));
     }
 
     [Fact]
