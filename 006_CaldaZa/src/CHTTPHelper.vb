@@ -40,7 +40,8 @@ Public Class CHTTPHelper
             boundary = "--" & boundary
             Using stream = New MemoryStream()
 
-                Using writer = New StreamWriter(stream)
+                ' Multipart lines end in CRLF on every system.
+                Using writer = New StreamWriter(stream) With {.NewLine = vbCrLf}
 
                     For Each item As ITaskProc.CItemTobeUploaded In dataExchange.itemsList
 
@@ -66,6 +67,8 @@ Public Class CHTTPHelper
                             Dim fileBytes As Byte() = File.ReadAllBytes(fileToBeUploaded.sFilePath)
                             writer.BaseStream.Write(fileBytes, 0, fileBytes.Length)
                             writer.BaseStream.Flush()
+                            ' The file's bytes end with a line break before the next boundary line.
+                            writer.WriteLine()
                         Else
                             ' Unsupported items are only logged and skipped; the rest of the
                             ' upload still goes out.
@@ -73,7 +76,6 @@ Public Class CHTTPHelper
                         End If
                     Next
 
-                    writer.WriteLine()
                     writer.WriteLine(boundary & "--")
                     writer.Flush()
 

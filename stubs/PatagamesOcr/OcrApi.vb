@@ -186,7 +186,8 @@ Namespace Patagames.Ocr
         ''' <summary>outputBase is the file path without ".pdf", which Tesseract adds; dataPath holds pdf.ttf.</summary>
         Public Shared Function Create(outputBase As String, dataPath As String) As OcrPdfRenderer
             Dim r As New OcrPdfRenderer()
-            r.Handle = Tess.TessPDFRendererCreate(outputBase, Tess.DataFolder(dataPath), 0)
+            ' Native code sees no MONO_IOMAP: it gets the separators of this system, as managed calls would.
+            r.Handle = Tess.TessPDFRendererCreate(outputBase.Replace("\"c, Path.DirectorySeparatorChar), Tess.DataFolder(dataPath), 0)
             If r.Handle = IntPtr.Zero Then Throw New OcrException("Tesseract could not create the PDF renderer.")
             Return r
         End Function

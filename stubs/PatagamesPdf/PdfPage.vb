@@ -289,13 +289,23 @@ Namespace Patagames.Pdf.Net
             RenderForms(bitmap, x, y, width, height, rotate, flags)
         End Sub
 
-        ''' <summary>Renders into a transparent bitmap of the target size and draws it on the Graphics.</summary>
+        ''' <summary>
+        ''' Renders into a transparent bitmap of the target size and draws it on the Graphics. The
+        ''' rectangle is in device pixels, as on the device context: the Graphics' unit, transform
+        ''' and clip do not apply.
+        ''' </summary>
         Public Sub Render(graphics As Graphics, x As Integer, y As Integer, width As Integer, height As Integer, rotate As PageRotate, flags As RenderFlags)
             If width <= 0 OrElse height <= 0 Then Return
             Using bmp As New PdfBitmap(width, height, True)
                 bmp.FillRect(0, 0, width, height, FS_COLOR.Transparent)
                 RenderEx(bmp, 0, 0, width, height, rotate, flags)
+                Dim state As Drawing2D.GraphicsState = graphics.Save()
+                graphics.PageUnit = GraphicsUnit.Pixel
+                graphics.PageScale = 1
+                graphics.ResetTransform()
+                graphics.ResetClip()
                 graphics.DrawImage(bmp.Image, New Rectangle(x, y, width, height))
+                graphics.Restore(state)
             End Using
         End Sub
 

@@ -39,8 +39,11 @@ Public Class PdfImageJobsTests
 
 #Region "Inputs and read-back"
 
-    ''' <summary>Two A4 pages: a red box on page 1, a blue box on page 2, each on white.</summary>
-    Private Function MakePdf(sName As String) As String
+    ''' <summary>
+    ''' Two A4 pages: a red box on page 1, a blue box on page 2, each on white; or the picture given,
+    ''' 300 points wide, where the box would be.
+    ''' </summary>
+    Private Function MakePdf(sName As String, Optional sPicture As String = Nothing) As String
         Dim sFile As String = Path.Combine(m_sDir, sName)
         Using doc As New PdfSharp.Pdf.PdfDocument()
             For i As Integer = 1 To 2
@@ -48,7 +51,11 @@ Public Class PdfImageJobsTests
                 page.Width = PdfSharp.Drawing.XUnit.FromPoint(595)
                 page.Height = PdfSharp.Drawing.XUnit.FromPoint(842)
                 Using gfx As XGraphics = XGraphics.FromPdfPage(page)
-                    gfx.DrawRectangle(If(i = 1, XBrushes.Red, XBrushes.Blue), 100, 100, 300, 300)
+                    If sPicture Is Nothing Then
+                        gfx.DrawRectangle(If(i = 1, XBrushes.Red, XBrushes.Blue), 100, 100, 300, 300)
+                    Else
+                        gfx.DrawImage(XImage.FromFile(sPicture), 100, 100, 300, 67)
+                    End If
                 End Using
             Next
             doc.Save(sFile)
@@ -135,13 +142,13 @@ Public Class PdfImageJobsTests
     ''' Waits for a new, completely written PDF of nPages pages in the cups-pdf output folder (another
     ''' program may print at the same time, so other new files are passed over).
     ''' </summary>
-    Private Shared Function WaitForPrintedPdf(before As HashSet(Of String), nPages As Integer) As Boolean
+    Private Shared Function WaitForPrintedPdf(before As HashSet(Of String), nPages As Integer) As String
         For i As Integer = 1 To 150
             For Each f As String In PrintedPdfs().Where(Function(x) Not before.Contains(x))
                 Try
                     If File.ReadAllText(f).TrimEnd().EndsWith("%%EOF") Then
                         Using doc As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(f, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
-                            If doc.PageCount = nPages Then Return True
+                            If doc.PageCount = nPages Then Return f
                         End Using
                     End If
                 Catch ex As Exception
@@ -149,7 +156,7 @@ Public Class PdfImageJobsTests
             Next
             Threading.Thread.Sleep(200)
         Next
-        Return False
+        Return Nothing
     End Function
 
     Private Shared Function PrintedPdfs() As HashSet(Of String)
@@ -284,27 +291,43 @@ Public Class PdfImageJobsTests
 
 #Region "OCR, collage"
 
-    <Fact>
-    Public Sub OcrPageImage_ToText()
-        Dim sFile As String = Path.Combine(m_sDir, "scan.png")
+    ''' <summary>A line of black text on white, 900 x 200 pixels at 300 dpi.</summary>
+    Private Function MakeTextPng(sName As String, sText As String) As String
+        Dim sFile As String = Path.Combine(m_sDir, sName)
         Using bmp As New Bitmap(900, 200, PixelFormat.Format24bppRgb)
             bmp.SetResolution(300, 300)
             Using g As Graphics = Graphics.FromImage(bmp)
                 g.Clear(Color.White)
                 g.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAlias
-                g.DrawString("INVOICE 4711", New Font("DejaVu Sans", 60, FontStyle.Regular, GraphicsUnit.Pixel), Brushes.Black, 30, 50)
+                g.DrawString(sText, New Font("DejaVu Sans", 60, FontStyle.Regular, GraphicsUnit.Pixel), Brushes.Black, 30, 50)
             End Using
             bmp.Save(sFile, ImageFormat.Png)
         End Using
+        Return sFile
+    End Function
+
+    ''' <summary>OCR of a file (English) into the format of ss, in a folder of its own; the output file.</summary>
+    Private Function Ocr(sFile As String, ss As ITaskProc.CSaveSettings) As String
+        ss.sOutFolder = Path.Combine(m_sDir, "ocr-" & Guid.NewGuid().ToString("N"))
+        ss.sPageRange = "all"
         Dim dx As New ITaskProc.OCR_DataExchange With {
             .sFile = sFile, .helperID = ITaskProc.EHelperID.PatagamesOCR,
-            .OCRLanguages = New HashSet(Of ITaskProc.OCRLanguage) From {ITaskProc.OCRLanguage.English},
-            .SaveSettings = New ITaskProc.CTEXTSaveSettings With {.sOutFolder = Path.Combine(m_sDir, "out"), .sPageRange = "all"}}
+            .OCRLanguages = New HashSet(Of ITaskProc.OCRLanguage) From {ITaskProc.OCRLanguage.English}, .SaveSettings = ss}
         dx.mw.srcFilepath = sFile
         dx.mw.outFileNameTemplate = "{*SrcFilename}.{*DstFileExt}"
         Assert.Equal(Utils.RC.Ok, m_tp.OCRFile(dx))
-        Assert.Single(dx.saOutFilesList)
-        Assert.Contains("INVOICE 4711", File.ReadAllText(dx.saOutFilesList(0).m_sFileName))
+        ' The engine builds Windows paths; native readers need the slashes of this system.
+        Return Assert.Single(dx.saOutFilesList).m_sFileName.Replace("\"c, "/"c)
+    End Function
+
+    <Fact>
+    Public Sub OcrPageImage_ToTextAndPdfPages_ToSearchablePdf()
+        Dim sFile As String = MakeTextPng("scan.png", "INVOICE 4711")
+        Assert.Contains("INVOICE 4711", File.ReadAllText(Ocr(sFile, New ITaskProc.CTEXTSaveSettings)))
+        ' Tesseract writes the text layer to the engine's temporary file.
+        Dim pages = PdfPagesText(Ocr(MakePdf("scan.pdf", sFile), New ITaskProc.CPDFSaveSettings))
+        Assert.Equal(2, pages.Count)
+        Assert.Contains("INVOICE 4711", pages(1))
     End Sub
 
     <Fact>
@@ -341,11 +364,14 @@ Public Class PdfImageJobsTests
     Public Sub PrintFile_ReachesThePdfPrinter()
         Dim before = PrintedPdfs()
         Dim dx As New ITaskProc.Print_DataExchange With {
-            .sFile = MakePdf("print.pdf"), .helperID = ITaskProc.EHelperID.PatagamesPdfium, .PrintSettings = PrintSettings()}
+            .sFile = MakePdf("print.pdf", MakeTextPng("line.png", "INVOICE 4711")), .helperID = ITaskProc.EHelperID.PatagamesPdfium, .PrintSettings = PrintSettings()}
         dx.mw.srcFilepath = dx.sFile
         Assert.Equal(Utils.RC.Ok, m_tp.PrintFile(dx))
         Assert.Equal(2, dx.nPrintedPages)
-        Assert.True(WaitForPrintedPdf(before, 2))
+        Dim sPrinted As String = WaitForPrintedPdf(before, 2)
+        Assert.NotNull(sPrinted)
+        ' The printed page holds the whole line, at the size it has on the source page.
+        Assert.Contains("INVOICE 4711", PdfPagesText(Ocr(sPrinted, New ITaskProc.CPDFSaveSettings))(0))
     End Sub
 
     <Fact>
@@ -358,7 +384,7 @@ Public Class PdfImageJobsTests
                 New ITaskProc.CListItemData With {.sFilePath = MakePng("two.png"), .PrintSettings = PrintSettings()}}}
         Assert.Equal(Utils.RC.Ok, m_tp.PrintFiles(dx))
         Assert.Equal(3, dx.nPrintedPages)
-        Assert.True(WaitForPrintedPdf(before, 3))
+        Assert.NotNull(WaitForPrintedPdf(before, 3))
     End Sub
 
 #End Region

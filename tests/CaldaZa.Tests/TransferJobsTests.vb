@@ -265,10 +265,22 @@ Public Class TransferJobsTests
 
         Dim body As String = Directory.GetFiles(Path.Combine(ServersDir, "http-out")).Select(Function(f) File.ReadAllText(f)).Single(Function(s) s.Contains(m_tag))
         Assert.Equal("received " & Encoding.UTF8.GetByteCount(body) & " bytes", Encoding.ASCII.GetString(up.serverReturn))
-        For Each f In files
-            Assert.Contains("filename=""" & Path.GetFileName(f) & """", body)
-            Assert.Contains(File.ReadAllText(f), body)
-        Next
+        ' Every line ends in CRLF, and a multipart parser reads each part whole.
+        Assert.DoesNotContain(vbLf, body.Replace(vbCrLf, ""))
+        Dim sBoundary As String = body.Substring(2, body.IndexOf(vbCr) - 2)
+        Using ms As New MemoryStream(Encoding.UTF8.GetBytes(body))
+            Dim parts = DirectCast(MimeKit.MimeEntity.Load(MimeKit.ContentType.Parse("multipart/form-data; boundary=" & sBoundary), ms), MimeKit.Multipart)
+            Assert.Equal(1 + files.Count, parts.Count)
+            Assert.Equal(m_tag, DirectCast(parts(0), MimeKit.TextPart).Text)
+            For i As Integer = 0 To files.Count - 1
+                Dim part = DirectCast(parts(i + 1), MimeKit.MimePart)
+                Assert.Equal(Path.GetFileName(files(i)), part.FileName)
+                Using content As New MemoryStream()
+                    part.Content.DecodeTo(content)
+                    Assert.Equal(File.ReadAllText(files(i)), Encoding.UTF8.GetString(content.ToArray()))
+                End Using
+            Next
+        End Using
     End Sub
 
 #End Region
