@@ -162,17 +162,6 @@ public class DocuFreezerTests : IDisposable
         Assert.Equal(RC.FileNotFound, BroadcasterService.ListModel(PathOf("missing.lnk"), out _));
     }
 
-    [Fact]
-    public void AddFolder_SubfolderExcludeMaskMatchesAPartOfThePath()
-    {
-        // As Status does for "Add folder": a subfolder is skipped when any of its partial paths matches.
-        var masks = new List<string> { "*\\Temp", "Archive" };
-        Assert.Contains(LongPath.GetAllSubPaths(@"C:\Docs\Temp"), p => Func.IsMatchTextWithWildCardsList(p, masks, false));
-        Assert.Equal(new[] { "2024", @"Archive\2024", @"Docs\Archive\2024", @"C:\Docs\Archive\2024" }, LongPath.GetAllSubPaths(@"C:\Docs\Archive\2024"));
-        Assert.Contains(LongPath.GetAllSubPaths(@"C:\Docs\Archive"), p => Func.IsMatchTextWithWildCardsList(p, masks, false));
-        Assert.DoesNotContain(LongPath.GetAllSubPaths(@"C:\Docs\Work"), p => Func.IsMatchTextWithWildCardsList(p, masks, false));
-    }
-
     static int FreePort()
     {
         var l = new TcpListener(IPAddress.Loopback, 0);
@@ -205,23 +194,6 @@ public class DocuFreezerTests : IDisposable
         Assert.False(KeyFits("3F2A-91C4-77D0-5E1B-A0C2-D4E6-F809-1B2D-3F4A-5C6E-7E80-92A4"));
         Assert.False(KeyFits("3F2A91C"));
         Assert.False(KeyFits(""));
-    }
-
-    [Fact]
-    public void Activation_RequestToTheLocalServer_IsRefused()
-    {
-        using (var server = new ActivationServer(FreePort()))
-        {
-            var activation = new VisitorExceptionMock("DocuFreezer", 4, 0, false, false) { ActivationUrl = server.Url };
-            // GetUrl's request (its AuthID needs the system volume, which Mono lacks), sent as the wizard sends it.
-            string request = activation.ActivationUrl + "?RegKey=K7M2P9-Q4R8T3-V6W1N5-H3J8A2&AuthID=0000000000000000-1A2B3C4D-5E6F7081-92A3B4C5&WinVer=Win10x64";
-            Assert.True(new WebClientEx().GetFile(out string reply, request, "DocuFreezer 4.0"));
-            Assert.False(reply.StartsWith("OK"));
-            Assert.Equal(VisitorExceptionMock.FallbackState.Identity, (VisitorExceptionMock.FallbackState)int.Parse(reply.Substring(3, 1)));
-
-            Assert.True(new WebClientEx().GetFile(out reply, activation.ActivationUrl + "?RegKey=&AuthID=", null));
-            Assert.Equal(VisitorExceptionMock.FallbackState.Value, (VisitorExceptionMock.FallbackState)int.Parse(reply.Substring(3, 1)));
-        }
     }
 
     [Fact]

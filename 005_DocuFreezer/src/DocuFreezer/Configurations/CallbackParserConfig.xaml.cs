@@ -22,7 +22,7 @@ namespace DocuFreezer.Configurations
         /// Keeps the passed consumer as the Server reference; the WebBrowser is only built by
         /// InitializeComponent afterwards.
         /// </summary>
-        public CallbackParserConfig(Server.TokenPoolConsumer first)
+        public CallbackParserConfig(Server first)
         {
             m_ErrorWrapper = first;
             InitializeComponent();
@@ -47,7 +47,7 @@ namespace DocuFreezer.Configurations
         /// <summary>
         /// Returns null on both paths, whatever IncludeUtils reports.
         /// </summary>
-        private string PatchUtils(Server.TokenPoolConsumer asset)
+        private string PatchUtils(Server asset)
         {
             m_ConfigWrapper = IncludeUtils();
             if (m_ConfigWrapper == false)

@@ -11,6 +11,7 @@ namespace DocuFreezer.Configurations
 {
     public class SingletonParserConfig : AppLogger
     {
+        public SingletonParserConfig(string appName) : base(appName) { }
         /// <summary>
         /// Always reports success but sets both cont and dic to null, so callers must check them
         /// before use.

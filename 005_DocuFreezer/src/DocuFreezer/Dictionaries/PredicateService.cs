@@ -23,13 +23,13 @@ namespace DocuFreezer.Dictionaries
 
         /// <summary>
         /// Returns the zip step's code unchanged when it fails; any upload exception or empty reply
-        /// becomes InternetError.
+        /// becomes rc_InetError.
         /// </summary>
         public static Utils.ERetcode ConnectSystem(string logPath, string url, string category, int majorVersion, int minorVersion)
         {
             string file = "";
             var r = ForgotSystem(logPath, ref file);
-            if (r != Utils.ERetcode.OK)
+            if (r != Utils.ERetcode.rc_Ok)
             {
                 return r;
             }
@@ -51,14 +51,14 @@ namespace DocuFreezer.Dictionaries
                     IncludeSystem(ref data, "Subject", topic);
                     IncludeSystem(ref data, "Message", file ?? "");
                     IncludeSystem(ref data, "Version", $"{majorVersion}.{minorVersion}");
-                    IncludeSystem(ref data, "OS", Utils.OSVersionInfo.Name ?? "");
+                    IncludeSystem(ref data, "OS", OSVersionInfo.DisplayName ?? "");
                     IncludeSystem(ref data, "bit", Environment.Is64BitOperatingSystem ? "64" : "32");
                     IncludeSystem(ref data, "Category", "general");
 
                     // Encoding.ASCII turns any non-ASCII character in the field values into '?'.
                     var res = wc.UploadData(url, "POST", Encoding.ASCII.GetBytes(data));
 
-                    // An empty reply counts as a failed send and is mapped to InternetError by the
+                    // An empty reply counts as a failed send and is mapped to rc_InetError by the
                     // catch below.
                     if (res.Length == 0)
                     {
@@ -68,15 +68,15 @@ namespace DocuFreezer.Dictionaries
             }
             catch
             {
-                return Utils.ERetcode.InternetError;
+                return Utils.ERetcode.rc_InetError;
             }
 
-            return Utils.ERetcode.OK;
+            return Utils.ERetcode.rc_Ok;
         }
 
         /// <summary>
         /// Zips the single file in memory and sets out_attach_file to a base64 MIME attachment; any
-        /// exception yields ErrorWhileReading and leaves out_attach_file unchanged.
+        /// exception yields rc_ReadError and leaves out_attach_file unchanged.
         /// </summary>
         static Utils.ERetcode ForgotSystem(string path, ref string out_attach_file)
         {
@@ -105,7 +105,7 @@ namespace DocuFreezer.Dictionaries
 
                 if (bytedata == null)
                 {
-                    return Utils.ERetcode.ErrorWhileReading;
+                    return Utils.ERetcode.rc_ReadError;
                 }
 
                 out_attach_file = "MIME-Version: 1.0\r\n" +
@@ -116,10 +116,10 @@ namespace DocuFreezer.Dictionaries
             }
             catch
             {
-                return Utils.ERetcode.ErrorWhileReading;
+                return Utils.ERetcode.rc_ReadError;
             }
 
-            return Utils.ERetcode.OK;
+            return Utils.ERetcode.rc_Ok;
         }
     }
 }

@@ -1,9 +1,6 @@
-using System.Listeners;
 using System.Windows;
 using System.Windows.Controls;
-using System.Misc;
 using System.ComponentModel;
-using System.Exporters;
 using System.Models;
 
 namespace DocuFreezer.Listeners

@@ -15,7 +15,7 @@ namespace DocuFreezer.Visitors {
         }
         
         object System.Windows.Data.IValueConverter.ConvertBack(object info, System.Type vis, object definition, System.Globalization.CultureInfo setup) {
-            return (DocuFreezer.Visitors.InterpreterVisitor.MethodSignatureArgumentFields)info;
+            return (DocuFreezer.Visitors.InterpreterVisitor.SearchScope)info;
         }
     }
 }
