@@ -56,6 +56,11 @@ public partial class TaskLauncherTests : IDisposable
     {
         Directory.CreateDirectory(root);
         AppDomain.CurrentDomain.DomainUnload += (s, e) => { try { Directory.Delete(root, true); } catch { } };
+        // Ghostscript registered as the README tells, in a machine registry of Mono's in the temporary folder.
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(root, "registry"));
+        Directory.CreateDirectory(Path.Combine(root, "gs", "bin"));
+        System.Diagnostics.Process.Start("ln", $"-s /usr/bin/gs \"{root}/gs/bin/gswin64c.exe\"").WaitForExit();
+        Microsoft.Win32.Registry.SetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\GPL Ghostscript", "UninstallString", root + @"/gs\uninstgs.exe");
         tlc.IsStandalone = true;
         tlc.Startup(app, app);
         var init = new IniFile();
@@ -261,6 +266,18 @@ public partial class TaskLauncherTests : IDisposable
     }
 
     [Fact]
+    // itest runs the engine's Ghostscript helper, which starts the program TLCore found through the registry.
+    public void Console_IntegralTest_PostScriptThroughGhostscript()
+    {
+        File.WriteAllText(PathOf("doc.ps"), "%!PS\n/Helvetica findfont 20 scalefont setfont 72 700 moveto (PS) show showpage\n");
+        tlc.RunCmd($"itestconf \"{PathOf("out")}\" \"{dir}\"");
+        Assert.Contains("set itest config", app.Take());
+        tlc.RunCmd("itest hid:GhostScript * Ps Pdf");
+        Assert.Contains("itest: 1 conversion(s) ok, 0 failed", app.Take());
+        Assert.True(File.Exists(PathOf("out/GhostScript_Ps_Pdf/doc.pdf")));
+    }
+
+    [Fact]
     public void Console_DisableHelper()
     {
         tlc.RunCmd("dh Unknown");
@@ -362,6 +379,15 @@ public partial class TaskLauncherTests : IDisposable
         var job = Job("ConvertToCmyk", Pdf("k.pdf", 2)).With("Query", "DstFilepath", PathOf("k.tif")).With("Query", "RasterizationResolution", 50);
         Run(job);
         Assert.True(File.Exists(PathOf("k.tif")));
+    }
+
+    [Fact]
+    public void LoadingSettings_ExcelGridlinesFromTaskInvoker()
+    {
+        var job = new IniFile();
+        typeof(TaskInvoker).GetMethod("OnFillLoadingSettings", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(new TaskInvoker { excel_GridLines = true }, new object[] { job });
+        Assert.Equal(RC.Ok, Call(job, out _, out _));
+        Assert.Equal(true, tlc.tpImpl.LoadingSettings.GetValue("XLS.Gridlines"));
     }
 
     [Fact]

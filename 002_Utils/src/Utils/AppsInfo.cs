@@ -95,7 +95,7 @@ namespace Utils
                         {
                             // Only the first matching subkey decides the result, because every
                             // branch inside returns.
-                            if (subKey.Contains("GPL Ghostscript"))
+                            if (subKey.IndexOf("GPL Ghostscript", StringComparison.OrdinalIgnoreCase) >= 0)
                             {
                                 try
                                 {
@@ -510,7 +510,13 @@ namespace Utils
                 return null;
 
             AppItemInfo ret = appList[app];
-            ret.Fill();
+            try
+            {
+                ret.Fill();
+            }
+            catch (DllNotFoundException) // no Windows COM (ole32) here: the app stays not installed
+            {
+            }
             return ret;
         }
 

@@ -151,9 +151,9 @@ namespace TaskLauncher
                     return (RC.Ok);
                 }
 
-                UnknownAttachmentAction uaa = (UnknownAttachmentAction)ini.GetInt("Query", "UnknownAttachmentAction", 0); // 0='Ignore', 1='Replace with placeholders', 2='Cancel processing'
-                // For cancel_processing no filtering is done, so unknown attachments reach
-                // Convert1 and fail there.
+                UnknownAttachmentAction uaa = (UnknownAttachmentAction)ini.GetInt("Query", "UnknownAttachmentAction", 0); // 0='Ignore', 1='Replace with placeholders', 2='Try to process'
+                // For TryToProcess no filtering is done, so unknown attachments reach
+                // Convert1 and are tried there.
                 if (uaa != UnknownAttachmentAction.TryToProcess)
                 {
                     List<Entry> f = new List<Entry>();

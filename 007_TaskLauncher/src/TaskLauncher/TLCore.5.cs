@@ -152,7 +152,7 @@ namespace TaskLauncher
 			}
 			else
 			{
-				PostMessage(ownerHWND, 1125, (int)thisHWND, 0);
+				PostMessage(ownerHWND, 1125, thisHWND, IntPtr.Zero);
 			}
 		}
 

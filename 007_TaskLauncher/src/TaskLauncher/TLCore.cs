@@ -411,6 +411,12 @@ namespace TaskLauncher
 					break;
 				WhoIsLocking(argv[1]);
 				break;
+			case "itestconf":
+				Tp_IntegralTestConf(argv);
+				break;
+			case "itest":
+				Tp_IntegralTest(argv);
+				break;
 			case "test":
 				Test();
 				break;

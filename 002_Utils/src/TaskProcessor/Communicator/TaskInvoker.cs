@@ -1076,7 +1076,7 @@ namespace TaskProcessor.Communicator
 			ini.SetBool("LoadingSettings", "XLS.PrintHeadings", excel_PrintHeadings);
 			ini.SetInt("LoadingSettings", "XLS.PrintComments", (int)excel_PrintComments);
 			ini.SetInt("LoadingSettings", "XLS.ExportPageOrientation", (int)excel_ExportPageOrientation);
-			ini.SetBool("LoadingSettings", "XLS.GridLines", excel_GridLines);
+			ini.SetBool("LoadingSettings", "XLS.Gridlines", excel_GridLines);
 
 			ini.SetString("LoadingSettings", "CSV.Separator", csv_Separator);
 			ini.SetBool("LoadingSettings", "CSV.AutoFitColumns", csv_AutoFitColumns);
