@@ -23,8 +23,8 @@ public class IVHelperTests : IDisposable
     private int Run(string args, out string[] jobs)
     {
         string exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "IVHelper.exe");
-        // From display 77 up, away from the servers other test assemblies start at the same time.
-        var psi = new ProcessStartInfo("xvfb-run", "-a -n 77 mono \"" + exe + "\" " + args)
+        // On the X display of the test run (.ci/run starts one), as the engine runs it.
+        var psi = new ProcessStartInfo("mono", "\"" + exe + "\" " + args)
         { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true };
         using (var p = Process.Start(psi))
         {
