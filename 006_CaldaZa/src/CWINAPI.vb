@@ -1,8 +1,8 @@
 Imports System.Runtime.InteropServices
 
 ''' <summary>
-''' The Windows API calls the engine makes: windows of the host programs (find, show, message),
-''' long-path file calls of LongFilePathIO and the spooler calls that send a file to a printer as it is.
+''' The Windows API calls the engine makes: windows of the host programs (find, show, message) and
+''' long-path file calls of LongFilePathIO.
 ''' </summary>
 Friend Class CWINAPI
 
@@ -57,41 +57,6 @@ Friend Class CWINAPI
 
     <DllImport("kernel32.dll", SetLastError:=True)>
     Public Shared Function FindClose(ByVal hFindFile As IntPtr) As Boolean
-    End Function
-
-    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
-    Public Class DOC_INFO_1
-        Public pDocName As String
-        Public pOutputFile As String
-        Public pDatatype As String
-    End Class
-
-    <DllImport("winspool.drv", EntryPoint:="OpenPrinterW", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Public Shared Function OpenPrinter(ByVal pPrinterName As String, ByRef phPrinter As IntPtr, ByVal pDefault As IntPtr) As Boolean
-    End Function
-
-    <DllImport("winspool.drv", SetLastError:=True)>
-    Public Shared Function ClosePrinter(ByVal hPrinter As IntPtr) As Boolean
-    End Function
-
-    <DllImport("winspool.drv", EntryPoint:="StartDocPrinterW", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Public Shared Function StartDocPrinter(ByVal hPrinter As IntPtr, ByVal Level As Integer, <[In]> ByVal pDocInfo As DOC_INFO_1) As Integer
-    End Function
-
-    <DllImport("winspool.drv", SetLastError:=True)>
-    Public Shared Function EndDocPrinter(ByVal hPrinter As IntPtr) As Boolean
-    End Function
-
-    <DllImport("winspool.drv", SetLastError:=True)>
-    Public Shared Function StartPagePrinter(ByVal hPrinter As IntPtr) As Boolean
-    End Function
-
-    <DllImport("winspool.drv", SetLastError:=True)>
-    Public Shared Function EndPagePrinter(ByVal hPrinter As IntPtr) As Boolean
-    End Function
-
-    <DllImport("winspool.drv", SetLastError:=True)>
-    Public Shared Function WritePrinter(ByVal hPrinter As IntPtr, ByVal pBytes As Byte(), ByVal dwCount As Integer, ByRef dwWritten As Integer) As Boolean
     End Function
 
     ''' <summary>

@@ -283,6 +283,17 @@ Public Class CoreJobsTests
     End Sub
 
     <Fact>
+    Public Sub PdfToText()
+        Dim sPdf As String = ConvertToPdf(MakeText("notes.txt", "Hello CaldaZa" & vbCrLf & "Second line"), ITaskProc.EHelperID.TEXT)
+        Dim dx As ITaskProc.Convert_DataExchange = NewConvert(sPdf, ITaskProc.EHelperID.PatagamesPdfium)
+        dx.SaveSettings = New ITaskProc.CTEXTSaveSettings With {.sOutFolder = Path.Combine(m_sDir, "txt"), .sPageRange = "all"}
+        Assert.Equal(Utils.RC.Ok, m_tp.ConvertFile(dx))
+        Dim sText As String = File.ReadAllText(dx.saOutFilesList.Single().m_sFileName)
+        Assert.Contains("Hello CaldaZa", sText)
+        Assert.Contains("Second line", sText)
+    End Sub
+
+    <Fact>
     Public Sub Convert_MissingSourceOrNoInit()
         Dim dx As ITaskProc.Convert_DataExchange = NewConvert(Path.Combine(m_sDir, "none.txt"), ITaskProc.EHelperID.TEXT)
         Assert.Equal(Utils.RC.FileNotFound, m_tp.ConvertFile(dx))

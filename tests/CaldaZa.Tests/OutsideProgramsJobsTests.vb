@@ -205,6 +205,15 @@ Public Class OutsideProgramsJobsTests
         Assert.Contains("eDrawings helper: printed", EngineLog())
     End Sub
 
+    <Fact>
+    Public Sub PostScriptFile_SentAsItIsToThePrinter()
+        Dim sPs As String = MakeFile("raw.ps", "%!PS" & vbLf & "/Helvetica findfont 20 scalefont setfont 72 700 moveto (Raw " & m_sMark & ") show showpage" & vbLf)
+        Dim before = PrintedPdfs()
+        ' The file goes to the printer as it is: the engine counts no pages.
+        Assert.Equal(Utils.RC.Ok, m_tp.PrintFile(NewPrint(sPs, ITaskProc.EHelperID.DirectPrintHelper)))
+        Assert.Contains("Raw " & m_sMark, Assert.Single(WaitForPrintout(before, m_sMark)))
+    End Sub
+
 #End Region
 
 #Region "Convert"
@@ -223,6 +232,16 @@ Public Class OutsideProgramsJobsTests
         Finally
             Registry.LocalMachine.DeleteSubKeyTree(sKey, False)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub HtmlPage_ToPdfThroughEOPdf()
+        ' TaskLauncher offers the conversions each helper's information lists.
+        Dim hi As New ITaskProc.CHelperInfo With {.procedureID = ITaskProc.EProcID.ConvertFile}
+        Assert.Equal(Utils.RC.Ok, m_tp.GetHelperInfo(ITaskProc.EHelperID.EOPdf, hi))
+        Assert.Contains(ITaskProc.EFileType.Html, hi.srcFilesList)
+        Dim sOut As String = Convert(NewConvert(MakeFile("page.html", "<html><body><h1>EO " & m_sMark & "</h1></body></html>"), ITaskProc.EHelperID.EOPdf))
+        Assert.Contains("EO " & m_sMark, String.Join(vbLf, PdfPagesText(sOut)))
     End Sub
 
     <Fact>

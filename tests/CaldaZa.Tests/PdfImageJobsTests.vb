@@ -221,6 +221,20 @@ Public Class PdfImageJobsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PdfToPdf_AppendsToTheExistingFile()
+        Dim sPdf As String = MakePdf("doc.pdf")
+        Dim sOut As String = Nothing
+        For i As Integer = 1 To 2
+            Dim dx = NewConvert(sPdf, ITaskProc.EHelperID.PatagamesPdfium, New ITaskProc.CPDFSaveSettings With {.nMultipageMode = ITaskProc.EMultipageMode.Append})
+            dx.mw.outFileNameTemplate = "all.{*DstFileExt}"
+            sOut = Convert(dx, 1)(0)
+        Next
+        Using doc As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(sOut, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
+            Assert.Equal(4, doc.PageCount)
+        End Using
+    End Sub
+
 #End Region
 
 #Region "Convert an image"
@@ -237,6 +251,20 @@ Public Class PdfImageJobsTests
             Assert.Equal(75, doc.Pages(0).Height.Point, 0)
             Assert.Equal(90, doc.Pages(0).Rotate Mod 360)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImageToPdf_ThroughACopyOfTheSource()
+        Dim tp As New CTaskProc()
+        tp.Init(New ITaskProc.CGlobalSettings With {
+            .m_sLogFilePath = Path.Combine(m_sDir, "copy.log").Replace("/"c, "\"c), .m_sTempFolderPath = m_sDir, .m_bUseCopyOfTheSourceFile = True})
+        Try
+            Dim dx = NewConvert(MakePng("pic.png"), ITaskProc.EHelperID.PatagamesPdfium, New ITaskProc.CPDFSaveSettings())
+            Assert.Equal(Utils.RC.Ok, tp.ConvertFile(dx))
+            Assert.True(File.Exists(Assert.Single(dx.saOutFilesList).m_sFileName))
+        Finally
+            tp.Release()
+        End Try
     End Sub
 
     <Fact>
@@ -321,9 +349,10 @@ Public Class PdfImageJobsTests
     End Function
 
     <Fact>
-    Public Sub OcrPageImage_ToTextAndPdfPages_ToSearchablePdf()
+    Public Sub OcrPageImageAndPdfPages_ToTextAndSearchablePdf()
         Dim sFile As String = MakeTextPng("scan.png", "INVOICE 4711")
         Assert.Contains("INVOICE 4711", File.ReadAllText(Ocr(sFile, New ITaskProc.CTEXTSaveSettings)))
+        Assert.Contains("INVOICE 4711", Assert.Single(PdfPagesText(Ocr(sFile, New ITaskProc.CPDFSaveSettings))))
         ' Tesseract writes the text layer to the engine's temporary file.
         Dim pages = PdfPagesText(Ocr(MakePdf("scan.pdf", sFile), New ITaskProc.CPDFSaveSettings))
         Assert.Equal(2, pages.Count)

@@ -6,7 +6,7 @@ namespace Utils
 {
 	/// <summary>
 	/// What the print code needs to know about a printer by its name: where it is served from,
-	/// and its driver settings (DEVMODE) as bytes to keep in a job.
+	/// and its driver settings (DEVMODE) as bytes to keep in a job; and a file sent to it as it is.
 	/// </summary>
 	public static class PrinterWrapper
 	{
@@ -79,6 +79,72 @@ namespace Utils
 					GlobalFree(hDevmode);
 			}
 		}
+
+		/// <summary>
+		/// Sends the file's bytes to the printer's spooler as a RAW job, once per copy. False with the
+		/// reason in error when the printer can't be opened or the job can't be written.
+		/// </summary>
+		public static bool PrintRawData(string printerName, string file, int copies, out string error)
+		{
+			error = null;
+			IntPtr hPrinter = IntPtr.Zero;
+			try
+			{
+				byte[] data = System.IO.File.ReadAllBytes(file);
+				if (!OpenPrinter(printerName, out hPrinter, IntPtr.Zero))
+				{
+					error = "OpenPrinter('" + printerName + "') failed, GetLastError() = " + Marshal.GetLastWin32Error();
+					return false;
+				}
+				for (int copy = 1; copy <= copies; copy++)
+				{
+					var di = new DOC_INFO_1 { pDocName = System.IO.Path.GetFileName(file), pDatatype = "RAW" };
+					if (StartDocPrinter(hPrinter, 1, di) == 0)
+					{
+						error = "StartDocPrinter() failed, GetLastError() = " + Marshal.GetLastWin32Error();
+						return false;
+					}
+					int written = 0;
+					bool ok = StartPagePrinter(hPrinter) && WritePrinter(hPrinter, data, data.Length, out written);
+					EndPagePrinter(hPrinter);
+					EndDocPrinter(hPrinter);
+					if (!ok || written != data.Length)
+					{
+						error = "WritePrinter() wrote " + written + " of " + data.Length + " bytes, GetLastError() = " + Marshal.GetLastWin32Error();
+						return false;
+					}
+				}
+				return true;
+			}
+			catch (Exception ex)
+			{
+				error = ex.Message;
+				return false;
+			}
+			finally
+			{
+				if (hPrinter != IntPtr.Zero)
+					ClosePrinter(hPrinter);
+			}
+		}
+
+		[StructLayout(LayoutKind.Sequential, CharSet = CharSet.Unicode)]
+		class DOC_INFO_1
+		{
+			public string pDocName;
+			public string pOutputFile;
+			public string pDatatype;
+		}
+
+		[DllImport("winspool.drv", EntryPoint = "OpenPrinterW", CharSet = CharSet.Unicode, SetLastError = true)]
+		static extern bool OpenPrinter(string pPrinterName, out IntPtr phPrinter, IntPtr pDefault);
+		[DllImport("winspool.drv", SetLastError = true)] static extern bool ClosePrinter(IntPtr hPrinter);
+		[DllImport("winspool.drv", EntryPoint = "StartDocPrinterW", CharSet = CharSet.Unicode, SetLastError = true)]
+		static extern int StartDocPrinter(IntPtr hPrinter, int level, [In] DOC_INFO_1 pDocInfo);
+		[DllImport("winspool.drv", SetLastError = true)] static extern bool EndDocPrinter(IntPtr hPrinter);
+		[DllImport("winspool.drv", SetLastError = true)] static extern bool StartPagePrinter(IntPtr hPrinter);
+		[DllImport("winspool.drv", SetLastError = true)] static extern bool EndPagePrinter(IntPtr hPrinter);
+		[DllImport("winspool.drv", SetLastError = true)] static extern bool WritePrinter(IntPtr hPrinter, byte[] pBytes, int dwCount, out int dwWritten);
 
 		[DllImport("kernel32.dll")] static extern IntPtr GlobalLock(IntPtr hMem);
 		[DllImport("kernel32.dll")] static extern bool GlobalUnlock(IntPtr hMem);
