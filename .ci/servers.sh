@@ -5,6 +5,7 @@
 #   IMAP 1143 and POP3 1110 (Dovecot; folders INBOX and Archive)
 #   SMTP 2525 (aiosmtpd, AUTH PLAIN/LOGIN; each message is written to $D/smtp-out/*.eml)
 #   HTTP 8088 (each POST body is written to $D/http-out/*.bin; the reply is "received N bytes")
+#   label service 8089 (stubs/LabelService, built here with dotnet build; the ZPL helper's proxy)
 # Needs root and the Debian packages openssh-server vsftpd dovecot-imapd dovecot-pop3d python3-aiosmtpd.
 # Installs nothing. Run it again at will: a server already listening on its port is left alone.
 # D is $CALDAZA_SERVERS (default /tmp/caldaza-servers). Stop: kill $(cat $D/*.pid); doveadm -c $D/dovecot.conf stop
@@ -149,8 +150,14 @@ EOF
   echo $! > "$D/http.pid"
 fi
 
-for port in 2121 2222 1143 1110 2525 8088; do
+if ! up 8089; then
+  dotnet build "$(dirname "$0")/../stubs/LabelService/LabelService.vbproj" -o "$D/labelservice" -nologo -v q
+  nohup mono "$D/labelservice/LabelService.exe" 8089 > "$D/labelservice.log" 2>&1 &
+  echo $! > "$D/labelservice.pid"
+fi
+
+for port in 2121 2222 1143 1110 2525 8088 8089; do
   for i in $(seq 100); do up $port && break; sleep 0.1; done
   up $port || { echo "servers.sh: nothing listens on 127.0.0.1:$port (logs in $D)" >&2; exit 1; }
 done
-echo "servers.sh: FTP 2121, SFTP 2222, IMAP 1143, POP3 1110, SMTP 2525, HTTP 8088 up on 127.0.0.1 ($D)"
+echo "servers.sh: FTP 2121, SFTP 2222, IMAP 1143, POP3 1110, SMTP 2525, HTTP 8088, label service 8089 up on 127.0.0.1 ($D)"

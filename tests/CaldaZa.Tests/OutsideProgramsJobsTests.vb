@@ -10,7 +10,8 @@ Imports Xunit
 ''' it: printing through notepad, wordpad, WBHelper, DRHelper and the eDrawings helper (to the CUPS
 ''' PDF printer, .ci/cups.sh); HTML to PDF through Chrome (Debian's chromium) and the Qt converter;
 ''' PCL and PostScript through GhostPCL (PCL.GhostPCLPath; PostScript goes on to Debian's gs). The
-''' programs are the stand-ins in stubs/, copied beside the tests. Inputs are made here, outputs are
+''' programs are the stand-ins in stubs/, copied beside the tests. ZPL labels to PDF through the label
+''' service stand-in that .ci/servers.sh starts on 127.0.0.1:8089. Inputs are made here, outputs are
 ''' read back.
 ''' </summary>
 Public Class OutsideProgramsJobsTests
@@ -273,6 +274,29 @@ Public Class OutsideProgramsJobsTests
         m_tp.LoadingSettings.SetValue("PCL.GhostPCLPath", Beside("gpcl6.exe"))
         Dim sPs As String = MakeFile("doc.ps", "%!PS" & vbLf & "/Helvetica findfont 20 scalefont setfont 72 700 moveto (PS " & m_sMark & ") show showpage" & vbLf)
         Assert.Contains("PS " & m_sMark, Assert.Single(PdfPagesText(Convert(NewConvert(sPs, ITaskProc.EHelperID.GhostScript)))))
+    End Sub
+
+    <Fact>
+    Public Sub ZplLabels_ToPdfThroughLabelService()
+        ' The label service stand-in (.ci/servers.sh) is reached as the proxy of the service's host.
+        m_tp.LoadingSettings.SetValue("ZPL.ProxyHost", "127.0.0.1")
+        m_tp.LoadingSettings.SetValue("ZPL.ProxyPort", 8089)
+        m_tp.LoadingSettings.SetValue("ZPL.Width", CCommon.Inch2MM(2))
+        m_tp.LoadingSettings.SetValue("ZPL.Height", CCommon.Inch2MM(1))
+        Dim sZpl As String = MakeFile("labels.zpl", "^XA^FO20,20^A0N,30,30^FDLabel " & m_sMark & "^FS^FO20,60^A0N,20,20^FDSecond line^FS^XZ" & vbCrLf &
+                                      "^XA^FO40,30^A0N,30,30^FDOther label^FS^XZ" & vbCrLf)
+        Dim sOut As String = Convert(NewConvert(sZpl, ITaskProc.EHelperID.ZebraHelper))
+        Using doc As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(sOut, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
+            Assert.Equal(2, doc.PageCount)
+            Assert.All(doc.Pages.Cast(Of PdfSharp.Pdf.PdfPage)(), Sub(p)
+                                                                     Assert.Equal(144, p.Width.Point, 0)
+                                                                     Assert.Equal(72, p.Height.Point, 0)
+                                                                 End Sub)
+        End Using
+        Dim pages As List(Of String) = PdfPagesText(sOut)
+        Assert.Contains("Label " & m_sMark, pages(0))
+        Assert.Contains("Second line", pages(0))
+        Assert.Equal("Other label", pages(1).Trim())
     End Sub
 
 #End Region
