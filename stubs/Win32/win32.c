@@ -42,7 +42,7 @@ static char *utf8(const WCHAR *w, int is_path)
     if (is_path && w[0] == '\\' && w[1] == '\\' && w[2] == '?' && w[3] == '\\') {
         w += 4;
         if ((w[0] | 32) == 'u' && (w[1] | 32) == 'n' && (w[2] | 32) == 'c' && w[3] == '\\')
-            w += 2; /* \\?\UNC\srv\share -> \\srv\share */
+            w += 3; /* \\?\UNC\srv\share -> \srv\share, as Mono takes \\srv\share */
     }
     size_t n = 0;
     while (w[n]) n++;
