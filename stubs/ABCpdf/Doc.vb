@@ -3,10 +3,11 @@
 ' document: PDF files are read (passwords too), pages are added, deleted, reordered, drawn into
 ' other pages (AddImageDoc: scaled, cropped, turned by the transform), given images, text and
 ' frames, and saved with or without encryption, as PDF/A or signed. Pages are rendered by PDFium
-' (Docnet.Core) for GetData/Save of images and for their text. Only PDF is read: other formats
-' (XPS, PostScript, Office) are refused. HTML is not rendered: AddImageUrl lays out the page's
-' text. XPS output holds each page as an image. Text is not turned into outlines
-' (VectorizeText throws). XSettings.InstallLicense installs nothing and needs no key.
+' (Docnet.Core) for GetData/Save of images and for their text. PDF is read, and PostScript and EPS
+' through Debian's Ghostscript (gs): other formats (XPS, SWF, Office) are refused. HTML is not
+' rendered: AddImageUrl lays out the page's text. XPS output holds each page as an image. Text is
+' not turned into outlines (VectorizeText throws). XSettings.InstallLicense installs nothing and
+' needs no key.
 Imports System.Collections.Generic
 Imports System.Drawing
 Imports System.Drawing.Imaging
@@ -664,15 +665,21 @@ Namespace WebSupergoo.ABCpdf10
             Changed()
         End Sub
 
-        ''' <summary>Reads a PDF file; a wrong or missing password gives "PDF password is incorrect.".</summary>
+        ''' <summary>Reads a PDF file, or a PostScript or EPS file as gs turns it into PDF; a wrong or
+        ''' missing password gives "PDF password is incorrect.".</summary>
         Public Sub Read(ByVal sFile As String, ByVal options As XReadOptions)
             Dim head(1023) As Byte
             Dim n As Integer
             Using fs As FileStream = File.OpenRead(sFile)
                 n = fs.Read(head, 0, head.Length)
             End Using
-            If Not Encoding.ASCII.GetString(head, 0, n).Contains("%PDF") Then
-                Throw New NotSupportedException("Unable to read '" & sFile & "': the stand-in reads PDF documents only.")
+            Dim sFromPs As String = Nothing
+            ' "%!" starts PostScript and EPS; C5 D0 D3 C6 starts an EPS with a DOS binary header.
+            If Encoding.ASCII.GetString(head, 0, Math.Min(n, 2)) = "%!" OrElse (n >= 4 AndAlso BitConverter.ToUInt32(head, 0) = &HC6D3D0C5UI) Then
+                sFromPs = PostScriptToPdf(sFile)
+                sFile = sFromPs
+            ElseIf Not Encoding.ASCII.GetString(head, 0, n).Contains("%PDF") Then
+                Throw New NotSupportedException("Unable to read '" & sFile & "': the stand-in reads PDF, PostScript and EPS documents only.")
             End If
             Dim pwd As String = If(options?.Password, "")
             Dim pdf As PdfDocument
@@ -690,6 +697,7 @@ Namespace WebSupergoo.ABCpdf10
             Catch ex As Exception When ex.Message.IndexOf("password", StringComparison.OrdinalIgnoreCase) >= 0
                 Throw New Exception("PDF password is incorrect.", ex)
             End Try
+            If sFromPs IsNot Nothing Then File.Delete(sFromPs)
             m_pdf.Dispose()
             m_pdf = pdf
             If Not String.IsNullOrEmpty(pwd) Then m_pdf.SecurityHandler.SetEncryptionToNoneAndResetPasswords()
@@ -698,6 +706,17 @@ Namespace WebSupergoo.ABCpdf10
             If m_pdf.PageCount > 0 Then MakeCurrent(m_pdf.Pages(0))
             Changed()
         End Sub
+
+        ''' <summary>A PostScript or EPS file as a temporary PDF, written by Debian's Ghostscript (gs).</summary>
+        Private Shared Function PostScriptToPdf(ByVal sFile As String) As String
+            Dim sPdf As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".pdf")
+            Dim psi As New Diagnostics.ProcessStartInfo("gs", "-q -dNOPAUSE -dBATCH -dSAFER -dEPSCrop -sDEVICE=pdfwrite -sOutputFile=""" & sPdf & """ """ & sFile & """") With {.UseShellExecute = False}
+            Using p As Diagnostics.Process = Diagnostics.Process.Start(psi)
+                p.WaitForExit()
+                If p.ExitCode <> 0 OrElse Not File.Exists(sPdf) Then File.Delete(sPdf) : Throw New Exception("Unable to read '" & sFile & "': Ghostscript exit code " & p.ExitCode & ".")
+            End Using
+            Return sPdf
+        End Function
 
         ''' <summary>The document as PDF bytes (kept until the next change).</summary>
         Friend Function GetBytes() As Byte()

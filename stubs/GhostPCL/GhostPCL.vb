@@ -1,7 +1,8 @@
 ' Stand-in for GhostPCL (gpcl6), the PCL interpreter of Ghostscript's GhostPDL, as the engine's
-' CGhostPCLHelper and CGhostHelper start it through the loading setting PCL.GhostPCLPath, with
-' Ghostscript's switches: -dNOPAUSE -dBATCH [-J"@PJL SET FORMLINES=n"] [-J"@PJL Set PAPERWIDTH=w"]
-' [-J"@PJL Set PAPERLENGTH=l"] -sDEVICE=pdfwrite|tifflzw -sOutputFile="<out>" "<in>".
+' CGhostPCLHelper and CGhostHelper start it through the loading setting PCL.GhostPCLPath (and
+' TaskLauncher's ConvertToCmyk as the registered Ghostscript), with Ghostscript's switches:
+' -dNOPAUSE -dBATCH [-J"@PJL SET FORMLINES=n"] [-J"@PJL Set PAPERWIDTH=w"]
+' [-J"@PJL Set PAPERLENGTH=l"] -sDEVICE=pdfwrite|tifflzw -sOutputFile="<out>" "<in>" [-c <PostScript>].
 ' Debian ships no PCL interpreter and a printer language is not rebuilt: a PCL file's text (escape
 ' sequences and their binary data dropped, PJL lines read for FORMLINES, PAPERWIDTH and PAPERLENGTH)
 ' is laid out FORMLINES lines a page (60 unless set), a form feed starting a page, on pages of
@@ -28,6 +29,8 @@ Module GhostPCL
                 sOut = a.Substring(13)
             ElseIf a.StartsWith("-J") Then
                 ReadPjl(a.Substring(2))
+            ElseIf a = "-c" Then
+                Exit For ' PostScript code (ConvertToCmyk's "-c quit") follows, no more file names
             ElseIf Not a.StartsWith("-") Then
                 sIn = a
             End If

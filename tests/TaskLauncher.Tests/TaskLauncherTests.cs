@@ -58,8 +58,10 @@ public partial class TaskLauncherTests : IDisposable
         AppDomain.CurrentDomain.DomainUnload += (s, e) => { try { Directory.Delete(root, true); } catch { } };
         // Ghostscript registered as the README tells, in a machine registry of Mono's in the temporary folder.
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(root, "registry"));
-        Directory.CreateDirectory(Path.Combine(root, "gs", "bin"));
-        System.Diagnostics.Process.Start("ln", $"-s /usr/bin/gs \"{root}/gs/bin/gswin64c.exe\"").WaitForExit();
+        var gs = Path.Combine(root, "gs", "bin", "gswin64c.exe");
+        Directory.CreateDirectory(Path.GetDirectoryName(gs));
+        File.WriteAllText(gs, $"#!/bin/sh\nexec mono \"{Path.GetDirectoryName(typeof(AppsInfo).Assembly.Location)}/thirdparty/pcl/gpcl6win32.exe\" \"$@\"\n");
+        System.Diagnostics.Process.Start("chmod", $"+x \"{gs}\"").WaitForExit();
         Microsoft.Win32.Registry.SetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\GPL Ghostscript", "UninstallString", root + @"/gs\uninstgs.exe");
         tlc.IsStandalone = true;
         tlc.Startup(app, app);
@@ -148,6 +150,13 @@ public partial class TaskLauncherTests : IDisposable
     static string Local(string path) => path?.Replace('\\', '/');
 
     static List<string> Files(IniFile result, string section = "Result") => (result.GetIndexedStrings(section, "F_") ?? new List<string>()).Select(Local).ToList();
+
+    static string PdfText(string path)
+    {
+        using (var doc = Docnet.Core.DocLib.Instance.GetDocReader(path, new Docnet.Core.Models.PageDimensions(1)))
+        using (var page = doc.GetPageReader(0))
+            return page.GetText();
+    }
 
     #region The owner's messages and the job loop
 
@@ -278,6 +287,28 @@ public partial class TaskLauncherTests : IDisposable
     }
 
     [Fact]
+    // itest sets TLCore's own loading settings; the text helper reads TEXT.PaperSize from them.
+    public void Console_IntegralTest_TextThroughTheTextHelper()
+    {
+        File.WriteAllText(PathOf("note.txt"), "A note of mine\r\nSecond line\r\n");
+        tlc.RunCmd($"itestconf \"{PathOf("out")}\" \"{dir}\"");
+        tlc.RunCmd("itest hid:TEXT * Text Pdf");
+        Assert.Contains("itest: 1 conversion(s) ok, 0 failed", app.Take());
+        Assert.Contains("Second line", PdfText(PathOf("out/TEXT_Text_Pdf/note.pdf")));
+    }
+
+    [Fact]
+    // The PCL helper runs the registered Ghostscript's program: the GhostPCL stand-in, as registered above.
+    public void Console_IntegralTest_PclThroughGhostPCL()
+    {
+        File.WriteAllText(PathOf("doc.pcl"), "\u001bEPCL of mine\r\n\f");
+        tlc.RunCmd($"itestconf \"{PathOf("out")}\" \"{dir}\"");
+        tlc.RunCmd("itest hid:GhostPCL * Pcl Pdf");
+        Assert.Contains("itest: 1 conversion(s) ok, 0 failed", app.Take());
+        Assert.Contains("PCL of mine", PdfText(PathOf("out/GhostPCL_Pcl_Pdf/doc.pdf")));
+    }
+
+    [Fact]
     public void Console_DisableHelper()
     {
         tlc.RunCmd("dh Unknown");
@@ -295,6 +326,14 @@ public partial class TaskLauncherTests : IDisposable
         var result = Run(Job("ConvertFile", Pdf("c.pdf", 2), PathOf("out")).With("Query", "OutFormat", "png"));
         Assert.Equal(2, result.GetInt("Result", "Files", 0));
         Assert.All(Files(result), f => Assert.True(File.Exists(f)));
+    }
+
+    [Fact]
+    public void ConvertFile_PostScriptToPdf()
+    {
+        File.WriteAllText(PathOf("p.ps"), "%!PS\n/Helvetica findfont 20 scalefont setfont 72 700 moveto (PostScript of mine) show showpage\n");
+        var result = Run(Job("ConvertFile", PathOf("p.ps"), PathOf("out")).With("Query", "OutFormat", "pdf"));
+        Assert.Contains("PostScript of mine", PdfText(Files(result).Single()));
     }
 
     [Fact]
@@ -377,6 +416,14 @@ public partial class TaskLauncherTests : IDisposable
     public void ConvertToCmyk_PdfToTiff()
     {
         var job = Job("ConvertToCmyk", Pdf("k.pdf", 2)).With("Query", "DstFilepath", PathOf("k.tif")).With("Query", "RasterizationResolution", 50);
+        Run(job);
+        Assert.True(File.Exists(PathOf("k.tif")));
+    }
+
+    [Fact]
+    public void ConvertToCmyk_PdfToTiff_ThroughTheRegisteredGhostscript()
+    {
+        var job = Job("ConvertToCmyk", Pdf("k.pdf", 2)).With("Query", "DstFilepath", PathOf("k.tif")).With("Query", "RasterizationResolution", 50).With("Query", "UseGhostScript", 1);
         Run(job);
         Assert.True(File.Exists(PathOf("k.tif")));
     }

@@ -271,11 +271,8 @@ namespace TaskLauncher
             });
             {
                 var ps = Utils.Paper.PD.FromIni(ini, "LoadingSettings", "TEXT.PaperSize", "A4");
-                tpImpl.LoadingSettings.SetValue("TEXT.PaperSize", new ITaskProc.CPageSize()
-                {
-                    width = ps.inchX,
-                    height = ps.inchY,
-                });
+                tpImpl.LoadingSettings.SetValue("TEXT.PaperSize", new System.Drawing.Printing.PaperSize(Guid.NewGuid().ToString(),
+                    InchToHundredthsOfInchI(ps.inchX), InchToHundredthsOfInchI(ps.inchY)));
             }
             {
                 decimal[] xm = new decimal[]
