@@ -74,6 +74,7 @@ namespace CIVProcessor
             catch (System.SystemException err)
             {
                 MsgToLog("Failed to create an instance of ApprenticeServerComponent. Exception message:"+err.Message);
+                CloseApp(0, "ApprenticeServerComponent");
                 return;
             }
 
@@ -166,9 +167,18 @@ namespace CIVProcessor
                     CloseApp(0, "Wrong verb value: args[1].ToLower() = '" + m_sVerb + "'");
                     break;
             }
-            m_odocument = m_oserver.Open (m_sDocumentFile);
-            /// <summary> Printing specific properties (end) </summary>
-            bool bSuccess = Print();
+            bool bSuccess;
+            try
+            {
+                m_odocument = m_oserver.Open (m_sDocumentFile);
+                /// <summary> Printing specific properties (end) </summary>
+                bSuccess = Print();
+            }
+            catch (System.Exception err)
+            {
+                MsgToLog(err.Message);
+                bSuccess = false;
+            }
             // Exit code 0 on success and 1 otherwise, including for bad or missing arguments.
             if( bSuccess )
                 CloseApp(1,"success");

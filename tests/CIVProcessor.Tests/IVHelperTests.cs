@@ -20,17 +20,20 @@ public class IVHelperTests : IDisposable
 
     public void Dispose() => Directory.Delete(m_sDir, true);
 
-    private int Run(string args, out string[] jobs)
+    private int Run(string args, out string[] jobs, bool withoutPath = false)
     {
         string exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "IVHelper.exe");
         // On the X display of the test run (.ci/run starts one), as the engine runs it.
         var psi = new ProcessStartInfo("mono", "\"" + exe + "\" " + args)
         { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true };
+        if (withoutPath) psi.EnvironmentVariables.Remove("PATH");
         using (var p = Process.Start(psi))
         {
+            bool exited = p.WaitForExit(60000);
+            if (!exited) p.Kill();
             string output = p.StandardOutput.ReadToEnd();
             p.StandardError.ReadToEnd();
-            Assert.True(p.WaitForExit(60000));
+            Assert.True(exited);
             jobs = output.Split('\n').Where(l => l.StartsWith("SubmitPrint")).Select(l => l.Trim()).ToArray();
             return p.ExitCode;
         }
@@ -61,5 +64,13 @@ public class IVHelperTests : IDisposable
         Assert.Empty(jobs);
         // The log path is taken only once the arguments are read, so earlier failures write no log.
         Assert.Equal(logLine == null ? null : "<span>" + logLine + "</span>", ReadLog()?.Trim());
+    }
+
+    [Fact]
+    public void FailsWithExitCodeOneWhenTheServerCannotStart()
+    {
+        // Without PATH the server's install folder can't be added to it, so no server is created.
+        Assert.Equal(1, Run($"print \"{Path.Combine(m_sDir, "a.idw")}\" \"PDF\" 1 0 \"all\" \"{Log}\"", out string[] jobs, withoutPath: true));
+        Assert.Empty(jobs);
     }
 }
