@@ -134,7 +134,7 @@ namespace TaskProcessor.Communicator
                         ForceCloseProcess();
                         return RC.ConnectFailed;
                     }
-                } while (!this.ReadyForWork);
+                } while (!this.ReadyForWork || NativeMethods.SendMessage(executorHWND, (int)WM_x.IS_ALIVE, masterHWND, IntPtr.Zero) != (IntPtr)WCS.ALIVE);
                 log?.Ok("TLC.Reload");
             }
 
@@ -369,6 +369,7 @@ namespace TaskProcessor.Communicator
                     if ((wait_msec += 4) > 40000)
                     {
                         log?.Error($"TLC. <-> TL 1-st connection timeout: {40000} msec");
+                        ForceCloseProcess();
                         return retcode = RC.PluginTimeout;
                     }
                 }
