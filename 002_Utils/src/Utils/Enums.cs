@@ -57,6 +57,7 @@ namespace Utils
 	public static class FW
 	{
 		public const int NORMAL = 400;
+		public const int BOLD = 700;
 		public const int EXTRABOLD = 800;
 	}
 }

@@ -416,11 +416,11 @@ namespace TaskProcessor.Communicator
         public CharacterSet charSet = CharacterSet.DEFAULT_CHARSET;
 
         /// <summary>
-        /// Only weights at EXTRABOLD or above count as bold. A weight between NORMAL and EXTRABOLD,
+        /// Only weights at BOLD or above count as bold. A weight between NORMAL and BOLD,
         /// for example a semibold value, reads as not bold. SetBold(true) sets EXTRABOLD so that
         /// the round trip holds.
         /// </summary>
-        public bool IsBold => weight >= FW.EXTRABOLD;
+        public bool IsBold => weight >= FW.BOLD;
 
         public void SetBold(bool bold) => weight = bold ? FW.EXTRABOLD : FW.NORMAL;
 
