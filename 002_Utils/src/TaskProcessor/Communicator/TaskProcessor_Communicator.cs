@@ -238,7 +238,36 @@ namespace TaskProcessor.Communicator
     }
 
     public bool Equals( in Tp_InsertEmptyPages rhs ) => rhs != null &&
-      pagesToInsert.Equals( rhs.pagesToInsert );
+      PagesEqual( pagesToInsert, rhs.pagesToInsert );
+
+    private static bool PagesEqual( Dictionary<int, List<PageToInsert>> a, Dictionary<int, List<PageToInsert>> b )
+    {
+      if ( a.Count != b.Count )
+      {
+        return false;
+      }
+
+      foreach ( var kv in a )
+      {
+        if ( !b.TryGetValue( kv.Key, out var other ) || kv.Value.Count != other.Count )
+        {
+          return false;
+        }
+
+        for ( int i = 0; i < kv.Value.Count; i++ )
+        {
+          var p = kv.Value[i];
+          var q = other[i];
+          if ( p.existingPageIndex != q.existingPageIndex || p.pageWidthInches != q.pageWidthInches ||
+               p.pageHeightInches != q.pageHeightInches )
+          {
+            return false;
+          }
+        }
+      }
+
+      return true;
+    }
   }
 
   public class Tp_PagesCollage : Tp_Base
