@@ -176,7 +176,7 @@ namespace TaskProcessor.Communicator
 			};
 			base.Set_Format_PIL(lst, in from, section);
 			lst.AddBool(null, section, nameof(LeaveSrcColorspaceAsIs), Localization.T._("Keep the color space of the original image as it is (if possible)"),
-			LeaveSrcColorspaceAsIs, false);
+			from.GetBool(section, nameof(LeaveSrcColorspaceAsIs), false), false);
 
 			// Compression settings
 			var cmprs = new List<Tuple<string, int>>
