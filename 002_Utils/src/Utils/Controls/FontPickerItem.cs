@@ -49,7 +49,7 @@ namespace Utils.Controls
       base.Assign(rhs);
       var rhsItem = rhs as FontPickerItem; if (rhsItem==null) return; // Never do this
 
-      // Charset is not copied here, so a clone keeps its own Charset.
+      // Charset is copied too, so a clone shows and saves the same Charset.
       Family     = rhsItem.Family;
       Size       = rhsItem.Size;
       Bold       = rhsItem.Bold;
@@ -57,9 +57,11 @@ namespace Utils.Controls
       Underline  = rhsItem.Underline;
       TextColor  = rhsItem.TextColor;
       SizeUnit   = rhsItem.SizeUnit;
-      // This writes into the existing DefaultFont object, so DefaultFont must already be non-null
-      // on this instance even when the source has one.
-      DefaultFont.Assign(rhsItem.DefaultFont);
+      Charset    = rhsItem.Charset;
+      // This writes into the existing DefaultFont object; when this instance has none yet, it
+      // takes the source's DefaultFont reference instead.
+      if (DefaultFont==null) DefaultFont = rhsItem.DefaultFont;
+      else DefaultFont.Assign(rhsItem.DefaultFont);
     }
     public override ItemBase  Clone()          { var item = new FontPickerItem(); item.Assign(this); return item; }
   }
