@@ -166,7 +166,7 @@ namespace Utils.Controls
                             // exactly on a column edge counts as outside.
                             if (tag != null && (tag.Uid == columnTagName))
                             {
-                                if (p.X > x && p.X < x + gridViewColumn.Width)
+                                if (p.X > x && p.X < x + gridViewColumn.ActualWidth)
                                 {
                                     return true;
                                 }
@@ -174,7 +174,7 @@ namespace Utils.Controls
                                     break;
                             }
                         }
-                        x += gridViewColumn.Width;
+                        x += gridViewColumn.ActualWidth;
                     }
                 }
             }
