@@ -89,6 +89,7 @@ namespace Utils.Controls
       base.Assign(rhs);
       var rhsItem = rhs as ImageWatermarkPickerItem; if (rhsItem==null) return; // Never do this
 
+      ptw = rhsItem.ptw;
       PageRange = rhsItem.PageRange;
       ImagePath = rhsItem.ImagePath;
       AlignX = rhsItem.AlignX;
