@@ -718,7 +718,7 @@ namespace Utils.Controls
 							case "int32":
 							case "int64":
 								if (t.Values.Count == 1)
-									list.Add(new LongItem() { Section = s, Name = n, Value = (long)v });
+									list.Add(new LongItem() { Section = s, Name = n, Value = Convert.ToInt64(v) });
 								else
 									list.Add(new NonEditableItem() { Section = s, Name = n, Entry = t });
 								break;
@@ -726,7 +726,7 @@ namespace Utils.Controls
 							case "double":
 							case "decimal":
 								if (t.Values.Count == 1)
-									list.Add(new DecimalItem() { Section = s, Name = n, Value = (decimal)v });
+									list.Add(new DecimalItem() { Section = s, Name = n, Value = Convert.ToDecimal(v) });
 								else
 									list.Add(new NonEditableItem() { Section = s, Name = n, Entry = t });
 								break;
