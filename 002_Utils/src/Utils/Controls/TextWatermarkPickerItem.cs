@@ -126,6 +126,7 @@ namespace Utils.Controls
       base.Assign(rhs);
       var rhsItem = rhs as TextWatermarkPickerItem; if (rhsItem==null) return; // Never do this
 
+      ptw              = rhsItem.ptw;
       ForPrinting      = rhsItem.ForPrinting;
       Text             = rhsItem.Text;
       AlignX           = rhsItem.AlignX;
@@ -135,6 +136,7 @@ namespace Utils.Controls
       Unit             = rhsItem.Unit;
       RotationAngle    = rhsItem.RotationAngle;
       IgnoreHardMarginsOnPage= rhsItem.IgnoreHardMarginsOnPage;
+      TextWrap         = rhsItem.TextWrap;
       ZOrderForeground = rhsItem.ZOrderForeground;
       PageRange        = rhsItem.PageRange;
       PageRangeSelection      = rhsItem.PageRangeSelection;
@@ -149,9 +151,12 @@ namespace Utils.Controls
       // The macro list is shared with the source item rather than copied.
       AdditionalMacros = rhsItem.AdditionalMacros;
 
-      // This writes into the existing DefaultWatermark object, so DefaultWatermark must already be
-      // non-null here.
-      DefaultWatermark.Assign(rhsItem.DefaultWatermark);
+      // This writes into the existing DefaultWatermark object when there is one; otherwise a copy
+      // of the source default is taken.
+      if (DefaultWatermark == null)
+        DefaultWatermark = rhsItem.DefaultWatermark == null ? null : rhsItem.DefaultWatermark.Clone();
+      else
+        DefaultWatermark.Assign(rhsItem.DefaultWatermark);
     }
     public override ItemBase Clone() { var item = new TextWatermarkPickerItem(); item.Assign(this); return item; }
   }
