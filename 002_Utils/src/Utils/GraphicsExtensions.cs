@@ -454,7 +454,7 @@ namespace Utils
             if (srcWidth == 0 || srcHeight == 0) return false;
             double scaleFactor;
             double tempWidth  = srcWidth;
-            double tempHeight = srcHeight;
+            double tempHeight = Math.Abs((double)srcHeight);
             // A landscape source fits the width first; a portrait or square source fits the height
             // first. Either way the other side is checked afterwards.
             if (tempWidth > tempHeight)
