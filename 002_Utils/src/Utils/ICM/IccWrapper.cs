@@ -73,6 +73,7 @@ namespace Utils.ICM
                 var gch = GCHandle.Alloc(profile, GCHandleType.Pinned);
                 IntPtr handle = WindowsColorSystem.OpenColorProfile(
                     new WindowsColorSystem.ProfileFilename((byte*)gch.AddrOfPinnedObject(), profile.Length), (uint)WindowsColorSystem.AccessMode.Read, WindowsColorSystem.FileShare.Read, WindowsColorSystem.CreateDisposition.OpenExisting);
+                gch.Free();
                 if (handle == IntPtr.Zero)
                     return IntPtr.Zero;
                 bool b = false;
