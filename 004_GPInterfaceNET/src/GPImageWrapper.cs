@@ -81,9 +81,10 @@ namespace GPInterfaceNET
 
         public Utils.RC SetCallback(GPInterface.GPCallback clbFun, object clbParam)
         {
-            // Only the first call creates the holder; later calls resend that same holder's
-            // callback and pointer. It lives until Clear disposes it.
-            if (cbh == null) cbh = new Utils.UnmanagedCallbackHolder<GPInterface.GPCallback>(clbFun, clbParam);
+            // Each call creates a new holder; the previous one is disposed once the library has
+            // accepted the new one. The current holder lives until Clear disposes it.
+            Utils.UnmanagedCallbackHolder<GPInterface.GPCallback> prevCbh = cbh;
+            cbh = new Utils.UnmanagedCallbackHolder<GPInterface.GPCallback>(clbFun, clbParam);
 
             GPInterface.Data_SetCallback taskData = new GPInterface.Data_SetCallback()
             {
@@ -91,7 +92,10 @@ namespace GPInterfaceNET
                 clbParam = cbh.Pointer
             };
             object outData;
-            return GPInterface.ProcessImage(image, GPInterface.TaskId.SetCallback, taskData, out outData);
+            Utils.RC rc = GPInterface.ProcessImage(image, GPInterface.TaskId.SetCallback, taskData, out outData);
+            if (rc != Utils.RC.Ok) { cbh.Dispose(); cbh = prevCbh; }
+            else if (prevCbh != null) prevCbh.Dispose();
+            return rc;
         }
 
         public void Clear()

@@ -218,6 +218,17 @@ public class GPInterfaceNETTests : IDisposable
             Assert.Equal(Utils.RC.UserAbort, gp.LoadFromFile(Sample("a.png", ImageFormat.Png)));
         }
         Assert.Equal(new[] { GPCallbackMode.Start, GPCallbackMode.InProgress }, modes.ToArray());
+
+        // A later callback replaces the first one.
+        int calls = 0;
+        using (var gp = new GPImageWrapper())
+        {
+            gp.Create();
+            gp.SetCallback(stop, this);
+            Assert.Equal(Utils.RC.Ok, gp.SetCallback(p => { calls++; return true; }, this));
+            Assert.Equal(Utils.RC.Ok, gp.LoadFromFile(Sample("a.png", ImageFormat.Png)));
+        }
+        Assert.True(calls > 0);
     }
 
     [Fact]
