@@ -19,7 +19,7 @@ namespace GPInterfaceNET
 
         public void Clear()
         {
-            if (gch?.IsAllocated == true) gch?.Free();
+            if (gch?.IsAllocated == true) { gch.Value.Free(); gch = null; }
         }
 
         public void Dispose()
