@@ -270,9 +270,10 @@ namespace DocuFreezer.Annotations
             ComboBox listInfo = (ComboBox)sender;
             if (listInfo != null && listInfo.SelectedValue != null)
             {
-                // Only the append choice, in either multipage box, is weighed against the
-                // Overwrite/Skip mode.
-                if (RevertProccesor() && (PdfMultipage_cbx.GetStringBySelectedTag("?") == "append" || TiffMultipage_cbx.GetStringBySelectedTag("?") == "append"))
+                // Only the append and prepend choices, in either multipage box, are weighed
+                // against the Overwrite/Skip mode.
+                if (RevertProccesor() && (PdfMultipage_cbx.GetStringBySelectedTag("?") == "append" || PdfMultipage_cbx.GetStringBySelectedTag("?") == "prepend" ||
+                                          TiffMultipage_cbx.GetStringBySelectedTag("?") == "append" || TiffMultipage_cbx.GetStringBySelectedTag("?") == "prepend"))
                 {
                     if (MessageBox.Result.OK !=
                         MessageBox.Show(
@@ -518,7 +519,7 @@ namespace DocuFreezer.Annotations
             string combileFilePdf = PdfCombineFile_edt.Text;
             CancelSingleton(ref combileFilePdf, "pdf");
             value.SetString(section, "CombineFile", combileFilePdf);
-            value.SetBool(section, "PdfA", false);
+            value.SetBool(section, "PdfA", MakePdfA_cbx.IsChecked ?? false);
             value.SetBool(section, "Ocr", PdfOcr_cbx.IsChecked ?? false);
             #endregion
 
