@@ -104,9 +104,9 @@ namespace DocuFreezer
             AppDomain.CurrentDomain.UnhandledException += 
                 new System.UnhandledExceptionEventHandler(UnhandledException_Handler);
 
-            // "uninstall" contains "install", so this check has to come before the install check
-            // or uninstall would run the install path.
-            if (args.Any(x => x.ToLowerInvariant().Contains("uninstall")))
+            // The executable path is skipped, and only a whole "uninstall" or "install" argument
+            // (with an optional leading "/" or "-") selects the matching path.
+            if (args.Skip(1).Any(x => string.Equals(x.TrimStart('/', '-'), "uninstall", StringComparison.OrdinalIgnoreCase)))
             {
                 ihlp.OnUninstall();
                 // Kill ends the process at once, without the normal shutdown, so the return below
@@ -114,7 +114,7 @@ namespace DocuFreezer
                 Process.GetCurrentProcess().Kill();
                 return;
             }
-            if (args.Any(x => x.ToLowerInvariant().Contains("install")))
+            if (args.Skip(1).Any(x => string.Equals(x.TrimStart('/', '-'), "install", StringComparison.OrdinalIgnoreCase)))
             {
                 ihlp.OnInstall();
                 Process.GetCurrentProcess().Kill();
