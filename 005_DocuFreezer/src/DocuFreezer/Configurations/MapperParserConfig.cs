@@ -277,6 +277,8 @@ namespace DocuFreezer.Configurations
             if (_searcher != null && resstop)
                 _searcher.StopUtils();
             _searcher = (DocuFreezer.Strategies.RegWrapper)GetSearcher();
+            if (_searcher == null)
+                return;
             // Must follow GetSearcher, which may have just updated annotationWrapper.
             _searcher.ReflectUtils(annotationWrapper);
         }
