@@ -139,7 +139,7 @@ namespace DocuFreezer.Connections
           return (object) new UIntPtr(((BasePrototypeConnector.TagProccesor) this.importerProccesor).recordProccesor._MockProccesor);
         }
         if (this.candidateProccesor == BasePrototypeConnector.ContextProccesor.InsertFilter)
-          return (object) new IntPtr(((BasePrototypeConnector.TagProccesor) this.importerProccesor).recordProccesor._ParameterProccesor);
+          return (object) new IntPtr(((BasePrototypeConnector.MappingProccesor) this.importerProccesor).templateProccesor._EventProccesor);
         return (object) new UIntPtr(((BasePrototypeConnector.MappingProccesor) this.importerProccesor).templateProccesor.specificationProccesor);
       }
 
