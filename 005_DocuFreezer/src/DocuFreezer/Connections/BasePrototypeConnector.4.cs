@@ -263,7 +263,7 @@ namespace DocuFreezer.Connections
                         if (fenr.IsValueType)
                             and.Emit(OpCodes.Ldobj, fenr);
                         else
-                            and.Emit(OpCodes.Ldind_Ref, fenr);
+                            and.Emit(OpCodes.Ldind_Ref);
                         if (fenr.IsValueType)
                             and.Emit(OpCodes.Box, fenr);
                     }
@@ -305,7 +305,7 @@ namespace DocuFreezer.Connections
 
                                 and.Emit(OpCodes.Ldsfld, desync.m_ProccesorSingleton);
                                 if (desync.m_ProccesorSingleton.FieldType.IsValueType)
-                                    and.Emit(OpCodes.Box, locals[i].LocalType);
+                                    and.Emit(OpCodes.Box, desync.m_ProccesorSingleton.FieldType);
                                 and.Emit(OpCodes.Stelem_Ref);
                             }
                             else
