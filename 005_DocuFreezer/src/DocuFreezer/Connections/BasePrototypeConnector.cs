@@ -640,15 +640,15 @@ namespace DocuFreezer.Connections
             }
 
             /// <summary>
-            /// Inequality test. It is true only when both operands are TagProccesor with different
-            /// bits. An operand for which AwakeAdapter holds, or one that resolves to another kind,
-            /// yields false, not true.
+            /// Inequality test. Apart from the cases handed to the other operand, it is true only
+            /// when both operands are TagProccesor with different bits. An operand that resolves to
+            /// another kind yields false, not true.
             /// </summary>
             internal override bool InitException(BasePrototypeConnector.RulesValueDic key)
             {
                 if (key.AwakeAdapter())
                 {
-                    return false;
+                    return ((BasePrototypeConnector.PrinterValueDic)key).InitException(this);
                 }
                 if (key.EnableException())
                 {
