@@ -16,9 +16,9 @@ namespace DocuFreezer.Database
 
         public int GetHashCode(ConsumerFilterExpression res)
         {
-            // This hash depends on case while Equals ignores it, so keys that differ only in case
-            // can still hash apart.
-            return res.SearchProccesor().GetHashCode();
+            // This hash ignores case, as Equals does, so keys that differ only in case
+            // hash alike.
+            return StringComparer.InvariantCultureIgnoreCase.GetHashCode(res.SearchProccesor());
         }
     }
 }
