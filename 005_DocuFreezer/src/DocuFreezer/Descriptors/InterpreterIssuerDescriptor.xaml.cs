@@ -153,7 +153,7 @@ namespace DocuFreezer.Descriptors
             if (System.Environment.MachineName.ToLower().Contains("dt"))
             {
                 config.Sender_From = "reporter@mail.example";
-                config.Sender_Password = "<SMTP_PASSWORD>";
+                config.Sender_Password = Properties.Settings.Default.ErrorReportSmtpPassword;
                 config.Sender_To = "support@mail.example";
             }
 

@@ -182,6 +182,17 @@ namespace DocuFreezer.Properties
             }
         }
 
+        /// <summary>The password of the error report's sender account, used where the machine name holds "dt".</summary>
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("<SMTP_PASSWORD>")]
+        public string ErrorReportSmtpPassword
+        {
+            get
+            {
+                return ((string)(this["ErrorReportSmtpPassword"]));
+            }
+        }
+
         [global::System.Runtime.CompilerServices.CompilerGeneratedAttribute()]
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
         [global::System.Configuration.UserScopedSettingAttribute()]
