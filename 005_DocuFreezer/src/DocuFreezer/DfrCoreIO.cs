@@ -298,6 +298,11 @@ namespace DocuFreezer
         /// </summary>
         private static Callback _callback;
 
+        /// <summary>
+        /// Keeps the buffer handed to the engine pinned until the next request replaces it.
+        /// </summary>
+        private static GCHandle _permHandle;
+
         public static char[] permCharArray;
         /// <summary>
         /// Only ctGetAdditionalSettings is handled; every other type returns true without touching
@@ -318,11 +323,12 @@ namespace DocuFreezer
                 // buffer address and its size.
                 char** data = (char**)(void*)param1;
                 int* sz = (int*)(void*)param2;
-                // The array is pinned only inside this fixed block; the engine gets its address
-                // after the pin ends, so the pointer stays valid only while the GC does not move
-                // the array.
-                fixed (char* pc = &permCharArray[0])
-                    *data = pc;
+                // The array stays pinned by _permHandle until the next request, so the address
+                // stays valid after the callback returns.
+                if (_permHandle.IsAllocated)
+                    _permHandle.Free();
+                _permHandle = GCHandle.Alloc(permCharArray, GCHandleType.Pinned);
+                *data = (char*)_permHandle.AddrOfPinnedObject();
                 *(sz) = permCharArray.Length * 2;
             }
             return true;
@@ -339,6 +345,8 @@ namespace DocuFreezer
                 di_FlushIniFile();
                 di_SetCallback(null, System.IntPtr.Zero);
                 di_Cleanup();
+                if (_permHandle.IsAllocated)
+                    _permHandle.Free();
             }
             catch (Exception ex)
             {
