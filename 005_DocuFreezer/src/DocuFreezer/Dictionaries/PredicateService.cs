@@ -17,7 +17,7 @@ namespace DocuFreezer.Dictionaries
         static void IncludeSystem(ref string data, string field, string value)
         {
             data += $"--AaB03x\r\n";
-            data += $"Content-Disposition: form-data; name=\"frmparam[{field}]\r\n\r\n";
+            data += $"Content-Disposition: form-data; name=\"frmparam[{field}]\"\r\n\r\n";
             data += $"{value}\r\n";
         }
 
@@ -54,6 +54,7 @@ namespace DocuFreezer.Dictionaries
                     IncludeSystem(ref data, "OS", OSVersionInfo.DisplayName ?? "");
                     IncludeSystem(ref data, "bit", Environment.Is64BitOperatingSystem ? "64" : "32");
                     IncludeSystem(ref data, "Category", "general");
+                    data += "--AaB03x--\r\n";
 
                     // Encoding.ASCII turns any non-ASCII character in the field values into '?'.
                     var res = wc.UploadData(url, "POST", Encoding.ASCII.GetBytes(data));
