@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.Diagnostics;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Windows;
@@ -171,14 +172,14 @@ namespace DocuFreezer.Expressions
                 string columnString = "";
                 foreach (GridViewColumn column in view.Columns)
                 {
-                    columnString += string.Format("{0}={1}", (string) ((GridViewColumnHeader) column.Header).Tag, column.Width);
+                    columnString += string.Format(CultureInfo.InvariantCulture, "{0}={1}", (string) ((GridViewColumnHeader) column.Header).Tag, column.Width);
                     if (column != view.Columns.Last()) columnString += ",";
                 }
                 return columnString;
             }
 
             // Rebuilds the shown columns from the string. Pairs that are malformed, have an
-            // unknown tag, or have a width that does not parse as Int32 are skipped. Columns
+            // unknown tag, or have a width that does not parse as a number are skipped. Columns
             // missing from the string stay hidden. Null or empty leaves the columns as they are.
             set
             {
@@ -191,8 +192,8 @@ namespace DocuFreezer.Expressions
                 foreach (var item in value.Split(new[] { ',' }))
                 {
                     var list = item.Split(new[] {'='});
-                    int width;
-                    if (list.Length == 2 && Int32.TryParse(list[1], out width) && m_Comparator.ContainsKey(list[0]))
+                    double width;
+                    if (list.Length == 2 && Double.TryParse(list[1], NumberStyles.Float, CultureInfo.InvariantCulture, out width) && m_Comparator.ContainsKey(list[0]))
                     {
                         m_Comparator[list[0]].Item1.Width = width;
                         view.Columns.Add(m_Comparator[list[0]].Item1);
