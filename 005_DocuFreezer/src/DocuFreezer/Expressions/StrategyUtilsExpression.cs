@@ -80,11 +80,11 @@ namespace DocuFreezer.Expressions
 
         [MethodImpl(MethodImplOptions.NoInlining)]
         public void Replace(int start, int length, string ReplaceWith) {
-            // Each assignment replaces the current selection's text. Text is read again before the
+            // Each assignment replaces the whole document's text. Text is read again before the
             // second line, so Insert works on the document as the first line left it. Remove
             // throws if start plus length passes the end of Text.
-            _textBox.Selection.Text = Text.Remove(start, length);
-            _textBox.Selection.Text = Text.Insert(start, ReplaceWith);
+            _documentRange.Text = Text.Remove(start, length);
+            _documentRange.Text = Text.Insert(start, ReplaceWith);
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
