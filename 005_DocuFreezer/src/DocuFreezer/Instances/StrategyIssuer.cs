@@ -100,12 +100,12 @@ namespace DocuFreezer.Instances {
             if (FileList.SelectedIndex < 0 || FileList.SelectedIndex >= m_LogFiles.Count)
                 return;
             MainModuleProgram.GetFileFactory().Delete(m_LogFiles[FileList.SelectedIndex].LogFilePath);
-            m_Exporter.AddSaveTime();
+            m_Exporter?.AddSaveTime();
             LoadFileList();
         }
 
         private void OnDeleteAllClick(object sender, RoutedEventArgs e) {
-            m_Exporter.AddSaveTime();
+            m_Exporter?.AddSaveTime();
             for (int i = m_LogFiles.Count - 1; i >= 0; --i) {
                 // Remove from the end to minimize slowness.
                 MainModuleProgram.GetFileFactory().Delete(m_LogFiles[i].LogFilePath);
