@@ -87,9 +87,11 @@ namespace System.Filters {
                     return;
                 case 3:
                     this.Cancel_btn = ((global::System.Windows.Controls.Button)(target));
+                    this.Cancel_btn.Click += new global::System.Windows.RoutedEventHandler(this.OnCancelClick);
                     return;
                 case 4:
                     this.Ok_btn = ((global::System.Windows.Controls.Button)(target));
+                    this.Ok_btn.Click += new global::System.Windows.RoutedEventHandler(this.OnOkClick);
                     return;
             }
             this._contentLoaded = true;
