@@ -57,7 +57,7 @@ namespace System.Shared {
         /// Gets FilePath
         /// </summary>
         public string DeleteRecord() {
-            // m_FilePath always starts with a separator, so this returns just the file-name part
+            // Returns just the file-name part
             // of the source path.
             return m_FilePath == "" ? "" : Path.GetFileName(m_FilePath);
         }
@@ -67,8 +67,8 @@ namespace System.Shared {
         /// </summary>
         public void CompareRecord(string file_path) {
             m_SourcePath = file_path;
-            // For example, "a.pdf" becomes "\a.pdf".
-            m_FilePath = Path.DirectorySeparatorChar + m_SourcePath;
+            // The file path is kept as given.
+            m_FilePath = m_SourcePath;
             // Try Again is disabled when the source equals the assembly name.
             TryAgain_btn.IsEnabled = m_SourcePath != GetType().Assembly.GetName().Name;
         }
