@@ -82,6 +82,7 @@ namespace TaskProcessor.Communicator
 						if (prepareRc == Const.ERetcode.rc_Cancel) return prepareRc;
 						var reason = !Utils.StringExtensions.IsNullOrEmpty(base.ErrorDetails) ? base.ErrorDetails : Utils.Func.GetErrorCodeString(prepareRc) + "\n";
 						OnAbnormalExit(reason);
+						return prepareRc;
 					}
 				}
 				if (refreshExecutorSettings)
