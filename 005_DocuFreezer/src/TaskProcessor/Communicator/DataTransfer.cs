@@ -148,8 +148,8 @@ namespace TaskProcessor.Communicator
                 return ERetcode.rc_ConnectFailed;
             }
 
-            // A failed ping only waits while ReadyForWork is false. If the helper is still
-            // attached, the job is sent anyway.
+            // A failed ping is repeated for about 2 seconds; a helper that still does not answer
+            // is killed and rc_ConnectFailed returned.
             int time = 0;
             if ((int) NativeMethods.SendMessage(executorHWND, WM_TL_PING, masterHWND, IntPtr.Zero) !=
                 PING_RESPONSE)
@@ -157,7 +157,7 @@ namespace TaskProcessor.Communicator
                 log?.Warning("TLC.Plugin not responding\n");
 
                 time = 0;
-                while (!ReadyForWork)
+                while (!ReadyForWork || (int) NativeMethods.SendMessage(executorHWND, WM_TL_PING, masterHWND, IntPtr.Zero) != PING_RESPONSE)
                 {
                     Thread.Sleep(QUANTUM);
                     OnWaitForTL();
@@ -419,6 +419,7 @@ namespace TaskProcessor.Communicator
                 if ((time += 2) > (10 * 1000))
                 {
                     log?.Error("TLC. <-> TL 1-st connection timeout\n");
+                    ForceCloseProcess();
                     return ERetcode.rc_ConnectFailed;
                 }
             }
