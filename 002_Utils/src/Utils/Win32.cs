@@ -452,8 +452,11 @@ namespace Utils
 			if (major == 6 && minor == 2)
 			{
 				// switch to undocumented RtlGetVersion() which knows about higher version codes (but 10.0 is max for RtlGetVersion())
-				if (NtRtlGetVersion(ref os) && os.dwMajorVersion > 6)
-					major = 10;	// 6.3 => 10.0
+				if (NtRtlGetVersion(ref os) && (os.dwMajorVersion > 6 || (os.dwMajorVersion == 6 && os.dwMinorVersion > 2)))
+				{
+					major = os.dwMajorVersion;
+					minor = os.dwMinorVersion;
+				}
 			}
 
 			// False only when no source produced a major version. minor and productType may still
@@ -951,7 +954,7 @@ namespace Utils
 					browseInfo.hwndOwner = this.Parent;
 					browseInfo.ulFlags = (uint)this.Flags;
 					// Shell writes the display name here. It is unused but must be valid memory.
-					browseInfo.pszDisplayName = Marshal.AllocHGlobal(256);
+					browseInfo.pszDisplayName = Marshal.AllocHGlobal(260 * 2);
 					// The delegate is stored in browseInfo, which stays referenced for the whole
 					// modal call.
 					browseInfo.lpfn = _BFCallback;
