@@ -306,9 +306,12 @@ namespace TaskLauncher
 
                 p_extractedFiles = extractedFiles;
             }
-            catch (Exception)
+            catch (Exception ex)
             {
-                // The result reached so far is returned
+                // The failure is logged and reported to the caller
+                log.Error(ex.ToString());
+                errorDetails += "\n" + ex.Message;
+                rc = RC.InternalError;
             }
             finally
             {
@@ -486,6 +489,8 @@ namespace TaskLauncher
             catch (Exception ex)
             {
                 log.Error(ex.ToString() + "\n");
+                errorDetails += "\n" + ex.Message;
+                rc = RC.InternalError;
             }
             finally
             {
