@@ -168,9 +168,10 @@ namespace Logging
                     // read/write sharing, so another writer may change it meanwhile.
                     Byte[] bytes = new Byte[stream.Length];
                     stream.Read(bytes, 0, bytes.Length);
-                    // GetString does not strip a byte-order mark, so a UTF-8 file with one keeps
-                    // U+FEFF at the start of the result.
-                    return encoding.GetString(bytes);
+                    // The bytes are decoded through a StreamReader, which drops a leading
+                    // byte-order mark instead of keeping U+FEFF at the start of the result.
+                    using (StreamReader reader = new StreamReader(new MemoryStream(bytes), encoding))
+                        return reader.ReadToEnd();
                 }
         }
 
@@ -315,9 +316,9 @@ namespace Logging
             string  extendedPath = LongPaths.ToExtendedPath(path);
 
             SafeFileHandle handle;
-            // A Write request is opened with read and write rights and no sharing; any other
-            // access is opened for reading with read sharing only.
-            if (access == System.IO.FileAccess.Write)
+            // A Write or ReadWrite request is opened with read and write rights and no sharing;
+            // a Read request is opened for reading with read sharing only.
+            if (access != System.IO.FileAccess.Read)
                 handle = NativeMethods.CreateFile(extendedPath, FileGenericReadWrite, FileShareNone, IntPtr.Zero, OpenExisting, 0, IntPtr.Zero);
             else
                 handle = NativeMethods.CreateFile(extendedPath, FileGenericRead, FileShareRead, IntPtr.Zero, OpenExisting, 0, IntPtr.Zero);
