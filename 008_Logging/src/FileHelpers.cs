@@ -161,9 +161,9 @@ namespace Logging {
         //------------------------------------------------------------------------------------------------
         public static bool IsValidPath(string fileName) {
             try {
-                // This returns true only when the helper finds no parent folder, so a bare name
-                // with no folder part counts as valid.
-                return StringExtensions.IsNullOrEmpty(PathHelper.GetParentDirectory(fileName));
+                // This returns true only when the helper finds a parent folder, so a bare name
+                // with no folder part does not count as valid.
+                return !StringExtensions.IsNullOrEmpty(PathHelper.GetParentDirectory(fileName));
             }
             catch { }
 
