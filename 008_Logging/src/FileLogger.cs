@@ -271,6 +271,9 @@ namespace Logging {
                     }
                     // FileShare.Read lets other readers view the log while it is being written.
                     this.OutputStream = new FileStream(es.Path, mode, FileAccess.ReadWrite, FileShare.Read);
+                    if (mode == FileMode.Open) {
+                        this.OutputStream.Seek(0L, SeekOrigin.End);
+                    }
                 }
                 this.FilePath = es.Path;
                 this.OpenedAt = System.DateTime.Now;
