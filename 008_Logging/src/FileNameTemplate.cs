@@ -114,14 +114,14 @@ namespace Logging
 								// The file-safe default uses dashes because '/' cannot appear in a
 								// file name.
 								if (StringExtensions.IsNullOrEmpty(argument)) argument = fileSafe == true ? "MM-dd-yyyy" : "MM/dd/yyyy";
-								FileHelper.TryGetLastAccessTime(context.CurrentFilePath, out DateTime fileDate);
+								FileHelper.TryGetLastWriteTime(context.CurrentFilePath, out DateTime fileDate);
 								return fileDate.ToString(argument);
 							}
 							case SourceFileTime:
 							{
 								if (StringExtensions.IsNullOrEmpty(context.CurrentFilePath)) return null;
 								if (StringExtensions.IsNullOrEmpty(argument)) argument = fileSafe == true ? "HH.mm.ss" : "HH\\:mm\\:ss";
-								FileHelper.TryGetLastAccessTime(context.CurrentFilePath, out DateTime fileTime);
+								FileHelper.TryGetLastWriteTime(context.CurrentFilePath, out DateTime fileTime);
 								return fileTime.ToString(argument);
 							}
 							case SourceFilePages:
@@ -278,9 +278,8 @@ namespace Logging
 					FilePrefix = FilePrefix + containerPath + ".";
 			}
 
-			// This combines onto the previous CurrentFilePath, so successive calls nest the file
-			// names rather than replace them.
-			CurrentFilePath = Path.Combine(CurrentFilePath, fileName);
+			// This combines the file name onto the container path, replacing the previous file.
+			CurrentFilePath = Path.Combine(lastContainer ?? "", fileName);
 			DestFileExtension = Path.GetExtension(fileName).TrimStart('.');
 			return Expand2(FileNameTemplate2);
 		}
