@@ -57,8 +57,8 @@ public class IniValue { // Value
 
 	public IniValue(string text) { Parse(text); }
 	/// <summary>
-	/// Bytes are copied into a new array; every other type is copied by writing it out and parsing
-	/// it back, so it gets a fresh value of the same type.
+	/// Bytes are copied into a new array and strings keep their own (immutable) text; every other
+	/// type is copied by writing it out and parsing it back, so it gets a fresh value of the same type.
 	/// </summary>
 	public IniValue(IniValue other) {
 		if(other.Type == IniValueType.Bytes) {
@@ -70,6 +70,10 @@ public class IniValue { // Value
 				// null.
 				this.Value = bytes.ToArray();
 			}
+		} else if(other.Type == IniValueType.String) {
+			this.Type = IniValueType.String;
+			this.Format = other.Format;
+			this.Value = other.Value;
 		} else {
 			Parse(other.ToString());
 		}
@@ -769,7 +773,7 @@ public List<int> GetIntList(string section, string key) {
 		var v = FindValue(section, key, i);
 		if(v==null || v.Type!=IniValueType.Integer) { break; }
 		if(res==null) { res = new List<int>(); }
-		res.Add( (int)(long) v.Value );
+		res.Add( (int) Convert.ToInt64( v.Value ) );
 	}
 	return res;
 }
@@ -957,6 +961,8 @@ public void SetIntList(string section, string key, List<int> values) {
 		foreach(var v in values) {
 			SetInt(section, key, v, i ++);
 		}
+		var k = GetKey(section, key);
+		if(k!=null && k.Values.Count > i) { k.Values.RemoveRange(i, k.Values.Count - i); }
 	}
 }
 
@@ -979,6 +985,8 @@ public void SetEnumList<T>(string section, string key, List<T> values, int start
 		foreach(var v in values) {
 			SetString(section, key, v.ToString(), i ++);
 		}
+		var k = GetKey(section, key);
+		if(k!=null && k.Values.Count > i) { k.Values.RemoveRange(i, k.Values.Count - i); }
 	}
 }
 
@@ -1043,6 +1051,8 @@ public void SetStrings(string section, string key, params string[] values) {
 		foreach(var v in values) {
 			SetString(section, key, v, i ++);
 		}
+		var k = GetKey(section, key);
+		if(k!=null && i > 0 && k.Values.Count > i) { k.Values.RemoveRange(i, k.Values.Count - i); }
 	}
 }
 
@@ -1052,6 +1062,8 @@ public void SetStringList(string section, string key, List<string> values) {
 		foreach(var v in values) {
 			SetString(section, key, v, i ++);
 		}
+		var k = GetKey(section, key);
+		if(k!=null && k.Values.Count > i) { k.Values.RemoveRange(i, k.Values.Count - i); }
 	}
 }
 public void SetEncodedStringList(string section, string key, List<string> values) {
@@ -1060,6 +1072,8 @@ public void SetEncodedStringList(string section, string key, List<string> values
 		foreach(var v in values) {
 			SetEncodedString(section, key, v, i ++);
 		}
+		var k = GetKey(section, key);
+		if(k!=null && k.Values.Count > i) { k.Values.RemoveRange(i, k.Values.Count - i); }
 	}
 }
 
@@ -1113,6 +1127,7 @@ public void SetObject(string section, string key, object value, int index = 0) {
 		case "int64":
 		case "uint64":
 			v.Type = IniValueType.Integer;
+			v.Format = null;
 			v.Value = value;
 			break;
 		case "decimal":

@@ -52,6 +52,12 @@ public class LoggingTests : IDisposable
         Assert.Equal(1, back.GetInt("Extra", "N", 0));
         back.MergeFrom(clone.CloneFiltered());
         Assert.Equal(5, back.GetInt("Job", "Copies", 0));
+
+        var copy = new IniFile();
+        Assert.True(copy.CopyKey(ini, "Job", "Title"));
+        Assert.Equal("Say \"hi\"\r\nline 2", copy.GetString("Job", "Title"));
+        ini.SetStringList("Job", "Files", new List<string> { "x.pdf" });
+        Assert.Equal(new[] { "x.pdf" }, ini.GetStringList("Job", "Files"));
     }
 
     [Fact]
