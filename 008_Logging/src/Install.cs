@@ -805,7 +805,7 @@ namespace Logging
         #region MoveDirectory(source,target): Move folder
         public static void MoveDirectory(string source, string target)
         {
-            if (source.Length < MaxPath || target.Length < MaxPath) Directory.Move(source, target);
+            if (source.Length < MaxPath && target.Length < MaxPath) Directory.Move(source, target);
             else
             {
                 if (!NativeMethods.JF(LongPaths.ToExtendedPath(source), LongPaths.ToExtendedPath(target)))
