@@ -114,11 +114,14 @@ namespace Logging {
 
     // Synchronized records printing
     public virtual void PrintRecord(string text, string code) {
-      // The first check is made outside the lock, so a push or pop on another thread can change
-      // topEntry between the check and the write.
+      // The check is repeated under the lock, so a push or pop on another thread cannot change
+      // topEntry between the check and the add; with no open record the lock is not taken.
       if( topEntry != null ) {
-        lock( sync ) topEntry.AddChild(text, code);
-      } else {
+        lock( sync ) {
+          if( topEntry != null ) { topEntry.AddChild(text, code); return; }
+        }
+      }
+      {
         // A record with no open parent is written straight away as a single R element, stamped
         // with the current time.
         string rec = "<R T=\"" + BinaryTimeEncoder.l(DateTime.Now.ToBinary()) + "\" A=\"" + code + "\">\n" + XmlEscaping.XmlEscape(text) + "</R>\n";
@@ -188,6 +191,8 @@ namespace Logging {
 
     // Store part of the log into a new file
     public override ErrorCode GetPart(long begin, long end, long dataId, string pathFileName) {
+      global::Logging.ErrorCode res = global::Logging.ErrorCode.FileHasZeroLength;
+      RunLocked(new Action(() => {
       StreamWriter tw = null;
       long sp = -1;
       try {
@@ -217,15 +222,17 @@ namespace Logging {
           }
         }
         tw.Write("</Log>");
+        res = global::Logging.ErrorCode.Ok;
       } catch {
-        return global::Logging.ErrorCode.FileHasZeroLength;
+        res = global::Logging.ErrorCode.FileHasZeroLength;
       } finally {
         if( tw != null ) tw.Close();
         // Restores the write position, so later records are still appended where they were before
         // the range was read.
         if( sp != -1 ) OutputStream.Position = sp;
       }
-      return global::Logging.ErrorCode.Ok;
+      }));
+      return res;
     }
 
     readonly object sync = new object();
