@@ -45,7 +45,7 @@ namespace Logging
                 XmlDocument document = new XmlDocument();
                 // A null resolver keeps LoadXml from fetching external resources.
                 document.XmlResolver = null;
-                document.LoadXml(System.Text.Encoding.Unicode.GetString(content));
+                document.LoadXml(System.Text.Encoding.Unicode.GetString(content).TrimStart('\uFEFF'));
                 // Only text node values reach the output; element names, attributes and markup are
                 // dropped.
                 AppendTextNodes(document, ref state);
@@ -100,8 +100,9 @@ namespace Logging
                 string encodingName = null;
                 if (document.FirstChild.NodeType == XmlNodeType.XmlDeclaration)
                     encodingName = ((XmlDeclaration)document.FirstChild).Encoding;
+                bool declared = !StringExtensions.IsNullOrEmpty(encodingName);
                 // No declaration, or one without an encoding, means UTF-8.
-                if (StringExtensions.IsNullOrEmpty(encodingName))
+                if (!declared)
                     encodingName = "utf-8";
                 System.Text.Encoding sourceEncoding = System.Text.Encoding.GetEncoding(encodingName);
                 byte[] bytes = FileHelper.ReadBytes(source);
@@ -125,22 +126,27 @@ namespace Logging
                 // Finds the first occurrence of the name as written. Each character takes two
                 // bytes in UTF-16, hence Length * 2 below: for "windows-1252", 24 bytes are
                 // replaced by the 12 bytes of "utf-16".
-                int position = ByteArrayHelper.IndexOf(bytes, System.Text.Encoding.Unicode.GetBytes(encodingName));
-                if (position != -1)
+                int position = declared ? ByteArrayHelper.IndexOf(bytes, System.Text.Encoding.Unicode.GetBytes(encodingName)) : -1;
+                if (position != -1 || writeBom)
                 {
                     var replacement = System.Text.Encoding.Unicode.GetBytes("utf-16");
                     using (var stream = new MemoryStream())
                     {
-                        // The mark is written only when the name was found; otherwise the
-                        // converted bytes come back without one.
+                        // The mark is written whenever writeBom is set, whether or not the name
+                        // was found.
                         if (writeBom)    // Write BOM
                         {
                             stream.WriteByte(0xFF);
                             stream.WriteByte(0xFE);
                         }
-                        stream.Write(bytes, 0, position);
-                        stream.Write(replacement, 0, replacement.Length);
-                        stream.Write(bytes, position + encodingName.Length * 2, bytes.Length - position - encodingName.Length * 2);
+                        if (position == -1)
+                            stream.Write(bytes, 0, bytes.Length);
+                        else
+                        {
+                            stream.Write(bytes, 0, position);
+                            stream.Write(replacement, 0, replacement.Length);
+                            stream.Write(bytes, position + encodingName.Length * 2, bytes.Length - position - encodingName.Length * 2);
+                        }
                         bytes = stream.ToArray();
                     }
                 }
