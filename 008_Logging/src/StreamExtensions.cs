@@ -110,6 +110,7 @@ namespace Logging
                 Marshal.StructureToPtr(value, memory, false);
                 byte[] buffer = new byte[size];
                 Marshal.Copy(memory, buffer, 0, size);
+                Marshal.DestroyStructure(memory, typeof(T));
                 stream.Write(buffer, 0, buffer.Length);
             }
             catch { return false; }
