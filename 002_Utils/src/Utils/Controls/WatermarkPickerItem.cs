@@ -82,13 +82,13 @@ namespace Utils.Controls {
 			return item;
 		}
 		/// <summary>
-		/// Brushes are copied by reference, and ptw is not copied, so a clone from Clone has no
-		/// watermark to save into.
+		/// Brushes and ptw are copied by reference, so a clone from Clone saves into the same watermark.
 		/// </summary>
 		protected override void Assign(Utils.Controls.ItemBase rhs) {
 			base.Assign(rhs);
 			var r = rhs as WatermarkPickerItem;
 			if (r != null) {
+				ptw = r.ptw;
 				Text = r.Text;
 				AlignX = r.AlignX;
 				AlignY = r.AlignY;
