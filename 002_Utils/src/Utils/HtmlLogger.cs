@@ -321,7 +321,9 @@ namespace Utils {
 					const int buflen = 1024;
 					byte[] buf = new byte[buflen];
 					// The shared stream position is restored afterwards so that later log writes
-					// keep appending at the same place.
+					// keep appending at the same place; the read holds the log's lock meanwhile.
+					bool read = false;
+					RunLocked(() => {
 					long oldpos = localfile.Position;
 					localfile.Position = pos0;
 					int toread = (int)(pos1 - pos0);
@@ -340,6 +342,9 @@ namespace Utils {
 						writer.Write(str);
 					}
 					localfile.Position = oldpos;
+					read = true;
+					});
+					if (!read) return (Logging.ErrorCode)RC.FileIOError;
 				}
 				#region footers
 				writer.Write("</pre>\n" +
