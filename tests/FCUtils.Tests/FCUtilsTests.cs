@@ -45,7 +45,13 @@ class TestConverter : Converter
 {
     public readonly List<IniFile> Sent = new List<IniFile>();
     public Func<IniFile, string> Reply = q => "";
-    public override RC Execute(string query, out string result) => FakeTaskLauncher.Answer(Sent, Reply, query, out result);
+    public RC SettingsRc = RC.Ok;
+    public override RC Execute(string query, out string result)
+    {
+        FakeTaskLauncher.Answer(Sent, Reply, query, out result);
+        // The global settings come first, in a [Settings] section.
+        return Sent.Last().HasSection("Settings") ? SettingsRc : RC.Ok;
+    }
 }
 
 class OcrOptions : Scriptable
@@ -232,6 +238,14 @@ public class FCUtilsTests : IDisposable
         Assert.True(cv.CanConvertFile("/in/letter.doc", out _, out _, out RC rc));
         Assert.Equal(RC.Ok, rc);
         Assert.Single(cv.Sent, q => q.HasValue("Query", "DstFormat_0"));
+    }
+
+    [Fact]
+    public void Converter_AFailedSettingsPushStopsTheCommand()
+    {
+        var cv = new TestConverter { SettingsRc = RC.TaskProcInitFailed, refreshExecutorSettings = true };
+        Assert.Equal(RC.TaskProcInitFailed, cv.FillConversionsList());
+        Assert.DoesNotContain(cv.Sent, q => q.HasValue("Query", "Verb"));
     }
 
     [Fact]

@@ -286,14 +286,13 @@ namespace TaskProcessor.Communicator {
 					settings.SetBool("Settings", "EnableCallback",		enableCallback);
 
 					OnFillGlobalSettings(settings);
-					// Any failure other than Cancel is reported through OnAbnormalExit and then
-					// falls through, so a failed settings push does not stop the command by
-					// itself. The rc from that push is still what Prepare returns unless the
-					// refresh step below overwrites it.
+					// Any failure other than Cancel is reported through OnAbnormalExit; either way
+					// Prepare returns the rc of that push, so the command is not sent.
 					if (RC.Ok != (rc = Execute(settings.ToString(), out string Data2))) {
 						if (RC.Cancel == rc) return rc;
 						string errorDetails = ErrorDetails.IsNullOrEmpty() ? rc.GetDescription() + "\n" : ErrorDetails;
 						OnAbnormalExit(rc, errorDetails);
+						return rc;
 					}
 				}
 				// This runs after the global-settings step and on every call where the flag is
