@@ -403,8 +403,7 @@ Partial Friend Class CGPHelper
             data.textForeColor = CMath.Int2Uint(dataTextAnno.fontColor.ToArgb)
             data.fontFamily = dataTextAnno.sFontName
             data.textSizePercent = GetTextSizePercent(gpImage, dataTextAnno, Nothing)
-            ' Only the exact FW_BOLD weight counts as bold; other weights draw regular.
-            data.bold = CByte(If(dataTextAnno.lFont.nWeight = CLogFont.FontWeight.FW_BOLD, 1, 0))
+            data.bold = CByte(If(dataTextAnno.lFont.nWeight >= CLogFont.FontWeight.FW_BOLD, 1, 0))
             data.italic = CByte(If((dataTextAnno.lFont.nFlags And CLogFont.FontFlags.PDFFONT_ITALIC) = CLogFont.FontFlags.PDFFONT_ITALIC, 1, 0))
             data.underline = CByte(dataTextAnno.underline)
             ' Counter-clockwise angles are passed as negative degrees, so 30 counter-clockwise
@@ -445,7 +444,7 @@ Partial Friend Class CGPHelper
             data.textBackColor = CMath.Int2Uint(dataTextWmrk.backColor.ToArgb)
             data.fontFamily = dataTextWmrk.sFontName
             data.textSizePercent = GetTextSizePercent(gpImage, Nothing, dataTextWmrk)
-            data.bold = CByte(If(dataTextWmrk.lFont.nWeight = CLogFont.FontWeight.FW_BOLD, 1, 0))
+            data.bold = CByte(If(dataTextWmrk.lFont.nWeight >= CLogFont.FontWeight.FW_BOLD, 1, 0))
             data.italic = CByte(If((dataTextWmrk.lFont.nFlags And CLogFont.FontFlags.PDFFONT_ITALIC) = CLogFont.FontFlags.PDFFONT_ITALIC, 1, 0))
             data.underline = CByte(dataTextWmrk.underline)
             data.rotationAngle = If(dataTextWmrk.rotDirection = ITaskProc.ERotationDirection.Clockwise, dataTextWmrk.nRotAngleGrad, -dataTextWmrk.nRotAngleGrad)
