@@ -522,7 +522,7 @@ namespace Utils
         ToMinIsBlack    // Do not invert picture
     }
 
-#if false // PixelType, PictureFormat and ColorProfileAction are built once, from GalleNor_5.0.0.cs (the names their callers use)
+#if false // PixelType, PictureFormat and ColorProfileAction are built once, from CommonTypes.cs (the names their callers use)
     // Values for data type nibble after AND 0xFF
     public enum PixelType : uint
     {
