@@ -36,7 +36,7 @@ namespace Logging
                 CollectFileNames();
             // KilledProcesses gets a tuple per process: name, whether termination succeeded, and a
             // detail text.
-            return WindowsHelper.FindProcessesByName(FileNames, out KilledProcesses);
+            return WindowsHelper.KillProcessesByName(FileNames, out KilledProcesses);
         }
 
         public static int KillUnusedProcesses(XmlLogWriter log)

@@ -190,7 +190,7 @@ namespace Logging
         /// without ".exe", any case). results gets the name, whether it ended and a detail text for
         /// each process found; the return value is their number.
         /// </summary>
-        public static int FindProcessesByName(List<string> fileNames, out List<Tuple<string, bool, string>> results)
+        public static int KillProcessesByName(List<string> fileNames, out List<Tuple<string, bool, string>> results)
         {
             results = new List<Tuple<string, bool, string>>();
             var names = new HashSet<string>(StringComparer.OrdinalIgnoreCase);

@@ -43,7 +43,7 @@ namespace Utils {
 			// list.
 			if (processNames.IsEmpty())
 				CollectInfo();
-			return Logging.WindowsHelper.FindProcessesByName(processNames, out result);
+			return Logging.WindowsHelper.KillProcessesByName(processNames, out result);
 		}
 
 		public static int KillAll(XmlLogger log) {
