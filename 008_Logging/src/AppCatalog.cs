@@ -572,7 +572,7 @@ namespace Logging
 						return;
 					}
 					StringBuilder buffer = new StringBuilder(1024);
-					NativeMethods.pd(this.AppPath, buffer, buffer.Capacity);
+					NativeMethods.ExpandEnvironmentStrings(this.AppPath, buffer, buffer.Capacity);
 					this.AppPath = buffer.ToString();
 					// Environment variables have already been expanded, so any remaining '%'
 					// starts an argument placeholder. Each pass cuts from the last '%'. For

@@ -418,8 +418,8 @@ namespace Logging {
             }
         }
         /// <summary>
-        /// Applies the current time through NativeMethods.JL to a file-backed stream only. Memory
-        /// streams are ignored.
+        /// Applies the current time through NativeMethods.SetFileTime to a file-backed stream only.
+        /// Memory streams are ignored.
         /// </summary>
         protected void PreserveFileTimes() {
             if (!(this.OutputStream is FileStream fileStream)) {
@@ -428,7 +428,7 @@ namespace Logging {
             long num = System.DateTime.Now.ToFileTimeUtc();
             long num2 = 0L;
             long num3 = 0L;
-            NativeMethods.JL(fileStream.SafeFileHandle, ref num, ref num2, ref num3);
+            NativeMethods.SetFileTime(fileStream.SafeFileHandle, ref num, ref num2, ref num3);
         }
         /// <summary>
         /// Copies the full content to a new file. CreateNew fails if the target exists, and success

@@ -286,7 +286,7 @@ namespace Logging
             // The buffer gets 256 characters of room beyond the input length.
             StringBuilder buffer = new StringBuilder(path.Length + 256);
             // On a zero return the prefixed input is returned unresolved, and it keeps its prefix.
-            if (NativeMethods.P(path, (UInt32)buffer.Capacity, buffer, IntPtr.Zero) != 0) return LongPaths.ToStandardPath(buffer.ToString());
+            if (NativeMethods.GetFullPathName(path, (UInt32)buffer.Capacity, buffer, IntPtr.Zero) != 0) return LongPaths.ToStandardPath(buffer.ToString());
             return path;
         }
         #endregion
@@ -403,7 +403,7 @@ namespace Logging
             {
                 foreach (string part in GetPathPrefixes(LongPaths.ToExtendedPath(path)))
                 {
-                    if (!LongDirectoryExists(part)) if (!NativeMethods.no(part, IntPtr.Zero)) LongPaths.ThrowIfWin32Error();
+                    if (!LongDirectoryExists(part)) if (!NativeMethods.CreateDirectory(part, IntPtr.Zero)) LongPaths.ThrowIfWin32Error();
                 }
             }
         }
@@ -426,7 +426,7 @@ namespace Logging
             {
                 if (!recursive)
                 {
-                    if (!NativeMethods.O(LongPaths.ToExtendedPath(path))) LongPaths.ThrowIfWin32Error();
+                    if (!NativeMethods.RemoveDirectory(LongPaths.ToExtendedPath(path))) LongPaths.ThrowIfWin32Error();
                 }
                 else
                 {
@@ -452,7 +452,7 @@ namespace Logging
                 DeleteTree(directories);
                 // Runs after the files and subfolders are gone, because only an empty folder can
                 // be removed this way.
-                if (!NativeMethods.O(LongPaths.ToExtendedPath(directory))) LongPaths.ThrowIfWin32Error();
+                if (!NativeMethods.RemoveDirectory(LongPaths.ToExtendedPath(directory))) LongPaths.ThrowIfWin32Error();
             }
         }
         #endregion
@@ -466,7 +466,7 @@ namespace Logging
         #region LongDirectoryExists(path): bool ExistsLong
         private static bool LongDirectoryExists(string path)
         {
-            uint attributes = NativeMethods.o(path);
+            uint attributes = NativeMethods.GetFileAttributes(path);
             // MaxValue is the failure result, which means the path is not a directory. Otherwise
             // the directory bit decides.
             return (attributes != UInt32.MaxValue && (attributes & DirectoryAttribute) == DirectoryAttribute);
@@ -529,8 +529,8 @@ namespace Logging
         private static void CollectDirectories(string path, string filter, SearchOption option, ref List<string> results, ErrorCollector errors = null)
         {
             IntPtr handle;
-            NativeMethods.fa findData;
-            handle = NativeMethods.dY(Path.Combine(ToSearchRoot(path), filter), out findData);
+            NativeMethods.Win32FindData findData;
+            handle = NativeMethods.FindFirstFile(Path.Combine(ToSearchRoot(path), filter), out findData);
             try
             {
                 // A -1 handle means there is nothing to walk. An ErrorCollector, if given, decides
@@ -539,16 +539,16 @@ namespace Logging
                 {
                     do
                     {
-                        if ((findData.J & FileAttributes.Directory) != 0 && findData.ahu != "." && findData.ahu != "..")
+                        if ((findData.dwFileAttributes & FileAttributes.Directory) != 0 && findData.cFileName != "." && findData.cFileName != "..")
                         {
                             // Results are built on the caller's path, not the search root, and
                             // converted back to the standard form.
-                            string directory = Path.Combine(path, findData.ahu);
+                            string directory = Path.Combine(path, findData.cFileName);
                             results.Add(LongPaths.ToStandardPath(directory));
                             if (option == SearchOption.AllDirectories) CollectDirectories(directory, filter, option, ref results, errors);
                         }
-                    } while (NativeMethods.d3(handle, out findData));
-                    NativeMethods.dJ(handle);
+                    } while (NativeMethods.FindNextFile(handle, out findData));
+                    NativeMethods.FindClose(handle);
                 }
                 else
                 {
@@ -558,7 +558,7 @@ namespace Logging
             }
             catch (Exception exception)
             {
-                NativeMethods.dJ(handle);
+                NativeMethods.FindClose(handle);
                 throw exception;
             }
         }
@@ -594,8 +594,8 @@ namespace Logging
             foreach (string directory in directories)
             {
                 IntPtr handle;
-                NativeMethods.fa findData;
-                handle = NativeMethods.dY(Path.Combine(ToSearchRoot(directory), filter), out findData);
+                NativeMethods.Win32FindData findData;
+                handle = NativeMethods.FindFirstFile(Path.Combine(ToSearchRoot(directory), filter), out findData);
                 try
                 {
                     // An unmatched or unreadable folder is skipped without error here.
@@ -603,18 +603,18 @@ namespace Logging
                     {
                         do
                         {
-                            if ((findData.J & FileAttributes.Directory) == 0)
+                            if ((findData.dwFileAttributes & FileAttributes.Directory) == 0)
                             {
-                                string file = Path.Combine(directory, findData.ahu);
+                                string file = Path.Combine(directory, findData.cFileName);
                                 results.Add(LongPaths.ToStandardPath(file));
                             }
-                        } while (NativeMethods.d3(handle, out findData));
-                        NativeMethods.dJ(handle);
+                        } while (NativeMethods.FindNextFile(handle, out findData));
+                        NativeMethods.FindClose(handle);
                     }
                 }
                 catch (Exception)
                 {
-                    NativeMethods.dJ(handle);
+                    NativeMethods.FindClose(handle);
                     throw;
                 }
             }
@@ -637,29 +637,29 @@ namespace Logging
             foreach (string directory in directories)
             {
                 IntPtr handle;
-                NativeMethods.fa findData;
-                handle = NativeMethods.dY(Path.Combine(ToSearchRoot(directory), filter), out findData);
+                NativeMethods.Win32FindData findData;
+                handle = NativeMethods.FindFirstFile(Path.Combine(ToSearchRoot(directory), filter), out findData);
                 try
                 {
                     if (handle != new IntPtr(-1))
                     {
                         do
                         {
-                            if ((findData.J & FileAttributes.Directory) == 0)
+                            if ((findData.dwFileAttributes & FileAttributes.Directory) == 0)
                             {
-                                string file = Path.Combine(directory, findData.ahu);
+                                string file = Path.Combine(directory, findData.cFileName);
                                 if (fileFilter == null || fileFilter(file))
                                 {
                                     files.Add(LongPaths.ToStandardPath(file));
                                 }
                             }
-                        } while (NativeMethods.d3(handle, out findData));
-                        NativeMethods.dJ(handle);
+                        } while (NativeMethods.FindNextFile(handle, out findData));
+                        NativeMethods.FindClose(handle);
                     }
                 }
                 catch (Exception)
                 {
-                    NativeMethods.dJ(handle);
+                    NativeMethods.FindClose(handle);
                     throw;
                 }
             }
@@ -775,8 +775,8 @@ namespace Logging
             foreach (string directory in directories)
             {
                 IntPtr handle;
-                NativeMethods.fa findData;
-                handle = NativeMethods.dY(Path.Combine(ToSearchRoot(directory), filter), out findData);
+                NativeMethods.Win32FindData findData;
+                handle = NativeMethods.FindFirstFile(Path.Combine(ToSearchRoot(directory), filter), out findData);
                 try
                 {
                     if (handle != new IntPtr(-1))
@@ -785,18 +785,18 @@ namespace Logging
                         if (directory != directories.First()) results.Add(directory);
                         do
                         {
-                            if ((findData.J & FileAttributes.Directory) == 0)
+                            if ((findData.dwFileAttributes & FileAttributes.Directory) == 0)
                             {
-                                string file = Path.Combine(directory, findData.ahu);
+                                string file = Path.Combine(directory, findData.cFileName);
                                 results.Add(LongPaths.ToStandardPath(file));
                             }
-                        } while (NativeMethods.d3(handle, out findData));
-                        NativeMethods.dJ(handle);
+                        } while (NativeMethods.FindNextFile(handle, out findData));
+                        NativeMethods.FindClose(handle);
                     }
                 }
                 catch (Exception exception)
                 {
-                    NativeMethods.dJ(handle);
+                    NativeMethods.FindClose(handle);
                     throw exception;
                 }
             }
@@ -808,7 +808,7 @@ namespace Logging
             if (source.Length < MaxPath && target.Length < MaxPath) Directory.Move(source, target);
             else
             {
-                if (!NativeMethods.JF(LongPaths.ToExtendedPath(source), LongPaths.ToExtendedPath(target)))
+                if (!NativeMethods.MoveFile(LongPaths.ToExtendedPath(source), LongPaths.ToExtendedPath(target)))
                 {
                     LongPaths.ThrowIfWin32Error();
                 }
@@ -820,25 +820,25 @@ namespace Logging
         {
             if (path.Length < MaxPath) return Directory.EnumerateFileSystemEntries(path).IsEmpty();
             IntPtr handle;
-            NativeMethods.fa findData;
-            handle = NativeMethods.dY(Path.Combine(ToSearchRoot(path), "*"), out findData);
+            NativeMethods.Win32FindData findData;
+            handle = NativeMethods.FindFirstFile(Path.Combine(ToSearchRoot(path), "*"), out findData);
             try
             {
                 if (handle != new IntPtr(-1))
                 {
                     do
                     {
-                        if ((findData.J & FileAttributes.Directory) == 0 || !(findData.ahu == "." || findData.ahu == ".."))
+                        if ((findData.dwFileAttributes & FileAttributes.Directory) == 0 || !(findData.cFileName == "." || findData.cFileName == ".."))
                         {
                             return false;
                         }
-                    } while (NativeMethods.d3(handle, out findData));
+                    } while (NativeMethods.FindNextFile(handle, out findData));
                 }
                 // A folder that cannot be searched is reported as empty.
                 return true;
             }
             catch (Exception) { return true; }
-            finally { NativeMethods.dJ(handle); }
+            finally { NativeMethods.FindClose(handle); }
         }
         #endregion
         #region HasFilesRecursive(path): bool HasAnyFiles
@@ -933,24 +933,24 @@ namespace Logging
         internal static bool HasFiles(string path)
         {
             IntPtr handle;
-            NativeMethods.fa findData;
-            handle = NativeMethods.dY(Path.Combine(ToSearchRoot(path), "*"), out findData);
+            NativeMethods.Win32FindData findData;
+            handle = NativeMethods.FindFirstFile(Path.Combine(ToSearchRoot(path), "*"), out findData);
             try
             {
                 if (handle != new IntPtr(-1))
                 {
                     do
                     {
-                        if ((findData.J & FileAttributes.Directory) == 0)
+                        if ((findData.dwFileAttributes & FileAttributes.Directory) == 0)
                         {
                             return true;
                         }
-                    } while (NativeMethods.d3(handle, out findData));
+                    } while (NativeMethods.FindNextFile(handle, out findData));
                 }
                 return false;
             }
             catch (Exception) { return false; }
-            finally { NativeMethods.dJ(handle); }
+            finally { NativeMethods.FindClose(handle); }
         }
     }
     #endregion

@@ -120,7 +120,7 @@ namespace Logging
 
                 // Sent to handle 0xffff with a 5000 ms timeout so that running programs can pick
                 // up the new environment. It is sent once, after both targets are written.
-                NativeMethods.Jm(new System.IntPtr(0xffff), WmSettingChange, (System.UIntPtr) 0, "Environment", SmtoAbortIfHung,
+                NativeMethods.SendMessageTimeout(new System.IntPtr(0xffff), WmSettingChange, (System.UIntPtr) 0, "Environment", SmtoAbortIfHung,
                     5000, out System.UIntPtr _);
                 return true;
             }
