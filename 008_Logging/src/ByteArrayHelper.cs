@@ -6,8 +6,8 @@ using System.Runtime.InteropServices;
 namespace Logging
 {
     /// <summary>
-    /// Byte-array search, comparison, struct conversion, CRC-32 and deflate compression. Several
-    /// members carry the short names (k, ql, M, o, P, m, x) under which other files call them.
+    /// Byte-array search, comparison, struct conversion, CRC-32 and deflate compression. Some
+    /// members carry the short names (P, m, x) under which other files call them.
     /// </summary>
     public static class ByteArrayHelper
     {
@@ -70,18 +70,16 @@ namespace Logging
             return false;
         }
 
-        public static int IndexOf(byte[] data, byte[] pattern) => ql(data, 0, pattern);
-
-        public static int k(byte[] data, byte[] pattern) => ql(data, 0, pattern);
+        public static int IndexOf(byte[] data, byte[] pattern) => IndexOf(data, 0, pattern);
 
         /// <summary>
         /// First index at or after start where pattern occurs, or -1.
         /// </summary>
-        public static int ql(byte[] data, int start, byte[] pattern)
+        public static int IndexOf(byte[] data, int start, byte[] pattern)
         {
             if (pattern.Length == 0) return -1;
             for (int i = Math.Max(start, 0); i <= data.Length - pattern.Length; i++)
-                if (o(data, i, pattern, 0, pattern.Length))
+                if (RangeEquals(data, i, pattern, 0, pattern.Length))
                     return i;
             return -1;
         }
@@ -89,16 +87,16 @@ namespace Logging
         /// <summary>
         /// True when both arrays hold the same bytes.
         /// </summary>
-        public static bool M(byte[] first, byte[] second)
+        public static bool AreEqual(byte[] first, byte[] second)
         {
-            return first.Length == second.Length && o(first, 0, second, 0, first.Length);
+            return first.Length == second.Length && RangeEquals(first, 0, second, 0, first.Length);
         }
 
         /// <summary>
         /// True when count bytes match from the two offsets; false when either range runs past its
         /// array.
         /// </summary>
-        public static bool o(byte[] first, int firstOffset, byte[] second, int secondOffset, int count)
+        public static bool RangeEquals(byte[] first, int firstOffset, byte[] second, int secondOffset, int count)
         {
             if (firstOffset + count > first.Length || secondOffset + count > second.Length) return false;
             for (int i = 0; i < count; i++)

@@ -257,7 +257,7 @@ namespace Logging
                 {
                     foreach (var signature in this.ByteSignatures)
                     {
-                        if (ByteArrayHelper.o(header, 0, signature, 0, signature.Length))
+                        if (ByteArrayHelper.RangeEquals(header, 0, signature, 0, signature.Length))
                         {
                             return true;
                         }

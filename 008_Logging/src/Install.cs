@@ -982,10 +982,10 @@ namespace Logging
             try
             {
                 byte[] sizeBytes = StringExtensions.ToUtf8Bytes("595 842");
-                int first = ByteArrayHelper.k(PageTemplate, sizeBytes);
+                int first = ByteArrayHelper.IndexOf(PageTemplate, sizeBytes);
                 // The second search starts after the first match. 7 is the byte length of "595
                 // 842".
-                int second = ByteArrayHelper.ql(PageTemplate, first + 7, sizeBytes);
+                int second = ByteArrayHelper.IndexOf(PageTemplate, first + 7, sizeBytes);
                 if (first != -1 && second != -1)
                 {
                     int pageWidth = (int)(UnitConverter.ConvertValue(72M, UnitConverter.LengthUnit.Inch, width, UnitConverter.LengthUnit.Pixel) + 0.5M);

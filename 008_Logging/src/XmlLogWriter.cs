@@ -248,7 +248,7 @@ namespace Logging {
       if( OutputStream.Length > 6 ) {
         byte[] end = new byte[6];
         OutputStream.Seek(-6, SeekOrigin.End);
-        if( 6 == OutputStream.Read(end, 0, 6) && ByteArrayHelper.M(end, StringExtensions.ToUtf8Bytes("</Log>")) )
+        if( 6 == OutputStream.Read(end, 0, 6) && ByteArrayHelper.AreEqual(end, StringExtensions.ToUtf8Bytes("</Log>")) )
           OutputStream.SetLength(OutputStream.Length - 6);
       } else OutputStream.SetLength(0);
       // Writes the BOM and XML header, leaving <Log> open. Close later writes the matching </Log>.
