@@ -33,7 +33,7 @@ namespace Logging
         /// Reverses l; throws FormatException or OverflowException on text that is not up to 16
         /// hexadecimal digits.
         /// </summary>
-        public static long d(string text)
+        public static long DecodeLong(string text)
         {
             return unchecked((long)ulong.Parse(text.Trim(), NumberStyles.AllowHexSpecifier, CultureInfo.InvariantCulture));
         }

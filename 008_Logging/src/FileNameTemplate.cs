@@ -454,7 +454,7 @@ namespace Logging
 			{
 				var value = GetAttribute("T");
 				if (!StringExtensions.IsNullOrEmpty(value))
-					return DateTime.FromBinary(BinaryTimeEncoder.d(value));
+					return DateTime.FromBinary(BinaryTimeEncoder.DecodeLong(value));
 			}
 			catch
 			{

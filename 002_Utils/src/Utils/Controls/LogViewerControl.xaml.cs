@@ -139,7 +139,7 @@ namespace Utils.Controls
 			{
 				var t = (string)e.Attribute("T");
 				if (!t.IsNullOrEmpty())
-					r.Time = DateTime.FromBinary(Logging.BinaryTimeEncoder.d(t));
+					r.Time = DateTime.FromBinary(Logging.BinaryTimeEncoder.DecodeLong(t));
 			}
 			catch (Exception ex) when (ex is FormatException || ex is OverflowException || ex is ArgumentException)
 			{
