@@ -41,7 +41,7 @@ namespace Logging {
     }
     public LogEntry CreateInfo(string text) { return NewEntry(text, "i"); }
     public LogEntry CreateOk(string text) { return NewEntry(text, OkCode); }
-    public LogEntry SaveCopy(string text) { return NewEntry(text, "t"); }
+    public LogEntry CreateDetails(string text) { return NewEntry(text, "t"); }
     public LogEntry CreateTrace(string text) { return NewEntry(text, "r"); }
     public LogEntry CreateWarning(string text) { return NewEntry(text, "w"); }
     public LogEntry CreateError(string text) { return NewEntry(text, "e"); }
@@ -143,7 +143,7 @@ namespace Logging {
     public override void Close() {
       try {
         // Writes </Log> again only when the file is open with AutoFlush, matching the header
-        // condition in setSampleFile. If closing throws, the stream is dropped.
+        // condition in prepareForAppend. If closing throws, the stream is dropped.
         if( IsOpened && AutoFlush ) RawPrint("</Log>");
         base.Close();
       } catch {
@@ -239,10 +239,10 @@ namespace Logging {
 
     public XmlLogWriter() { }
 
-    void trimFile() { setSampleFile(); }
+    void trimFile() { prepareForAppend(); }
 
     // Drop trailing </Log>; write header into an empty file
-    void setSampleFile() {
+    void prepareForAppend() {
       // Removes only an exact trailing "</Log>". A file of 6 bytes or fewer is truncated to empty
       // and then gets a new header.
       if( OutputStream.Length > 6 ) {
@@ -365,7 +365,7 @@ namespace Logging {
       public void WriteToFile(out long position, out long length, out long dataId) {      // Store record to log
         position = 0; dataId = 0;
         var sb = new System.Text.StringBuilder();
-        wr(sb);
+        writeTree(sb);
         // store record to log with caller thread
         byte[] c = StringExtensions.ToUtf8Bytes(sb.ToString());
         length = c.Length;
@@ -401,10 +401,10 @@ namespace Logging {
 
       public void Print() {                           // Write record tree into the log
         var s = new System.Text.StringBuilder();
-        wr(s);
+        writeTree(s);
         Owner.RawPrint(StringExtensions.ToUtf8Bytes(s.ToString()));
       }
-      private void wr(System.Text.StringBuilder s) {
+      private void writeTree(System.Text.StringBuilder s) {
         string b;
         // Indentation is added only when KeepBackups is set. The children's depth is assigned
         // during the write.
@@ -416,7 +416,7 @@ namespace Logging {
           s.Append($"<R T=\"{BinaryTimeEncoder.l(created.ToBinary())}\" A=\"{Code}\">\n");
         }
         s.Append(b + Text);
-        foreach( LogEntry c in Children ) { c.indent = indent + 1; c.wr(s); }
+        foreach( LogEntry c in Children ) { c.indent = indent + 1; c.writeTree(s); }
         s.Append($"{b}</R>\n");
       }
     }
