@@ -176,35 +176,36 @@ namespace Logging {
             }
         }
         /// <summary>
-        /// Fills o.Path with the full log file path. For CustomFolder and CustomFile the incoming
-        /// o.Path is the caller's value and is kept. CustomFile is used exactly as given, with only
-        /// its parent folder created. Memory gets a marker path and skips folder and file naming.
+        /// Fills context.Path with the full log file path. For CustomFolder and CustomFile the
+        /// incoming context.Path is the caller's value and is kept. CustomFile is used exactly as
+        /// given, with only its parent folder created. Memory gets a marker path and skips folder
+        /// and file naming.
         /// </summary>
-        private void ResolvePath(ref FileLogger.OpenContext o) {
+        private void ResolvePath(ref FileLogger.OpenContext context) {
             switch (this.LogLocation) {
             case LogLocation2.ExecutableFolder:
-                o.Path = PathHelper.GetParentDirectory(System.Reflection.Assembly.GetExecutingAssembly().Location);
+                context.Path = PathHelper.GetParentDirectory(System.Reflection.Assembly.GetExecutingAssembly().Location);
                 break;
             case LogLocation2.DefaultFolder:
-                o.Path = PathHelper.GetTempDirectory();
+                context.Path = PathHelper.GetTempDirectory();
                 break;
             case LogLocation2.CommonDocuments:
-                o.Path = System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonDocuments);
+                context.Path = System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonDocuments);
                 break;
             case LogLocation2.CommonAppData:
-                o.Path = System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData);
+                context.Path = System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData);
                 break;
             case LogLocation2.UserAppData:
-                o.Path = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData);
+                context.Path = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData);
                 break;
             case LogLocation2.CustomFolder:
-                FileHelpers.TryCreateDirectory(o.Path);
+                FileHelpers.TryCreateDirectory(context.Path);
                 break;
             case LogLocation2.CustomFile:
-                FileHelpers.TryCreateDirectory(PathHelper.GetParentDirectory(o.Path));
+                FileHelpers.TryCreateDirectory(PathHelper.GetParentDirectory(context.Path));
                 break;
             case LogLocation2.Memory:
-                o.Path = "*mem";
+                context.Path = "*mem";
                 return;
             default:
                 throw new ArgumentOutOfRangeException();
@@ -213,9 +214,9 @@ namespace Logging {
             // before the file name is appended.
             if (this.LogLocation != LogLocation2.CustomFile) {
                 if (!StringExtensions.IsNullOrEmpty(this.PathSuffix)) {
-                    o.Path = PathHelper.CombineTwo(o.Path, this.PathSuffix);
+                    context.Path = PathHelper.CombineTwo(context.Path, this.PathSuffix);
                 }
-                FileHelpers.TryCreateDirectory(o.Path);
+                FileHelpers.TryCreateDirectory(context.Path);
                 string text;
                 if (StringExtensions.IsNullOrEmpty(this.FileName)) {
                     // Without a FileName the name is prefix, local time and extension, for example
@@ -225,26 +226,26 @@ namespace Logging {
                 } else {
                     text = this.FileName;
                 }
-                o.Path = PathHelper.CombineTwo(o.Path, text);
+                context.Path = PathHelper.CombineTwo(context.Path, text);
             }
         }
         /// <summary>
-        /// Returns false instead of throwing. On failure p holds the exception text and r the path
-        /// that was attempted. Any log that is already open is closed first, which also runs its
-        /// delete and prune steps.
+        /// Returns false instead of throwing. On failure error holds the exception text and
+        /// attemptedPath the path that was attempted. Any log that is already open is closed first,
+        /// which also runs its delete and prune steps.
         /// </summary>
-        public virtual bool Open(string o, out string p, out string r) {
-            FileLogger.OpenContext es = default(FileLogger.OpenContext);
-            es.Owner = this;
-            es.Path = o;
-            p = "";
-            r = "";
+        public virtual bool Open(string path, out string error, out string attemptedPath) {
+            FileLogger.OpenContext context = default(FileLogger.OpenContext);
+            context.Owner = this;
+            context.Path = path;
+            error = "";
+            attemptedPath = "";
             // Kept so that RollLog can reopen with the same input.
-            this.requestedPath = es.Path;
+            this.requestedPath = context.Path;
             this.Close();
             bool result;
             try {
-                this.ResolvePath(ref es);
+                this.ResolvePath(ref context);
                 if (this.LogLocation == LogLocation2.Memory) {
                     this.OutputStream = new MemoryStream();
                 } else {
@@ -253,16 +254,16 @@ namespace Logging {
                     // suffixed name, then the original path is reused. Timestamp (the default
                     // branch) writes to a suffixed name instead. Append opens the file without
                     // creating it.
-                    if (FileHelper.FileExists(es.Path)) {
+                    if (FileHelper.FileExists(context.Path)) {
                         switch (this.ExistingFileAction) {
                         case ExistingFileAction2.Delete:
-                            FileHelpers.TryDeleteFile(es.Path);
+                            FileHelpers.TryDeleteFile(context.Path);
                             break;
                         case ExistingFileAction2.Move:
-                            FileHelpers.TryRenameFile(es.Path, FileHelpers.IncrementNameSuffix(es.Path), Alignment.Overwrite);
+                            FileHelpers.TryRenameFile(context.Path, FileHelpers.IncrementNameSuffix(context.Path), Alignment.Overwrite);
                             break;
                         default:
-                            es.Path = FileHelpers.IncrementNameSuffix(es.Path);
+                            context.Path = FileHelpers.IncrementNameSuffix(context.Path);
                             break;
                         case ExistingFileAction2.Append:
                             mode = FileMode.Open;
@@ -270,21 +271,21 @@ namespace Logging {
                         }
                     }
                     // FileShare.Read lets other readers view the log while it is being written.
-                    this.OutputStream = new FileStream(es.Path, mode, FileAccess.ReadWrite, FileShare.Read);
+                    this.OutputStream = new FileStream(context.Path, mode, FileAccess.ReadWrite, FileShare.Read);
                     if (mode == FileMode.Open) {
                         this.OutputStream.Seek(0L, SeekOrigin.End);
                     }
                 }
-                this.FilePath = es.Path;
+                this.FilePath = context.Path;
                 this.OpenedAt = System.DateTime.Now;
                 result = true;
             } catch (IOException ex) when ((IoExceptionExtensions.GetHResult(ex) & 65535) == 32) {
-                p = ex.ToString();
-                r = es.Path;
+                error = ex.ToString();
+                attemptedPath = context.Path;
                 result = false;
             } catch (System.Exception ex2) {
-                p = ex2.ToString();
-                r = es.Path;
+                error = ex2.ToString();
+                attemptedPath = context.Path;
                 result = false;
             }
             return result;
@@ -298,7 +299,7 @@ namespace Logging {
             if (this.IsOpened) {
                 // The path is captured before FilePath is cleared, because the delete and prune
                 // steps need it.
-                string o = this.FilePath;
+                string path = this.FilePath;
                 try {
                     this.OutputStream.Close();
                 } catch {
@@ -307,25 +308,25 @@ namespace Logging {
                 this.FilePath = "";
                 if (this.LogLocation != LogLocation2.Memory) {
                     if (this.DeleteOnClose) {
-                        FileHelpers.TryDeleteFile(o);
+                        FileHelpers.TryDeleteFile(path);
                     }
                     if (this.MaxBackupCount > 0 && this.LogLocation != LogLocation2.CustomFile) {
-                        FileHelpers.PruneOldFiles(PathHelper.GetParentDirectory(o), this.FilePrefix, this.FileExtension, this.MaxBackupCount);
+                        FileHelpers.PruneOldFiles(PathHelper.GetParentDirectory(path), this.FilePrefix, this.FileExtension, this.MaxBackupCount);
                     }
                 }
             }
         }
         /// <summary>
-        /// Runs o under syncRoot only while a stream is open. Exceptions from o are swallowed, so
-        /// callers learn of failure only through their own flags. The lockTaken form of
-        /// Monitor.Enter ensures Exit runs only if the lock was actually acquired.
+        /// Runs action under syncRoot only while a stream is open. Exceptions from action are
+        /// swallowed, so callers learn of failure only through their own flags. The lockTaken form
+        /// of Monitor.Enter ensures Exit runs only if the lock was actually acquired.
         /// </summary>
-        protected void RunLocked(System.Action o) {
+        protected void RunLocked(System.Action action) {
             if (this.IsOpened) {
                 bool flag = false;
                 try {
                     System.Threading.Monitor.Enter(this.syncRoot, ref flag);
-                    o();
+                    action();
                 } catch {
                 } finally {
                     if (flag) {
@@ -338,18 +339,18 @@ namespace Logging {
         /// Each write is flushed immediately. The roll checks run inside the same lock, before and
         /// after the write.
         /// </summary>
-        protected override void RawPrint(byte[] o) {
+        protected override void RawPrint(byte[] data) {
             this.RunLocked(delegate {
                 this.BeforeWriteText();
-                this.OutputStream.Write(o, 0, o.Length);
+                this.OutputStream.Write(data, 0, data.Length);
                 this.OutputStream.Flush();
                 this.AfterWriteText();
             });
         }
-        protected override void RawPrintAction(System.Action o) {
+        protected override void RawPrintAction(System.Action action) {
             this.RunLocked(delegate {
                 this.BeforeWriteText();
-                o();
+                action();
                 this.AfterWriteText();
             });
         }
@@ -370,14 +371,14 @@ namespace Logging {
         }
         protected virtual void BeforeCloseLogByClearLogEvent() {
         }
-        protected virtual void AfterOpenNextLog(string o) {
+        protected virtual void AfterOpenNextLog(string path) {
         }
         /// <summary>
         /// Rolls over to a fresh log. RollPolicy is set to Suspended for the whole roll so the
         /// Warning and footer written here cannot trigger another roll from BeforeWriteText or
         /// AfterWriteText. The finally block restores the caller's policy even if reopening throws.
         /// </summary>
-        private void RollLog(string o) {
+        private void RollLog(string message) {
             RollPolicy2 policy = this.RollPolicy;
             this.RollPolicy = RollPolicy2.Suspended;
             try {
@@ -388,7 +389,7 @@ namespace Logging {
                     this.Close();
                 } else {
                     this.BeforeCloseLogByClearLogEvent();
-                    this.Warning(o);
+                    this.Warning(message);
                     this.PrintFooter();
                     // Both names start as the closed file's path. text2 changes only if the footer
                     // template renames the file, and AfterOpenNextLog receives whichever name the
@@ -435,13 +436,13 @@ namespace Logging {
         /// then stays false. The write position is restored afterward, so later entries still
         /// append at the end.
         /// </summary>
-        public bool SaveCopy(string o) {
+        public bool SaveCopy(string targetPath) {
             bool success = false;
             this.RunLocked(delegate {
                 long num = -1L;
                 try {
                     num = this.OutputStream.Position;
-                    using (FileStream fileStream = new FileStream(o, FileMode.CreateNew, FileAccess.Write)) {
+                    using (FileStream fileStream = new FileStream(targetPath, FileMode.CreateNew, FileAccess.Write)) {
                         this.OutputStream.Position = 0L;
                         this.OutputStream.CopyTo(fileStream);
                     }
@@ -459,10 +460,10 @@ namespace Logging {
         /// Reads the whole file into memory and writes it as one entry, so the roll checks see it
         /// as a single write.
         /// </summary>
-        public override bool AppendFrom(string o) {
+        public override bool AppendFrom(string path) {
             if (this.IsOpened) {
                 try {
-                    this.RawPrint(FileHelper.ReadBytes(o));
+                    this.RawPrint(FileHelper.ReadBytes(path));
                     return true;
                 } catch {
                 }
@@ -470,17 +471,17 @@ namespace Logging {
             return false;
         }
         /// <summary>
-        /// o receives the current stream position. p is set to the file's creation time as a
-        /// FILETIME only if that time can be read, and otherwise is left unchanged. Returns true
-        /// even when p is not set.
+        /// position receives the current stream position. creationTime is set to the file's
+        /// creation time as a FILETIME only if that time can be read, and otherwise is left
+        /// unchanged. Returns true even when creationTime is not set.
         /// </summary>
-        public override bool GetPos(ref long o, ref long p) {
+        public override bool GetPos(ref long position, ref long creationTime) {
             if (this.IsOpened) {
                 try {
-                    o = this.OutputStream.Position;
+                    position = this.OutputStream.Position;
                     System.DateTime dateTime;
                     if (FileHelper.TryGetCreationTime(this.FilePath, out dateTime)) {
-                        p = dateTime.ToFileTime();
+                        creationTime = dateTime.ToFileTime();
                     }
                     return true;
                 } catch {
