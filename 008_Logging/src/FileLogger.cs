@@ -403,7 +403,7 @@ namespace Logging {
                     if (!StringExtensions.IsNullOrEmpty(this.FooterText)) {
                         string str = new FileNameTemplate {
                             CurrentFilePath = text
-                        }.Expand2(this.FooterText, null, default(bool?));
+                        }.Expand(this.FooterText, null, default(bool?));
                         FileHelpers.TryRenameFile(text, text2 = PathHelper.CombineTwo(PathHelper.GetParentDirectory(text), str + PathHelper.GetFileExtension(text)), Alignment.Rename);
                     }
                     // Reopens with the path first passed to Open, so the location and naming rules

@@ -7,7 +7,7 @@ namespace Logging
 	public class FileNameTemplate
 	{
 		public int PageNumber;
-		public string FileNameTemplate2, CurrentFilePath, DestFileName, DestFileExtension, Worksheet, AuthorName, CreatorName, CustomTextValue, FilePrefix;
+		public string Template, CurrentFilePath, DestFileName, DestFileExtension, Worksheet, AuthorName, CreatorName, CustomTextValue, FilePrefix;
 		public int PageCount = 1;
 		public const string SourceFilePath = "srcfilefullpath", SourceFolder = "srcfilefolder", SourceFolderName = "srcfilefoldername", SourceFileName = "srcfilename",
 			SourceFileExtension = "srcfileext", SourceFileType = "srcfiletype", SourceFileDate = "srcfiledate", SourceFileTime = "srcfiletime", SourceFilePages = "srcfilepages",
@@ -28,7 +28,7 @@ namespace Logging
 		public FileNameTemplate Clone() =>
 			new FileNameTemplate
 			{
-				FileNameTemplate2 = FileNameTemplate2, CurrentFilePath = CurrentFilePath, DestFileName = DestFileName, DestFileExtension = DestFileExtension,
+				Template = Template, CurrentFilePath = CurrentFilePath, DestFileName = DestFileName, DestFileExtension = DestFileExtension,
 				Worksheet = Worksheet, PageCount = PageCount, PageNumber = PageNumber, FilePrefix = FilePrefix, lastContainer = lastContainer,
 				AuthorName = AuthorName, CreatorName = CreatorName, CustomTextValue = CustomTextValue,
 				CustomTexts = CollectionExtensions.IsNullOrEmpty(CustomTexts) ? null : new Dictionary<int, string>(CustomTexts),
@@ -37,7 +37,7 @@ namespace Logging
 				Subject = Subject
 			};
 
-		public string Expand2(string template, string defaultValue = null, bool? fileSafe = null)
+		public string Expand(string template, string defaultValue = null, bool? fileSafe = null)
 		{
 			FileNameTemplate context = this;
 			fileSafe = fileSafe ?? false;
@@ -48,7 +48,7 @@ namespace Logging
 					try
 					{
 						// Once any macro name starts with '*', fileSafe stays true for every later
-						// macro in this same Expand2 call, because the captured variable is
+						// macro in this same Expand call, because the captured variable is
 						// overwritten and never reset.
 						fileSafe = fileSafe == true || name.StartsWith("*");
 						string key = name.TrimStart('*').ToLowerInvariant();
@@ -281,7 +281,7 @@ namespace Logging
 			// This combines the file name onto the container path, replacing the previous file.
 			CurrentFilePath = Path.Combine(lastContainer ?? "", fileName);
 			DestFileExtension = Path.GetExtension(fileName).TrimStart('.');
-			return Expand2(FileNameTemplate2);
+			return Expand(Template);
 		}
 
 		public void LoadSettings(Dictionary<String, String> settings)

@@ -163,14 +163,14 @@ public class LoggingTests : IDisposable
             CustomTextValue = "one", CustomTexts = new Dictionary<int, string> { { 2, "two" } },
             CustomMacroResolver = (name, argument) => name == "*Mine" ? argument.ToUpperInvariant() : null,
         };
-        Assert.Equal("123-quick brown fox-report-03.pdf", template.Expand2("{*SrcFileName}{*SrcFileMPageNo}.{*SrcFileExt}"));
-        Assert.Equal("123_123--report", template.Expand2("{*srcfilename(\"^(\\d+)\")}_{*srcfilename(\"(.*)quick brown fox(.*)\")}"));
-        Assert.Equal("_003 03 two one " + DateTime.Now.Year, template.Expand2("{*SrcFileMPageNo(_{0:D3})} {*SrcFilePageNo(D*)} {*CustomText(2)} {*CustomText(9)} {*Date(yyyy)}"));
-        Assert.Equal("ABC {Unknown} {*Copies}", template.Expand2("{*Mine(abc)} {Unknown} {*Copies}"));
-        Assert.Equal("x-x {not closed", template.Expand2("{Unknown}-{*Copies} {not closed", "x"));
+        Assert.Equal("123-quick brown fox-report-03.pdf", template.Expand("{*SrcFileName}{*SrcFileMPageNo}.{*SrcFileExt}"));
+        Assert.Equal("123_123--report", template.Expand("{*srcfilename(\"^(\\d+)\")}_{*srcfilename(\"(.*)quick brown fox(.*)\")}"));
+        Assert.Equal("_003 03 two one " + DateTime.Now.Year, template.Expand("{*SrcFileMPageNo(_{0:D3})} {*SrcFilePageNo(D*)} {*CustomText(2)} {*CustomText(9)} {*Date(yyyy)}"));
+        Assert.Equal("ABC {Unknown} {*Copies}", template.Expand("{*Mine(abc)} {Unknown} {*Copies}"));
+        Assert.Equal("x-x {not closed", template.Expand("{Unknown}-{*Copies} {not closed", "x"));
         template.CurrentFilePath = "C:\\Jobs\\2024\\a.pdf";
-        Assert.Equal("Jobs/2024/", template.Expand2("{*SrcFileFullpath(1)}/{*SrcFileFullpath(2)}/{*SrcFileFullpath(9)}"));
-        var nested = new FileNameTemplate { FileNameTemplate2 = "{*ContainerName}{*SrcFileName}", CurrentFilePath = "/in" };
+        Assert.Equal("Jobs/2024/", template.Expand("{*SrcFileFullpath(1)}/{*SrcFileFullpath(2)}/{*SrcFileFullpath(9)}"));
+        var nested = new FileNameTemplate { Template = "{*ContainerName}{*SrcFileName}", CurrentFilePath = "/in" };
         Assert.Equal("a.x", nested.ExpandForFile("/in/a.zip", "x.pdf"));
         Assert.Equal("a.b.y", nested.ExpandForFile("/in/b.zip", "y.pdf"));
     }
