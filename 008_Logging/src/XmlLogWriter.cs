@@ -81,7 +81,7 @@ namespace Logging {
         }
         // Only the current top can be closed; any other entry is ignored, which keeps the chain
         // consistent.
-        if( (object)entry == (object)topEntry ) {
+        if( entry == topEntry ) {
           topEntry = entry.Parent;
           // A closed root is printed at once; a closed child waits inside its parent until the
           // root is printed.

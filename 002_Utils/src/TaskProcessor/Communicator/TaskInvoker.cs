@@ -403,7 +403,7 @@ namespace TaskProcessor.Communicator
 			lst.Begin_SubGroup("File loading settings", subGroup);
 			lst.AddString(null, "CADLib", "WorksheetName", T._("Worksheet name", ""), from.GetString("CADLib", "WorksheetName", "*all*"), "*all*").HelpTooltip = T._("Select which worksheets should be processed: all, default, or a specific worksheet", "");
 			lst.AddBool(null, "CADLib", "SplitWorksheets", T._("Split worksheets", ""), from.GetBool("CADLib", "SplitWorksheets", false), false).HelpTooltip = T._("Split multi-sheet drawings when processing Excel files and process each sheet independently", "");
-			lst.AddListBox((string)null, "CADLib", "PrintModelView", T._("\"Model view\" tab processing", ""), from.GetInt("CADLib", "PrintModelView", 1), 1, LocalizedEnums.NamesOf<CadPrintModelView>(x =>
+			lst.AddListBox(null, "CADLib", "PrintModelView", T._("\"Model view\" tab processing", ""), from.GetInt("CADLib", "PrintModelView", 1), 1, LocalizedEnums.NamesOf<CadPrintModelView>(x =>
 				{
 					switch (x)
 					{
@@ -420,7 +420,7 @@ namespace TaskProcessor.Communicator
 			lst.AddBool(null, "CADLib", "SkipLayersWithoutPlotEnabledFlag", T._("Disable \"Not to Plot\" layers", ""), from.GetBool("CADLib", "SkipLayersWithoutPlotEnabledFlag", false), false).HelpTooltip = T._("Some layers have \"Plot\" property turned off. By default, the program will process them like any other layer. Enable this option to skip \"Not to Plot\" layers processing", "");
 			lst.AddBool(null, "CADLib", "FontsToBold", T._("Fonts to bold", ""), from.GetBool("CADLib", "FontsToBold", false), false).HelpTooltip = T._("Try making fonts bold to make the text look thicker", "");
 			lst.AddInt(null, "CADLib", "DefaultLineWeight", T._("Default line weight", ""), from.GetInt("CADLib", "DefaultLineWeight", -1), -1).HelpTooltip = T._("Change how the lines of a CAD drawing should be rendered. You can make them thinner or thicker", "");
-			lst.AddListBox((string)null, "CADLib", "DisplayLineWeight", T._("Display line weight", ""), from.GetInt("CADLib", "DisplayLineWeight", -1), -1, LocalizedEnums.NamesOf<CadDisplayLineWeight>(x =>
+			lst.AddListBox(null, "CADLib", "DisplayLineWeight", T._("Display line weight", ""), from.GetInt("CADLib", "DisplayLineWeight", -1), -1, LocalizedEnums.NamesOf<CadDisplayLineWeight>(x =>
 				{
 					switch (x)
 					{
@@ -484,15 +484,15 @@ namespace TaskProcessor.Communicator
 			// The stored values here are 2 for AsIs and 1 for Fit, and 2 is the default. These
 			// numbers are what ExportScaleMode holds in the INI, not list positions.
 			var exportScaleModes = new List<Tuple<string, int>> { new Tuple<string, int>(LocalizedEnums.GetNameOf_ScaleMode(ScaleMode.AsIs), 2), new Tuple<string, int>(LocalizedEnums.GetNameOf_ScaleMode(ScaleMode.Fit), 1) };
-			lst.AddListBox((string)null, "EXCEL", "ExportScaleMode", T._("Export scale mode", ""), from.GetInt("EXCEL", "ExportScaleMode", 2), 2, exportScaleModes).HelpTooltip = T._("Set output scaling mode when the \"Cnv2Pdf\" engine is used for processing XLS, XLSX or CSV files", "");
+			lst.AddListBox(null, "EXCEL", "ExportScaleMode", T._("Export scale mode", ""), from.GetInt("EXCEL", "ExportScaleMode", 2), 2, exportScaleModes).HelpTooltip = T._("Set output scaling mode when the \"Cnv2Pdf\" engine is used for processing XLS, XLSX or CSV files", "");
 			var worksheetNames = lst.AddTextEditorPicker(null, "EXCEL", "WorksheetNames", T._("Worksheet names", ""), from.GetStringList("EXCEL", "WorksheetNames", new List<string> { "*all*" }), "*all*", false);
 			// Worksheet names may also be separated by commas in the editor, not only by new
 			// lines.
 			worksheetNames.AdditionalSeparators.Add(',');
 			worksheetNames.HelpTooltip = T._("Select which worksheets should be processed: all, default, or a specific worksheet", "");
 			lst.AddBool(null, "EXCEL", "PrintHeadings", T._("Keep headings", ""), from.GetBool("EXCEL", "PrintHeadings", false), false).HelpTooltip = T._("Add row and column headings (titles) on every page", "");
-			lst.AddListBox((string)null, "EXCEL", "PrintComments", T._("Keep comments", ""), from.GetInt("EXCEL", "PrintComments", 1), 1, LocalizedEnums.NamesOf<XlsPrintCommentsLocation>(LocalizedEnums.GetNameOf_NL_XlsPrintCommentsLocation)).HelpTooltip = T._("Set how to handle comments (notes used for adding annotations or reminders in cells): add them at the end of sheet, as displayed on sheet, or ignore them", "");
-			lst.AddListBox((string)null, "EXCEL", "ExportPageOrientation", T._("Export page orientation", ""), from.GetInt("EXCEL", "ExportPageOrientation", 3), 3, LocalizedEnums.NamesOf<PageOrientation>(LocalizedEnums.GetNameOf_PageOrientation)).HelpTooltip = T._("Choose page orientation when exporting from Excel", "");
+			lst.AddListBox(null, "EXCEL", "PrintComments", T._("Keep comments", ""), from.GetInt("EXCEL", "PrintComments", 1), 1, LocalizedEnums.NamesOf<XlsPrintCommentsLocation>(LocalizedEnums.GetNameOf_NL_XlsPrintCommentsLocation)).HelpTooltip = T._("Set how to handle comments (notes used for adding annotations or reminders in cells): add them at the end of sheet, as displayed on sheet, or ignore them", "");
+			lst.AddListBox(null, "EXCEL", "ExportPageOrientation", T._("Export page orientation", ""), from.GetInt("EXCEL", "ExportPageOrientation", 3), 3, LocalizedEnums.NamesOf<PageOrientation>(LocalizedEnums.GetNameOf_PageOrientation)).HelpTooltip = T._("Choose page orientation when exporting from Excel", "");
 			lst.AddBool(null, "EXCEL", "GridLines", T._("Show gridlines", ""), from.GetBool("EXCEL", "GridLines", false), false).HelpTooltip = T._("Show the lines between rows and columns to make the sheet easier to read", "");
 			lst.End_SubGroup();
 			AddNode(subGroup, root);
@@ -506,13 +506,13 @@ namespace TaskProcessor.Communicator
 
 			subGroup = "PowerPoint";
 			lst.Begin_SubGroup("File loading settings", subGroup);
-			lst.AddListBox((string)null, "PPT", "PrintOutputType", T._("Slide layout", ""), from.GetInt("PPT", "PrintOutputType", 1), 1, LocalizedEnums.NamesOf<PptPrintOutputType>(LocalizedEnums.GetNameOf_NL_PptPrintOutputType)).HelpTooltip = T._("Set Power point print output type", "");
+			lst.AddListBox(null, "PPT", "PrintOutputType", T._("Slide layout", ""), from.GetInt("PPT", "PrintOutputType", 1), 1, LocalizedEnums.NamesOf<PptPrintOutputType>(LocalizedEnums.GetNameOf_NL_PptPrintOutputType)).HelpTooltip = T._("Set Power point print output type", "");
 			lst.End_SubGroup();
 			AddNode(subGroup, root);
 
 			subGroup = "HTML";
 			lst.Begin_SubGroup("File loading settings", subGroup);
-			lst.AddListBox((string)null, "Format.HTML", "CodePage", T._("Code page", ""), from.GetInt("Format.HTML", "CodePage", -1), -1, Tp_DataStructExtender.GetCodepagesList()).HelpTooltip = T._("Select character encoding for HTML files, e.g., \"Unicode\" or \"ASCII\"", "");
+			lst.AddListBox(null, "Format.HTML", "CodePage", T._("Code page", ""), from.GetInt("Format.HTML", "CodePage", -1), -1, Tp_DataStructExtender.GetCodepagesList()).HelpTooltip = T._("Select character encoding for HTML files, e.g., \"Unicode\" or \"ASCII\"", "");
 			var htmlPageSize = PD.FromIni(from, "Format.PDF", "FromHtmlPageSize", "Default");
 			lst.AddPaperSizePicker(null, "Format.PDF", "FromHtmlPageSize", T._("Page size", ""), htmlPageSize, new PD(), Unit.Inch, true).HelpTooltip = T._("Set a specific page size for processing HTML files", "");
 			left = from.GetDecimal("Format.HTML", "PageMargins", 0M, 0);
@@ -521,8 +521,8 @@ namespace TaskProcessor.Communicator
 			bottom = from.GetDecimal("Format.HTML", "PageMargins", 0M, 3);
 			lst.AddMarginsPicker(null, "Format.HTML", "PageMargins", T._("Page margins", ""), left, top, right, bottom, new Tp_Margins()).HelpTooltip = T._("Set custom page margins for HTML files in points: left, right, top, and bottom margin", "");
 			lst.AddFloat(null, "Format.HTML", "ZoomLevel", T._("Zoom level", ""), from.GetDecimal("Format.HTML", "ZoomLevel", 0M), 0M).HelpTooltip = T._("Set \"Zoom level\" that allows you to fine-tune the scaling by setting a percentage of the original page size", "");
-			lst.AddListBox((string)null, "Format.HTML", "AutoFitX", T._("Auto fit X", ""), from.GetInt("Format.HTML", "AutoFitX", 1), 1, LocalizedEnums.NamesOf<HtmlToPdfAutoFitMode>(LocalizedEnums.GetNameOf_NL_HtmlToPdfAutoFitMode)).HelpTooltip = T._("Automatically fit HTML pages into paper size by X-axis", "");
-			var autoFitY = lst.AddListBox((string)null, "Format.HTML", "AutoFitY", T._("Auto fit Y", ""), from.GetInt("Format.HTML", "AutoFitY", 0), 0, LocalizedEnums.NamesOf<HtmlToPdfAutoFitMode>(LocalizedEnums.GetNameOf_NL_HtmlToPdfAutoFitMode));
+			lst.AddListBox(null, "Format.HTML", "AutoFitX", T._("Auto fit X", ""), from.GetInt("Format.HTML", "AutoFitX", 1), 1, LocalizedEnums.NamesOf<HtmlToPdfAutoFitMode>(LocalizedEnums.GetNameOf_NL_HtmlToPdfAutoFitMode)).HelpTooltip = T._("Automatically fit HTML pages into paper size by X-axis", "");
+			var autoFitY = lst.AddListBox(null, "Format.HTML", "AutoFitY", T._("Auto fit Y", ""), from.GetInt("Format.HTML", "AutoFitY", 0), 0, LocalizedEnums.NamesOf<HtmlToPdfAutoFitMode>(LocalizedEnums.GetNameOf_NL_HtmlToPdfAutoFitMode));
 			autoFitY.HelpTooltip = T._("Automatically fit HTML pages into paper size by Y-axis", "");
 			lst.AddBool(null, "Format.HTML", "AllowProprietaryMediaFormats", T._("Allow proprietary media formats", ""), from.GetBool("Format.HTML", "AllowProprietaryMediaFormats", true), true).HelpTooltip = T._("Allow proprietary media formats such as MP3/MP4, etc.", "");
 			lst.End_SubGroup();
@@ -530,7 +530,7 @@ namespace TaskProcessor.Communicator
 
 			subGroup = "Raster images";
 			lst.Begin_SubGroup("File loading settings", subGroup);
-			lst.AddListBox((string)null, "ImageRaster", "ColorProfileAction", T._("Color profile action", ""), from.GetInt("ImageRaster", "ColorProfileAction", 1), 1, LocalizedEnums.NamesOf<ColorProfileAction>(LocalizedEnums.GetNameOf_ColorProfileAction)).HelpTooltip = T._("Define what to do if the source image has an embedded or if you have an external color profile for it.\nUsing the image's embedded or external color profile, you can make printing more accurate with the use of actual colors", "");
+			lst.AddListBox(null, "ImageRaster", "ColorProfileAction", T._("Color profile action", ""), from.GetInt("ImageRaster", "ColorProfileAction", 1), 1, LocalizedEnums.NamesOf<ColorProfileAction>(LocalizedEnums.GetNameOf_ColorProfileAction)).HelpTooltip = T._("Define what to do if the source image has an embedded or if you have an external color profile for it.\nUsing the image's embedded or external color profile, you can make printing more accurate with the use of actual colors", "");
 			lst.AddFilePicker(null, "ImageRaster", "IccProfilePath", T._("ICC profile filepath", ""), from.GetString("ImageRaster", "IccProfilePath", ""), null, null);
 			lst.End_SubGroup();
 			AddNode(subGroup, root);
@@ -542,7 +542,7 @@ namespace TaskProcessor.Communicator
 				lst.AddBool(null, "Print", "Overprint", T._("Overprint", ""), from.GetBool("Print", "Overprint", false), false).HelpTooltip = T._("Simulate overprinting. This feature simulates the blending and overprinting of colors in the color-separated output. When it's disabled, the color is painted over another and replaces the underlying color", "");
 			// Stored values are "" for unsorted and "index" for sorting by index. A missing entry
 			// reads as null.
-			lst.AddListBox((string)null, "Format.PDF", "PortfolioFilesSorting", T._("Portfolio files pre-sorting", ""), from.GetString("Format.PDF", "PortfolioFilesSorting", null), "",
+			lst.AddListBox(null, "Format.PDF", "PortfolioFilesSorting", T._("Portfolio files pre-sorting", ""), from.GetString("Format.PDF", "PortfolioFilesSorting", null), "",
 				new List<Tuple<string, string>> { new Tuple<string, string>("Unsorted", ""), new Tuple<string, string>("By index", "index") }).HelpTooltip = T._("Enable pre-sorting of PDF Portfolio attachment files by index", "");
 			// The certificate icon option is shown only when useABC is set.
 			if (useABC)
@@ -559,8 +559,8 @@ namespace TaskProcessor.Communicator
 
 			subGroup = "TEXT";
 			lst.Begin_SubGroup("File loading settings", subGroup);
-			lst.AddListBox((string)null, "TextRender", "CodePage", T._("Code page", ""), from.GetInt("TextRender", "CodePage", -1), -1, Tp_DataStructExtender.GetCodepagesList()).HelpTooltip = T._("Select character encoding for plain text files, e.g., \"Unicode\" or \"ASCII\"", "");
-			Tp_DataStructExtender.Set(Tp_Font.FromIni(from, "TextRender", ""), lst, (string)null, "TextRender", "", (string)null, new Tp_Font()).HelpTooltip = T._("Adjust stylistic attributes of a font: font type, color, size, style", "");
+			lst.AddListBox(null, "TextRender", "CodePage", T._("Code page", ""), from.GetInt("TextRender", "CodePage", -1), -1, Tp_DataStructExtender.GetCodepagesList()).HelpTooltip = T._("Select character encoding for plain text files, e.g., \"Unicode\" or \"ASCII\"", "");
+			Tp_DataStructExtender.Set(Tp_Font.FromIni(from, "TextRender", ""), lst, null, "TextRender", "", null, new Tp_Font()).HelpTooltip = T._("Adjust stylistic attributes of a font: font type, color, size, style", "");
 			lst.AddFloat(null, "TextRender", "LineSpacing", T._("Line spacing", ""), from.GetDecimal("TextRender", "LineSpacing", 0.15M), 0.15M).HelpTooltip = T._("Define a custom spacing between lines of text in points", "");
 			lst.AddPaperSizePicker(null, "TextRender", "PaperSize", T._("Paper size", ""), PD.FromIni(from, "TextRender", "PaperSize", "A4"), new PD(Format.A4, -1M, -1M), Unit.Millimetre, false).HelpTooltip = T._("Set a specific page size for your text documents, e.g., A4 or Legal", "");
 			left = from.GetDecimal("TextRender", "PageMargins", 20M, 0);
@@ -576,8 +576,8 @@ namespace TaskProcessor.Communicator
 			lst.AddBool(null, "WORD", "UpdateFields", T._("Update fields", ""), from.GetBool("WORD", "UpdateFields", false), false).HelpTooltip = T._("Automatically update dynamic fields in Microsoft Word files (e.g., [Date], [Time], [Name]). As a result, the up-to-date values of Microsoft Word's built-in dynamic fields will be displayed in the outputs", "");
 			lst.AddBool(null, "WORD", "HideRevisions", T._("Hide revisions", ""), from.GetBool("WORD", "HideRevisions", false), false).HelpTooltip = T._("Process Word documents without revision marks (e.g., inserted and deleted text, formatting changes, moved paragraphs)", "");
 			lst.AddBool(null, "WORD", "SkipComments", T._("Skip comments", ""), from.GetBool("WORD", "SkipComments", false), false).HelpTooltip = T._("Process Word documents without comments if they were made inside a document", "");
-			lst.AddListBox((string)null, "WORD", "MarkupMode", T._("Markup mode", ""), from.GetInt("WORD", "MarkupMode", -1), -1, LocalizedEnums.NamesOf<DOCMarkupMode>(LocalizedEnums.GetNameOf_NL_DOCMarkupMode)).HelpTooltip = T._("Select which revisions should be displayed on the output: balloon, inline or mixed revisions (or keep as is)", "");
-			lst.AddListBox((string)null, "WORD", "ExportCreateBookmarks", T._("Keep bookmarks", ""), from.GetInt("WORD", "ExportCreateBookmarks", 2), 2, LocalizedEnums.NamesOf<DOCExportCreateBookmarks>(LocalizedEnums.GetNameOf_NL_DOCExportCreateBookmarks)).HelpTooltip = T._("Select which bookmarks should be displayed on a document: in-text, heading bookmarks (or disable all)", "");
+			lst.AddListBox(null, "WORD", "MarkupMode", T._("Markup mode", ""), from.GetInt("WORD", "MarkupMode", -1), -1, LocalizedEnums.NamesOf<DOCMarkupMode>(LocalizedEnums.GetNameOf_NL_DOCMarkupMode)).HelpTooltip = T._("Select which revisions should be displayed on the output: balloon, inline or mixed revisions (or keep as is)", "");
+			lst.AddListBox(null, "WORD", "ExportCreateBookmarks", T._("Keep bookmarks", ""), from.GetInt("WORD", "ExportCreateBookmarks", 2), 2, LocalizedEnums.NamesOf<DOCExportCreateBookmarks>(LocalizedEnums.GetNameOf_NL_DOCExportCreateBookmarks)).HelpTooltip = T._("Select which bookmarks should be displayed on a document: in-text, heading bookmarks (or disable all)", "");
 			lst.AddBool(null, "WORD", "EnableMacros", T._("Enable macros", ""), from.GetBool("WORD", "EnableMacros", false), false).HelpTooltip = T._("Enable or disable macros when converting a macro-enabled Word document", "");
 			lst.AddBool(null, "WORD", "DownscaleShapesToPageSize", T._("Downscale shapes to page size", ""), from.GetBool("WORD", "DownscaleShapesToPageSize", false), false).HelpTooltip = T._("Downscale shapes to page size", "");
 			lst.AddBool(null, "WORD", "MailMerge", T._("Mail merge", ""), from.GetBool("WORD", "MailMerge", false), false).HelpTooltip = T._("Enable the mail merge feature if you're printing a Word file with embedded data from an Excel file. Specify the path to this Excel file next to the \"Mail merge data source\" setting. Use this feature together with the AsposeWords print engine selected for DOC and DOCX files.", "");
