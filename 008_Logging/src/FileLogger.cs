@@ -222,7 +222,7 @@ namespace Logging {
                     // Without a FileName the name is prefix, local time and extension, for example
                     // "Log 2024-01-31 14-05-09.xml" with the defaults. The invariant culture keeps
                     // the digits and separators fixed.
-                    text = this.FilePrefix + System.DateTime.Now.ToString("yyyy-MM-dd HH-mm-ss", CultureInfo.InvariantCulture) + "." + this.FileExtension;
+                    text = this.FilePrefix + System.DateTime.Now.ToString(FileTimeFormat, CultureInfo.InvariantCulture) + "." + this.FileExtension;
                 } else {
                     text = this.FileName;
                 }
@@ -357,7 +357,7 @@ namespace Logging {
         protected virtual void BeforeWriteText() {
             // The Daily roll is measured as 24 hours since the log was opened or last rolled, not
             // by the calendar date. OpenedAt is reset before rolling.
-            if (this.RollPolicy == RollPolicy2.Daily && (System.DateTime.Now - this.OpenedAt).TotalSeconds >= 86400.0) {
+            if (this.RollPolicy == RollPolicy2.Daily && (System.DateTime.Now - this.OpenedAt).TotalSeconds >= SecondsPerDay) {
                 this.OpenedAt = System.DateTime.Now;
                 this.RollLog("Logfile has been closed at 23:59:59. Please find new \"everyday\" log in the same folder.");
             }

@@ -277,7 +277,7 @@ namespace Utils.Controls
 				// Rows + 2 gives 8 rows: six palette rows, row 6 as a 9-pixel spacer, and row 7
 				// for the grey ramp.
 				for (int row = 0; row < Rows + 2; row++)
-					mainColors.RowDefinitions.Add(new RowDefinition() { Height = new GridLength(row == 6 ? 9 : 19) });
+					mainColors.RowDefinitions.Add(new RowDefinition() { Height = new GridLength(row == Rows ? 9 : 19) });
 
 				SolidColorBrush BorderColorBrush = ColorPickerCombo.Resources["BorderColorBrush"] as SolidColorBrush;
 				int p = 0;
