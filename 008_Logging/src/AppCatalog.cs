@@ -208,15 +208,15 @@ namespace Logging
 			/// <summary>
 			/// Label starts as the display name; version or year suffixes are appended to it later.
 			/// </summary>
-			internal AppEntry(OperationKind p, string @as, string ba, string bb, string bc, string[] bd = null)
+			internal AppEntry(OperationKind kind, string displayName, string exeName, string progId, string fileExtensions, string[] alternateProgIds = null)
 			{
-				this.Kind = p;
-				this.DisplayName = @as;
-				this.exeName = ba;
-				this.progId = bb;
-				this.FileExtensions = bc;
-				this.alternateProgIds = bd;
-				this.Label = @as;
+				this.Kind = kind;
+				this.DisplayName = displayName;
+				this.exeName = exeName;
+				this.progId = progId;
+				this.FileExtensions = fileExtensions;
+				this.alternateProgIds = alternateProgIds;
+				this.Label = displayName;
 				this.AppPath = "";
 			}
 

@@ -130,12 +130,12 @@ namespace Logging {
     }
 
     // Open new log file
-    public override bool Open(string pathFileName, out string rv, out string rm) {
-      bool fr = base.Open(pathFileName, out rv, out rm);
+    public override bool Open(string pathFileName, out string error, out string attemptedPath) {
+      bool opened = base.Open(pathFileName, out error, out attemptedPath);
       // On success the trailing </Log> is stripped, or a header is written into an empty file, so
       // that new records are appended inside the root element.
-      if( fr ) ScheduleTrim();
-      return fr;
+      if( opened ) ScheduleTrim();
+      return opened;
     }
     public void ScheduleTrim() { RunLocked(new Action(trimFile)); }
 
