@@ -322,14 +322,14 @@ namespace Logging {
       public LogEntry AddSubLogStream(Stream sbrd, ReportWriter.Verbosity? limLevel = null) {       // Include sublog stream
         try {
           if( sbrd == null ) return this;
-          XmlStreamParser rd = new XmlStreamParser(sbrd) { OnElement = new Action<XmlStreamParser>(sRec) };  // universal sublog chain-reader
+          XmlStreamParser rd = new XmlStreamParser(sbrd) { OnElement = new Action<XmlStreamParser>(readTopRecord) };  // universal sublog chain-reader
           rd.ReadDocument();                              // read log from begin
           return this;
           //-----------------------
-          void sRec(XmlStreamParser x) { if( x.TagName == "R" ) rrec(x, null); }
+          void readTopRecord(XmlStreamParser x) { if( x.TagName == "R" ) readRecord(x, null); }
           //-----------------------
           // Read record tree
-          LogEntry rrec(XmlStreamParser xr, LogEntry parentRec) {
+          LogEntry readRecord(XmlStreamParser xr, LogEntry parentRec) {
             string atr = xr.GetAttribute("A");
             // Trace records ("r...") are dropped below level 4. limLevel, when given, takes the
             // place of the owner's level.
@@ -348,12 +348,12 @@ namespace Logging {
             }
             if( xr.HasChildren ) {
               // Save handler, read children level
-              Action<XmlStreamParser> ass_ = xr.OnElement;
+              Action<XmlStreamParser> savedHandler = xr.OnElement;
               // Swaps the handler so that nested elements attach to rec, then restores it so that
               // the next sibling attaches to the previous parent.
-              xr.OnElement = new Action<XmlStreamParser>(x => rrec(x, rec));
+              xr.OnElement = new Action<XmlStreamParser>(x => readRecord(x, rec));
               xr.ReplayContent();
-              xr.OnElement = ass_;
+              xr.OnElement = savedHandler;
             }
             return rec;
           }
