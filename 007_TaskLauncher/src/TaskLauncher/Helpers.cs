@@ -189,7 +189,7 @@ namespace TaskLauncher
 
 namespace TaskLauncher
 {
-	/// <summary>TLCore.7 hands IniFile its value indexes as uint; IniFile counts them as int.</summary>
+	/// <summary>TLCore.Dispatch.cs hands IniFile its value indexes as uint; IniFile counts them as int.</summary>
 	internal static class IniFileUIntIndex
 	{
 		internal static string GetString(this IniFile ini, string section, string key, string defaultValue, uint index) => ini.GetString(section, key, defaultValue, (int)index);
