@@ -78,7 +78,7 @@ namespace TaskLauncher
 				ownerHWND = (IntPtr)handle;
 
 				tm3 = DateTime.Now;
-				SendMessage(ownerHWND, 1124, thisHWND, ownerHWND);
+				SendMessage(ownerHWND, TaskLauncherCommon.WM_NOTIFY_OWNER_IAMREADY, thisHWND, ownerHWND);
 				if (args.Length >= 4)
 					if (args[3].StartsWith("ownerId:"))
 						tlapp.SetMainWindowTitle($"TaskLauncher {args[3]}");
@@ -120,11 +120,11 @@ namespace TaskLauncher
 
 				return new IntPtr(1);
 			}
-			else if (msg == 1126)
+			else if (msg == TaskLauncherCommon.WM_HOW_ARE_YOU)
 			{
-				return new IntPtr(2018);
+				return new IntPtr(TaskLauncherCommon.HOW_ARE_YOU_REPLY);
 			}
-			else if (msg == 1127)
+			else if (msg == TaskLauncherCommon.WM_RELEASE_ALL)
 			{
 				tlapp.BeginInvokeMethod(() => tlapp.QuitApp());
 			}
@@ -152,7 +152,7 @@ namespace TaskLauncher
 			}
 			else
 			{
-				PostMessage(ownerHWND, 1125, thisHWND, IntPtr.Zero);
+				PostMessage(ownerHWND, TaskLauncherCommon.WM_NOTIFY_OWNER_IAMCLOSING, thisHWND, IntPtr.Zero);
 			}
 		}
 
