@@ -25,12 +25,12 @@ namespace TaskLauncher
 
 			FileType frmt;
 			// A dummy file name is built so that the type is detected from the extension alone. A
-			// value of (FileType)(-1) means the type is unknown.
+			// value of FileType.Unknown means the type is unknown.
 			fileInfo.GetFileType("A." + frm, out frmt);
 			con.Print(string.Format("format: {0}\n", frmt), Color.White);
 			// "all" is not a real extension, so it bypasses the unknown-type check and lists every
 			// format.
-			if(frmt == (FileType)(-1) && frm != "all")
+			if(frmt == FileType.Unknown && frm != "all")
 			{
 				con.Error("Unknown file type!\n");
 				return;
@@ -72,7 +72,7 @@ namespace TaskLauncher
 			FileType frmt;
 			fileInfo.GetFileType("A." + frm, out frmt);
 			con.Print(string.Format("format: {0}\n", frmt), Color.White);
-			if(frmt == (FileType)(-1) && frm != "all")
+			if(frmt == FileType.Unknown && frm != "all")
 			{
 				con.Error("Unknown file type!\n");
 				return;
@@ -623,7 +623,7 @@ namespace TaskLauncher
 				// Formats are read as DstFormat_0, DstFormat_1 and so on until a key is missing
 				// (-1). A gap in the numbering ends the list.
 				FileType ft = (FileType)ini.GetInt("Query", string.Format("DstFormat_{0}", dstfs.Count), -1);
-				if(ft == (FileType)(-1))
+				if(ft == FileType.Unknown)
 				{
 					break;
 				}

@@ -110,12 +110,12 @@ namespace TaskLauncher
 				}
 			}
 			Utils.RC val = this.Pre_Settings(ref errorDetails, ini);
-			if (val != 0)
+			if (val != RC.Ok)
 			{
 				return val;
 			}
 			val = this.Post_LoadSettings(ini);
-			if (val != 0)
+			if (val != RC.Ok)
 			{
 				return val;
 			}
@@ -182,7 +182,7 @@ namespace TaskLauncher
 							this.con.Warning("Illegal job item: " + jobName + "\n");
 							break;
 						}
-						if (val != 0)
+						if (val != RC.Ok)
 						{
 							break;
 						}
@@ -190,12 +190,12 @@ namespace TaskLauncher
 						// three files makes the next job run three times, once per file.
 						inputFiles = outFiles;
 					}
-					if (val != 0)
+					if (val != RC.Ok)
 					{
 						break;
 					}
 				}
-				if (val == 0)
+				if (val == RC.Ok)
 				{
 					result = this.GetOutFilesAsString_IfSuccess(inputFiles);
 					// extractedEntries holds only what the most recent ConvertFile call reported,
@@ -415,7 +415,7 @@ namespace TaskLauncher
 		internal string GetOutFilesAsString_IfSuccess(List<string> commonOutFilesList)
 		{
 			IniFile iniFile = new IniFile();
-			iniFile.SetInt("Result", "Retcode", 0, 0u, null);
+			iniFile.SetInt("Result", "Retcode", (int)RC.Ok, 0u, null);
 			iniFile.SetInt("Result", "Files", commonOutFilesList.Count, 0u, null);
 			for (int i = 0; i < commonOutFilesList.Count; i++)
 			{
@@ -463,7 +463,7 @@ namespace TaskLauncher
 					checkInstalledApps = true
 				};
 				// Any exception while querying counts as the helper being absent.
-				if (this.tpImpl.GetHelperInfo(hid, ref hi) == 0)
+				if (this.tpImpl.GetHelperInfo(hid, ref hi) == RC.Ok)
 				{
 					return true;
 				}
@@ -492,12 +492,12 @@ namespace TaskLauncher
 				wrongExtension = true;
 			}
 			Utils.RC fileType = this.fileInfo.GetFileType(extLower, out result);
-			if (fileType == 0)
+			if (fileType == RC.Ok)
 			{
 				return fileType;
 			}
 			fileType = this.fileInfo.GetFileType(filepath, out result, true);
-			if (fileType == 0)
+			if (fileType == RC.Ok)
 			{
 				wrongExtension = true;
 				return fileType;
@@ -573,7 +573,7 @@ namespace TaskLauncher
 		{
 			List<string> list = new List<string>();
 			Utils.RC num = this.AddWatermark(ini, ini, list, ref errorDetails);
-			if (num == 0)
+			if (num == RC.Ok)
 			{
 				result = this.GetOutFilesAsString_IfSuccess(list);
 			}
@@ -594,7 +594,7 @@ namespace TaskLauncher
 			if (type != Utils.FileType.Pdf && type != Utils.FileType.Jpeg && type != Utils.FileType.Png && type != Utils.FileType.Tiff)
 			{
 				this.log.Warning($"Watermark on {type} not supported yet");
-				return 0u;
+				return RC.Ok;
 			}
 			// The output format is forced to the source type, so the watermarked file keeps the
 			// format of its source.
@@ -682,7 +682,7 @@ namespace TaskLauncher
 				rc = this.tpImpl.ConvertFile(ref convert_DataExchange);
 				this.log.TryAppendFromTPHelperLog(rc, true, null);
 				// A successful return that produced no output files is still treated as an error.
-				if (rc == 0 && convert_DataExchange.saOutFilesList.IsEmpty())
+				if (rc == RC.Ok && convert_DataExchange.saOutFilesList.IsEmpty())
 				{
 					rc = RC.FileListIsEmpty;
 				}
@@ -693,7 +693,7 @@ namespace TaskLauncher
 				this.log.TryAppendFromTPHelperLog(RC.PluginMayBeDamaged, true, "TP exception log:");
 				return RC.PluginMayBeDamaged;
 			}
-			if (rc == 0)
+			if (rc == RC.Ok)
 			{
 				this.con.Ok(" Ok \n");
 				for (int j = 0; j < convert_DataExchange.saOutFilesList.Count; j++)
@@ -718,7 +718,7 @@ namespace TaskLauncher
 			Utils.FileType type3;
 			// A raster image file is accepted as it is. When the file type can't be found at all,
 			// the watermark is marked as failed.
-			if (this.fileInfo.GetFileType(wmr.sImageFilePath, out type3, false) == 0)
+			if (this.fileInfo.GetFileType(wmr.sImageFilePath, out type3, false) == RC.Ok)
 			{
 				if (Utils.FilesInfo.IsRaster(type3))
 				{
@@ -748,7 +748,7 @@ namespace TaskLauncher
 				wmr.embedImage = false;
 				wmr.embeddedImageData = null;
 			}
-			if (this.PrepareImage(wmr.sImageFilePath, out string newFilepath, wmr) != 0)
+			if (this.PrepareImage(wmr.sImageFilePath, out string newFilepath, wmr) != RC.Ok)
 			{
 				this.SetImageWatermarkError(wmr);
 				return false;
@@ -771,7 +771,7 @@ namespace TaskLauncher
 			Utils.RC rC = RC.Error;
 			if (webClientEx.SaveFileToFolder(string2, @string, string3, out string fileName))
 			{
-				rC = 0u;
+				rC = RC.Ok;
 				this.con.Ok(" Ok \n");
 			}
 			else

@@ -385,8 +385,8 @@ namespace TaskLauncher
                                 ini.LoadFromResource(Encoding.Unicode.GetString(md.binaryData));
                             continue;
                         }
-                        // An unrecognised type resolves to (MetadataType)(-1), which formats as
-                        // the key "-1".
+                        // An unrecognised type resolves to MetadataType.Unknown, which formats as
+                        // the key "Unknown".
                         ini.SetBytes("Result", $"{mdt}", md.binaryData);
                     }
                 }
@@ -397,7 +397,7 @@ namespace TaskLauncher
 
         /// <summary>
         /// The check compares exact runtime types, so a subclass of any listed metadata class
-        /// resolves to the -1 marker.
+        /// resolves to the Unknown marker.
         /// </summary>
         MetadataType ResolveMDT(ITaskProc.FileMetadataBase obj)
         {
@@ -413,9 +413,9 @@ namespace TaskLauncher
                 return MetadataType.Pdf;
             else if (obj.GetType() == typeof(ITaskProc.FileMetadataMSG))
                 return MetadataType.Unknown;
-            // -1 is the marker for an unknown kind, and callers fall through to the blob branch
+            // Unknown is the marker for an unknown kind, and callers fall through to the blob branch
             // with it.
-            return (MetadataType)(-1);
+            return MetadataType.Unknown;
         }
 
         public RC AppendExtraBlankPage(string filepath)

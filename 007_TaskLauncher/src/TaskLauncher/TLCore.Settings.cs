@@ -179,8 +179,8 @@ namespace TaskLauncher
                     return RC.TaskProcInitFailed;
                 }
             }
-            // When the engine already exists, nothing is read again and the result is 0.
-            return 0;
+            // When the engine already exists, nothing is read again and the result is Ok.
+            return RC.Ok;
         }
 
         /// <summary>
