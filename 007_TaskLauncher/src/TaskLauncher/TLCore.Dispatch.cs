@@ -665,14 +665,14 @@ namespace TaskLauncher
 				if (!ini.GetString(text, "ImagePath", "", 0u).IsNullOrEmpty())
 				{
 					cPerPageWatermark = new ITaskProc.CImageFileOnPageWatermark();
-					Tp_Data_Extensions.To_CImageFileOnPageWatermark(Tp_ImageWatermark.FromIni(ini, text, ""), (ITaskProc.CImageFileOnPageWatermark)(object)cPerPageWatermark, (ITaskProc.CImageFileOnPageWatermark x, Utils.MacrosWrapper y) => this.PrepareImageWatermark(x, y));
+					Tp_Data_Extensions.To_CImageFileOnPageWatermark(Tp_ImageWatermark.FromIni(ini, text, ""), (ITaskProc.CImageFileOnPageWatermark)cPerPageWatermark, (ITaskProc.CImageFileOnPageWatermark x, Utils.MacrosWrapper y) => this.PrepareImageWatermark(x, y));
 				}
 				else
 				{
 					cPerPageWatermark = new ITaskProc.CTextOnPageWatermark();
-					Tp_Data_Extensions.To_CTextOnPageWatermark(Tp_TextWatermark.FromIni(ini, text, ""), (ITaskProc.CTextOnPageWatermark)(object)cPerPageWatermark);
+					Tp_Data_Extensions.To_CTextOnPageWatermark(Tp_TextWatermark.FromIni(ini, text, ""), (ITaskProc.CTextOnPageWatermark)cPerPageWatermark);
 				}
-				convert_DataExchange.EditOperationsList.Add((ITaskProc.CPerPageAction)cPerPageWatermark);
+				convert_DataExchange.EditOperationsList.Add(cPerPageWatermark);
 			}
 			this.con.Print("Adding watermark: " + convert_DataExchange.sFile + "\n");
 			Utils.RC rc = RC.Error;
@@ -732,7 +732,7 @@ namespace TaskLauncher
 			}
 			// Embedded image data is written to a temp file under a fixed name, so a later
 			// embedded image overwrites it.
-			if (wmr.embedImage && !((IEnumerable<byte>)wmr.embeddedImageData).IsNullOrEmpty())
+			if (wmr.embedImage && !wmr.embeddedImageData.IsNullOrEmpty())
 			{
 				wmr.sImageFilePath = LongPath.CombineTwo(this.tempFolderPath, "EmbeddedImage" + LongPath.GetFileExtension(wmr.sImageFilePath));
 				try

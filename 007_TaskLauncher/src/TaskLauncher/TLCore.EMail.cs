@@ -22,7 +22,7 @@ namespace TaskLauncher
     RC CheckMailBoxSettings(IniFile ini, ref string result, ref string errorDetails)
     {
       var warnings = default(string);
-      var rc = (RC)RC.NotImplemented;
+      var rc = RC.NotImplemented;
       var isTPLogAppended = false;
       var iMails = default(int);
 
@@ -138,7 +138,7 @@ namespace TaskLauncher
     /// </summary>
     RC GetEMailMessages(IniFile ini, ref string result, ref string errorDetails)
     {
-      var rc = (RC)RC.NotImplemented;
+      var rc = RC.NotImplemented;
       List<CMessageFileData> mffd = null;
       var isTPLogAppended = false;
 
@@ -401,7 +401,7 @@ namespace TaskLauncher
     /// </summary>
     RC DoEMailMessagesAction(IniFile ini, ref string result, ref string errorDetails)
     {
-      var rc = (RC)RC.NotImplemented;
+      var rc = RC.NotImplemented;
       var isTPLogAppended = false;
 
       try
@@ -521,7 +521,7 @@ namespace TaskLauncher
     /// </summary>
     RC CheckSmtpSettings(IniFile ini, ref string result, ref string errorDetails)
     {
-      var rc = (RC)RC.NotImplemented;
+      var rc = RC.NotImplemented;
       var isTPLogAppended = false;
 
       try

@@ -110,12 +110,12 @@ namespace TaskLauncher
 					}
 					else
 					{
-						((IXLogger)log).Error("TL.WM_COPYDATA recieve failed; bad PtrToStructure()");
+						log.Error("TL.WM_COPYDATA recieve failed; bad PtrToStructure()");
 					}
 				}
 				catch (Exception e)
 				{
-					((IXLogger)log).Error($"TL.WM_COPYDATA recieve failed w/err {e}");
+					log.Error($"TL.WM_COPYDATA recieve failed w/err {e}");
 				}
 
 				return new IntPtr(1);
@@ -166,7 +166,7 @@ namespace TaskLauncher
 				var e = args.ExceptionObject as Exception;
 				if (e != null)
 				{
-					((IXLogger)log).Error(e.ToString());
+					log.Error(e.ToString());
 				}
 				log.PopEntry(oldOutput);
 
@@ -205,13 +205,13 @@ namespace TaskLauncher
 				IntPtr r = SendMessage(ownerHWND, WM_COPYDATA, thisHWND, ref cds);
 				int err = Marshal.GetLastWin32Error();
 				if (r == IntPtr.Zero)
-					((IXLogger)log).Warning("TL.send data failed\n");
+					log.Warning("TL.send data failed\n");
 				if (err != 0)
-					((IXLogger)log).Error($"TL.WM_COPYDATA send failed w/err 0x{err:X8}, {SysErrorMessage(err)}\n");
+					log.Error($"TL.WM_COPYDATA send failed w/err 0x{err:X8}, {SysErrorMessage(err)}\n");
 			}
 			catch (Exception e)
 			{
-				((IXLogger)log).Error($"TL.SendResultToOwner err={e}\n");
+				log.Error($"TL.SendResultToOwner err={e}\n");
 			}
 			finally
 			{
@@ -689,7 +689,7 @@ namespace TaskLauncher
 					}
 
 					if (needCloseCmd)
-						((IXLogger)log).Warning("TL.Сlose on command");
+						log.Warning("TL.Сlose on command");
 
 					SendResultToOwner(result, rc, true);
 				}

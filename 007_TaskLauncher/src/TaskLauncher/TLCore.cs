@@ -196,7 +196,7 @@ namespace TaskLauncher
 				tpImpl.GetHelperInfo (ITaskProc.EHelperID.PatagamesPdfium, ref helper);
 			}
 			catch(Exception pe) {
-				((IXLogger)log)?.Error(pe.ToString());
+				log?.Error(pe.ToString());
 				log.TryAppendFromTPHelperLog(RC.BadOpen, true, "TP exception log:");
 				return RC.BadOpen;
 			}
