@@ -33,10 +33,10 @@ namespace TaskLauncher
 			}
 			// DbgDumpScript is sticky: once set, every later script is dumped too until a script
 			// clears it.
-			bool? @bool = ini.GetBool("Interface", "DbgDumpScript", null, 0u);
-			if (@bool.HasValue)
+			bool? dumpScript = ini.GetBool("Interface", "DbgDumpScript", null, 0u);
+			if (dumpScript.HasValue)
 			{
-				this.dbgDumpScript = @bool.GetValueOrDefault();
+				this.dbgDumpScript = dumpScript.GetValueOrDefault();
 			}
 			if (this.dbgDumpScript)
 			{
@@ -58,12 +58,12 @@ namespace TaskLauncher
 			}
 			if (ini.HasSection("ConvertSettings"))
 			{
-				Utils.RC result2 = this.SetConvertSettings(ini, ref result, ref errorDetails);
+				Utils.RC settingsRc = this.SetConvertSettings(ini, ref result, ref errorDetails);
 				// A settings-only script returns right after applying its settings. When it also
 				// has a Query section, processing goes on into the job dispatch below.
 				if (!ini.HasSection("Query"))
 				{
-					return result2;
+					return settingsRc;
 				}
 			}
 			// The log is set up only after loading and convert settings are applied, since those
@@ -84,40 +84,40 @@ namespace TaskLauncher
 			// OutFormat. For example, "report" with PDF output becomes "report.pdf".
 			if (ini.GetInt("Query", "MultipageType", 2, 0u) == 3)
 			{
-				string text = ini.GetString("Query", "CombineFile", "", 0u);
-				bool flag = true;
-				if (text.IsNullOrEmpty())
+				string combineFile = ini.GetString("Query", "CombineFile", "", 0u);
+				bool combineFileComplete = true;
+				if (combineFile.IsNullOrEmpty())
 				{
-					text = "Combined";
-					flag = false;
+					combineFile = "Combined";
+					combineFileComplete = false;
 				}
-				string fileNameWithoutExtension = LongPath.GetFileStem(text);
+				string fileNameWithoutExtension = LongPath.GetFileStem(combineFile);
 				if (fileNameWithoutExtension.IsNullOrEmpty())
 				{
 					fileNameWithoutExtension = "Combined";
-					flag = false;
+					combineFileComplete = false;
 				}
-				string text2 = LongPath.GetFileExtension(text);
-				if (text2.IsNullOrEmpty())
+				string extension = LongPath.GetFileExtension(combineFile);
+				if (extension.IsNullOrEmpty())
 				{
 					Utils.FileType type = Utils.Func.GetFileType(ini, "Query", "OutFormat", this.fileInfo, 0, Utils.FileType.Unknown);
-					text2 = "." + this.fileInfo.GetFileExtensionByType(type, "ext");
-					flag = false;
+					extension = "." + this.fileInfo.GetFileExtensionByType(type, "ext");
+					combineFileComplete = false;
 				}
-				if (!flag)
+				if (!combineFileComplete)
 				{
-					ini.SetString("Query", "CombineFile", fileNameWithoutExtension + text2, 0u);
+					ini.SetString("Query", "CombineFile", fileNameWithoutExtension + extension, 0u);
 				}
 			}
-			Utils.RC val = this.Pre_Settings(ref errorDetails, ini);
-			if (val != RC.Ok)
+			Utils.RC rc = this.Pre_Settings(ref errorDetails, ini);
+			if (rc != RC.Ok)
 			{
-				return val;
+				return rc;
 			}
-			val = this.Post_LoadSettings(ini);
-			if (val != RC.Ok)
+			rc = this.Post_LoadSettings(ini);
+			if (rc != RC.Ok)
 			{
-				return val;
+				return rc;
 			}
 			if (ini.HasValue("Query", "Job", -1))
 			{
@@ -132,13 +132,13 @@ namespace TaskLauncher
 					// Each job runs on a copy of its own section renamed to "Query", so the
 					// handlers read their settings from "Query" exactly as they do for a
 					// single-verb script; macro info is merged in from the parent script.
-					IniFile iniFile = ini.CloneFiltered(jobName);
-					iniFile.RenameSection(jobName, "Query");
-					iniFile.MergeSection(ini, "MacrosInfo", true);
+					IniFile jobIni = ini.CloneFiltered(jobName);
+					jobIni.RenameSection(jobName, "Query");
+					jobIni.MergeSection(ini, "MacrosInfo", true);
 					foreach (string inputFile in inputFiles)
 					{
-						iniFile.SetString("Query", "Filepath", inputFile, 0u);
-						iniFile.CopyKey(ini, "Query", "ExistingFileActions");
+						jobIni.SetString("Query", "Filepath", inputFile, 0u);
+						jobIni.CopyKey(ini, "Query", "ExistingFileActions");
 						string outFolder;
 						// Every job but the last writes into a fresh temp folder, which is deleted
 						// after the chain; only the last job writes into the caller's OutFolder.
@@ -153,9 +153,9 @@ namespace TaskLauncher
 						{
 							outFolder = finalOutFolder;
 						}
-						iniFile.SetString("Query", "OutFolder", outFolder, 0u);
+						jobIni.SetString("Query", "OutFolder", outFolder, 0u);
 						List<string> outFiles = new List<string>();
-						switch (iniFile.GetString("Query", "Verb", "", 0u))
+						switch (jobIni.GetString("Query", "Verb", "", 0u))
 						{
 						case "ConvertFile":
 							// Edit operations and output-format sections are attached to the first
@@ -163,26 +163,26 @@ namespace TaskLauncher
 							// them again.
 							if (jobName == jobs.First())
 							{
-								iniFile.MergeFrom(ini.CloneFiltered("EditOper_"), true);
-								iniFile.MergeFrom(ini.CloneFiltered("OutFormat_"), true);
+								jobIni.MergeFrom(ini.CloneFiltered("EditOper_"), true);
+								jobIni.MergeFrom(ini.CloneFiltered("OutFormat_"), true);
 							}
-							iniFile.MergeFrom(ini.CloneFiltered("FileInfo"), true);
-							val = this.ConvertFile(iniFile, outFiles, ref errorDetails, out extractedEntries);
+							jobIni.MergeFrom(ini.CloneFiltered("FileInfo"), true);
+							rc = this.ConvertFile(jobIni, outFiles, ref errorDetails, out extractedEntries);
 							break;
 						case "AddWatermark":
-							iniFile.MergeFrom(ini.CloneFiltered("Watermark_"), true);
-							iniFile.CopyKey(ini, "Query", "MultipageType");
-							iniFile.CopyKey(ini, "Query", "InsertTo");
-							iniFile.CopyKey(ini, "Query", "CombineFile");
-							iniFile.MergeFrom(ini.CloneFiltered("OutFormat_"), true);
-							val = this.AddWatermark(iniFile, ini, outFiles, ref errorDetails);
+							jobIni.MergeFrom(ini.CloneFiltered("Watermark_"), true);
+							jobIni.CopyKey(ini, "Query", "MultipageType");
+							jobIni.CopyKey(ini, "Query", "InsertTo");
+							jobIni.CopyKey(ini, "Query", "CombineFile");
+							jobIni.MergeFrom(ini.CloneFiltered("OutFormat_"), true);
+							rc = this.AddWatermark(jobIni, ini, outFiles, ref errorDetails);
 							break;
 						default:
-							val = RC.InternalError;
+							rc = RC.InternalError;
 							this.con.Warning("Illegal job item: " + jobName + "\n");
 							break;
 						}
-						if (val != RC.Ok)
+						if (rc != RC.Ok)
 						{
 							break;
 						}
@@ -190,12 +190,12 @@ namespace TaskLauncher
 						// three files makes the next job run three times, once per file.
 						inputFiles = outFiles;
 					}
-					if (val != RC.Ok)
+					if (rc != RC.Ok)
 					{
 						break;
 					}
 				}
-				if (val == RC.Ok)
+				if (rc == RC.Ok)
 				{
 					result = this.GetOutFilesAsString_IfSuccess(inputFiles);
 					// extractedEntries holds only what the most recent ConvertFile call reported,
@@ -203,16 +203,16 @@ namespace TaskLauncher
 					// listed.
 					if (ini.GetBool("Query", "GetDetailedInfo", false, 0u) && !extractedEntries.IsNullOrEmpty())
 					{
-						IniFile iniFile2 = new IniFile();
-						iniFile2.SetInt("Result", "ExtractedFiles", extractedEntries.Count, 0u, null);
+						IniFile detailsIni = new IniFile();
+						detailsIni.SetInt("Result", "ExtractedFiles", extractedEntries.Count, 0u, null);
 						for (int i = 0; i < extractedEntries.Count; i++)
 						{
-							iniFile2.SetString("Result", "E_" + i, extractedEntries[i].path, 0u);
+							detailsIni.SetString("Result", "E_" + i, extractedEntries[i].path, 0u);
 						}
 						// Substring(2) drops the first two characters of the serialized INI so the
 						// extra keys join the "Result" section already written by
 						// GetOutFilesAsString_IfSuccess instead of opening a second header.
-						result = result + "\n" + iniFile2.ToString().Substring(2);
+						result = result + "\n" + detailsIni.ToString().Substring(2);
 					}
 				}
 				foreach (string tempFolder in tempFolders)
@@ -226,120 +226,120 @@ namespace TaskLauncher
 				switch (ini.GetString("Query", "Verb", "", 0u))
 				{
 				case "PagesCount":
-					val = this.Fiwr.GetPageCount(ini, ref result, ref errorDetails);
+					rc = this.Fiwr.GetPageCount(ini, ref result, ref errorDetails);
 					break;
 				case "ColorBWPagesCount":
-					val = this.Fiwr.GetColorBWPageCount(ini, ref result, ref errorDetails);
+					rc = this.Fiwr.GetColorBWPageCount(ini, ref result, ref errorDetails);
 					break;
 				case "NotEmptyPages":
-					val = this.Fiwr.GetNotEmptyPages(ini, ref result, ref errorDetails);
+					rc = this.Fiwr.GetNotEmptyPages(ini, ref result, ref errorDetails);
 					break;
 				case "PagesWithBarcodes":
-					val = this.Fiwr.GetPagesWithBarcodes(ini, ref result, ref errorDetails);
+					rc = this.Fiwr.GetPagesWithBarcodes(ini, ref result, ref errorDetails);
 					break;
 				case "PageSizes":
-					val = this.Fiwr.GetPageSizes(ini, ref result, ref errorDetails);
+					rc = this.Fiwr.GetPageSizes(ini, ref result, ref errorDetails);
 					break;
 				case "PageColors":
-					val = this.Fiwr.GetPageColors(ini, ref result, ref errorDetails);
+					rc = this.Fiwr.GetPageColors(ini, ref result, ref errorDetails);
 					break;
 				case "AttachmentsCount":
-					val = this.Fiwr.GetEmbeddedFileList(ini, ref result, ref errorDetails);
+					rc = this.Fiwr.GetEmbeddedFileList(ini, ref result, ref errorDetails);
 					break;
 				case "ConvertExcelToIniFile":
-					val = this.ConvertExcelToIniFile(ini, ref result, ref errorDetails);
+					rc = this.ConvertExcelToIniFile(ini, ref result, ref errorDetails);
 					break;
 				case "ConvertFile":
-					val = this.ConvertFile(ini, ref result, ref errorDetails);
+					rc = this.ConvertFile(ini, ref result, ref errorDetails);
 					break;
 				case "CombineFiles":
-					val = this.CombineFiles(ini, ref result, ref errorDetails);
+					rc = this.CombineFiles(ini, ref result, ref errorDetails);
 					break;
 				case "CollageFiles":
-					val = this.CollageFiles(ini, ref result, ref errorDetails);
+					rc = this.CollageFiles(ini, ref result, ref errorDetails);
 					break;
 				case "ExtractContent":
-					val = this.ExtractContent(ini, ref result, ref errorDetails);
+					rc = this.ExtractContent(ini, ref result, ref errorDetails);
 					break;
 				case "GetConversionsForFormat":
-					val = this.GetConversionsForFormat(ini, ref result, ref errorDetails);
+					rc = this.GetConversionsForFormat(ini, ref result, ref errorDetails);
 					break;
 				case "AddWatermark":
-					val = this.AddWatermark(ini, ref result, ref errorDetails);
+					rc = this.AddWatermark(ini, ref result, ref errorDetails);
 					break;
 				case "GetWebFile":
-					val = this.GetWebFile(ini, ref result, ref errorDetails);
+					rc = this.GetWebFile(ini, ref result, ref errorDetails);
 					break;
 				case "GetDocumentPreview":
-					val = this.GetDocumentPreview(ini, ref result, ref errorDetails);
+					rc = this.GetDocumentPreview(ini, ref result, ref errorDetails);
 					break;
 				case "GetFileMetadata":
-					val = this.GetFileMetadata(ini, ref result, ref errorDetails);
+					rc = this.GetFileMetadata(ini, ref result, ref errorDetails);
 					break;
 				case "GetFileBookmarkList":
-					val = this.GetFileBookmarkList(ini, ref result, ref errorDetails);
+					rc = this.GetFileBookmarkList(ini, ref result, ref errorDetails);
 					break;
 				case "GetFileType":
-					val = this.GetFileType(ini, ref result, ref errorDetails);
+					rc = this.GetFileType(ini, ref result, ref errorDetails);
 					break;
 				case "GetEMailMessages":
-					val = this.GetEMailMessages(ini, ref result, ref errorDetails);
+					rc = this.GetEMailMessages(ini, ref result, ref errorDetails);
 					break;
 				case "CheckMailBoxSettings":
-					val = this.CheckMailBoxSettings(ini, ref result, ref errorDetails);
+					rc = this.CheckMailBoxSettings(ini, ref result, ref errorDetails);
 					break;
 				case "CheckSmtpSettings":
-					val = this.CheckSmtpSettings(ini, ref result, ref errorDetails);
+					rc = this.CheckSmtpSettings(ini, ref result, ref errorDetails);
 					break;
 				case "SendEMail":
-					val = this.SendEMail(ini, ref result, ref errorDetails);
+					rc = this.SendEMail(ini, ref result, ref errorDetails);
 					break;
 				case "DoEMailMessagesAction":
-					val = this.DoEMailMessagesAction(ini, ref result, ref errorDetails);
+					rc = this.DoEMailMessagesAction(ini, ref result, ref errorDetails);
 					break;
 				case "GetFtpItemsList":
-					val = this.GetFtpItemsList(ini, ref result, ref errorDetails);
+					rc = this.GetFtpItemsList(ini, ref result, ref errorDetails);
 					break;
 				case "GetFtpFiles":
-					val = this.GetFtpFiles(ini, ref result, ref errorDetails);
+					rc = this.GetFtpFiles(ini, ref result, ref errorDetails);
 					break;
 				case "UploadFilesToFtp":
-					val = this.UploadFilesToFtp(ini, ref result, ref errorDetails);
+					rc = this.UploadFilesToFtp(ini, ref result, ref errorDetails);
 					break;
 				case "CheckHttpConnection":
-					val = this.CheckHttpConnection(ini, ref result, ref errorDetails);
+					rc = this.CheckHttpConnection(ini, ref result, ref errorDetails);
 					break;
 				case "UploadFilesToHttp":
-					val = this.UploadFilesToHttp(ini, ref result, ref errorDetails);
+					rc = this.UploadFilesToHttp(ini, ref result, ref errorDetails);
 					break;
 				case "GetPrintFormats":
-					val = this.Pwr.GetPrintFormats(ini, ref result, ref errorDetails);
+					rc = this.Pwr.GetPrintFormats(ini, ref result, ref errorDetails);
 					break;
 				case "GetResolvedPrintSettingsForFile":
-					val = this.Pwr.GetResolvedPrintSettingsForFile(ini, ref result, ref errorDetails);
+					rc = this.Pwr.GetResolvedPrintSettingsForFile(ini, ref result, ref errorDetails);
 					break;
 				case "PrintFile":
-					val = this.Pwr.PrintFile(ini, ref result, ref errorDetails);
+					rc = this.Pwr.PrintFile(ini, ref result, ref errorDetails);
 					break;
 				case "PrintFileList":
-					val = this.Plwr.PrintFileList(ini, ref result, ref errorDetails);
+					rc = this.Plwr.PrintFileList(ini, ref result, ref errorDetails);
 					break;
 				case "PrintFileListAsCollage":
-					val = this.Plwr.PrintFileListAsCollage(ini, ref result, ref errorDetails);
+					rc = this.Plwr.PrintFileListAsCollage(ini, ref result, ref errorDetails);
 					break;
 				case "ConvertToCmyk":
-					val = this.ConvertToCmyk(ini, ref result, ref errorDetails);
+					rc = this.ConvertToCmyk(ini, ref result, ref errorDetails);
 					break;
 				case "CsScript":
-					val = RC.UnsupportedFeature;
+					rc = RC.UnsupportedFeature;
 					break;
 				case "Restart":
-					val = RC.PluginRestartRequest;
+					rc = RC.PluginRestartRequest;
 					break;
 				default:
 					// An unknown or empty Verb is still a success when the script carried
 					// LoadingSettings or Interface sections that were applied.
-					val = ((handledSections > 0) ? RC.Ok : RC.UnsupportedFeature);
+					rc = ((handledSections > 0) ? RC.Ok : RC.UnsupportedFeature);
 					break;
 				}
 			}
@@ -363,14 +363,14 @@ namespace TaskLauncher
 			if (memoryOverhead > this.leaksLimit)
 			{
 				this.log.Warning($"TL.Memory leaks limit exceeded: {Func.ByteSize2ShortString(memoryOverhead)} > {Func.ByteSize2ShortString(this.leaksLimit)}. TL will be reload");
-				IniFile iniFile3 = new IniFile();
+				IniFile resultIni = new IniFile();
 				if (!result.IsNullOrEmpty())
 				{
-					iniFile3.LoadFromResource(result);
+					resultIni.LoadFromResource(result);
 				}
-				iniFile3.SetInt("Result", "Retcode", (int)val, 0u, null);
-				result = iniFile3.ToString();
-				val = RC.PluginRestartRequest;
+				resultIni.SetInt("Result", "Retcode", (int)rc, 0u, null);
+				result = resultIni.ToString();
+				rc = RC.PluginRestartRequest;
 			}
 			else if (memoryOverhead > 0)
 			{
@@ -382,16 +382,16 @@ namespace TaskLauncher
 			if (++this.jobCount >= this.restartAfterJobs && !ini.HasSection("LoadingSettings"))
 			{
 				this.log.Warning($"TL.Maximum job count ({this.jobCount}) exceeded. TL will be reload\n");
-				IniFile iniFile4 = new IniFile();
+				IniFile resultIni = new IniFile();
 				if (!result.IsNullOrEmpty())
 				{
-					iniFile4.LoadFromResource(result);
+					resultIni.LoadFromResource(result);
 				}
-				iniFile4.SetInt("Result", "Retcode", (int)val, 0u, null);
-				result = iniFile4.ToString();
-				val = RC.PluginRestartRequest;
+				resultIni.SetInt("Result", "Retcode", (int)rc, 0u, null);
+				result = resultIni.ToString();
+				rc = RC.PluginRestartRequest;
 			}
-			return val;
+			return rc;
 		}
 
 		private void AddToGarbage(string folder)
@@ -511,10 +511,10 @@ namespace TaskLauncher
 			// The EXIF expander is added only for this one call and removed in finally, so any
 			// handler the caller had set before is left as it was. Expansion errors give null.
 			Func<string, string[], string> additionalMacroshandler = (string src2, string[] p2) => Exif.Expand(src2, p2, ref exifDict);
-			bool flag = mw.AdditionalMacroshandler != null;
+			bool hadHandler = mw.AdditionalMacroshandler != null;
 			try
 			{
-				if (flag)
+				if (hadHandler)
 				{
 					mw.AdditionalMacroshandler += additionalMacroshandler;
 				}
@@ -529,7 +529,7 @@ namespace TaskLauncher
 			}
 			finally
 			{
-				if (flag)
+				if (hadHandler)
 				{
 					mw.AdditionalMacroshandler -= additionalMacroshandler;
 				}
@@ -571,23 +571,23 @@ namespace TaskLauncher
 
 		private Utils.RC AddWatermark(IniFile ini, ref string result, ref string errorDetails)
 		{
-			List<string> list = new List<string>();
-			Utils.RC num = this.AddWatermark(ini, ini, list, ref errorDetails);
-			if (num == RC.Ok)
+			List<string> outFiles = new List<string>();
+			Utils.RC rc = this.AddWatermark(ini, ini, outFiles, ref errorDetails);
+			if (rc == RC.Ok)
 			{
-				result = this.GetOutFilesAsString_IfSuccess(list);
+				result = this.GetOutFilesAsString_IfSuccess(outFiles);
 			}
-			return num;
+			return rc;
 		}
 
 		private Utils.RC AddWatermark(IniFile ini, IniFile jobIniFile, List<string> commonOutFilesList, ref string errorDetails)
 		{
-			string @string = ini.GetString("Query", "Filepath", "", 0u);
-			if (@string.IsNullOrEmpty())
+			string filepath = ini.GetString("Query", "Filepath", "", 0u);
+			if (filepath.IsNullOrEmpty())
 			{
 				return RC.InternalError;
 			}
-			this.fileInfo.GetFileType(@string, out Utils.FileType type, false);
+			this.fileInfo.GetFileType(filepath, out Utils.FileType type, false);
 			// Only PDF, JPEG, PNG and TIFF can be watermarked. Other types are logged and return
 			// success with no output files, which in a job chain leaves the next job without
 			// input.
@@ -601,11 +601,11 @@ namespace TaskLauncher
 			Func.SetFileType(ini, "Query", "OutFormat", this.fileInfo, type, 0);
 			ITaskProc.Convert_DataExchange convert_DataExchange = new ITaskProc.Convert_DataExchange
 			{
-				sFile = @string,
+				sFile = filepath,
 				jobIniFile = jobIniFile,
 				helperID = ((type != Utils.FileType.Pdf) ? ITaskProc.EHelperID.GPHelper : ITaskProc.EHelperID.PatagamesPdfium)
 			};
-			convert_DataExchange.mw.srcFilepath = @string;
+			convert_DataExchange.mw.srcFilepath = filepath;
 			convert_DataExchange.mw.outFileNameTemplate = ini.GetString("Query", "OutFileNameTemplate", "{*SrcFilename}{*WorksheetName}{*SrcFileMPageNo}.{*DstFileExt}", 0u);
 			convert_DataExchange.saPassword.AddAll(ini.GetStringList("Query", "SrcPwd", null));
 			switch (type)
@@ -658,19 +658,19 @@ namespace TaskLauncher
 			// first missing number, so a gap drops every later section.
 			for (int i = 0; ini.HasSection($"Watermark_{i + 1}"); i++)
 			{
-				string text = $"Watermark_{i + 1}";
+				string section = $"Watermark_{i + 1}";
 				ITaskProc.CPerPageWatermark cPerPageWatermark;
 				// A section with an ImagePath becomes an image watermark; any other section
 				// becomes a text watermark.
-				if (!ini.GetString(text, "ImagePath", "", 0u).IsNullOrEmpty())
+				if (!ini.GetString(section, "ImagePath", "", 0u).IsNullOrEmpty())
 				{
 					cPerPageWatermark = new ITaskProc.CImageFileOnPageWatermark();
-					Tp_Data_Extensions.To_CImageFileOnPageWatermark(Tp_ImageWatermark.FromIni(ini, text, ""), (ITaskProc.CImageFileOnPageWatermark)cPerPageWatermark, (ITaskProc.CImageFileOnPageWatermark x, Utils.MacrosWrapper y) => this.PrepareImageWatermark(x, y));
+					Tp_Data_Extensions.To_CImageFileOnPageWatermark(Tp_ImageWatermark.FromIni(ini, section, ""), (ITaskProc.CImageFileOnPageWatermark)cPerPageWatermark, (ITaskProc.CImageFileOnPageWatermark x, Utils.MacrosWrapper y) => this.PrepareImageWatermark(x, y));
 				}
 				else
 				{
 					cPerPageWatermark = new ITaskProc.CTextOnPageWatermark();
-					Tp_Data_Extensions.To_CTextOnPageWatermark(Tp_TextWatermark.FromIni(ini, text, ""), (ITaskProc.CTextOnPageWatermark)cPerPageWatermark);
+					Tp_Data_Extensions.To_CTextOnPageWatermark(Tp_TextWatermark.FromIni(ini, section, ""), (ITaskProc.CTextOnPageWatermark)cPerPageWatermark);
 				}
 				convert_DataExchange.EditOperationsList.Add(cPerPageWatermark);
 			}
@@ -715,12 +715,12 @@ namespace TaskLauncher
 			{
 				wmr.sImageFilePath = pathResolver.Expand(wmr.sImageFilePath, null, true);
 			}
-			Utils.FileType type3;
+			Utils.FileType type;
 			// A raster image file is accepted as it is. When the file type can't be found at all,
 			// the watermark is marked as failed.
-			if (this.fileInfo.GetFileType(wmr.sImageFilePath, out type3, false) == RC.Ok)
+			if (this.fileInfo.GetFileType(wmr.sImageFilePath, out type, false) == RC.Ok)
 			{
-				if (Utils.FilesInfo.IsRaster(type3))
+				if (Utils.FilesInfo.IsRaster(type))
 				{
 					return true;
 				}
@@ -759,29 +759,29 @@ namespace TaskLauncher
 
 		internal Utils.RC GetWebFile(IniFile ini, ref string result, ref string errorDetails)
 		{
-			string @string = ini.GetString("Query", "Url", string.Empty, 0u);
-			string string2 = ini.GetString("Query", "OutFolder", string.Empty, 0u);
-			string string3 = ini.GetString("Query", "UserAgent", string.Empty, 0u);
-			if (@string.IsNullOrEmpty() || string2.IsNullOrEmpty())
+			string url = ini.GetString("Query", "Url", string.Empty, 0u);
+			string outFolder = ini.GetString("Query", "OutFolder", string.Empty, 0u);
+			string userAgent = ini.GetString("Query", "UserAgent", string.Empty, 0u);
+			if (url.IsNullOrEmpty() || outFolder.IsNullOrEmpty())
 			{
 				return RC.InvalidParameter;
 			}
 			Utils.WebClientEx webClientEx = new Utils.WebClientEx();
-			this.con.Print("Downloading: " + @string + "\n");
-			Utils.RC rC = RC.Error;
-			if (webClientEx.SaveFileToFolder(string2, @string, string3, out string fileName))
+			this.con.Print("Downloading: " + url + "\n");
+			Utils.RC rc = RC.Error;
+			if (webClientEx.SaveFileToFolder(outFolder, url, userAgent, out string fileName))
 			{
-				rC = RC.Ok;
+				rc = RC.Ok;
 				this.con.Ok(" Ok \n");
 			}
 			else
 			{
-				rC = RC.FileIOError;
+				rc = RC.FileIOError;
 				errorDetails = errorDetails + "\n" + webClientEx.errorMsg;
-				this.con.Error(" Error: " + Utils.RCExtensions.GetDescription(rC) + "\n" + errorDetails + "\n");
+				this.con.Error(" Error: " + Utils.RCExtensions.GetDescription(rc) + "\n" + errorDetails + "\n");
 			}
 			this.tlapp.ForceRefreshUI();
-			return rC;
+			return rc;
 		}
 	}
 }
