@@ -15,7 +15,7 @@ namespace TaskLauncher
 {
 	internal partial class TLCore
 	{
-		private RC ExtractSourceFromArchive(ref string errorDetails1, ref l a)
+		private RC ExtractSourceFromArchive(ref string errorDetails1, ref JobSourceArgs a)
 		{
 			// The value may be "outer*inner/inner2": each name after '*' is an archive nested in
 			// the previous one, and Filepath is looked up in the innermost.
@@ -88,7 +88,7 @@ namespace TaskLauncher
 		/// becomes "a.dat.&lt;ext&gt;". Filepath is switched to the copy and OriginalFilepath keeps
 		/// the old path. When neither case applies, Success is returned with Filepath unchanged.
 		/// </summary>
-		private RC ApplyAdditionalExt(ref l a)
+		private RC ApplyAdditionalExt(ref JobSourceArgs a)
 		{
 			if (a.ini.GetBool("Query", "DisableAdditionalExts", false, 0)) return RC.Ok;
 
@@ -136,7 +136,7 @@ namespace TaskLauncher
 			return PrepareImageWatermark(w, pr);
 		}
 
-		private void InitEmptyWatermark(ref n a)
+		private void InitEmptyWatermark(ref ImageWatermarkArgs a)
 		{
 			a.wmr.sImageFilePath = null;
 			a.wmr.embeddedImageData = null;
@@ -146,7 +146,7 @@ namespace TaskLauncher
 		/// Converts only page 1 to PNG in a new garbage-collected folder, so a single output is
 		/// expected. outFile stays null on any failure.
 		/// </summary>
-		private RC ConvertImageFile(string filepath, out string outFile, ref n a)
+		private RC ConvertImageFile(string filepath, out string outFile, ref ImageWatermarkArgs a)
 		{
 			outFile = null;
 			string outFolder = FSExtensions.GetUniqueFolderName(tempFolderPath, "iwmr", true);
@@ -483,13 +483,13 @@ namespace TaskLauncher
 		}
 
 		[StructLayout(LayoutKind.Auto)]
-		private struct l
+		private struct JobSourceArgs
 		{
 			public IniFile ini; public TLCore tlc;
 		}
 
 		[StructLayout(LayoutKind.Auto)]
-		private struct n
+		private struct ImageWatermarkArgs
 		{
 			public ITaskProc.CImageFileOnPageWatermark wmr; public TLCore tlc;
 		}

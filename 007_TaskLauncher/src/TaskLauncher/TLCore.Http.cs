@@ -42,7 +42,7 @@ namespace TaskLauncher
 		/// </summary>
 		RC Pre_Settings(ref string errorDetails, IniFile ini)
 		{
-			var a = new l { ini = ini, tlc = this };
+			var a = new JobSourceArgs { ini = ini, tlc = this };
 			RC rc = ExtractSourceFromArchive(ref errorDetails, ref a);
 			if (rc != RC.Ok)
 				return rc;
@@ -59,14 +59,14 @@ namespace TaskLauncher
 		/// <summary>A watermark whose image can't be had draws nothing.</summary>
 		void SetImageWatermarkError(ITaskProc.CImageFileOnPageWatermark wmr)
 		{
-			var a = new n { wmr = wmr, tlc = this };
+			var a = new ImageWatermarkArgs { wmr = wmr, tlc = this };
 			InitEmptyWatermark(ref a);
 		}
 
 		/// <summary>Turns a watermark image that isn't raster (PDF, SVG, ...) into a PNG of its first page.</summary>
 		RC PrepareImage(string filepath, out string newFilepath, ITaskProc.CImageFileOnPageWatermark wmr)
 		{
-			var a = new n { wmr = wmr, tlc = this };
+			var a = new ImageWatermarkArgs { wmr = wmr, tlc = this };
 			return ConvertImageFile(filepath, out newFilepath, ref a);
 		}
 
