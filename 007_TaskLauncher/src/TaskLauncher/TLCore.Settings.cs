@@ -236,21 +236,21 @@ namespace TaskLauncher
                 tpImpl.LoadingSettings.SetValue("CAD.PageMargins", new ITaskProc.CPageMargins(xm[0], xm[1], xm[2], xm[3]));
             }
             {
-                var eDrX = appInfo.GetAppInfo(Utils.AppId.EDrawings);
+                var eDrawings = appInfo.GetAppInfo(Utils.AppId.EDrawings);
                 // The 64-bit helper path includes the detected product name as a subfolder, while
                 // the 32-bit helper uses one fixed folder.
-                if (eDrX != null && !eDrX.fullname.IsNullOrEmpty())
+                if (eDrawings != null && !eDrawings.fullname.IsNullOrEmpty())
                     tpImpl.LoadingSettings.SetValue("CAD.eDrawingsHelperPath",
                         Environment.Is64BitOperatingSystem
-                            ? LongPath.GetParentDirectory(Assembly.GetExecutingAssembly().Location) + @"\ed64\" + eDrX.fullname + @"\eDrawingsX64Helper.exe"
+                            ? LongPath.GetParentDirectory(Assembly.GetExecutingAssembly().Location) + @"\ed64\" + eDrawings.fullname + @"\eDrawingsX64Helper.exe"
                             : LongPath.GetParentDirectory(Assembly.GetExecutingAssembly().Location) + @"\ed32\eDrawingsX32Helper.exe");
             }
             tpImpl.LoadingSettings.SetValue("PCL.LinesPerPage", ini.GetInt("LoadingSettings", "PCL.LinesPerPage", -1));
             tpImpl.LoadingSettings.SetValue("PCL.DetectPLTFileDimension", ini.GetBool("LoadingSettings", "PCL.DetectPLTFileDimension", true));
             tpImpl.LoadingSettings.SetValue("PDF.DrawAnnotations", ini.GetBool("LoadingSettings", "PDF.DrawAnnotations", true));
             tpImpl.LoadingSettings.SetValue("PDF.PortfolioFilesSorting", ini.GetString("LoadingSettings", "PDF.PortfolioFilesSorting", null));
-            tpImpl.LoadingSettings.SetValue("PDF.FromHtmlPageSize", du("PDF.FromHtmlPageSize"));
-            tpImpl.LoadingSettings.SetValue("PDF.FromMailPageSize", du("PDF.FromMailPageSize"));
+            tpImpl.LoadingSettings.SetValue("PDF.FromHtmlPageSize", PageSizeFromIni("PDF.FromHtmlPageSize"));
+            tpImpl.LoadingSettings.SetValue("PDF.FromMailPageSize", PageSizeFromIni("PDF.FromMailPageSize"));
             tpImpl.LoadingSettings.SetValue("PDF.UpdateCertificateIcon", ini.GetBool("LoadingSettings", "PDF.UpdateCertificateIcon", false));
             tpImpl.LoadingSettings.SetValue("PDF.LoadImageAsJPEG", ini.GetBool("LoadingSettings", "PDF.LoadImageAsJPEG", false));
             tpImpl.LoadingSettings.SetValue("PDF.LoadImageAsJPEGQuality", ini.GetInt("LoadingSettings", "PDF.LoadImageAsJPEGQuality", 75));
@@ -342,8 +342,7 @@ namespace TaskLauncher
             tpImpl.LoadingSettings.SetValue("Visio.PauseAfterLoadingFile", ini.GetInt("LoadingSettings", "Visio.PauseAfterLoadingFile", 3));
             {
                 tpImpl.LoadingSettings.SetValue("ImageRaster.ColorProfileAction", (Utils.Gfx.ColorProfileAction)ini.GetInt("LoadingSettings", "ImageRaster.ColorProfileAction", (int)Utils.Gfx.ColorProfileAction.IgnoreProfile));
-                var x = ini.GetInt("LoadingSettings", "RasterImageHelperId", 0);
-                tpImpl.LoadingSettings.SetValue("RasterImageHelperId", (Utils.RasterImageHelperId)x);
+                tpImpl.LoadingSettings.SetValue("RasterImageHelperId", (Utils.RasterImageHelperId)ini.GetInt("LoadingSettings", "RasterImageHelperId", 0));
             }
             tpImpl.LoadingSettings.SetValue("RebexMHT2PDFHelperId", (ITaskProc.EHelperID)ini.GetInt("LoadingSettings", "RebexMHT2PDFHelperId", (int)ITaskProc.EHelperID.AsposeWords));
             // The INI keys for these helper ids are not the same as the setting names they set.
@@ -364,22 +363,22 @@ namespace TaskLauncher
             // Each "AddExt_<name>" entry maps its listed extensions, in lower case, to the
             // lower-case name after the seven-character prefix. A key that is only the prefix is
             // skipped, and when an extension repeats, the last mapping wins.
-            var x2 = ini.GetKeyNames("LoadingSettings", "AddExt_");
-            if (!x2.IsNullOrEmpty())
-                foreach (var x in x2)
+            var addExtKeys = ini.GetKeyNames("LoadingSettings", "AddExt_");
+            if (!addExtKeys.IsNullOrEmpty())
+                foreach (var key in addExtKeys)
                 {
-                    var x3 = ini.GetStringList("LoadingSettings", x);
-                    if (!x3.IsNullOrEmpty() && x.Length > 7)
+                    var exts = ini.GetStringList("LoadingSettings", key);
+                    if (!exts.IsNullOrEmpty() && key.Length > 7)
                     {
-                        string x4 = x.Substring(7).ToLowerInvariant();
-                        foreach (var v in x3)
-                            additionalExts[v.ToLowerInvariant()] = x4;
+                        string mappedExt = key.Substring(7).ToLowerInvariant();
+                        foreach (var ext in exts)
+                            additionalExts[ext.ToLowerInvariant()] = mappedExt;
                     }
                 }
 
             // A page size entry of the LoadingSettings section in the engine's form; "Default", or
             // no entry, leaves both sides at -1 and the engine's own choice.
-            ITaskProc.CPageSize du(string key)
+            ITaskProc.CPageSize PageSizeFromIni(string key)
             {
                 var ps = Utils.Paper.PD.FromIni(ini, "LoadingSettings", key);
                 return new ITaskProc.CPageSize { width = ps.inchX, height = ps.inchY };
