@@ -100,13 +100,13 @@ namespace TaskLauncher
             log.Info(String.Format("Found {0} attachment(s), Action=\"{1}\". Try to convert:\n", attCount, ta));
             p_extractedFiles = null;
 
-            bool existingFileActions = ini.GetInt("Query", "ExistingFileActions", 0) == 1;
+            bool existingFileActions = ini.GetInt("Query", "ExistingFileActions", 0) == (int)ExistingFileActions.Overwrite;
             FileType dstf = Func.GetFileType(ini, "Query", "OutFormat", this.tlc.fileInfo, 0, FileType.Unknown);
             String section = "OutFormat_" + dstf.ToString();
             bool extraCondition = false;
             if (dstf == FileType.Pdf || dstf == FileType.Tiff)
             {
-                extraCondition = ini.GetInt(section, "MultipageType", 2) == 3;
+                extraCondition = ini.GetInt(section, "MultipageType", 2) == (int)EMultipageMode.Append;
             }
 
             if (ta == TreatAttachments.Combine || ta == TreatAttachments.Combine_BeforeMainDocument)
@@ -241,12 +241,12 @@ namespace TaskLauncher
                         // We combine multiple convert results in single file
                         // We also reuse combineFile over and over adding pages to it
                         // That is why we have to disable the original file action setting
-                        iniConvert.SetInt("Query", "ExistingFileActions", 0);
+                        iniConvert.SetInt("Query", "ExistingFileActions", (int)ExistingFileActions.CreateNewFile);
                     }
 
                     if (ta == TreatAttachments.Combine || ta == TreatAttachments.Combine_BeforeMainDocument)
                     {
-                        iniConvert.SetInt(section, "MultipageType", 3);
+                        iniConvert.SetInt(section, "MultipageType", (int)EMultipageMode.Append);
                         iniConvert.SetString(section, "CombineFile", LongPath.GetFileNameOnly(combineFile));
                         if (ta == TreatAttachments.Combine_BeforeMainDocument)
                         {
@@ -2232,7 +2232,7 @@ namespace TaskLauncher
             private readonly TLCore tlc = TLCore.Instance;
             public EProcID procId = EProcID.ConvertFile;
 
-            private const int DetailedLogVerbosity = 4;
+            private const int DetailedLogVerbosity = (int)IXLogger.Verbosity.Debug2;
 
             public Codec(List<EFileType> src, List<EFileType> dst, EHelperID helperId)
             {

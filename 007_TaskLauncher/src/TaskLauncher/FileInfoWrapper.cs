@@ -747,9 +747,9 @@ namespace TaskLauncher
 				tasks.CopyKey(from, "Query", "SrcPwd");
 			}
 			Func.SetFileType(tasks, "Query", "OutFormat", tlc.fileInfo, dstf, 0);
-			tasks.SetInt("Query", "ExistingFileActions", 0);
+			tasks.SetInt("Query", "ExistingFileActions", (int)ITaskProc.ExistingFileActions.CreateNewFile);
 			tasks.SetInt("Query", "RasterizationResolution", 54); // set small for speed
-			tasks.SetInt("Query", "MultipageType", 2); // make sure we convert only the 1st page
+			tasks.SetInt("Query", "MultipageType", (int)ITaskProc.EMultipageMode.AsIs); // make sure we convert only the 1st page
 			// Attachments are converted only when embedded files must be counted; otherwise 0
 			// leaves them out.
 			tasks.SetInt("Query", "ConvertAttachments", considerEmbeddedFiles ? 2 : 0);

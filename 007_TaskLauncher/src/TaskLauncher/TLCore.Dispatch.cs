@@ -82,7 +82,7 @@ namespace TaskLauncher
 			// A MultipageType of 3 combines the output into one file. When CombineFile is empty or
 			// has no name or extension, the gaps are filled in: "Combined" plus the extension of
 			// OutFormat. For example, "report" with PDF output becomes "report.pdf".
-			if (ini.GetInt("Query", "MultipageType", 2, 0u) == 3)
+			if (ini.GetInt("Query", "MultipageType", 2, 0u) == (int)ITaskProc.EMultipageMode.Append)
 			{
 				string combineFile = ini.GetString("Query", "CombineFile", "", 0u);
 				bool combineFileComplete = true;

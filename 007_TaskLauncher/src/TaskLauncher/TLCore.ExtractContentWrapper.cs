@@ -158,7 +158,7 @@ namespace TaskLauncher
 			cnvrIni.SetString("Query", "Filepath", filepath, 0);
 			cnvrIni.SetString("Query", "OutFolder", outFolder, 0);
 			Func.SetFileType(cnvrIni, "Query", "OutFormat", fileInfo, FileType.Png, 0);
-			cnvrIni.SetInt("Query", "ExistingFileActions", 1, 0);
+			cnvrIni.SetInt("Query", "ExistingFileActions", (int)ITaskProc.ExistingFileActions.Overwrite, 0);
 			cnvrIni.SetInt("Query", "RasterizationResolution", 200, 0);
 			cnvrIni.SetString("Query", "PageRange", "1", 0);
 			cnvrIni.SetInt("Query", "ConvertAttachments", 0, 0);

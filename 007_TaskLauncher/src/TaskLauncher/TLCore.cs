@@ -87,8 +87,8 @@ namespace TaskLauncher
 				convIni.SetString("Query", "Verb", "ConvertFile");
 				convIni.SetString("Query", "OutFolder", tempFolderForRasterize);
 				convIni.SetFileType("Query", "OutFormat", fileInfo, FileType.Bmp, 0);
-				convIni.SetInt("Query", "ExistingFileActions", 0);
-				convIni.SetInt("Query", "MultipageType", 2);
+				convIni.SetInt("Query", "ExistingFileActions", (int)ITaskProc.ExistingFileActions.CreateNewFile);
+				convIni.SetInt("Query", "MultipageType", (int)ITaskProc.EMultipageMode.AsIs);
 				convIni.CopyKey(ini, "Query", "RasterizationResolution");
 				convIni.CopyKey(ini, "Query", "SrcPwd");
 				List<Archive.Entry> tmp_file_lst;
