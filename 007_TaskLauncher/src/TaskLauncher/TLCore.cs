@@ -201,7 +201,7 @@ namespace TaskLauncher
 				return RC.BadOpen;
 			}
 
-			var result1 = new List<string>();
+			var uncombinedFiles = new List<string>();
 			var saFilesList_in = new List<string>();
 			// Entries are read as F_0, F_1 and so on until the first missing or empty one. Any
 			// entries after a gap are ignored.
@@ -218,7 +218,7 @@ namespace TaskLauncher
 				if (helper.srcFilesList != null && helper.srcFilesList.Contains((ITaskProc.EFileType)ft))
 					saFilesList_in.Add(path);
 				else
-					result1.Add(path);
+					uncombinedFiles.Add(path);
 			}
 
 			if (saFilesList_in.IsNullOrEmpty())
@@ -255,7 +255,7 @@ namespace TaskLauncher
 				ini.SetInt("Result", "Retcode", (int)rc);
 				// Only the first output file is reported as OutFile.
 				ini.SetString("Result", "OutFile", saDataEx.saOutFilesList[0].m_sFileName);
-				ini.SetIndexedStrings(result1, "Result", "F_");
+				ini.SetIndexedStrings(uncombinedFiles, "Result", "F_");
 				result = ini.ToString();
 			}
 			else {
