@@ -3,7 +3,7 @@ namespace DocuFreezer
     /// <summary>
     /// Plain data holder: an int root and a full path.
     /// </summary>
-    public class FileEntry0
+    public class RootedFileEntry
     {
         public int root;
         public string fullpath;
