@@ -20,7 +20,7 @@ namespace DocuFreezer
     }
 
     /// <summary>
-    /// The program's installation (the base of SystemService, WrapperService.poolService): the
+    /// The program's installation (the base of SystemService, App.poolService): the
     /// install INI (e.g. df-install.ini beside the program) that -install writes and every start
     /// checks, the installation's scope (settings and activation for all users or the current
     /// one), the serial, and the user agent of the program's web requests.

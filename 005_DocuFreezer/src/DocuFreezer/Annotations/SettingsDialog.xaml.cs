@@ -65,7 +65,7 @@ namespace DocuFreezer.Annotations
         #region User Interface
         public ProcessAdapterAnnotation()
         {
-            (Application.Current as WrapperService).PostSingleton(this, WindowChrome_Style.WindowKind.Dialog);
+            (Application.Current as App).SetWindowStyle(this, WindowChrome_Style.WindowKind.Dialog);
             InitializeComponent();
 
             Title = string.Format(T._("{0} Settings"), "DocuFreezer");
@@ -674,7 +674,7 @@ namespace DocuFreezer.Annotations
         // Help
         private void CountSingleton(object sender, RoutedEventArgs e)
         {
-            Process.Start((Application.Current as WrapperService).SetupSingleton("help"));
+            Process.Start((Application.Current as App).SetupSingleton("help"));
         }
 
         /// <summary>

@@ -11,7 +11,7 @@ namespace DocuFreezer.Annotations
 {
     public class SystemService : RefExceptionMock
     {
-        private WrapperService _ModelService = Application.Current as WrapperService;
+        private App _ModelService = Application.Current as App;
 
         public SystemService() : base("DocuFreezer", 4, 0, false, "df-install.ini")
         {

@@ -20,11 +20,11 @@ namespace DocuFreezer.Attributes
     public class FacadeServiceAttribute : AppSettings
     {
         private Status _ProccesorService;
-        private WrapperService singletonService;
+        private App singletonService;
 
         public FacadeServiceAttribute( bool itemstop)
         {
-            singletonService = Application.Current as WrapperService;
+            singletonService = Application.Current as App;
             // True keeps settings in the all-users application data folder; false keeps them in
             // the per-user folder.
             Fid = itemstop ? System.Environment.SpecialFolder.CommonApplicationData : System.Environment.SpecialFolder.ApplicationData;
@@ -111,7 +111,7 @@ namespace DocuFreezer.Attributes
             MoveProccesor();
             string content = this.ToString();
             // Where the new object is stored is decided by poolService.
-            FacadeServiceAttribute c = new FacadeServiceAttribute( (Application.Current as WrapperService).poolService.CalcModel()){ _ProccesorService = v };
+            FacadeServiceAttribute c = new FacadeServiceAttribute( (Application.Current as App).poolService.CalcModel()){ _ProccesorService = v };
 
             // save some values in new ini
             c.CopyKeyToSection( singletonService.poolService.loadedIni, "Install", "Interface", "CheckForUpdates");

@@ -44,7 +44,7 @@ namespace DocuFreezer.Connections
         public ActivationManually_Dialog(Window owner)
         {
             Owner = owner;
-            (Application.Current as Mocks.WrapperService).PostSingleton(this, WindowKind.Dialog);
+            (Application.Current as Mocks.App).SetWindowStyle(this, WindowKind.Dialog);
             InitializeComponent();
             Title = string.Format(T._("{0} Activation"), "DocuFreezer");
             Text_txt.Text =

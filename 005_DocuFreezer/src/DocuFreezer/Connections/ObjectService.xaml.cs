@@ -17,7 +17,7 @@ namespace DocuFreezer.Connections
 
         public ObjectService()
         {
-            (Application.Current as WrapperService).PostSingleton(this, WindowChrome_Style.WindowKind.Fit2Text);
+            (Application.Current as App).SetWindowStyle(this, WindowChrome_Style.WindowKind.Fit2Text);
             this.InitializeComponent();
         }
 

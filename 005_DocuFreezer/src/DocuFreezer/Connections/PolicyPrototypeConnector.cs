@@ -37,7 +37,7 @@ namespace DocuFreezer.Connections
             
             if (Environment.OSVersion.Version >= new Version(6, 2)) // Windows 8
             {
-                (Application.Current as WrapperService).PostSingleton(this, WindowChrome_Style.WindowKind.Dialog);
+                (Application.Current as App).SetWindowStyle(this, WindowChrome_Style.WindowKind.Dialog);
             }
 
             InitializeComponent();
@@ -120,7 +120,7 @@ namespace DocuFreezer.Connections
             else if (_Property > 99)
                 _Property = 99;
 
-            Process.Start((Application.Current as WrapperService).MoveSingleton("commercial-suspect", "limits_order_" + _Property.ToString("D2")));
+            Process.Start((Application.Current as App).MoveSingleton("commercial-suspect", "limits_order_" + _Property.ToString("D2")));
 		}
 
         private void RateProccesor(object sender, CancelEventArgs e)

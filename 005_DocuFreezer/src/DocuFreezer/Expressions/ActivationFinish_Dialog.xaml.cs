@@ -35,7 +35,7 @@ namespace DocuFreezer.Expressions
         public ActivationFinish_Dialog(Window owner)
         {
             base.Owner = owner;
-            (Application.Current as Mocks.WrapperService).PostSingleton(this, WindowKind.Dialog);
+            (Application.Current as Mocks.App).SetWindowStyle(this, WindowKind.Dialog);
             this.InitializeComponent();
             base.Title = string.Format(T._("{0} Activation"), "DocuFreezer");
         }

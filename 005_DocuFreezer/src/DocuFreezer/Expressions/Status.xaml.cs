@@ -49,9 +49,9 @@ namespace DocuFreezer.Expressions
         internal InstanceExceptionWrapper activation = new InstanceExceptionWrapper("DocuFreezer",
                                                                                     4,
                                                                                     0,
-                                                                                    (Application.Current as WrapperService).poolService.PopModel());
+                                                                                    (Application.Current as App).poolService.PopModel());
 
-        internal WrapperService value = Application.Current as WrapperService;
+        internal App value = Application.Current as App;
         /// <summary>
         /// The list bound to FileList. AddStatus treats an Add that leaves the count unchanged as a
         /// duplicate, so the comparer passed here decides what counts as the same file.
@@ -119,7 +119,7 @@ namespace DocuFreezer.Expressions
         };
 
         internal ValueContainerConfig m_Reader = new ValueContainerConfig("DocuFreezer");
-        internal FacadeServiceAttribute product = new FacadeServiceAttribute((Application.Current as WrapperService).poolService.CalcModel());
+        internal FacadeServiceAttribute product = new FacadeServiceAttribute((Application.Current as App).poolService.CalcModel());
 
         /// <summary>
         /// Layout code from AwakeService: -1 unknown, 0 normal, 1 compact. It starts at -1, so the
@@ -137,7 +137,7 @@ namespace DocuFreezer.Expressions
 
         public Status()
         {
-            value.PostSingleton(this, WindowChrome_Style.WindowKind.MainWindow);
+            value.SetWindowStyle(this, WindowChrome_Style.WindowKind.MainWindow);
 
             // The chrome help button and system-menu item 1027 both open the About dialog through
             // FindService.
@@ -741,7 +741,7 @@ namespace DocuFreezer.Expressions
         private void InstantiateService(object sender, ExecutedRoutedEventArgs e)
         {
             var db = new MethodService(product.FilePath) {Owner = this};
-            value.PostSingleton(db, WindowChrome_Style.WindowKind.Dialog);
+            value.SetWindowStyle(db, WindowChrome_Style.WindowKind.Dialog);
 
             // Windows opened from the editor get child-dialog chrome through CallService.
             db._StructService.m_IssuerService = new InterpreterVisitor.SetterComparator(CallService);
@@ -788,7 +788,7 @@ namespace DocuFreezer.Expressions
 
             dlg.SetMerchant(value.DestroySingleton("setting-editor", "df-ini-file-edit"));
 
-            value.PostSingleton(dlg, WindowChrome_Style.WindowKind.Dialog);
+            value.SetWindowStyle(dlg, WindowChrome_Style.WindowKind.Dialog);
             dlg.BorderBrush = new SolidColorBrush(Func.ToColor(4291766312u));
             dlg.Background = new SolidColorBrush(Func.ToColor(4294967295u));
             dlg.Resources["WC_BorderBrushActive"] = new SolidColorBrush(Func.ToColor(4291525121u));
@@ -816,7 +816,7 @@ namespace DocuFreezer.Expressions
                 // When the editor reports failure, the plain INI editor is opened so the settings
                 // can be repaired from the file.
                 var res = new MethodService(product.FilePath) {Owner = this};
-                value.PostSingleton(res, WindowChrome_Style.WindowKind.Dialog);
+                value.SetWindowStyle(res, WindowChrome_Style.WindowKind.Dialog);
 
                 res._StructService.m_IssuerService = new InterpreterVisitor.SetterComparator(LoginService);
 
@@ -1311,12 +1311,12 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void CallService(Window window)
         {
-            value.PostSingleton(window, WindowChrome_Style.WindowKind.ChildDialog);
+            value.SetWindowStyle(window, WindowChrome_Style.WindowKind.ChildDialog);
         }
 
         private void LoginService(Window window)
         {
-            value.PostSingleton(window, WindowChrome_Style.WindowKind.ChildDialog);
+            value.SetWindowStyle(window, WindowChrome_Style.WindowKind.ChildDialog);
         }
     }
 }

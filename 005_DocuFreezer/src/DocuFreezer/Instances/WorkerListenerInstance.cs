@@ -49,7 +49,7 @@ namespace DocuFreezer.Instances
 
         public void ConfigCode(Window window)
         {
-            (Application.Current as WrapperService)?.PostSingleton(window, WindowChrome_Style.WindowKind.Dialog);
+            (Application.Current as App)?.SetWindowStyle(window, WindowChrome_Style.WindowKind.Dialog);
         }
     }
 }

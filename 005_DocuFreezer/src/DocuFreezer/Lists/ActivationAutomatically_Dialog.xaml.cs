@@ -42,7 +42,7 @@ namespace DocuFreezer.Lists
         public ActivationAutomatically_Dialog(Window owner)
         {
            base.Owner = owner;
-            (Application.Current as Mocks.WrapperService).PostSingleton(this, WindowKind.Dialog);
+            (Application.Current as Mocks.App).SetWindowStyle(this, WindowKind.Dialog);
             this.InitializeComponent();
             base.Title = string.Format(T._("{0} Activation"), "DocuFreezer");
            this.Text_txt.Text = string.Format(T._("Your Serial Number and Authentication Number are being sent to {0} over the Internet for {1} activation. Please refer to Privacy Policy for more information."), "zenbeZo SIA", "DocuFreezer");

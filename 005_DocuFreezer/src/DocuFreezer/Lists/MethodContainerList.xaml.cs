@@ -14,8 +14,8 @@ namespace DocuFreezer.Lists
     /// </summary>
     public partial class AboutDialog
     {
-        private readonly Mocks.WrapperService app =
-            Application.Current as Mocks.WrapperService;
+        private readonly Mocks.App app =
+            Application.Current as Mocks.App;
 
         private System.Collections.ObjectModel.ObservableCollection
             <AppListItem> appItems = 
@@ -29,7 +29,7 @@ namespace DocuFreezer.Lists
         {
             // This runs before InitializeComponent, so it sees the window before any named element
             // exists.
-            app.PostSingleton(this, WindowKind.Dialog);
+            app.SetWindowStyle(this, WindowKind.Dialog);
             this.InitializeComponent();
 
             // The main window must be a Status. Otherwise mainWindow is null and the next line
@@ -143,7 +143,7 @@ namespace DocuFreezer.Lists
         {
             // Process.Start hands the returned string to the shell, which opens it with the
             // default handler.
-            System.Diagnostics.Process.Start(((Application.Current as Mocks.WrapperService).DestroySingleton( "about", "df-about-frequest")));
+            System.Diagnostics.Process.Start(((Application.Current as Mocks.App).DestroySingleton( "about", "df-about-frequest")));
         }
 
         /// <summary>
@@ -158,7 +158,7 @@ namespace DocuFreezer.Lists
         private void OrderCommercialVersionNow_Click(object sender, RoutedEventArgs e)
         {
             // The button that triggers this is hidden in the constructor.
-            System.Diagnostics.Process.Start(((Application.Current as Mocks.WrapperService).MoveSingleton("about", "df-about")));
+            System.Diagnostics.Process.Start(((Application.Current as Mocks.App).MoveSingleton("about", "df-about")));
         }
 
         /// <summary>
@@ -172,7 +172,7 @@ namespace DocuFreezer.Lists
         /// </param>
         private void Help_RequestNavigate(object sender, RoutedEventArgs e)
         {
-            System.Diagnostics.Process.Start((Application.Current as Mocks.WrapperService).SetupSingleton("about-help"));
+            System.Diagnostics.Process.Start((Application.Current as Mocks.App).SetupSingleton("about-help"));
         }
 
         /// <summary>

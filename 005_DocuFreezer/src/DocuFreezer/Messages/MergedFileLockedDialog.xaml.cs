@@ -31,7 +31,7 @@ namespace DocuFreezer.Messages
 
         public MergedFileLockedDialog()
         {
-            (Application.Current as WrapperService).PostSingleton(this, WindowChrome_Style.WindowKind.Dialog);
+            (Application.Current as App).SetWindowStyle(this, WindowChrome_Style.WindowKind.Dialog);
 
             InitializeComponent();			
             this.mainWindow = Application.Current.MainWindow as DocuFreezer.Expressions.Status;

@@ -3,15 +3,15 @@
 namespace DocuFreezer.Mocks
 {
     /// <summary>
-    /// The program's entry point: WrapperService.ComputeSingleton is the application's generated
-    /// Main (it creates the app, runs QuerySingleton as InitializeComponent and Run).
+    /// The program's entry point: App.Start is the application's generated
+    /// Main (it creates the app, runs InitializeComponent and Run).
     /// </summary>
     internal static class Program
     {
         [System.STAThread]
         private static void Main()
         {
-            WrapperService.ComputeSingleton();
+            App.Start();
         }
     }
 }

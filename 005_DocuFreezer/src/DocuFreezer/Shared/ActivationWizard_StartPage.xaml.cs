@@ -35,7 +35,7 @@ namespace DocuFreezer.Shared
         public ActivationWizard_StartPage(System.Windows.Window owner)
         {
            base.Owner = owner;
-            (Application.Current as Mocks.WrapperService).PostSingleton(this, WindowKind.Dialog);
+            (Application.Current as Mocks.App).SetWindowStyle(this, WindowKind.Dialog);
             this.InitializeComponent();
             base.Title = string.Format(T._("{0} Activation"), "DocuFreezer");
            this.Text_txt.Text = string.Format(T._("Please take a few moments to activate your copy of {0}. Activation protects {0} from illegal distribution and helps ensure that you have a genuine copy of the software."), "DocuFreezer");

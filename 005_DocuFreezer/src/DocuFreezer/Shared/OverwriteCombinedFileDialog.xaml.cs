@@ -55,7 +55,7 @@ namespace DocuFreezer.Shared
 
         public Tokenizer()
         {
-            (Application.Current as WrapperService).PostSingleton(this, WindowChrome_Style.WindowKind.Dialog);
+            (Application.Current as App).SetWindowStyle(this, WindowChrome_Style.WindowKind.Dialog);
 
 			InitializeComponent();
 			this.mainWindow = Application.Current.MainWindow as DocuFreezer.Expressions.Status;

@@ -29,7 +29,7 @@ namespace DocuFreezer.Structs
 
         public MessageMerchantStructBuilder()
         {
-            ((WrapperService)Application.Current).PostSingleton(this, WindowChrome_Style.WindowKind.Dialog);
+            ((App)Application.Current).SetWindowStyle(this, WindowChrome_Style.WindowKind.Dialog);
             InitializeComponent();
         }
 
@@ -56,7 +56,7 @@ namespace DocuFreezer.Structs
         private void StartProccesor(object sender, RoutedEventArgs e)
         {
             // The notice stays open after the purchase page is launched.
-            System.Diagnostics.Process.Start(((WrapperService)Application.Current).MoveSingleton("nagscreen", "df-nag-screen"));
+            System.Diagnostics.Process.Start(((App)Application.Current).MoveSingleton("nagscreen", "df-nag-screen"));
         }
     }
 }

@@ -52,7 +52,7 @@ namespace DocuFreezer.Visitors
 
         public FilePasswordProtectedDialog()
         {
-            (Application.Current as WrapperService).PostSingleton(this, WindowChrome_Style.WindowKind.Dialog);
+            (Application.Current as App).SetWindowStyle(this, WindowChrome_Style.WindowKind.Dialog);
 
             InitializeComponent();          
             this.mainWindow = Application.Current.MainWindow as DocuFreezer.Expressions.Status;

@@ -6,19 +6,19 @@ using System.Windows;
 
 namespace DocuFreezer.Mocks {
     
-    public class WrapperService : System.Windows.Application {
+    public class App : System.Windows.Application {
 
         public DocuFreezer.Annotations.SystemService poolService;
 
         internal DocuFreezer.Configurations.ValueContainerConfig _ProductService;
 
-        private bool m_ParamsService;
+        private bool _contentLoaded;
         
         public const string Name = "DocuFreezer";
 
-        private string NewSingleton(int v_low = 4, int sum_counter = 0, bool hasrule = true) {
-            string version = string.Format("s_df{0}.{1}", v_low, sum_counter);
-            if (hasrule) {
+        private string GetVersionStr(int major = 4, int minor = 0, bool addSuffix = true) {
+            string version = string.Format("s_df{0}.{1}", major, minor);
+            if (addSuffix) {
                 version
  += "_c";
             }
@@ -26,27 +26,27 @@ namespace DocuFreezer.Mocks {
         }
 
         public string MoveSingleton(string task, string ord) {
-            return string.Format("https://www.vendor.example/order?utm_source=docufreezer&utm_medium=app&utm_campaign={0}&utm_content=%7Bversion%3D{1}%7D%7Blang%3D{2}%7D%7BID%3D{3}%7D", task, NewSingleton(), Utils.Win32.GetCurrentLangCountryPair(), ord);
+            return string.Format("https://www.vendor.example/order?utm_source=docufreezer&utm_medium=app&utm_campaign={0}&utm_content=%7Bversion%3D{1}%7D%7Blang%3D{2}%7D%7BID%3D{3}%7D", task, GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair(), ord);
         }
 
         public string DestroySingleton(string item, string connection) {
-            return string.Format("https://www.vendor.example/support?utm_source=docufreezer&utm_medium=app&utm_campaign={0}&utm_content=%7Bversion%3D{1}%7D%7Blang%3D{2}%7D%7BID%3D{3}%7D", item, NewSingleton(), Utils.Win32.GetCurrentLangCountryPair(), connection);
+            return string.Format("https://www.vendor.example/support?utm_source=docufreezer&utm_medium=app&utm_campaign={0}&utm_content=%7Bversion%3D{1}%7D%7Blang%3D{2}%7D%7BID%3D{3}%7D", item, GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair(), connection);
         }
 
         public string RunSingleton() {
-            return string.Format("https://www.vendor.example/uninstall?utm_source=docufreezer&utm_medium=app&utm_campaign=uninstall&utm_content=%7Bversion%3D{0}%7D%7Blang%3D{1}%7D", NewSingleton(), Utils.Win32.GetCurrentLangCountryPair());
+            return string.Format("https://www.vendor.example/uninstall?utm_source=docufreezer&utm_medium=app&utm_campaign=uninstall&utm_content=%7Bversion%3D{0}%7D%7Blang%3D{1}%7D", GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair());
         }
         
         public string SetupSingleton(string item) {
-            return string.Format("https://www.vendor.example/features/settings?utm_source=docufreezer&utm_medium=app&utm_campaign={0}&utm_content=%7Bversion%3D{1}%7D%7Blang%3D{2}%7D", item, NewSingleton(), Utils.Win32.GetCurrentLangCountryPair());
+            return string.Format("https://www.vendor.example/features/settings?utm_source=docufreezer&utm_medium=app&utm_campaign={0}&utm_content=%7Bversion%3D{1}%7D%7Blang%3D{2}%7D", item, GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair());
         }
 
         public string EnableSingleton(string instance) {
-            return string.Format(instance, NewSingleton(), Utils.Win32.GetCurrentLangCountryPair());
+            return string.Format(instance, GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair());
         }
 
         public string ListSingleton(string res, string col) {
-            return string.Format(col + "?utm_source=docufreezer&utm_medium=app&utm_campaign=getnewversion&utm_content=%7Bversion%3D{0}%7D%7Blang%3D{1}%7D%7Brequested_version%3D{2}%7D", NewSingleton(), Utils.Win32.GetCurrentLangCountryPair(), "newversion_" + res);
+            return string.Format(col + "?utm_source=docufreezer&utm_medium=app&utm_campaign=getnewversion&utm_content=%7Bversion%3D{0}%7D%7Blang%3D{1}%7D%7Brequested_version%3D{2}%7D", GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair(), "newversion_" + res);
         }
 
         public string ValidateSingleton(string query) {
@@ -59,7 +59,7 @@ namespace DocuFreezer.Mocks {
 
         [System.Security.SecurityCritical]
         [System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions]
-        private void StartSingleton(object sender, UnhandledExceptionEventArgs e) {
+        private void UnhandledException_Handler(object sender, UnhandledExceptionEventArgs e) {
             try {
                 if (_ProductService != null)
                 {
@@ -85,8 +85,8 @@ namespace DocuFreezer.Mocks {
 
         internal string readerService = "en";
         
-        private void InsertSingleton(object sender, StartupEventArgs e) {
-            AppDomain.CurrentDomain.UnhandledException += StartSingleton;
+        private void Application_Startup(object sender, StartupEventArgs e) {
+            AppDomain.CurrentDomain.UnhandledException += UnhandledException_Handler;
 
             poolService = new DocuFreezer.Annotations.SystemService();
             for (int index = 1; index < System.Environment.GetCommandLineArgs().Length; index++)
@@ -124,11 +124,11 @@ namespace DocuFreezer.Mocks {
                 return;
             }
             
-            Utils.Controls.RichMsgBox.SetWindowStyle = PostSingleton;
+            Utils.Controls.RichMsgBox.SetWindowStyle = SetWindowStyle;
             FrameworkElement.LanguageProperty.OverrideMetadata(typeof(FrameworkElement), new FrameworkPropertyMetadata(System.Windows.Markup.XmlLanguage.GetLanguage(System.Globalization.CultureInfo.CurrentCulture.IetfLanguageTag)));
         }
 
-        public void PostSingleton(Window def, Utils.Styles.WindowChrome_Style.WindowKind attr) {
+        public void SetWindowStyle(Window def, Utils.Styles.WindowChrome_Style.WindowKind attr) {
             Utils.Styles.WindowChrome_Style setting = Utils.Styles.WindowChrome_Style.Instance;
 
             def.BorderBrush = new System.Windows.Media.SolidColorBrush(Utils.Func.ToColor(0xff193f7b));
@@ -161,12 +161,12 @@ namespace DocuFreezer.Mocks {
         
         [System.Diagnostics.DebuggerNonUserCodeAttribute()]
         [System.CodeDom.Compiler.GeneratedCodeAttribute("PresentationBuildTasks", "4.0.0.0")]
-        public void QuerySingleton() {
-            if (m_ParamsService) {
+        public void InitializeComponent() {
+            if (_contentLoaded) {
                 return;
             }
-            m_ParamsService = true;
-            this.Startup += new System.Windows.StartupEventHandler(this.InsertSingleton);
+            _contentLoaded = true;
+            this.Startup += new System.Windows.StartupEventHandler(this.Application_Startup);
             this.StartupUri = new System.Uri("MainWindow.xaml", System.UriKind.Relative);
             
             System.Uri resourceLocater = new System.Uri("/DocuFreezer;component/app.xaml", System.UriKind.Relative);
@@ -177,9 +177,9 @@ namespace DocuFreezer.Mocks {
         [System.Diagnostics.DebuggerNonUserCodeAttribute()]
         [System.CodeDom.Compiler.GeneratedCodeAttribute("PresentationBuildTasks", "4.0.0.0")]
         [System.STAThreadAttribute()]
-        public static void ComputeSingleton() {
-            DocuFreezer.Mocks.WrapperService app = new DocuFreezer.Mocks.WrapperService();
-            app.QuerySingleton();
+        public static void Start() {
+            DocuFreezer.Mocks.App app = new DocuFreezer.Mocks.App();
+            app.InitializeComponent();
             app.Run();
         }
     }
