@@ -674,7 +674,7 @@ namespace DocuFreezer.Annotations
         // Help
         private void CountSingleton(object sender, RoutedEventArgs e)
         {
-            Process.Start((Application.Current as App).SetupSingleton("help"));
+            Process.Start((Application.Current as App).GetHelpLink("help"));
         }
 
         /// <summary>

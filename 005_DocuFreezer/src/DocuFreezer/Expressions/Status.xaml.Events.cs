@@ -892,7 +892,7 @@ namespace DocuFreezer.Expressions
         {
             if (_Object != null && (container < _Object.Count))
             {
-                Process.Start(value.EnableSingleton(_Object[container].m_DecoratorService));
+                Process.Start(value.GetFeaturedProductLink(_Object[container].m_DecoratorService));
             }
         }
 

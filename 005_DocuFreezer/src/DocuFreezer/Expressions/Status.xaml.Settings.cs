@@ -114,7 +114,7 @@ namespace DocuFreezer.Expressions
                 
 
                 string newVersion, pageUrl, error;
-                bool? newer = RefExceptionMock.CheckForNewVersion(value.ValidateSingleton(""), UpdateStatus(), 4m, out newVersion, out pageUrl, out error);
+                bool? newer = RefExceptionMock.CheckForNewVersion(value.GetVersionInfoLink(""), UpdateStatus(), 4m, out newVersion, out pageUrl, out error);
 
                 if (error != null)
                 {
@@ -135,7 +135,7 @@ namespace DocuFreezer.Expressions
 
                 if (newer.Value)
                 {
-                    new ObjectService {Owner = this}.PostProccesor(value.ListSingleton(newVersion, pageUrl), newVersion);
+                    new ObjectService {Owner = this}.PostProccesor(value.GetNewVersionLink(newVersion, pageUrl), newVersion);
                 }
 
                 // Save last ckeck timestamp

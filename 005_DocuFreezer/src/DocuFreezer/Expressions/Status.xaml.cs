@@ -786,7 +786,7 @@ namespace DocuFreezer.Expressions
             //
             AttributeService dlg = new AttributeService(dcParams, dbParams) {Owner = this};
 
-            dlg.SetMerchant(value.DestroySingleton("setting-editor", "df-ini-file-edit"));
+            dlg.SetMerchant(value.GetContactSupportLink("setting-editor", "df-ini-file-edit"));
 
             value.SetWindowStyle(dlg, WindowChrome_Style.WindowKind.Dialog);
             dlg.BorderBrush = new SolidColorBrush(Func.ToColor(4291766312u));

@@ -143,7 +143,7 @@ namespace DocuFreezer.Lists
         {
             // Process.Start hands the returned string to the shell, which opens it with the
             // default handler.
-            System.Diagnostics.Process.Start(((Application.Current as Mocks.App).DestroySingleton( "about", "df-about-frequest")));
+            System.Diagnostics.Process.Start(((Application.Current as Mocks.App).GetContactSupportLink( "about", "df-about-frequest")));
         }
 
         /// <summary>
@@ -172,7 +172,7 @@ namespace DocuFreezer.Lists
         /// </param>
         private void Help_RequestNavigate(object sender, RoutedEventArgs e)
         {
-            System.Diagnostics.Process.Start((Application.Current as Mocks.App).SetupSingleton("about-help"));
+            System.Diagnostics.Process.Start((Application.Current as Mocks.App).GetHelpLink("about-help"));
         }
 
         /// <summary>

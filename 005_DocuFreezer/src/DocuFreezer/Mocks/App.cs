@@ -29,27 +29,27 @@ namespace DocuFreezer.Mocks {
             return string.Format("https://www.vendor.example/order?utm_source=docufreezer&utm_medium=app&utm_campaign={0}&utm_content=%7Bversion%3D{1}%7D%7Blang%3D{2}%7D%7BID%3D{3}%7D", task, GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair(), ord);
         }
 
-        public string DestroySingleton(string item, string connection) {
+        public string GetContactSupportLink(string item, string connection) {
             return string.Format("https://www.vendor.example/support?utm_source=docufreezer&utm_medium=app&utm_campaign={0}&utm_content=%7Bversion%3D{1}%7D%7Blang%3D{2}%7D%7BID%3D{3}%7D", item, GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair(), connection);
         }
 
-        public string RunSingleton() {
+        public string GetUninstallLink() {
             return string.Format("https://www.vendor.example/uninstall?utm_source=docufreezer&utm_medium=app&utm_campaign=uninstall&utm_content=%7Bversion%3D{0}%7D%7Blang%3D{1}%7D", GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair());
         }
         
-        public string SetupSingleton(string item) {
+        public string GetHelpLink(string item) {
             return string.Format("https://www.vendor.example/features/settings?utm_source=docufreezer&utm_medium=app&utm_campaign={0}&utm_content=%7Bversion%3D{1}%7D%7Blang%3D{2}%7D", item, GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair());
         }
 
-        public string EnableSingleton(string instance) {
+        public string GetFeaturedProductLink(string instance) {
             return string.Format(instance, GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair());
         }
 
-        public string ListSingleton(string res, string col) {
+        public string GetNewVersionLink(string res, string col) {
             return string.Format(col + "?utm_source=docufreezer&utm_medium=app&utm_campaign=getnewversion&utm_content=%7Bversion%3D{0}%7D%7Blang%3D{1}%7D%7Brequested_version%3D{2}%7D", GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair(), "newversion_" + res);
         }
 
-        public string ValidateSingleton(string query) {
+        public string GetVersionInfoLink(string query) {
             return DocuFreezer.Properties.Settings.Default.VersionInfoUrl + query;
         }
 
@@ -96,11 +96,11 @@ namespace DocuFreezer.Mocks {
                     switch(param = ("-" + param.Substring(1)))
                     {
                         case "-install":
-                            poolService.FlushModel(false, true, ValidateSingleton("?welcome"));
+                            poolService.FlushModel(false, true, GetVersionInfoLink("?welcome"));
                             System.Diagnostics.Process.GetCurrentProcess().Kill();
                             return;
                         case "-uninstall":
-                            poolService.FindFilter(ValidateSingleton("?uninstall"), RunSingleton());
+                            poolService.FindFilter(GetVersionInfoLink("?uninstall"), GetUninstallLink());
                             System.Diagnostics.Process.GetCurrentProcess().Kill();
                             return;
                         case "-savekey":
