@@ -22,7 +22,6 @@ global using Printer = DocuFreezer.Writers.EventIssuer;
 global using SetterValueDic = DocuFreezer.Dictionaries.FileNotFoundDialog;
 global using ParamVisitor = DocuFreezer.Visitors.FilePasswordProtectedDialog;
 global using AlgoValueDic = DocuFreezer.Wrappers.ThreadWrapper;
-global using PolicyService = DocuFreezer.Descriptors.InterpreterIssuerDescriptor;
 global using PageMapPage = DocuFreezer.Stubs.InterpreterWrapper;
 global using MethodService = DocuFreezer.Structs.EditIniFileDialog;
 global using MethodContainerList = DocuFreezer.Lists.AboutDialog;

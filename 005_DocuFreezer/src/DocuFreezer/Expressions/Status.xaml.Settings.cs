@@ -938,13 +938,13 @@ namespace DocuFreezer.Expressions
             // is set. The answer decides whether converted items are removed.
             if (i > 0)
             {
-                removeConverted = new PolicyService
+                removeConverted = new Descriptors.ErrorReportDialog
                 {
                     Owner = this,
-                    parserService = okFileCount,
-                    databaseService = i
+                    convertedCount = okFileCount,
+                    failedCount = i
                 }
-                    .RegisterSingleton() ??
+                    .ShowSummary() ??
                          false;
             }
             else if (_Connection)

@@ -6,7 +6,7 @@ using System.Windows.Controls;
 namespace DocuFreezer
 {
     /// <summary>
-    /// An error report mail of the failure summary (InterpreterIssuerDescriptor.SortUtils): SMTP
+    /// An error report mail of the failure summary (ErrorReportDialog.CreateErrorReport): SMTP
     /// server, sender, recipient, subject and text; Error is set when the report cannot be sent.
     /// </summary>
     public class ErrorReport

@@ -10,19 +10,19 @@ using static Utils.Win32;
 
 namespace DocuFreezer.Descriptors
 {
-    public partial class InterpreterIssuerDescriptor : Window
+    public partial class ErrorReportDialog : Window
     {
         private Server callbackWrapper;
         public int m_MapperWrapper;
         public int m_ProductWrapper;
         private bool dispatcherWrapper;
 
-        static InterpreterIssuerDescriptor()
+        static ErrorReportDialog()
         {
             DocuFreezer.Containers.CandidateParser.InitMock();
         }
 
-        public InterpreterIssuerDescriptor()
+        public ErrorReportDialog()
         {
             this.callbackWrapper = Instances.WorkerListenerInstance.GetInstance();
             InitializeComponent();
@@ -32,7 +32,7 @@ namespace DocuFreezer.Descriptors
         /// <summary>
         /// Clears output_no_VISWrapper on every load before any early return.
         /// </summary>
-        private void ReflectUtils(object res, RoutedEventArgs second)
+        private void Window_Loaded(object sender, RoutedEventArgs e)
         {
             this.callbackWrapper.output_no_VISWrapper = null;
 
@@ -63,7 +63,7 @@ namespace DocuFreezer.Descriptors
 
             try
             {
-                EffectUtils(item);
+                ShowNotice(item);
             }
             catch (Exception rapid)
             {
@@ -77,19 +77,19 @@ namespace DocuFreezer.Descriptors
             return true;
         }
 
-        private void CompareUtils(object key, TextChangedEventArgs vis)
+        private void EMail_edt_TextChanged(object sender, TextChangedEventArgs e)
         {
             // Sending needs a non-blank e-mail; whitespace only keeps the button disabled.
             SendReport_btn.IsEnabled = EMail_edt.Text.Trim() != "";
         }
 
-        private void RegisterUtils(object def, RoutedEventArgs cust)
+        private void SendReport_btn_Click(object sender, RoutedEventArgs e)
         {
             VerifySMTPException bResult;
             this.dispatcherWrapper = false;
             // Builds server, sender and body; an Error on the result stops before any mail is
             // attempted.
-            ErrorReport report = SortUtils(this.callbackWrapper.m_TemplateWrapper, this.EMail_edt.Text);
+            ErrorReport report = CreateErrorReport(this.callbackWrapper.m_TemplateWrapper, this.EMail_edt.Text);
             if (report.Error != null)
             {
                 bResult = new VerifySMTPException(report.Error.ErrTitle, report.Error.ErrMails, DocuFreezer.Properties.Resources.Culture, report.Error.ErrMessage, report.Error.ErrException, true);
@@ -133,14 +133,14 @@ namespace DocuFreezer.Descriptors
             bResult.ShowDialog();
         }
 
-        private void ChangeUtils(object reference, RoutedEventArgs cfg)
+        private void Close_Click(object sender, RoutedEventArgs e)
         {
             // Records that the dialog was closed by the user and not by a send.
             this.dispatcherWrapper = true;
             this.Close();
         }
 
-        private ErrorReport SortUtils(string info, string pol)
+        private ErrorReport CreateErrorReport(string info, string pol)
         {
             ErrorReport config = new ErrorReport();
             config.SMTP_Server = "smtp.gmail.com";
