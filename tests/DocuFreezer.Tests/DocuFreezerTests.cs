@@ -37,16 +37,16 @@ class TestDescriptorService : DescriptorService
 }
 
 /// <summary>An editor over a string, in place of the INI editor's RichTextBox (CreatorService).</summary>
-class StringEditor : AdvisorVisitor
+class StringEditor : IEditor
 {
     public string Text { get; private set; }
     public (int start, int length) Selection;
     public StringEditor(string text) { Text = text; }
-    public int StartAdapter() => Selection.start;
-    public int InsertAdapter() => Selection.length;
-    public void PostAdapter() { }
-    public void QueryAdapter() { }
-    public void ComputeAdapter(int start, int length) { Selection = (start, length); }
+    public int SelectionStart() => Selection.start;
+    public int SelectionLength() => Selection.length;
+    public void BeginChange() { }
+    public void EndChange() { }
+    public void Select(int start, int length) { Selection = (start, length); }
     public void Replace(int start, int length, string with) { Text = Text.Substring(0, start) + with + Text.Substring(start + length); }
 }
 

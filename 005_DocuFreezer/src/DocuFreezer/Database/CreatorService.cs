@@ -4,7 +4,7 @@ namespace DocuFreezer.Database {
     /// Adapts a RichTextBox for find-and-replace. Offsets count characters of the document's plain
     /// text, not TextPointer symbols.
     /// </summary>
-    public class CreatorService : DocuFreezer.Visitors.AdvisorVisitor {
+    public class CreatorService : DocuFreezer.Visitors.IEditor {
         
         private System.Windows.Controls.RichTextBox m_ValService;
         
@@ -21,19 +21,19 @@ namespace DocuFreezer.Database {
             }
         }
         
-        public int StartAdapter() {
+        public int SelectionStart() {
             return GetOffset(m_ValService.Document.ContentStart, m_ValService.Selection.Start);
         }
         
-        public int InsertAdapter() {
+        public int SelectionLength() {
             return m_ValService.Selection.Text.Length;
         }
         
-        public void PostAdapter() {
+        public void BeginChange() {
             m_ValService.BeginChange();
         }
         
-        public void QueryAdapter() {
+        public void EndChange() {
             m_ValService.EndChange();
         }
         
@@ -41,7 +41,7 @@ namespace DocuFreezer.Database {
         /// Highlights the found range in yellow and remembers it. The handler is added after
         /// Select, so this call's own selection does not clear the highlight.
         /// </summary>
-        public void ComputeAdapter(int token_start, int func_sum) {
+        public void Select(int token_start, int func_sum) {
             System.Windows.Documents.TextPointer start = m_ValService.Document.ContentStart;
             m_ValService.Selection.Select(ReflexPointer(start, token_start), ReflexPointer(start, token_start + func_sum));
             m_ValService.ScrollToVerticalOffset(m_ValService.Selection.Start.GetCharacterRect(System.Windows.Documents.LogicalDirection.Forward).Top);

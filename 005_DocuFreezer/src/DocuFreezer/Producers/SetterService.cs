@@ -4,7 +4,7 @@ namespace DocuFreezer.Producers {
     /// Adapts a plain TextBox for find-and-replace. Offsets and lengths are character indexes into
     /// Text.
     /// </summary>
-    public class SetterService : DocuFreezer.Visitors.AdvisorVisitor {
+    public class SetterService : DocuFreezer.Visitors.IEditor {
         
         private System.Windows.Controls.TextBox m_AlgoService;
         
@@ -18,24 +18,24 @@ namespace DocuFreezer.Producers {
             }
         }
         
-        public int StartAdapter() {
+        public int SelectionStart() {
             return m_AlgoService.SelectionStart;
         }
         
-        public int InsertAdapter() {
+        public int SelectionLength() {
             return m_AlgoService.SelectionLength;
         }
         
-        public void PostAdapter() {
+        public void BeginChange() {
             m_AlgoService.BeginChange();
         }
         
-        public void QueryAdapter() {
+        public void EndChange() {
             m_AlgoService.EndChange();
         }
         
-        public void ComputeAdapter(int sum_hold, int config_item) {
-            m_AlgoService.Select(sum_hold, config_item);
+        public void Select(int start, int length) {
+            m_AlgoService.Select(start, length);
         }
         
         /// <summary>

@@ -9,24 +9,24 @@ namespace DocuFreezer.Visitors
     /// in characters of that text), selecting, replacing and grouping changes into one undo step.
     /// Database.CreatorService adapts a RichTextBox.
     /// </summary>
-    public interface AdvisorVisitor
+    public interface IEditor
     {
         string Text { get; }
         /// <summary>Start of the selection.</summary>
-        int StartAdapter();
+        int SelectionStart();
         /// <summary>Length of the selection.</summary>
-        int InsertAdapter();
+        int SelectionLength();
         /// <summary>Begins a change.</summary>
-        void PostAdapter();
+        void BeginChange();
         /// <summary>Ends a change.</summary>
-        void QueryAdapter();
+        void EndChange();
         /// <summary>Selects (and shows) length characters from start.</summary>
-        void ComputeAdapter(int start, int length);
+        void Select(int start, int length);
         void Replace(int start, int length, string ReplaceWith);
     }
 
     /// <summary>
-    /// Find and replace over an editor's text (AdvisorVisitor): the text to find and its
+    /// Find and replace over an editor's text (IEditor): the text to find and its
     /// replacement, case sensitivity and direction. InterpreterVisitor adds the window and the
     /// commands.
     /// </summary>
@@ -36,7 +36,7 @@ namespace DocuFreezer.Visitors
         public string ReplacementText = "";
         public bool CaseSensitive;
         public bool SearchUp;
-        public AdvisorVisitor CurrentEditor;
+        public IEditor CurrentEditor;
 
         private StringComparison Comparison
         {
@@ -54,7 +54,7 @@ namespace DocuFreezer.Visitors
             if (CurrentEditor == null || TextToFind.IsNullOrEmpty())
                 return false;
             string text = CurrentEditor.Text ?? "";
-            int start = CurrentEditor.StartAdapter(), length = CurrentEditor.InsertAdapter();
+            int start = CurrentEditor.SelectionStart(), length = CurrentEditor.SelectionLength();
             int found;
             if (SearchUp != invertDirection)
             {
@@ -70,7 +70,7 @@ namespace DocuFreezer.Visitors
             }
             if (found < 0)
                 return false;
-            CurrentEditor.ComputeAdapter(found, TextToFind.Length);
+            CurrentEditor.Select(found, TextToFind.Length);
             return true;
         }
 
@@ -80,13 +80,13 @@ namespace DocuFreezer.Visitors
             TakeDialogTexts();
             if (CurrentEditor == null || TextToFind.IsNullOrEmpty())
                 return;
-            int start = CurrentEditor.StartAdapter(), length = CurrentEditor.InsertAdapter();
+            int start = CurrentEditor.SelectionStart(), length = CurrentEditor.SelectionLength();
             string text = CurrentEditor.Text ?? "";
             if (length == TextToFind.Length && start + length <= text.Length &&
                 string.Compare(text, start, TextToFind, 0, length, Comparison) == 0)
             {
                 CurrentEditor.Replace(start, length, ReplacementText ?? "");
-                CurrentEditor.ComputeAdapter(start, (ReplacementText ?? "").Length);
+                CurrentEditor.Select(start, (ReplacementText ?? "").Length);
             }
             FindNext(false);
         }
@@ -101,7 +101,7 @@ namespace DocuFreezer.Visitors
             if (CurrentEditor == null || TextToFind.IsNullOrEmpty() || (askBefore && !ConfirmReplaceAll()))
                 return 0;
             int count = 0;
-            CurrentEditor.PostAdapter();
+            CurrentEditor.BeginChange();
             try
             {
                 string replacement = ReplacementText ?? "";
@@ -118,7 +118,7 @@ namespace DocuFreezer.Visitors
             }
             finally
             {
-                CurrentEditor.QueryAdapter();
+                CurrentEditor.EndChange();
             }
             return count;
         }
