@@ -27,4 +27,3 @@ global using MethodService = DocuFreezer.Structs.EditIniFileDialog;
 global using MethodContainerList = DocuFreezer.Lists.AboutDialog;
 global using Observer = DocuFreezer.Shared.ActivationWizard_StartPage;
 global using AttributeService = DocuFreezer.Pages.EditIniSetting;
-global using FindReplaceMgr = DocuFreezer.Visitors.InterpreterVisitor;

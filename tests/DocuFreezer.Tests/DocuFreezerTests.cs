@@ -36,7 +36,7 @@ class TestDescriptorService : DescriptorService
     public IniFile Job => Sent.Last(q => q.HasValue("Query", "Verb"));
 }
 
-/// <summary>An editor over a string, in place of the INI editor's RichTextBox (CreatorService).</summary>
+/// <summary>An editor over a string, in place of the INI editor's RichTextBox (RichTextBoxAdapter).</summary>
 class StringEditor : IEditor
 {
     public string Text { get; private set; }

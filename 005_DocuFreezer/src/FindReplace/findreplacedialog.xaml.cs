@@ -4,6 +4,7 @@ namespace FindReplace
     using System.Windows.Controls;
     using System.Windows;
     using System.Windows.Input;
+    using DocuFreezer.Visitors;
 
     /// <summary>
     /// Interaction logic for FindReplaceDialog.xaml

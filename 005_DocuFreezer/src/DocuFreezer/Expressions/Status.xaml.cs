@@ -744,7 +744,7 @@ namespace DocuFreezer.Expressions
             value.SetWindowStyle(db, WindowChrome_Style.WindowKind.Dialog);
 
             // Windows opened from the editor get child-dialog chrome through CallService.
-            db._StructService.m_IssuerService = new InterpreterVisitor.SetterComparator(CallService);
+            db._StructService.m_IssuerService = new FindReplaceMgr.SetterComparator(CallService);
 
             product.Save();
 
@@ -818,7 +818,7 @@ namespace DocuFreezer.Expressions
                 var res = new MethodService(product.FilePath) {Owner = this};
                 value.SetWindowStyle(res, WindowChrome_Style.WindowKind.Dialog);
 
-                res._StructService.m_IssuerService = new InterpreterVisitor.SetterComparator(LoginService);
+                res._StructService.m_IssuerService = new FindReplaceMgr.SetterComparator(LoginService);
 
                 product.Save();
 

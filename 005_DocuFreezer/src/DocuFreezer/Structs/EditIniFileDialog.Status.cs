@@ -6,7 +6,7 @@ namespace DocuFreezer.Structs
     public partial class EditIniFileDialog
     {
         /// <summary>The editor's find and replace.</summary>
-        public InterpreterVisitor _StructService
+        public FindReplaceMgr _StructService
         {
             get { return _FindReplace; }
         }

@@ -32,7 +32,7 @@ namespace DocuFreezer.Structs
 
       _FindReplace.ShowSearchIn = false;
       _FindReplace.OwnerWindow = this;
-      _FindReplace.CurrentEditor = new CreatorService(Text_edt);
+      _FindReplace.CurrentEditor = new RichTextBoxAdapter(Text_edt);
       CommandBindings.Add(new CommandBinding(ApplicationCommands.Find, Find_Executed));
       CommandBindings.Add(_FindReplace.ExcludeSystem());
       CommandBindings.Add(_FindReplace.AwakeSystem());
@@ -106,7 +106,7 @@ namespace DocuFreezer.Structs
       _Saved = value;
     }
 
-    public InterpreterVisitor _FindReplace = new InterpreterVisitor();
+    public FindReplaceMgr _FindReplace = new FindReplaceMgr();
 
     void Cancel_btn_Click(object sender, RoutedEventArgs e)
     {

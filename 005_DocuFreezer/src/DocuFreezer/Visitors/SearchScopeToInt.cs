@@ -8,14 +8,14 @@ namespace DocuFreezer.Visitors {
     /// <summary>
     /// Binds the enum as its int value. Unboxing fails unless the underlying type is int.
     /// </summary>
-    public class ExporterVisitor : System.Windows.Data.IValueConverter {
+    public class SearchScopeToInt : System.Windows.Data.IValueConverter {
 
         object System.Windows.Data.IValueConverter.Convert(object def, System.Type vis, object cont, System.Globalization.CultureInfo last3) {
             return (int)def;
         }
         
         object System.Windows.Data.IValueConverter.ConvertBack(object info, System.Type vis, object definition, System.Globalization.CultureInfo setup) {
-            return (DocuFreezer.Visitors.InterpreterVisitor.SearchScope)info;
+            return (DocuFreezer.Visitors.FindReplaceMgr.SearchScope)info;
         }
     }
 }

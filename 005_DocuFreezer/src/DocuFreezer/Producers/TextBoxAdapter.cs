@@ -4,11 +4,11 @@ namespace DocuFreezer.Producers {
     /// Adapts a plain TextBox for find-and-replace. Offsets and lengths are character indexes into
     /// Text.
     /// </summary>
-    public class SetterService : DocuFreezer.Visitors.IEditor {
+    public class TextBoxAdapter : DocuFreezer.Visitors.IEditor {
         
         private System.Windows.Controls.TextBox m_AlgoService;
         
-        public SetterService(System.Windows.Controls.TextBox textBox) {
+        public TextBoxAdapter(System.Windows.Controls.TextBox textBox) {
             m_AlgoService = textBox;
         }
         

@@ -8,14 +8,14 @@ namespace DocuFreezer.Producers {
     /// <summary>
     /// Picks the find-and-replace adapter for the bound control. Any other control type gives null.
     /// </summary>
-    public class RegService : System.Windows.Data.IValueConverter {
+    public class IEditorConverter : System.Windows.Data.IValueConverter {
         
         object System.Windows.Data.IValueConverter.Convert(object def, System.Type selection, object cont, System.Globalization.CultureInfo key3) {
             if (def is TextBox) {
-                return new SetterService(def as TextBox);
+                return new TextBoxAdapter(def as TextBox);
             }
             if (def is RichTextBox) {
-                return new CreatorService(def as RichTextBox);
+                return new RichTextBoxAdapter(def as RichTextBox);
             }
             return null;
         }

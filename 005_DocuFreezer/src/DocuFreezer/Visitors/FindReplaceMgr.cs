@@ -7,7 +7,7 @@ namespace DocuFreezer.Visitors
     /// <summary>
     /// An editor that find and replace work on: its plain text, the selection (start and length,
     /// in characters of that text), selecting, replacing and grouping changes into one undo step.
-    /// Database.CreatorService adapts a RichTextBox.
+    /// Database.RichTextBoxAdapter adapts a RichTextBox.
     /// </summary>
     public interface IEditor
     {
@@ -27,7 +27,7 @@ namespace DocuFreezer.Visitors
 
     /// <summary>
     /// Find and replace over an editor's text (IEditor): the text to find and its
-    /// replacement, case sensitivity and direction. InterpreterVisitor adds the window and the
+    /// replacement, case sensitivity and direction. FindReplaceMgr adds the window and the
     /// commands.
     /// </summary>
     public class EditorSearch
@@ -139,7 +139,7 @@ namespace DocuFreezer.Visitors
     /// Find and replace in an editor (the INI editor's text) with its find/replace window
     /// (FindReplace.FindReplaceDialog) and the commands that open it or find the next match.
     /// </summary>
-    public class InterpreterVisitor : EditorSearch
+    public class FindReplaceMgr : EditorSearch
     {
         /// <summary>Called with each window this opens (e.g. to give it the program's frame).</summary>
         public delegate void SetterComparator(Window window);
@@ -177,7 +177,7 @@ namespace DocuFreezer.Visitors
         /// <summary>F3 finds the next match (Shift+F3 the previous one).</summary>
         public CommandBinding ExcludeSystem()
         {
-            var findNext = new RoutedCommand("FindNext", typeof(InterpreterVisitor));
+            var findNext = new RoutedCommand("FindNext", typeof(FindReplaceMgr));
             findNext.InputGestures.Add(new KeyGesture(Key.F3));
             findNext.InputGestures.Add(new KeyGesture(Key.F3, ModifierKeys.Shift));
             return new CommandBinding(findNext, (s, e) => FindNext(Keyboard.Modifiers == ModifierKeys.Shift));

@@ -4,13 +4,13 @@ namespace DocuFreezer.Database {
     /// Adapts a RichTextBox for find-and-replace. Offsets count characters of the document's plain
     /// text, not TextPointer symbols.
     /// </summary>
-    public class CreatorService : DocuFreezer.Visitors.IEditor {
+    public class RichTextBoxAdapter : DocuFreezer.Visitors.IEditor {
         
         private System.Windows.Controls.RichTextBox m_ValService;
         
         private System.Windows.Documents.TextRange _SchemaService;
         
-        public CreatorService(System.Windows.Controls.RichTextBox def) {
+        public RichTextBoxAdapter(System.Windows.Controls.RichTextBox def) {
             m_ValService = def;
         }
         
