@@ -34,8 +34,8 @@ namespace DocuFreezer.Structs
       _FindReplace.OwnerWindow = this;
       _FindReplace.CurrentEditor = new RichTextBoxAdapter(Text_edt);
       CommandBindings.Add(new CommandBinding(ApplicationCommands.Find, Find_Executed));
-      CommandBindings.Add(_FindReplace.ExcludeSystem());
-      CommandBindings.Add(_FindReplace.AwakeSystem());
+      CommandBindings.Add(_FindReplace.FindNextBinding());
+      CommandBindings.Add(_FindReplace.ReplaceBinding());
     }
 
     void Window_Loaded(object sender, RoutedEventArgs e)
@@ -117,7 +117,7 @@ namespace DocuFreezer.Structs
     {
       // Re-docks the search window before showing it, in case no move or resize event has run yet.
       UpdateSearchWindowPosition();
-      _FindReplace.DefineSystem();
+      _FindReplace.ShowAsFind();
     }
   }
 }

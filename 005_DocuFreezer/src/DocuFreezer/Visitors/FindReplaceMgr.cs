@@ -163,7 +163,7 @@ namespace DocuFreezer.Visitors
         }
 
         /// <summary>Opens the find window.</summary>
-        public void DefineSystem()
+        public void ShowAsFind()
         {
             ShowDialogWindow(false);
         }
@@ -175,7 +175,7 @@ namespace DocuFreezer.Visitors
         }
 
         /// <summary>F3 finds the next match (Shift+F3 the previous one).</summary>
-        public CommandBinding ExcludeSystem()
+        public CommandBinding FindNextBinding()
         {
             var findNext = new RoutedCommand("FindNext", typeof(FindReplaceMgr));
             findNext.InputGestures.Add(new KeyGesture(Key.F3));
@@ -184,7 +184,7 @@ namespace DocuFreezer.Visitors
         }
 
         /// <summary>Ctrl+H opens the replace page.</summary>
-        public CommandBinding AwakeSystem()
+        public CommandBinding ReplaceBinding()
         {
             return new CommandBinding(ApplicationCommands.Replace, (s, e) => ShowAsReplace());
         }
