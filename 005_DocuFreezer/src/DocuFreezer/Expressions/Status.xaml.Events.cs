@@ -672,7 +672,7 @@ namespace DocuFreezer.Expressions
                     if (added > 0)
                     {
                         PushService();
-                        ((IXLogger) m_Reader).Info(String.Format("DnD-Outlook:Loaded {0} file(s) to the list", added));
+                        m_Reader.Info(String.Format("DnD-Outlook:Loaded {0} file(s) to the list", added));
                     }
                 }
 

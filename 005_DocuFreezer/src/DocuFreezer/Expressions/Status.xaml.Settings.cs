@@ -121,12 +121,12 @@ namespace DocuFreezer.Expressions
                     // Failed to connect webfile, but ok
 
                     var pos = ((XmlLogger) m_Reader).RedirectOutputTo(((XmlLogger)m_Reader).NewRec_Error("Get webfile Error"));
-                    ((IXLogger)m_Reader).Error(error);
+                    m_Reader.Error(error);
                     ((XmlLogger)m_Reader).RestoreOutput(pos);
                     return false;
                 }
 
-                ((IXLogger)m_Reader).Ok("Check for updates: webfile downloaded");
+                m_Reader.Ok("Check for updates: webfile downloaded");
 
                 if (newer == null)
                 {
@@ -353,24 +353,24 @@ namespace DocuFreezer.Expressions
             {
                 this.Dispatcher.BeginInvoke(new Action(service.VisitMerchant), DispatcherPriority.ContextIdle);
 
-                ((IXLogger)m_Reader).Info(
+                m_Reader.Info(
                     String.Format("{0} file(s) attempt to load. Successfully loaded {1} file(s)",
                                   service.resolverComparator.serviceComparator, service.resolverComparator.comparatorComparator));
 
                 if (service.resolverComparator.m_ContainerComparator > 0)
-                    ((IXLogger)m_Reader).Warning(
+                    m_Reader.Warning(
                         String.Format("{0} file(s) are not found",
                                       service.resolverComparator.m_ContainerComparator));
 
                 int badCount = service.resolverComparator.serviceComparator -
                                (service.resolverComparator.comparatorComparator + service.resolverComparator.m_ContainerComparator);
 
-                if (badCount > 0) ((IXLogger)m_Reader).Warning(String.Format("{0} file(s) not loaded",badCount));
+                if (badCount > 0) m_Reader.Warning(String.Format("{0} file(s) not loaded",badCount));
             }
 
             else
             {
-                ((IXLogger)m_Reader).Ok(String.Format("{0} file(s) successfully loaded",
+                m_Reader.Ok(String.Format("{0} file(s) successfully loaded",
                                                       service.resolverComparator.comparatorComparator));
             }
 
@@ -869,7 +869,7 @@ namespace DocuFreezer.Expressions
             //
             if (okFileCount > 0 && !String.IsNullOrEmpty(_Token))
             {
-                ((IXLogger) m_Reader).Info("Run post convert action: " + _Token);
+                m_Reader.Info("Run post convert action: " + _Token);
                 // Each file goes as a CollageFiles query with TIFF output into OutFolder.
                 // BuildMode 0 in the section stops after the first file.
                 int ext = 1;
@@ -890,13 +890,13 @@ namespace DocuFreezer.Expressions
 
                     if (costNum == ERetcode.Ok)
                     {
-                        ((IXLogger) m_Reader).Info(_Token + " " + file);
-                        ((IXLogger) m_Reader).Ok(" Ok ");
+                        m_Reader.Info(_Token + " " + file);
+                        m_Reader.Ok(" Ok ");
                     }
 
                     else
                     {
-                        ((IXLogger) m_Reader).Error(_Token + " " + file + " error=" + Func.GetErrorCodeString(costNum));
+                        m_Reader.Error(_Token + " " + file + " error=" + Func.GetErrorCodeString(costNum));
                     }
 
                     if (iniFile.GetInt("Query", "BuildMode", 0, 0) == 0)
@@ -1044,7 +1044,7 @@ namespace DocuFreezer.Expressions
                 bool retry;
                 do
                 {
-                    ((IXLogger) m_Reader).GetPos(ref task.producer, ref task.interpreter);
+                    m_Reader.GetPos(ref task.producer, ref task.interpreter);
 
                     if (ValidateStatus(task))
                     {
@@ -1072,7 +1072,7 @@ namespace DocuFreezer.Expressions
                     }
 
                     // the conversion progress
-                    ((IXLogger) m_Reader).GetPos(ref task.m_Param, ref task.interpreter);
+                    m_Reader.GetPos(ref task.m_Param, ref task.interpreter);
 
                     // retry with a password if one was entered
                     ChangeStatus(task, out retry);
@@ -1137,7 +1137,7 @@ namespace DocuFreezer.Expressions
                                 return true;
 
                             default:
-                                ((IXLogger) m_Reader).Error("File \"" + task.ConcatProccesor() + "\" not found");
+                                m_Reader.Error("File \"" + task.ConcatProccesor() + "\" not found");
                                 task._Decorator = ERetcode.FileNotFound;
                                 return false;
                         }
@@ -1230,7 +1230,7 @@ namespace DocuFreezer.Expressions
             {
                 if (!Func.FolderExists(param2) && !Func.CreateFolder(param2))
                 {
-                    ((IXLogger)m_Reader).Error(String.Format("({0}) Can't create output folder: \"{1}\"\n", @field, param2));
+                    m_Reader.Error(String.Format("({0}) Can't create output folder: \"{1}\"\n", @field, param2));
                     return ERetcode.CantCreateOutputFolder;
                 }
             }
@@ -1243,7 +1243,7 @@ namespace DocuFreezer.Expressions
                     case TaskInvoker.PostProcessFilesAction.Copy:
                         if (!Func.CopyFile(t.ConcatProccesor(), LongPath.Combine(param2, LongPath.GetFileName(t.ConcatProccesor())), Func.CopyFileMode.Rename))
                         {
-                            ((IXLogger)m_Reader).Error("Error copy \"" + t.ConcatProccesor() + "\" to \"" + param2 + "\"\n");
+                            m_Reader.Error("Error copy \"" + t.ConcatProccesor() + "\" to \"" + param2 + "\"\n");
                             errCount++;
                         }
 
@@ -1266,7 +1266,7 @@ namespace DocuFreezer.Expressions
                                               )
                              ))
                         {
-                            ((IXLogger)m_Reader).Error("Error move \"" + t.ConcatProccesor() + "\" to \"" + param2 + "\"\n");
+                            m_Reader.Error("Error move \"" + t.ConcatProccesor() + "\" to \"" + param2 + "\"\n");
                             errCount++;
                         }
 
@@ -1279,7 +1279,7 @@ namespace DocuFreezer.Expressions
                     case TaskInvoker.PostProcessFilesAction.Delete:
                         if (!Func.DeleteFile(t.ConcatProccesor()))
                         {
-                            ((IXLogger)m_Reader).Error("Error delete \"" + t.ConcatProccesor() + "\"\n");
+                            m_Reader.Error("Error delete \"" + t.ConcatProccesor() + "\"\n");
                             errCount++;
                         }
 
@@ -1293,12 +1293,12 @@ namespace DocuFreezer.Expressions
 
             if (okCount > 0 && errCount == 0)
             {
-                ((IXLogger)m_Reader).Ok(String.Format("{0} ({1}): {2} files processed\n", last, @field, okCount));
+                m_Reader.Ok(String.Format("{0} ({1}): {2} files processed\n", last, @field, okCount));
             }
 
             else if (errCount > 0)
             {
-                ((IXLogger)m_Reader).Error(String.Format("{0} ({1}): {2} files processed, {3} failed\n", new object[]{last, @field, okCount, errCount}));
+                m_Reader.Error(String.Format("{0} ({1}): {2} files processed, {3} failed\n", new object[]{last, @field, okCount, errCount}));
             }
             return ERetcode.Ok;
         }

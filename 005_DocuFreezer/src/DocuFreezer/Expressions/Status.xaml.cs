@@ -419,8 +419,8 @@ namespace DocuFreezer.Expressions
             try
             {
                 ((XmlLogger) m_Reader).RestoreOutput(null, "e");
-                ((IXLogger) m_Reader).Warning("\nAbnormal exit\n");
-                ((IXLogger) m_Reader).Fatal(key);
+                m_Reader.Warning("\nAbnormal exit\n");
+                m_Reader.Fatal(key);
                 _Task.Cleanup();
                 m_Reader.SelectProccesor();
             }
@@ -554,7 +554,7 @@ namespace DocuFreezer.Expressions
                 {
                     PushService();
 
-                    ((IXLogger) m_Reader).Info(String.Format("FilesFromClipboard:Loaded {0} file(s) to the list\n", added));
+                    m_Reader.Info(String.Format("FilesFromClipboard:Loaded {0} file(s) to the list\n", added));
                 }
             }
         }
@@ -611,7 +611,7 @@ namespace DocuFreezer.Expressions
                 FileList.ScrollIntoView(FileList.Items[FileList.Items.Count - 1]);
                 ChangeService(PointTrackingMode.Idle);
 
-                ((IXLogger) m_Reader).Info(String.Format("AddFiles:Loaded {0} file(s) to the list", added));
+                m_Reader.Info(String.Format("AddFiles:Loaded {0} file(s) to the list", added));
             }
         }
 
@@ -656,7 +656,7 @@ namespace DocuFreezer.Expressions
                 {
                     PushService();
 
-                    ((IXLogger) m_Reader).Info(String.Format("AddFolder:Loaded {0} file(s) to the list", added));
+                    m_Reader.Info(String.Format("AddFolder:Loaded {0} file(s) to the list", added));
                 }
             }
         }
@@ -1007,7 +1007,7 @@ namespace DocuFreezer.Expressions
                     path = Func.GetUniqueFilepath(_Task.TempFolderPath, "log-part", "xml");
                     // producer and m_Param are the log positions that ListStatus records before
                     // and after converting this item.
-                    if ((ERetcode)((IXLogger) m_Reader).GetPart(task.producer, task.m_Param, task.interpreter, path) == ERetcode.Ok)
+                    if ((ERetcode)m_Reader.GetPart(task.producer, task.m_Param, task.interpreter, path) == ERetcode.Ok)
                     {
                         new AlgoValueDic("View error details") {Owner = this}.CalcSingleton(path);
                     }

@@ -69,7 +69,7 @@ namespace DocuFreezer.Mocks {
                         var ex = e.ExceptionObject as Exception;
                         if (ex != null)
                         {
-                            ((IXLogger)_ProductService).Error(ex.ToString());
+                            _ProductService.Error(ex.ToString());
                         }
                     }
                     _ProductService.RestoreOutput(log, null);
