@@ -636,7 +636,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                     ' ExtractEmbeddedFilesInternal does not apply this filter, only the
                     ' include and exclude masks.
                     If ext = ".joboptions" OrElse _
-                            ext = ".xml" Then  ' fb#20303
+                            ext = ".xml" Then
                         Continue For
                     End If
                     ' The size reported is the length of the data after decompression.
@@ -1059,7 +1059,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                     Dim objDstPassword As Object = dataExchange.SaveSettings.sDstPassword
                     ' "{*SrcPwd}", compared ignoring case, reuses the password that opened the
                     ' source. The result is Nothing when the source opened without one.
-                    If String.Compare(CStr(objDstPassword), "{*SrcPwd}", True) = 0 Then objDstPassword = m_sSrcPwdValue ' fb#42055
+                    If String.Compare(CStr(objDstPassword), "{*SrcPwd}", True) = 0 Then objDstPassword = m_sSrcPwdValue
 
                     If CCommon.GenerateFilePath(pcPDF, m_sLogFilePath, dataExchange.mw, sFileNane, 218) Then
                         If dataExchange.SaveSettings.nPDFType = ITaskProc.PDFType.pdfa Then
@@ -1645,7 +1645,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
             'USER WATERMARKS OUT print page
             DrawInPrintWatermarks(ev.Graphics, m_PRN_nActualPageNum, CInt(m_PRN_abcDoc.PageCount), m_sSrcFilePath, m_PrintSettings.printInWatermarks, tfr, m_MacrosWrapper0, prpoMyprpo, True, m_sLogFilePath)
 
-            ' Issue #18773 || Watermarks can be configured separately for each printer.
+            ' Watermarks can be configured separately for each printer.
             If m_PrintSettings.bDisplayPrintArea Then
                 .DrawRectangle(New Pen(Color.Blue), sfr.X, sfr.Y, sfr.Width, sfr.Height)  ' in pnt
                 ' Draw paper bounds
@@ -1735,7 +1735,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
         Dim bDrawAnnotations As Object = m_LoadingSettings.GetValue("PDF.DrawAnnotations")
 
         'Add frame rectangle
-        ' Issue #18773 || Watermarks can be configured separately for each printer.
+        ' Watermarks can be configured separately for each printer.
         Dim cv As Color = dataExchange.PrintSettings.PagesCollage.sbFrameRectBrush.Color
 
         ' Iterate pages, before this get real pages quantity
@@ -2168,7 +2168,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                 ' Next Page
             Next
 
-            newDoc.SaveOptions.SaveQuality = 100   ' temorary fw#33722
+            newDoc.SaveOptions.SaveQuality = 100   ' temporary
 
             newDoc.SaveOptions.EmbeddedGraphics = WebSupergoo.ABCpdf10.XSaveOptions.EmbeddedGraphicsType.Embedded
             ' If option is enabled then it means "Substitude not embedded fonts"
@@ -2383,7 +2383,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
         Dim sDstPassword As String = dataExchange.sDstPassword
         ' Same "{*SrcPwd}" rule as in ConvertFileInternal: the output is protected with the
         ' password that opened the source, if any.
-        If String.Compare(sDstPassword, "{*SrcPwd}", True) = 0 Then sDstPassword = m_sSrcPwdValue ' fb#42055
+        If String.Compare(sDstPassword, "{*SrcPwd}", True) = 0 Then sDstPassword = m_sSrcPwdValue
         Dim sFileNane As String = Nothing
         ' If no output path can be generated, the result stays unknown_error and nothing is
         ' listed.
