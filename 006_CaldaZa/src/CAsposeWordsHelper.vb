@@ -87,19 +87,19 @@ Partial Public Class CAsposeWordsHelper
 			myDoc = New Aspose.Words.Document(sFile, loadOptions)
 		Catch objException As Aspose.Words.IncorrectPasswordException
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CAsposeWordsHelper.OpenEncriptedFileHelper('" & sFile & "') throws an exception: '" & objException.Message & "'")
-			Return &H49507377&
+			Return Utils.RC.IncorrectPassword
 		Catch objException As Aspose.Words.FileCorruptedException
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CAsposeWordsHelper.OpenEncriptedFileHelper('" & sFile & "') throws an exception: '" & objException.Message & "'")
-			Return &H42614446&
+			Return Utils.RC.BadDocumentFile
 		Catch objException As Aspose.Words.UnsupportedFileFormatException
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CAsposeWordsHelper.OpenEncriptedFileHelper('" & sFile & "') throws an exception: '" & objException.Message & "'")
-			Return &H55734654&
+			Return Utils.RC.UnsupportedFileType
 		Catch objException As Aspose.Words.DocumentReaderPluginLoadException
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CAsposeWordsHelper.OpenEncriptedFileHelper('" & sFile & "') throws an exception: '" & objException.Message & "'")
-			Return &H556E7346&
+			Return Utils.RC.UnsupportedFeature
 		Catch objException As Exception
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CAsposeWordsHelper.OpenEncriptedFileHelper('" & sFile & "') throws an exception: '" & objException.Message & "'")
-			Return &H464C4661&
+			Return Utils.RC.FileLoadingFailed
 		End Try
 		' Failures from here on are only logged; the document counts as opened and 0 is still
 		' returned.
@@ -120,7 +120,7 @@ Partial Public Class CAsposeWordsHelper
 		Catch objException As Exception
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CAsposeWordsHelper.OpenEncriptedFileHelper('" & sFile & "') throws an exception: '" & objException.Message & "'")
 		End Try
-		Return 0
+		Return Utils.RC.Ok
 	End Function
 
 	Private Function OpenEncriptedFile(ByVal sFile As String, ByVal saPassword As HashSet(Of String), ByRef myDoc As Object) As Utils.RC
@@ -128,7 +128,7 @@ Partial Public Class CAsposeWordsHelper
 		If IsNothing(saPassword) OrElse Not saPassword.Any() Then
 			Return OpenEncriptedFileHelper(sFile, Nothing, myDoc)
 		End If
-		Dim rcRes As Utils.RC = &H55457272&
+		Dim rcRes As Utils.RC = Utils.RC.UndefinedError
 		For Each sPassword As String In saPassword
 			' An empty entry in the set is tried as no password.
 			sPassword = If(String.IsNullOrEmpty(sPassword), Nothing, sPassword)
@@ -136,7 +136,7 @@ Partial Public Class CAsposeWordsHelper
 			' Only a wrong-password result moves on to the next password. Success or any other
 			' failure ends the loop. If every password is wrong, the last wrong-password code
 			' is returned. HashSet gives no defined order for the tries.
-			If &H49507377& <> rcRes Then
+			If Utils.RC.IncorrectPassword <> rcRes Then
 				Return rcRes
 			End If
 		Next
@@ -195,7 +195,7 @@ Partial Public Class CAsposeWordsHelper
 		Dim myDoc As Object = Nothing
 		SetLicense()
 		Dim rc As Utils.RC = OpenFile(dataExchange.sFile, dataExchange.saPassword, myDoc)
-		If 0 <> rc Then
+		If Utils.RC.Ok <> rc Then
 			Return rc
 		End If
 		m_cbData = New ITaskProc.CDataCallback()
@@ -225,7 +225,7 @@ Partial Public Class CAsposeWordsHelper
 			End If
 			' If the start notice returns False, processing is abandoned before fpf runs.
 			If Not StartGrainCallback(m_Callback, m_cbData, 0) Then
-				Return &H41627274&
+				Return Utils.RC.UserAbort
 			End If
 			rc = fpf(myDoc, dataExchange)
 		End Using
@@ -282,18 +282,18 @@ Partial Public Class CAsposeWordsHelper
 		' stay counted.
 		dataExchange.nPrintedPages = 0
 		CLogging.SpannedMsgToLog(m_sLogFilePath, "CAsposeWordsHelper.PrintFileInternal() entry")
-		Dim rcRes As Utils.RC = &H50726E45&
+		Dim rcRes As Utils.RC = Utils.RC.PrintError
 		If dataExchange.PrintSettings.nCopies < 1 Then
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal() failed: m_nCopiesToPrint = " & dataExchange.PrintSettings.nCopies)
-			Return &H496E7650&
+			Return Utils.RC.InvalidParameter
 		End If
 		If String.IsNullOrEmpty(dataExchange.PrintSettings.sPrinterName) Then
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFileInternal() failed: Invalid printer name")
-			Return &H496E7650&
+			Return Utils.RC.InvalidParameter
 		End If
 		' An empty page range returns its own code and prints nothing.
 		If String.IsNullOrEmpty(dataExchange.PrintSettings.sPageRange) Then
-			Return &H456D7452&
+			Return Utils.RC.EmptyRange
 		End If
 		Try
 			Dim printerSettings = New Printing.PrinterSettings() With
@@ -366,20 +366,20 @@ Partial Public Class CAsposeWordsHelper
 					dataExchange.nPrintedPages += (printerSettings.ToPage - printerSettings.FromPage + 1) * printerSettings.Copies
 				Next
 			End If
-			rcRes = 0
+			rcRes = Utils.RC.Ok
 		Catch objException As Exception
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CAsposeWordsHelper.PrintFileInternal('" + dataExchange.sFile + "') throws an exception: '" + objException.Message + "'")
-			rcRes = &H50726E45&
+			rcRes = Utils.RC.PrintError
 		End Try
 		Return rcRes
 	End Function
 
 	Private Function CalculateTotalPagesQuantityInternal(ByRef myDoc As Object, ByRef dataExchange As ITaskProc.GetInfo_DataExchange) As Utils.RC
 		CLogging.SpannedMsgToLog(m_sLogFilePath, "CAsposeWordsHelper.CalculateTotalPagesQuantity() entry")
-		Dim rcRes As Utils.RC = &H1&
+		Dim rcRes As Utils.RC = Utils.RC.Error
 		Try
 			dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(CType(myDoc.PageCount, Integer), dataExchange.sPageRange, 1, False)
-			rcRes = 0
+			rcRes = Utils.RC.Ok
 		Catch objException As Exception
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CAsposeWordsHelper.CalculateTotalPagesQuantity('" + dataExchange.sFile + "') throws an exception: '" + objException.Message + "'")
 		End Try
@@ -400,10 +400,10 @@ Partial Public Class CAsposeWordsHelper
 			Next
 		Catch e As Exception
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "GetDocumentIdMetadata(): failed! Exception message: " & e.Message)
-			Return &H5341466C&
+			Return Utils.RC.SomeActionsFailed
 		End Try
 		If String.IsNullOrEmpty(sSharePointRecId) Then
-			Return &H494E466E&
+			Return Utils.RC.ItemNotFound
 		End If
 		' Replaces any existing metadata list with the single found ID.
 		dataExchange.metadataList = New List(Of ITaskProc.FileMetadataBase)() From
@@ -419,7 +419,7 @@ Partial Public Class CAsposeWordsHelper
 				}
 			}
 		}
-		Return 0
+		Return Utils.RC.Ok
 	End Function
 
 	''' <summary>
@@ -515,8 +515,8 @@ Partial Public Class CAsposeWordsHelper
 				{
 					ITaskProc.EGetInfoMode.GetPages
 				}
-				Return 0
+				Return Utils.RC.Ok
 		End Select
-		Return &H556E7346&
+		Return Utils.RC.UnsupportedFeature
 	End Function
 End Class

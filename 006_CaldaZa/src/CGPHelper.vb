@@ -47,7 +47,7 @@ Partial Friend Class CGPHelper
     Public Overrides Function PrintFile(ByRef dataExchange As ITaskProc.Print_DataExchange,
                                         ls As ITaskProc.CLoadingSettings) As Utils.RC
         m_LoadingSettings = ls
-        Return CType(1433301830UI, Utils.RC)
+        Return Utils.RC.UnsupportedFeature
     End Function
 
     ''' <summary>
@@ -112,7 +112,7 @@ Partial Friend Class CGPHelper
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGPHelper.OpenFile('" & sFile & "') throws an exception: '" & ex.Message & "'")
         End Try
 
-        Return CType(1179403873UI, Utils.RC)
+        Return Utils.RC.FileLoadingFailed
     End Function
 
     ''' <summary>
@@ -393,7 +393,7 @@ Partial Friend Class CGPHelper
         Try
             If (dataTextAnno.sTemplate.IsNullOrEmpty) Then
                 CLogging.WarningMsgToLog(m_sLogFilePath, "GPHelper.Text of annotation is empty")
-                Return CType(0UI, Utils.RC)
+                Return Utils.RC.Ok
             End If
 
             ' Draw the text
@@ -421,7 +421,7 @@ Partial Friend Class CGPHelper
             CLogging.ErrorMsgToLog(m_sLogFilePath, $"CGPImageHelper.Page_AddTextAnnotaton('{macro.srcFilepath}') throws an exception: '" & ex.Message & "'")
         End Try
 
-        Return CType(1178814049UI, Utils.RC)
+        Return Utils.RC.FileConvertingFailed
     End Function
 
     ''' <summary>
@@ -433,7 +433,7 @@ Partial Friend Class CGPHelper
         Try
             If (dataTextWmrk.sTemplate.IsNullOrEmpty) Then
                 CLogging.WarningMsgToLog(m_sLogFilePath, "GPHelper.Text of watermark is empty")
-                Return CType(0UI, Utils.RC)
+                Return Utils.RC.Ok
             End If
 
             'One note: YOU **CAN'T** ADD BOTH TEXT AND IMAGE WATERMARKS IN ONE GP CALL!!!
@@ -459,7 +459,7 @@ Partial Friend Class CGPHelper
             CLogging.ErrorMsgToLog(m_sLogFilePath, $"CGPImageHelper.Page_AddTextWatermark('{macro.srcFilepath}') throws an exception: '" & ex.Message & "'")
         End Try
 
-        Return CType(1178814049UI, Utils.RC)
+        Return Utils.RC.FileConvertingFailed
     End Function
 
     ''' <summary>
@@ -475,7 +475,7 @@ Partial Friend Class CGPHelper
             If Not IsNothing(dataImageWmrk.PrepareWatermark) Then
                 Dim nRes As Boolean = dataImageWmrk.PrepareWatermark(dataImageWmrk, macro)
                 If Not nRes Then
-                    Return CType(1230467691UI, Utils.RC)
+                    Return Utils.RC.InvalidWatermark
                 End If
             End If
 
@@ -519,7 +519,7 @@ Partial Friend Class CGPHelper
             End If
         End Try
 
-        Return CType(1178814049UI, Utils.RC)
+        Return Utils.RC.FileConvertingFailed
     End Function
 
     ''' <summary>
@@ -595,7 +595,7 @@ Partial Friend Class CGPHelper
             CFileTools.RemoveFile(sFileName)
         End Try
 
-        Return CType(1178814049UI, Utils.RC)
+        Return Utils.RC.FileConvertingFailed
     End Function
 
     ''' <summary>
@@ -639,7 +639,7 @@ Partial Friend Class CGPHelper
                 Case Measurement.LengthUnit.Pixel
 
                 Case Else
-                    Return CType(1231976016UI, Utils.RC)
+                    Return Utils.RC.InvalidParameter
             End Select
 
             ' Margins that meet or overlap would leave no image. On a 1000 px wide image, 600
@@ -648,7 +648,7 @@ Partial Friend Class CGPHelper
                 'TP doesn't check this. I have to do it.
                 If ((left + right) >= nWidth) OrElse ((top + bottom) >= nHeight) Then
                     CLogging.ErrorMsgToLog(m_sLogFilePath, $"Invalid margins value: {left},{top},{right},{bottom} px. Image size is: {nWidth} x {nHeight} px")
-                    Return CType(1397706829UI, Utils.RC)
+                    Return Utils.RC.SizeOrPositionMismatch
                 End If
             End If
 
@@ -663,7 +663,7 @@ Partial Friend Class CGPHelper
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGPImageHelper.Page_CropSizeto() throws an exception: '" & ex.Message & "'")
         End Try
-        Return CType(1178814049UI, Utils.RC)
+        Return Utils.RC.FileConvertingFailed
     End Function
 
     Private Function Page_AutoCrop(ByRef gpImage As IntPtr, ByRef dataCrop As ITaskProc.CPageAutoCrop) As Utils.RC
@@ -676,7 +676,7 @@ Partial Friend Class CGPHelper
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGPImageHelper.Page_AutoCrop() throws an exception: '" & ex.Message & "'")
         End Try
-        Return CType(1178814049UI, Utils.RC)
+        Return Utils.RC.FileConvertingFailed
     End Function
 
     Private Function Page_Mirror(ByRef gpImage As IntPtr, ByRef dataMirror As ITaskProc.CPageMirror) As Utils.RC
@@ -688,7 +688,7 @@ Partial Friend Class CGPHelper
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGPImageHelper.Page_Mirror() throws an exception: '" & ex.Message & "'")
         End Try
-        Return CType(1178814049UI, Utils.RC)
+        Return Utils.RC.FileConvertingFailed
     End Function
 
     Private Function Page_Grayscale(ByRef gpImage As IntPtr, ByRef dataImageWmrk As ITaskProc.CPageGrayscale) As Utils.RC
@@ -697,7 +697,7 @@ Partial Friend Class CGPHelper
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGPImageHelper.Page_Grayscale() throws an exception: '" & ex.Message & "'")
         End Try
-        Return CType(1178814049UI, Utils.RC)
+        Return Utils.RC.FileConvertingFailed
     End Function
 
     Private Function Page_Sharpen(ByRef gpImage As IntPtr, ByRef dataSharpen As ITaskProc.CPageSharpen) As Utils.RC
@@ -711,7 +711,7 @@ Partial Friend Class CGPHelper
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGPImageHelper.Page_Sharpen() throws an exception: '" & ex.Message & "'")
         End Try
-        Return CType(1178814049UI, Utils.RC)
+        Return Utils.RC.FileConvertingFailed
     End Function
 
     Private Function Page_Levels(ByRef gpImage As IntPtr, ByRef dataLevels As ITaskProc.CPageLevels) As Utils.RC
@@ -720,7 +720,7 @@ Partial Friend Class CGPHelper
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGPImageHelper.Page_Levels() throws an exception: '" & ex.Message & "'")
         End Try
-        Return CType(1178814049UI, Utils.RC)
+        Return Utils.RC.FileConvertingFailed
     End Function
 
     Private Function Page_Contrast(ByRef gpImage As IntPtr, ByRef dataContrast As ITaskProc.CPageContrast) As Utils.RC
@@ -733,7 +733,7 @@ Partial Friend Class CGPHelper
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGPImageHelper.Page_Contrast() throws an exception: '" & ex.Message & "'")
         End Try
-        Return CType(1178814049UI, Utils.RC)
+        Return Utils.RC.FileConvertingFailed
     End Function
 
     Private Function Page_Gamma(ByRef gpImage As IntPtr, ByRef dataGamma As ITaskProc.CPageGamma) As Utils.RC
@@ -745,7 +745,7 @@ Partial Friend Class CGPHelper
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGPImageHelper.Page_Gamma() throws an exception: '" & ex.Message & "'")
         End Try
-        Return CType(1178814049UI, Utils.RC)
+        Return Utils.RC.FileConvertingFailed
     End Function
 
     Private Function Page_Brightness(ByRef gpImage As IntPtr, ByRef dataBrightness As ITaskProc.CPageBrightness) As Utils.RC
@@ -757,7 +757,7 @@ Partial Friend Class CGPHelper
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGPImageHelper.Page_Gamma() throws an exception: '" & ex.Message & "'")
         End Try
-        Return CType(1178814049UI, Utils.RC)
+        Return Utils.RC.FileConvertingFailed
     End Function
 
     Private Function Page_SmoothingNoise(ByRef gpImage As IntPtr, ByRef dataSmoothingNoise As ITaskProc.CPageSmoothingNoise) As Utils.RC
@@ -769,7 +769,7 @@ Partial Friend Class CGPHelper
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGPImageHelper.Page_SmoothingNoise() throws an exception: '" & ex.Message & "'")
         End Try
-        Return CType(1178814049UI, Utils.RC)
+        Return Utils.RC.FileConvertingFailed
     End Function
 
     Private Function Page_BinaryThreshold(ByRef gpImage As IntPtr, ByRef dataBinaryThreshold As ITaskProc.CPageBinaryThreshold) As Utils.RC
@@ -781,7 +781,7 @@ Partial Friend Class CGPHelper
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGPImageHelper.Page_BinaryThreshold() throws an exception: '" & ex.Message & "'")
         End Try
-        Return CType(1178814049UI, Utils.RC)
+        Return Utils.RC.FileConvertingFailed
     End Function
 
     ''' <summary>
@@ -794,7 +794,7 @@ Partial Friend Class CGPHelper
         Try
             'Note: 0 is not allowed
             If (dataRotate.nOrientation <> ITaskProc.EPageOrientation.Portrait) AndAlso (dataRotate.nOrientation <> ITaskProc.EPageOrientation.Landscape) Then
-                Return CType(0UI, Utils.RC)
+                Return Utils.RC.Ok
             End If
 
             'retrieve the image size (in pixels)
@@ -810,10 +810,10 @@ Partial Friend Class CGPHelper
             If (dataRotate.nOrientation = ITaskProc.EPageOrientation.Portrait) Then
                 'rotate portrait
                 If (nWidth >= nHeight) Then GoTo execute_rotate
-                Return CType(0UI, Utils.RC)
+                Return Utils.RC.Ok
             Else
                 'rotate landscape
-                If (nHeight < nWidth) Then Return CType(0UI, Utils.RC)
+                If (nHeight < nWidth) Then Return Utils.RC.Ok
             End If
 
 execute_rotate:
@@ -827,7 +827,7 @@ execute_rotate:
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGPImageHelper.Page_AutoRotate() throws an exception: '" & ex.Message & "'")
         End Try
-        Return CType(1178814049UI, Utils.RC)
+        Return Utils.RC.FileConvertingFailed
     End Function
 
     ''' <summary>
@@ -844,7 +844,7 @@ execute_rotate:
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGPImageHelper.Page_Rotate() throws an exception: '" & ex.Message & "'")
         End Try
-        Return CType(1178814049UI, Utils.RC)
+        Return Utils.RC.FileConvertingFailed
     End Function
 
     ''' <summary>
@@ -857,7 +857,7 @@ execute_rotate:
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGPImageHelper.Page_Resize() throws an exception: '" & ex.Message & "'")
         End Try
-        Return CType(1178814049UI, Utils.RC)
+        Return Utils.RC.FileConvertingFailed
     End Function
 
     ''' <summary>
@@ -881,7 +881,7 @@ execute_rotate:
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGPImageHelper.Page_Painter() throws an exception: '" & ex.Message & "'")
         End Try
-        Return CType(1178814049UI, Utils.RC)
+        Return Utils.RC.FileConvertingFailed
     End Function
 
     ''' <summary>
@@ -934,7 +934,7 @@ execute_rotate:
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGPImageHelper.CalculateTotalPagesQuantity('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
         End Try
 
-        Return CType(1430614642UI, Utils.RC)
+        Return Utils.RC.UndefinedError
     End Function
 
     ''' <summary>
@@ -956,7 +956,7 @@ execute_rotate:
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CGPImageHelper.GetInfo() throws an exception: '" & ex.Message & "'")
         End Try
-        Return CType(1430614642UI, Utils.RC)
+        Return Utils.RC.UndefinedError
     End Function
 
 #End Region
@@ -972,14 +972,14 @@ execute_rotate:
         m_LoadingSettings = ls
 
         ' This value is returned as is if an exception occurs before Build assigns nRes.
-        Dim nRes As Utils.RC = CType(1430614642UI, Utils.RC)
+        Dim nRes As Utils.RC = Utils.RC.UndefinedError
         Dim nSkippedFiles As Integer = 2048
         Try
             Dim ss = dataExchange.SaveSettings
             Dim sExt As String = CCommon.GetFileExt(ss)
             ' Without an extension for these save settings, no output file can be named.
             If IsNothing(sExt) Then
-                Return CType(1433618004UI, Utils.RC)
+                Return Utils.RC.UnsupportedFileType
             End If
 
             Dim dpc As New CPathGeneratorInfo(ss.nOverwriteExistingFile, dataExchange.sFile, sExt, 0, ss.sOutFolder, 1, "")
@@ -989,7 +989,7 @@ execute_rotate:
             ' and success is returned without building anything.
             If Not CCommon.GenerateFilePath(dpc, m_sLogFilePath, dataExchange.mw, sOutFilePath, nSkippedFiles) Then
                 dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFilePath, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
-                Return CType(0UI, Utils.RC)
+                Return Utils.RC.Ok
             End If
 
             dataExchange.jobIniFile.SetString("Collage", "OutFile", sOutFilePath, 0)
@@ -1045,7 +1045,7 @@ execute_rotate:
             dataExchange.metadataList = resList
         End If
 
-        Return CType(0UI, Utils.RC)
+        Return Utils.RC.Ok
     End Function
 
     Public Overloads Function GetFileMetadata(ByRef dataExchange As ITaskProc.GetInfo_DataExchange,

@@ -32,7 +32,7 @@ Partial Friend Class CGPHelper
 
 
         If IsNothing(pagesList) Then
-            Return CType(1164801106UI, Utils.RC)
+            Return Utils.RC.EmptyRange
         End If
 
         ' Page 1 uses the size read above.
@@ -58,7 +58,7 @@ Partial Friend Class CGPHelper
             End Try
         Next
 
-        Return CType(0UI, Utils.RC)
+        Return Utils.RC.Ok
     End Function
 
     ''' <summary>
@@ -86,7 +86,7 @@ Partial Friend Class CGPHelper
     ''' fixed code without doing any work.
     ''' </summary>
     Public Overrides Function GetEmbeddedFilesList(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return CType(1433301830UI, Utils.RC)
+        Return Utils.RC.UnsupportedFeature
     End Function
 
 #End Region
@@ -94,7 +94,7 @@ Partial Friend Class CGPHelper
 #Region "Extract embedded files"
 
     Public Overrides Function ExtractEmbeddedFiles(ByRef dataExchange As ITaskProc.Extract_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return CType(1433301830UI, Utils.RC)
+        Return Utils.RC.UnsupportedFeature
     End Function
 
 #End Region
@@ -102,7 +102,7 @@ Partial Friend Class CGPHelper
 #Region "NEW Color Pages List"
 
     Public Overrides Function CalculateColorPagesQuantity(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return CType(1433301830UI, Utils.RC)
+        Return Utils.RC.UnsupportedFeature
     End Function
 
 #End Region
@@ -110,7 +110,7 @@ Partial Friend Class CGPHelper
 #Region "INTERFACE IMPLEMENTATION: Combine Files List"
 
     Public Overrides Function CombineFilesList(ByRef dataExchange As ITaskProc.Combine_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return CType(1433301830UI, Utils.RC)
+        Return Utils.RC.UnsupportedFeature
     End Function
 
 #End Region
@@ -118,7 +118,7 @@ Partial Friend Class CGPHelper
 #Region "INTERFACE IMPLEMENTATION: Sign File"
 
     Public Overrides Function SignFile(ByRef dataExchange As ITaskProc.PDFSign_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
-        Return CType(1433301830UI, Utils.RC)
+        Return Utils.RC.UnsupportedFeature
     End Function
 
 #End Region

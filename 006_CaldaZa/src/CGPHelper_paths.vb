@@ -30,7 +30,7 @@ Partial Friend Class CGPHelper
                    ITaskProc.EGetInfoMode.GetPages
                 }
 
-                Return CType(0UI, Utils.RC)
+                Return Utils.RC.Ok
 
             ' Page operations accept only these five source formats and set no destination
             ' list.
@@ -59,12 +59,12 @@ Partial Friend Class CGPHelper
                    ITaskProc.EFileType.Bmp, ITaskProc.EFileType.Jpeg
                     }
 
-                Return CType(0UI, Utils.RC)
+                Return Utils.RC.Ok
 
             ' Any other procedure gets the same fixed code that PrintFile and the other
             ' refused operations return.
             Case Else
-                Return CType(1433301830UI, Utils.RC)
+                Return Utils.RC.UnsupportedFeature
         End Select
     End Function
 

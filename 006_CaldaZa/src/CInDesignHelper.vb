@@ -66,7 +66,7 @@ Public Class CInDesignHelper
 			' to Ping(m_COMSrv) while ActivateCOMServer waits.
 			appServer = CreateObject(sCOMServerID)
 		Catch ex As Exception
-			Return CType(1131375939UI, Utils.RC)
+			Return Utils.RC.COMServerCreationFailed
 		End Try
 		rc = ActivateCOMServer(appServer)
 		Return rc
@@ -186,10 +186,10 @@ Public Class CInDesignHelper
 
 	Private Function ConvertFileInternal(ByRef inDesignDoc As Object, ByRef dataExchange As ITaskProc.Convert_DataExchange) As Utils.RC
 		CLogging.SpannedMsgToLog(m_sLogFilePath, "CInDesignHelper.ConvertFileInternal() entry")
-		Dim rc As Utils.RC = CType(1430614642UI, Utils.RC) 'Default.
+		Dim rc As Utils.RC = Utils.RC.UndefinedError 'Default.
 		Dim sDestFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
 		If IsNothing(sDestFileExt) Then
-			Return CType(1433618004UI, Utils.RC)
+			Return Utils.RC.UnsupportedFileType
 		End If
 		Dim genInfo = New CPathGeneratorInfo(dataExchange.SaveSettings.nOverwriteExistingFile, dataExchange.sFile, sDestFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
 		Dim sNewFilePath As String = Nothing
@@ -208,11 +208,11 @@ Public Class CInDesignHelper
 				dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sNewFilePath, CFileTools.GetFileLength(sNewFilePath), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
 				rc = Utils.RC.Ok
 			Else
-				Return CType(1433618004UI, Utils.RC)
+				Return Utils.RC.UnsupportedFileType
 			End If
 		Catch ex As Exception
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CInDesignHelper.ConvertFileInternal('" + dataExchange.sFile + "') throws an exception: '" + ex.Message + "'")
-			rc = CType(1178814049UI, Utils.RC)
+			rc = Utils.RC.FileConvertingFailed
 		End Try
 		Return rc
 	End Function

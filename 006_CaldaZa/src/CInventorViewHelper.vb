@@ -35,12 +35,12 @@ Public Class CInventorViewHelper
 
 		If (dataExchange.PrintSettings.nCopies < 1) Then
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFile() failed: m_nCopiesToPrint = " & dataExchange.PrintSettings.nCopies)
-			Return CType(1231976016UI, Utils.RC)
+			Return Utils.RC.InvalidParameter
 		End If
 
 		If String.IsNullOrEmpty(dataExchange.PrintSettings.sPrinterName) Then
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "PrintFile() failed: Invalid printer name")
-			Return CType(1231976016UI, Utils.RC)
+			Return Utils.RC.InvalidParameter
 		End If
 
 		' An empty page range is rejected rather than read as all pages.
@@ -67,7 +67,7 @@ Public Class CInventorViewHelper
 			' A nonzero exit lets the caller fall back to another print helper.
 			dataExchange.bCanTryAnotherHelper = True
 			CLogging.SpannedMsgToLog(m_sLogFilePath, "CallExecutable() exit code value is: " + nPrintResultCode.ToString)
-			Return CType(1349676613UI, Utils.RC)
+			Return Utils.RC.PrintError
 		End If
 	End Function
 

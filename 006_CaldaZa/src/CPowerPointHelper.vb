@@ -56,7 +56,7 @@ Partial Friend Class CPowerPointHelper
             appServer = CreateObject(sCOMServerID)
 
         Catch ex As Exception
-            Return 1131375939
+            Return Utils.RC.COMServerCreationFailed
         End Try
 
         Try
@@ -67,10 +67,10 @@ Partial Friend Class CPowerPointHelper
             HideMainWindow(appServer)
 
         Catch ex As Exception
-            Return 1131375943
+            Return Utils.RC.COMServerConfigurationFailed
         End Try
 
-        Return 0
+        Return Utils.RC.Ok
     End Function
 
     ''' <summary>
@@ -102,7 +102,7 @@ Partial Friend Class CPowerPointHelper
             ' The trailing zeros open the file with no window.
             pptDoc = m_COMSrv.Presentations.Open(sFile, 0, 0, 0)
             If Not CCOMHelper.ValidateObject(pptDoc) Then
-                Return 1179403873
+                Return Utils.RC.FileLoadingFailed
             End If
 
             ' Val gives 12 for "12.0". The Final property is only read from version 12 on, and
@@ -115,10 +115,10 @@ Partial Friend Class CPowerPointHelper
             End If
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CPowerPointHelper.OpenFile('" & sFile & "') throws an exception: '" & ex.Message & "'")
-            Return 1179403873
+            Return Utils.RC.FileLoadingFailed
         End Try
 
-        Return 0
+        Return Utils.RC.Ok
     End Function
 
     Private Sub CloseDoc(ByRef pptDoc As Object)
@@ -148,11 +148,11 @@ Partial Friend Class CPowerPointHelper
     Public m_PrintersAbilities As CPrintersAbilities = Nothing
 
     Private Function ProcessFile(ByRef dataExchange As ITaskProc.CDataExchange, fpf As CCOMHelper.FileProcessingFunc) As Utils.RC
-        Dim rc As Utils.RC = 1430614642
+        Dim rc As Utils.RC = Utils.RC.UndefinedError
         ' The server is reused across calls and recreated only when Ping fails.
         If Not Ping(m_COMSrv) Then 'COM server does not exists, so create a new one
             rc = CreateCOMServer(m_sCOMServerID, m_COMSrv)
-            If 0 <> rc Then
+            If Utils.RC.Ok <> rc Then
                 dataExchange.bCanTryAnotherHelper = True
                 Return rc
             End If
@@ -160,7 +160,7 @@ Partial Friend Class CPowerPointHelper
 
         Dim pptDoc As Object = Nothing
         rc = OpenFile(dataExchange.sFile, pptDoc)
-        If 0 <> rc Then
+        If Utils.RC.Ok <> rc Then
             dataExchange.bCanTryAnotherHelper = True
             Return rc
         End If
@@ -176,30 +176,30 @@ Partial Friend Class CPowerPointHelper
 
     ' Calc quantity of pages for single file
     Private Function CalculateTotalPagesQuantity(ByRef pptDoc As Object, ByRef dataExchange As ITaskProc.GetInfo_DataExchange) As Utils.RC
-        Dim rc As Utils.RC = 1430614642
+        Dim rc As Utils.RC = Utils.RC.UndefinedError
         Try
             ' The slide count is applied to the requested page range, so the result may be smaller
             ' than the slide count.
             dataExchange.nPages =
                 CCommon.CalculateTotalPagesQuantity(
                     pptDoc.Slides.Count, dataExchange.sPageRange, 1, False)
-            rc = 0
+            rc = Utils.RC.Ok
         Catch ex As Exception
             CLogging.ErrorMsgToLog(
                 m_sLogFilePath,
                 "CPowerPointHelper.CalculateTotalPagesQuantity('" & dataExchange.sFile & _
                 "') throws an exception: '" & ex.Message & "'")
-            rc = 1430614642
+            rc = Utils.RC.UndefinedError
         End Try
         Return rc
     End Function
 
     Private Function ConvertFileInternal(ByRef pptDoc As Object, ByRef dataExchange As ITaskProc.Convert_DataExchange) As Utils.RC
-        Dim rc As Utils.RC = 1430614642
+        Dim rc As Utils.RC = Utils.RC.UndefinedError
 
         Dim sFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
         If IsNothing(sFileExt) Then
-            Return 1433618004
+            Return Utils.RC.UnsupportedFileType
         End If
         Dim pgi As CPathGeneratorInfo =
             New CPathGeneratorInfo(
@@ -212,13 +212,13 @@ Partial Friend Class CPowerPointHelper
         ' returned, without converting.
         If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sDestinFile, 218) Then
             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sDestinFile, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
-            Return 0
+            Return Utils.RC.Ok
         End If
         Try
             Dim nTo As Object = pptDoc.Slides.Count
             ' A presentation with no slides has no Item(1) to read, so it is rejected first.
             If 0 = nTo Then
-                Return 1313884498
+                Return Utils.RC.NoPagesInRange
             End If
 
             ' SlideNumber follows the first-slide-number setting rather than the index. For
@@ -233,7 +233,7 @@ Partial Friend Class CPowerPointHelper
                     pptDoc.SaveAs(sDestinFile)
                     dataExchange.saOutFilesList.Add(
                         New ITaskProc.CFileData(sDestinFile, CFileTools.GetFileLength(sDestinFile), Nothing, dataExchange.mw.Clone(), 0, Nothing))
-                    rc = 0
+                    rc = Utils.RC.Ok
                 Case GetType(ITaskProc.CPDFSaveSettings)
                     Dim bUsePdfA As Object =
                               (ITaskProc.PDFType.pdfa = dataExchange.SaveSettings.nPDFType)
@@ -247,7 +247,7 @@ Partial Friend Class CPowerPointHelper
 
                     dataExchange.saOutFilesList.Add(
                         New ITaskProc.CFileData(sDestinFile, CFileTools.GetFileLength(sDestinFile), Nothing, dataExchange.mw.Clone(), 0, Nothing))
-                    rc = 0
+                    rc = Utils.RC.Ok
                 Case GetType(ITaskProc.CXPSSaveSettings)
                     ' Same as the PDF export, but type 1 selects XPS and PDF/A is always off.
                     pptDoc.ExportAsFixedFormat(
@@ -257,13 +257,13 @@ Partial Friend Class CPowerPointHelper
 
                     dataExchange.saOutFilesList.Add(
                         New ITaskProc.CFileData(sDestinFile, CFileTools.GetFileLength(sDestinFile), Nothing, dataExchange.mw.Clone(), 0, Nothing))
-                    rc = 0
+                    rc = Utils.RC.Ok
                 Case Else
-                    rc = 1433618004
+                    rc = Utils.RC.UnsupportedFileType
             End Select
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CPowerPointHelper.ConvertFile('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
-            rc = 1178814049
+            rc = Utils.RC.FileConvertingFailed
         End Try
         Return rc
     End Function
@@ -346,7 +346,7 @@ Partial Friend Class CPowerPointHelper
                 If dataExchange.checkInstalledApps Then
                     Dim aii As Utils.AppsInfo.AppItemInfo = appInfo.GetAppInfo(Utils.AppId.PowerPoint)
                     If IsNothing(aii) OrElse aii.status <> Utils.AppStatus.CanUsed Then
-                        Return 1097879113
+                        Return Utils.RC.ApplicationIsNotInstalled
                     End If
                     dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Ppt}
                     ' And binds tighter than Or, so this means newer than 12.0, or exactly 12.0
@@ -366,9 +366,9 @@ Partial Friend Class CPowerPointHelper
                     dataExchange.dstFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.PptX, ITaskProc.EFileType.Pdf, ITaskProc.EFileType.Xps}
                 End If
                 dataExchange.getInfoMode = New List(Of ITaskProc.EGetInfoMode) From {ITaskProc.EGetInfoMode.GetPages}
-                Return 0
+                Return Utils.RC.Ok
             Case Else
-                Return 1433301830
+                Return Utils.RC.UnsupportedFeature
         End Select
     End Function
 

@@ -2337,7 +2337,7 @@ Public Interface ITaskProc
         Public PrintSettings As CPrintSettings = Nothing
         Public nPrintedPages As Integer = 0
         Public nSrcListItemIndex As Integer = -1
-        Public printRetcode As Utils.RC = CType(1430614642UI, Utils.RC)
+        Public printRetcode As Utils.RC = Utils.RC.UndefinedError
         Public fileMacros As Dictionary(Of String, String) = Nothing
         Public bStartPrintingOnFrontSide As Boolean = False
 
