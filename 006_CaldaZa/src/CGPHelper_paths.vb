@@ -14,7 +14,7 @@ Partial Friend Class CGPHelper
                                              ls As ITaskProc.CLoadingSettings) As Utils.RC
 
         Select Case dataExchange.procedureID
-            Case CType(0, ITaskProc.EProcID), CType(1, ITaskProc.EProcID)
+            Case ITaskProc.EProcID.GetDocInfo, ITaskProc.EProcID.ConvertFile
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {
                    ITaskProc.EFileType.Png, ITaskProc.EFileType.Gif, ITaskProc.EFileType.Tiff,
                    ITaskProc.EFileType.Bmp, ITaskProc.EFileType.Jpeg, ITaskProc.EFileType.Wmf, ITaskProc.EFileType.Dcx,

@@ -45,7 +45,7 @@ Public Class CPDFiumCommon
 
   Public Shared Function GetPalette_GP(gpImg As GPInterfaceNET.GPImageWrapper) As Integer()
     ' 256 entries for the pixel type that GetPdfFormat_GP maps to FXDIB_8bppRgb, otherwise 2.
-    Dim nColors As Integer = If((gpImg.Info.pixelType = 33620232UI), 256, 2)
+    Dim nColors As Integer = If((gpImg.Info.pixelType = Utils.PixelType.INDEXED_8), 256, 2)
     Dim palette As Integer() = New Integer(nColors - 1) {}
     For i = 0 To nColors - 1
       palette(i) = CMath.Uint2Int(gpImg.Info.pal(i))
@@ -79,17 +79,17 @@ Public Class CPDFiumCommon
   Public Shared Sub GetPdfFormat_GP(gpImg As GPInterfaceNET.GPImageWrapper, ByRef pdfFormat As BitmapFormats, ByRef palette As Integer())
     palette = Nothing
     Select Case gpImg.Info.pixelType
-      Case 16843009UI, 33620225UI
+      Case Utils.PixelType.MONO, Utils.PixelType.INDEXED_1
         pdfFormat = BitmapFormats.FXDIB_1bppRgb
         palette = GetPalette_GP(gpImg)
-      Case 33620232UI
+      Case Utils.PixelType.INDEXED_8
         pdfFormat = BitmapFormats.FXDIB_8bppRgb
         palette = GetPalette_GP(gpImg)
-      Case 50397960UI
+      Case Utils.PixelType.RGB_24
         pdfFormat = BitmapFormats.FXDIB_Rgb
-      Case 2197881864UI
+      Case Utils.PixelType.RGBA_32
         pdfFormat = BitmapFormats.FXDIB_Argb
-      Case 1124140040UI
+      Case Utils.PixelType.RGBX_32
         pdfFormat = BitmapFormats.FXDIB_Rgb32
       ' Pixel types not listed give FXDIB_Invalid. CreateBitmap_GP answers that by converting to
       ' 24 bpp.

@@ -232,13 +232,13 @@ Public Class CPDFiumHelper
     End Function
 
     Public Shared Function GetFileType(ByVal sFile As String) As Utils.FileType
-        Dim nFileType As Utils.FileType = CType(-1, Utils.FileType)
+        Dim nFileType As Utils.FileType = Utils.FileType.Unknown
         If Utils.RC.Ok = m_FileInfo.GetFileType(sFile, nFileType, True) Then
             GetFileType = nFileType
         ElseIf Utils.RC.Ok = m_FileInfo.GetFileType(sFile, nFileType, False) Then
             GetFileType = nFileType
         Else
-            GetFileType = CType(-1, Utils.FileType)
+            GetFileType = Utils.FileType.Unknown
         End If
 
         Return GetFileType
@@ -407,7 +407,7 @@ Public Class CPDFiumHelper
                     End If
 
                     Call paramIniFile.SetInt("Image", "PixelType", ss.ts.PixelType, 0, Nothing)
-                    Call paramIniFile.SetInt("Image", "PictureFormat", 901, 0, Nothing)
+                    Call paramIniFile.SetInt("Image", "PictureFormat", Utils.FileType.Tiff, 0, Nothing)
                     Call paramIniFile.SetInt("Image", "TiffCompression", ss.ts.Compression, 0, Nothing)
                     Call paramIniFile.SetInt("Image", "Dithering", CInt(ss.ts.Dithering), 0, Nothing)
                 Case GetType(ITaskProc.CJPEGSaveSettings)
@@ -418,7 +418,7 @@ Public Class CPDFiumHelper
                     End If
 
                     Call paramIniFile.SetInt("Image", "PixelType", ss.js.PixelType, 0, Nothing)
-                    Call paramIniFile.SetInt("Image", "PictureFormat", 900, 0, Nothing)
+                    Call paramIniFile.SetInt("Image", "PictureFormat", Utils.FileType.Jpeg, 0, Nothing)
                     Call paramIniFile.SetInt("Image", "JpegQuality", ss.js.JpegQuality, 0, Nothing)
                 Case GetType(ITaskProc.CPNGSaveSettings)
                     Dim ss As ITaskProc.CPNGSaveSettings = CType(dataExchange.SaveSettings, ITaskProc.CPNGSaveSettings)
@@ -428,7 +428,7 @@ Public Class CPDFiumHelper
                     End If
 
                     Call paramIniFile.SetInt("Image", "PixelType", ss.ps.PixelType, 0, Nothing)
-                    Call paramIniFile.SetInt("Image", "PictureFormat", 902, 0, Nothing)
+                    Call paramIniFile.SetInt("Image", "PictureFormat", Utils.FileType.Png, 0, Nothing)
                 Case Else
                     Return Utils.RC.FileFormatNotSupported
             End Select
@@ -2133,7 +2133,7 @@ Public Class CPDFiumHelper
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf, ITaskProc.EFileType.Png, ITaskProc.EFileType.Gif, ITaskProc.EFileType.Tiff, ITaskProc.EFileType.Bmp, ITaskProc.EFileType.Jpeg, ITaskProc.EFileType.Wmf}
                 dataExchange.dstFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf}
                 Return Utils.RC.Ok
-            Case ITaskProc.EProcID.Print, ITaskProc.EProcID.PageAutoRotate, ITaskProc.EProcID.PageSplit, ITaskProc.EProcID.AddTextWatermark, ITaskProc.EProcID.AddImageWatermark, ITaskProc.EProcID.AddTextAnnotation, ITaskProc.EProcID.PageRotate, ITaskProc.EProcID.PagePainter, ITaskProc.EProcID.PageAutoCrop, ITaskProc.EProcID.AddBarcode, ITaskProc.EProcID.PageCropMargins, ITaskProc.EProcID.PageCanvasRectangle, ITaskProc.EProcID.InsertEmptyPages, ITaskProc.EProcID.PageRasterize, CType(201, ITaskProc.EProcID) To CType(211, ITaskProc.EProcID)
+            Case ITaskProc.EProcID.Print, ITaskProc.EProcID.PageAutoRotate, ITaskProc.EProcID.PageSplit, ITaskProc.EProcID.AddTextWatermark, ITaskProc.EProcID.AddImageWatermark, ITaskProc.EProcID.AddTextAnnotation, ITaskProc.EProcID.PageRotate, ITaskProc.EProcID.PagePainter, ITaskProc.EProcID.PageAutoCrop, ITaskProc.EProcID.AddBarcode, ITaskProc.EProcID.PageCropMargins, ITaskProc.EProcID.PageCanvasRectangle, ITaskProc.EProcID.InsertEmptyPages, ITaskProc.EProcID.PageRasterize, ITaskProc.EProcID.PrintDuplex To ITaskProc.EProcID.CanPrintWatermark
                 dataExchange.srcFilesList = New List(Of ITaskProc.EFileType) From {ITaskProc.EFileType.Pdf, ITaskProc.EFileType.Png, ITaskProc.EFileType.Gif, ITaskProc.EFileType.Tiff, ITaskProc.EFileType.Bmp, ITaskProc.EFileType.Jpeg, ITaskProc.EFileType.Wmf}
                 Return Utils.RC.Ok
             Case Else

@@ -113,8 +113,8 @@ Public Class CPDFiumImageHelper
 
                         Dim iniFile = New IniFile()
                         iniFile.SetString("Image", "OutFilepath", sJPEGFilePath)
-                        iniFile.SetInt("Image", "PictureFormat", 900)
-                        iniFile.SetInt("Image", "PixelType", 100729608)
+                        iniFile.SetInt("Image", "PictureFormat", Utils.FileType.Jpeg)
+                        iniFile.SetInt("Image", "PixelType", Utils.PixelType.YCbCr_24)
                         iniFile.SetDecimal("Image", "XRes", ii.xres)
                         iniFile.SetDecimal("Image", "YRes", ii.yres)
                         iniFile.SetInt("Image", "JpegQuality", nJPEGQuality)

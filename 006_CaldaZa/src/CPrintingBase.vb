@@ -48,7 +48,7 @@ Public MustInherit Class CPrintingBase
             If Not IsNothing(ptw.lFont) Then
                 ' Weight above 500 counts as bold. Each style bit is added at most once, so the
                 ' addition works as a bitwise Or.
-                lfstyle += If(ptw.lFont.nWeight > 500, FontStyle.Bold, 0) + If((ptw.lFont.nFlags And CLogFont.FontFlags.PDFFONT_ITALIC) <> 0, FontStyle.Italic, 0)
+                lfstyle += If(ptw.lFont.nWeight > CLogFont.FontWeight.FW_MEDIUM, FontStyle.Bold, 0) + If((ptw.lFont.nFlags And CLogFont.FontFlags.PDFFONT_ITALIC) <> 0, FontStyle.Italic, 0)
             End If
             lfstyle += If(ptw.underline, FontStyle.Underline, 0)
             Return New System.Drawing.Font(ptw.sFontName, fSize, lfstyle)

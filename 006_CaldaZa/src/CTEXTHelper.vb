@@ -348,7 +348,7 @@ Public Class CTEXTHelper
         Dim logFnt As CLogFont = ls.GetValue("TEXT.LogFont")
         Dim bItalic As Boolean = (logFnt.nFlags And CLogFont.FontFlags.PDFFONT_ITALIC) = CLogFont.FontFlags.PDFFONT_ITALIC
         ' Weights above 400, which is normal weight, are drawn as bold.
-        Dim bBold As Boolean = logFnt.nWeight > 400
+        Dim bBold As Boolean = logFnt.nWeight > CLogFont.FontWeight.FW_NORMAL
         Dim codePage As Integer = ls.GetValue("TEXT.CodePage")
 
         ' PdfFont.CreateFont below needs a face name.

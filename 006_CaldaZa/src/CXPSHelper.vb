@@ -174,21 +174,21 @@ Class CXPSHelper
                                 ' always takes the per-page naming path below.
                                 fCreateSingleTiff = (1 < plPages.Count) And (ITaskProc.EMultipageMode.Split <> tiffsvst.nMultipageMode)
                                 iniSaveSettings.SetInt("Image", "PixelType", tiffsvst.ts.PixelType, 0, Nothing)
-                                iniSaveSettings.SetInt("Image", "PictureFormat", 901, 0, Nothing)
+                                iniSaveSettings.SetInt("Image", "PictureFormat", Utils.FileType.Tiff, 0, Nothing)
                                 iniSaveSettings.SetInt("Image", "TiffCompression", tiffsvst.ts.Compression, 0, Nothing)
                             Case GetType(ITaskProc.CJPEGSaveSettings)
                                 Dim jpgsvst As ITaskProc.CJPEGSaveSettings = CType(dataExchange.SaveSettings, ITaskProc.CJPEGSaveSettings)
                                 fResolution = CDec(jpgsvst.nResolution)
                                 fGrainSize = CDec(Convert.ToDouble(fResolution) / 96)
                                 iniSaveSettings.SetInt("Image", "PixelType", jpgsvst.js.PixelType, 0, Nothing)
-                                iniSaveSettings.SetInt("Image", "PictureFormat", 900, 0, Nothing)
+                                iniSaveSettings.SetInt("Image", "PictureFormat", Utils.FileType.Jpeg, 0, Nothing)
                                 iniSaveSettings.SetInt("Image", "JpegQuality", jpgsvst.js.JpegQuality, 0, Nothing)
                             Case GetType(ITaskProc.CPNGSaveSettings)
                                 Dim pngsvst As ITaskProc.CPNGSaveSettings = CType(dataExchange.SaveSettings, ITaskProc.CPNGSaveSettings)
                                 fResolution = CDec(pngsvst.nResolution)
                                 fGrainSize = CDec(Convert.ToDouble(fResolution) / 96)
                                 iniSaveSettings.SetInt("Image", "PixelType", pngsvst.ps.PixelType, 0, Nothing)
-                                iniSaveSettings.SetInt("Image", "PictureFormat", 902, 0, Nothing)
+                                iniSaveSettings.SetInt("Image", "PictureFormat", Utils.FileType.Png, 0, Nothing)
                             Case Else
                                 Return Utils.RC.InternalError
                         End Select
