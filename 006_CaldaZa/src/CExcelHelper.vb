@@ -157,7 +157,7 @@ Partial Class CExcelHelper
       appServer.DisplayAlerts = False
       appServer.EnableLargeOperationAlert = False
       appServer.AlertBeforeOverwriting = False
-      appServer.FeatureInstall = 0 'msoFeatureInstallNone
+      appServer.FeatureInstall = msoFeatureInstallNone
     Catch ex As Exception
     End Try
 
@@ -166,8 +166,8 @@ Partial Class CExcelHelper
       ' AutomationSecurity and FileValidation exist only from version 14. On older servers they
       ' are not set.
       If nAppVer >= 14 Then
-        appServer.AutomationSecurity = 3 ' msoAutomationSecurityForceDisable
-        appServer.FileValidation = 1
+        appServer.AutomationSecurity = msoAutomationSecurityForceDisable
+        appServer.FileValidation = msoFileValidationSkip
       End If
     Catch ex As Exception
     End Try

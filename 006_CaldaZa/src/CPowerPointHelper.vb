@@ -60,9 +60,9 @@ Partial Friend Class CPowerPointHelper
         End Try
 
         Try
-            appServer.DisplayAlerts = 1 'ppAlertsNone
-            appServer.FeatureInstall = 0 'msoFeatureInstallNone
-            appServer.AutomationSecurity = 3 'msoAutomationSecurityForceDisable
+            appServer.DisplayAlerts = ppAlertsNone
+            appServer.FeatureInstall = msoFeatureInstallNone
+            appServer.AutomationSecurity = msoAutomationSecurityForceDisable
             appServer.DisplayDocumentInformationPanel = False
             HideMainWindow(appServer)
 
@@ -241,8 +241,8 @@ Partial Friend Class CPowerPointHelper
                     ' is limited to pageSlideRanges by range type 4, and bUsePdfA requests ISO
                     ' 19005-1 output.
                     pptDoc.ExportAsFixedFormat(
-                        sDestinFile, 2, 2, 0, Missing.Value, Constants.PpPrintOutputType.ppPrintOutputSlides, True,
-                        pageSlideRanges, 4, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, bUsePdfA,
+                        sDestinFile, ppFixedFormatTypePDF, ppFixedFormatIntentPrint, msoFalse, Missing.Value, Constants.PpPrintOutputType.ppPrintOutputSlides, True,
+                        pageSlideRanges, ppPrintSlideRange, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, bUsePdfA,
                         Missing.Value)
 
                     dataExchange.saOutFilesList.Add(
@@ -251,8 +251,8 @@ Partial Friend Class CPowerPointHelper
                 Case GetType(ITaskProc.CXPSSaveSettings)
                     ' Same as the PDF export, but type 1 selects XPS and PDF/A is always off.
                     pptDoc.ExportAsFixedFormat(
-                        sDestinFile, 1, 2, 0, Missing.Value, Constants.PpPrintOutputType.ppPrintOutputSlides, True,
-                        pageSlideRanges, 4, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, False,
+                        sDestinFile, ppFixedFormatTypeXPS, ppFixedFormatIntentPrint, msoFalse, Missing.Value, Constants.PpPrintOutputType.ppPrintOutputSlides, True,
+                        pageSlideRanges, ppPrintSlideRange, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, False,
                         Missing.Value)
 
                     dataExchange.saOutFilesList.Add(

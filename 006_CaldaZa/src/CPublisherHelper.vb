@@ -178,7 +178,7 @@ Partial Friend Class CPublisherHelper
                     ' True only when PDF/A is requested. It is passed as the last export
                     ' argument.
                     Dim notimplemented = PDFType.pdfa = dataExchange.SaveSettings.nPDFType
-                    pubDoc.ExportAsFixedFormat(2, sOutFilePath, 3, True, , , , , , , , , 0, True, True, notimplemented)
+                    pubDoc.ExportAsFixedFormat(pbFixedFormatTypePDF, sOutFilePath, pbIntentPrinting, True, , , , , , , , , 0, True, True, notimplemented)
 
                     ' The length is read right after the export call. Any exception inside
                     ' this Try skips adding the entry and yields CONVERTER_CONVERT_ERR.
@@ -190,7 +190,7 @@ Partial Friend Class CPublisherHelper
                         Nothing))
                     rc = RC.OK
                 Case GetType(CXPSSaveSettings)
-                    pubDoc.ExportAsFixedFormat(1, sOutFilePath, 3, True, , , , , , , , , 0, True, True, False)
+                    pubDoc.ExportAsFixedFormat(pbFixedFormatTypeXPS, sOutFilePath, pbIntentPrinting, True, , , , , , , , , 0, True, True, False)
 
                     dataExchange.saOutFilesList.Add(New CFileData(sOutFilePath,
                                                                       CFileTools.GetFileLength(sOutFilePath),
@@ -200,7 +200,7 @@ Partial Friend Class CPublisherHelper
                                                                       Nothing))
                     rc = RC.OK
                 Case GetType(CRTFSaveSettings)
-                    pubDoc.SaveAs(sOutFilePath, 6)
+                    pubDoc.SaveAs(sOutFilePath, pbFileRTF)
                     dataExchange.saOutFilesList.Add(New CFileData(sOutFilePath,
                         CFileTools.GetFileLength(sOutFilePath),
                         Nothing,
@@ -210,7 +210,7 @@ Partial Friend Class CPublisherHelper
                     rc = RC.OK
 
                 Case GetType(CTEXTSaveSettings)
-                    pubDoc.SaveAs(sOutFilePath, 9)
+                    pubDoc.SaveAs(sOutFilePath, pbFileUnicodeText)
                     dataExchange.saOutFilesList.Add(New CFileData(sOutFilePath,
                         CFileTools.GetFileLength(sOutFilePath),
                         Nothing,

@@ -59,11 +59,11 @@ Partial Friend Class CSolidWorksHelper
             ' rcSolidWorksFailureFileOpen is returned.
             Select Case sExt
                 Case ".SLDDRW"
-                    swDoc = m_COMSrv.OpenDoc6(sFile, 3, 1, "", nOpenFileErrors, nOpenFileWarnings)
+                    swDoc = m_COMSrv.OpenDoc6(sFile, swDocDRAWING, swOpenDocOptions_Silent, "", nOpenFileErrors, nOpenFileWarnings)
                 Case ".SLDPRT"
-                    swDoc = m_COMSrv.OpenDoc6(sFile, 1, 1, "", nOpenFileErrors, nOpenFileWarnings)
+                    swDoc = m_COMSrv.OpenDoc6(sFile, swDocPART, swOpenDocOptions_Silent, "", nOpenFileErrors, nOpenFileWarnings)
                 Case ".SLDASM"
-                    swDoc = m_COMSrv.OpenDoc6(sFile, 2, 1, "", nOpenFileErrors, nOpenFileWarnings)
+                    swDoc = m_COMSrv.OpenDoc6(sFile, swDocASSEMBLY, swOpenDocOptions_Silent, "", nOpenFileErrors, nOpenFileWarnings)
                 Case ".DXF", ".DWG", ".IGS", ".STP", ".STEP"
                     ' Exchange formats are imported rather than opened, so the document is taken
                     ' from ActiveDoc after a successful load.
@@ -159,17 +159,17 @@ Partial Friend Class CSolidWorksHelper
                 ' calling ProcessFile. The "*default*" worksheet exports only the current sheet
                 ' instead of all sheets.
                 If m_LoadingSettings.GetValue("CAD.WorksheetName") = "*default*" Then
-                    nExportSheets = 2
+                    nExportSheets = swExportData_ExportCurrentSheet
                 End If
                 Dim swExportPDFData = m_COMSrv.GetExportFileData(1) ' 1=swExportPDFData
                 swExportPDFData.SetSheets(nExportSheets, swSheetNames)
                 ' Colour output is the inverse of the greyscale flag.
-                m_COMSrv.SetUserPreferenceToggle(323, Not dataExchange.SaveSettings.bGrayScale) ' Toggle PDF in color (true/false)
-                m_COMSrv.SetUserPreferenceToggle(324, True)
-                m_COMSrv.SetUserPreferenceToggle(325, True)
+                m_COMSrv.SetUserPreferenceToggle(swPDFExportInColor, Not dataExchange.SaveSettings.bGrayScale) ' Toggle PDF in color (true/false)
+                m_COMSrv.SetUserPreferenceToggle(swPDFExportEmbedFonts, True)
+                m_COMSrv.SetUserPreferenceToggle(swPDFExportHighQuality, True)
                 ' sError now holds the output path produced by GenerateFilePath, so the PDF is
                 ' written to that path and its length is checked there.
-                swModelDocExt.SaveAs(sError, 0, 1, swExportPDFData, nErrors, nWarnings)
+                swModelDocExt.SaveAs(sError, swSaveAsCurrentVersion, swSaveAsOptions_Silent, swExportPDFData, nErrors, nWarnings)
 
                 ' A missing or zero-length output file is treated as a failed conversion, even if
                 ' SaveAs raised no exception.

@@ -29,7 +29,7 @@ Friend Class CWordHelper
 
         If Not IsNothing(m_COMSrv) Then
             Try
-                m_COMSrv.Quit(0)
+                m_COMSrv.Quit(wdDoNotSaveChanges)
                 CCOMHelper.ReleaseCOMServer(m_COMSrv)
             Catch
 
@@ -160,8 +160,8 @@ Friend Class CWordHelper
         Try
             nVersion = GetAppVersionInternal(appServer)
             appServer.Visible = False
-            appServer.DisplayAlerts = 0
-            appServer.FeatureInstall = 0
+            appServer.DisplayAlerts = wdAlertsNone
+            appServer.FeatureInstall = msoFeatureInstallNone
         Catch ex As Exception
 
         End Try
@@ -280,10 +280,10 @@ Friend Class CWordHelper
                 Dim sel = wordDoc.Application.Selection
                 sel.Font.Name = If(String.IsNullOrEmpty(sMsgFont), sel.Font.Name, sMsgFont)
                 sel.Font.Size = 10
-                sel.Font.Color = 0
+                sel.Font.Color = wdColorBlack
                 sel.Font.Bold = 0
-                sel.Font.Shading.BackgroundPatternColor = &HFFFFFF
-                sel.Range.HighlightColorIndex = 0 'wdNoHighlight
+                sel.Font.Shading.BackgroundPatternColor = wdColorWhite
+                sel.Range.HighlightColorIndex = wdNoHighlight
                 sel = Nothing
 
             Catch ex As Exception
@@ -485,7 +485,7 @@ Friend Class CWordHelper
             Case Utils.RC.PluginTimeout
                 Try
                     wordDoc.Saved = True
-                    wordDoc.Close(0)
+                    wordDoc.Close(wdDoNotSaveChanges)
                     Runtime.InteropServices.Marshal.FinalReleaseComObject(wordDoc)
                 Catch ex1 As Exception
 
@@ -553,7 +553,7 @@ Friend Class CWordHelper
         If (CCOMHelper.ValidateObject(wordDoc)) Then
             Try
                 wordDoc.Saved = True
-                wordDoc.Close(0)
+                wordDoc.Close(wdDoNotSaveChanges)
                 Runtime.InteropServices.Marshal.FinalReleaseComObject(wordDoc)
 
                 GC.Collect()
@@ -654,11 +654,11 @@ Friend Class CWordHelper
         Dim bEnableMacroses = Not m_LoadingSettings.GetValue("DOC.UpdateFields") And ITaskProc.EDOCMarkupMode.AsIs = m_LoadingSettings.GetValue("DOC.MarkupMode") _
                                     And Not m_LoadingSettings.GetValue("DOC.SkipComments") And Not m_LoadingSettings.GetValue("DOC.HideRevisions")
         If (CBool(m_LoadingSettings.GetValue("DOC.EnableMacros"))) Then
-            m_COMSrv.AutomationSecurity = 1
+            m_COMSrv.AutomationSecurity = msoAutomationSecurityLow
             m_COMSrv.WordBasic.DisableAutoMacros(0)
             bEnableMacroses = False
         Else
-            m_COMSrv.AutomationSecurity = 3
+            m_COMSrv.AutomationSecurity = msoAutomationSecurityForceDisable
             m_COMSrv.WordBasic.DisableAutoMacros(1)
         End If
 
