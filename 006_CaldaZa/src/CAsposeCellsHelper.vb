@@ -623,7 +623,7 @@ Friend Class CAsposeCellsHelper
 					' final value is the same after any iteration: selected pages times
 					' copies.
 					Dim lsSelectedPages As List(Of Integer) = CCommon.GetPagesListFromRanges(nTotalPages, sAdoptedPageRange, CBool(dataExchange.PrintSettings.nReverseOrder), dataExchange.PrintSettings.nPageRangeSelection, 1, CType(m_LoadingSettings.GetValue("SkipRepeatedPages"), Boolean))
-					dataExchange.nPrintedPages = (CInt(lsSelectedPages.Count) * ps.Copies)
+					dataExchange.nPrintedPages = (lsSelectedPages.Count * ps.Copies)
 				Next
 			End If
 		Catch ex As Exception
@@ -678,7 +678,7 @@ Friend Class CAsposeCellsHelper
 
 				Dim lsSelectedPages As List(Of Integer) = CCommon.GetPagesListFromRanges(nTotalPages, sAdoptedPageRange, CBool(wsPS.nReverseOrder), wsPS.nPageRangeSelection, 1, CType(m_LoadingSettings.GetValue("SkipRepeatedPages"), Boolean))
 				' If no page list is returned, one page per copy is counted.
-				dataExchange.nPrintedPages = ((If(IsNothing(lsSelectedPages), 1, CInt(lsSelectedPages.Count))) * wsPS.nCopies)
+				dataExchange.nPrintedPages = ((If(IsNothing(lsSelectedPages), 1, lsSelectedPages.Count)) * wsPS.nCopies)
 				Return Utils.RC.Ok
 			End If
 		Catch ex As Exception

@@ -166,7 +166,7 @@ Partial Friend Class CGPHelper
         Try
             Dim data As New GPInterfaceNET.GPInterface.Data_SaveToFile(sOutFile) With {
                 .pictureFormat = CULng(Resolve_GPPictureFormat(ss)),
-                .pixelType = CUInt(If(IsNothing(fs), 0UI, CUInt(fs.PixelType))),
+                .pixelType = If(IsNothing(fs), 0UI, CUInt(fs.PixelType)),
                 .xres = iinfo.xres,
                 .yres = iinfo.yres,
                 .dither = 1,

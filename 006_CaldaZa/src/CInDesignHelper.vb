@@ -42,7 +42,7 @@ Public Class CInDesignHelper
 		' The timeout is counted as one-second polls. For example, 30000 ms gives 30 tries.
 		' CInt rounds half to even, so 500 ms or less gives 0, and a server not ready at the
 		' first check fails at once.
-		Dim nTimeout As Integer = CInt(CInt(m_nTimeoutInMilliseconds / 1000))
+		Dim nTimeout As Integer = CInt(m_nTimeoutInMilliseconds / 1000)
 		If IsNothing(appServer) Then
 			Return Utils.RC.Ok
 		Else
@@ -167,7 +167,7 @@ Public Class CInDesignHelper
 
 	Public Function ActivateDocument(ByVal inDesignDoc As Object) As Utils.RC
 		Dim nStep As Integer = 0
-		Dim nTimeout As Integer = CInt(CInt(m_nTimeoutInMilliseconds / 1000))
+		Dim nTimeout As Integer = CInt(m_nTimeoutInMilliseconds / 1000)
 		' Each pass waits one second and checks that the server still answers. A server that
 		' has gone away fails at once with a communication error instead of after the full
 		' timeout.

@@ -1888,7 +1888,7 @@ Public Class CPDFiumHelper
             End Select
         ElseIf dType Is GetType(ITaskProc.Print_DataExchange) Then
             Dim pdx As ITaskProc.Print_DataExchange = CType(dataExchange, ITaskProc.Print_DataExchange)
-            Dim gduration As Decimal = CDec(0.0D)
+            Dim gduration As Decimal = 0.0D
 
             If IsPagesCollageConfigured(pdx.PrintSettings) Then
                 If Utils.FileType.Pdf <> GetFileType(dataExchange.sFile) Then
@@ -2034,7 +2034,7 @@ Public Class CPDFiumHelper
         m_cbData = New ITaskProc.CDataCallback
 
         If CBool(ls.GetValue("PDF.LoadImageAsJPEG")) Then
-            m_cbData.grains.Add(New ITaskProc.CDataCallback.CGrain() With {.pid = ITaskProc.EProcID.CombineList, .duration = CDec(1.0D)})
+            m_cbData.grains.Add(New ITaskProc.CDataCallback.CGrain() With {.pid = ITaskProc.EProcID.CombineList, .duration = 1.0D})
         Else
             Dim nFilesCnt As Integer = (dataExchange.saFilesList.Count)
             Dim durationOfGrain As Decimal = (1D / nFilesCnt)

@@ -383,7 +383,7 @@ Public Class CPDFiumWatermark
                 With DirectCast(action, ITaskProc.CTextOnPageWatermarkBase)
                     ' The line gap is a percentage of the pitch, so 12 pt with lineSpacing 50 adds
                     ' 6 pt, giving an 18 pt line pitch.
-                    ssumma = (fontSize * (CDec(.lineSpacing))) / 100
+                    ssumma = (fontSize * .lineSpacing) / 100
                 End With
         End Select
 

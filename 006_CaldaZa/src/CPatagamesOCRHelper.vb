@@ -498,7 +498,7 @@ Friend Class CPatagamesOCRHelper
                 Next
                 ' Imported pages are deleted from last to first, so each remaining index from n up
                 ' stays valid while deleting.
-                For index As Integer = n + lAddedPages.Count - 1 To CInt(n) Step -1
+                For index As Integer = n + lAddedPages.Count - 1 To n Step -1
                     pdfDocOuputSrc.Pages.DeleteAt(index)
                 Next
 

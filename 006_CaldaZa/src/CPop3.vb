@@ -12,21 +12,21 @@ Public Class CPOP3
         errorDetails = Nothing
         Dim pop3Client As New Rebex.Net.Pop3
         Try
-            Dim nPort As Integer = CInt(srv.port)
+            Dim nPort As Integer = srv.port
             ' A negative port selects the Connect overload without a port, leaving the port choice
             ' to the library.
             If nPort < 0 Then
-                pop3Client.Connect(CStr(srv.sHostName), CBool(srv.ssl))
+                pop3Client.Connect(srv.sHostName, CBool(srv.ssl))
             Else
-                pop3Client.Connect(CStr(srv.sHostName), CInt(nPort), CBool(srv.ssl))
+                pop3Client.Connect(srv.sHostName, nPort, CBool(srv.ssl))
             End If
             ' Any other authentication value skips Login, so the client is returned connected but
             ' not logged in.
             Select Case srv.authentication
                 Case CInt(MailAuthenticationEnum.PASSWORD)
-                    pop3Client.Login(CStr(srv.sUserName), CStr(srv.sPassword))
+                    pop3Client.Login(srv.sUserName, srv.sPassword)
                 Case CInt(MailAuthenticationEnum.GOOGLE_OAUTH)
-                    pop3Client.Login(CStr(srv.sUserName), CStr(srv.m_sAccessToken), Pop3Authentication.OAuth20)
+                    pop3Client.Login(srv.sUserName, srv.m_sAccessToken, Pop3Authentication.OAuth20)
             End Select
             Return pop3Client
         Catch ex As Exception

@@ -219,7 +219,7 @@ Public Class CPrintersAbilities
         Select Case nScaleMode
             Case ITaskProc.EScaleMode.ZoomLevel
                 ' The VB / operator gives a Double, so 150 becomes 1.5 and not 1.
-                Dim zoomPercent As Double = CDbl(nZoomPercent / 100)
+                Dim zoomPercent As Double = nZoomPercent / 100
                 srcPageWidth = Convert.ToDecimal(Convert.ToDouble(srcPageWidth) * zoomPercent)
                 srcPageHeight = Convert.ToDecimal(Convert.ToDouble(srcPageHeight) * zoomPercent)
                 Exit Sub

@@ -313,7 +313,7 @@ Public MustInherit Class CPrintingBase
             Try
                 ' A page without an override raises on this lookup; the exception is caught and
                 ' the job-wide tray stays.
-                nTrayID = CType(m_CustomTrayIDForPages(nPageNo), Integer)
+                nTrayID = m_CustomTrayIDForPages(nPageNo)
             Catch ex As Exception
             End Try
         End If

@@ -258,7 +258,7 @@ Public Class CTEXTHelper
 
         Dim nSrcLineLen As Integer = sBuff.Length
         Dim saLines As New List(Of String)
-        Dim sbCurLine As New System.Text.StringBuilder(CInt(nMaxLineLength))
+        Dim sbCurLine As New System.Text.StringBuilder(nMaxLineLength)
         Dim lineLength As Integer = 0
         Dim pos As Integer = -1
 
@@ -419,7 +419,7 @@ Public Class CTEXTHelper
 
                                         ' The first baseline sits one font size below the top
                                         ' margin.
-                                        y = pgHeight - CCommon.Points2PDF(margins.top) - CDec(fontSize)
+                                        y = pgHeight - CCommon.Points2PDF(margins.top) - fontSize
 
                                         For j As Integer = nLineIndex To saCurPageLines.Count - 1
                                             Dim sLine As String = saCurPageLines(j)

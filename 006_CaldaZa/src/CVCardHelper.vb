@@ -372,8 +372,8 @@ Friend Class CVCardHelper
 
 		' Fits the image into a 200 x 200 box, keeping its aspect ratio. For example, 400 x
 		' 100 gives min(0.5, 2) = 0.5, so 200 x 50, and 50 x 50 is enlarged to 200 x 200.
-		Dim nScaleXPercent As Double = CDbl((200 / img.Width))
-		Dim nScaleYPercent As Double = CDbl((200 / img.Height))
+		Dim nScaleXPercent As Double = 200 / img.Width
+		Dim nScaleYPercent As Double = 200 / img.Height
 
 		Dim nScalePercent As Double = Math.Min(nScaleXPercent, nScaleYPercent)
 

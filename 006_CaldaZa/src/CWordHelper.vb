@@ -75,7 +75,7 @@ Friend Class CWordHelper
             Using regKey As Microsoft.Win32.RegistryKey =
               Microsoft.Win32.Registry.CurrentUser.OpenSubKey(String.Format("Software\Microsoft\Office\{0}\Word\Options", sVersion), True)
                 If (Not IsNothing(regKey)) Then
-                    regKey.SetValue("DisableConvertPdfWarning", CInt(1), Microsoft.Win32.RegistryValueKind.DWord)
+                    regKey.SetValue("DisableConvertPdfWarning", 1, Microsoft.Win32.RegistryValueKind.DWord)
                     regKey.Close()
                 End If
             End Using

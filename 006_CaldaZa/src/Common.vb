@@ -6,7 +6,7 @@ Imports System.Drawing
 ''' </summary>
 Public Class CPageMetrix
     Public Sub New(rot As Integer, rcDoc As RectangleF, rcPage As RectangleF)
-        m_RotAngle = CInt(rot)
+        m_RotAngle = rot
         m_docRect = New System.Drawing.RectangleF(rcDoc.X, rcDoc.Y, rcDoc.Width, rcDoc.Height)
         m_pageRect = New System.Drawing.RectangleF(rcPage.X, rcPage.Y, rcPage.Width, rcPage.Height)
     End Sub
