@@ -47,8 +47,7 @@ Public Class CCommon
 			Return Nothing
 		End Function
 		' Backslashes in the expanded name become forward slashes.
-		Dim sRes As String = mw.Expand(defaultPrintJobName)?.Replace("\"c, "/"c)
-		Return sRes
+		Return mw.Expand(defaultPrintJobName)?.Replace("\"c, "/"c)
 	End Function
 
 	'Returns tottalpages quantity in CPageRange range out of nTotalPages quantity 
@@ -282,8 +281,7 @@ not_add_char:
 		' are not used.
 		If (saIncludeMasks.Count = 1 AndAlso saIncludeMasks.First.StartsWith("(_|_)<*>")) Then
 			Dim sMask As String = saIncludeMasks.First.Substring("(_|_)<*>".Length)
-			Dim b As Boolean = FSExtensions.IsPathWildcardMatch(sFile, sMask)
-			Return b
+			Return FSExtensions.IsPathWildcardMatch(sFile, sMask)
 		End If
 
 		' Apart from that case, only the file name is matched. Exclude masks are checked only
@@ -345,8 +343,7 @@ not_add_char:
 			mw.srcFilePage = pgi.m_nSrcPageNumber
 		End If
 
-		Dim sTmp As String = mw.Expand(sTemplate)
-		Return sTmp
+		Return mw.Expand(sTemplate)
 	End Function
 
 	''' <summary>
@@ -833,9 +830,7 @@ not_add_char:
 		If IsNothing(q) Then Return Nothing
 		lstPages = q.ToList()
 
-		Dim sRes As String = ListToPagesRange(lstPages)
-
-		Return sRes
+		Return ListToPagesRange(lstPages)
 	End Function
 
 	Public Shared Function GetAdoptedPageRange(sRawRange As String, nTotalPages As Int32, nFirstDocPageNo As Int32, bSkipRepeatedPages As Boolean) As String

@@ -345,8 +345,7 @@ Partial Public Class CDIHelper
 
         Dim obj As Object = Me.GetHelper(helperID)
         ' When no helper is found, the result is rcE_NOT_INIT_PRINTER_MODULE.
-        Dim iRet As Utils.RC = If(obj?.FillHelperInfo(GetAppInfo(), dataExchange, ls), Utils.RC.PrinterError)
-        Return iRet
+        Return If(obj?.FillHelperInfo(GetAppInfo(), dataExchange, ls), Utils.RC.PrinterError)
     End Function
 
 #End Region

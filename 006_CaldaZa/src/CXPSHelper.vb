@@ -290,8 +290,7 @@ Class CXPSHelper
     Private Function GetPrintQueueObject(ByVal sPrinter As String) As PrintQueue
         If (0 = sPrinter.Length) Then
             Dim localServer As New LocalPrintServer()
-            Dim pq As PrintQueue = LocalPrintServer.GetDefaultPrintQueue()
-            Return pq
+            Return LocalPrintServer.GetDefaultPrintQueue()
         End If
         Dim sPrintServer As String = ""
         Dim sPrintQueue As String = Nothing
@@ -307,12 +306,10 @@ Class CXPSHelper
         End If
         If (0 = sPrintServer.Length) Then
             Dim lps As New LocalPrintServer()
-            Dim pq As PrintQueue = lps.GetPrintQueue(sPrinter)
-            Return pq
+            Return lps.GetPrintQueue(sPrinter)
         End If
         Dim server As New PrintServer(sPrintServer)
-        Dim queue As PrintQueue = server.GetPrintQueue(sPrintQueue)
-        Return queue
+        Return server.GetPrintQueue(sPrintQueue)
     End Function
 
     Private Function PrintFileInternal(ByRef dummy As Object, ByRef dataExchange As ITaskProc.Print_DataExchange) As Utils.RC
