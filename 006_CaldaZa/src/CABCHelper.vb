@@ -33,7 +33,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
     ''' Set by each public entry from the caller's data and used when watermarks are drawn while
     ''' printing.
     ''' </summary>
-    Private m_MacrosWrapper0 = Nothing
+    Private m_MacrosWrapper = Nothing
 
     ' Printing...
     Private m_nPDFPrintMode As EPDFPrintAPI = EPDFPrintAPI.ePrintDocument
@@ -1037,19 +1037,19 @@ Friend Class CABCHelper : Inherits CPrintingBase
         End Select
 
         Try
-            Dim sFileNane As String = Nothing
+            Dim sFileName As String = Nothing
             Select Case dataExchange.SaveSettings.GetType()
                 Case GetType(ITaskProc.CXPSSaveSettings)
                     Dim pc As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, nPagesQty, "")
                     ' When no output path is generated, the file is still listed with length 0
                     ' and the step still counts as success.
-                    If CCommon.GenerateFilePath(pc, m_sLogFilePath, dataExchange.mw, sFileNane, 218) Then
-                        abcDoc.Save(sFileNane)
+                    If CCommon.GenerateFilePath(pc, m_sLogFilePath, dataExchange.mw, sFileName, 218) Then
+                        abcDoc.Save(sFileName)
 
-                        dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, CFileTools.GetFileLength(sFileNane), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
+                        dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileName, CFileTools.GetFileLength(sFileName), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
 
                     Else
-                        dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
+                        dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileName, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
 
                     End If
                     eRet = Utils.RC.Ok
@@ -1061,28 +1061,28 @@ Friend Class CABCHelper : Inherits CPrintingBase
                     ' source. The result is Nothing when the source opened without one.
                     If String.Compare(CStr(objDstPassword), "{*SrcPwd}", True) = 0 Then objDstPassword = m_sSrcPwdValue
 
-                    If CCommon.GenerateFilePath(pcPDF, m_sLogFilePath, dataExchange.mw, sFileNane, 218) Then
+                    If CCommon.GenerateFilePath(pcPDF, m_sLogFilePath, dataExchange.mw, sFileName, 218) Then
                         If dataExchange.SaveSettings.nPDFType = ITaskProc.PDFType.pdfa Then
-                            eRet = SavePDFFile(abcDoc, sFileNane, CType(objDstPassword, String), WebSupergoo.ABCpdf10.Operations.PdfConformance.Pdfa1b)
+                            eRet = SavePDFFile(abcDoc, sFileName, CType(objDstPassword, String), WebSupergoo.ABCpdf10.Operations.PdfConformance.Pdfa1b)
                         Else
-                            eRet = SavePDFFile(abcDoc, sFileNane, CType(objDstPassword, String), WebSupergoo.ABCpdf10.Operations.PdfConformance.None)
+                            eRet = SavePDFFile(abcDoc, sFileName, CType(objDstPassword, String), WebSupergoo.ABCpdf10.Operations.PdfConformance.None)
                         End If
 
                         If Utils.RC.Ok = eRet Then
-                            dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, CFileTools.GetFileLength(sFileNane), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
+                            dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileName, CFileTools.GetFileLength(sFileName), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
 
                         End If
 
                     Else
                         eRet = Utils.RC.Ok
 
-                        dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
+                        dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileName, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
 
                     End If
 
                 Case GetType(ITaskProc.CTIFFSaveSettings)
                     Dim pcTIFF As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
-                    If CCommon.GenerateFilePath(pcTIFF, m_sLogFilePath, dataExchange.mw, sFileNane, 218) Then
+                    If CCommon.GenerateFilePath(pcTIFF, m_sLogFilePath, dataExchange.mw, sFileName, 218) Then
 
                         For nPage As Integer = 1 To abcDoc.PageCount
                             abcDoc.PageNumber = nPage
@@ -1097,12 +1097,12 @@ Friend Class CABCHelper : Inherits CPrintingBase
                             abcDoc.Rendering.SaveAlpha = True
                             abcDoc.Rendering.BitsPerChannel = 8
                             abcDoc.Rendering.SaveCompression = CType(32946, WebSupergoo.ABCpdf10.XRendering.Compression)
-                            abcDoc.Rendering.Save(sFileNane)
+                            abcDoc.Rendering.Save(sFileName)
                         Next
-                        dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, CFileTools.GetFileLength(sFileNane), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
+                        dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileName, CFileTools.GetFileLength(sFileName), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
 
                     Else
-                        dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
+                        dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileName, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
 
                     End If
                     eRet = Utils.RC.Ok
@@ -1119,12 +1119,12 @@ Friend Class CABCHelper : Inherits CPrintingBase
                         abcDoc.Rendering.BitsPerChannel = 8
                         abcDoc.Rect.String = (abcDoc.MediaBox.String)
                         Dim pcPNG As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, naFilesList(i - 1), dataExchange.SaveSettings.sOutFolder, nPagesQty, "")
-                        If CCommon.GenerateFilePath(pcPNG, m_sLogFilePath, dataExchange.mw, sFileNane, 218) Then
-                            abcDoc.Rendering.Save(sFileNane)
-                            dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, CFileTools.GetFileLength(sFileNane), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
+                        If CCommon.GenerateFilePath(pcPNG, m_sLogFilePath, dataExchange.mw, sFileName, 218) Then
+                            abcDoc.Rendering.Save(sFileName)
+                            dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileName, CFileTools.GetFileLength(sFileName), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
 
                         Else
-                            dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
+                            dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileName, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
 
                         End If
                     Next
@@ -1144,12 +1144,12 @@ Friend Class CABCHelper : Inherits CPrintingBase
                         abcDoc.Rendering.BitsPerChannel = 8
                         abcDoc.Rect.String = (abcDoc.MediaBox.String)
                         Dim pcJPEG As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, naFilesList(i - 1), dataExchange.SaveSettings.sOutFolder, nPagesQty, "")
-                        If CCommon.GenerateFilePath(pcJPEG, m_sLogFilePath, dataExchange.mw, sFileNane, 218) Then
-                            abcDoc.Rendering.Save(sFileNane)
-                            dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, CFileTools.GetFileLength(sFileNane), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
+                        If CCommon.GenerateFilePath(pcJPEG, m_sLogFilePath, dataExchange.mw, sFileName, 218) Then
+                            abcDoc.Rendering.Save(sFileName)
+                            dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileName, CFileTools.GetFileLength(sFileName), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
 
                         Else
-                            dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
+                            dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileName, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
 
                         End If
                     Next
@@ -1163,18 +1163,18 @@ Friend Class CABCHelper : Inherits CPrintingBase
                             ' WriteLine per page. Split writes one file per page, named after
                             ' the original page number.
                             Dim pcTXT As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, nPagesQty, "")
-                            If CCommon.GenerateFilePath(pcTXT, m_sLogFilePath, dataExchange.mw, sFileNane, 218) Then
-                                Using sw As New StreamWriter(sFileNane, False, System.Text.Encoding.UTF8)
+                            If CCommon.GenerateFilePath(pcTXT, m_sLogFilePath, dataExchange.mw, sFileName, 218) Then
+                                Using sw As New StreamWriter(sFileName, False, System.Text.Encoding.UTF8)
                                     For i As Integer = 1 To abcDoc.PageCount
                                         abcDoc.PageNumber = i
                                         sw.WriteLine(abcDoc.GetText("0"))
                                     Next
 
                                 End Using
-                                dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, CFileTools.GetFileLength(sFileNane), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
+                                dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileName, CFileTools.GetFileLength(sFileName), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
 
                             Else
-                                dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
+                                dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileName, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
 
                             End If
                             eRet = Utils.RC.Ok
@@ -1183,14 +1183,14 @@ Friend Class CABCHelper : Inherits CPrintingBase
                             For i As Integer = 1 To abcDoc.PageCount
                                 abcDoc.PageNumber = i
                                 Dim pcTXT As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, naFilesList(i - 1), dataExchange.SaveSettings.sOutFolder, nPagesQty, "")
-                                If CCommon.GenerateFilePath(pcTXT, m_sLogFilePath, dataExchange.mw, sFileNane, 218) Then
-                                    Using sw As New StreamWriter(sFileNane, False, System.Text.Encoding.UTF8)
+                                If CCommon.GenerateFilePath(pcTXT, m_sLogFilePath, dataExchange.mw, sFileName, 218) Then
+                                    Using sw As New StreamWriter(sFileName, False, System.Text.Encoding.UTF8)
                                         sw.WriteLine(abcDoc.GetText("0"))
                                     End Using
-                                    dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, CFileTools.GetFileLength(sFileNane), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
+                                    dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileName, CFileTools.GetFileLength(sFileName), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
 
                                 Else
-                                    dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
+                                    dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileName, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
 
                                 End If
                             Next
@@ -1611,10 +1611,10 @@ Friend Class CABCHelper : Inherits CPrintingBase
             End If
 
             ' USER WATERMARKS IN print page 
-            Dim prpoMyprpo As New ITaskProc.CPageMargins(m_fHardMarginXLeft, m_fHardMarginYTop, m_fHardMarginXRight, m_fHardMarginYBottom)
+            Dim hardMargins As New ITaskProc.CPageMargins(m_fHardMarginXLeft, m_fHardMarginYTop, m_fHardMarginXRight, m_fHardMarginYBottom)
             ' Watermarks are drawn twice: once here before the page image, and once after the
             ' clip is reset.
-            DrawInPrintWatermarks(ev.Graphics, m_PRN_nActualPageNum, CInt(m_PRN_abcDoc.PageCount), m_sSrcFilePath, m_PrintSettings.printInWatermarks, tfr, m_MacrosWrapper0, prpoMyprpo, False, m_sLogFilePath)
+            DrawInPrintWatermarks(ev.Graphics, m_PRN_nActualPageNum, CInt(m_PRN_abcDoc.PageCount), m_sSrcFilePath, m_PrintSettings.printInWatermarks, tfr, m_MacrosWrapper, hardMargins, False, m_sLogFilePath)
 
             .SetClip(sfr)
 
@@ -1643,7 +1643,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
             .ResetClip()
 
             'USER WATERMARKS OUT print page
-            DrawInPrintWatermarks(ev.Graphics, m_PRN_nActualPageNum, CInt(m_PRN_abcDoc.PageCount), m_sSrcFilePath, m_PrintSettings.printInWatermarks, tfr, m_MacrosWrapper0, prpoMyprpo, True, m_sLogFilePath)
+            DrawInPrintWatermarks(ev.Graphics, m_PRN_nActualPageNum, CInt(m_PRN_abcDoc.PageCount), m_sSrcFilePath, m_PrintSettings.printInWatermarks, tfr, m_MacrosWrapper, hardMargins, True, m_sLogFilePath)
 
             ' Watermarks can be configured separately for each printer.
             If m_PrintSettings.bDisplayPrintArea Then
@@ -2384,14 +2384,14 @@ Friend Class CABCHelper : Inherits CPrintingBase
         ' Same "{*SrcPwd}" rule as in ConvertFileInternal: the output is protected with the
         ' password that opened the source, if any.
         If String.Compare(sDstPassword, "{*SrcPwd}", True) = 0 Then sDstPassword = m_sSrcPwdValue
-        Dim sFileNane As String = Nothing
+        Dim sFileName As String = Nothing
         ' If no output path can be generated, the result stays unknown_error and nothing is
         ' listed.
-        If CCommon.GenerateFilePath(pc, m_sLogFilePath, dataExchange.mw, sFileNane, 218) Then
-            eRet = SavePDFFile(abcDoc, sFileNane, sDstPassword, WebSupergoo.ABCpdf10.Operations.PdfConformance.None)
+        If CCommon.GenerateFilePath(pc, m_sLogFilePath, dataExchange.mw, sFileName, 218) Then
+            eRet = SavePDFFile(abcDoc, sFileName, sDstPassword, WebSupergoo.ABCpdf10.Operations.PdfConformance.None)
         End If
         If Utils.RC.Ok = eRet Then
-            dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileNane, CFileTools.GetFileLength(sFileNane), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
+            dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileName, CFileTools.GetFileLength(sFileName), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
         End If
 
         Return eRet
@@ -2401,19 +2401,19 @@ Friend Class CABCHelper : Inherits CPrintingBase
 
     Public Overrides Function ConvertFile(ByRef dataExchange As ITaskProc.Convert_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
         m_LoadingSettings = ls
-        m_MacrosWrapper0 = dataExchange.mw
+        m_MacrosWrapper = dataExchange.mw
         Return ProcessFile(dataExchange, AddressOf ConvertFileInternal)
     End Function
 
     Public Overrides Function GetEmbeddedFilesList(ByRef dataExchange As ITaskProc.GetInfo_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
         m_LoadingSettings = ls
-        m_MacrosWrapper0 = dataExchange.mw
+        m_MacrosWrapper = dataExchange.mw
         Return ProcessFile(dataExchange, AddressOf GetEmbeddedFilesListInternal)
     End Function
 
     Public Overrides Function ExtractEmbeddedFiles(ByRef dataExchange As ITaskProc.Extract_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
         m_LoadingSettings = ls
-        m_MacrosWrapper0 = dataExchange.mw
+        m_MacrosWrapper = dataExchange.mw
         Return ProcessFile(dataExchange, AddressOf ExtractEmbeddedFilesInternal)
     End Function
 
@@ -2425,7 +2425,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
     ''' <returns>Return code.</returns>
     Public Overrides Function PrintFile(ByRef dataExchange As ITaskProc.Print_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
         m_LoadingSettings = ls
-        m_MacrosWrapper0 = dataExchange.mw
+        m_MacrosWrapper = dataExchange.mw
 
         ' eRichFramework prints through XPS pages; every other mode uses the page event
         ' handlers.
@@ -2451,7 +2451,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
     ''' <returns>Return code.</returns>
     Public Overrides Function SignFile(ByRef dataExchange As ITaskProc.PDFSign_DataExchange, ls As ITaskProc.CLoadingSettings) As Utils.RC
         m_LoadingSettings = ls
-        m_MacrosWrapper0 = dataExchange.mw
+        m_MacrosWrapper = dataExchange.mw
         Return ProcessFile(dataExchange, AddressOf SignFileInternal)
     End Function
 

@@ -265,13 +265,13 @@ Friend Class CAcrobatHelper
         ' Non-PDF targets are a plain conversion. A PDF target goes to DOCX first and then through
         ' the Word helper.
         If dataExchange.SaveSettings.GetType() <> GetType(ITaskProc.CPDFSaveSettings) Then
-            Return OCRFile01(acroDoc, dataExchange)
+            Return OCRFileToOtherFormat(acroDoc, dataExchange)
         Else
-            Return OCRFile02(acroDoc, dataExchange)
+            Return OCRFileToPdfThroughWord(acroDoc, dataExchange)
         End If
     End Function
 
-    Private Function OCRFile01(ByRef acroDoc As CAcrobatDocument, ByRef dataExchange As ITaskProc.OCR_DataExchange) As Utils.RC
+    Private Function OCRFileToOtherFormat(ByRef acroDoc As CAcrobatDocument, ByRef dataExchange As ITaskProc.OCR_DataExchange) As Utils.RC
         Dim newDX As New ITaskProc.Convert_DataExchange(dataExchange)
         Dim eRetVal As Utils.RC = Me.ConvertFileInternal(acroDoc, newDX)
         If Utils.RC.Ok <> eRetVal Then Return eRetVal
@@ -281,7 +281,7 @@ Friend Class CAcrobatHelper
         Return eRetVal
     End Function
 
-    Private Function OCRFile02(ByRef acroDoc As CAcrobatDocument, ByRef dataExchange As ITaskProc.OCR_DataExchange) As Utils.RC
+    Private Function OCRFileToPdfThroughWord(ByRef acroDoc As CAcrobatDocument, ByRef dataExchange As ITaskProc.OCR_DataExchange) As Utils.RC
         Dim eRetVal As Utils.RC = Utils.RC.Ok
         ' The helper ID comes from the "AcrobatWord2PDFHelperId" setting. A missing CDIHelper or
         ' helper gives ERR_HLP_UNINITIALIZED_CLASS.

@@ -177,8 +177,8 @@ Partial Friend Class CPublisherHelper
                 Case GetType(CPDFSaveSettings)
                     ' True only when PDF/A is requested. It is passed as the last export
                     ' argument.
-                    Dim notimplemented = PDFType.pdfa = dataExchange.SaveSettings.nPDFType
-                    pubDoc.ExportAsFixedFormat(pbFixedFormatTypePDF, sOutFilePath, pbIntentPrinting, True, , , , , , , , , 0, True, True, notimplemented)
+                    Dim bUsePdfA = PDFType.pdfa = dataExchange.SaveSettings.nPDFType
+                    pubDoc.ExportAsFixedFormat(pbFixedFormatTypePDF, sOutFilePath, pbIntentPrinting, True, , , , , , , , , 0, True, True, bUsePdfA)
 
                     ' The length is read right after the export call. Any exception inside
                     ' this Try skips adding the entry and yields CONVERTER_CONVERT_ERR.

@@ -294,12 +294,12 @@ Class CXPSHelper
         End If
         Dim sPrintServer As String = ""
         Dim sPrintQueue As String = Nothing
-        ' Despite its name, this holds the position of the last backslash. For example,
+        ' This holds the position of the last backslash. For example,
         ' "\\srv\HP1" gives queue "HP1" and server "\\srv". A name with no backslash, or with
         ' one only at position 0, is looked up on the local server as given.
-        Dim nFistSlashPosition As Integer = sPrinter.LastIndexOf("\")
-        If (0 < nFistSlashPosition) Then
-            sPrintQueue = sPrinter.Substring(nFistSlashPosition)
+        Dim nLastSlashPosition As Integer = sPrinter.LastIndexOf("\")
+        If (0 < nLastSlashPosition) Then
+            sPrintQueue = sPrinter.Substring(nLastSlashPosition)
             sPrintServer = sPrinter.Substring(0, sPrinter.Length - sPrintQueue.Length)
             sPrintQueue = sPrintQueue.Trim("\".ToCharArray())
             sPrintServer = sPrintServer.TrimEnd("\".ToCharArray())
