@@ -46,7 +46,7 @@ Partial Public Class CDIHelper
         Dim rc As Utils.RC = ValidateSettings(dataExchange)
         ' Validation failures are returned unchanged; the check treats 0 as success, so the
         ' handler only runs when validation yields a zero code.
-        If rc <> 0 Then
+        If rc <> Utils.RC.Ok Then
             Return rc
         End If
 
@@ -104,7 +104,7 @@ Partial Public Class CDIHelper
     Public Function PrintFile(ByRef dataExchange As Print_DataExchange, ByVal ls As CLoadingSettings) As Utils.RC
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.PrintFile() entry")
         Dim rc As Utils.RC = ValidateSettings(dataExchange)
-        If rc <> 0 Then
+        If rc <> Utils.RC.Ok Then
             Return rc
         End If
 
@@ -146,7 +146,7 @@ Partial Public Class CDIHelper
     Public Function CombineFilesList(ByRef dataExchange As Combine_DataExchange, ByVal ls As CLoadingSettings) As Utils.RC
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.CombineFilesList() entry")
         Dim rc As Utils.RC = ValidateSettings(dataExchange)
-        If rc <> 0 Then
+        If rc <> Utils.RC.Ok Then
             Return rc
         End If
 
@@ -173,7 +173,7 @@ Partial Public Class CDIHelper
     Public Function CollageFilesList(ByRef dataExchange As Collage_DataExchange, ByVal ls As CLoadingSettings) As Utils.RC
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.CollageFilesList() entry")
         Dim rc As Utils.RC = ValidateSettings(dataExchange)
-        If rc <> 0 Then
+        If rc <> Utils.RC.Ok Then
             Return rc
         End If
 
@@ -203,7 +203,7 @@ Partial Public Class CDIHelper
     Public Function GetFilesList(ByRef dataExchange As GetList_DataExchange, ByVal ls As CLoadingSettings) As Utils.RC
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetFilesList() entry")
         Dim rc As Utils.RC = ValidateSettings(dataExchange)
-        If rc <> 0 Then
+        If rc <> Utils.RC.Ok Then
             Return rc
         End If
 
@@ -233,7 +233,7 @@ Partial Public Class CDIHelper
     Public Function PrintFiles(ByRef dataExchange As PrintList_DataExchange, ByVal ls As CLoadingSettings) As Utils.RC
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.PrintFiles() entry")
         Dim rc As Utils.RC = ValidateSettings(dataExchange)
-        If rc <> 0 Then
+        If rc <> Utils.RC.Ok Then
             Return rc
         End If
 
@@ -264,7 +264,7 @@ Partial Public Class CDIHelper
     Public Function CheckIMAPConnection(ByRef dataExchange As IMAP_CheckConnection_DataExchange, ByVal ls As CLoadingSettings) As Utils.RC
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.CheckIMAPConnection() entry")
         Dim rc As Utils.RC = ValidateSettings(dataExchange)
-        If rc <> 0 Then
+        If rc <> Utils.RC.Ok Then
             Return rc
         End If
 
@@ -276,7 +276,7 @@ Partial Public Class CDIHelper
     Public Function GetIMAPFoldersList(ByRef dataExchange As IMAP_FoldersList_DataExchange, ByVal ls As CLoadingSettings) As Utils.RC
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetIMAPFoldersList() entry")
         Dim rc As Utils.RC = ValidateSettings(dataExchange)
-        If rc <> 0 Then
+        If rc <> Utils.RC.Ok Then
             Return rc
         End If
 
@@ -298,7 +298,7 @@ Partial Public Class CDIHelper
     Public Function GetIMAPMessagesList(ByRef dataExchange As IMAP_MessagesList_DataExchange, ByVal ls As CLoadingSettings) As Utils.RC
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetIMAPMessagesList() entry")
         Dim rc As Utils.RC = ValidateSettings(dataExchange)
-        If rc <> 0 Then
+        If rc <> Utils.RC.Ok Then
             Return rc
         End If
 
@@ -320,7 +320,7 @@ Partial Public Class CDIHelper
     Public Function GetIMAPMessages(ByRef dataExchange As IMAP_Messages_DataExchange, ByVal ls As CLoadingSettings) As Utils.RC
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetIMAPMessages() entry")
         Dim rc As Utils.RC = ValidateSettings(dataExchange)
-        If rc <> 0 Then
+        If rc <> Utils.RC.Ok Then
             Return rc
         End If
 
@@ -342,7 +342,7 @@ Partial Public Class CDIHelper
     Public Function DoIMAPMessageActions(ByRef dataExchange As IMAP_MessagesActions_DataExchange, ByVal ls As CLoadingSettings) As Utils.RC
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.DoIMAPMessageActions() entry")
         Dim rc As Utils.RC = ValidateSettings(dataExchange)
-        If rc <> 0 Then
+        If rc <> Utils.RC.Ok Then
             Return rc
         End If
 
@@ -357,7 +357,7 @@ Partial Public Class CDIHelper
                                            ByVal ls As CLoadingSettings) As Utils.RC
         CLogging.SpannedMsgToLog(m_gs?.m_sLogFilePath, "CDIHelper.GetPOP3MessageInfoList() entry")
         Dim rc As Utils.RC = ValidateSettings(dataExchange)
-        If rc <> 0 Then
+        If rc <> Utils.RC.Ok Then
             Return rc
         End If
 

@@ -96,7 +96,7 @@ Partial Friend Class CGPHelper
                                                                            oRes)
             ' The error text is used only when the load failed and the library filled it in;
             ' an empty lastError logs nothing.
-            If (nRes <> 0) AndAlso (Not IsNothing(oRes)) AndAlso Not oRes.lastError.IsNullOrEmpty Then
+            If (nRes <> Utils.RC.Ok) AndAlso (Not IsNothing(oRes)) AndAlso Not oRes.lastError.IsNullOrEmpty Then
                 CLogging.ErrorMsgToLog(m_sLogFilePath, oRes.lastError)
 
                 ' This is an exact type comparison, so a class derived from
@@ -232,7 +232,7 @@ Partial Friend Class CGPHelper
             Dim gpImage As IntPtr = IntPtr.Zero
             ' If creation fails there is nothing to close yet.
             Dim nRes As Utils.RC = GPInterfaceNET.GPInterface.CreateImage(gpImage)
-            If (nRes <> 0) Then
+            If (nRes <> Utils.RC.Ok) Then
                 Return nRes
             End If
 
@@ -249,7 +249,7 @@ Partial Friend Class CGPHelper
                 .clbParam = m_gch.Pointer
             }
             nRes = GPInterfaceNET.GPInterface.ProcessImage(gpImage, GPInterfaceNET.GPInterface.TaskId.SetCallback, pData, Nothing)
-            If (nRes <> 0) Then
+            If (nRes <> Utils.RC.Ok) Then
                 Return nRes
             End If
 
@@ -264,7 +264,7 @@ Partial Friend Class CGPHelper
             'Open and load required document
             nRes = OpenFile(dataExchange, dataExchange.sFile, gpImage)
             ' fpf runs only after a successful load, and its result becomes the return value.
-            If (nRes = 0) Then
+            If (nRes = Utils.RC.Ok) Then
 
                 'And now this DOCUMENT will be processed by passed function
                 nRes = fpf(gpImage, dataExchange)
@@ -335,7 +335,7 @@ Partial Friend Class CGPHelper
         Else
             Dim iinfo = New GPInterfaceNET.GPInterface.Data_GetInfo()
             Dim nRes As Utils.RC = GetInfo(gpImage, iinfo)
-            If (nRes <> 0) Then
+            If (nRes <> Utils.RC.Ok) Then
                 ' If GetInfo fails, the font size is returned unconverted, so a point size is
                 ' then used as a percentage.
                 Debug.Assert(False)
@@ -543,7 +543,7 @@ Partial Friend Class CGPHelper
             'retrieve the image size (in pixels)
             Dim iinfo As New GPInterfaceNET.GPInterface.Data_GetInfo()
             Dim nRes As Utils.RC = GetInfo(gpImage, iinfo)
-            If (nRes <> 0) Then
+            If (nRes <> Utils.RC.Ok) Then
                 Return nRes
             End If
             Dim nWidth As Integer = iinfo.width.ToInt32()
@@ -556,7 +556,7 @@ Partial Friend Class CGPHelper
             nRes = CBarcoder.Encode(dataBarcodeWmrk.bcGenData, m_sLogFilePath, bc,
                                     nWidth, nHeight, dataBarcodeWmrk.imageSizePercentOfPageSize,
                                     macro, dpc, ITaskProc.EUnitMeasure.pixels)
-            If (nRes <> 0) Then
+            If (nRes <> Utils.RC.Ok) Then
                 Return nRes
             End If
 
@@ -569,7 +569,7 @@ Partial Friend Class CGPHelper
                 iniFile.SetInt("Image", "PixelType", Utils.PixelType.AutoDetect, 0, Nothing)
                 nRes = GPInterfaceNET.GPInterface.SaveToFileViaGP(bc, sFileName, iniFile, Nothing, Nothing)
 
-                If nRes <> 0 Then
+                If nRes <> Utils.RC.Ok Then
                     Return nRes
                 End If
             End Using
@@ -607,7 +607,7 @@ Partial Friend Class CGPHelper
             'retrieve the image size (in pixels)
             Dim iinfo As New GPInterfaceNET.GPInterface.Data_GetInfo()
             Dim nRes As Utils.RC = GetInfo(gpImage, iinfo)
-            If (nRes <> 0) Then
+            If (nRes <> Utils.RC.Ok) Then
                 Return nRes
             End If
             Dim nWidth As Integer = iinfo.width.ToInt32()
@@ -800,7 +800,7 @@ Partial Friend Class CGPHelper
             'retrieve the image size (in pixels)
             Dim iinfo As New GPInterfaceNET.GPInterface.Data_GetInfo()
             Dim nRes As Utils.RC = GetInfo(gpImage, iinfo)
-            If (nRes <> 0) Then
+            If (nRes <> Utils.RC.Ok) Then
                 Return nRes
             End If
             Dim nWidth As Integer = iinfo.width.ToInt32()
@@ -923,7 +923,7 @@ execute_rotate:
             Dim nRes As Utils.RC = GPInterfaceNET.GPInterface.ProcessImage(gpImage,
                                                                GPInterfaceNET.GPInterface.TaskId.GetInfo,
                                                                inData, oRes)
-            If (nRes = 0) Then
+            If (nRes = Utils.RC.Ok) Then
                 Dim nPages As Integer = oRes.pages.ToInt32()
                 dataExchange.nPages = nPages
             End If
@@ -948,7 +948,7 @@ execute_rotate:
             iinfo.pageIdx = New IntPtr(-1)
 
             Dim nRes As Utils.RC = GPInterfaceNET.GPInterface.ProcessImage(gpImage, GPInterfaceNET.GPInterface.TaskId.GetInfo, iinfo, oRes)
-            If (nRes = 0) Then
+            If (nRes = Utils.RC.Ok) Then
                 iinfo = oRes
             End If
             Return nRes
@@ -997,7 +997,7 @@ execute_rotate:
 
             nRes = (New GPInterfaceNET.CollageMaker()).Build(dataExchange.jobIniFile)
 
-            If nRes = 0 Then
+            If nRes = Utils.RC.Ok Then
                 dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFilePath, CFileTools.GetFileLength(sOutFilePath), Nothing, dataExchange.mw.Clone, 0, Nothing))
             End If
 
@@ -1019,7 +1019,7 @@ execute_rotate:
         iinfo.meta.expandBinaryToReadable = CByte(dataExchange.jobIniFile.GetBool("Query", "ExpandBinaryToReadable", False, 0))
 
         Dim nRes As Utils.RC = GetInfo(gpImage, iinfo)
-        If (nRes <> 0) Then
+        If (nRes <> Utils.RC.Ok) Then
             Return nRes
         End If
 

@@ -18,7 +18,7 @@ Partial Friend Class CGPHelper
 
             Dim iinfo As New GPInterfaceNET.GPInterface.Data_GetInfo()
             Dim nRes As Utils.RC = GetInfo(gpImage, iinfo)
-            If (nRes <> 0) Then
+            If (nRes <> Utils.RC.Ok) Then
                 Return nRes
             End If
             Dim nTotalPages As Integer = iinfo.pages.ToInt32()
@@ -33,7 +33,7 @@ Partial Friend Class CGPHelper
             Dim nSaved As Integer = 0
             For Each nPage As Integer In pages
                 nRes = GPInterfaceNET.GPInterface.ProcessImage(gpImage, GPInterfaceNET.GPInterface.TaskId.SeekToPage, New GPInterfaceNET.GPInterface.Data_SeekToPage(nPage - 1), Nothing)
-                If (nRes <> 0) Then
+                If (nRes <> Utils.RC.Ok) Then
                     Return nRes
                 End If
 
@@ -47,12 +47,12 @@ Partial Friend Class CGPHelper
                 End If
 
                 nRes = ApplyEditOperations(gpImage, dataExchange, CreateMacrosWrapper(dataExchange, sOutFile, nTotalPages, nPage), nTotalPages, nPage, bSkipRepeatedPages)
-                If (nRes <> 0) Then
+                If (nRes <> Utils.RC.Ok) Then
                     Return nRes
                 End If
 
                 nRes = SavePage(gpImage, ss, sOutFile, bOneFile AndAlso nSaved > 0)
-                If (nRes <> 0) Then
+                If (nRes <> Utils.RC.Ok) Then
                     Return nRes
                 End If
                 nSaved += 1
@@ -127,7 +127,7 @@ Partial Friend Class CGPHelper
                 Case Else
                     nRes = Utils.RC.NotImplemented
             End Select
-            If (nRes <> 0) AndAlso Not action.bIgnoreAnyError Then
+            If (nRes <> Utils.RC.Ok) AndAlso Not action.bIgnoreAnyError Then
                 Return nRes
             End If
         Next
@@ -141,7 +141,7 @@ Partial Friend Class CGPHelper
     Private Function SavePage(gpImage As IntPtr, ss As ITaskProc.CRasterSaveSettings, sOutFile As String, bAppend As Boolean) As Utils.RC
         Dim iinfo As New GPInterfaceNET.GPInterface.Data_GetInfo()
         Dim nRes As Utils.RC = GetInfo(gpImage, iinfo)
-        If (nRes <> 0) Then
+        If (nRes <> Utils.RC.Ok) Then
             Return nRes
         End If
 

@@ -22,7 +22,7 @@ Partial Friend Class CGPHelper
         Dim iinfo As New GPInterfaceNET.GPInterface.Data_GetInfo()
 
         Dim nRes As Utils.RC = GetInfo(gpImage, iinfo)
-        If (nRes <> 0) Then
+        If (nRes <> Utils.RC.Ok) Then
             Return nRes
         End If
 
@@ -47,7 +47,7 @@ Partial Friend Class CGPHelper
 
                 iinfo.pageIdx = CType(i - 1, IntPtr)
                 nRes = GetInfo(gpImage, iinfo)
-                If (nRes <> 0) Then
+                If (nRes <> Utils.RC.Ok) Then
                     Return nRes
                 End If
 

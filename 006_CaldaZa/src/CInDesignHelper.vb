@@ -258,7 +258,7 @@ Public Class CInDesignHelper
 		Dim rc As Utils.RC = Utils.RC.BadOpen
 		If Not Ping(m_COMSrv) Then
 			rc = CreateCOMServer(m_sCOMServerID, m_COMSrv)
-			If rc <> 0 Then
+			If rc <> Utils.RC.Ok Then
 				Return rc
 			End If
 			MinimizeMainWindow()
@@ -271,7 +271,7 @@ Public Class CInDesignHelper
 		' Set whether or not the open succeeded, so the watcher thread ends within about one
 		' 100 ms cycle.
 		m_bStopWatchingMessages = True
-		If rc <> 0 Then
+		If rc <> Utils.RC.Ok Then
 			Return rc
 		End If
 		rc = fpf(inDesignDoc, dataExchange)

@@ -119,8 +119,8 @@ Public Class CPDFiumCrops
 		Using pageBitmap As New Patagames.Pdf.Net.PdfBitmap(canvasWidth, canvasHeight, Patagames.Pdf.Enums.BitmapFormats.FXDIB_Rgb)
 			' A white fill first makes unpainted areas count as background.
 			pageBitmap.FillRect(0, 0, canvasWidth, canvasHeight, Patagames.Pdf.FS_COLOR.White)
-			pdfiumPage.Render(pageBitmap, 0, 0, canvasWidth, canvasHeight, 0, renderFlags)
-			pdfiumPage.RenderForms(pageBitmap, 0, 0, canvasWidth, canvasHeight, 0, renderFlags)
+			pdfiumPage.Render(pageBitmap, 0, 0, canvasWidth, canvasHeight, Patagames.Pdf.Enums.PageRotate.Normal, renderFlags)
+			pdfiumPage.RenderForms(pageBitmap, 0, 0, canvasWidth, canvasHeight, Patagames.Pdf.Enums.PageRotate.Normal, renderFlags)
 			Dim pix = DirectCast(pageBitmap.Image, Drawing.Bitmap)
 			pix.SetResolution(resolution, resolution)
 			Dim ret As RC

@@ -411,7 +411,7 @@ Class CXPSHelper
                 pt.OutputColor = OutputColor.Color
             End If
 
-            If (0 <> dataExchange.PrintSettings.nReverseOrder) Then
+            If (ITaskProc.EPrintOrder.Direct <> dataExchange.PrintSettings.nReverseOrder) Then
                 If (pc.PageOrderCapability.Contains(PageOrder.Reverse)) Then
                     pt.PageOrder = PageOrder.Reverse
                 End If
