@@ -1,4 +1,4 @@
-' Stand-in for Rebex.Net.Smtp, with the members that the engine's SMTP helper (CHelperCallbackBase.2.vb)
+' Stand-in for Rebex.Net.Smtp, with the members that the engine's SMTP helper (CSharpCompressAndSMTPHelpers.vb)
 ' calls. The SMTP session is MailKit's SmtpClient; the message is a Rebex.Mail.MailMessage.
 Imports MailKit.Net.Smtp
 Imports MailKit.Security
