@@ -955,14 +955,20 @@ public void SetInt(string section, string key, int value, int index = 0, string 
 
 public void SetUInt(string section, string key, uint value, int index = 0, string format = null) { SetLong(section, key, value, index, format);	 }
 
+// Drops the values from index count on, left by a longer list saved before. A key keeps at least
+// one value, as a key with none can't be saved.
+void DropValuesFrom(string section, string key, int count) {
+	var k = GetKey(section, key);
+	if(k!=null && count > 0 && k.Values.Count > count) { k.Values.RemoveRange(count, k.Values.Count - count); }
+}
+
 public void SetIntList(string section, string key, List<int> values) {
 	if(!CollectionExtensions.IsNullOrEmpty(values)) {
 		int i = 0;
 		foreach(var v in values) {
 			SetInt(section, key, v, i ++);
 		}
-		var k = GetKey(section, key);
-		if(k!=null && k.Values.Count > i) { k.Values.RemoveRange(i, k.Values.Count - i); }
+		DropValuesFrom(section, key, i);
 	}
 }
 
@@ -985,8 +991,7 @@ public void SetEnumList<T>(string section, string key, List<T> values, int start
 		foreach(var v in values) {
 			SetString(section, key, v.ToString(), i ++);
 		}
-		var k = GetKey(section, key);
-		if(k!=null && k.Values.Count > i) { k.Values.RemoveRange(i, k.Values.Count - i); }
+		DropValuesFrom(section, key, i);
 	}
 }
 
@@ -1051,8 +1056,7 @@ public void SetStrings(string section, string key, params string[] values) {
 		foreach(var v in values) {
 			SetString(section, key, v, i ++);
 		}
-		var k = GetKey(section, key);
-		if(k!=null && i > 0 && k.Values.Count > i) { k.Values.RemoveRange(i, k.Values.Count - i); }
+		DropValuesFrom(section, key, i);
 	}
 }
 
@@ -1062,8 +1066,7 @@ public void SetStringList(string section, string key, List<string> values) {
 		foreach(var v in values) {
 			SetString(section, key, v, i ++);
 		}
-		var k = GetKey(section, key);
-		if(k!=null && k.Values.Count > i) { k.Values.RemoveRange(i, k.Values.Count - i); }
+		DropValuesFrom(section, key, i);
 	}
 }
 public void SetEncodedStringList(string section, string key, List<string> values) {
@@ -1072,8 +1075,7 @@ public void SetEncodedStringList(string section, string key, List<string> values
 		foreach(var v in values) {
 			SetEncodedString(section, key, v, i ++);
 		}
-		var k = GetKey(section, key);
-		if(k!=null && k.Values.Count > i) { k.Values.RemoveRange(i, k.Values.Count - i); }
+		DropValuesFrom(section, key, i);
 	}
 }
 
