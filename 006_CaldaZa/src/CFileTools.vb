@@ -348,7 +348,7 @@ Public Class CFileTools
             ' Adding " (n)" to the file name - at least 5 chars
             Dim sAdd = " (" & nNoNameX & ")"
             n = nMaxPathLen - (sDirectory.Length + 1 + sAdd.Length + sExt.Length)
-            sDst = CombinePath(sDirectory, sName.Substring(0, Math.Min(sName.Length, n)) & sAdd & sExt)
+            sDst = CombinePath(sDirectory, sName.Substring(0, Math.Min(sName.Length, Math.Max(0, n))) & sAdd & sExt)
             nNoNameX += 1
         Loop
 
@@ -427,13 +427,17 @@ Public Class CFileTools
 
 
     Public Shared Sub ClearFolder(ByVal sPath As String)
-        If Not (IsFileExists(sPath)) Then
+        If Not (Utils.Func.FolderExists(sPath)) Then
             Exit Sub
         End If
 
-        Dim fs = Directory.EnumerateFileSystemEntries(sPath)
+        Dim fs = Directory.EnumerateFileSystemEntries(sPath).ToList()
         For Each fspe In fs
-            RemoveFile(fspe)
+            If (Utils.Func.FolderExists(fspe)) Then
+                RemoveFolder(fspe)
+            Else
+                RemoveFile(fspe)
+            End If
         Next
     End Sub
 
