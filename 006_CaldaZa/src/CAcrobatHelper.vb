@@ -37,6 +37,17 @@ Friend Class CAcrobatHelper
     End Function
 
     Public Overrides Sub Dispose()
+        If Not IsNothing(m_COMSrv) Then
+            Try
+                m_COMSrv.[Exit]()
+            Catch
+            End Try
+            Try
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(m_COMSrv)
+            Catch
+            End Try
+            m_COMSrv = Nothing
+        End If
     End Sub
 #End Region
 
@@ -152,12 +163,14 @@ Friend Class CAcrobatHelper
                 Dim sExtractedFilePath As String = CFileTools.CombinePath(dataExchange.sOutFolder, sExtractedFileName)
                 sExtractedFilePath = CFileTools.CreateUnicueFileName(sExtractedFilePath, False, 218)
 
-                attachment.saveAs(sExtractedFilePath, "", , True, False)
-
-                ' Each attachment is closed right after saving. An exception anywhere aborts the
-                ' loop with ERR_CLR_COM_SPECIFIC. Files already added to saExtractedFilesList stay
-                ' there.
-                attachment.closeDoc(True)
+                Try
+                    attachment.saveAs(sExtractedFilePath, "", , True, False)
+                Finally
+                    ' Each attachment is closed after saving, also when saving throws. An exception aborts the
+                    ' loop with ERR_CLR_COM_SPECIFIC. Files already added to saExtractedFilesList stay
+                    ' there.
+                    attachment.closeDoc(True)
+                End Try
 
                 dataExchange.saExtractedFilesList.Add(New ITaskProc.CFileData(sExtractedFilePath, CFileTools.GetFileLength(sExtractedFilePath), Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
             Next
