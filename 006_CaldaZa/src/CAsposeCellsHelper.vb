@@ -230,6 +230,7 @@ Friend Class CAsposeCellsHelper
 			MyExportAsFixedFormat(ws, sOutFile, so)
 		Catch ex As Exception
 			CLogging.ErrorMsgToLog(m_sLogFilePath, "CAsposeCellsHelper.DoExportWorkSheet() throws an exception: '" & ex.Message & "'")
+			Return Utils.RC.FileConvertingFailed
 		End Try
 
 		Return Utils.RC.Ok
@@ -472,6 +473,7 @@ Friend Class CAsposeCellsHelper
 					dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Nothing, dataExchange.mw.Clone, 0, Nothing))
 				Catch ex As Exception
 					CLogging.ErrorMsgToLog(m_sLogFilePath, "CAsposeCellsHelper.DoExport('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
+					Return Utils.RC.FileConvertingFailed
 				End Try
 			Else
 				dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
