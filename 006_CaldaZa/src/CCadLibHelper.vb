@@ -198,7 +198,7 @@ Friend Class CCadLibHelper
     Private Function AddLayoutToPdfExporter(ByVal pdfExp As WW.Cad.IO.PdfExporter, ByVal cfg As GraphicsConfig, ByVal myModel As DxfModel, ByVal myModelView As DxfView, ByVal myLayout As DxfLayout) As Boolean
 
         If Not StartPageCallback(m_Callback, m_cbData, 1) Then
-            Return True
+            Return False
         End If
 
         Dim layoutBounds As Bounds3D = Nothing
