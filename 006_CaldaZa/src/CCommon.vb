@@ -626,10 +626,13 @@ not_add_char:
 			If Path.GetFileName(sExecutablePath) = sExecutablePath AndAlso File.Exists(sBeside) Then psi.FileName = sBeside
 			Using p As Process = Process.Start(psi)
 				If IsNothing(p) Then Return -1
-				' WaitForInputIdle throws for a process without a message loop, and reading
-				' ExitCode throws if the process has not exited within the timeout. Both
-				' exceptions end in the catch and return 0.
-				p.WaitForInputIdle(nTimeoutInMilliseconds)
+				' WaitForInputIdle throws for a process without a message loop, and that is
+				' ignored. Reading ExitCode throws if the process has not exited within the
+				' timeout, which ends in the catch and returns 0.
+				Try
+					p.WaitForInputIdle(nTimeoutInMilliseconds)
+				Catch
+				End Try
 				If bWaitForExit Then
 					p.WaitForExit(nTimeoutInMilliseconds)
 					Return p.ExitCode
@@ -695,11 +698,11 @@ not_add_char:
 						If sSubkeyName.IndexOf(sAppNamePart, 0, StringComparison.CurrentCultureIgnoreCase) > -1 Then
 							' The version is taken from the text after the first
 							' sAppNamePart.Length characters, e.g. "Bostb1.12" gives "1.12". A
-							' remainder that isn't a version throws and ends the whole search,
-							' returning whatever was found before it.
+							' subkey whose remainder isn't a version is skipped.
 							Dim sVer As String = sSubkeyName.Substring(sAppNamePart.Length)
 							sVer = sVer.Trim(" ")
-							Dim ver1 As New Version(sVer)
+							Dim ver1 As Version = Nothing
+							If Not Version.TryParse(sVer, ver1) Then Continue For
 							' Only a strictly higher version replaces the stored uninstall string.
 							If ver1 > versMax Then
 								versMax = ver1
@@ -927,15 +930,16 @@ not_add_char:
 	End Function
 
 	Public Shared Sub RegisterDLL(sFilePath As String)
-		Dim process As New Process()
-		process.StartInfo.FileName = "regsvr32"
-		' /s suppresses regsvr32's message boxes. The call blocks until regsvr32 exits, with no
-		' timeout.
-		process.StartInfo.Arguments = sFilePath & " /s"
-		process.StartInfo.UseShellExecute = False
-		process.StartInfo.RedirectStandardOutput = True
-		process.Start()
-		process.WaitForExit()
+		Using process As New Process()
+			process.StartInfo.FileName = "regsvr32"
+			' /s suppresses regsvr32's message boxes. The call blocks until regsvr32 exits, with no
+			' timeout.
+			process.StartInfo.Arguments = """" & sFilePath & """ /s"
+			process.StartInfo.UseShellExecute = False
+			process.StartInfo.RedirectStandardOutput = True
+			process.Start()
+			process.WaitForExit()
+		End Using
 	End Sub
 
 	Public Shared Function GetSubString(sSrc As String, sLeftSign As String, sRightSign As String) As String
@@ -946,7 +950,7 @@ not_add_char:
 		Dim nLeft As Integer = If(String.IsNullOrEmpty(sLeftSign), 0, sSrc.IndexOf(sLeftSign, StringComparison.InvariantCultureIgnoreCase))
 		If nLeft < 0 Then Return Nothing
 
-		Dim nRight = If(String.IsNullOrEmpty(sRightSign), sSrc.Length, sSrc.IndexOf(sRightSign, nLeft, StringComparison.InvariantCultureIgnoreCase))
+		Dim nRight = If(String.IsNullOrEmpty(sRightSign), sSrc.Length, sSrc.IndexOf(sRightSign, nLeft + Len(sLeftSign), StringComparison.InvariantCultureIgnoreCase))
 		If nRight < 0 Then Return Nothing
 
 		Return sSrc.Substring(nLeft + sLeftSign.Length, nRight - nLeft - sLeftSign.Length)
