@@ -216,11 +216,8 @@ Public Class CEOPdfHelper
 					If -1 = nCodePage Then
 						sHTML = IO.File.ReadAllText(dataExchange.sFile, Encoding.Default)
 					Else
-						Try
-							codepage = Encoding.GetEncoding(nCodePage)
-							sHTML = IO.File.ReadAllText(dataExchange.sFile, codepage)
-						Catch e As Exception
-						End Try
+						codepage = Encoding.GetEncoding(nCodePage)
+						sHTML = IO.File.ReadAllText(dataExchange.sFile, codepage)
 					End If
 				Else
 					sHTML = IO.File.ReadAllText(dataExchange.sFile, codepage)
@@ -236,7 +233,7 @@ Public Class CEOPdfHelper
 				' A URL is converted from its address. Only local files are read and decoded
 				' first.
 				If CCommon.IsURL(dataExchange.sFile) Then
-					EO.Pdf.HtmlToPdf.ConvertUrl(dataExchange.sFile, sOutFile)
+					EO.Pdf.HtmlToPdf.ConvertUrl(dataExchange.sFile, sOutFile, options)
 				Else
 					EO.Pdf.HtmlToPdf.ConvertHtml(sHTML, sOutFile, options)
 				End If

@@ -40,8 +40,8 @@ Namespace EO.Pdf
     End Class
 
     Public NotInheritable Class HtmlToPdf
-        Public Shared Sub ConvertUrl(ByVal url As String, ByVal sOutFile As String)
-            ConvertHtml(HtmlSource.Load(url), sOutFile, New HtmlToPdfOptions())
+        Public Shared Sub ConvertUrl(ByVal url As String, ByVal sOutFile As String, ByVal options As HtmlToPdfOptions)
+            ConvertHtml(HtmlSource.Load(url), sOutFile, options)
         End Sub
 
         Public Shared Sub ConvertHtml(ByVal html As String, ByVal sOutFile As String, ByVal options As HtmlToPdfOptions)
