@@ -104,6 +104,7 @@ Partial Class CExcelHelper
     End If
     Dim regKeySecFB As RegistryKey = regKeySec.CreateSubKey("FileBlock", RegistryKeyPermissionCheck.ReadWriteSubTree)
     If IsNothing(regKeySecFB) Then
+      regKeySec.Close()
       Return False
     End If
     regKeySecFB.SetValue("XL2Macros", 0)
@@ -113,6 +114,8 @@ Partial Class CExcelHelper
     regKeySecFB.SetValue("XL4Macros", 0)
     regKeySecFB.SetValue("XL4Workbooks", 0)
     regKeySecFB.SetValue("XL4Worksheets", 0)
+    regKeySecFB.Close()
+    regKeySec.Close()
     Return True
   End Function
 
@@ -130,13 +133,14 @@ Partial Class CExcelHelper
     ' The value is written under the same major.minor Options key. A missing Options key returns
     ' False, and nothing is created.
     regKey.SetValue("DisableMergeInstance", 1, RegistryValueKind.DWord)
+    regKey.Close()
     Return True
   End Function
 
   Private Function CreateCOMServer(ByVal sCOMServerID As String, ByRef appServer As Object) As RC
     appServer = Nothing
     Try
-      m_oldCI = Threading.Thread.CurrentThread.CurrentCulture
+      If IsNothing(m_oldCI) Then m_oldCI = Threading.Thread.CurrentThread.CurrentCulture
       ' Excel automation can fail when the thread culture is not English, so every call to the
       ' server runs under en-US. The previous culture is kept in m_oldCI and put back in
       ' Dispose.
@@ -346,10 +350,13 @@ Partial Class CExcelHelper
 
     ' The document is closed whatever the processing result, and that result is returned
     ' unchanged.
-    nRet = fpf.Invoke(excelDoc, dataExchange)
     Try
-      CloseDoc(excelDoc)
-    Catch ex As Exception
+      nRet = fpf.Invoke(excelDoc, dataExchange)
+    Finally
+      Try
+        CloseDoc(excelDoc)
+      Catch ex As Exception
+      End Try
     End Try
     Return nRet
   End Function
@@ -369,8 +376,7 @@ Partial Class CExcelHelper
       Else
         For index As Integer = 1 To nTotalWorkSheets
           If FindStringInList(lstWorksheetNames, excelDoc.Worksheets(index).name) Then
-            dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(excelDoc.Worksheets(index).PageSetup.Pages.Count, dataExchange.sPageRange, 1, False)
-            Exit For
+            dataExchange.nPages += CCommon.CalculateTotalPagesQuantity(excelDoc.Worksheets(index).PageSetup.Pages.Count, dataExchange.sPageRange, 1, False)
           End If
         Next
       End If
@@ -458,19 +464,21 @@ Partial Class CExcelHelper
       Catch ex As Exception
         CLogging.ErrorMsgToLog(m_sLogFilePath, "CExcelHelper.DoExportWorkSheet() throws an exception: '" & ex.Message & "'")
       End Try
-      ' If the copy path fails, the sheet is exported directly. Export errors are only logged:
-      ' the result is eOK whenever the parameters pass the check above.
+      ' If the copy path fails, the sheet is exported directly. Export errors are logged and
+      ' returned as a conversion error.
       Try
         CLogging.SpannedMsgToLog(m_sLogFilePath, "CExcelHelper.DoExportWorkSheet() - attempt to export without copying worksheet")
         MyExportAsFixedFormat(ws, outFileType, sOutFile, nQual, sPageRange)
       Catch ex As Exception
         CLogging.ErrorMsgToLog(m_sLogFilePath, "CExcelHelper.DoExportWorkSheet() throws an exception: '" & ex.Message & "'")
+        Return RC.FileConvertingFailed
       End Try
     Else
       Try
         MyExportAsFixedFormat(ws, outFileType, sOutFile, nQual, sPageRange)
       Catch ex As Exception
         CLogging.ErrorMsgToLog(m_sLogFilePath, "CExcelHelper.DoExportWorkSheet() throws an exception: '" & ex.Message & "'")
+        Return RC.FileConvertingFailed
       End Try
     End If
     Return RC.Ok
