@@ -13,7 +13,7 @@ Partial Friend Class CGPHelper
     End Function
 
     ''' <summary>
-    ''' pagesList is used only for its length, and sizes are numbered from 1 to that length.
+    ''' A size is read for each page number in pagesList and numbered with that page number.
     ''' SkipRepeatedPages from the loading settings can shorten the list. A Nothing list returns
     ''' the fixed range error.
     ''' </summary>
@@ -35,17 +35,19 @@ Partial Friend Class CGPHelper
             Return Utils.RC.EmptyRange
         End If
 
-        ' Page 1 uses the size read above.
-        dataExchange.pageSizesList = New List(Of Tuple(Of Integer, SizeF)) From {
-                    New Tuple(Of Integer, SizeF)(1, GetSizeF(iinfo, dataExchange))
-                }
+        ' Each selected page is read in the loop below.
+        dataExchange.pageSizesList = New List(Of Tuple(Of Integer, SizeF))()
 
-        ' A failing GetInfo stops the loop and returns its code. An exception is ignored
-        ' outside debug builds, and that page is left out.
-        For i = 2 To pagesList.Count()
+        ' GetInfo reads the current page, so each page is sought first. A failing seek or
+        ' GetInfo stops the loop and returns its code. An exception is ignored outside debug
+        ' builds, and that page is left out.
+        For Each i As Integer In pagesList
             Try
 
-                iinfo.pageIdx = CType(i - 1, IntPtr)
+                nRes = GPInterfaceNET.GPInterface.ProcessImage(gpImage, GPInterfaceNET.GPInterface.TaskId.SeekToPage, New GPInterfaceNET.GPInterface.Data_SeekToPage(i - 1), Nothing)
+                If (nRes <> Utils.RC.Ok) Then
+                    Return nRes
+                End If
                 nRes = GetInfo(gpImage, iinfo)
                 If (nRes <> Utils.RC.Ok) Then
                     Return nRes
