@@ -92,7 +92,10 @@ Public Class CIMAP
     ''' folder selection returns False.
     ''' </summary>
     Public Shared Function Reconnect(ByRef imapClient As Imap, srv As CIMAPServer, sLogFilePath As String) As Boolean
-        imapClient.Disconnect()
+        If Not IsNothing(imapClient) Then
+            imapClient.Disconnect()
+            imapClient.Dispose()
+        End If
         imapClient = ConnectToIMAP(srv, sLogFilePath, "")
         Return SelectIMAPFolder(imapClient, srv.sImapFolder)
     End Function
