@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Runtime.InteropServices
 
 ''' <summary>
 ''' Drives the KOMPAS application through late-bound COM. One application instance and one converter
@@ -17,6 +18,13 @@ Public Class CKompasHelper
     ''' never throws.
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
+        If Not (IsNothing(m_Converter)) Then
+            Try
+                Marshal.ReleaseComObject(m_Converter)
+            Catch ex As Exception
+            End Try
+            m_Converter = Nothing
+        End If
         If Not (IsNothing(m_COMSrv)) Then
             Try
                 m_COMSrv.Quit()
@@ -87,9 +95,11 @@ Public Class CKompasHelper
 
         Dim sPdf2dDllPath As String = Nothing
 
-        ' sPdf2dDllPath is set only in this branch, and it is used only while m_Converter is still
-        ' Nothing, so the two conditions must stay matched.
-        If IsNothing(m_Converter) Then
+        ' sPdf2dDllPath is set only in this branch, and it is used only while m_Converter is
+        ' Nothing, which is also the case after a dead server is replaced, so the conditions must
+        ' stay matched.
+        Dim bSrvAlive As Boolean = Ping(m_COMSrv)
+        If IsNothing(m_Converter) OrElse Not bSrvAlive Then
             'check kompas installation
             Dim sExecutablePath As String = ls.GetValue("KOMPAS.ExecutablePath")
             If String.IsNullOrEmpty(sExecutablePath) Then Return Utils.RC.ApplicationIsNotInstalled
@@ -110,7 +120,14 @@ Public Class CKompasHelper
         End If
 
         'ping com server
-        If Not (Ping(m_COMSrv)) Then
+        If Not bSrvAlive Then
+            If Not IsNothing(m_Converter) Then
+                Try
+                    Marshal.ReleaseComObject(m_Converter)
+                Catch ex As Exception
+                End Try
+                m_Converter = Nothing
+            End If
             'create COM server
             RetCode = CreateCOMServer(m_sCOMServerID, m_COMSrv)
             If RetCode <> Utils.RC.Ok Then Return RetCode
