@@ -33,6 +33,9 @@ Friend Class CMCADHelper
 			Try
 				m_COMSrv.CloseAll(2)
 				m_COMSrv.Quit(2)
+			Catch ex As Exception
+			End Try
+			Try
 				CCOMHelper.ReleaseCOMServer(m_COMSrv)
 			Catch ex As Exception
 			End Try
@@ -153,6 +156,10 @@ Friend Class CMCADHelper
 		End If
 		Try
 			mcadWorksheet.Close(2)
+		Catch ex As Exception
+			CLogging.ErrorMsgToLog(m_sLogFilePath, "CProjectHelper.CloseDoc() throws an exception: '" & ex.Message & "'")
+		End Try
+		Try
 			' The forced collection and wait for finalizers run after the final release, so no
 			' wrappers for this worksheet are left pending. The caller's variable is cleared
 			' because it is passed ByRef.
