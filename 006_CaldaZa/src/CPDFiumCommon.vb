@@ -158,14 +158,17 @@ Public Class CPDFiumCommon
     GetPdfFormat(gdiImg, pdfFmt, palette)
     If pdfFmt = BitmapFormats.FXDIB_Invalid Then
       Dim res As Utils.RC = Utils.RC.UndefinedError
-      ' The converted copy is disposed at End Using. Its format is derived again from the
-      ' converted image.
+      ' The converted copy is disposed at End Using, so its pixels are drawn into a 32-bit
+      ' bitmap that owns its buffer.
       Using gdiImg24 As System.Drawing.Bitmap = GPInterfaceNET.GPInterface.ConvertColorspaceViaGP(gdiImg, res, System.Drawing.Imaging.PixelFormat.Format24bppRgb, Nothing, Nothing, Nothing)
         If res <> Utils.RC.Ok Then
           Return Nothing
         End If
-        GetPdfFormat(gdiImg24, pdfFmt, palette)
-        Return GDIBitmap2PDFBitmap(gdiImg24, pdfFmt, palette)
+        Dim pdfBmp As New PdfBitmap(gdiImg24.Width, gdiImg24.Height, False, False)
+        Using gr As Graphics = Graphics.FromImage(pdfBmp.Image)
+          gr.DrawImage(gdiImg24, New Rectangle(0, 0, gdiImg24.Width, gdiImg24.Height))
+        End Using
+        Return pdfBmp
       End Using
     End If
 
@@ -325,7 +328,7 @@ Public Class CPDFiumCommon
     Dim top As [Single]
     ' The library fills the edges in left, bottom, right, top order.
     Pdfium.FPDFPageObj_GetBBox(pageObject.Handle, Nothing, left, bottom, right, top)
-    Return New FS_RECTF(left, bottom, right, top)
+    Return New FS_RECTF(left, top, right, bottom)
   End Function
 
 
@@ -375,7 +378,7 @@ Public Class CPDFiumCommon
   Public Shared Sub GenerateAppearance(mode As AppearanceStreamModes, objColl As PdfPageObjectsCollection, strm As PdfTypeStream, pdfDoc As PdfDocument, widget As PdfTypeDictionary, _
    mx As FS_MATRIX)
     ' The content is written first. BBox is then taken from the same objects, so the stream's BBox
-    ' and the widget's "Rectangle" entry always match.
+    ' and the widget's "Rect" entry always match.
     Pdfium.FPDF_GenerateContentToStream(pdfDoc.Handle, objColl.Handle, strm.Handle, IntPtr.Zero)
     Dim rc As FS_RECTF = CalcBBox(objColl)
 
@@ -385,7 +388,7 @@ Public Class CPDFiumCommon
     strm.Dictionary("FormType") = PdfTypeNumber.Create(1)
     strm.Dictionary("Matrix") = MatrixToArray(mx)
 
-    widget("Rectangle") = RectToArray(rc)
+    widget("Rect") = RectToArray(rc)
   End Sub
 
 
