@@ -159,6 +159,10 @@ Friend Class CPDFiumHelperList
                     ' An empty page range skips the file with no error recorded. If no later file
                     ' opens, the eOK result is turned into eEmptyPageRange below.
                     If IsNothing(m_ph.m_PRNpagesList) Then
+                        If Not StartGrainCallback(m_Callback, m_cbData, 0) Then
+                            retcode = Utils.RC.UserAbort
+                            Exit For
+                        End If
                         Continue For
                     End If
                     m_PRN_sActualFilePositionInList = i
