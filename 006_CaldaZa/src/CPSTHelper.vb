@@ -238,14 +238,13 @@ Friend Class CPSTHelper
             AddLineToVCard("TEL;WORK;VOICE:", oContact.BusinessPhone, sVCard)
             AddLineToVCard("TITLE:", oContact.Title, sVCard)
             AddLineToVCard("URL;HOME:", oContact.PersonalHomePage, sVCard)
-            AddLineToVCard("URL;WORK:", oContact.PersonalHomePage, sVCard)
+            AddLineToVCard("URL;WORK:", oContact.BusinessHomePage, sVCard)
             AddLineToVCard("NOTE:", CType(oContact, Item).Body, sVCard)
 
-            Dim sDate As String = Format(oContact.Birthday, "yyyymmdd")
-            Dim oDate As DateTime
+            Dim sDate As String = Format(oContact.Birthday, "yyyyMMdd")
 
-            ' BDAY is written only when the formatted birthday string parses back as a date.
-            If DateTime.TryParse(sDate, oDate) Then
+            ' BDAY is written only when a birthday is set.
+            If oContact.Birthday <> Date.MinValue Then
                 AddLineToVCard("BDAY:", sDate, sVCard)
             End If
 
@@ -267,10 +266,10 @@ Friend Class CPSTHelper
                                           ByRef sVCal As String)
         If Not String.IsNullOrEmpty(srcTime) Then
             If String.IsNullOrEmpty(strTZ) Then
-                sVCal += sSignature + ":" + srcTime + vbCrLf
+                sVCal += sSignature + ":" + Format(srcTime, "yyyyMMddTHHmmss") + vbCrLf
             Else
                 ' With a zone the time is written in the zone's local form with the TZID quoted;
-                ' without one the default DateTime-to-string conversion is used.
+                ' without one the same form is written with no TZID.
                 sVCal += sSignature + ";TZID=" + Chr(34) + strTZ + Chr(34) + ":" + Format(srcTime, "yyyyMMddTHHmmss") + vbCrLf
             End If
         End If
@@ -296,10 +295,10 @@ Friend Class CPSTHelper
                 sVCal += "LOCATION:" + oCalendar.Location + vbCrLf
             End If
 
-            ' DESCRIPTION
+            ' SUMMARY
             If Not String.IsNullOrEmpty(oCalendar.Subject) Then
-                ' The subject is carried in DESCRIPTION.
-                sVCal += "DESCRIPTION" + ":" + oCalendar.Subject + vbCrLf
+                ' The subject is carried in SUMMARY.
+                sVCal += "SUMMARY" + ":" + oCalendar.Subject + vbCrLf
             End If
 
             ' Add ending VCALENDAR property: 

@@ -89,6 +89,7 @@ Namespace Independentsoft.Pst
         Public Property BusinessPhone As String
         Public Property Title As String
         Public Property PersonalHomePage As String
+        Public Property BusinessHomePage As String
         Public Property Birthday As Date
     End Class
 
