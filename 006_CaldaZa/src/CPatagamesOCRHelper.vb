@@ -533,6 +533,11 @@ Friend Class CPatagamesOCRHelper
             End If
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CPatagamesOCRHelper.OCRPDFToFile('" & dataExchange.sFile & "') throws an exception: '" & ex.Message & "'")
             Return rc
+        Finally
+            Try
+                CFileTools.RemoveFile(sFileTemp)
+            Catch ex2 As Exception
+            End Try
         End Try
     End Function
 
