@@ -10,7 +10,7 @@ Friend MustInherit Class CPrinterAbilitiesHolder
   Implements IDisposable
 
 #Region "Private members"
-  Private m_DeterminatedPageFormatDictionary As New Dictionary(Of Decimal, PaperSize)
+  Private m_DeterminatedPageFormatDictionary As New Dictionary(Of System.Drawing.SizeF, PaperSize)
 
 #End Region
 
@@ -73,9 +73,8 @@ Friend MustInherit Class CPrinterAbilitiesHolder
     Try
 
       For Each SinglePaperSize As PaperSize In m_PrintDocument.PrinterSettings.PaperSizes
-        ' A duplicate RawKind throws and the method returns False. The sizes added before it
-        ' stay, so later calls return True early.
-        m_PaperSizeIDsDict.Add(SinglePaperSize.RawKind, SinglePaperSize)
+        ' For a duplicate RawKind the last size reported is kept, as in the print settings' paper list.
+        m_PaperSizeIDsDict(SinglePaperSize.RawKind) = SinglePaperSize
       Next
       Return True
 
@@ -140,9 +139,9 @@ Friend MustInherit Class CPrinterAbilitiesHolder
   Public Function DeterminatePageFormat(size As System.Drawing.SizeF) As PaperSize
     Dim DeterminatedPaperSize As PaperSize
     Try
-      ' Results are cached by area only, so sizes with equal area share one entry, e.g. 100x400
-      ' and 200x200 both map to 40000. A missing key throws and falls through to a fresh search.
-      Return m_DeterminatedPageFormatDictionary(size.Width * size.Height)
+      ' Results are cached by the shorter and longer side, so both orientations share one entry.
+      ' A missing key throws and falls through to a fresh search.
+      Return m_DeterminatedPageFormatDictionary(GetPageFormatKey(size))
     Catch ex As Exception
     End Try
     Dim NewMinDimension As Single = System.Math.Min(size.Width, size.Height)
@@ -193,8 +192,12 @@ Friend MustInherit Class CPrinterAbilitiesHolder
         MinSS = CurrentSS
       End If
     Next
-    m_DeterminatedPageFormatDictionary.Add(size.Width * size.Height, DeterminatedPaperSize)
+    m_DeterminatedPageFormatDictionary.Add(GetPageFormatKey(size), DeterminatedPaperSize)
     Return DeterminatedPaperSize
+  End Function
+
+  Private Shared Function GetPageFormatKey(size As System.Drawing.SizeF) As System.Drawing.SizeF
+    Return New System.Drawing.SizeF(System.Math.Min(size.Width, size.Height), System.Math.Max(size.Width, size.Height))
   End Function
 #End Region
 
