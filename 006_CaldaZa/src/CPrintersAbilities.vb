@@ -72,10 +72,14 @@ Public Class CPrintersAbilities
                 Dim v As New CPrinterAbilitiesHolder_PD(sPrinterName, m_sLogFilePath)
                 ' The key is added even when validation fails, so the next call takes the early
                 ' return above.
-                m_PrintersDictionary.Add(key:=sPrinterName, value:=If(v.ValidatePrinter, v, Nothing))
+                Dim bValid As Boolean = v.ValidatePrinter
+                If Not bValid Then v.Dispose()
+                m_PrintersDictionary.Add(key:=sPrinterName, value:=If(bValid, v, Nothing))
             Case ITaskProc.EPDFPrintAPI.eRichFramework
                 Dim v As New CPrinterAbilitiesHolder_RF(sPrinterName, m_sLogFilePath)
-                m_PrintersDictionary.Add(key:=sPrinterName, value:=If(v.ValidatePrinter, v, Nothing))
+                Dim bValid As Boolean = v.ValidatePrinter
+                If Not bValid Then v.Dispose()
+                m_PrintersDictionary.Add(key:=sPrinterName, value:=If(bValid, v, Nothing))
             ' An unknown print mode caches nothing and reports failure every time.
             Case Else
                 Return False
@@ -362,12 +366,12 @@ Public Class CPrintersAbilities
                                      ByVal horOffset As Decimal,
                                      ByVal verOffset As Decimal,
                                      ByVal nZoomPercent As Integer) As CPageMetrix
-        ' Every parameter except nZoomPercent goes into the key. A hit returns the same cached
+        ' Every parameter goes into the key. A hit returns the same cached
         ' CPageMetrix instance to every caller.
-        Dim sFuncParamKey As String = srcPageWidth.ToString + srcPageHeight.ToString + prnPageMarginXLeft.ToString + prnPageMarginYTop.ToString + _
-                                        prnPageMarginXRight.ToString + prnPageMarginYBottom.ToString + prnPageWidth.ToString + prnPageHeight.ToString + _
-                                        nAutoRotate.ToString + nScaleMode.ToString + nHorAlign.ToString + nVerAlign.ToString + _
-                                        rotAngle.ToString + horOffset.ToString + verOffset.ToString
+        Dim sFuncParamKey As String = srcPageWidth.ToString + "|" + srcPageHeight.ToString + "|" + prnPageMarginXLeft.ToString + "|" + prnPageMarginYTop.ToString + "|" + _
+                                        prnPageMarginXRight.ToString + "|" + prnPageMarginYBottom.ToString + "|" + prnPageWidth.ToString + "|" + prnPageHeight.ToString + "|" + _
+                                        nAutoRotate.ToString + "|" + nScaleMode.ToString + "|" + nHorAlign.ToString + "|" + nVerAlign.ToString + "|" + _
+                                        rotAngle.ToString + "|" + horOffset.ToString + "|" + verOffset.ToString + "|" + nZoomPercent.ToString
         Try
             Return m_PrnPageMetrixDictionary.Item(sFuncParamKey)
         Catch ex As Exception
@@ -544,6 +548,7 @@ Public Class CPrintersAbilities
     End Function
 
     Public Function SetDefaultPrinter(ByVal sPrinter As String) As Boolean
+        If m_IntalledPrinters Is Nothing Then Return False
         Return m_IntalledPrinters.SetDefaultPrinter(sPrinter)
     End Function
 
