@@ -260,10 +260,11 @@ Public MustInherit Class CPrintingBase
         ' The measured size is taken as points and converted to pixels at gr0's DPI; gr0 also sets
         ' the bitmap's resolution.
         Dim gdiImgStamp As New Bitmap(CInt(CCommon.Points2Pixels(rText.Width, gr0.DpiX)), CInt(CCommon.Points2Pixels(rText.Height, gr0.DpiY)), gr0)
-        Using g As Graphics = Graphics.FromImage(gdiImgStamp)
-            g.FillRectangle(New SolidBrush(backColor), New RectangleF(origin, rText))
-            g.DrawString(sLabelText, fnt, New SolidBrush(fontColor), origin, myStringFormat)
+        Using g As Graphics = Graphics.FromImage(gdiImgStamp), backBrush As New SolidBrush(backColor), fontBrush As New SolidBrush(fontColor)
+            g.FillRectangle(backBrush, New RectangleF(origin, rText))
+            g.DrawString(sLabelText, fnt, fontBrush, origin, myStringFormat)
         End Using
+        myStringFormat.Dispose()
         Return gdiImgStamp
     End Function
 
@@ -276,33 +277,34 @@ Public MustInherit Class CPrintingBase
         Else
             Dim gpi As New CPathGeneratorInfo(ExistingFileActions.CreateNewFile, sDocName, "", nPage, "", nTotalPages, "")
             Dim sImageText As String = CCommon.RenderWatermarkString(ptw.sTemplate, gpi, Nothing, mw)
-            Dim lfnt As Font = GetPNFont(ptw, outRect)
-            If IsNothing(lfnt) Then
-                Return
-            End If
-            Dim outpagerect As New RectangleF(New System.Drawing.PointF(outRect.X, outRect.Y), New SizeF(outRect.Width, outRect.Height))
-            ' At 0 or 180 degrees lines wrap to the page width; at any other angle they wrap to
-            ' the page height.
-            Dim longestWatermarkEdge As Decimal = CDec(If(nRotAngle = 0 Or nRotAngle = 180, outpagerect.Width, outpagerect.Height))
-            Dim aWatermarkText As List(Of String) = CTEXTHelper.Text2List(sImageText, longestWatermarkEdge, True, lfnt, lfnt.Height, gr)
-            If IsNothing(aWatermarkText) Then
-                Return
-            Else
-                sImageText = ""
-                For Each sLine As String In aWatermarkText
-                    sImageText = sImageText & sLine & vbNewLine
-                Next
-            End If
-            Using gdiImgStamp As Bitmap = Text2Bitmap(gr, sImageText, lfnt, ptw.fontColor, ptw.backColor)
-                If IsNothing(gdiImgStamp) Then
+            Using lfnt As Font = GetPNFont(ptw, outRect)
+                If IsNothing(lfnt) Then
                     Return
                 End If
-                ' The text is drawn as a bitmap at actual size (-1), using the text watermark's
-                ' own alignment and offsets.
-                Dim piw As CImageFileOnPageWatermark = New CImageFileOnPageWatermark(Nothing) With {.imageSizePercentOfPageSize = -1, .nHorPosition = ptw.nHorPosition, .nVertPosition = ptw.nVertPosition, _
-                                                            .horOffset = ptw.horOffset, .verOffset = ptw.verOffset, .offsetSizeUnit = ptw.offsetSizeUnit}
+                Dim outpagerect As New RectangleF(New System.Drawing.PointF(outRect.X, outRect.Y), New SizeF(outRect.Width, outRect.Height))
+                ' At 0 or 180 degrees lines wrap to the page width; at any other angle they wrap to
+                ' the page height.
+                Dim longestWatermarkEdge As Decimal = CDec(If(nRotAngle = 0 Or nRotAngle = 180, outpagerect.Width, outpagerect.Height))
+                Dim aWatermarkText As List(Of String) = CTEXTHelper.Text2List(sImageText, longestWatermarkEdge, True, lfnt, lfnt.Height, gr)
+                If IsNothing(aWatermarkText) Then
+                    Return
+                Else
+                    sImageText = ""
+                    For Each sLine As String In aWatermarkText
+                        sImageText = sImageText & sLine & vbNewLine
+                    Next
+                End If
+                Using gdiImgStamp As Bitmap = Text2Bitmap(gr, sImageText, lfnt, ptw.fontColor, ptw.backColor)
+                    If IsNothing(gdiImgStamp) Then
+                        Return
+                    End If
+                    ' The text is drawn as a bitmap at actual size (-1), using the text watermark's
+                    ' own alignment and offsets.
+                    Dim piw As CImageFileOnPageWatermark = New CImageFileOnPageWatermark(Nothing) With {.imageSizePercentOfPageSize = -1, .nHorPosition = ptw.nHorPosition, .nVertPosition = ptw.nVertPosition, _
+                                                                .horOffset = ptw.horOffset, .verOffset = ptw.verOffset, .offsetSizeUnit = ptw.offsetSizeUnit}
 
-                DrawImageWatermark(gr, nPage, nTotalPages, piw, outRect, hardMargins, nRotAngle, gdiImgStamp)
+                    DrawImageWatermark(gr, nPage, nTotalPages, piw, outRect, hardMargins, nRotAngle, gdiImgStamp)
+                End Using
             End Using
         End If
     End Sub
@@ -643,7 +645,7 @@ Public MustInherit Class CPrintingBase
                             Dim nltrbRect As FS_RECTF = New FS_RECTF
 
                             Using bmp As PdfBitmap = CPDFiumCommon.PDFPage2Image(oldpage, 200, vw, vh)
-                                Using imgObj As PdfImageObject = PdfImageObject.Create(pdfiumDoc)
+                                Using imgObj As PdfImageObject = PdfImageObject.Create(newPdfiumDoc)
                                     imgObj.SetBitmap(bmp)
                                     ' The matrix is reset first so that Transform maps the unit
                                     ' image square straight onto vw x vh at the cell position.
@@ -706,7 +708,7 @@ Public MustInherit Class CPrintingBase
                                     po.FillColor = CCommon.Color2FSColor(brdFontColor)
                                     newpage.PageObjects.Add(po)
                                 End If
-
+                                font.Dispose()
                             End If
 
 
