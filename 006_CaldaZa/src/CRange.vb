@@ -46,7 +46,7 @@ Public Class CRange
 
         Dim nLast2 As Integer = r2.m_nLast
         If (nLast2 < 0) Then
-            nLast2 = CRange.nLAST
+            nLast2 = CRange.MAXVALUE
         End If
 
         Dim nLast1 As Integer = m_nLast
