@@ -57,6 +57,11 @@ Class CSolidEdgeHelper
                 CCOMHelper.ReleaseCOMServer(m_COMSrv)
             Catch ex As Exception
             End Try
+        ElseIf Not IsNothing(m_COMSrv) Then
+            Try
+                CCOMHelper.ReleaseCOMServer(m_COMSrv)
+            Catch ex As Exception
+            End Try
         End If
     End Sub
 
@@ -160,8 +165,11 @@ Class CSolidEdgeHelper
             End If
 
 
-            seDoc.SaveAs(sOutFile)
-            m_COMSrv.SetGlobalParameter(172, varCurrentPrintSheetSelection)
+            Try
+                seDoc.SaveAs(sOutFile)
+            Finally
+                m_COMSrv.SetGlobalParameter(172, varCurrentPrintSheetSelection)
+            End Try
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CSolidEdgeHelper.Export() throws an exception: '" & ex.Message & "'")
             Return Utils.RC.FileConvertingFailed
