@@ -10,7 +10,7 @@ Partial Friend Class CSolidWorksHelper
 #Region "IDisposable Implementation"
     Public Sub Dispose() Implements IDisposable.Dispose
         ' Don't attempt to close Solidworks if the user asked us not to
-        If (Not m_LoadingSettings?.GetValue("SolidWorks.AppClose")) AndAlso (Not IsNothing(m_COMSrv)) Then
+        If (m_LoadingSettings?.GetValue("SolidWorks.AppClose")) AndAlso (Not IsNothing(m_COMSrv)) Then
             ' Exceptions are swallowed so that Dispose never throws.
             Try
                 m_COMSrv.CloseAllDocuments(True)
