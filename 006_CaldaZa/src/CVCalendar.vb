@@ -25,11 +25,11 @@ Public Class CVCalendar : Implements IDisposable
                         sa = New String() {sRaw.Substring(0, n), sRaw.Substring(n + 1)}
                     End If
                 Else
-                    sa = sRaw.Split(New String() {":"}, StringSplitOptions.RemoveEmptyEntries)
+                    sa = sRaw.Split(New String() {":"}, StringSplitOptions.None)
                 End If
                 Dim sName As String = sa(0)
                 For i As Integer = 1 To sa.Count - 1
-                    If (Not String.IsNullOrEmpty(m_sValue)) Then m_sValue += ":"
+                    If i > 1 Then m_sValue += ":"
                     m_sValue += sa(i)
                 Next
                 ' The part before the value holds the name and its parameters, separated by ";".
