@@ -115,9 +115,9 @@ Friend Class CVCardHelper
 
 		Public Sub New(sVCard As String)
 			If Not String.IsNullOrEmpty(sVCard) Then
-				' Folded lines (CRLF followed by a space or tab) are joined before splitting,
-				' so each entry is one whole property line.
-				Dim saVCard As String() = sVCard.Replace(vbCrLf & " ", "").Replace(vbCrLf & vbTab, "").Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+				' Line ends are made LF, then folded lines (a line break followed by a space or
+				' tab) are joined before splitting, so each entry is one whole property line.
+				Dim saVCard As String() = sVCard.Replace(vbCrLf, vbLf).Replace(vbLf & " ", "").Replace(vbLf & vbTab, "").Split(New String() {vbLf}, StringSplitOptions.RemoveEmptyEntries)
 				m_VCItems = New List(Of CVCardItem)()
 				For Each sVCardItem As String In saVCard
 					m_VCItems.Add(New CVCardItem(sVCardItem))
@@ -211,10 +211,10 @@ Friend Class CVCardHelper
 								Exit Select
 							Case "ADR"
 								If (IsArrayContains(item.m_saParams, "HOME") Or IsArrayContains(item.m_saParams, "Type=HOME")) Then
-									sParamsHTML &= "home"
+									sParamsHTML &= "home, "
 								End If
 								If (IsArrayContains(item.m_saParams, "WORK") Or IsArrayContains(item.m_saParams, "Type=WORK")) Then
-									sParamsHTML &= "office"
+									sParamsHTML &= "office, "
 								End If
 								Exit Select
 							Case "EMAIL"
@@ -443,17 +443,19 @@ Friend Class CVCardHelper
 			Dim photo = vCard.GetItemValues("PHOTO")
 			If Not IsNothing(photo) Then
 				For Each item As CVCardItemValue In photo
-					Dim img = LoadImage(item)
-					' Images that fail to load are skipped silently.
-					InsertImage(img, builder)
+					Using img = LoadImage(item)
+						' Images that fail to load are skipped silently.
+						InsertImage(img, builder)
+					End Using
 				Next
 			End If
 
 			Dim logo = vCard.GetItemValues("LOGO")
 			If Not IsNothing(logo) Then
 				For Each item As CVCardItemValue In logo
-					Dim img = LoadImage(item)
-					InsertImage(img, builder)
+					Using img = LoadImage(item)
+						InsertImage(img, builder)
+					End Using
 				Next
 			End If
 

@@ -565,7 +565,7 @@ Namespace Aspose.Words
 
         Public Sub InsertImage(ByVal img As Image, ByVal width As Double, ByVal height As Double)
             EndParagraph()
-            If img IsNot Nothing Then m_doc.m_blocks.Add(New StandInBlock With {.Kind = "image", .Image = img, .W = width, .H = height})
+            If img IsNot Nothing Then m_doc.m_blocks.Add(New StandInBlock With {.Kind = "image", .Image = New Bitmap(img), .W = width, .H = height})
         End Sub
 
         Public Sub InsertNode(ByVal node As Drawing.Shape)
