@@ -116,21 +116,21 @@ Friend Class CZebraHelper : Implements IDisposable
         End If
 
         'Upload request content
-        Dim requestStream As Stream = httpRequest.GetRequestStream()
-        requestStream.Write(postData, 0, postData.Length)
-        requestStream.Close()
+        Using requestStream As Stream = httpRequest.GetRequestStream()
+            requestStream.Write(postData, 0, postData.Length)
+        End Using
 
         'Download response
         Try
             ' GetResponse throws a WebException for HTTP error statuses, and that exception
             ' makes this function return False.
-            Dim responseStream As Stream = CType(httpRequest.GetResponse(), HttpWebResponse).GetResponseStream()
-
-            Dim fileStream As Stream = File.Create(sOurFile)
-            responseStream.CopyTo(fileStream) 'Copy from url to store stream
-
-            responseStream.Close()
-            fileStream.Close()
+            Using response As HttpWebResponse = CType(httpRequest.GetResponse(), HttpWebResponse)
+                Using responseStream As Stream = response.GetResponseStream()
+                    Using fileStream As Stream = File.Create(sOurFile)
+                        responseStream.CopyTo(fileStream) 'Copy from url to store stream
+                    End Using
+                End Using
+            End Using
         Catch ex As WebException
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CZebraHelper.LabelsPackToPDF() failed. Exception message = " & ex.Message)
             Return False
@@ -184,9 +184,8 @@ Friend Class CZebraHelper : Implements IDisposable
                 If (nWaitMS < 250) Then Threading.Thread.Sleep(CInt(250 - nWaitMS)) 'Delay is not more 4 requests per second
 
                 result = LabelsPackToPDF(labelsStrPack, sOurFile)
-                ' On a failed request the loop stops, and the packs already saved are still
-                ' combined and returned.
-                If (result = False) Then Exit Do
+                ' On a failed request the conversion fails as a whole.
+                If (result = False) Then Throw New InvalidOperationException("Labels pack request failed")
 
                 rv.Add(sOurFile)
                 ' The time is taken after the response is saved, so the gap is measured from
@@ -216,13 +215,14 @@ Friend Class CZebraHelper : Implements IDisposable
                 .mw = mw
             }
             Dim rc As Utils.RC = m_PDFHelper.CombineFilesList(combParams, m_LoadingSettings)
-            ' If combining fails, an empty list is returned and the failure is logged.
+            ' If combining fails, the failure is logged and the conversion fails.
             rv.Clear()
             If (rc = Utils.RC.Ok) Then
                 ' Only the first output file of the combine is kept as the result.
                 rv.Add(combParams.saOutFilesList(0).m_sFileName)
             Else
                 CLogging.ErrorMsgToLog(m_sLogFilePath, "CZebraHelper.ConvertZPL2PDF('" & sZPLFile & "') failed. Retcode = " & rc.ToString())
+                Throw New InvalidOperationException("Combining labels failed. Retcode = " & rc.ToString())
             End If
         End If
 
