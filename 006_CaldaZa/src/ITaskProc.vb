@@ -2637,7 +2637,7 @@ Public Interface ITaskProc
         Public nServerPort As Integer = 21
         Public loginErrorDetails As String = Nothing
         Public ssl As SslMode = SslMode.None
-        Public bSslAcceptAllCertificates As Boolean = True
+        Public bSslAcceptAllCertificates As Boolean = False
 
         Public nTransferMode As EFtpTransferMode = EFtpTransferMode.Stream
         Public nMoveMode As EMoveMode = EMoveMode.All
