@@ -58,10 +58,10 @@ Friend Class CVCardHelper
 
 		Public Sub New(sVCardItem As String)
 			If Not String.IsNullOrEmpty(sVCardItem) Then
-				Dim saPair = sVCardItem.Split(New String() {":"}, StringSplitOptions.RemoveEmptyEntries)
+				Dim saPair = sVCardItem.Split(New String() {":"}, StringSplitOptions.None)
 				Dim sTemp As String = saPair(0)
 				For i = 1 To saPair.Count - 1
-					If Not String.IsNullOrEmpty(m_sValue) Then
+					If i > 1 Then
 						m_sValue &= ":"
 					End If
 					m_sValue &= saPair(i)
