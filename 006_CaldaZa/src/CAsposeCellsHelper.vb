@@ -539,8 +539,8 @@ Friend Class CAsposeCellsHelper
 
 			Dim lsExcelWS As List(Of String) = CType(m_LoadingSettings.GetValue("XLS.WorksheetNames"), List(Of String))
 			' Unlike DoExport, this tests "*all*" before "*default*", so a list with both
-			' counts every sheet, hidden ones included. This branch adds onto nPages, while
-			' the others assign it.
+			' counts every sheet, hidden ones included. This branch and the named one add onto
+			' nPages, while "*default*" assigns it.
 			If (CExcelHelper.FindStringInList(lsExcelWS, "*all*", True)) Then
 				For Each ws As Worksheet In excelDoc.Worksheets
 					Dim wsRender = New SheetRender(ws, imageOptions)
@@ -557,10 +557,8 @@ Friend Class CAsposeCellsHelper
 				For Each ws As Worksheet In excelDoc.Worksheets
 					If (CExcelHelper.FindStringInList(lsExcelWS, ws.Name, True)) Then
 						Dim wsRender = New SheetRender(ws, imageOptions)
-						dataExchange.nPages = CCommon.CalculateTotalPagesQuantity(wsRender.PageCount, dataExchange.sPageRange, 1, False)
-						' Only the first matching named sheet is counted. With no match, S_OK
-						' is returned and nPages is unchanged.
-						Exit For
+						dataExchange.nPages += CCommon.CalculateTotalPagesQuantity(wsRender.PageCount, dataExchange.sPageRange, 1, False)
+						' With no match, S_OK is returned and nPages is unchanged.
 					End If
 				Next
 				Return Utils.RC.Ok
