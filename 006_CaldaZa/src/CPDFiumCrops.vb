@@ -27,8 +27,8 @@ Public Class CPDFiumCrops
 		Dim originalWidth As Decimal = CPDFiumCommon.GetPageWidth(pdfiumPage)
 		Dim originalHeight As Decimal = CPDFiumCommon.GetPageHeight(pdfiumPage)
 		Dim radianRotate As Decimal = CCommon.Gradus2Radian(pdfiumPage.Rotation * 90)
-		' Rotation counts quarter turns, so a 90° or 270° page swaps width and height, e.g. 612 x
-		' 792 becomes 792 x 612. The Abs keeps the sizes positive for 180° and 270°.
+		' Width and Height are as displayed, so for a 90° or 270° page this swaps them back to the
+		' unrotated size, e.g. 792 x 612 becomes 612 x 792. The Abs keeps the sizes positive.
 		Dim realPageWidth As Decimal = Math.Abs(CDbl(originalWidth) * Math.Cos(CDbl(radianRotate)) + CDbl(originalHeight) * Math.Sin(CDbl(radianRotate)))
 		Dim realPageHeight As Decimal = Math.Abs(CDbl(originalWidth) * Math.Sin(CDbl(radianRotate)) + CDbl(originalHeight) * Math.Cos(CDbl(radianRotate)))
 
@@ -130,10 +130,19 @@ Public Class CPDFiumCrops
 			If ret <> RC.Ok Then
 				Return ret
 			End If
-			' Detection works top-down on the unrotated render (rotation 0), so y is flipped
-			' against the unrotated height.
-			CPDFiumCommon.SetCropBox(pdfiumPage, rect.Left, originalHeight - rect.Top, rect.Right, originalHeight - rect.Bottom)
-			CPDFiumCommon.SetMediaBox(pdfiumPage, rect.Left, originalHeight - rect.Top, rect.Right, originalHeight - rect.Bottom)
+			' Detection works top-down on the page as displayed (Render applies the page's own
+			' rotation), so the rectangle is mapped back to unrotated page space.
+			Dim l As Single = rect.Left, t As Single = originalHeight - rect.Top, r As Single = rect.Right, b As Single = originalHeight - rect.Bottom
+			Select Case pdfiumPage.Rotation
+				Case Patagames.Pdf.Enums.PageRotate.Rotate90
+					l = rect.Top : t = rect.Right : r = rect.Bottom : b = rect.Left
+				Case Patagames.Pdf.Enums.PageRotate.Rotate180
+					l = originalWidth - rect.Right : t = rect.Bottom : r = originalWidth - rect.Left : b = rect.Top
+				Case Patagames.Pdf.Enums.PageRotate.Rotate270
+					l = originalHeight - rect.Bottom : t = originalWidth - rect.Left : r = originalHeight - rect.Top : b = originalWidth - rect.Right
+			End Select
+			CPDFiumCommon.SetCropBox(pdfiumPage, l, t, r, b)
+			CPDFiumCommon.SetMediaBox(pdfiumPage, l, t, r, b)
 			CPDFiumCommon.ReloadPageToApplyChanges(pdfiumPage)
 		End Using
 		Return RC.Ok
