@@ -205,6 +205,21 @@ Public Class CoreJobsTests
     End Sub
 
     <Fact>
+    Public Sub TiffInfo_SizeOfTheChosenPage()
+        Dim dx As ITaskProc.Convert_DataExchange = NewConvert(MakePdf("sizes.pdf"), ITaskProc.EHelperID.PatagamesPdfium)
+        dx.SaveSettings = New ITaskProc.CTIFFSaveSettings With {.sOutFolder = Path.Combine(m_sDir, "out"), .sPageRange = "all", .nResolution = 72}
+        Assert.Equal(Utils.RC.Ok, m_tp.ConvertFile(dx))
+        ' Page 2 of the multipage TIFF is the Letter page, 612 pixels wide at 72 dpi.
+        Dim info As New ITaskProc.GetInfo_DataExchange With {
+            .sFile = dx.saOutFilesList(0).m_sFileName, .sPageRange = "2",
+            .nMode = ITaskProc.EGetInfoMode.GetPageSizes, .getPageSizeUnits = ITaskProc.EUnitMeasure.pixels}
+        Assert.Equal(Utils.RC.Ok, m_tp.GetDocInfo(info))
+        Dim size = Assert.Single(info.pageSizesList)
+        Assert.Equal(2, size.Item1)
+        Assert.Equal(612.0, size.Item2.Width, 0)
+    End Sub
+
+    <Fact>
     Public Sub WordInfo_PagesTypeAndDocumentId()
         Dim sDocx As String = MakeDocx("letter.docx")
         Dim dx As New ITaskProc.GetInfo_DataExchange With {
@@ -225,7 +240,7 @@ Public Class CoreJobsTests
     <Fact>
     Public Sub PageRange_CountsOnlyTheChosenPages()
         Dim sPdf As String = MakePdf("range.pdf", 5)
-        For Each c In {Tuple.Create("2-last", 4), Tuple.Create("1,3-4", 3), Tuple.Create("last1-last", 2), Tuple.Create("4-9", 2)}
+        For Each c In {Tuple.Create("2-last", 4), Tuple.Create("1,3-4", 3), Tuple.Create("last1-last", 2), Tuple.Create("4-9", 2), Tuple.Create("3-", 3)}
             Dim dx As New ITaskProc.GetInfo_DataExchange With {.sFile = sPdf, .sPageRange = c.Item1, .nMode = ITaskProc.EGetInfoMode.GetPages}
             Assert.Equal(Utils.RC.Ok, m_tp.GetDocInfo(dx))
             Assert.True(c.Item2 = dx.nPages, c.Item1 & ": " & dx.nPages)
@@ -267,11 +282,14 @@ Public Class CoreJobsTests
 
     <Fact>
     Public Sub VCardToPdf()
-        Dim sVcf As String = MakeText("contact.vcf", String.Join(vbCrLf, {"BEGIN:VCARD", "VERSION:3.0", "N:Smith;Anna;;;", "FN:Anna Smith", "ORG:Acme Ltd", "TEL;TYPE=WORK:+1 555 0100", "EMAIL:anna@example.com", "END:VCARD", ""}))
-        Dim sText As String = String.Join(" ", PdfPagesText(ConvertToPdf(sVcf, ITaskProc.EHelperID.VCardHelper)))
-        Assert.Contains("Anna Smith", sText)
-        Assert.Contains("Acme Ltd", sText)
-        Assert.Contains("anna@example.com", sText)
+        ' Files written with CRLF and with plain LF line ends read alike.
+        For Each sEnd In {vbCrLf, vbLf}
+            Dim sVcf As String = MakeText("contact" & sEnd.Length & ".vcf", String.Join(sEnd, {"BEGIN:VCARD", "VERSION:3.0", "N:Smith;Anna;;;", "FN:Anna Smith", "ORG:Acme Ltd", "TEL;TYPE=WORK:+1 555 0100", "EMAIL:anna@example.com", "END:VCARD", ""}))
+            Dim sText As String = String.Join(" ", PdfPagesText(ConvertToPdf(sVcf, ITaskProc.EHelperID.VCardHelper)))
+            Assert.Contains("Anna Smith", sText)
+            Assert.Contains("Acme Ltd", sText)
+            Assert.Contains("anna@example.com", sText)
+        Next
     End Sub
 
     <Fact>

@@ -197,9 +197,39 @@ Public Class OfficeCadJobsTests
     End Sub
 
     <Fact>
+    Public Sub ExcelWorkbook_PageCount_EveryNamedSheet()
+        m_tp.LoadingSettings.SetValue("XLS.WorksheetNames", New List(Of String) From {"Prices", "Stock"})
+        Dim sXlsx As String = MakeXlsx("count.xlsx")
+        For Each helper In {ITaskProc.EHelperID.Excel, ITaskProc.EHelperID.AsposeCells}
+            Dim dx As New ITaskProc.GetInfo_DataExchange With {.sFile = sXlsx, .sPageRange = "all", .helperID = helper, .nMode = ITaskProc.EGetInfoMode.GetPages}
+            Assert.Equal(Utils.RC.Ok, m_tp.GetFileInfo(dx))
+            Assert.True(2 = dx.nPages, helper.ToString() & ": " & dx.nPages)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub DxfDrawing_ToPdf_ThroughCadLib()
         Dim pages As List(Of String) = ConvertToPdf(NewConvert(MakeDxf("plate.dxf"), ITaskProc.EHelperID.CCadLibHelper))
         Assert.Contains("Gear plate", Assert.Single(pages))
+    End Sub
+
+    Private Shared Function DeclinePages(ByRef cb As ITaskProc.CDataCallback) As Boolean
+        Return cb.ps <> ITaskProc.CDataCallback.EProcStage.InProcess
+    End Function
+
+    <Fact>
+    Public Sub DxfDrawing_PageDeclinedByTheCallback_NoFile()
+        Dim tp As New CTaskProc()
+        tp.Init(New ITaskProc.CGlobalSettings With {
+            .m_sLogFilePath = Path.Combine(m_sDir, "declined.log").Replace("/"c, "\"c),
+            .m_sTempFolderPath = m_sDir, .Callback = AddressOf DeclinePages})
+        Try
+            Dim dx As ITaskProc.Convert_DataExchange = NewConvert(MakeDxf("declined.dxf"), ITaskProc.EHelperID.CCadLibHelper)
+            Assert.NotEqual(Utils.RC.Ok, tp.ConvertFile(dx))
+            Assert.Empty(dx.saOutFilesList)
+        Finally
+            tp.Release()
+        End Try
     End Sub
 
 #End Region

@@ -246,6 +246,14 @@ Public Class OutsideProgramsJobsTests
     End Sub
 
     <Fact>
+    Public Sub HtmlPage_ToPdfThroughEOPdf_UnknownCodePageFails()
+        m_tp.LoadingSettings.SetValue("HTML.CodePage", 12345)
+        Dim dx As ITaskProc.Convert_DataExchange = NewConvert(MakeFile("nocharset.html", "<html><body><p>No charset</p></body></html>"), ITaskProc.EHelperID.EOPdf)
+        Assert.Equal(Utils.RC.FileConvertingFailed, m_tp.ConvertFile(dx))
+        Assert.Empty(dx.saOutFilesList)
+    End Sub
+
+    <Fact>
     Public Sub HtmlPage_ToPdfThroughQtConverter_PageSizeFromSettingsOrA4()
         ' A width in PDF.FromHtmlPageSize is taken, the unset height falls back to A4's.
         m_tp.LoadingSettings.SetValue("PDF.FromHtmlPageSize", New ITaskProc.CPageSize With {.width = 4D, .height = -1D})
@@ -297,6 +305,18 @@ Public Class OutsideProgramsJobsTests
         Assert.Contains("Label " & m_sMark, pages(0))
         Assert.Contains("Second line", pages(0))
         Assert.Equal("Other label", pages(1).Trim())
+    End Sub
+
+    <Fact>
+    Public Sub ZplLabels_AFailedPackFailsTheJob()
+        m_tp.LoadingSettings.SetValue("ZPL.ProxyHost", "127.0.0.1")
+        m_tp.LoadingSettings.SetValue("ZPL.ProxyPort", 8089)
+        m_tp.LoadingSettings.SetValue("ZPL.MaxLabelsPerRequest", 1)
+        ' The second pack has no ^XA, so the label service refuses it.
+        Dim sZpl As String = MakeFile("partial.zpl", "^XA^FO20,20^FDFirst^FS^XZ" & vbCrLf & "^FO20,20^FDNo start^FS^XZ" & vbCrLf)
+        Dim dx As ITaskProc.Convert_DataExchange = NewConvert(sZpl, ITaskProc.EHelperID.ZebraHelper)
+        Assert.NotEqual(Utils.RC.Ok, m_tp.ConvertFile(dx))
+        Assert.Empty(dx.saOutFilesList)
     End Sub
 
 #End Region

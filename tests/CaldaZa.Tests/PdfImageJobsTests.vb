@@ -172,7 +172,7 @@ Public Class PdfImageJobsTests
     Public Sub PdfToPdf_RotatesAutoCropsAndStampsTextAndImage()
         Dim dx = NewConvert(MakePdf("doc.pdf"), ITaskProc.EHelperID.PatagamesPdfium, New ITaskProc.CPDFSaveSettings())
         dx.EditOperationsList.Add(New ITaskProc.CPageRotate With {.sPageRange = "1", .angle = 90})
-        dx.EditOperationsList.Add(New ITaskProc.CPageAutoCrop With {.sPageRange = "2", .nPDFPageRenderResolution = 72})
+        dx.EditOperationsList.Add(New ITaskProc.CPageAutoCrop With {.sPageRange = "all", .nPDFPageRenderResolution = 72})
         dx.EditOperationsList.Add(TextWatermark("STAMPTEXT", "all", 5))
         dx.EditOperationsList.Add(ImageWatermark("2"))
         Dim sOut As String = Convert(dx, 1)(0)
@@ -180,6 +180,9 @@ Public Class PdfImageJobsTests
         Using doc As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(sOut, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
             Assert.Equal(2, doc.PageCount)
             Assert.Equal(90, doc.Pages(0).Rotate Mod 360)
+            ' The turned page is cropped to its red box too, in unrotated page space: x 100..400, y 442..742.
+            Assert.InRange(doc.Pages(0).CropBox.X1, 90, 110)
+            Assert.InRange(doc.Pages(0).CropBox.Y1, 432, 452)
             ' The blue box is 300 x 300 points; the page is cropped to it.
             Dim crop As PdfSharp.Pdf.PdfRectangle = doc.Pages(1).CropBox
             Assert.InRange(crop.Width, 290, 310)
@@ -401,6 +404,33 @@ Public Class PdfImageJobsTests
         Assert.NotNull(sPrinted)
         ' The printed page holds the whole line, at the size it has on the source page.
         Assert.Contains("INVOICE 4711", PdfPagesText(Ocr(sPrinted, New ITaskProc.CPDFSaveSettings))(0))
+    End Sub
+
+    <Fact>
+    Public Sub PrintFile_EachJobAtItsOwnZoomLevel()
+        ' The same page printed at 50 % and then at 100 %: the box, drawn from the top left, comes
+        ' out twice as wide in the second job.
+        Dim sPdf As String = MakePdf("zoom.pdf")
+        Dim widths As New List(Of Integer)
+        For Each nZoom In {50, 100}
+            Dim before = PrintedPdfs()
+            Dim ps As ITaskProc.CPrintSettings = PrintSettings()
+            ps.sPageRange = "1"
+            ps.nScaleMode = ITaskProc.EScaleMode.ZoomLevel
+            ps.nZoomPercent = nZoom
+            ps.nHorAlign = ITaskProc.EHAlign.Left
+            ps.nVerAlign = ITaskProc.EVAlign.Top
+            Dim dx As New ITaskProc.Print_DataExchange With {.sFile = sPdf, .helperID = ITaskProc.EHelperID.PatagamesPdfium, .PrintSettings = ps}
+            dx.mw.srcFilepath = sPdf
+            Assert.Equal(Utils.RC.Ok, m_tp.PrintFile(dx))
+            Dim sPrinted As String = WaitForPrintedPdf(before, 1)
+            Assert.NotNull(sPrinted)
+            Dim sPng As String = Convert(NewConvert(sPrinted, ITaskProc.EHelperID.PatagamesPdfium, New ITaskProc.CPNGSaveSettings With {.nResolution = 36}), 1)(0)
+            Using bmp As Bitmap = LoadBitmap(sPng)
+                widths.Add(Enumerable.Range(0, bmp.Width).Count(Function(x) bmp.GetPixel(x, 75).GetBrightness() < 0.5))
+            End Using
+        Next
+        Assert.InRange(widths(1), widths(0) * 2 - 4, widths(0) * 2 + 4)
     End Sub
 
     <Fact>
