@@ -42,6 +42,9 @@ Partial Class CExcelHelper
           GC.WaitForPendingFinalizers()
         End If
         m_COMSrv.Quit()
+      Catch ex As Exception
+      End Try
+      Try
         ReleaseCOMServer(m_COMSrv)
       Catch ex As Exception
       End Try
@@ -295,6 +298,10 @@ Partial Class CExcelHelper
       ' made during processing, such as page setup and temporary sheet copies.
       excelDoc.Saved = True
       excelDoc.Close(False)
+    Catch ex As Exception
+      CLogging.ErrorMsgToLog(m_sLogFilePath, "CExcelHelper.CloseDoc() throws an exception: '" & ex.Message & "'")
+    End Try
+    Try
       ' Releasing the wrapper and then running the finalizers drops the last .NET references.
       ' Without that, the Excel process can stay alive.
       Marshal.FinalReleaseComObject(excelDoc)

@@ -26,6 +26,9 @@ Public Class CInDesignHelper
 			Try
 				m_COMSrv.CancelAllTasks()
 				m_COMSrv.Quit(Constants.idSaveOptions.idNo)
+			Catch ex As Exception
+			End Try
+			Try
 				CCOMHelper.ReleaseCOMServer(m_COMSrv)
 			Catch ex As Exception
 			End Try
@@ -233,13 +236,17 @@ Public Class CInDesignHelper
 
 	''' <summary>
 	''' FinalReleaseComObject drops the runtime's references to the document. The forced
-	''' collection and finalizer wait then free any leftover wrappers. If anything throws, the
-	''' error is logged and the reference stays set.
+	''' collection and finalizer wait then free any leftover wrappers. Errors are logged; if the
+	''' release throws, the reference stays set.
 	''' </summary>
 	Private Sub CloseDoc(ByRef inDesignDoc As Object)
 		If CCOMHelper.ValidateObject(inDesignDoc) Then
 			Try
 				inDesignDoc.Close(Constants.idSaveOptions.idNo)
+			Catch ex As Exception
+				CLogging.ErrorMsgToLog(m_sLogFilePath, "CProjectHelper.CloseDoc() throws an exception: '" + ex.Message + "'")
+			End Try
+			Try
 				System.Runtime.InteropServices.Marshal.FinalReleaseComObject(inDesignDoc)
 				System.GC.Collect()
 				System.GC.WaitForPendingFinalizers()

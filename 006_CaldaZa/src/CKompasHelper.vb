@@ -28,6 +28,9 @@ Public Class CKompasHelper
         If Not (IsNothing(m_COMSrv)) Then
             Try
                 m_COMSrv.Quit()
+            Catch ex As Exception
+            End Try
+            Try
                 CCOMHelper.ReleaseCOMServer(m_COMSrv)
             Catch ex As Exception
             End Try

@@ -100,6 +100,10 @@ Friend Class COpenOfficeHelper
         If CCOMHelper.ValidateObject(ooDoc) Then
 			Try 
 				ooDoc.Close(True)
+			Catch ex As Exception
+				CLogging.ErrorMsgToLog(m_sLogFilePath, "COpenOfficeHelper.CloseDoc() throws an exception: '" & ex.Message & "'")
+			End Try
+			Try
 				System.Runtime.InteropServices.Marshal.FinalReleaseComObject(ooDoc)
 				System.GC.Collect()
 				System.GC.WaitForPendingFinalizers()

@@ -72,6 +72,10 @@ Friend Class COutlookHelper
         End If
         Try
             mailItem.Close(olDiscard)
+        Catch ex As Exception
+            CLogging.ErrorMsgToLog(m_sLogFilePath, "COutlookHelper.CloseDoc() throws an exception: '" & ex.Message & "'")
+        End Try
+        Try
             CCOMHelper.ReleaseCOMServer(mailItem)
             mailItem = Nothing
         Catch ex As Exception

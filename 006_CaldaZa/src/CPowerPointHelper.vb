@@ -12,7 +12,9 @@ Partial Friend Class CPowerPointHelper
         If Not IsNothing(m_COMSrv) Then
             Try
                 m_COMSrv.Quit()
-
+            Catch ex As Exception
+            End Try
+            Try
                 CCOMHelper.ReleaseCOMServer(m_COMSrv)
             Catch ex As Exception
             End Try
@@ -128,6 +130,13 @@ Partial Friend Class CPowerPointHelper
                 ' forced collection frees the released COM references before the next file opens.
                 pptDoc.Saved = True
                 pptDoc.Close()
+            Catch ex As Exception
+                CLogging.ErrorMsgToLog(
+                    m_sLogFilePath,
+                    "CPowerPointHelper.CloseDoc() throws an exception: '" & _
+                    ex.Message & "'")
+            End Try
+            Try
                 FinalReleaseComObject(pptDoc)
                 GC.Collect()
                 GC.WaitForPendingFinalizers()

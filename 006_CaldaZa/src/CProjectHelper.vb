@@ -27,6 +27,9 @@ Friend Class CProjectHelper
         If Not IsNothing(m_COMSrv) Then
             Try
                 m_COMSrv.Quit(projDoNotSave)
+            Catch ex As Exception
+            End Try
+            Try
                 CCOMHelper.ReleaseCOMServer(m_COMSrv)
             Catch ex As Exception
             End Try
@@ -93,6 +96,10 @@ Friend Class CProjectHelper
         End If
         Try
             m_COMSrv.FileCloseEx(projDoNotSave)
+        Catch ex As Exception
+            CLogging.ErrorMsgToLog(m_sLogFilePath, "CProjectHelper.CloseDoc() throws an exception: '" & ex.Message & "'")
+        End Try
+        Try
             CCOMHelper.ReleaseCOMServer(projDoc)
             projDoc = Nothing
         Catch ex As Exception

@@ -20,6 +20,9 @@ Partial Friend Class CPublisherHelper
                 ' Exceptions are swallowed so that disposal never throws, even when the
                 ' application is already gone.
                 m_COMSrv.Quit()
+            Catch ex As Exception
+            End Try
+            Try
                 CCOMHelper.ReleaseCOMServer(m_COMSrv)
             Catch ex As Exception
             End Try
@@ -97,12 +100,17 @@ Partial Friend Class CPublisherHelper
     ''' <summary>
     ''' Releasing the COM reference and then forcing collection and finalization drops the
     ''' document's wrappers before the next file is opened on the same instance. On an exception
-    ''' the failure is only logged, and pubDoc is left as it was.
+    ''' the failure is only logged; if the release throws, pubDoc is left as it was.
     ''' </summary>
     Private Sub CloseDoc(ByRef pubDoc As Object)
         If (CCOMHelper.ValidateObject(pubDoc)) Then
             Try
                 pubDoc.Close()
+            Catch ex As Exception
+                CLogging.ErrorMsgToLog(m_sLogFilePath,
+                                       "CPublisherHelper.CloseDoc() throws an exception: '" & ex.Message & "'")
+            End Try
+            Try
                 Runtime.InteropServices.Marshal.FinalReleaseComObject(pubDoc)
                 System.GC.Collect()
                 System.GC.WaitForPendingFinalizers()

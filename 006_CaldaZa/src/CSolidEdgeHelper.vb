@@ -54,6 +54,9 @@ Class CSolidEdgeHelper
             Not IsNothing(m_COMSrv) = True Then
             Try
                 m_COMSrv.Quit()
+            Catch ex As Exception
+            End Try
+            Try
                 CCOMHelper.ReleaseCOMServer(m_COMSrv)
             Catch ex As Exception
             End Try
@@ -187,6 +190,10 @@ Class CSolidEdgeHelper
         Try
             ' False closes without saving, so the drawing opened read-only stays unchanged.
             seDoc.Close(False)
+        Catch ex As Exception
+            CLogging.ErrorMsgToLog(m_sLogFilePath, "CSolidEdgeHelper.CloseDoc() throws an exception: '" & ex.Message & "'")
+        End Try
+        Try
             ' The RCW is fully released and finalizers are run so the application drops its
             ' hold on the drawing file.
             Marshal.FinalReleaseComObject(seDoc)

@@ -15,6 +15,9 @@ Partial Friend Class CSolidWorksHelper
             Try
                 m_COMSrv.CloseAllDocuments(True)
                 m_COMSrv.ExitApp()
+            Catch ex As Exception
+            End Try
+            Try
                 CCOMHelper.ReleaseCOMServer(m_COMSrv)
             Catch ex As Exception
             End Try
@@ -92,6 +95,10 @@ Partial Friend Class CSolidWorksHelper
             ' Documents are closed by title, so the title is read before the COM reference is
             ' released.
             m_COMSrv.CloseDoc(sDocTitle)
+        Catch ex As Exception
+            CLogging.ErrorMsgToLog(m_sLogFilePath, "CSolidWorksHelper.CloseDoc() throws an exception: '" & ex.Message & "'")
+        End Try
+        Try
             ' Releasing the wrapper and forcing a collection frees the COM reference now; swDoc is
             ' ByRef, so the caller's variable is cleared too.
             System.Runtime.InteropServices.Marshal.FinalReleaseComObject(swDoc)

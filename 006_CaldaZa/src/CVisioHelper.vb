@@ -48,6 +48,9 @@ Partial Class CVisioHelper
 				m_COMSrv.EventsEnabled = m_nOldEventsEnabled
 				m_COMSrv.ScreenUpdating = m_nOldScreenUpdating
 				m_COMSrv.Quit()
+			Catch excp As Exception
+			End Try
+			Try
 				CCOMHelper.ReleaseCOMServer(m_COMSrv)
 			Catch excp As Exception
 			End Try
@@ -179,13 +182,18 @@ Partial Class CVisioHelper
 	''' <summary>
 	''' Saved = True lets Close run without an unsaved-changes prompt. The final release and
 	''' forced collection drop every runtime reference to the document. visioDoc is cleared only
-	''' when all of this succeeds.
+	''' when the release succeeds.
 	''' </summary>
 	Private Sub CloseDoc(ByRef visioDoc As Object)
 		If CCOMHelper.ValidateObject(visioDoc) Then
 			Try
 				visioDoc.Saved = True
 				visioDoc.Close()
+			Catch excp As Exception
+				CLogging.ErrorMsgToLog(m_sLogFilePath, _
+					"CVisioHelper.CloseDoc() throws an exception: '" + excp.Message + "'")
+			End Try
+			Try
 				System.Runtime.InteropServices.Marshal.FinalReleaseComObject(visioDoc)
 				GC.Collect()
 				GC.WaitForPendingFinalizers()

@@ -30,6 +30,9 @@ Friend Class CWordHelper
         If Not IsNothing(m_COMSrv) Then
             Try
                 m_COMSrv.Quit(wdDoNotSaveChanges)
+            Catch
+            End Try
+            Try
                 CCOMHelper.ReleaseCOMServer(m_COMSrv)
             Catch
 
@@ -486,6 +489,9 @@ Friend Class CWordHelper
                 Try
                     wordDoc.Saved = True
                     wordDoc.Close(wdDoNotSaveChanges)
+                Catch ex1 As Exception
+                End Try
+                Try
                     Runtime.InteropServices.Marshal.FinalReleaseComObject(wordDoc)
                 Catch ex1 As Exception
 
@@ -554,6 +560,10 @@ Friend Class CWordHelper
             Try
                 wordDoc.Saved = True
                 wordDoc.Close(wdDoNotSaveChanges)
+            Catch ex As Exception
+                CLogging.TraceMsgToLog(m_sLogFilePath, "CWordHelper.CloseDoc() exception: " + ex.Message)
+            End Try
+            Try
                 Runtime.InteropServices.Marshal.FinalReleaseComObject(wordDoc)
 
                 GC.Collect()

@@ -164,6 +164,9 @@ Friend Class CCorelDrawHelper
         If IsNothing(m_COMSrv) = False Then
             Try
                 m_COMSrv.Quit()
+            Catch ex As Exception
+            End Try
+            Try
                 CCOMHelper.ReleaseCOMServer(m_COMSrv)
             Catch ex As Exception
             End Try
@@ -229,6 +232,9 @@ Friend Class CCorelDrawHelper
 
         Try
             corelDoc.Close()
+        Catch ex As Exception
+        End Try
+        Try
             ' Final release followed by a forced collection drops every runtime callable wrapper
             ' now, so the document is not held open until some later collection.
             System.Runtime.InteropServices.Marshal.FinalReleaseComObject(corelDoc)
