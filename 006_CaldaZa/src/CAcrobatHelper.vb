@@ -518,11 +518,13 @@ Friend Class CAcrobatHelper
 
         ' The processing result is returned even if closing the document throws. Close errors are
         ' swallowed.
-        eRetVal = fpf(acroDoc, dataExchange)
-
         Try
-            CloseDoc(acroDoc)
-        Catch : End Try
+            eRetVal = fpf(acroDoc, dataExchange)
+        Finally
+            Try
+                CloseDoc(acroDoc)
+            Catch : End Try
+        End Try
 
         Return eRetVal
     End Function

@@ -281,8 +281,11 @@ Public Class CInDesignHelper
 		If rc <> Utils.RC.Ok Then
 			Return rc
 		End If
-		rc = fpf(inDesignDoc, dataExchange)
-		CloseDoc(inDesignDoc)
+		Try
+			rc = fpf(inDesignDoc, dataExchange)
+		Finally
+			CloseDoc(inDesignDoc)
+		End Try
 		Return rc
 	End Function
 

@@ -190,10 +190,12 @@ Friend Class CMCADHelper
 			Return rc
 		End If
 
-		rc = fpf(mcadWorksheet, dataExchange)
-
-		' Runs whatever result fpf returned, so each opened worksheet is closed once.
-		CloseDoc(mcadWorksheet)
+		Try
+			rc = fpf(mcadWorksheet, dataExchange)
+		Finally
+			' Runs whatever result fpf returned, so each opened worksheet is closed once.
+			CloseDoc(mcadWorksheet)
+		End Try
 
 		Return rc
 	End Function

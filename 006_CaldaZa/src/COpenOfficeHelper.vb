@@ -343,8 +343,11 @@ Friend Class COpenOfficeHelper
 			Return retCode
 		End If
 
-		retCode = fpf(ooDoc, dataExchange)
-		Me.CloseDoc(ooDoc)
+		Try
+			retCode = fpf(ooDoc, dataExchange)
+		Finally
+			Me.CloseDoc(ooDoc)
+		End Try
 		Return retCode
 	End Function
 

@@ -256,8 +256,11 @@ Friend Class COutlookHelper
             dataExchange.bCanTryAnotherHelper = True
             Return rc
         End If
-        rc = fpf(mailItem, dataExchange)
-        CloseDoc(mailItem)
+        Try
+            rc = fpf(mailItem, dataExchange)
+        Finally
+            CloseDoc(mailItem)
+        End Try
         Return rc
     End Function
 

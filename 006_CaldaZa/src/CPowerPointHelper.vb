@@ -174,11 +174,12 @@ Partial Friend Class CPowerPointHelper
             Return rc
         End If
 
-        ' The document is closed whatever the callback returns. The callbacks catch their own
-        ' exceptions, so the close is reached.
-        rc = fpf(pptDoc, dataExchange)
-
-        CloseDoc(pptDoc)
+        ' The document is closed whatever the callback returns, and also when it throws.
+        Try
+            rc = fpf(pptDoc, dataExchange)
+        Finally
+            CloseDoc(pptDoc)
+        End Try
 
         Return rc
     End Function

@@ -213,8 +213,11 @@ Friend Class CProjectHelper
             dataExchange.bCanTryAnotherHelper = True
             Return nRC
         End If
-        nRC = fpf(projDoc, dataExchange)
-        CloseDoc(projDoc)
+        Try
+            nRC = fpf(projDoc, dataExchange)
+        Finally
+            CloseDoc(projDoc)
+        End Try
         Return nRC
     End Function
 

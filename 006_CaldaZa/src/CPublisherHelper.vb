@@ -262,11 +262,13 @@ Partial Friend Class CPublisherHelper
             Return rc
         End If
 
-        rc = fpf(pubDoc, dataExchange)
-
-        ' The document is closed whatever fpf returned, so it never stays open in the kept
-        ' instance.
-        CloseDoc(pubDoc)
+        Try
+            rc = fpf(pubDoc, dataExchange)
+        Finally
+            ' The document is closed whatever fpf returned, so it never stays open in the kept
+            ' instance.
+            CloseDoc(pubDoc)
+        End Try
 
         Return rc
     End Function

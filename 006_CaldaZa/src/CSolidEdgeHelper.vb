@@ -295,8 +295,11 @@ Class CSolidEdgeHelper
         End If
 
         ' The document is closed whatever fpf returns.
-        nRC = fpf(seDoc, dataExchange)
-        CloseDoc(seDoc)
+        Try
+            nRC = fpf(seDoc, dataExchange)
+        Finally
+            CloseDoc(seDoc)
+        End Try
 
         Return nRC
     End Function

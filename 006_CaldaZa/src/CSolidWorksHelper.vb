@@ -219,9 +219,11 @@ Partial Friend Class CSolidWorksHelper
         End If
 
         ' The document is closed after the processing function returns, whatever result it gives.
-        retVal = fpf(swDoc, dataExchange)
-
-        CloseDoc(swDoc)
+        Try
+            retVal = fpf(swDoc, dataExchange)
+        Finally
+            CloseDoc(swDoc)
+        End Try
 
         Return retVal
     End Function

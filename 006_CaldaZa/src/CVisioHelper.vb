@@ -228,9 +228,12 @@ Partial Class CVisioHelper
 			Return nRetVal
 		End If
 
-		nRetVal = fpf(visioDoc, dataExchange)
-		' The document is closed whatever fpf returned.
-		CloseDoc(visioDoc)
+		Try
+			nRetVal = fpf(visioDoc, dataExchange)
+		Finally
+			' The document is closed whatever fpf returned.
+			CloseDoc(visioDoc)
+		End Try
 
 		Return nRetVal
 	End Function

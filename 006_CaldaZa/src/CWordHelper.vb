@@ -691,8 +691,11 @@ Friend Class CWordHelper
         End Select
 
 
-        rc = fpf(wordDoc, dataExchange)
-        CloseDoc(wordDoc)
+        Try
+            rc = fpf(wordDoc, dataExchange)
+        Finally
+            CloseDoc(wordDoc)
+        End Try
         Return rc
     End Function
 

@@ -340,10 +340,12 @@ Friend Class CCorelDrawHelper
         ' When opening fails, no document exists, so the callback and CloseDoc are skipped.
         rc = OpenFile(dataExchange.sFile, corelDoc) : If rc <> RC.Ok Then Return rc
 
-        rc = fpf(corelDoc, dataExchange)
-
-        ' The document is closed whatever result the callback returned.
-        CloseDoc(corelDoc)
+        Try
+            rc = fpf(corelDoc, dataExchange)
+        Finally
+            ' The document is closed whatever result the callback returned.
+            CloseDoc(corelDoc)
+        End Try
 
         Return rc
     End Function
