@@ -96,11 +96,14 @@ Partial Class CVisioHelper
 		End If
 		Dim regKey2 As Microsoft.Win32.RegistryKey = regKey.CreateSubKey("FileBlock", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
 		If IsNothing(regKey2) Then
+			regKey.Close()
 			Return False
 		End If
 		regKey2.SetValue("Visio2003Files", AllowOpenFile)
 		regKey2.SetValue("Visio2000Files", AllowOpenFile)
 		regKey2.SetValue("Visio50AndEarlierFiles", AllowOpenFile)
+		regKey2.Close()
+		regKey.Close()
 
 		Return True
 	End Function

@@ -96,12 +96,15 @@ Friend Class CWordHelper
 
         Dim regKey1 = regKey.CreateSubKey("FileBlock", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
         If (IsNothing(regKey1)) Then
+            regKey.Close()
             Return False
         End If
 
         regKey1.SetValue("Word2Files", 0)
         regKey1.SetValue("Word60Files", 0)
         regKey1.SetValue("Word95Files", 0)
+        regKey1.Close()
+        regKey.Close()
 
         Return True
     End Function
