@@ -105,6 +105,7 @@ Class CIMAPHelper
         Finally
             If imapClient IsNot Nothing Then
                 imapClient.Disconnect()
+                imapClient.Dispose()
             End If
         End Try
 
@@ -151,6 +152,7 @@ Class CIMAPHelper
         Finally
             If imapClient IsNot Nothing Then
                 imapClient.Disconnect()
+                imapClient.Dispose()
             End If
         End Try
 
@@ -241,6 +243,7 @@ Class CIMAPHelper
         Finally
             If imapClient IsNot Nothing Then
                 imapClient.Disconnect()
+                imapClient.Dispose()
             End If
         End Try
 
@@ -326,6 +329,7 @@ Class CIMAPHelper
             Finally
                 If imapClient IsNot Nothing Then
                     imapClient.Disconnect()
+                    imapClient.Dispose()
                 End If
             End Try
 
@@ -394,6 +398,7 @@ Class CIMAPHelper
                 ' error, so deletes done before a failure are still applied.
                 imapClient.Purge()
                 imapClient.Disconnect()
+                imapClient.Dispose()
             End If
         End Try
 

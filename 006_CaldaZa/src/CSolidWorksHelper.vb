@@ -21,6 +21,11 @@ Partial Friend Class CSolidWorksHelper
                 CCOMHelper.ReleaseCOMServer(m_COMSrv)
             Catch ex As Exception
             End Try
+        ElseIf Not IsNothing(m_COMSrv) Then
+            Try
+                CCOMHelper.ReleaseCOMServer(m_COMSrv)
+            Catch ex As Exception
+            End Try
         End If
     End Sub
 #End Region
