@@ -211,7 +211,7 @@ Friend Class CFTPHelper
                         Return RC.PluginTimeout
                     End If
 
-                    Dim existType As Rebex.IO.ActionOnExistingFiles = CType(6, Rebex.IO.ActionOnExistingFiles)
+                    Dim existType As Rebex.IO.ActionOnExistingFiles = Rebex.IO.ActionOnExistingFiles.Rename
 
                     Select Case (FTPItem.nOverwriteExistingFile)
                         Case ITaskProc.ExistingFileActions.Overwrite
@@ -246,7 +246,7 @@ Friend Class CFTPHelper
     Private m_saOutFilesList As List(Of CFileData) = Nothing
 
     Private Sub client_TransferProgressChanged(sender As Object, e As FtpTransferProgressChangedEventArgs)
-        If (CType(3, Rebex.IO.TransferProgressState) = e.TransferState) Then
+        If (Rebex.IO.TransferProgressState.FileTransferred = e.TransferState) Then
             Dim sTransferedFileName As String = e.TargetPath
             m_saOutFilesList.Add(New CFileData(sTransferedFileName, e.CurrentFileBytesTransferred, Nothing, Nothing, Nothing, Nothing))
         End If
@@ -279,7 +279,7 @@ Friend Class CFTPHelper
                         Return RC.PluginTimeout
                     End If
 
-                    Dim existType As Rebex.IO.ActionOnExistingFiles = CType(6, Rebex.IO.ActionOnExistingFiles)
+                    Dim existType As Rebex.IO.ActionOnExistingFiles = Rebex.IO.ActionOnExistingFiles.Rename
 
                     Select Case (FTPItem.nOverwriteExistingFile)
                         Case ITaskProc.ExistingFileActions.Overwrite

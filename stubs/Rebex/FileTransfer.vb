@@ -16,7 +16,7 @@ Namespace Rebex.IO
         Skip = 2
         SkipAll = 3
         ''' <summary>Keeps the old file and writes the new one under a free name ("a (1).txt").
-        ''' The engine asks for it by its number, for ExistingFileActions.CreateNewFile.</summary>
+        ''' The engine asks for it for ExistingFileActions.CreateNewFile.</summary>
         Rename = 6
     End Enum
 
