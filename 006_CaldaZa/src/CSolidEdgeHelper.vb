@@ -156,22 +156,22 @@ Class CSolidEdgeHelper
             Dim varCurrentPrintSheetSelection As Object = Nothing
             ' This is an application-wide setting, so its current value is saved and written
             ' back after the export.
-            m_COMSrv.GetGlobalParameter(172, varCurrentPrintSheetSelection)
+            m_COMSrv.GetGlobalParameter(Constants.seApplicationGlobalDraftSaveAsPDFSheetOptions, varCurrentPrintSheetSelection)
 
             ' "*all*" exports every sheet and "*default*" only the active sheet. Any other
             ' value keeps whatever sheet option the application already had.
             Dim nSheets = m_LoadingSettings.GetValue("CAD.WorksheetName")
             If nSheets = "*all*" Then
-                m_COMSrv.SetGlobalParameter(172, Constants.SEDraftSaveAsPDFSheetOptionsConstants.seDraftSaveAsPDFSheetOptionsConstantsAllSheets)
+                m_COMSrv.SetGlobalParameter(Constants.seApplicationGlobalDraftSaveAsPDFSheetOptions, Constants.SEDraftSaveAsPDFSheetOptionsConstants.seDraftSaveAsPDFSheetOptionsConstantsAllSheets)
             ElseIf nSheets = "*default*" Then
-                m_COMSrv.SetGlobalParameter(172, Constants.SEDraftSaveAsPDFSheetOptionsConstants.seDraftSaveAsPDFSheetOptionsConstantsActiveSheet)
+                m_COMSrv.SetGlobalParameter(Constants.seApplicationGlobalDraftSaveAsPDFSheetOptions, Constants.SEDraftSaveAsPDFSheetOptionsConstants.seDraftSaveAsPDFSheetOptionsConstantsActiveSheet)
             End If
 
 
             Try
                 seDoc.SaveAs(sOutFile)
             Finally
-                m_COMSrv.SetGlobalParameter(172, varCurrentPrintSheetSelection)
+                m_COMSrv.SetGlobalParameter(Constants.seApplicationGlobalDraftSaveAsPDFSheetOptions, varCurrentPrintSheetSelection)
             End Try
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath, "CSolidEdgeHelper.Export() throws an exception: '" & ex.Message & "'")
