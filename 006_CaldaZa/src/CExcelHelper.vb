@@ -716,11 +716,11 @@ Partial Class CExcelHelper
     Try
       Select Case dataExchange.SaveSettings.GetType()
         Case GetType(CPDFSaveSettings)
-          ' Type 0 is xlTypePDF and 1 is xlTypeXPS for ExportAsFixedFormat. XLSX and text
-          ' outputs go through SaveAs instead.
-          Return DoExport(excelDoc, dataExchange, 0, sOutFileExt)
+          ' PDF and XPS go through ExportAsFixedFormat; XLSX and text outputs go through SaveAs
+          ' instead.
+          Return DoExport(excelDoc, dataExchange, xlTypePDF, sOutFileExt)
         Case GetType(CXPSSaveSettings)
-          Return DoExport(excelDoc, dataExchange, 1, sOutFileExt)
+          Return DoExport(excelDoc, dataExchange, xlTypeXPS, sOutFileExt)
         Case GetType(CXLSXSaveSettings)
           Const xlOpenXMLWorkbook As Integer = 51
           Return DoSaveAs(excelDoc, dataExchange, xlOpenXMLWorkbook, sOutFileExt)
