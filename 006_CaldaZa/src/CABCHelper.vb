@@ -199,7 +199,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                     Dim sHTML As String = CCommon.HtmlEncode(sTxt)
 
                     ' Save to file
-                    Dim sTmpFile As String = CFileTools.CreateUnicueFileName(CFileTools.CombinePath(m_sHelperFolder, CFileTools.GetFileName("temp") & ".html"), False, 218)
+                    Dim sTmpFile As String = CFileTools.CreateUnicueFileName(CFileTools.CombinePath(m_sHelperFolder, CFileTools.GetFileName("temp") & ".html"), False, CFileTools.m_nMaxPathLen)
                     Using sw As New StreamWriter(sTmpFile)
                         sw.Write(sHTML)
                     End Using
@@ -1043,7 +1043,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                     Dim pc As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, nPagesQty, "")
                     ' When no output path is generated, the file is still listed with length 0
                     ' and the step still counts as success.
-                    If CCommon.GenerateFilePath(pc, m_sLogFilePath, dataExchange.mw, sFileName, 218) Then
+                    If CCommon.GenerateFilePath(pc, m_sLogFilePath, dataExchange.mw, sFileName, CFileTools.m_nMaxPathLen) Then
                         abcDoc.Save(sFileName)
 
                         dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileName, CFileTools.GetFileLength(sFileName), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
@@ -1061,7 +1061,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                     ' source. The result is Nothing when the source opened without one.
                     If String.Compare(CStr(objDstPassword), "{*SrcPwd}", True) = 0 Then objDstPassword = m_sSrcPwdValue
 
-                    If CCommon.GenerateFilePath(pcPDF, m_sLogFilePath, dataExchange.mw, sFileName, 218) Then
+                    If CCommon.GenerateFilePath(pcPDF, m_sLogFilePath, dataExchange.mw, sFileName, CFileTools.m_nMaxPathLen) Then
                         If dataExchange.SaveSettings.nPDFType = ITaskProc.PDFType.pdfa Then
                             eRet = SavePDFFile(abcDoc, sFileName, CType(objDstPassword, String), WebSupergoo.ABCpdf10.Operations.PdfConformance.Pdfa1b)
                         Else
@@ -1082,7 +1082,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
 
                 Case GetType(ITaskProc.CTIFFSaveSettings)
                     Dim pcTIFF As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
-                    If CCommon.GenerateFilePath(pcTIFF, m_sLogFilePath, dataExchange.mw, sFileName, 218) Then
+                    If CCommon.GenerateFilePath(pcTIFF, m_sLogFilePath, dataExchange.mw, sFileName, CFileTools.m_nMaxPathLen) Then
 
                         For nPage As Integer = 1 To abcDoc.PageCount
                             abcDoc.PageNumber = nPage
@@ -1119,7 +1119,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                         abcDoc.Rendering.BitsPerChannel = 8
                         abcDoc.Rect.String = (abcDoc.MediaBox.String)
                         Dim pcPNG As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, naFilesList(i - 1), dataExchange.SaveSettings.sOutFolder, nPagesQty, "")
-                        If CCommon.GenerateFilePath(pcPNG, m_sLogFilePath, dataExchange.mw, sFileName, 218) Then
+                        If CCommon.GenerateFilePath(pcPNG, m_sLogFilePath, dataExchange.mw, sFileName, CFileTools.m_nMaxPathLen) Then
                             abcDoc.Rendering.Save(sFileName)
                             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileName, CFileTools.GetFileLength(sFileName), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
 
@@ -1144,7 +1144,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                         abcDoc.Rendering.BitsPerChannel = 8
                         abcDoc.Rect.String = (abcDoc.MediaBox.String)
                         Dim pcJPEG As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, naFilesList(i - 1), dataExchange.SaveSettings.sOutFolder, nPagesQty, "")
-                        If CCommon.GenerateFilePath(pcJPEG, m_sLogFilePath, dataExchange.mw, sFileName, 218) Then
+                        If CCommon.GenerateFilePath(pcJPEG, m_sLogFilePath, dataExchange.mw, sFileName, CFileTools.m_nMaxPathLen) Then
                             abcDoc.Rendering.Save(sFileName)
                             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sFileName, CFileTools.GetFileLength(sFileName), DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
 
@@ -1163,7 +1163,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                             ' WriteLine per page. Split writes one file per page, named after
                             ' the original page number.
                             Dim pcTXT As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, nPagesQty, "")
-                            If CCommon.GenerateFilePath(pcTXT, m_sLogFilePath, dataExchange.mw, sFileName, 218) Then
+                            If CCommon.GenerateFilePath(pcTXT, m_sLogFilePath, dataExchange.mw, sFileName, CFileTools.m_nMaxPathLen) Then
                                 Using sw As New StreamWriter(sFileName, False, System.Text.Encoding.UTF8)
                                     For i As Integer = 1 To abcDoc.PageCount
                                         abcDoc.PageNumber = i
@@ -1183,7 +1183,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                             For i As Integer = 1 To abcDoc.PageCount
                                 abcDoc.PageNumber = i
                                 Dim pcTXT As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, naFilesList(i - 1), dataExchange.SaveSettings.sOutFolder, nPagesQty, "")
-                                If CCommon.GenerateFilePath(pcTXT, m_sLogFilePath, dataExchange.mw, sFileName, 218) Then
+                                If CCommon.GenerateFilePath(pcTXT, m_sLogFilePath, dataExchange.mw, sFileName, CFileTools.m_nMaxPathLen) Then
                                     Using sw As New StreamWriter(sFileName, False, System.Text.Encoding.UTF8)
                                         sw.WriteLine(abcDoc.GetText("0"))
                                     End Using
@@ -1332,7 +1332,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
                             CLogging.ErrorMsgToLog(m_sLogFilePath, "CABCHelper.ExtractEmbeddedFilesInternal('" & dataExchange.sFile & "') skips the attachment '" & os.Uri & "': the target path is outside of the output folder")
                             Continue For
                         End If
-                        Dim sExtractedFilePath As String = CFileTools.CreateUnicueFileName(sCombinedPath, False, 218)
+                        Dim sExtractedFilePath As String = CFileTools.CreateUnicueFileName(sCombinedPath, False, CFileTools.m_nMaxPathLen)
                         Dim bytes() As Byte = ef.GetData
                         File.WriteAllBytes(sExtractedFilePath, bytes)
 
@@ -2387,7 +2387,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
         Dim sFileName As String = Nothing
         ' If no output path can be generated, the result stays unknown_error and nothing is
         ' listed.
-        If CCommon.GenerateFilePath(pc, m_sLogFilePath, dataExchange.mw, sFileName, 218) Then
+        If CCommon.GenerateFilePath(pc, m_sLogFilePath, dataExchange.mw, sFileName, CFileTools.m_nMaxPathLen) Then
             eRet = SavePDFFile(abcDoc, sFileName, sDstPassword, WebSupergoo.ABCpdf10.Operations.PdfConformance.None)
         End If
         If Utils.RC.Ok = eRet Then

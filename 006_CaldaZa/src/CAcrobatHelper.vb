@@ -161,7 +161,7 @@ Friend Class CAcrobatHelper
 
                 Dim sExtractedFileName As String = dataExchange.mw.GetExtractedFilename(dataExchange.sFile, sAttachmentName & sAttachmentExt)
                 Dim sExtractedFilePath As String = CFileTools.CombinePath(dataExchange.sOutFolder, sExtractedFileName)
-                sExtractedFilePath = CFileTools.CreateUnicueFileName(sExtractedFilePath, False, 218)
+                sExtractedFilePath = CFileTools.CreateUnicueFileName(sExtractedFilePath, False, CFileTools.m_nMaxPathLen)
 
                 Try
                     attachment.saveAs(sExtractedFilePath, "", , True, False)
@@ -195,7 +195,7 @@ Friend Class CAcrobatHelper
                                                   0, "")
 
         Dim sOutputFile As String = Nothing
-        Dim bRes As Boolean = CCommon.GenerateFilePath(PathGenInfo, m_sLogFilePath, dataExchange.mw, sOutputFile, 218)
+        Dim bRes As Boolean = CCommon.GenerateFilePath(PathGenInfo, m_sLogFilePath, dataExchange.mw, sOutputFile, CFileTools.m_nMaxPathLen)
 
         ' When GenerateFilePath returns False, nothing is saved. The planned path is still
         ' reported as an output of length 0, and the call returns success.

@@ -364,7 +364,7 @@ Friend Class CAsposeCellsHelper
 				CLogging.SpannedMsgToLog(m_sLogFilePath, "CAsposeCellsHelper.DoExport() attempts to process worksheet '" & sSheetName & "'")
 				' When no path is generated, the target is still listed with size 0 and S_OK
 				' is returned without writing anything.
-				If (Not CCommon.GenerateFilePath(New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, sSheetName), m_sLogFilePath, dataExchange.mw, sOutFile, 218)) Then
+				If (Not CCommon.GenerateFilePath(New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, sSheetName), m_sLogFilePath, dataExchange.mw, sOutFile, CFileTools.m_nMaxPathLen)) Then
 					dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
 					Return Utils.RC.Ok
 				End If
@@ -387,7 +387,7 @@ Friend Class CAsposeCellsHelper
 				' sheet handled.
 				If (CExcelHelper.FindStringInList(lsExcelWS, ws.Name, True)) Then
 					CLogging.SpannedMsgToLog(m_sLogFilePath, "CAsposeCellsHelper.DoExport() attempts to process worksheet '" & ws.Name & "'")
-					If (Not CCommon.GenerateFilePath(New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, ws.Name), m_sLogFilePath, dataExchange.mw, sOutFile, 218)) Then
+					If (Not CCommon.GenerateFilePath(New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, ws.Name), m_sLogFilePath, dataExchange.mw, sOutFile, CFileTools.m_nMaxPathLen)) Then
 						dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
 						retVal = Utils.RC.Ok
 						Continue For
@@ -445,7 +445,7 @@ Friend Class CAsposeCellsHelper
 			For Each ws As Worksheet In excelDoc.Worksheets
 				If ws.VisibilityType = VisibilityType.Visible Then
 					CLogging.SpannedMsgToLog(m_sLogFilePath, "CAsposeCellsHelper.DoExport() attempts to process worksheet '" & ws.Name & "'")
-					If (Not CCommon.GenerateFilePath(New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, ws.Name), m_sLogFilePath, dataExchange.mw, sOutFile, 218)) Then
+					If (Not CCommon.GenerateFilePath(New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, ws.Name), m_sLogFilePath, dataExchange.mw, sOutFile, CFileTools.m_nMaxPathLen)) Then
 						dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
 						retVal = Utils.RC.Ok
 						Continue For
@@ -466,7 +466,7 @@ Friend Class CAsposeCellsHelper
 		Else
 			' Here True means a new path was generated, so the workbook is written as one
 			' file. The empty sheet name keeps sheet names out of the file name.
-			If (CCommon.GenerateFilePath(New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, ""), m_sLogFilePath, dataExchange.mw, sOutFile, 218)) Then
+			If (CCommon.GenerateFilePath(New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, ""), m_sLogFilePath, dataExchange.mw, sOutFile, CFileTools.m_nMaxPathLen)) Then
 				Try
 					ChangeWBPageSetup(excelDoc, sPrinterName, nPaperSizeID, nPageOrientation, nScaleMode, nZoomPercent, nColorMode)
 					MyExportAsFixedFormat(excelDoc, sOutFile, sPDFSaveOptions, dataExchange.SaveSettings.sPageRange)

@@ -453,7 +453,7 @@ Partial Public Class CAsposeWordsHelper
 		End Select
 		Dim sOutFile As String = Nothing
 		' When no new path is generated, the target is listed with size 0 and nothing is written.
-		If Not CCommon.GenerateFilePath(New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, ""), m_sLogFilePath, dataExchange.mw, sOutFile, 218) Then
+		If Not CCommon.GenerateFilePath(New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, ""), m_sLogFilePath, dataExchange.mw, sOutFile, CFileTools.m_nMaxPathLen) Then
 			dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
 			Return Utils.RC.Ok
 		End If

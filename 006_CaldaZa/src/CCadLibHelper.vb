@@ -490,7 +490,7 @@ Friend Class CCadLibHelper
                     Dim sFilePath As String = Nothing
                     ' When GenerateFilePath returns False, no file is written: the path is
                     ' reported with zero length and EOk is returned at once.
-                    If Not CCommon.GenerateFilePath(genInfo, m_sLogFilePath, dataExchange.mw, sFilePath, 218) Then
+                    If Not CCommon.GenerateFilePath(genInfo, m_sLogFilePath, dataExchange.mw, sFilePath, CFileTools.m_nMaxPathLen) Then
                         dataExchange.saOutFilesList.Add(New CFileData(sFilePath, 0, #12:00:00 AM#, dataExchange.mw.Clone, 0, #12:00:00 AM#))
                         Return RC.Ok
                     End If
@@ -528,7 +528,7 @@ Friend Class CCadLibHelper
 
                             Dim genInfo As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, defExt, 0, dataExchange.SaveSettings.sOutFolder, 0, lt.Name)
                             sFilePath = Nothing
-                            If Not CCommon.GenerateFilePath(genInfo, m_sLogFilePath, dataExchange.mw, sFilePath, 218) Then
+                            If Not CCommon.GenerateFilePath(genInfo, m_sLogFilePath, dataExchange.mw, sFilePath, CFileTools.m_nMaxPathLen) Then
                                 dataExchange.saOutFilesList.Add(New CFileData(sFilePath, 0, #12:00:00 AM#, dataExchange.mw.Clone, 0, #12:00:00 AM#))
                                 res = RC.Ok
                             Else
@@ -553,7 +553,7 @@ Friend Class CCadLibHelper
 
                         Dim genInfo As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, defExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
                         sFilePath = Nothing
-                        If Not CCommon.GenerateFilePath(genInfo, m_sLogFilePath, dataExchange.mw, sFilePath, 218) Then
+                        If Not CCommon.GenerateFilePath(genInfo, m_sLogFilePath, dataExchange.mw, sFilePath, CFileTools.m_nMaxPathLen) Then
                             dataExchange.saOutFilesList.Add(New CFileData(sFilePath, 0, #12:00:00 AM#, dataExchange.mw.Clone, 0, #12:00:00 AM#))
                             Return RC.Ok
                         End If
@@ -587,7 +587,7 @@ Friend Class CCadLibHelper
 
                             Dim genInfo As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, defExt, 0, dataExchange.SaveSettings.sOutFolder, 0, lt.Name)
                             Dim sFilePath As String = Nothing
-                            If Not CCommon.GenerateFilePath(genInfo, m_sLogFilePath, dataExchange.mw, sFilePath, 218) Then
+                            If Not CCommon.GenerateFilePath(genInfo, m_sLogFilePath, dataExchange.mw, sFilePath, CFileTools.m_nMaxPathLen) Then
                                 res = RC.Ok
                                 dataExchange.saOutFilesList.Add(New CFileData(sFilePath, 0, #12:00:00 AM#, dataExchange.mw.Clone, 0, #12:00:00 AM#))
                             Else

@@ -72,7 +72,7 @@ Public Class CChromeHelper
         ' When GenerateFilePath returns False, the path is recorded with length 0 and success is
         ' returned without launching the browser.
         If Not CCommon.GenerateFilePath(pathinfo, m_sLogFilePath, dataExchange.mw, _
-          sOutFilePath, 218) Then
+          sOutFilePath, CFileTools.m_nMaxPathLen) Then
 
             dataExchange.saOutFilesList.Add(New CFileData(sOutFilePath, 0, DateTime.MinValue, _
               dataExchange.mw.Clone(), 0, DateTime.MinValue))

@@ -350,7 +350,7 @@ not_add_char:
 	''' Returns False only for Skip when the file already exists. CreateNewFile can change sFilePath
 	''' to a new name no longer than nMaxPathLen.
 	''' </summary>
-	Public Shared Function CheckExistingFile(ByRef sFilePath As String, nOverwriteExistingFile As ITaskProc.ExistingFileActions, Optional nMaxPathLen As Int32 = 218) As Boolean
+	Public Shared Function CheckExistingFile(ByRef sFilePath As String, nOverwriteExistingFile As ITaskProc.ExistingFileActions, Optional nMaxPathLen As Int32 = CFileTools.m_nMaxPathLen) As Boolean
 		'overwrite file test:
 		Select Case nOverwriteExistingFile
 			Case ITaskProc.ExistingFileActions.CreateNewFile
@@ -367,7 +367,7 @@ not_add_char:
 		Return True
 	End Function
 
-	Public Shared Function GenerateFilePath(pgi As CPathGeneratorInfo, sLogFilePath As String, mw As Utils.MacrosWrapper, ByRef sFilePath As String, Optional nMaxPathLen As Int32 = 218) As Boolean
+	Public Shared Function GenerateFilePath(pgi As CPathGeneratorInfo, sLogFilePath As String, mw As Utils.MacrosWrapper, ByRef sFilePath As String, Optional nMaxPathLen As Int32 = CFileTools.m_nMaxPathLen) As Boolean
 		sFilePath = RenderOutputFilename(pgi, sLogFilePath, mw)
 
 		Return CheckExistingFile(sFilePath, pgi.m_nOverwriteExistingFile, nMaxPathLen)

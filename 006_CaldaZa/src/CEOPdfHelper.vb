@@ -227,7 +227,7 @@ Public Class CEOPdfHelper
 			Dim pathGeneratorInfo As New CPathGeneratorInfo(dataExchange.SaveSettings.nOverwriteExistingFile, dataExchange.sFile, sOutExt, (0), dataExchange.SaveSettings.sOutFolder, 0, "")
 
 			Dim sOutFile As String = Nothing
-			If CCommon.GenerateFilePath(pathGeneratorInfo, m_sLogFilePath, dataExchange.mw, sOutFile, 218) Then
+			If CCommon.GenerateFilePath(pathGeneratorInfo, m_sLogFilePath, dataExchange.mw, sOutFile, CFileTools.m_nMaxPathLen) Then
 				CLogging.SpannedMsgToLog(m_sLogFilePath, "sOutFile = " & sOutFile)
 
 				' A URL is converted from its address. Only local files are read and decoded

@@ -522,7 +522,7 @@ Partial Class CExcelHelper
                                                              excelDoc.ActiveSheet.Name),
                                       m_sLogFilePath,
                                       dataExchange.mw,
-                                      sOutFile, 218) Then
+                                      sOutFile, CFileTools.m_nMaxPathLen) Then
         dataExchange.saOutFilesList.Add(New CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
         Return RC.Ok
       End If
@@ -563,7 +563,7 @@ Partial Class CExcelHelper
                                                                  ws.Name),
                                           m_sLogFilePath, _
                                           dataExchange.mw, _
-                                          sOutFile, 218) Then
+                                          sOutFile, CFileTools.m_nMaxPathLen) Then
             dataExchange.saOutFilesList.Add(New CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
             nRet = RC.Ok
             Continue For
@@ -635,7 +635,7 @@ Partial Class CExcelHelper
                                                                  ws.Name),
                                           m_sLogFilePath, _
                                           dataExchange.mw, _
-                                          sOutFile, 218) Then
+                                          sOutFile, CFileTools.m_nMaxPathLen) Then
             dataExchange.saOutFilesList.Add(New CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
             nRet = RC.Ok
             Continue For
@@ -675,7 +675,7 @@ Partial Class CExcelHelper
                                                        ""), _
                                 m_sLogFilePath, _
                                 dataExchange.mw, _
-                                sOutFile, 218) Then
+                                sOutFile, CFileTools.m_nMaxPathLen) Then
       ChangeWBPageSetup(excelDoc,
                         sPrinterName,
                         nPaperSizeID,
@@ -698,7 +698,7 @@ Partial Class CExcelHelper
     If CCommon.GenerateFilePath(pgi,
                                 m_sLogFilePath, _
                                 dataExchange.mw, _
-                                sOutFile, 218) Then
+                                sOutFile, CFileTools.m_nMaxPathLen) Then
       excelDoc.SaveAs(sOutFile, outFileType)
       dataExchange.saOutFilesList.Add(New CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Nothing, dataExchange.mw.Clone(), 0, Nothing))
     Else

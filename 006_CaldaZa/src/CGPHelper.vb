@@ -561,7 +561,7 @@ Partial Friend Class CGPHelper
             End If
 
             '2 save barcode image into a temp png file. By default we will save it in PNG format
-            sFileName = CFileTools.CreateUnicueFileName(CFileTools.CombinePath(m_sHelperFolder, "Barcode.png"), False, 218)
+            sFileName = CFileTools.CreateUnicueFileName(CFileTools.CombinePath(m_sHelperFolder, "Barcode.png"), False, CFileTools.m_nMaxPathLen)
             ' Using disposes the bitmap once it is saved, even if the save fails.
             Using bc
                 Dim iniFile = New IniFile

@@ -302,7 +302,7 @@ Class CIMAPHelper
 
                         dataExchange.mw.srcFilepath = msgSubj
                         Dim sMsgFilePath As String = Nothing
-                        If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sMsgFilePath, 218) Then
+                        If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sMsgFilePath, CFileTools.m_nMaxPathLen) Then
                             dataExchange.saOutFilesList.Add(New ITaskProc.CMessageFileData(sMsgFilePath, 0, DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue, Nothing))
                             Return Utils.RC.Ok
                         End If

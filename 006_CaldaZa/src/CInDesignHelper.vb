@@ -199,7 +199,7 @@ Public Class CInDesignHelper
 
 		' When GenerateFilePath returns False, no export runs. The path is recorded with zero
 		' length and success is returned.
-		If Not CCommon.GenerateFilePath(genInfo, m_sLogFilePath, dataExchange.mw, sNewFilePath, 218) Then
+		If Not CCommon.GenerateFilePath(genInfo, m_sLogFilePath, dataExchange.mw, sNewFilePath, CFileTools.m_nMaxPathLen) Then
 			dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sNewFilePath, 0, DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
 			Return Utils.RC.Ok
 		End If

@@ -150,7 +150,7 @@ Public Class CKompasHelper
 
                 Dim sOutFilePath As String = Nothing
                 ' False means no PDF is written, but the path is still listed below with length 0.
-                Dim bCreatePDF As Boolean = CCommon.GenerateFilePath(folderInfo, m_sLogFilePath, dataExchange.mw, sOutFilePath, 218)
+                Dim bCreatePDF As Boolean = CCommon.GenerateFilePath(folderInfo, m_sLogFilePath, dataExchange.mw, sOutFilePath, CFileTools.m_nMaxPathLen)
 
                 If bCreatePDF Then
                     If IsNothing(m_Converter) Then

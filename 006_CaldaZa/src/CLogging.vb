@@ -100,7 +100,7 @@ Public Class CLogging
         If String.IsNullOrEmpty(sHelperFolder) Then Return "no"
 
         'Create log file
-        Return CFileTools.CreateUnicueFileName(CFileTools.CombinePath(sHelperFolder, "LogFile.html"), True, 218)
+        Return CFileTools.CreateUnicueFileName(CFileTools.CombinePath(sHelperFolder, "LogFile.html"), True, CFileTools.m_nMaxPathLen)
     End Function
 
     ''' <summary>

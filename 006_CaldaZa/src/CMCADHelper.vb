@@ -103,7 +103,7 @@ Friend Class CMCADHelper
 		Dim sOutFilePath As String = Nothing
 		' When GenerateFilePath returns False nothing is saved, yet the path is still listed with
 		' length 0 and the call returns success.
-		If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sOutFilePath, 218) Then
+		If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sOutFilePath, CFileTools.m_nMaxPathLen) Then
 			dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFilePath, 0, _
 			 System.DateTime.MinValue, dataExchange.mw.Clone, 0, System.DateTime.MinValue))
 			Return Utils.RC.Ok

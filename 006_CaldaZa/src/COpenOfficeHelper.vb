@@ -193,7 +193,7 @@ Friend Class COpenOfficeHelper
                     Dim pgInfo As CPathGeneratorInfo = New CPathGeneratorInfo(CInt(dataExchange.SaveSettings.nOverwriteExistingFile), _
                       dataExchange.sFile, ".txt", nPagesWrote, dataExchange.SaveSettings.sOutFolder, nPagesQuantity, "")
                     Dim sDstFilePath As String = Nothing
-                    If (CCommon.GenerateFilePath(pgInfo, m_sLogFilePath, dataExchange.mw, sDstFilePath, 218)) Then
+                    If (CCommon.GenerateFilePath(pgInfo, m_sLogFilePath, dataExchange.mw, sDstFilePath, CFileTools.m_nMaxPathLen)) Then
                         Using writer As New StreamWriter(sDstFilePath, False, System.Text.Encoding.UTF8)
                             writer.Write(oTextCursor.String)
                         End Using
@@ -211,7 +211,7 @@ Friend Class COpenOfficeHelper
                  dataExchange.sFile, ".txt", Nothing, dataExchange.SaveSettings.sOutFolder, nPagesQuantity, "")
                 Dim sDstFilePath As String = Nothing
                 ' A False result records the path and reports success without writing anything.
-                If CCommon.GenerateFilePath(pgInfo, m_sLogFilePath, dataExchange.mw, sDstFilePath, 218) = False Then
+                If CCommon.GenerateFilePath(pgInfo, m_sLogFilePath, dataExchange.mw, sDstFilePath, CFileTools.m_nMaxPathLen) = False Then
                     dataExchange.saOutFilesList.Add(New CFileData(sDstFilePath, Nothing, DateTime.MinValue, dataExchange.mw.Clone(), Nothing, DateTime.MinValue))
                     Return RC.Ok
                 End If
@@ -255,7 +255,7 @@ Friend Class COpenOfficeHelper
                     ' comes from a PDF exported into the helper folder and counted by the PDF
                     ' helper.
                     Dim sSrcPDFFilePath As String = CFileTools.CombinePath(Me.m_sHelperFolder, CFileTools.GetFileName(sSrcFilePath) & ".pdf")
-                    Dim pdfFile As String = CFileTools.CreateUnicueFileName(sSrcPDFFilePath, False, 218)
+                    Dim pdfFile As String = CFileTools.CreateUnicueFileName(sSrcPDFFilePath, False, CFileTools.m_nMaxPathLen)
                     Dim retCode As RC = Me.ExportToPDF(ooDoc, pdfFile, Me.GetPDFExporterName(sSrcFilePath))
                     If retCode <> RC.Ok Then Return 0
 
@@ -290,7 +290,7 @@ Friend Class COpenOfficeHelper
               dataExchange.sFile, sDstFileExt, Nothing, dataExchange.SaveSettings.sOutFolder, Nothing, "")
         Dim sDstFilePath As String = Nothing
         ' A False result records the path without a length and counts as success with no export.
-        If CCommon.GenerateFilePath(pgInfo, m_sLogFilePath, dataExchange.mw, sDstFilePath, 218) = False Then
+        If CCommon.GenerateFilePath(pgInfo, m_sLogFilePath, dataExchange.mw, sDstFilePath, CFileTools.m_nMaxPathLen) = False Then
             dataExchange.saOutFilesList.Add(New CFileData(sDstFilePath, Nothing, DateTime.MinValue, dataExchange.mw.Clone(), Nothing, DateTime.MinValue))
             Return RC.Ok
         End If

@@ -92,7 +92,7 @@ Friend Class COutlookHelper
         If IsNothing(wordHelper) Then
             Return Utils.RC.NotInitialized
         End If
-        Dim sDocFile As String = CFileTools.CreateUnicueFileName(CFileTools.CombinePath(m_sHelperFolder, CFileTools.GetFileName(dataExchange.sFile) & ".doc"), False, 218)
+        Dim sDocFile As String = CFileTools.CreateUnicueFileName(CFileTools.CombinePath(m_sHelperFolder, CFileTools.GetFileName(dataExchange.sFile) & ".doc"), False, CFileTools.m_nMaxPathLen)
         Try
             mailItem.SaveAs(sDocFile, olDOC)
         Catch ex As Exception
@@ -226,7 +226,7 @@ Friend Class COutlookHelper
                     Continue For
                 End If
                 sFileName = dataExchange.mw.GetExtractedFilename(dataExchange.sFile, CFileTools.ClearFileName(sFileName))
-                Dim sOutFile As String = CFileTools.CreateUnicueFileName(CFileTools.CombinePath(dataExchange.sOutFolder, sFileName), False, 218)
+                Dim sOutFile As String = CFileTools.CreateUnicueFileName(CFileTools.CombinePath(dataExchange.sOutFolder, sFileName), False, CFileTools.m_nMaxPathLen)
                 att.SaveAsFile(sOutFile)
                 dataExchange.saExtractedFilesList.Add(New ITaskProc.CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Nothing, dataExchange.mw.Clone, 0, DateTime.MinValue))
             Next

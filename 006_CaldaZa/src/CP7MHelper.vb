@@ -39,7 +39,7 @@ Public Class CP7MHelper
         ' appended.
         Dim sEmbeddedFileName As String = CFileTools.CombinePath(dataExchange.sOutFolder, sSrcFileName & "." & sSrcFileExt)
         ' A unique name keeps an existing file in the output folder from being overwritten.
-        Dim sEmbeddedFileName_u As String = CFileTools.CreateUnicueFileName(sEmbeddedFileName, False, 218)
+        Dim sEmbeddedFileName_u As String = CFileTools.CreateUnicueFileName(sEmbeddedFileName, False, CFileTools.m_nMaxPathLen)
         System.IO.File.WriteAllBytes(sEmbeddedFileName_u, fileData)
         dataExchange.saExtractedFilesList.Add(New ITaskProc.CFileData(sEmbeddedFileName_u, fileData.Length, DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
         Return Utils.RC.Ok

@@ -961,7 +961,7 @@ Public Class CPDFiumHelper
 
                     If CFileTools.IsFileExists(sOutFile) Then
                         Dim sTmpDstPath As String = CFileTools.CombinePath(m_sHelperFolder, CFileTools.GetFileNameExt(sOutFile))
-                        Dim sSecondTempFilepath As String = CFileTools.CreateUnicueFileName(sTmpDstPath, False, 218)
+                        Dim sSecondTempFilepath As String = CFileTools.CreateUnicueFileName(sTmpDstPath, False, CFileTools.m_nMaxPathLen)
                         If Not CFileTools.MoveFile(sOutFile, sSecondTempFilepath) Then
                             Call CLogging.ErrorMsgToLog(m_sLogFilePath, "CPDFiomHelper.SaveAsPDF() is unable to move file: '" & sOutFile & "' to '" & sSecondTempFilepath & "'.")
                             Return Utils.RC.InternalError
@@ -1557,7 +1557,7 @@ Public Class CPDFiumHelper
                                         Call CLogging.ErrorMsgToLog(m_sLogFilePath, "CPDFiumHelper.ExtractEmbeddedFilesInternal() skips attachment with an invalid name: '" & sFilepath & "'")
                                         Continue For
                                     End If
-                                    Dim sPath As String = CFileTools.CreateUnicueFileName(sDstPath, False, 218)
+                                    Dim sPath As String = CFileTools.CreateUnicueFileName(sDstPath, False, CFileTools.m_nMaxPathLen)
                                     File.WriteAllBytes(sPath, content)
                                     Dim nLastModDate As Date = Date.MinValue
                                     If fileStream.Dictionary.ContainsKey("Params") Then
@@ -1614,7 +1614,7 @@ Public Class CPDFiumHelper
                                         Call CLogging.ErrorMsgToLog(m_sLogFilePath, "CPDFiumHelper.ExtractEmbeddedFilesInternal() skips attachment with an invalid name: '" & sFilepath & "'")
                                         Continue For
                                     End If
-                                    Dim sPath As String = CFileTools.CreateUnicueFileName(sDstPath, True, 218)
+                                    Dim sPath As String = CFileTools.CreateUnicueFileName(sDstPath, True, CFileTools.m_nMaxPathLen)
                                     File.WriteAllBytes(sPath, content)
                                     Dim nLastModDate As Date = Date.MinValue
                                     If fileStream.Dictionary.ContainsKey("Params") Then
@@ -2092,7 +2092,7 @@ Public Class CPDFiumHelper
                 Dim sFileExt As String = CCommon.GetFileExt(dataExchange.SaveSettings)
                 Dim pgin As New CPathGeneratorInfo(dataExchange.SaveSettings.nOverwriteExistingFile, dataExchange.sFile, sFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
                 Dim sOutFile As String = Nothing
-                If Not CCommon.GenerateFilePath(pgin, m_sLogFilePath, dataExchange.mw, sOutFile, 218) Then
+                If Not CCommon.GenerateFilePath(pgin, m_sLogFilePath, dataExchange.mw, sOutFile, CFileTools.m_nMaxPathLen) Then
                     dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
                     Return Utils.RC.Ok
                 End If

@@ -319,7 +319,7 @@ Friend Class CPSTHelper
             ' Create file directory if it does not exist
             CFileTools.CreateFolder(CFileTools.GetFileDirectory(sFilePath))
 
-            If CCommon.CheckExistingFile(sFilePath, nOverwriteExistingFile, 218) Then
+            If CCommon.CheckExistingFile(sFilePath, nOverwriteExistingFile, CFileTools.m_nMaxPathLen) Then
                 Select Case itm.MessageClass
                     Case "IPM.Contact"
                         ' A Contact or Appointment is expected here; any other object throws, and

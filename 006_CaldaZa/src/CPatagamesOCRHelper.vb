@@ -143,7 +143,7 @@ Friend Class CPatagamesOCRHelper
         Dim frameDimensionID As FrameDimension = CGDIImageHelper.GetFrameDimensionID(CFileTools.GetFileExt(dataExchange.sFile))
         Dim fgi As New CPathGeneratorInfo(CType(CInt(dataExchange.SaveSettings.nOverwriteExistingFile), ITaskProc.ExistingFileActions), dataExchange.sFile, sSaveExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
         Dim sUniquePathHash As String = Nothing
-        Dim res As Boolean = CCommon.GenerateFilePath(fgi, m_sLogFilePath, dataExchange.mw, sUniquePathHash, 218)
+        Dim res As Boolean = CCommon.GenerateFilePath(fgi, m_sLogFilePath, dataExchange.mw, sUniquePathHash, CFileTools.m_nMaxPathLen)
         ' When no path is generated, an entry with length 0 is recorded and the file counts as
         ' done with Ok.
         If Not res Then
@@ -157,7 +157,7 @@ Friend Class CPatagamesOCRHelper
                     ' after EndDocument and the renderer are finished.
                     Dim fgi1 As New CPathGeneratorInfo(ITaskProc.ExistingFileActions.CreateNewFile, "ocr temp file", sSaveExt, 0, m_sHelperFolder, 0, "")
                     Dim sUniquePath1 As String = Nothing
-                    Dim res1 As Boolean = CCommon.GenerateFilePath(fgi1, m_sLogFilePath, dataExchange.mw, sUniquePath1, 218)
+                    Dim res1 As Boolean = CCommon.GenerateFilePath(fgi1, m_sLogFilePath, dataExchange.mw, sUniquePath1, CFileTools.m_nMaxPathLen)
                     If Not res1 Then
                         dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sUniquePathHash, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
                         Return Utils.RC.Ok
@@ -317,7 +317,7 @@ Friend Class CPatagamesOCRHelper
         Dim sFileTempNamePart As String = CFileTools.CombinePath(m_sHelperFolder, CFileTools.GetFileName(sFileTemp))
         Dim fgi As New CPathGeneratorInfo(CType(CInt(dataExchange.SaveSettings.nOverwriteExistingFile), ITaskProc.ExistingFileActions), dataExchange.sFile, sSaveExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
         Dim sUniquePathHash As String = Nothing
-        Dim res As Boolean = CCommon.GenerateFilePath(fgi, m_sLogFilePath, dataExchange.mw, sUniquePathHash, 218)
+        Dim res As Boolean = CCommon.GenerateFilePath(fgi, m_sLogFilePath, dataExchange.mw, sUniquePathHash, CFileTools.m_nMaxPathLen)
         If Not res Then
             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sUniquePathHash, 0, DateTime.MinValue, dataExchange.mw.Clone, 0, DateTime.MinValue))
             Return Utils.RC.Ok

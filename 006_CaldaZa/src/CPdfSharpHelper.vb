@@ -37,7 +37,7 @@ Public Class CPdfSharpHelper
             Dim sResultFile_PDF As String = Nothing
             ' When GenerateFilePath returns False, its path is reported with length 0 and eOK, and
             ' no conversion runs.
-            If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sResultFile_PDF, 218) Then
+            If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sResultFile_PDF, CFileTools.m_nMaxPathLen) Then
                 dataExchange.saOutFilesList.Add(New CFileData(sResultFile_PDF, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
                 Return RC.Ok
             End If

@@ -220,7 +220,7 @@ Partial Friend Class CPowerPointHelper
         Dim sDestinFile As String = Nothing
         ' When no path is generated, the file is still recorded with length 0 and success is
         ' returned, without converting.
-        If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sDestinFile, 218) Then
+        If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sDestinFile, CFileTools.m_nMaxPathLen) Then
             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sDestinFile, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
             Return Utils.RC.Ok
         End If

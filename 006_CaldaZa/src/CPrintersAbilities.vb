@@ -520,7 +520,7 @@ Public Class CPrintersAbilities
                                                         CFileTools.GetFileName(sPrintJobName) & ".xps")
             ' The file name comes from the job name and is made unique so that an existing file is
             ' not reused.
-            Dim sXpsFile As String = CFileTools.CreateUnicueFileName(file, False, 218)
+            Dim sXpsFile As String = CFileTools.CreateUnicueFileName(file, False, CFileTools.m_nMaxPathLen)
             ' The ticket and capabilities are read after ChangePrinterSettings, so they reflect
             ' this job's settings.
             Dim frc As Utils.RC = createXPSHanhler.Invoke(sXpsFile, ab.GetPrintTicket, ab.GetPrintCapabilities)

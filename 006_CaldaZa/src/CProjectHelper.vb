@@ -125,7 +125,7 @@ Friend Class CProjectHelper
     ''' A PDF of the project in the helper folder, for the PDF helper to count or print.
     ''' </summary>
     Private Function ExportToHelperFolder(ByVal sFile As String, ByRef sPdfFile As String) As Utils.RC
-        sPdfFile = CFileTools.CreateUnicueFileName(CFileTools.CombinePath(m_sHelperFolder, CFileTools.GetFileName(sFile) & ".pdf"), False, 218)
+        sPdfFile = CFileTools.CreateUnicueFileName(CFileTools.CombinePath(m_sHelperFolder, CFileTools.GetFileName(sFile) & ".pdf"), False, CFileTools.m_nMaxPathLen)
         Return Export(sPdfFile, projPDF, False)
     End Function
 
@@ -162,7 +162,7 @@ Friend Class CProjectHelper
         Dim pgi As New CPathGeneratorInfo(dataExchange.SaveSettings.nOverwriteExistingFile, dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
         Dim sOutFile As String = Nothing
         ' When no path is generated, the file is listed with length 0 and nothing is exported.
-        If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sOutFile, 218) Then
+        If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sOutFile, CFileTools.m_nMaxPathLen) Then
             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
             Return Utils.RC.Ok
         End If

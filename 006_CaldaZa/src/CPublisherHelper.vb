@@ -171,7 +171,7 @@ Partial Friend Class CPublisherHelper
                                          m_sLogFilePath,
                                          dataExchange.mw,
                                          sOutFilePath,
-                                         218) = False) Then
+                                         CFileTools.m_nMaxPathLen) = False) Then
             dataExchange.saOutFilesList.Add(New CFileData(sOutFilePath,
                                                               0,
                                                               Nothing,

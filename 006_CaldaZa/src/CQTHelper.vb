@@ -107,7 +107,7 @@ Public Class CQTHelper
                                         m_sLogFilePath, _
                                         dataExchange.mw, _
                                         sOutFilePath, _
-                                        218) = False) Then
+                                        CFileTools.m_nMaxPathLen) = False) Then
                dataExchange.saOutFilesList.Add(New CFileData(sOutFilePath, _
                                                              0, _
                                                              Nothing, _

@@ -331,7 +331,7 @@ Public Class CRebexHelper
 
     ' The temporary MHT is named after the source file in the helper folder and made unique there.
     Dim sMHTFile As String = CFileTools.CombinePath(m_sHelperFolder, CFileTools.GetFileName(dataExchange.sFile) & ".mht")
-    sMHTFile = CFileTools.CreateUnicueFileName(sMHTFile, False, 218)
+    sMHTFile = CFileTools.CreateUnicueFileName(sMHTFile, False, CFileTools.m_nMaxPathLen)
     CLogging.SpannedMsgToLog(m_sLogFilePath, "sMHTFile = " & sMHTFile)
 
     ' Save message to MHT-file
@@ -382,7 +382,7 @@ Public Class CRebexHelper
     ' The MSG file is written from the original message into the output folder, named after the
     ' source file and made unique.
     Dim sOutFileName As String = CFileTools.CombinePath(dataExchange.SaveSettings.sOutFolder, CFileTools.GetFileName(dataExchange.sFile) & ".msg")
-    sOutFileName = CFileTools.CreateUnicueFileName(sOutFileName, False, 218)
+    sOutFileName = CFileTools.CreateUnicueFileName(sOutFileName, False, CFileTools.m_nMaxPathLen)
 
     Try
       ' Save message to MSG-file
@@ -428,7 +428,7 @@ Public Class CRebexHelper
       ' extension.
       If String.IsNullOrEmpty(sFileExt) Then
         Dim sTmpName As String = CFileTools.CombinePath(m_sHelperFolder, CFileTools.ClearFileName(sFileName))
-        sTmpName = CFileTools.CreateUnicueFileName(sTmpName, False, 218)
+        sTmpName = CFileTools.CreateUnicueFileName(sTmpName, False, CFileTools.m_nMaxPathLen)
         attFile.Save(sTmpName)
 
         Dim ft As Utils.FileType = Utils.FileType.Unknown
@@ -465,7 +465,7 @@ Public Class CRebexHelper
       sFileName = dataExchange.mw.GetExtractedFilename(dataExchange.sFile, CFileTools.ClearFileName(sFileName))
 
       Dim sTmp As String = CFileTools.CombinePath(dataExchange.sOutFolder, sFileName)
-      Dim sUniqueFileName As String = CFileTools.CreateUnicueFileName(sTmp, False, 218)
+      Dim sUniqueFileName As String = CFileTools.CreateUnicueFileName(sTmp, False, CFileTools.m_nMaxPathLen)
       CLogging.SpannedMsgToLog(m_sLogFilePath, "sFileName = " & sUniqueFileName)
 
       ' Save file to folder
@@ -508,7 +508,7 @@ Public Class CRebexHelper
       sFileName = dataExchange.mw.GetExtractedFilename(dataExchange.sFile, CFileTools.ClearFileName(sFileName))
 
       Dim sTmp As String = CFileTools.CombinePath(dataExchange.sOutFolder, sFileName)
-      Dim sUniqueFileName As String = CFileTools.CreateUnicueFileName(sTmp, False, 218)
+      Dim sUniqueFileName As String = CFileTools.CreateUnicueFileName(sTmp, False, CFileTools.m_nMaxPathLen)
       CLogging.SpannedMsgToLog(m_sLogFilePath, "sFileName = " & sUniqueFileName)
 
       ' Save file to folder

@@ -131,7 +131,7 @@ Friend Class CSharpCompressHelper
             Dim sNewShortFileName As String = dataExchange.mw.GetExtractedFilename(dataExchange.sFile, zReader.Entry.Key)
 
             Dim sNewFilePath As String = CFileTools.CombinePath(dataExchange.sOutFolder, sNewShortFileName)
-            Dim sNewFullFileName As String = CFileTools.CreateUnicueFileName(sNewFilePath, False, 218)
+            Dim sNewFullFileName As String = CFileTools.CreateUnicueFileName(sNewFilePath, False, CFileTools.m_nMaxPathLen)
 
             ' The check runs on the final unique name, after the entry key has been combined
             ' with the output folder. An entry whose key climbs out of the folder is logged and

@@ -213,7 +213,7 @@ Class CSolidEdgeHelper
         Try
             ' The PDF goes to the helper folder under a unique name, so repeated counts of the
             ' same drawing do not collide.
-            Dim sOutFile = CFileTools.CreateUnicueFileName(CFileTools.CombinePath(m_sHelperFolder, CFileTools.GetFileName(dataExchange.sFile) & ".pdf"), False, 218)
+            Dim sOutFile = CFileTools.CreateUnicueFileName(CFileTools.CombinePath(m_sHelperFolder, CFileTools.GetFileName(dataExchange.sFile) & ".pdf"), False, CFileTools.m_nMaxPathLen)
             nRC = Export(seDoc, sOutFile)
             If nRC <> Utils.RC.Ok Then
                 Return nRC
@@ -247,7 +247,7 @@ Class CSolidEdgeHelper
         Dim sOutFilePath As String = Nothing
         ' When GenerateFilePath returns False, nothing is exported. The path is still listed
         ' with a length of zero and success is returned.
-        If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sOutFilePath, 218) Then
+        If Not CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sOutFilePath, CFileTools.m_nMaxPathLen) Then
             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFilePath, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
             Return Utils.RC.Ok
         End If

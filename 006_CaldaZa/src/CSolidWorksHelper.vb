@@ -146,7 +146,7 @@ Partial Friend Class CSolidWorksHelper
         Dim sError As String = Nothing
         ' When no path can be generated, the problem is recorded as an out-file entry carrying
         ' sError, and the call still returns rcSuccess.
-        If Not CCommon.GenerateFilePath(pfd, m_sLogFilePath, dataExchange.mw, sError, 218) Then
+        If Not CCommon.GenerateFilePath(pfd, m_sLogFilePath, dataExchange.mw, sError, CFileTools.m_nMaxPathLen) Then
             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sError, 0, #12:00:00 AM#, dataExchange.mw.Clone(), 0, #12:00:00 AM#))
             Return Utils.RC.Ok
         End If

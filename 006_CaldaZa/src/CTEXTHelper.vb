@@ -473,7 +473,7 @@ Public Class CTEXTHelper
                                         Dim sOutFile As String = Nothing
                                         ' If no output path is produced, the file is listed with
                                         ' length 0 and eOK is returned without saving.
-                                        If Not CCommon.GenerateFilePath(pgNumSett, m_sLogFilePath, dataExchange.mw, sOutFile, 218) Then
+                                        If Not CCommon.GenerateFilePath(pgNumSett, m_sLogFilePath, dataExchange.mw, sOutFile, CFileTools.m_nMaxPathLen) Then
                                             dataExchange.saOutFilesList.Add(New CFileData(sOutFile, 0, DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
                                             Return Utils.RC.Ok
                                         End If
@@ -488,7 +488,7 @@ Public Class CTEXTHelper
                                                                                         0, dataExchange.SaveSettings.sOutFolder, 0, "")
 
                                                 Dim sOutFile As String = Nothing
-                                                If Not CCommon.GenerateFilePath(pgNumSett, m_sLogFilePath, dataExchange.mw, sOutFile, 218) Then
+                                                If Not CCommon.GenerateFilePath(pgNumSett, m_sLogFilePath, dataExchange.mw, sOutFile, CFileTools.m_nMaxPathLen) Then
                                                     dataExchange.saOutFilesList.Add(New CFileData(sOutFile, 0, DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
                                                     Return Utils.RC.Ok
                                                 End If
@@ -520,7 +520,7 @@ Public Class CTEXTHelper
                                                     ' A page whose path cannot be produced is listed
                                                     ' with length 0 and skipped. The remaining pages are
                                                     ' still written.
-                                                    If Not CCommon.GenerateFilePath(pgNumSett, m_sLogFilePath, dataExchange.mw, sOutFile, 218) Then
+                                                    If Not CCommon.GenerateFilePath(pgNumSett, m_sLogFilePath, dataExchange.mw, sOutFile, CFileTools.m_nMaxPathLen) Then
                                                         dataExchange.saOutFilesList.Add(New CFileData(sOutFile, 0, DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
                                                         Continue For
                                                     End If

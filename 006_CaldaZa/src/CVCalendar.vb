@@ -549,7 +549,7 @@ Public Class CVCalendar : Implements IDisposable
             pdfSaveOptions.UseAntiAliasing = True
             ' Even when no target path can be generated, the host still gets an output entry, with
             ' no file length.
-            If CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sDstPath, 218) Then
+            If CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, sDstPath, CFileTools.m_nMaxPathLen) Then
                 doc.Save(sDstPath, pdfSaveOptions)
                 dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sDstPath, CFileTools.GetFileLength(sDstPath), Nothing, dataExchange.mw.Clone, 0, Nothing))
             Else

@@ -518,7 +518,7 @@ Friend Class CVCardHelper
 			saveOptions.UseHighQualityRendering = True
 			saveOptions.UseAntiAliasing = True
 			'Save to File
-			If CCommon.GenerateFilePath(pathGeneratorInfo, m_sLogFilePath, dataExchange.mw, sDstFilePath, 218) Then
+			If CCommon.GenerateFilePath(pathGeneratorInfo, m_sLogFilePath, dataExchange.mw, sDstFilePath, CFileTools.m_nMaxPathLen) Then
 				doc.Save(sDstFilePath, saveOptions)
 				dataExchange.saOutFilesList.Add(New CFileData(sDstFilePath, CFileTools.GetFileLength(sDstFilePath), Nothing, dataExchange.mw.Clone(), 0, Nothing))
 			Else

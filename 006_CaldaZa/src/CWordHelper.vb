@@ -469,7 +469,7 @@ Friend Class CWordHelper
 
             Case ".xml"
                 Dim sFilePath As String = CFileTools.CombinePath(m_sHelperFolder, CFileTools.GetFileNameExt(sFile))
-                sLocalFile = CFileTools.CreateUnicueFileName(sFilePath, False, 218)
+                sLocalFile = CFileTools.CreateUnicueFileName(sFilePath, False, CFileTools.m_nMaxPathLen)
 
                 Dim sError As String = ""
                 If (Not Utils.XmlHelpers.ConvertToUtf16(sFile, sLocalFile, sError)) Then
@@ -752,7 +752,7 @@ Friend Class CWordHelper
 
         Dim sOutFile As String = Nothing
         If Not CCommon.GenerateFilePath(New CPathGeneratorInfo(dataExchange.SaveSettings.nOverwriteExistingFile, dataExchange.sFile, sOutFileExt, 0,
-                                                               dataExchange.SaveSettings.sOutFolder, 0, ""), m_sLogFilePath, dataExchange.mw, sOutFile, 218) Then
+                                                               dataExchange.SaveSettings.sOutFolder, 0, ""), m_sLogFilePath, dataExchange.mw, sOutFile, CFileTools.m_nMaxPathLen) Then
             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
             Return Utils.RC.Ok
         End If

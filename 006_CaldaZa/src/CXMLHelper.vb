@@ -51,7 +51,7 @@ Public Class CXMLHelper
         Dim dstFileName As String = Nothing
         ' A False result here is not an error. The returned path is recorded with length 0, no
         ' conversion runs, and the call returns eNoError.
-        If Not (CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, dstFileName, 218)) Then
+        If Not (CCommon.GenerateFilePath(pgi, m_sLogFilePath, dataExchange.mw, dstFileName, CFileTools.m_nMaxPathLen)) Then
             dataExchange.saOutFilesList.Add(New CFileData(dstFileName, 0L, DateTime.MinValue, dataExchange.mw.Clone(), 0, DateTime.MinValue))
             Return RC.Ok
         End If

@@ -36,7 +36,7 @@ Class CXPSHelper
 
             Dim fixDocSeq As System.Windows.Documents.FixedDocumentSequence = xpsSrcDoc.GetFixedDocumentSequence()
             If (Not IsNothing(fixDocSeq)) Then
-                sMSXPSFile = CFileTools.CreateUnicueFileName(CFileTools.CombinePath(sOutFolderPath, CFileTools.GetFileName(srcFile) + "-ms.xps"), False, 218)
+                sMSXPSFile = CFileTools.CreateUnicueFileName(CFileTools.CombinePath(sOutFolderPath, CFileTools.GetFileName(srcFile) + "-ms.xps"), False, CFileTools.m_nMaxPathLen)
                 xpsDstDoc = New System.Windows.Xps.Packaging.XpsDocument(sMSXPSFile, FileAccess.Write)
                 Dim xpsDstWrtr As System.Windows.Xps.XpsDocumentWriter = System.Windows.Xps.Packaging.XpsDocument.CreateXpsDocumentWriter(xpsDstDoc)
                 xpsDstWrtr.Write(fixDocSeq)
@@ -119,7 +119,7 @@ Class CXPSHelper
             Case GetType(ITaskProc.CPDFSaveSettings)
                 Dim gi As New CPathGeneratorInfo(dataExchange.SaveSettings.nOverwriteExistingFile, dataExchange.sFile, sOutFileExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
                 Dim sOutPDFFile As String = Nothing
-                If (Not CCommon.GenerateFilePath(gi, m_sLogFilePath, dataExchange.mw, sOutPDFFile, 218)) Then
+                If (Not CCommon.GenerateFilePath(gi, m_sLogFilePath, dataExchange.mw, sOutPDFFile, CFileTools.m_nMaxPathLen)) Then
                     dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutPDFFile, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
                     Return Utils.RC.Ok
                 End If
@@ -199,7 +199,7 @@ Class CXPSHelper
                         ' with length 0 and S_OK, and no page is rendered. This path is
                         ' generated in per-page mode too, so a False here ends that mode as
                         ' well.
-                        If (Not CCommon.GenerateFilePath(gi, m_sLogFilePath, dataExchange.mw, sOutFile, 218)) Then
+                        If (Not CCommon.GenerateFilePath(gi, m_sLogFilePath, dataExchange.mw, sOutFile, CFileTools.m_nMaxPathLen)) Then
                             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
                             Return Utils.RC.Ok
                         End If
@@ -251,7 +251,7 @@ Class CXPSHelper
                                         ' rendered.
                                         gi = New CPathGeneratorInfo(dataExchange.SaveSettings.nOverwriteExistingFile, dataExchange.sFile, sOutFileExt, nPage, dataExchange.SaveSettings.sOutFolder, nSrcPageCount, "")
                                         Dim sOutJPEGFile As String = Nothing
-                                        If (Not CCommon.GenerateFilePath(gi, m_sLogFilePath, dataExchange.mw, sOutJPEGFile, 218)) Then
+                                        If (Not CCommon.GenerateFilePath(gi, m_sLogFilePath, dataExchange.mw, sOutJPEGFile, CFileTools.m_nMaxPathLen)) Then
                                             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutJPEGFile, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
                                             Return Utils.RC.Ok
                                         End If

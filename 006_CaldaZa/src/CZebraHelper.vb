@@ -178,7 +178,7 @@ Friend Class CZebraHelper : Implements IDisposable
                     nWaitMS = (Now.ToLocalTime() - prevTime).TotalMilliseconds
                 End If
                 Dim sPDFForFile As String = CFileTools.CombinePath(sOutFolder, CFileTools.GetFileName(sZPLFile) & ".pdf")
-                Dim sOurFile As String = CFileTools.CreateUnicueFileName(sPDFForFile, False, 218)
+                Dim sOurFile As String = CFileTools.CreateUnicueFileName(sPDFForFile, False, CFileTools.m_nMaxPathLen)
                 ' Requests are kept at least 250 ms apart, which allows at most 4 per second.
                 ' For example, if the last response came back 100 ms ago, this sleeps 150 ms.
                 If (nWaitMS < 250) Then Threading.Thread.Sleep(CInt(250 - nWaitMS)) 'Delay is not more 4 requests per second
@@ -203,7 +203,7 @@ Friend Class CZebraHelper : Implements IDisposable
         '################################################################################
         If (rv.Count > 1) Then
             Dim sPDFForFile As String = CFileTools.CombinePath(sOutFolder, CFileTools.GetFileName(sZPLFile) & ".pdf")
-            CFileTools.CreateUnicueFileName(sPDFForFile, False, 218)
+            CFileTools.CreateUnicueFileName(sPDFForFile, False, CFileTools.m_nMaxPathLen)
             Dim combParams As New Combine_DataExchange With {
                 .helperID = ITaskProc.EHelperID.PatagamesPdfium,
                 .saFilesList = rv.ToArray(),
@@ -333,7 +333,7 @@ Friend Class CZebraHelper : Implements IDisposable
                                                  0, "")
                 ' When no path is generated, the entry is recorded with zero length and the
                 ' PDF is not moved.
-                If (Not CCommon.GenerateFilePath(pg, m_sLogFilePath, dataExchange.mw, sOutFile, 218)) Then
+                If (Not CCommon.GenerateFilePath(pg, m_sLogFilePath, dataExchange.mw, sOutFile, CFileTools.m_nMaxPathLen)) Then
                     'User does not want to overwrite anything, so, nothing more we can do with this file...
                     dataExchange.saOutFilesList.Add(New CFileData(sOutFile, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
                 ElseIf (CFileTools.MoveFile(sFile, sOutFile)) Then

@@ -288,7 +288,7 @@ Friend Class CCorelDrawHelper
 
                 Dim sNewOutFile As String = Nothing
 
-                If CCommon.GenerateFilePath(pg, m_sLogFilePath, dataExchange.mw, sNewOutFile, 218) Then
+                If CCommon.GenerateFilePath(pg, m_sLogFilePath, dataExchange.mw, sNewOutFile, CFileTools.m_nMaxPathLen) Then
 
                     ' Путь Corel'у передаём целиком
                     corelDoc.PublishToPDF(sNewOutFile)
@@ -470,7 +470,7 @@ Friend Class CSrcFileKeeper
             Dim sNewFilePath As String = CFileTools.CombinePath(m_sHelperFolder, CFileTools.GetFileNameExt(sFile))
             ' Several sources with the same file name can land in the helper folder, so the copy
             ' gets a unique name instead of overwriting another copy.
-            sNewFilePath = CFileTools.CreateUnicueFileName(sNewFilePath, False, 218)
+            sNewFilePath = CFileTools.CreateUnicueFileName(sNewFilePath, False, CFileTools.m_nMaxPathLen)
 
             Try
                 If CFileTools.CopyFile(sFile, sNewFilePath) = False Then
