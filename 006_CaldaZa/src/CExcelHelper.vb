@@ -725,8 +725,7 @@ Partial Class CExcelHelper
           Const xlOpenXMLWorkbook As Integer = 51
           Return DoSaveAs(excelDoc, dataExchange, xlOpenXMLWorkbook, sOutFileExt)
         Case GetType(CTEXTSaveSettings)
-          Const xlText As Integer = 42
-          Return DoSaveAs(excelDoc, dataExchange, xlText, sOutFileExt)
+          Return DoSaveAs(excelDoc, dataExchange, xlUnicodeText, sOutFileExt)
         Case Else
       End Select
     Catch ex As Exception
