@@ -794,9 +794,9 @@ Partial Class CExcelHelper
       End Select
       Select Case nPageOrientation
         Case EPageOrientation.Landscape
-          pageSetup.Orientation = 2 'xlLandscape
+          pageSetup.Orientation = xlLandscape
         Case EPageOrientation.Portrait
-          pageSetup.Orientation = 1 'xlPortrait
+          pageSetup.Orientation = xlPortrait
         Case EPageOrientation.AsInDocument
       End Select
       Select Case nColorMode

@@ -101,8 +101,8 @@ Partial Friend Class CPowerPointHelper
         pptDoc = Nothing
 
         Try
-            ' The trailing zeros open the file with no window.
-            pptDoc = m_COMSrv.Presentations.Open(sFile, 0, 0, 0)
+            ' The last msoFalse (WithWindow) opens the file with no window.
+            pptDoc = m_COMSrv.Presentations.Open(sFile, msoFalse, msoFalse, msoFalse)
             If Not CCOMHelper.ValidateObject(pptDoc) Then
                 Return Utils.RC.FileLoadingFailed
             End If

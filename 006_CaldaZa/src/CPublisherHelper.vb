@@ -81,7 +81,7 @@ Partial Friend Class CPublisherHelper
         Try
             ' Open does not return the document, so it is taken from ActiveDocument. Nothing
             ' else may open a document on this instance in between.
-            m_COMSrv.Open(sFile, True, False, 3)
+            m_COMSrv.Open(sFile, True, False, pbDoNotSaveChanges)
             pubDoc = m_COMSrv.ActiveDocument
         Catch ex As Exception
             CLogging.ErrorMsgToLog(m_sLogFilePath,

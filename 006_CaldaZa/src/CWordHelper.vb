@@ -278,8 +278,8 @@ Friend Class CWordHelper
             Try
 
                 For Each oParagraph In wordDoc.Application.Selection.Paragraphs
-                    oParagraph.LineSpacingRule = 0 'wdLineSpaceSingle
-                    oParagraph.Alignment = 0 'wdAlignParagraphLeft
+                    oParagraph.LineSpacingRule = wdLineSpaceSingle
+                    oParagraph.Alignment = wdAlignParagraphLeft
                 Next
 
                 Dim sMsgFont As String = CType(m_LoadingSettings.GetValue("MSG.HeaderFontName"), String)

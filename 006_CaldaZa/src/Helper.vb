@@ -201,7 +201,7 @@ Friend Class CCorelDrawHelper
         ' a start failure, and the next ProgID is still tried.
         Try
             appServer.Visible = False
-            appServer.StartupMode = 6
+            appServer.StartupMode = corelStartupDoNothing
         Catch ex As Exception
             Return RC.InternalError
         End Try
