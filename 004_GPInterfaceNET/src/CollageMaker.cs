@@ -154,7 +154,7 @@ namespace GPInterfaceNET
             if (outFile.IsNullOrEmpty()) return Utils.RC.BadFilename;
             var ini = new Logging.IniFile();
             ini.SetString("Image", "OutFilepath", outFile);
-            ini.SetInt("Image", "PictureFormat", 901);
+            ini.SetInt("Image", "PictureFormat", (int)Utils.FileType.Tiff);
             ini.SetInt("Image", "PixelType", (int)pixelType);
             ini.SetDecimal("Image", "XRes", dpi);
             ini.SetDecimal("Image", "YRes", dpi);

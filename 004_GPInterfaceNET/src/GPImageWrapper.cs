@@ -142,7 +142,7 @@ namespace GPInterfaceNET
             if (LoadInNativeColorspace)
                 taskData.makeRawOutput = 1;
             else
-                taskData.sampleDepthBehavior = 2;
+                taskData.sampleDepthBehavior = (int)GPLoadSampleDepthBehavior.TopSample;
             object outData;
             return GPInterface.ProcessImage(image, GPInterface.TaskId.LoadFromFile, taskData, out outData);
         }
@@ -167,7 +167,7 @@ namespace GPInterfaceNET
                 if (LoadInNativeColorspace)
                     taskData.makeRawOutput = 1;
                 else
-                    taskData.sampleDepthBehavior = 2;
+                    taskData.sampleDepthBehavior = (int)GPLoadSampleDepthBehavior.TopSample;
                 object outData;
                 return GPInterface.ProcessImage(image, GPInterface.TaskId.LoadFromFile, taskData, out outData);
             }
@@ -199,8 +199,8 @@ namespace GPInterfaceNET
             {
                 var taskData = new GPInterface.Data_SaveToFile(ini.GetString("Image", "OutFilepath"))
                 {
-                    pictureFormat = (ulong)GPInterface.ToPictureFormat((Utils.FileType)ini.GetInt("Image", "PictureFormat", 901)),
-                    pixelType = (uint)ini.GetInt("Image", "PixelType", 50397960),
+                    pictureFormat = (ulong)GPInterface.ToPictureFormat((Utils.FileType)ini.GetInt("Image", "PictureFormat", (int)Utils.FileType.Tiff)),
+                    pixelType = (uint)ini.GetInt("Image", "PixelType", (int)Utils.PixelType.RGB_24),
                     xres = (float)ini.GetDecimal("Image", "XRes", (decimal)Info.xres, 0),
                     yres = (float)ini.GetDecimal("Image", "YRes", (decimal)Info.yres, 0),
                     dither = ini.GetBool("Image", "Dithering", true) ? (byte)1 : (byte)0,
@@ -214,7 +214,7 @@ namespace GPInterfaceNET
                         taskData.formatDetails = details.StructToPtr();
                         break;
                     case Utils.PictureFormat.TIFF:
-                        var tif = new GPInterface.TIFF_Details(ini.GetInt("Image", "TiffCompression", 8));
+                        var tif = new GPInterface.TIFF_Details(ini.GetInt("Image", "TiffCompression", (int)Utils.TiffCompression.cmprsAdobeFlate));
                         taskData.formatDetails = tif.StructToPtr();
                         break;
                 }
