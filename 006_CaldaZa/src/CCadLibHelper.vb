@@ -491,7 +491,7 @@ Friend Class CCadLibHelper
                     ' When GenerateFilePath returns False, no file is written: the path is
                     ' reported with zero length and EOk is returned at once.
                     If Not CCommon.GenerateFilePath(genInfo, m_sLogFilePath, dataExchange.mw, sFilePath, CFileTools.m_nMaxPathLen) Then
-                        dataExchange.saOutFilesList.Add(New CFileData(sFilePath, 0, #12:00:00 AM#, dataExchange.mw.Clone, 0, #12:00:00 AM#))
+                        dataExchange.saOutFilesList.Add(New CFileData(sFilePath, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
                         Return RC.Ok
                     End If
 
@@ -506,7 +506,7 @@ Friend Class CCadLibHelper
                     ' The file is kept only if at least one layout was drawn; otherwise the
                     ' empty file is deleted.
                     If nPagesQuantity > 0 Then
-                        dataExchange.saOutFilesList.Add(New CFileData(sFilePath, CFileTools.GetFileLength(sFilePath), #12:00:00 AM#, dataExchange.mw.Clone, 0, #12:00:00 AM#))
+                        dataExchange.saOutFilesList.Add(New CFileData(sFilePath, CFileTools.GetFileLength(sFilePath), Nothing, dataExchange.mw.Clone, 0, Nothing))
                     Else
                         CFileTools.RemoveFile(sFilePath)
                     End If
@@ -529,7 +529,7 @@ Friend Class CCadLibHelper
                             Dim genInfo As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, defExt, 0, dataExchange.SaveSettings.sOutFolder, 0, lt.Name)
                             sFilePath = Nothing
                             If Not CCommon.GenerateFilePath(genInfo, m_sLogFilePath, dataExchange.mw, sFilePath, CFileTools.m_nMaxPathLen) Then
-                                dataExchange.saOutFilesList.Add(New CFileData(sFilePath, 0, #12:00:00 AM#, dataExchange.mw.Clone, 0, #12:00:00 AM#))
+                                dataExchange.saOutFilesList.Add(New CFileData(sFilePath, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
                                 res = RC.Ok
                             Else
 
@@ -543,7 +543,7 @@ Friend Class CCadLibHelper
                                     fileLength = CInt(CFileTools.GetFileLength(sFilePath))
                                 End If
                                 If fileLength > 0 Then
-                                    dataExchange.saOutFilesList.Add(New CFileData(sFilePath, fileLength, #12:00:00 AM#, dataExchange.mw.Clone, 0, #12:00:00 AM#))
+                                    dataExchange.saOutFilesList.Add(New CFileData(sFilePath, fileLength, Nothing, dataExchange.mw.Clone, 0, Nothing))
                                 Else
                                     CFileTools.RemoveFile(sFilePath)
                                 End If
@@ -554,7 +554,7 @@ Friend Class CCadLibHelper
                         Dim genInfo As New CPathGeneratorInfo(CType(dataExchange.SaveSettings.nOverwriteExistingFile, ITaskProc.ExistingFileActions), dataExchange.sFile, defExt, 0, dataExchange.SaveSettings.sOutFolder, 0, "")
                         sFilePath = Nothing
                         If Not CCommon.GenerateFilePath(genInfo, m_sLogFilePath, dataExchange.mw, sFilePath, CFileTools.m_nMaxPathLen) Then
-                            dataExchange.saOutFilesList.Add(New CFileData(sFilePath, 0, #12:00:00 AM#, dataExchange.mw.Clone, 0, #12:00:00 AM#))
+                            dataExchange.saOutFilesList.Add(New CFileData(sFilePath, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
                             Return RC.Ok
                         End If
 
@@ -567,7 +567,7 @@ Friend Class CCadLibHelper
                             Next
                         End Using
                         If nPagesQuantity > 0 Then
-                            dataExchange.saOutFilesList.Add(New CFileData(sFilePath, CFileTools.GetFileLength(sFilePath), #12:00:00 AM#, dataExchange.mw.Clone, 0, #12:00:00 AM#))
+                            dataExchange.saOutFilesList.Add(New CFileData(sFilePath, CFileTools.GetFileLength(sFilePath), Nothing, dataExchange.mw.Clone, 0, Nothing))
                         Else
                             CFileTools.RemoveFile(sFilePath)
                         End If
@@ -589,7 +589,7 @@ Friend Class CCadLibHelper
                             Dim sFilePath As String = Nothing
                             If Not CCommon.GenerateFilePath(genInfo, m_sLogFilePath, dataExchange.mw, sFilePath, CFileTools.m_nMaxPathLen) Then
                                 res = RC.Ok
-                                dataExchange.saOutFilesList.Add(New CFileData(sFilePath, 0, #12:00:00 AM#, dataExchange.mw.Clone, 0, #12:00:00 AM#))
+                                dataExchange.saOutFilesList.Add(New CFileData(sFilePath, 0, Nothing, dataExchange.mw.Clone, 0, Nothing))
                             Else
 
                                 Using pdfExporter = New MyPDFExporter(System.IO.File.Create(sFilePath))
@@ -602,7 +602,7 @@ Friend Class CCadLibHelper
                                     fileLength = CInt(CFileTools.GetFileLength(sFilePath))
                                 End If
                                 If fileLength > 0 Then
-                                    dataExchange.saOutFilesList.Add(New CFileData(sFilePath, fileLength, #12:00:00 AM#, dataExchange.mw.Clone, 0, #12:00:00 AM#))
+                                    dataExchange.saOutFilesList.Add(New CFileData(sFilePath, fileLength, Nothing, dataExchange.mw.Clone, 0, Nothing))
                                 Else
                                     CFileTools.RemoveFile(sFilePath)
                                 End If

@@ -147,7 +147,7 @@ Partial Friend Class CSolidWorksHelper
         ' When no path can be generated, the problem is recorded as an out-file entry carrying
         ' sError, and the call still returns rcSuccess.
         If Not CCommon.GenerateFilePath(pfd, m_sLogFilePath, dataExchange.mw, sError, CFileTools.m_nMaxPathLen) Then
-            dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sError, 0, #12:00:00 AM#, dataExchange.mw.Clone(), 0, #12:00:00 AM#))
+            dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sError, 0, Nothing, dataExchange.mw.Clone(), 0, Nothing))
             Return Utils.RC.Ok
         End If
 
@@ -188,7 +188,7 @@ Partial Friend Class CSolidWorksHelper
                 Dim lSize As Long = CFileTools.GetFileLength(sError)
                 If lSize > 0 Then
                     retVal = Utils.RC.Ok
-                    dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sError, lSize, #12:00:00 AM#, dataExchange.mw.Clone(), 0, #12:00:00 AM#))
+                    dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sError, lSize, Nothing, dataExchange.mw.Clone(), 0, Nothing))
                 Else
                     retVal = Utils.RC.FileConvertingFailed
                 End If
