@@ -51,22 +51,22 @@ Public Class CLogging
         ' Each entry is an R element. T is the local time as DateTime.ToBinary in hex, as the XML log writes it,
         ' and A is the level: i info, e error, w warning, r trace. The message is escaped for XML
         ' content.
-        Dim sMessage As String = "<R T=""" & Logging.BinaryTimeEncoder.l(Now.ToLocalTime.ToBinary) & """ A=""i"">" & Logging.XmlEscaping.XmlEscape(msg) & "</R>"
+        Dim sMessage As String = "<R T=""" & Logging.BinaryTimeEncoder.EncodeLong(Now.ToLocalTime.ToBinary) & """ A=""i"">" & Logging.XmlEscaping.XmlEscape(msg) & "</R>"
         TextMsgToLog(sLogFilePath, sMessage)
     End Sub
 
     Public Shared Sub ErrorMsgToLog(ByVal sLogFilePath As String, ByVal msg As String)
-        Dim sMessage As String = "<R T=""" & Logging.BinaryTimeEncoder.l(Now.ToLocalTime.ToBinary) & """ A=""e"">" & Logging.XmlEscaping.XmlEscape(msg) & "</R>"
+        Dim sMessage As String = "<R T=""" & Logging.BinaryTimeEncoder.EncodeLong(Now.ToLocalTime.ToBinary) & """ A=""e"">" & Logging.XmlEscaping.XmlEscape(msg) & "</R>"
         TextMsgToLog(sLogFilePath, sMessage)
     End Sub
 
     Public Shared Sub WarningMsgToLog(ByVal sLogFilePath As String, ByVal msg As String)
-        Dim sMessage As String = "<R T=""" & Logging.BinaryTimeEncoder.l(Now.ToLocalTime.ToBinary) & """ A=""w"">" & Logging.XmlEscaping.XmlEscape(msg) & "</R>"
+        Dim sMessage As String = "<R T=""" & Logging.BinaryTimeEncoder.EncodeLong(Now.ToLocalTime.ToBinary) & """ A=""w"">" & Logging.XmlEscaping.XmlEscape(msg) & "</R>"
         TextMsgToLog(sLogFilePath, sMessage)
     End Sub
 
     Public Shared Sub TraceMsgToLog(ByVal sLogFilePath As String, ByVal msg As String)
-        Dim sMessage As String = "<R T=""" & Logging.BinaryTimeEncoder.l(Now.ToLocalTime.ToBinary) & """ A=""r"">" & Logging.XmlEscaping.XmlEscape(msg) & "</R>"
+        Dim sMessage As String = "<R T=""" & Logging.BinaryTimeEncoder.EncodeLong(Now.ToLocalTime.ToBinary) & """ A=""r"">" & Logging.XmlEscaping.XmlEscape(msg) & "</R>"
         TextMsgToLog(sLogFilePath, sMessage)
     End Sub
 

@@ -24,13 +24,13 @@ namespace Logging
         /// Encodes a signed value through its two's-complement bits, so negative values (local
         /// times from ToBinary) keep 16 digits.
         /// </summary>
-        public static string l(long value)
+        public static string EncodeLong(long value)
         {
             return EncodeUlong(unchecked((ulong)value));
         }
 
         /// <summary>
-        /// Reverses l; throws FormatException or OverflowException on text that is not up to 16
+        /// Reverses EncodeLong; throws FormatException or OverflowException on text that is not up to 16
         /// hexadecimal digits.
         /// </summary>
         public static long DecodeLong(string text)

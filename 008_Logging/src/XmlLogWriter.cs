@@ -124,7 +124,7 @@ namespace Logging {
       {
         // A record with no open parent is written straight away as a single R element, stamped
         // with the current time.
-        string rec = "<R T=\"" + BinaryTimeEncoder.l(DateTime.Now.ToBinary()) + "\" A=\"" + code + "\">\n" + XmlEscaping.XmlEscape(text) + "</R>\n";
+        string rec = "<R T=\"" + BinaryTimeEncoder.EncodeLong(DateTime.Now.ToBinary()) + "\" A=\"" + code + "\">\n" + XmlEscaping.XmlEscape(text) + "</R>\n";
         RawPrint(rec);
       }
     }
@@ -410,10 +410,10 @@ namespace Logging {
         // during the write.
         if( Owner.KeepBackups ) {
           b = new String(' ', indent);
-          s.Append($"{b}<R T=\"{BinaryTimeEncoder.l(created.ToBinary())}\" A=\"{Code}\">\n");
+          s.Append($"{b}<R T=\"{BinaryTimeEncoder.EncodeLong(created.ToBinary())}\" A=\"{Code}\">\n");
         } else {
           b = "";
-          s.Append($"<R T=\"{BinaryTimeEncoder.l(created.ToBinary())}\" A=\"{Code}\">\n");
+          s.Append($"<R T=\"{BinaryTimeEncoder.EncodeLong(created.ToBinary())}\" A=\"{Code}\">\n");
         }
         s.Append(b + Text);
         foreach( LogEntry c in Children ) { c.indent = indent + 1; c.writeTree(s); }
