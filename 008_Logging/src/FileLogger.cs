@@ -11,9 +11,9 @@ namespace Logging {
         public const string LogTimeFormat = "yyyy-MM-dd HH:mm:ss";
         public const string PreciseTimeFormat = "yyyy-MM-dd HH:mm:ss.fff";
 
-        private LogLocation2 logLocation = LogLocation2.DefaultFolder;
-        private ExistingFileAction2 existingFileAction = ExistingFileAction2.Timestamp;
-        private RollPolicy2 rollPolicy;
+        private LogLocationKind logLocation = LogLocationKind.DefaultFolder;
+        private ExistingFileActionKind existingFileAction = ExistingFileActionKind.Timestamp;
+        private RollPolicyKind rollPolicy;
         private readonly object syncRoot = new object();
         protected Stream OutputStream;
         private bool deleteOnClose;
@@ -37,7 +37,7 @@ namespace Logging {
             public FileLogger Owner;
             public string Path;
         }
-        public enum LogLocation2 {
+        public enum LogLocationKind {
             ExecutableFolder = 0,
             DefaultFolder = 1,
             CommonDocuments = 2,
@@ -47,18 +47,18 @@ namespace Logging {
             CustomFile = 6,
             Memory = 7,
         }
-        public enum ExistingFileAction2 {
+        public enum ExistingFileActionKind {
             Delete = 0,
             Append = 1,
             Timestamp = 2,
             Move = 3,
         }
-        public enum RollPolicy2 {
+        public enum RollPolicyKind {
             Size = 0,
             Daily = 1,
             Suspended = -1,
         }
-        public LogLocation2 LogLocation {
+        public LogLocationKind LogLocation {
             get {
                 return this.logLocation;
             }
@@ -66,7 +66,7 @@ namespace Logging {
                 this.logLocation = value;
             }
         }
-        public ExistingFileAction2 ExistingFileAction {
+        public ExistingFileActionKind ExistingFileAction {
             get {
                 return this.existingFileAction;
             }
@@ -74,7 +74,7 @@ namespace Logging {
                 this.existingFileAction = value;
             }
         }
-        public RollPolicy2 RollPolicy {
+        public RollPolicyKind RollPolicy {
             get {
                 return this.rollPolicy;
             }
@@ -183,28 +183,28 @@ namespace Logging {
         /// </summary>
         private void ResolvePath(ref FileLogger.OpenContext context) {
             switch (this.LogLocation) {
-            case LogLocation2.ExecutableFolder:
+            case LogLocationKind.ExecutableFolder:
                 context.Path = PathHelper.GetParentDirectory(System.Reflection.Assembly.GetExecutingAssembly().Location);
                 break;
-            case LogLocation2.DefaultFolder:
+            case LogLocationKind.DefaultFolder:
                 context.Path = PathHelper.GetTempDirectory();
                 break;
-            case LogLocation2.CommonDocuments:
+            case LogLocationKind.CommonDocuments:
                 context.Path = System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonDocuments);
                 break;
-            case LogLocation2.CommonAppData:
+            case LogLocationKind.CommonAppData:
                 context.Path = System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData);
                 break;
-            case LogLocation2.UserAppData:
+            case LogLocationKind.UserAppData:
                 context.Path = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData);
                 break;
-            case LogLocation2.CustomFolder:
+            case LogLocationKind.CustomFolder:
                 FileHelpers.TryCreateDirectory(context.Path);
                 break;
-            case LogLocation2.CustomFile:
+            case LogLocationKind.CustomFile:
                 FileHelpers.TryCreateDirectory(PathHelper.GetParentDirectory(context.Path));
                 break;
-            case LogLocation2.Memory:
+            case LogLocationKind.Memory:
                 context.Path = "*mem";
                 return;
             default:
@@ -212,7 +212,7 @@ namespace Logging {
             }
             // PathSuffix is added as a subfolder below the base folder, and the folder is created
             // before the file name is appended.
-            if (this.LogLocation != LogLocation2.CustomFile) {
+            if (this.LogLocation != LogLocationKind.CustomFile) {
                 if (!StringExtensions.IsNullOrEmpty(this.PathSuffix)) {
                     context.Path = PathHelper.CombineTwo(context.Path, this.PathSuffix);
                 }
@@ -246,7 +246,7 @@ namespace Logging {
             bool result;
             try {
                 this.ResolvePath(ref context);
-                if (this.LogLocation == LogLocation2.Memory) {
+                if (this.LogLocation == LogLocationKind.Memory) {
                     this.OutputStream = new MemoryStream();
                 } else {
                     FileMode mode = FileMode.OpenOrCreate;
@@ -256,16 +256,16 @@ namespace Logging {
                     // creating it.
                     if (FileHelper.FileExists(context.Path)) {
                         switch (this.ExistingFileAction) {
-                        case ExistingFileAction2.Delete:
+                        case ExistingFileActionKind.Delete:
                             FileHelpers.TryDeleteFile(context.Path);
                             break;
-                        case ExistingFileAction2.Move:
+                        case ExistingFileActionKind.Move:
                             FileHelpers.TryRenameFile(context.Path, FileHelpers.IncrementNameSuffix(context.Path), Alignment.Overwrite);
                             break;
                         default:
                             context.Path = FileHelpers.IncrementNameSuffix(context.Path);
                             break;
-                        case ExistingFileAction2.Append:
+                        case ExistingFileActionKind.Append:
                             mode = FileMode.Open;
                             break;
                         }
@@ -306,11 +306,11 @@ namespace Logging {
                 }
                 this.OutputStream = null;
                 this.FilePath = "";
-                if (this.LogLocation != LogLocation2.Memory) {
+                if (this.LogLocation != LogLocationKind.Memory) {
                     if (this.DeleteOnClose) {
                         FileHelpers.TryDeleteFile(path);
                     }
-                    if (this.MaxBackupCount > 0 && this.LogLocation != LogLocation2.CustomFile) {
+                    if (this.MaxBackupCount > 0 && this.LogLocation != LogLocationKind.CustomFile) {
                         FileHelpers.PruneOldFiles(PathHelper.GetParentDirectory(path), this.FilePrefix, this.FileExtension, this.MaxBackupCount);
                     }
                 }
@@ -357,7 +357,7 @@ namespace Logging {
         protected virtual void BeforeWriteText() {
             // The Daily roll is measured as 24 hours since the log was opened or last rolled, not
             // by the calendar date. OpenedAt is reset before rolling.
-            if (this.RollPolicy == RollPolicy2.Daily && (System.DateTime.Now - this.OpenedAt).TotalSeconds >= SecondsPerDay) {
+            if (this.RollPolicy == RollPolicyKind.Daily && (System.DateTime.Now - this.OpenedAt).TotalSeconds >= SecondsPerDay) {
                 this.OpenedAt = System.DateTime.Now;
                 this.RollLog("Logfile has been closed at 23:59:59. Please find new \"everyday\" log in the same folder.");
             }
@@ -365,7 +365,7 @@ namespace Logging {
         protected virtual void AfterWriteText() {
             // The Size check runs after the write, so a log can grow past MaxFileSize by up to one
             // entry before it rolls. The default limit of 16777216 bytes is 16 MiB.
-            if (this.RollPolicy == RollPolicy2.Size && this.OutputStream.Length >= this.MaxFileSize) {
+            if (this.RollPolicy == RollPolicyKind.Size && this.OutputStream.Length >= this.MaxFileSize) {
                 this.RollLog(string.Format("Logfile size limit was exceeded! ({0} > {1}). Please find new log in the same folder.", this.OutputStream.Length, this.MaxFileSize));
             }
         }
@@ -379,8 +379,8 @@ namespace Logging {
         /// AfterWriteText. The finally block restores the caller's policy even if reopening throws.
         /// </summary>
         private void RollLog(string message) {
-            RollPolicy2 policy = this.RollPolicy;
-            this.RollPolicy = RollPolicy2.Suspended;
+            RollPolicyKind policy = this.RollPolicy;
+            this.RollPolicy = RollPolicyKind.Suspended;
             try {
                 // With DeleteOnClose the current log is simply closed and discarded, and no new
                 // log is opened, so IsOpened stays false and later writes are skipped by

@@ -13,7 +13,7 @@ namespace Logging
         /// </summary>
         public static XmlLogWriter CreateOpenedLog()
         {
-            var log = new XmlLogWriter { LogLocation = FileLogger.LogLocation2.Memory };
+            var log = new XmlLogWriter { LogLocation = FileLogger.LogLocationKind.Memory };
             string reason, path;
             log.Open(null, out reason, out path);
             return log;

@@ -27,7 +27,7 @@ static class FakeTaskLauncher
 
     public static XmlLogWriter MemoryLog()
     {
-        var log = new XmlLogWriter { LogLocation = FileLogger.LogLocation2.Memory };
+        var log = new XmlLogWriter { LogLocation = FileLogger.LogLocationKind.Memory };
         log.Open("", out _, out _);
         return log;
     }
@@ -251,7 +251,7 @@ public class FCUtilsTests : IDisposable
     [Fact]
     public void HtmlLogger_WritesStyledEntriesInAnHtmlFrame()
     {
-        var log = new HtmlLogger { LogLocation = FileLogger.LogLocation2.CustomFile, MaxBackupCount = 0 };
+        var log = new HtmlLogger { LogLocation = FileLogger.LogLocationKind.CustomFile, MaxBackupCount = 0 };
         Assert.True(log.Open(PathOf("log.html"), out _, out _));
         log.Info("plain line\n");
         log.Error("it failed\n");

@@ -63,7 +63,7 @@ public class LoggingTests : IDisposable
     [Fact]
     public void XmlLog_WritesEntriesAndParts_AndReadsThemBack()
     {
-        var log = new XmlLogWriter { LogLocation = FileLogger.LogLocation2.CustomFile, MaxBackupCount = 0 };
+        var log = new XmlLogWriter { LogLocation = FileLogger.LogLocationKind.CustomFile, MaxBackupCount = 0 };
         Assert.True(log.Open(PathOf("run.xml"), out string error, out string _), error);
         log.Info("start <1>");
         long start = 0, end = 0, id = 0;
@@ -80,7 +80,7 @@ public class LoggingTests : IDisposable
         Assert.Contains("A=\"w\">\ninner</R>", part);
         Assert.DoesNotContain("start", part);
 
-        var reader = new XmlLogWriter { LogLocation = FileLogger.LogLocation2.Memory };
+        var reader = new XmlLogWriter { LogLocation = FileLogger.LogLocationKind.Memory };
         reader.Open(null, out error, out string _);
         var all = reader.CreateInfo("all").AddSubLogFile(PathOf("run.xml"));
         reader.PushEntry(all);

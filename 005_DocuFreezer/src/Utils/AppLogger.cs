@@ -20,7 +20,7 @@ namespace Utils
         public AppLogger(string appName)
         {
             AppName = appName;
-            LogLocation = LogLocation2.UserAppData;
+            LogLocation = LogLocationKind.UserAppData;
             PathSuffix = appName;
             FilePrefix = appName + " ";
             Level = Verbosity.Normal;

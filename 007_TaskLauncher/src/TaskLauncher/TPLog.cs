@@ -18,8 +18,8 @@ namespace TaskLauncher
     internal TPLog(TLCore tlc)
     {
       this.tlc = tlc;
-      LogLocation = LogLocation2.CustomFile;
-      ExistingFileAction = ExistingFileAction2.Delete;
+      LogLocation = LogLocationKind.CustomFile;
+      ExistingFileAction = ExistingFileActionKind.Delete;
     }
 
     internal bool Setup(out string errorDetails, out string errorFilepath)
