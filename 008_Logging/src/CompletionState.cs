@@ -1,5 +1,5 @@
 namespace Logging{public
-enum ExitState2{
+enum CompletionState{
 /// <summary>
 /// Failure is negative; zero means no result was recorded.
 /// </summary>
