@@ -71,7 +71,7 @@ namespace GPInterfaceNET
             else for (int i = 0; i < padding.Count; i++) padding[i] = measurement.RoundToPixels(padding[i]);
             collageWidth = ini.GetInt("Collage", "CollageWidth", -1);
             collageHeight = ini.GetInt("Collage", "CollageHeight", -1);
-            var paper = Utils.Paper.PD.FromIni(ini, "Collage", "PaperFormat");
+            var paper = Utils.Paper.PageSize.FromIni(ini, "Collage", "PaperFormat");
             // A named paper size overrides CollageWidth and CollageHeight.
             if (paper != null && paper.format != Utils.Paper.Format.Default)
             {

@@ -11,7 +11,7 @@ namespace Utils.Paper
 	/// A page size: a named format, or Custom with its own width and height, in inches. In the INI
 	/// an entry holds the format name, then width and height (the entry the engine reads).
 	/// </summary>
-	public class PD
+	public class PageSize
 	{
 		static readonly Dictionary<Format, Tuple<decimal, decimal>> sizes = new Dictionary<Format, Tuple<decimal, decimal>>
 		{
@@ -30,10 +30,10 @@ namespace Utils.Paper
 		public decimal inchX = -1M;
 		public decimal inchY = -1M;
 
-		public PD() { }
+		public PageSize() { }
 
 		/// <summary>A size of -1 takes the format's own size.</summary>
-		public PD(Format format, decimal inchX, decimal inchY)
+		public PageSize(Format format, decimal inchX, decimal inchY)
 		{
 			this.format = format;
 			sizes.TryGetValue(format, out var s);
@@ -41,11 +41,11 @@ namespace Utils.Paper
 			this.inchY = inchY >= 0 || s == null ? inchY : s.Item2;
 		}
 
-		public PD Clone() { return new PD { format = format, inchX = inchX, inchY = inchY }; }
+		public PageSize Clone() { return new PageSize { format = format, inchX = inchX, inchY = inchY }; }
 
-		public static PD FromIni(IniFile ini, string section, string key, string defaultFormat = "Default")
+		public static PageSize FromIni(IniFile ini, string section, string key, string defaultFormat = "Default")
 		{
-			var pd = new PD(ParseFormat(defaultFormat), -1M, -1M);
+			var pd = new PageSize(ParseFormat(defaultFormat), -1M, -1M);
 			pd.GetFromIni(ini, section, key);
 			return pd;
 		}
@@ -57,7 +57,7 @@ namespace Utils.Paper
 			if (name == null)
 				return;
 			var f = ParseFormat(name);
-			var p = new PD(f, f == Format.Custom ? ini.GetDecimal(section, key, -1M, 1) : -1M, f == Format.Custom ? ini.GetDecimal(section, key, -1M, 2) : -1M);
+			var p = new PageSize(f, f == Format.Custom ? ini.GetDecimal(section, key, -1M, 1) : -1M, f == Format.Custom ? ini.GetDecimal(section, key, -1M, 2) : -1M);
 			format = p.format; inchX = p.inchX; inchY = p.inchY;
 		}
 

@@ -54,9 +54,9 @@ namespace TaskLauncher
         }
 
         /// <summary>The paper of the user's region: A4 where the metric system is used, else Letter.</summary>
-        internal static Utils.Paper.PD DefaultPaperForRegion()
+        internal static Utils.Paper.PageSize DefaultPaperForRegion()
         {
-            return new Utils.Paper.PD(RegionInfo.CurrentRegion.IsMetric ? Utils.Paper.Format.A4 : Utils.Paper.Format.Letter, -1M, -1M);
+            return new Utils.Paper.PageSize(RegionInfo.CurrentRegion.IsMetric ? Utils.Paper.Format.A4 : Utils.Paper.Format.Letter, -1M, -1M);
         }
     }
 }

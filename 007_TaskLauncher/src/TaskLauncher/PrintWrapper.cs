@@ -440,7 +440,7 @@ namespace TaskLauncher
 
                 coverfilepath = LongPath.CombineTwo(tlc.tempFolderPath, Printer.MakeCoverFilename(LongPath.GetFileStem(filepath), coverPageType, "pdf"));
 
-                var addPaperSize = Utils.Paper.PD.FromIni(originalIni, "Query", "AdditionalPaperSize", "Default");
+                var addPaperSize = Utils.Paper.PageSize.FromIni(originalIni, "Query", "AdditionalPaperSize", "Default");
                 // Default or unknown sizes fall back to the regional default paper. A custom size
                 // uses the stored blank A4 page instead of a generated one.
                 if (addPaperSize.format == Paper.Format.Default)
@@ -963,7 +963,7 @@ namespace TaskLauncher
                 // default used when it is unset.
                 if (ini.GetBool("Query", "ThisIsAdditionalPage", false))
                 {
-                    var ps = Utils.Paper.PD.FromIni(ini, "Query", "AdditionalPaperSize", "Default");
+                    var ps = Utils.Paper.PageSize.FromIni(ini, "Query", "AdditionalPaperSize", "Default");
                     if (ps.format == Paper.Format.Default)
                         ps = DefaultPaperForRegion().Clone();
 

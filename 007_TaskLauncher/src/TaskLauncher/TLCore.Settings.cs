@@ -219,7 +219,7 @@ namespace TaskLauncher
             {
                 // The paper limit is turned from inches into hundredths of an inch; for example,
                 // 11.69 in becomes 1169. A fresh GUID is used as the required paper name.
-                var ps = Utils.Paper.PD.FromIni(ini, "LoadingSettings", "CAD.PaperSizeLimit", "A3");
+                var ps = Utils.Paper.PageSize.FromIni(ini, "LoadingSettings", "CAD.PaperSizeLimit", "A3");
                 tpImpl.LoadingSettings.SetValue("CAD.PaperSizeLimit", new System.Drawing.Printing.PaperSize(Guid.NewGuid().ToString(),
                     InchToHundredthsOfInchI(ps.inchX), InchToHundredthsOfInchI(ps.inchY)));
             }
@@ -270,7 +270,7 @@ namespace TaskLauncher
                 nCharSet = (CLogFont.FontCharSet)ini.GetInt("LoadingSettings", "TEXT.Font", (int)CLogFont.FontCharSet.DEFAULT_CHARSET, 7)
             });
             {
-                var ps = Utils.Paper.PD.FromIni(ini, "LoadingSettings", "TEXT.PaperSize", "A4");
+                var ps = Utils.Paper.PageSize.FromIni(ini, "LoadingSettings", "TEXT.PaperSize", "A4");
                 tpImpl.LoadingSettings.SetValue("TEXT.PaperSize", new System.Drawing.Printing.PaperSize(Guid.NewGuid().ToString(),
                     InchToHundredthsOfInchI(ps.inchX), InchToHundredthsOfInchI(ps.inchY)));
             }
@@ -380,7 +380,7 @@ namespace TaskLauncher
             // no entry, leaves both sides at -1 and the engine's own choice.
             ITaskProc.CPageSize PageSizeFromIni(string key)
             {
-                var ps = Utils.Paper.PD.FromIni(ini, "LoadingSettings", key);
+                var ps = Utils.Paper.PageSize.FromIni(ini, "LoadingSettings", key);
                 return new ITaskProc.CPageSize { width = ps.inchX, height = ps.inchY };
             }
         }

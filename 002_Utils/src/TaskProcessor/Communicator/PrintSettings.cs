@@ -231,7 +231,7 @@ namespace TaskProcessor.Communicator
         public int verOffset = 0;
         public bool ignoreHardMargins = false;
 
-        public PD additionalPaperSize = new PD();
+        public PageSize additionalPaperSize = new PageSize();
         /// <summary>
         /// Per-file job name template. {SrcFileName} and {SrcFileExt} are placeholders. The
         /// sppgroup part adds " - part X of Y" when a document is split across jobs.
@@ -291,7 +291,7 @@ namespace TaskProcessor.Communicator
         #endregion
 
         /// <summary>
-        /// Copy used so a job can change settings without touching the source. Dictionaries, PD,
+        /// Copy used so a job can change settings without touching the source. Dictionaries, PageSize,
         /// pagesCollage, PrinterSettings and the DEVMODE array get their own instances. The helper
         /// tuples are shared because Tuple is immutable.
         /// </summary>
@@ -1158,9 +1158,9 @@ namespace TaskProcessor.Communicator
                     new CustomDialogData<PrintServicePagesOnly_PickerControl>(from, "Interface"))
                 .HelpTooltip = T._("Print only cover pages and/or report pages without the documents");
 
-            // Service page size is edited in inches. An empty PD serves as the default.
+            // Service page size is edited in inches. An empty PageSize serves as the default.
             lst.AddPaperSizePicker(groupSvPages, "Print", "AdditionalPaperSize", T._("Service pages paper size"),
-                    PD.FromIni(from, "Print", "AdditionalPaperSize"), new PD(), 
+                    PageSize.FromIni(from, "Print", "AdditionalPaperSize"), new PageSize(), 
                     Measurement.LengthUnit.Inch, true)
                 .HelpTooltip = T._("Change the paper size for service pages (cover and/or report pages)");
 

@@ -88,7 +88,7 @@ namespace TaskProcessor.Communicator
 		public bool cad_fontsToBold;
 		public bool cad_tryUseSHXFonts = true;
 		public List<string> cad_SHXFontFolders;
-		public PD cad_paperSizeLimit = new PD(Format.A3, -1M, -1M);
+		public PageSize cad_paperSizeLimit = new PageSize(Format.A3, -1M, -1M);
 		public int cad_defaultLineWeight = -1;
 		public CadDisplayLineWeight cad_displayLineWeight = CadDisplayLineWeight.AsInDocument;
 		public Tp_Margins cad_PageMargins = new Tp_Margins();
@@ -136,13 +136,13 @@ namespace TaskProcessor.Communicator
 		public Tp_Font txt_Font = new Tp_Font();
 		public int txt_CodePage = -1;
 		public decimal txt_LineSpacing = 0.15M;
-		public PD txt_PaperSize = new PD(Format.A4, -1M, -1M);
+		public PageSize txt_PaperSize = new PageSize(Format.A4, -1M, -1M);
 		public Tp_Margins txt_PageMargins = new Tp_Margins { left = 20M, top = 20M, right = 20M, bottom = 20M };
 
 		public bool pdf_DrawAnnotations = true;
 		public string pdf_PortfolioFilesSorting;
-		public PD pdf_FromHtmlPageSize = new PD();
-		public PD pdf_FromMailPageSize = new PD();
+		public PageSize pdf_FromHtmlPageSize = new PageSize();
+		public PageSize pdf_FromMailPageSize = new PageSize();
 		public bool pdf_UpdateCertificateIcon;
 		public bool pdf_LoadImageAsJPEG;
 		public int pdf_LoadImageAsJPEGQuality = 75;
@@ -434,7 +434,7 @@ namespace TaskProcessor.Communicator
 						return x.ToString();
 					}
 				})).HelpTooltip = T._("\"Yes\" means that the program uses line weights as in DWG or DXF drawing it processes;\n\"No\" means that the program uses the same standard thickness without applying any special size;\n\"As in document\" means that the program gets the line weight value from the DWG or DXF file header", "");
-			lst.AddPaperSizePicker(null, "CADLib", "PaperSizeLimit", T._("Paper size limit", ""), PD.FromIni(from, "CADLib", "PaperSizeLimit", "A3"), new PD(Format.A3, -1M, -1M), Unit.Millimetre, false).HelpTooltip = T._("Set the maximum paper size for processing CAD drawings. Select between \"Standard\" or \"Custom\" paper size", "");
+			lst.AddPaperSizePicker(null, "CADLib", "PaperSizeLimit", T._("Paper size limit", ""), PageSize.FromIni(from, "CADLib", "PaperSizeLimit", "A3"), new PageSize(Format.A3, -1M, -1M), Unit.Millimetre, false).HelpTooltip = T._("Set the maximum paper size for processing CAD drawings. Select between \"Standard\" or \"Custom\" paper size", "");
 			lst.AddBool(null, "CADLib", "TryUseSHXFonts", T._("Try to use SHX fonts", ""), from.GetBool("CADLib", "TryUseSHXFonts", true), true).HelpTooltip = T._("By default, the program tries to use SHX fonts (if your drawings have them). This setting is enabled by default", "");
 			lst.AddBool(null, "Convert", "Grayscale", T._("Grayscale", ""), from.GetBool("Convert", "Grayscale", false), false).HelpTooltip = T._("Make CAD drawings grayscale (in shades of gray)", "");
 			// With no stored folders, the editor starts with one empty row rather than no rows.
@@ -453,8 +453,8 @@ namespace TaskProcessor.Communicator
 
 			subGroup = "Email message";
 			lst.Begin_SubGroup("File loading settings", subGroup);
-			var mailPageSize = PD.FromIni(from, "Format.PDF", "FromMailPageSize", "Default");
-			lst.AddPaperSizePicker(null, "Format.PDF", "FromMailPageSize", T._("Page size", ""), mailPageSize, new PD(), Unit.Inch, true).HelpTooltip = T._("Set a specific page size when processing Email message files (e.g., EML, MSG)", "");
+			var mailPageSize = PageSize.FromIni(from, "Format.PDF", "FromMailPageSize", "Default");
+			lst.AddPaperSizePicker(null, "Format.PDF", "FromMailPageSize", T._("Page size", ""), mailPageSize, new PageSize(), Unit.Inch, true).HelpTooltip = T._("Set a specific page size when processing Email message files (e.g., EML, MSG)", "");
 			// The header page-break option exists only in the printing variant of this panel.
 			if (forPrinting)
 				lst.AddBool(null, "MSG", "PageBreakAfterMessageHeader", T._("Print header on separate page", ""), from.GetBool("MSG", "PageBreakAfterMessageHeader", false), false).HelpTooltip = T._("Print message header on separate page", "");
@@ -513,8 +513,8 @@ namespace TaskProcessor.Communicator
 			subGroup = "HTML";
 			lst.Begin_SubGroup("File loading settings", subGroup);
 			lst.AddListBox(null, "Format.HTML", "CodePage", T._("Code page", ""), from.GetInt("Format.HTML", "CodePage", -1), -1, Tp_DataStructExtender.GetCodepagesList()).HelpTooltip = T._("Select character encoding for HTML files, e.g., \"Unicode\" or \"ASCII\"", "");
-			var htmlPageSize = PD.FromIni(from, "Format.PDF", "FromHtmlPageSize", "Default");
-			lst.AddPaperSizePicker(null, "Format.PDF", "FromHtmlPageSize", T._("Page size", ""), htmlPageSize, new PD(), Unit.Inch, true).HelpTooltip = T._("Set a specific page size for processing HTML files", "");
+			var htmlPageSize = PageSize.FromIni(from, "Format.PDF", "FromHtmlPageSize", "Default");
+			lst.AddPaperSizePicker(null, "Format.PDF", "FromHtmlPageSize", T._("Page size", ""), htmlPageSize, new PageSize(), Unit.Inch, true).HelpTooltip = T._("Set a specific page size for processing HTML files", "");
 			left = from.GetDecimal("Format.HTML", "PageMargins", 0M, 0);
 			top = from.GetDecimal("Format.HTML", "PageMargins", 0M, 1);
 			right = from.GetDecimal("Format.HTML", "PageMargins", 0M, 2);
@@ -562,7 +562,7 @@ namespace TaskProcessor.Communicator
 			lst.AddListBox(null, "TextRender", "CodePage", T._("Code page", ""), from.GetInt("TextRender", "CodePage", -1), -1, Tp_DataStructExtender.GetCodepagesList()).HelpTooltip = T._("Select character encoding for plain text files, e.g., \"Unicode\" or \"ASCII\"", "");
 			Tp_DataStructExtender.Set(Tp_Font.FromIni(from, "TextRender", ""), lst, null, "TextRender", "", null, new Tp_Font()).HelpTooltip = T._("Adjust stylistic attributes of a font: font type, color, size, style", "");
 			lst.AddFloat(null, "TextRender", "LineSpacing", T._("Line spacing", ""), from.GetDecimal("TextRender", "LineSpacing", 0.15M), 0.15M).HelpTooltip = T._("Define a custom spacing between lines of text in points", "");
-			lst.AddPaperSizePicker(null, "TextRender", "PaperSize", T._("Paper size", ""), PD.FromIni(from, "TextRender", "PaperSize", "A4"), new PD(Format.A4, -1M, -1M), Unit.Millimetre, false).HelpTooltip = T._("Set a specific page size for your text documents, e.g., A4 or Legal", "");
+			lst.AddPaperSizePicker(null, "TextRender", "PaperSize", T._("Paper size", ""), PageSize.FromIni(from, "TextRender", "PaperSize", "A4"), new PageSize(Format.A4, -1M, -1M), Unit.Millimetre, false).HelpTooltip = T._("Set a specific page size for your text documents, e.g., A4 or Legal", "");
 			left = from.GetDecimal("TextRender", "PageMargins", 20M, 0);
 			top = from.GetDecimal("TextRender", "PageMargins", 20M, 1);
 			right = from.GetDecimal("TextRender", "PageMargins", 20M, 2);
@@ -1203,7 +1203,7 @@ namespace TaskProcessor.Communicator
 			cad_fontsToBold = ini.GetBool("CADLib", "FontsToBold", false);
 			cad_tryUseSHXFonts = ini.GetBool("CADLib", "TryUseSHXFonts", true);
 			cad_SHXFontFolders = ini.GetStringList("CADLib", "SHXFontFolders");
-			cad_paperSizeLimit = PD.FromIni(ini, "CADLib", "PaperSizeLimit", "A3");
+			cad_paperSizeLimit = PageSize.FromIni(ini, "CADLib", "PaperSizeLimit", "A3");
 			cad_defaultLineWeight = ini.GetInt("CADLib", "DefaultLineWeight", -1);
 			cad_displayLineWeight = (CadDisplayLineWeight)ini.GetInt("CADLib", "DisplayLineWeight", -1);
 			// Margins are read with "Page" as the prefix. The panel writes an entry named
@@ -1242,8 +1242,8 @@ namespace TaskProcessor.Communicator
 
 			pdf_DrawAnnotations = ini.GetBool("Format.PDF", "DrawAnnotations", true);
 			pdf_PortfolioFilesSorting = ini.GetString("Format.PDF", "PortfolioFilesSorting", null);
-			pdf_FromHtmlPageSize = PD.FromIni(ini, "Format.PDF", "FromHtmlPageSize", "Default");
-			pdf_FromMailPageSize = PD.FromIni(ini, "Format.PDF", "FromMailPageSize", "Default");
+			pdf_FromHtmlPageSize = PageSize.FromIni(ini, "Format.PDF", "FromHtmlPageSize", "Default");
+			pdf_FromMailPageSize = PageSize.FromIni(ini, "Format.PDF", "FromMailPageSize", "Default");
 			pdf_UpdateCertificateIcon = ini.GetBool("Format.PDF", "UpdateCertificateIcon", false);
 			pdf_LoadImageAsJPEG = ini.GetBool("Format.PDF", "LoadImageAsJPEG", false);
 			pdf_LoadImageAsJPEGQuality = ini.GetInt("Format.PDF", "LoadImageAsJPEGQuality", 75);
@@ -1251,7 +1251,7 @@ namespace TaskProcessor.Communicator
 			txt_Font.Get(in ini, "TextRender", "");
 			txt_CodePage = ini.GetInt("TextRender", "CodePage", -1);
 			txt_LineSpacing = ini.GetDecimal("TextRender", "LineSpacing", 0.15M);
-			txt_PaperSize = PD.FromIni(ini, "TextRender", "PaperSize", "A4");
+			txt_PaperSize = PageSize.FromIni(ini, "TextRender", "PaperSize", "A4");
 			txt_PageMargins.Get(ini, "TextRender", "Page", 20M, 20M, 20M, 20M);
 
 			// These entry names carry a "PCL." prefix inside the "PCL" section, matching the

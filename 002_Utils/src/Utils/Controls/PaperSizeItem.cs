@@ -4,9 +4,9 @@ namespace Utils.Controls
 {
     public class PaperSizeItem : ItemBase
     {
-        public Paper.PD PaperSize { get; set; }
+        public Paper.PageSize PaperSize { get; set; }
 
-        public Paper.PD DefaultPaperSize { get; set; }
+        public Paper.PageSize DefaultPaperSize { get; set; }
 
         public Measurement.LengthUnit Unit { get; set; }
 

@@ -408,7 +408,7 @@ namespace Utils.Controls
 		}
 
 
-		public PaperSizeItem AddPaperSizePicker(string groupName, string section, string name, string displayName, Paper.PD paperSize, Paper.PD defaultPaperSize, Measurement.LengthUnit unit, bool showRadioBtn_Defalut = true)
+		public PaperSizeItem AddPaperSizePicker(string groupName, string section, string name, string displayName, Paper.PageSize paperSize, Paper.PageSize defaultPaperSize, Measurement.LengthUnit unit, bool showRadioBtn_Defalut = true)
 		{
 			PaperSizeItem it = new PaperSizeItem()
 			{
