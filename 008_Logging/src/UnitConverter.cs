@@ -24,7 +24,7 @@ namespace Logging
         /// </summary>
         private UnitConverter.LengthUnit unit = UnitConverter.LengthUnit.Inch;
 
-        private decimal dpi = new decimal(96);
+        private decimal dpi = 96M;
 
         private decimal value;
 
@@ -73,7 +73,7 @@ namespace Logging
         {
             // Adds 0.5 and truncates, so positive lengths round half up: 10.4 px gives 10, 10.5 px
             // gives 11. Negative lengths truncate toward zero after the shift, so -10.7 gives -10.
-            return (int)(ConvertValue(Dpi, Unit, amount, UnitConverter.LengthUnit.Pixel) + new decimal(5, 0, 0, false, (byte)1));
+            return (int)(ConvertValue(Dpi, Unit, amount, UnitConverter.LengthUnit.Pixel) + 0.5M);
         }
         public void SetFromMillimetres(decimal amount)
         {
@@ -114,36 +114,36 @@ namespace Logging
                     switch (toUnit)
                     {
                         case UnitConverter.LengthUnit.Centimetre:
-                            // The divisor is 10 (100 with scale 1), so 25 mm gives 2.5 cm.
-                            return amount / new decimal(100, 0, 0, false, (byte)1);
+                            // The divisor is 10, so 25 mm gives 2.5 cm.
+                            return amount / 10.0M;
                         case UnitConverter.LengthUnit.Inch:
-                            // The divisor is 25.4 (254 with scale 1), so 25.4 mm gives 1 inch. The
+                            // The divisor is 25.4, so 25.4 mm gives 1 inch. The
                             // pixel case below then scales by the resolution, giving 96 px at 96
                             // dpi.
-                            return amount / new decimal(254, 0, 0, false, (byte)1);
+                            return amount / 25.4M;
                         case UnitConverter.LengthUnit.Pixel:
-                            return amount / new decimal(254, 0, 0, false, (byte)1) * resolution;
+                            return amount / 25.4M * resolution;
                     }
                     break;
                 case UnitConverter.LengthUnit.Centimetre:
                     switch (toUnit)
                     {
                         case UnitConverter.LengthUnit.Millimetre:
-                            return amount * new decimal(100, 0, 0, false, (byte)1);
+                            return amount * 10.0M;
                         case UnitConverter.LengthUnit.Inch:
-                            // The divisor is 2.54 (254 with scale 2), so 2.54 cm gives 1 inch.
-                            return amount / new decimal(254, 0, 0, false, (byte)2);
+                            // The divisor is 2.54, so 2.54 cm gives 1 inch.
+                            return amount / 2.54M;
                         case UnitConverter.LengthUnit.Pixel:
-                            return amount / new decimal(254, 0, 0, false, (byte)2) * resolution;
+                            return amount / 2.54M * resolution;
                     }
                     break;
                 case UnitConverter.LengthUnit.Inch:
                     switch (toUnit)
                     {
                         case UnitConverter.LengthUnit.Millimetre:
-                            return amount * new decimal(254, 0, 0, false, (byte)1);
+                            return amount * 25.4M;
                         case UnitConverter.LengthUnit.Centimetre:
-                            return amount * new decimal(254, 0, 0, false, (byte)2);
+                            return amount * 2.54M;
                         case UnitConverter.LengthUnit.Pixel:
                             return amount * resolution;
                     }
@@ -154,9 +154,9 @@ namespace Logging
                         case UnitConverter.LengthUnit.Millimetre:
                             // Divides by the resolution before scaling, so a zero Dpi throws
                             // DivideByZeroException here and in the other pixel-source cases.
-                            return amount / resolution * new decimal(254, 0, 0, false, (byte)1);
+                            return amount / resolution * 25.4M;
                         case UnitConverter.LengthUnit.Centimetre:
-                            return amount / resolution * new decimal(254, 0, 0, false, (byte)2);
+                            return amount / resolution * 2.54M;
                         case UnitConverter.LengthUnit.Inch:
                             return amount / resolution;
                     }
