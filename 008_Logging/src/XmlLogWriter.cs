@@ -97,17 +97,17 @@ namespace Logging {
     // This logger if trace level is on, else null
     public XmlLogWriter TraceTarget {
       get {
-        // Trace level is 4 and above; callers can use the result to skip building trace text.
-        if( (int)Level < 4 ) return null;
+        // Trace level is Debug2 and above; callers can use the result to skip building trace text.
+        if( Level < Verbosity.Debug2 ) return null;
         return this;
       }
     }
 
-    public override void Info(string text) { if( (int)Level > 1 ) PrintRecord(text, "i"); }
-    public override void Ok(string text) { if( (int)Level > 1 ) PrintRecord(text, OkCode); }
-    public override void Details(string text) { if( (int)Level > 2 ) PrintRecord(text, "t"); }
-    public override void Trace(string text) { if( (int)Level >= 4 ) PrintRecord(text, "r"); }
-    public override void Warning(string text) { if( (int)Level > 1 ) PrintRecord(text, "w"); }
+    public override void Info(string text) { if( Level > Verbosity.Minimal ) PrintRecord(text, "i"); }
+    public override void Ok(string text) { if( Level > Verbosity.Minimal ) PrintRecord(text, OkCode); }
+    public override void Details(string text) { if( Level > Verbosity.Normal ) PrintRecord(text, "t"); }
+    public override void Trace(string text) { if( Level >= Verbosity.Debug2 ) PrintRecord(text, "r"); }
+    public override void Warning(string text) { if( Level > Verbosity.Minimal ) PrintRecord(text, "w"); }
     public override void Error(string text) { PrintRecord(text, "e"); }
     public override void Fatal(string text) { PrintRecord(text, "f"); }
     public override void Debug(string text) { PrintRecord(text, "d"); }
@@ -279,8 +279,8 @@ namespace Logging {
       /// <summary>
       /// Status 0 maps to ok; any other status maps to error.
       /// </summary>
-      public LogEntry SetStatus(ErrorCode status) { Code = (uint)status == 0 ? OkCode : "e"; return this; }
-      public LogEntry SetStatusWithData(ErrorCode status) { Code = (uint)status == 0 ? OkDataCode : ErrorDataCode; return this; }
+      public LogEntry SetStatus(ErrorCode status) { Code = status == global::Logging.ErrorCode.Ok ? OkCode : "e"; return this; }
+      public LogEntry SetStatusWithData(ErrorCode status) { Code = status == global::Logging.ErrorCode.Ok ? OkDataCode : ErrorDataCode; return this; }
       public LogEntry AddChild(string text, string code) {               // Child Record
         LogEntry w = new LogEntry { Owner = Owner, Text = XmlEscaping.XmlEscape(text), Code = code };
         Children.Add(w);
@@ -331,9 +331,9 @@ namespace Logging {
           // Read record tree
           LogEntry readRecord(XmlStreamParser xr, LogEntry parentRec) {
             string atr = xr.GetAttribute("A");
-            // Trace records ("r...") are dropped below level 4. limLevel, when given, takes the
+            // Trace records ("r...") are dropped below Debug2. limLevel, when given, takes the
             // place of the owner's level.
-            if( (int)(limLevel ?? Owner.Level) < 4 && atr.StartsWith("r") )
+            if( (limLevel ?? Owner.Level) < Verbosity.Debug2 && atr.StartsWith("r") )
               return null;
             // Unescaping and then escaping again normalizes the text, so it is not escaped twice.
             // The original timestamp is kept.
