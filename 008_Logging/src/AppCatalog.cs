@@ -62,36 +62,36 @@ namespace Logging
 		/// Returns null for a kind not in KnownApps. Otherwise it fills in the entry's details on
 		/// first use and returns the shared entry.
 		/// </summary>
-		public AppCatalog.AppEntry Find(OperationKind o)
+		public AppCatalog.AppEntry Find(OperationKind kind)
 		{
 			// The dictionary is built lazily on the first call and then reused.
 			if (this.entriesByKind == null)
 			{
 				Dictionary<OperationKind, AppCatalog.AppEntry> dictionary = new Dictionary<OperationKind, AppCatalog.AppEntry>();
-				foreach (AppCatalog.AppEntry o2 in AppCatalog.KnownApps)
+				foreach (AppCatalog.AppEntry known in AppCatalog.KnownApps)
 				{
-					dictionary.Add(o2.Kind, o2);
+					dictionary.Add(known.Kind, known);
 				}
 				this.entriesByKind = dictionary;
 			}
-			if (!this.entriesByKind.ContainsKey(o))
+			if (!this.entriesByKind.ContainsKey(kind))
 			{
 				return null;
 			}
-			AppCatalog.AppEntry o3 = this.entriesByKind[o];
+			AppCatalog.AppEntry entry = this.entriesByKind[kind];
 			// FillInfo does nothing after its first run, so the Host passed on later calls is
 			// never used for this entry.
-			o3.FillInfo(this.Host);
-			return o3;
+			entry.FillInfo(this.Host);
+			return entry;
 		}
 
 		/// <summary>
 		/// The unsigned cast makes one comparison cover the range: a value below 100 wraps to a
 		/// large number, so only kind values 100 through 105 inclusive return true.
 		/// </summary>
-		public static bool IsOfficeAppKind(OperationKind o)
+		public static bool IsOfficeAppKind(OperationKind kind)
 		{
-			return (uint)((int)o - 100) <= 5u;
+			return (uint)((int)kind - 100) <= 5u;
 		}
 
 		/// <summary>
@@ -99,58 +99,48 @@ namespace Logging
 		/// </summary>
 		public List<string> GetFontFolders()
 		{
-			List<string> list;
 			try
 			{
-				List<string> list2 = new List<string>();
-				AppCatalog.AppEntry o = this.Find(OperationKind.AutoCad);
+				List<string> fontFolders = new List<string>();
+				AppCatalog.AppEntry autoCad = this.Find(OperationKind.AutoCad);
 				// Fonts are looked for next to the resolved executable, and only for entries
 				// already marked Installed.
-				bool flag = o != null && o.Status == Priority.Installed;
-				if (flag)
+				if (autoCad != null && autoCad.Status == Priority.Installed)
 				{
-					string str = Path.GetDirectoryName(o.AppPath) + "\\Fonts";
-					bool flag2 = DirectoryHelper.DirectoryExists(str);
-					if (flag2)
+					string fontsFolder = Path.GetDirectoryName(autoCad.AppPath) + "\\Fonts";
+					if (DirectoryHelper.DirectoryExists(fontsFolder))
 					{
-						list2.Add(str);
+						fontFolders.Add(fontsFolder);
 					}
 				}
-				AppCatalog.AppEntry o2 = this.Find(OperationKind.TrueView);
-				bool flag3 = o2 != null && o2.Status == Priority.Installed;
-				if (flag3)
+				AppCatalog.AppEntry trueView = this.Find(OperationKind.TrueView);
+				if (trueView != null && trueView.Status == Priority.Installed)
 				{
-					string str2 = Path.GetDirectoryName(o2.AppPath) + "\\Fonts";
-					bool flag4 = DirectoryHelper.DirectoryExists(str2);
-					if (flag4)
+					string fontsFolder = Path.GetDirectoryName(trueView.AppPath) + "\\Fonts";
+					if (DirectoryHelper.DirectoryExists(fontsFolder))
 					{
-						list2.Add(str2);
+						fontFolders.Add(fontsFolder);
 					}
 				}
-				AppCatalog.AppEntry o3 = this.Find(OperationKind.EDrawings);
-				bool flag5 = o3 != null && o3.Status == Priority.Installed;
-				if (flag5)
+				AppCatalog.AppEntry eDrawings = this.Find(OperationKind.EDrawings);
+				if (eDrawings != null && eDrawings.Status == Priority.Installed)
 				{
-					string folderPath = Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFiles);
-					string folderPath2 = Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFilesX86);
-					string[] array = new string[] { folderPath, folderPath2 };
+					string[] roots = new string[] { Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFiles), Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFilesX86) };
 					// Both the common program files folder and its x86 counterpart are searched.
 					// When both paths are the same, the same folder can be added twice.
-					for (int i = 0; i < array.Length; i++)
+					for (int i = 0; i < roots.Length; i++)
 					{
-						DirectoryInfo directoryInfo = new DirectoryInfo(array[i]);
+						DirectoryInfo root = new DirectoryInfo(roots[i]);
 						// Reset for each root, so each program files root adds at most one fonts
 						// folder: the first subfolder whose name contains "fonts", in any case.
 						bool found = false;
-						foreach (DirectoryInfo directoryInfo2 in directoryInfo.EnumerateDirectories("EDrawings*", SearchOption.TopDirectoryOnly))
+						foreach (DirectoryInfo eDrawingsFolder in root.EnumerateDirectories("EDrawings*", SearchOption.TopDirectoryOnly))
 						{
-							DirectoryInfo directoryInfo3 = new DirectoryInfo(directoryInfo2.FullName);
-							foreach (DirectoryInfo directoryInfo4 in directoryInfo3.EnumerateDirectories())
+							foreach (DirectoryInfo subfolder in eDrawingsFolder.EnumerateDirectories())
 							{
-								bool flag6 = directoryInfo4.Name.ToLowerInvariant().Contains("fonts");
-								if (flag6)
+								if (subfolder.Name.ToLowerInvariant().Contains("fonts"))
 								{
-									list2.Add(directoryInfo4.FullName);
+									fontFolders.Add(subfolder.FullName);
 									found = true;
 									break;
 								}
@@ -162,13 +152,12 @@ namespace Logging
 						}
 					}
 				}
-				list = (CollectionExtensions.IsNullOrEmpty<string>(list2) ? null : list2);
+				return CollectionExtensions.IsNullOrEmpty<string>(fontFolders) ? null : fontFolders;
 			}
 			catch
 			{
-				list = null;
+				return null;
 			}
-			return list;
 		}
 
 		public AppCatalog()
@@ -337,22 +326,20 @@ namespace Logging
 			/// Trace logging through the writer happens only when its level is 4 or higher.
 			/// Otherwise LoadInfo runs with no logger.
 			/// </summary>
-			internal void FillInfo(XmlLogWriter p)
+			internal void FillInfo(XmlLogWriter log)
 			{
-				bool flag = this.infoFilled;
-				if (!flag)
+				if (!this.infoFilled)
 				{
-					bool flag2 = p != null && (int)p.Level >= 4;
-					if (flag2)
+					if (log != null && (int)log.Level >= 4)
 					{
-						this.Logger = p;
-						XmlLogWriter.LogEntry p2 = p.PushEntry(p.CreateTrace(string.Format("Fill appinfo for {0}", this.Kind)));
+						this.Logger = log;
+						XmlLogWriter.LogEntry entry = log.PushEntry(log.CreateTrace(string.Format("Fill appinfo for {0}", this.Kind)));
 						this.LoadInfo();
-						p.PopEntry(p2, null);
+						log.PopEntry(entry, null);
 					}
 					else
 					{
-						p = null;
+						log = null;
 						this.LoadInfo();
 					}
 				}
