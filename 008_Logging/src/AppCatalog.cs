@@ -86,12 +86,11 @@ namespace Logging
 		}
 
 		/// <summary>
-		/// The unsigned cast makes one comparison cover the range: a value below 100 wraps to a
-		/// large number, so only kind values 100 through 105 inclusive return true.
+		/// True for the kinds from Word through Publisher (values 100 to 105).
 		/// </summary>
 		public static bool IsOfficeAppKind(OperationKind kind)
 		{
-			return (uint)((int)kind - 100) <= 5u;
+			return kind >= OperationKind.Word && kind <= OperationKind.Publisher;
 		}
 
 		/// <summary>
@@ -323,14 +322,14 @@ namespace Logging
 			}
 
 			/// <summary>
-			/// Trace logging through the writer happens only when its level is 4 or higher.
+			/// Trace logging through the writer happens only when its level is Debug2 or higher.
 			/// Otherwise LoadInfo runs with no logger.
 			/// </summary>
 			internal void FillInfo(XmlLogWriter log)
 			{
 				if (!this.infoFilled)
 				{
-					if (log != null && (int)log.Level >= 4)
+					if (log != null && log.Level >= ReportWriter.Verbosity.Debug2)
 					{
 						this.Logger = log;
 						XmlLogWriter.LogEntry entry = log.PushEntry(log.CreateTrace(string.Format("Fill appinfo for {0}", this.Kind)));
@@ -689,9 +688,8 @@ namespace Logging
 					}
 					return;
 				}
-				// Same unsigned-range trick as IsOfficeAppKind: it is true only for kind values
-				// 106 and 107.
-				if ((uint)((int)this.Kind - 106) <= 1u)
+				// OneNote and MsProject (kind values 106 and 107).
+				if (this.Kind == OperationKind.OneNote || this.Kind == OperationKind.MsProject)
 				{
 					// N1 keeps a single decimal in invariant culture, so 16.12 is shown as "16.1".
 					this.Label = this.DisplayName + " " + state.VersionNumber.ToString("N1", CultureInfo.InvariantCulture);
