@@ -217,16 +217,16 @@ namespace Logging {
                     context.Path = PathHelper.CombineTwo(context.Path, this.PathSuffix);
                 }
                 FileHelpers.TryCreateDirectory(context.Path);
-                string text;
+                string name;
                 if (StringExtensions.IsNullOrEmpty(this.FileName)) {
                     // Without a FileName the name is prefix, local time and extension, for example
                     // "Log 2024-01-31 14-05-09.xml" with the defaults. The invariant culture keeps
                     // the digits and separators fixed.
-                    text = this.FilePrefix + System.DateTime.Now.ToString(FileTimeFormat, CultureInfo.InvariantCulture) + "." + this.FileExtension;
+                    name = this.FilePrefix + System.DateTime.Now.ToString(FileTimeFormat, CultureInfo.InvariantCulture) + "." + this.FileExtension;
                 } else {
-                    text = this.FileName;
+                    name = this.FileName;
                 }
-                context.Path = PathHelper.CombineTwo(context.Path, text);
+                context.Path = PathHelper.CombineTwo(context.Path, name);
             }
         }
         /// <summary>
@@ -243,7 +243,6 @@ namespace Logging {
             // Kept so that RollLog can reopen with the same input.
             this.requestedPath = context.Path;
             this.Close();
-            bool result;
             try {
                 this.ResolvePath(ref context);
                 if (this.LogLocation == LogLocationKind.Memory) {
@@ -278,17 +277,16 @@ namespace Logging {
                 }
                 this.FilePath = context.Path;
                 this.OpenedAt = System.DateTime.Now;
-                result = true;
+                return true;
             } catch (IOException ex) when ((IoExceptionExtensions.GetHResult(ex) & 65535) == 32) {
                 error = ex.ToString();
                 attemptedPath = context.Path;
-                result = false;
-            } catch (System.Exception ex2) {
-                error = ex2.ToString();
+                return false;
+            } catch (System.Exception ex) {
+                error = ex.ToString();
                 attemptedPath = context.Path;
-                result = false;
+                return false;
             }
-            return result;
         }
         /// <summary>
         /// Closing is idempotent. Stream close errors are swallowed so the file state is always
@@ -323,13 +321,13 @@ namespace Logging {
         /// </summary>
         protected void RunLocked(System.Action action) {
             if (this.IsOpened) {
-                bool flag = false;
+                bool lockTaken = false;
                 try {
-                    System.Threading.Monitor.Enter(this.syncRoot, ref flag);
+                    System.Threading.Monitor.Enter(this.syncRoot, ref lockTaken);
                     action();
                 } catch {
                 } finally {
-                    if (flag) {
+                    if (lockTaken) {
                         System.Threading.Monitor.Exit(this.syncRoot);
                     }
                 }
@@ -391,28 +389,28 @@ namespace Logging {
                     this.BeforeCloseLogByClearLogEvent();
                     this.Warning(message);
                     this.PrintFooter();
-                    // Both names start as the closed file's path. text2 changes only if the footer
+                    // Both names start as the closed file's path. finishedPath changes only if the footer
                     // template renames the file, and AfterOpenNextLog receives whichever name the
                     // finished log ended up with.
-                    string text = this.FilePath;
-                    string text2 = this.FilePath;
+                    string closedPath = this.FilePath;
+                    string finishedPath = this.FilePath;
                     this.Close();
                     // The finished log is renamed only when FooterText is set. The expanded
                     // template becomes the new base name, and the original extension and folder
                     // are kept.
                     if (!StringExtensions.IsNullOrEmpty(this.FooterText)) {
-                        string str = new FileNameTemplate {
-                            CurrentFilePath = text
+                        string footerName = new FileNameTemplate {
+                            CurrentFilePath = closedPath
                         }.Expand(this.FooterText, null, default(bool?));
-                        FileHelpers.TryRenameFile(text, text2 = PathHelper.CombineTwo(PathHelper.GetParentDirectory(text), str + PathHelper.GetFileExtension(text)), Alignment.Rename);
+                        FileHelpers.TryRenameFile(closedPath, finishedPath = PathHelper.CombineTwo(PathHelper.GetParentDirectory(closedPath), footerName + PathHelper.GetFileExtension(closedPath)), Alignment.Rename);
                     }
                     // Reopens with the path first passed to Open, so the location and naming rules
                     // are resolved again. Without a fixed FileName this gives a new timestamped
                     // name.
-                    this.Open(this.requestedPath, out string text3, out string text4);
+                    this.Open(this.requestedPath, out _, out _);
                     this.PreserveFileTimes();
                     this.PrintHeader(null, null);
-                    this.AfterOpenNextLog(text2);
+                    this.AfterOpenNextLog(finishedPath);
                 }
             } finally {
                 this.RollPolicy = policy;
@@ -426,10 +424,10 @@ namespace Logging {
             if (!(this.OutputStream is FileStream fileStream)) {
                 return;
             }
-            long num = System.DateTime.Now.ToFileTimeUtc();
-            long num2 = 0L;
-            long num3 = 0L;
-            NativeMethods.SetFileTime(fileStream.SafeFileHandle, ref num, ref num2, ref num3);
+            long creationTime = System.DateTime.Now.ToFileTimeUtc();
+            long lastAccessTime = 0L;
+            long lastWriteTime = 0L;
+            NativeMethods.SetFileTime(fileStream.SafeFileHandle, ref creationTime, ref lastAccessTime, ref lastWriteTime);
         }
         /// <summary>
         /// Copies the full content to a new file. CreateNew fails if the target exists, and success
@@ -439,9 +437,9 @@ namespace Logging {
         public bool SaveCopy(string targetPath) {
             bool success = false;
             this.RunLocked(delegate {
-                long num = -1L;
+                long savedPosition = -1L;
                 try {
-                    num = this.OutputStream.Position;
+                    savedPosition = this.OutputStream.Position;
                     using (FileStream fileStream = new FileStream(targetPath, FileMode.CreateNew, FileAccess.Write)) {
                         this.OutputStream.Position = 0L;
                         this.OutputStream.CopyTo(fileStream);
@@ -449,8 +447,8 @@ namespace Logging {
                     success = true;
                 } catch {
                 } finally {
-                    if (num != -1L) {
-                        this.OutputStream.Position = num;
+                    if (savedPosition != -1L) {
+                        this.OutputStream.Position = savedPosition;
                     }
                 }
             });
@@ -498,18 +496,16 @@ namespace Logging {
             if (memoryStream == null) {
                 return null;
             }
-            byte[] result2;
             try {
                 byte[] result = null;
                 this.RunLocked(delegate {
                     result = new byte[memoryStream.Length];
                     Array.Copy(memoryStream.GetBuffer(), result, memoryStream.Length);
                 });
-                result2 = result;
+                return result;
             } catch {
-                result2 = null;
+                return null;
             }
-            return result2;
         }
     }
 }
