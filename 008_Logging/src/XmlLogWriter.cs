@@ -305,24 +305,24 @@ namespace Logging {
         }
       }
       public LogEntry AddSubLogFile(string sublogFile, ReportWriter.Verbosity? limLevel = null) {   // Include .sublog file
-        FileStream dm = null;
+        FileStream sublogStream = null;
         try {
           if( !FileHelpers.FileExists(sublogFile) ) { AddChild("Sublog file not found: \"" + FileHelpers.ToTempVariablePath(sublogFile) + "\"", "w"); return this; }
           // Shared read/write access lets the sublog be read while another writer still holds it
           // open.
-          dm = new FileStream(sublogFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);
-          return AddSubLogStream(dm, limLevel);
+          sublogStream = new FileStream(sublogFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);
+          return AddSubLogStream(sublogStream, limLevel);
         } catch( Exception e1 ) {
           AddChild("Read sublog file failed: " + e1.ToString(), "e");
         } finally {
-          if( dm != null ) dm.Close();
+          if( sublogStream != null ) sublogStream.Close();
         }
         return this;
       }
-      public LogEntry AddSubLogStream(Stream sbrd, ReportWriter.Verbosity? limLevel = null) {       // Include sublog stream
+      public LogEntry AddSubLogStream(Stream sublogStream, ReportWriter.Verbosity? limLevel = null) {       // Include sublog stream
         try {
-          if( sbrd == null ) return this;
-          XmlStreamParser rd = new XmlStreamParser(sbrd) { OnElement = new Action<XmlStreamParser>(readTopRecord) };  // universal sublog chain-reader
+          if( sublogStream == null ) return this;
+          XmlStreamParser rd = new XmlStreamParser(sublogStream) { OnElement = new Action<XmlStreamParser>(readTopRecord) };  // universal sublog chain-reader
           rd.ReadDocument();                              // read log from begin
           return this;
           //-----------------------
@@ -371,23 +371,23 @@ namespace Logging {
         length = c.Length;
         // dataId is the creation time read inside the write action, so PadRecordOnFile can detect
         // whether the file was replaced.
-        DateTime q = DateTime.MinValue; long bz = 0;
+        DateTime creationTime = DateTime.MinValue; long recordStart = 0;
         Owner.RawPrintAction(new Action(() => {
-          FileHelper.TryGetCreationTime(Owner.FilePath, out q);  // before
+          FileHelper.TryGetCreationTime(Owner.FilePath, out creationTime);  // before
           // position and length give the exact byte range of this record, for GetPart and
           // PadRecordOnFile.
-          bz = Owner.OutputStream.Position;
+          recordStart = Owner.OutputStream.Position;
           Owner.OutputStream.Write(c, 0, c.Length);
           Owner.OutputStream.Flush();
         }));
-        position = bz;
-        dataId = q.ToFileTime();
+        position = recordStart;
+        dataId = creationTime.ToFileTime();
       }
       public static void PadRecordOnFile(XmlLogWriter log, long position, long length, long dataId) {    // Blank out stored record content
-        DateTime q;
+        DateTime creationTime;
         // Blanks the record only if the file is the same one it was written to. Writing spaces
         // over it keeps every later offset valid.
-        if( FileHelper.TryGetCreationTime(log.FilePath, out q) && dataId == q.ToFileTime() ) {
+        if( FileHelper.TryGetCreationTime(log.FilePath, out creationTime) && dataId == creationTime.ToFileTime() ) {
           byte[] spaces = Enumerable.Repeat((byte)32, (int)length).ToArray();
           log.RunLocked(new Action(() => {
             long sp = log.OutputStream.Position;
