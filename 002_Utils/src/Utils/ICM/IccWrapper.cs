@@ -64,7 +64,7 @@ namespace Utils.ICM
                 var sz = (uint)(s.Capacity * 2);
                 WindowsColorSystem.GetStandardColorSpaceProfile(0,
                     WindowsColorSystem.LogicalColorSpace.sRGB, s, ref sz);
-                return WindowsColorSystem.OpenColorProfile(new WindowsColorSystem.ProfileFilename1(s.ToString()),
+                return WindowsColorSystem.OpenColorProfile(new WindowsColorSystem.ProfileFilename(s.ToString()),
                     (uint)WindowsColorSystem.AccessMode.Read,
                     WindowsColorSystem.FileShare.Read,
                     WindowsColorSystem.CreateDisposition.OpenExisting);
@@ -72,7 +72,7 @@ namespace Utils.ICM
             {
                 var gch = GCHandle.Alloc(profile, GCHandleType.Pinned);
                 IntPtr handle = WindowsColorSystem.OpenColorProfile(
-                    new WindowsColorSystem.ProfileFilename((byte*)gch.AddrOfPinnedObject(), profile.Length), (uint)WindowsColorSystem.AccessMode.Read, WindowsColorSystem.FileShare.Read, WindowsColorSystem.CreateDisposition.OpenExisting);
+                    new WindowsColorSystem.ProfileMemBuffer((byte*)gch.AddrOfPinnedObject(), profile.Length), (uint)WindowsColorSystem.AccessMode.Read, WindowsColorSystem.FileShare.Read, WindowsColorSystem.CreateDisposition.OpenExisting);
                 gch.Free();
                 if (handle == IntPtr.Zero)
                     return IntPtr.Zero;

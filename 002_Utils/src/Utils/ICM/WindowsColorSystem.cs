@@ -18,13 +18,13 @@ namespace Utils.ICM
 
 		/// <summary>A PROFILE naming a profile file.</summary>
 		[StructLayout(LayoutKind.Sequential, CharSet = CharSet.Unicode)]
-		public class ProfileFilename1
+		public class ProfileFilename
 		{
 			public uint dwType = 1; // PROFILE_FILENAME
 			[MarshalAs(UnmanagedType.LPWStr)] public string pProfileData;
 			public uint cbDataSize;
 
-			public ProfileFilename1(string filename)
+			public ProfileFilename(string filename)
 			{
 				pProfileData = filename;
 				cbDataSize = (uint)((filename.Length + 1) * 2);
@@ -33,13 +33,13 @@ namespace Utils.ICM
 
 		/// <summary>A PROFILE holding a profile in memory.</summary>
 		[StructLayout(LayoutKind.Sequential)]
-		public unsafe class ProfileFilename
+		public unsafe class ProfileMemBuffer
 		{
 			public uint dwType = 2; // PROFILE_MEMBUFFER
 			public byte* pProfileData;
 			public uint cbDataSize;
 
-			public ProfileFilename(byte* data, int size)
+			public ProfileMemBuffer(byte* data, int size)
 			{
 				pProfileData = data;
 				cbDataSize = (uint)size;
@@ -50,10 +50,10 @@ namespace Utils.ICM
 		public static extern bool GetStandardColorSpaceProfile(uint machineName, LogicalColorSpace profileID, StringBuilder profileName, ref uint size);
 
 		[DllImport("mscms.dll", EntryPoint = "OpenColorProfileW", SetLastError = true)]
-		public static extern IntPtr OpenColorProfile([In] ProfileFilename1 profile, uint desiredAccess, FileShare shareMode, CreateDisposition creationMode);
+		public static extern IntPtr OpenColorProfile([In] ProfileFilename profile, uint desiredAccess, FileShare shareMode, CreateDisposition creationMode);
 
 		[DllImport("mscms.dll", EntryPoint = "OpenColorProfileW", SetLastError = true)]
-		public static extern IntPtr OpenColorProfile([In] ProfileFilename profile, uint desiredAccess, FileShare shareMode, CreateDisposition creationMode);
+		public static extern IntPtr OpenColorProfile([In] ProfileMemBuffer profile, uint desiredAccess, FileShare shareMode, CreateDisposition creationMode);
 
 		[DllImport("mscms.dll", SetLastError = true)]
 		public static extern bool IsColorProfileValid(IntPtr profile, ref bool valid);
