@@ -177,7 +177,7 @@ namespace Utils
         {
             resultFiles = new List<Entry>();
             // An Ok result with nothing extracted is turned into files-not-found.
-            RC i_retcode = _ExtractFilesByMaskTo1(arcFilepath, outFolder, resultFiles, param);
+            RC i_retcode = _ExtractFilesByMaskTryingPasswords(arcFilepath, outFolder, resultFiles, param);
             if (i_retcode == RC.Ok)
             {
                 if (resultFiles.IsNullOrEmpty())
@@ -188,14 +188,14 @@ namespace Utils
             return i_retcode;
         }
 
-        private static RC _ExtractFilesByMaskTo1(string arcFilepath, string outFolder,
+        private static RC _ExtractFilesByMaskTryingPasswords(string arcFilepath, string outFolder,
                                                     List<Entry> resultFiles, ExtractFilesParam param)
         {
             RC res = RC.UndefinedError;
             // если нет пароля, то сразу извлекаем
             if (param.srcPwd.IsNullOrEmpty())
             {
-                res = _ExtractFilesByMaskTo2(arcFilepath, outFolder, resultFiles, param, "");
+                res = _ExtractFilesByMaskWithPassword(arcFilepath, outFolder, resultFiles, param, "");
             }
             else // подбираем пароль для извлечения
             {
@@ -203,7 +203,7 @@ namespace Utils
                 // password attempt stay in the list.
                 foreach (var pwd in param.srcPwd)
                 {
-                    res = _ExtractFilesByMaskTo2(arcFilepath, outFolder, resultFiles, param, pwd);
+                    res = _ExtractFilesByMaskWithPassword(arcFilepath, outFolder, resultFiles, param, pwd);
                     if (res == RC.Ok)
                     {
                         break;
@@ -214,7 +214,7 @@ namespace Utils
             return res;
         }
 
-        private static RC _ExtractFilesByMaskTo2(string arcFilepath, string outFolder,
+        private static RC _ExtractFilesByMaskWithPassword(string arcFilepath, string outFolder,
                             List<Entry> resultFiles, ExtractFilesParam param, string password)
         {
             SharpCompress.Archives.IArchive arc = null;
@@ -258,7 +258,7 @@ namespace Utils
                         {
                             // A nested archive is extracted beside itself using the same params
                             // and passwords. The first failure aborts the whole extraction.
-                            res = _ExtractFilesByMaskTo1(resultFilepath, Path.GetDirectoryName(resultFilepath), resultFiles, param);
+                            res = _ExtractFilesByMaskTryingPasswords(resultFilepath, Path.GetDirectoryName(resultFilepath), resultFiles, param);
                             if (res != RC.Ok)
                             {
                                 return res;
