@@ -484,7 +484,7 @@ namespace Utils.Controls
 			Add(it);
 			return it;
 		}
-		public EditableStringListItem AddTextEditorPicker2(string groupName, string section, string name, string displayName, string text, string defaultText = null)
+		public EditableStringListItem AddPlainTextEditorPicker(string groupName, string section, string name, string displayName, string text, string defaultText = null)
 		{
 			EditableStringListItem it = new EditableStringListItem()
 			{

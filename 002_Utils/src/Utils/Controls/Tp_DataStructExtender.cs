@@ -356,7 +356,7 @@ namespace Utils.Controls
 			lst.AddString(groupName, section, "ToAddress", T._("To address"), smtp.toAddress);
 			lst.AddString(groupName, section, "ReplyToAddress", T._("Reply to address"), smtp.replyToAddress);
 			lst.AddString(groupName, section, "Subject", T._("Subject"), smtp.subject);
-			lst.AddTextEditorPicker2(groupName, section, "Body", T._("Body"), smtp.body);
+			lst.AddPlainTextEditorPicker(groupName, section, "Body", T._("Body"), smtp.body);
 		}
 		
 		public static void Set(this Tp_PrinterLoadBalancing plb, PropertyItemList lst, string groupName, string section)
