@@ -90,7 +90,7 @@ namespace Utils.Controls
                     + Text_txt.Margin.Right;
 
                 var checkbox_X = CheckBoxText != null
-                    ? Full_X2(OptionalCheckBox_cbx)
+                    ? FullActual_X(OptionalCheckBox_cbx)
                     : 0;
 
                 return Math.Max(Math.Max(text_X, button_X), checkbox_X) - Text_txt.Margin.Left - Text_txt.Margin.Right;
@@ -102,7 +102,7 @@ namespace Utils.Controls
             double Full_X(Button fe) => fe.Visibility == Visibility.Visible
                 ? fe.Margin.Left + fe.DesiredSize.Width + fe.Margin.Right
                 : 0;
-            double Full_X2(FrameworkElement fe) => fe.Margin.Left + fe.ActualWidth + fe.Margin.Right;
+            double FullActual_X(FrameworkElement fe) => fe.Margin.Left + fe.ActualWidth + fe.Margin.Right;
 
             SetWindowStyle_WinLoaded?.Invoke(this, WindowChrome_Style.WindowKind.Dialog);
 
