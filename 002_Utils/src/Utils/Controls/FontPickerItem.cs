@@ -36,7 +36,7 @@ namespace Utils.Controls
       ini.SetDecimal (Section, Name, Size,    1);
       // The bold flag is stored as a font weight, 800 for bold and 400 for normal, so any other
       // weight is lost on save.
-      ini.SetInt   (Section, Name, Bold?800:400, 2);
+      ini.SetInt   (Section, Name, Bold?FW.EXTRABOLD:FW.NORMAL, 2);
       ini.SetBool  (Section, Name, Italic,  3);
       ini.SetBool  (Section, Name, Underline, 4);
       ini.SetUInt  (Section, Name, Func.ToUint(TextColor.Color),  5, "{0:X8}");

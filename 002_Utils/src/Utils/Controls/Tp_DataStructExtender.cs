@@ -70,7 +70,7 @@ namespace Utils.Controls
 		public static FontPickerItem Set(this Tp_Font f, PropertyItemList lst, string groupName, string section, string entryNamePrefix, string displayName, Tp_Font defFont)
 		{
 			// A weight above 400 is shown as bold, so 400 counts as normal and 700 as bold.
-			return lst.AddFontPicker(groupName, section, entryNamePrefix + "Font", displayName ?? T._("Font"), f.family, f.size, f.weight > 400, f.italic, f.underline, f.color, defFont, f.charSet);
+			return lst.AddFontPicker(groupName, section, entryNamePrefix + "Font", displayName ?? T._("Font"), f.family, f.size, f.weight > FW.NORMAL, f.italic, f.underline, f.color, defFont, f.charSet);
 		}
 
 		public static void Set(this Tp_PagesCollage p, PropertyItemList lst, string groupName, string section, string entryNamePrefix, object userData = null)
