@@ -83,7 +83,7 @@ namespace Logging
             byte[] buffer = new byte[Marshal.SizeOf(typeof(T))];
             // Pinning a boxed copy only works for blittable structs. For other structs Alloc
             // throws before the try block, so that exception is not caught and reaches the caller.
-            var handle = GCHandle.Alloc((object)value, GCHandleType.Pinned);
+            var handle = GCHandle.Alloc(value, GCHandleType.Pinned);
             try
             {
                 Marshal.Copy(handle.AddrOfPinnedObject(), buffer, 0, buffer.Length);
