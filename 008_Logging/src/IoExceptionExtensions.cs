@@ -8,11 +8,11 @@ namespace Logging {
         /// Reads HResult through GetObjectData, because the HResult property is protected on this
         /// framework. Returns 0 if that read fails.
         /// </summary>
-        public static int GetHResult(this IOException d) 
+        public static int GetHResult(this IOException exception) 
         {
             try {
                 SerializationInfo info = new SerializationInfo(typeof(IOException), new FormatterConverter());
-                d.GetObjectData(info, default(StreamingContext));
+                exception.GetObjectData(info, default(StreamingContext));
                 return info.GetInt32("HResult");
             } catch {
             }
