@@ -104,7 +104,7 @@ namespace Logging
 				AppCatalog.AppEntry autoCad = this.Find(OperationKind.AutoCad);
 				// Fonts are looked for next to the resolved executable, and only for entries
 				// already marked Installed.
-				if (autoCad != null && autoCad.Status == Priority.Installed)
+				if (autoCad != null && autoCad.Status == InstallStatus.Installed)
 				{
 					string fontsFolder = Path.GetDirectoryName(autoCad.AppPath) + "\\Fonts";
 					if (DirectoryHelper.DirectoryExists(fontsFolder))
@@ -113,7 +113,7 @@ namespace Logging
 					}
 				}
 				AppCatalog.AppEntry trueView = this.Find(OperationKind.TrueView);
-				if (trueView != null && trueView.Status == Priority.Installed)
+				if (trueView != null && trueView.Status == InstallStatus.Installed)
 				{
 					string fontsFolder = Path.GetDirectoryName(trueView.AppPath) + "\\Fonts";
 					if (DirectoryHelper.DirectoryExists(fontsFolder))
@@ -122,7 +122,7 @@ namespace Logging
 					}
 				}
 				AppCatalog.AppEntry eDrawings = this.Find(OperationKind.EDrawings);
-				if (eDrawings != null && eDrawings.Status == Priority.Installed)
+				if (eDrawings != null && eDrawings.Status == InstallStatus.Installed)
 				{
 					string[] roots = new string[] { Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFiles), Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFilesX86) };
 					// Both the common program files folder and its x86 counterpart are searched.
@@ -177,7 +177,7 @@ namespace Logging
 
 			public Version AppVersion = new Version();
 
-			public Priority Status;
+			public InstallStatus Status;
 
 			public bool useX64Name = true;
 
@@ -465,7 +465,7 @@ namespace Logging
 						else if (this.exeName == "aclt.exe" || this.exeName == "acadlt.exe")
 						{
 							this.DisplayName = "AutoCAD LT";
-							this.Status = Priority.Unsupported;
+							this.Status = InstallStatus.Unsupported;
 							// LT editions return before any version is read, so their label and
 							// version stay at their defaults.
 							return;
@@ -483,7 +483,7 @@ namespace Logging
 						if (packageLevel is int && (int)packageLevel == 1)
 						{
 							this.AppPath = null;
-							this.Status = Priority.NotInstalled;
+							this.Status = InstallStatus.NotInstalled;
 							return;
 						}
 					}
@@ -529,7 +529,7 @@ namespace Logging
 					// when the 64-bit one finds nothing.
 					if (!this.TryFindGhostscript(ref this.AppPath, ref state.VersionNumber, RegistryView.Registry64) && !this.TryFindGhostscript(ref this.AppPath, ref state.VersionNumber, RegistryView.Registry32))
 					{
-						this.Status = Priority.NotInstalled;
+						this.Status = InstallStatus.NotInstalled;
 						this.Logger?.Trace("GhostScript not found");
 						return;
 					}
@@ -622,7 +622,7 @@ namespace Logging
 					this.SetUnknownVersion(this.Kind, ref state);
 					return;
 				}
-				this.Status = Priority.Installed;
+				this.Status = InstallStatus.Installed;
 				this.Logger?.Trace(string.Format("App installed; version: {0}", state.VersionNumber));
 				if (AppCatalog.IsOfficeAppKind(this.Kind))
 				{
@@ -656,7 +656,7 @@ namespace Logging
 					// Status was already set to Installed above, so it is downgraded here.
 					if (state.VersionNumber < 12.0m || this.Compatibility == 0)
 					{
-						this.Status = Priority.Unsupported;
+						this.Status = InstallStatus.Unsupported;
 					}
 					// Versions without a case, such as 13 or 17, keep the bare label.
 					switch ((int)state.VersionNumber)
@@ -708,7 +708,7 @@ namespace Logging
 					case OperationKind.Acrobat:
 						if (state.VersionNumber < 5.0m)
 						{
-							this.Status = Priority.Unsupported;
+							this.Status = InstallStatus.Unsupported;
 						}
 						this.Label = this.DisplayName + " " + state.VersionNumber.ToString("N1", CultureInfo.InvariantCulture);
 						break;
@@ -717,7 +717,7 @@ namespace Logging
 					{
 						if (state.VersionNumber < 15.0m)
 						{
-							this.Status = Priority.Unsupported;
+							this.Status = InstallStatus.Unsupported;
 						}
 						AppCatalog.AppEntry.YearVersion[] years = new AppCatalog.AppEntry.YearVersion[]
 						{
@@ -791,7 +791,7 @@ namespace Logging
 					case OperationKind.NuancePdf:
 						if (state.VersionNumber < 1.2m)
 						{
-							this.Status = Priority.Unsupported;
+							this.Status = InstallStatus.Unsupported;
 						}
 						break;
 				}
@@ -816,7 +816,7 @@ namespace Logging
 								state.VersionNumber = version;
 								this.AppVersion = new Version(version, 0);
 								this.Label += string.Format(" version {0}", version);
-								this.Status = Priority.Installed;
+								this.Status = InstallStatus.Installed;
 							}
 							return;
 						}
@@ -825,7 +825,7 @@ namespace Logging
 				state.VersionNumber = 1m;
 				this.AppVersion = new Version(1, 0);
 				this.Label += " unknown version";
-				this.Status = Priority.Installed;
+				this.Status = InstallStatus.Installed;
 			}
 
 			/// <summary>

@@ -45,7 +45,7 @@ namespace Logging
   }
 
 
-  public enum Priority
+  public enum InstallStatus
   {
     NotInstalled = 0,
     Unsupported = 1,
