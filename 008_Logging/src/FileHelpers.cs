@@ -801,7 +801,7 @@ namespace Logging {
         // RenameFile() variant 1
         //------------------------------------------------------------------------------------------------
         public static bool RenameFileCore(string fileOriginalName, string newFileName,
-                             Alignment overwriteDestination, out Exception exception) {
+                             RenameCollisionMode overwriteDestination, out Exception exception) {
             exception = null;
             try {
                 // Renaming a file to its own path, in any case or with a trailing slash, fails
@@ -813,17 +813,17 @@ namespace Logging {
                 //
                 if (FileExists(newFileName)) {
                     switch (overwriteDestination) {
-                        case Alignment.Rename:
+                        case RenameCollisionMode.Rename:
                             // The new name gets a free " (n)" suffix, so the source is moved next
                             // to the existing file.
                             newFileName = IncrementNameSuffix(newFileName);
                             break;
-                        case Alignment.Overwrite:
+                        case RenameCollisionMode.Overwrite:
                             if (!TryDeleteFileCore(newFileName, out exception)) {
                                 return false;
                             }
                             break;
-                        case Alignment.Skip:
+                        case RenameCollisionMode.Skip:
                             // Skip reports success without moving, so the source is still in place
                             // afterwards.
                             return true;
@@ -842,7 +842,7 @@ namespace Logging {
         // RenameFile() variant 2
         //------------------------------------------------------------------------------------------------
         public static bool TryRenameFile(string fileOriginalName, string newFileName,
-                             Alignment overwriteDestination = Alignment.Overwrite) {
+                             RenameCollisionMode overwriteDestination = RenameCollisionMode.Overwrite) {
             Exception exception;
             return RenameFileCore(fileOriginalName, newFileName, overwriteDestination, out exception);
         }
@@ -852,7 +852,7 @@ namespace Logging {
         //------------------------------------------------------------------------------------------------
         public static bool RenameFileLogged(string fileOriginalName,
                              string newFileName,
-                             Alignment overwriteDestination, ReportWriter log, string message = null) {
+                             RenameCollisionMode overwriteDestination, ReportWriter log, string message = null) {
             Exception exception;
 
             if (!RenameFileCore(fileOriginalName, newFileName, overwriteDestination, out exception)) {
@@ -965,9 +965,9 @@ namespace Logging {
         //================================================================================================
         // ToCollisionMode()
         //------------------------------------------------------------------------------------------------
-        public static CopyCollisionMode ToCollisionMode(Alignment overwriteDestination) {
+        public static CopyCollisionMode ToCollisionMode(RenameCollisionMode overwriteDestination) {
             // Every value other than Overwrite and Skip maps to Rename.
-            return overwriteDestination == Alignment.Overwrite ? CopyCollisionMode.Overwrite : (overwriteDestination == Alignment.Skip ? CopyCollisionMode.Skip : CopyCollisionMode.Rename);
+            return overwriteDestination == RenameCollisionMode.Overwrite ? CopyCollisionMode.Overwrite : (overwriteDestination == RenameCollisionMode.Skip ? CopyCollisionMode.Skip : CopyCollisionMode.Rename);
         }
 
         //================================================================================================
@@ -1129,7 +1129,7 @@ namespace Logging {
         //------------------------------------------------------------------------------------------------
         public static bool MoveFile(string fileSourcePath, string fileDestinationPath) {
             if (TryRenameFile(fileSourcePath, fileDestinationPath,
-                  Alignment.Overwrite)) {
+                  RenameCollisionMode.Overwrite)) {
                 //
                 return true;
             }
@@ -1143,7 +1143,7 @@ namespace Logging {
         // MoveFile() with logging
         //------------------------------------------------------------------------------------------------
         public static bool MoveFileLogged(string fileSourcePath, string fileDestinationPath, XmlLogWriter log, string message = null) {
-            if (RenameFileLogged(fileSourcePath, fileDestinationPath, Alignment.Overwrite, log,
+            if (RenameFileLogged(fileSourcePath, fileDestinationPath, RenameCollisionMode.Overwrite, log,
                   message)) {
                 //
                 return true;
@@ -1684,7 +1684,7 @@ namespace Logging {
             public char RightChar;
         }
         /// <summary>
-        /// Each value has a matching Alignment case; ToCollisionMode maps between them.
+        /// Each value has a matching RenameCollisionMode case; ToCollisionMode maps between them.
         /// </summary>
         public enum CopyCollisionMode : int {
             Overwrite,

@@ -259,7 +259,7 @@ namespace Logging {
                             FileHelpers.TryDeleteFile(context.Path);
                             break;
                         case ExistingFileActionKind.Move:
-                            FileHelpers.TryRenameFile(context.Path, FileHelpers.IncrementNameSuffix(context.Path), Alignment.Overwrite);
+                            FileHelpers.TryRenameFile(context.Path, FileHelpers.IncrementNameSuffix(context.Path), RenameCollisionMode.Overwrite);
                             break;
                         default:
                             context.Path = FileHelpers.IncrementNameSuffix(context.Path);
@@ -402,7 +402,7 @@ namespace Logging {
                         string footerName = new FileNameTemplate {
                             CurrentFilePath = closedPath
                         }.Expand(this.FooterText, null, default(bool?));
-                        FileHelpers.TryRenameFile(closedPath, finishedPath = PathHelper.CombineTwo(PathHelper.GetParentDirectory(closedPath), footerName + PathHelper.GetFileExtension(closedPath)), Alignment.Rename);
+                        FileHelpers.TryRenameFile(closedPath, finishedPath = PathHelper.CombineTwo(PathHelper.GetParentDirectory(closedPath), footerName + PathHelper.GetFileExtension(closedPath)), RenameCollisionMode.Rename);
                     }
                     // Reopens with the path first passed to Open, so the location and naming rules
                     // are resolved again. Without a fixed FileName this gives a new timestamped

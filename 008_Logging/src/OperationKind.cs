@@ -107,7 +107,7 @@ namespace Logging
   }
 
 
-  public enum Alignment
+  public enum RenameCollisionMode
   {
     Overwrite = 0,
     Rename = 1,

@@ -229,11 +229,11 @@ public class LoggingTests : IDisposable
         string source = PathOf("a.txt"), target = PathOf("b.txt");
         File.WriteAllText(source, "new");
         File.WriteAllText(target, "old");
-        Assert.True(FileHelpers.TryRenameFile(source, target, Alignment.Skip));
+        Assert.True(FileHelpers.TryRenameFile(source, target, RenameCollisionMode.Skip));
         Assert.True(File.Exists(source));
-        Assert.True(FileHelpers.TryRenameFile(source, target, Alignment.Rename));
+        Assert.True(FileHelpers.TryRenameFile(source, target, RenameCollisionMode.Rename));
         Assert.Equal("new", File.ReadAllText(PathOf("b (1).txt")));
-        Assert.True(FileHelpers.TryCopyFile(target, PathOf("b (1).txt"), FileHelpers.ToCollisionMode(Alignment.Rename)));
+        Assert.True(FileHelpers.TryCopyFile(target, PathOf("b (1).txt"), FileHelpers.ToCollisionMode(RenameCollisionMode.Rename)));
         Assert.Equal("old", File.ReadAllText(PathOf("b (2).txt")));
         Assert.True(FileHelpers.TryRenameFile(PathOf("b (2).txt"), PathOf("b (1).txt")));
         Assert.Equal("old", File.ReadAllText(PathOf("b (1).txt")));

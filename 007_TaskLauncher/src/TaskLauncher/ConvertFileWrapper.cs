@@ -167,7 +167,7 @@ namespace TaskLauncher
                             {
                                 // The file has no known extension, add the detected one
                                 String addExt = e.path + "." + noExtFmtStr;
-                                if (!(FSExtensions.RenameFileLogged(e.path, addExt, Logging.Alignment.Overwrite, log)))
+                                if (!(FSExtensions.RenameFileLogged(e.path, addExt, Logging.RenameCollisionMode.Overwrite, log)))
                                 {
                                     return RC.FileIOError;
                                 }

@@ -541,7 +541,7 @@ namespace TaskLauncher
                                     if (!newExt.IsNullOrEmpty())
                                     {
                                         var newFilename = item.path + "." + newExt;
-                                        if (!FSExtensions.RenameFileLogged(item.path, newFilename, Logging.Alignment.Overwrite, log))
+                                        if (!FSExtensions.RenameFileLogged(item.path, newFilename, Logging.RenameCollisionMode.Overwrite, log))
                                             return RC.WriteError;
                                         item.path = newFilename;
                                     }
