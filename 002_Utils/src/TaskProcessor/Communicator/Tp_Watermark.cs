@@ -90,8 +90,8 @@ namespace TaskProcessor.Communicator
             this.rotationClockwise      = ini.GetBool  (section, entryNamePrefix + "RotationClockwise"      , true                      );
             this.horPos                 = (Position)ini.GetInt(section            , entryNamePrefix + "HorPos", (int)Position.super);
             this.verPos                 = (Position)ini.GetInt(section            , entryNamePrefix + "VerPos", (int)Position.super);
-            this.horOffset              = ini.GetDecimal (section , entryNamePrefix + "HorOffset", (decimal)0);
-            this.verOffset              = ini.GetDecimal (section , entryNamePrefix + "VerOffset", (decimal)0);
+            this.horOffset              = ini.GetDecimal (section , entryNamePrefix + "HorOffset", 0M);
+            this.verOffset              = ini.GetDecimal (section , entryNamePrefix + "VerOffset", 0M);
             this.units                  = (Measurement.LengthUnit)ini.GetInt(section , entryNamePrefix + "Units"  , (int)Measurement.LengthUnit.Percent);
             this.zOrderForeground       = ini.GetBool  (section , entryNamePrefix + "ZOrderForeground"      , true );
             this.url                    = ini.GetString(section , entryNamePrefix + "Url", null                   );
