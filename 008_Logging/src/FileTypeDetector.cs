@@ -411,10 +411,10 @@ namespace Logging
                         }
                     }
                 }
-                return (ErrorCode)1179012691U;
+                return ErrorCode.FileFormatNotSupported;
             }
             catch { }
-            return (ErrorCode)1178690372U;
+            return ErrorCode.FileIsLocked;
         }
         public ErrorCode DetectByHeader(byte[] header, out CommandId format)
         {
