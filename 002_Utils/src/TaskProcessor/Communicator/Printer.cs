@@ -174,7 +174,7 @@ namespace TaskProcessor.Communicator
                         {
                             string s  = "F_" + i;
                             string p  = ini.GetString(s, "Path", "");
-                            FileType t = (FileType)ini.GetInt(s, "Type", -1);
+                            FileType t = (FileType)ini.GetInt(s, "Type", (int)FileType.Unknown);
                             int n     = ini.GetInt(s, "Pages", 0);
                             pfp.printedFiles ??= new List<Tuple<string, FileType, int>>();
                             pfp.printedFiles.Add(new Tuple<string, FileType, int>(p, t, n));
@@ -260,9 +260,9 @@ namespace TaskProcessor.Communicator
                         // srcListIdx - указывает на соответствующую исходному файлу запись в flist
                         string s        = "F_" + i;
                         string pdfpath  = ini.GetString("Result", s, "");
-                        FileType ftype  = (FileType)ini.GetInt("Result", s, 401, 1);
+                        FileType ftype  = (FileType)ini.GetInt("Result", s, (int)FileType.Pdf, 1);
                         int n           = ini.GetInt("Result", s, 0, 2);
-                        RC rc1          = (RC)ini.GetInt("Result", s, 1349676613, 3);
+                        RC rc1          = (RC)ini.GetInt("Result", s, (int)RC.PrintError, 3);
                         int n1          = ini.GetInt("Result", s, 0, 4);
 
                         var item = new StatisticPrnItem()
@@ -347,9 +347,9 @@ namespace TaskProcessor.Communicator
                         // srcListIdx - указывает на соответствующую исходному файлу запись в flist
                         string s        = "F_" + i;
                         string pdfpath  = ini.GetString("Result", s, "");
-                        FileType ftype  = (FileType)ini.GetInt("Result", s, 401, 1);
+                        FileType ftype  = (FileType)ini.GetInt("Result", s, (int)FileType.Pdf, 1);
                         int n           = ini.GetInt("Result", s, 0, 2);
-                        RC rc1        = (RC)ini.GetInt("Result", s, 1349676613, 3);
+                        RC rc1        = (RC)ini.GetInt("Result", s, (int)RC.PrintError, 3);
                         int n1          = ini.GetInt("Result", s, 0, 4);
 
                         var item = new StatisticPrnItem()
