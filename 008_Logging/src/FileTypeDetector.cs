@@ -310,7 +310,7 @@ namespace Logging
         /// </summary>
         public ErrorCode DetectPath(string path, out CommandId format, bool readContent)
         {
-            format = (CommandId)(-1);
+            format = CommandId.Invalid;
             if (StringExtensions.IsNullOrEmpty(path))
             {
                 return ErrorCode.UnsupportedFileType;
@@ -344,7 +344,7 @@ namespace Logging
         /// </summary>
         public ErrorCode DetectByExtension(string extension, out CommandId format)
         {
-            format = (CommandId)(-1);
+            format = CommandId.Invalid;
             if (StringExtensions.IsNullOrEmpty(extension))
             {
                 return ErrorCode.UnsupportedFileType;
@@ -418,7 +418,7 @@ namespace Logging
         }
         public ErrorCode DetectByHeader(byte[] header, out CommandId format)
         {
-            format = (CommandId)(-1);
+            format = CommandId.Invalid;
             if (entries.Count == 0)
             {
                 BuildEntries();
