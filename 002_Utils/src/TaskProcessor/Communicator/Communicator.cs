@@ -942,7 +942,7 @@ namespace TaskProcessor.Communicator {
 				if (RC.Ok == rc) {
 					// -1 is the default when the worker sends no unit, and it is cast directly to
 					// the enum.
-					unit = (Measurement.LengthUnit)ini.GetInt("Result", "Units", -1);
+					unit = (Measurement.LengthUnit)ini.GetInt("Result", "Units", (int)Measurement.LengthUnit.Unknown);
 					int count = ini.GetInt("Result", "PagesCount");
 					for (int n = 0; n < count; n++) {
 						string section = $"PageSize_{n}";

@@ -504,7 +504,7 @@ namespace TaskProcessor.Communicator
                         tpp.AvailablePrintFormats.ContainsKey(ft))
                     {
                         // A missing value reads as -1.
-                        HelperId helperId = (HelperId) subIni.GetInt("Formats", name, -1);
+                        HelperId helperId = (HelperId) subIni.GetInt("Formats", name, (int)HelperId.Unknown);
                         bool enable = subIni.GetBool("Formats", name, true, 1);
                         var helpers = tpp.AvailablePrintFormats[ft];
                         // Same rule as above: store only non-default engines or a disabled
@@ -1251,7 +1251,7 @@ namespace TaskProcessor.Communicator
                 if (entries != null)
                     foreach (var entry in entries)
                     {
-                        HelperId engine = (HelperId) iniData.GetInt("Formats", entry, -1);
+                        HelperId engine = (HelperId) iniData.GetInt("Formats", entry, (int)HelperId.Unknown);
                         rslt += entry.Substring(2).ToUpperInvariant() + "=" + engine;
                         if (entry != entries.Last()) rslt += ", ";
                         if (rslt.Length > 300)

@@ -876,9 +876,9 @@ namespace TaskProcessor.Communicator
 			restoreSubfolders = ini.GetBool(section, "RestoreSubfolders", true);
 			recurseSubfolders = ini.GetBool(section, "RecurseSubfolders", Def_RecurseSubfolders);
 			subfolderExcludeMasks = ini.GetStringList(section, "SubfolderExcludeMasks");
-			convertAttachments = (TreatAttachments)ini.GetInt(section, "ConvertAttachments", 1);
+			convertAttachments = (TreatAttachments)ini.GetInt(section, "ConvertAttachments", (int)TreatAttachments.Separate);
 			grayscale = ini.GetBool(section, "Grayscale");
-			existingFileActions = (ExistingFileMode)ini.GetInt(section, "ExistingFileActions", 0);
+			existingFileActions = (ExistingFileMode)ini.GetInt(section, "ExistingFileActions", (int)ExistingFileMode.CreateNewFile);
 
 			// A missing list stays null rather than empty. ConvertFile and SaveConvertSetting both
 			// accept null here.
@@ -1145,7 +1145,7 @@ namespace TaskProcessor.Communicator
 			removeBlankPages = ini.GetBool(section, "RemoveBlankPages");
 
 			// An unset corrupt-file action reads as 1.
-			corruptFileAction = (CorruptFileAction)ini.GetInt(section, "CorruptFileAction", 1);
+			corruptFileAction = (CorruptFileAction)ini.GetInt(section, "CorruptFileAction", (int)CorruptFileAction.TryToProcess);
 
 			srcPwd = ini.GetPackedStringList(section, "SrcPwd");
 
@@ -1153,8 +1153,8 @@ namespace TaskProcessor.Communicator
 			// mask stays null.
 			extractIncludeMask = ini.GetStringList(section, "ExtractIncludeMask", new List<string>() { "*.*" });
 			extractExcludeMask = ini.GetStringList(section, "ExtractExcludeMask");
-			sortAttachments = (SortAttachments)ini.GetInt(section, "SortAttachments", 1);
-			unknownAttachmentAction = (UnknownAttachmentAction)ini.GetInt(section, "UnknownAttachmentAction", 0);
+			sortAttachments = (SortAttachments)ini.GetInt(section, "SortAttachments", (int)SortAttachments.Name);
+			unknownAttachmentAction = (UnknownAttachmentAction)ini.GetInt(section, "UnknownAttachmentAction", (int)UnknownAttachmentAction.Ignore);
 			placeholderPath = ini.GetString(section, "PlaceholderPath", "Filename");
 
 			killHangingProcesses = ini.GetBool(section, "KillHangingProcesses", true);
@@ -1198,21 +1198,21 @@ namespace TaskProcessor.Communicator
 		{
 			cad_worksheetName = ini.GetString("CADLib", "WorksheetName", "*all*");
 			cad_splitWorksheets = ini.GetBool("CADLib", "SplitWorksheets", false);
-			cad_printModelView = (CadPrintModelView)ini.GetInt("CADLib", "PrintModelView", 1);
+			cad_printModelView = (CadPrintModelView)ini.GetInt("CADLib", "PrintModelView", (int)CadPrintModelView.Print);
 			cad_skipLayersWithoutPlotEnabledFlag = ini.GetBool("CADLib", "SkipLayersWithoutPlotEnabledFlag", false);
 			cad_fontsToBold = ini.GetBool("CADLib", "FontsToBold", false);
 			cad_tryUseSHXFonts = ini.GetBool("CADLib", "TryUseSHXFonts", true);
 			cad_SHXFontFolders = ini.GetStringList("CADLib", "SHXFontFolders");
 			cad_paperSizeLimit = PageSize.FromIni(ini, "CADLib", "PaperSizeLimit", "A3");
 			cad_defaultLineWeight = ini.GetInt("CADLib", "DefaultLineWeight", -1);
-			cad_displayLineWeight = (CadDisplayLineWeight)ini.GetInt("CADLib", "DisplayLineWeight", -1);
+			cad_displayLineWeight = (CadDisplayLineWeight)ini.GetInt("CADLib", "DisplayLineWeight", (int)CadDisplayLineWeight.AsInDocument);
 			// Margins are read with "Page" as the prefix. The panel writes an entry named
 			// "PageMargins", which is the same name only if Tp_Margins appends "Margins".
 			cad_PageMargins.Get(ini, "CADLib", "Page", 0M, 0M, 0M, 0M);
 
 			doc_updateFields = ini.GetBool("WORD", "UpdateFields", false);
-			doc_markupMode = (DOCMarkupMode)ini.GetInt("WORD", "MarkupMode", -1);
-			doc_exportCreateBookmarks = (DOCExportCreateBookmarks)ini.GetInt("WORD", "ExportCreateBookmarks", 2);
+			doc_markupMode = (DOCMarkupMode)ini.GetInt("WORD", "MarkupMode", (int)DOCMarkupMode.AsIs);
+			doc_exportCreateBookmarks = (DOCExportCreateBookmarks)ini.GetInt("WORD", "ExportCreateBookmarks", (int)DOCExportCreateBookmarks.ExportCreateWordBookmarks);
 			doc_hideRevisions = ini.GetBool("WORD", "HideRevisions", false);
 			doc_skipComments = ini.GetBool("WORD", "SkipComments", false);
 			doc_enableMacros = ini.GetBool("WORD", "EnableMacros", false);
@@ -1223,17 +1223,17 @@ namespace TaskProcessor.Communicator
 			excel_worksheetNames = ini.GetStringList("EXCEL", "WorksheetNames", new List<string> { "*all*" });
 			excel_splitWorksheets = ini.GetBool("EXCEL", "SplitWorksheets", false);
 			excel_hideMainWnd = ini.GetBool("EXCEL", "HideMainWnd", true);
-			excel_exportScaleMode = (ScaleMode)ini.GetInt("EXCEL", "ExportScaleMode", 2);
+			excel_exportScaleMode = (ScaleMode)ini.GetInt("EXCEL", "ExportScaleMode", (int)ScaleMode.AsIs);
 			excel_exportZoomPercent = ini.GetInt("EXCEL", "ExportZoomPercent", 100);
 			excel_PrintHeadings = ini.GetBool("EXCEL", "PrintHeadings", false);
-			excel_PrintComments = (XlsPrintCommentsLocation)ini.GetInt("EXCEL", "PrintComments", 1);
-			excel_ExportPageOrientation = (PageOrientation)ini.GetInt("EXCEL", "ExportPageOrientation", 3);
+			excel_PrintComments = (XlsPrintCommentsLocation)ini.GetInt("EXCEL", "PrintComments", (int)XlsPrintCommentsLocation.PrintSheetEnd);
+			excel_ExportPageOrientation = (PageOrientation)ini.GetInt("EXCEL", "ExportPageOrientation", (int)PageOrientation.AsInDocument);
 			excel_GridLines = ini.GetBool("EXCEL", "GridLines", false);
 
 			csv_Separator = ini.GetString("CSV", "Separator", ";");
 			csv_AutoFitColumns = ini.GetBool("CSV", "AutoFitColumns", true);
 
-			ppt_PrintOutputType = (PptPrintOutputType)ini.GetInt("PPT", "PrintOutputType", 1);
+			ppt_PrintOutputType = (PptPrintOutputType)ini.GetInt("PPT", "PrintOutputType", (int)PptPrintOutputType.ppPrintOutputSlides);
 
 			msg_PageMargins.Get(ini, "MSG", "Page", 20M, 20M, 20M, 20M);
 			msg_keepHeader = ini.GetBool("MSG", "KeepHeader", true);
@@ -1269,11 +1269,11 @@ namespace TaskProcessor.Communicator
 			html_CodePage = ini.GetInt("Format.HTML", "CodePage", -1);
 			html_PageMargins.Get(ini, "Format.HTML", "Page", 0M, 0M, 0M, 0M);
 			html_ZoomLevel = ini.GetDecimal("Format.HTML", "ZoomLevel", 0M);
-			html_AutoFitX = (HtmlToPdfAutoFitMode)ini.GetInt("Format.HTML", "AutoFitX", 1);
-			html_AutoFitY = (HtmlToPdfAutoFitMode)ini.GetInt("Format.HTML", "AutoFitY", 0);
+			html_AutoFitX = (HtmlToPdfAutoFitMode)ini.GetInt("Format.HTML", "AutoFitX", (int)HtmlToPdfAutoFitMode.ShrinkToFit);
+			html_AutoFitY = (HtmlToPdfAutoFitMode)ini.GetInt("Format.HTML", "AutoFitY", (int)HtmlToPdfAutoFitMode.None);
 			html_AllowProprietaryMediaFormats = ini.GetBool("Format.HTML", "AllowProprietaryMediaFormats", true);
 
-			imageRaster_colorProfileAction = (ColorProfileAction)ini.GetInt("ImageRaster", "ColorProfileAction", 1);
+			imageRaster_colorProfileAction = (ColorProfileAction)ini.GetInt("ImageRaster", "ColorProfileAction", (int)ColorProfileAction.ApplyEmbeddedProfile);
 			imageRaster_IccProfilePath = ini.GetString("ImageRaster", "IccProfilePath", "");
 
 			passedFilesAction.Get(ini, "PassedFilesAction");

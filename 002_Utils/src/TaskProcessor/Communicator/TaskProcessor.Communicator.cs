@@ -470,8 +470,8 @@ namespace TaskProcessor.Communicator
             // The defaults 5 and 1 are raw enum numbers. They are not tied to the field
             // initializers Point_72i and DEFAULT_CHARSET, so they must be kept in step with those
             // initializers by hand.
-            sizeUnit      = (Measurement.LengthUnit)ini.GetInt(section, fontEntryName, 5, 6);
-            charSet       =   (CharacterSet)ini.GetInt(section, fontEntryName, 1, 7);
+            sizeUnit      = (Measurement.LengthUnit)ini.GetInt(section, fontEntryName, (int)Measurement.LengthUnit.Point72, 6);
+            charSet       =   (CharacterSet)ini.GetInt(section, fontEntryName, (int)CharacterSet.DEFAULT_CHARSET, 7);
         }
 
         public void Set(IniFile ini, string section, string entryNamePrefix)

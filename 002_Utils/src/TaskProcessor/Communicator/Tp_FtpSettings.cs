@@ -46,7 +46,7 @@ namespace TaskProcessor.Communicator
 			userName = ini.GetString(section, entryNamePrefix + "UserName", "");
 			password = ini.GetPackedString(section, entryNamePrefix + "Password", "");
 			type = (ServerType)ini.GetInt(section, entryNamePrefix + "Type", (int)ServerType.FTP);
-			authentication = (SFTPAuthentication)ini.GetInt(section, entryNamePrefix + "Authentication", 0);
+			authentication = (SFTPAuthentication)ini.GetInt(section, entryNamePrefix + "Authentication", (int)SFTPAuthentication.UserName_and_password);
 			keyFile = ini.GetString(section, entryNamePrefix + "KeyFile", "");
 			keyFilePassword = ini.GetPackedString(section, entryNamePrefix + "KeyFilePassword", "");
 			sslMode = (SslMode)ini.GetInt(section, entryNamePrefix + "SslMode", (int)SslMode.None);
@@ -58,7 +58,7 @@ namespace TaskProcessor.Communicator
 			keepOriginalSubfolders = ini.GetBool(section, entryNamePrefix + "KeepOriginalSubfolders", true);
 			includeMasks = ini.GetStringList(section, entryNamePrefix + "IncludeMask");
 			excludeMasks = ini.GetStringList(section, entryNamePrefix + "ExcludeMask");
-			existingFileMode = (ExistingFileMode)ini.GetInt(section, entryNamePrefix + "ExistingFileActions", 0);
+			existingFileMode = (ExistingFileMode)ini.GetInt(section, entryNamePrefix + "ExistingFileActions", (int)ExistingFileMode.CreateNewFile);
 		}
 
 		public override void Set(IniFile ini, string section, string entryNamePrefix = "")

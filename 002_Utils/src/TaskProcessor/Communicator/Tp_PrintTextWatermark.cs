@@ -50,8 +50,8 @@ namespace TaskProcessor.Communicator {
 			font.Get(ini, section, entryNamePrefix);
 			backgroundColor = ini.GetUInt(section, entryNamePrefix+"BackgroundColor", 0);
 			rotationAngle = ini.GetInt(section, entryNamePrefix+"RotationAngle", 0);
-			horPos = (Utils.Position)ini.GetInt(section, entryNamePrefix+"HorPos", 1);
-			verPos = (Utils.Position)ini.GetInt(section, entryNamePrefix+"VerPos", 1);
+			horPos = (Utils.Position)ini.GetInt(section, entryNamePrefix+"HorPos", (int)Utils.Position.super);
+			verPos = (Utils.Position)ini.GetInt(section, entryNamePrefix+"VerPos", (int)Utils.Position.super);
 			horOffset = ini.GetInt(section, entryNamePrefix+"HorOffset", 0);
 			verOffset = ini.GetInt(section, entryNamePrefix+"VerOffset", 0);
 			ignoreHardMarginsOnPage = ini.GetBool(section, entryNamePrefix + "IgnoreHardMarginsOnPage", false);
