@@ -1009,7 +1009,7 @@ namespace DocuFreezer.Expressions
                     // and after converting this item.
                     if ((ERetcode)m_Reader.GetPart(task.producer, task.m_Param, task.interpreter, path) == ERetcode.Ok)
                     {
-                        new AlgoValueDic("View error details") {Owner = this}.CalcSingleton(path);
+                        new LogViewerDialog("View error details") {Owner = this}.ShowLogPart(path);
                     }
                 }
             }
@@ -1022,7 +1022,7 @@ namespace DocuFreezer.Expressions
 
         private void CalculateService(object sender, ExecutedRoutedEventArgs e)
         {
-            new AlgoValueDic("View log") {Owner = this}.RestartSingleton(((FileLogger) m_Reader).FilePath);
+            new LogViewerDialog("View log") {Owner = this}.ShowLog(((FileLogger) m_Reader).FilePath);
         }
 
         #endregion

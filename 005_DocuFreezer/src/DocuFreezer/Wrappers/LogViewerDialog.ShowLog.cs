@@ -5,19 +5,19 @@ using Logging;
 namespace DocuFreezer.Wrappers
 {
     /// <summary>
-    /// The log viewer under the names Status calls it by (AlgoValueDic): it shows an XML log file,
+    /// The log viewer: it shows an XML log file,
     /// or the part of the log that belongs to one list item, as a tree.
     /// </summary>
-    public partial class ThreadWrapper
+    public partial class LogViewerDialog
     {
         /// <summary>Shows the log part of one item (the error details); the file may be deleted afterwards.</summary>
-        public bool? CalcSingleton(string logPartPath)
+        public bool? ShowLogPart(string logPartPath)
         {
             return ShowLogFile(logPartPath);
         }
 
         /// <summary>Shows the program's log file, which the program keeps open for writing.</summary>
-        public bool? RestartSingleton(string logPath)
+        public bool? ShowLog(string logPath)
         {
             return ShowLogFile(logPath);
         }

@@ -5,37 +5,37 @@ using System.Windows;
 
 namespace DocuFreezer.Wrappers
 {
-    public partial class ThreadWrapper : Window
+    public partial class LogViewerDialog : Window
     {
-        private bool _PredicateWrapper;
+        private bool okClicked;
         /// <summary>
-        /// Static, so once any log window has initialized its source, FlushUtils displays in every
+        /// Static, so once any log window has initialized its source, DisplayText displays in every
         /// later instance too.
         /// </summary>
-        private static bool m_TemplateWrapper = false;
+        private static bool sourceInitialized = false;
 
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-        static ThreadWrapper()
+        static LogViewerDialog()
         {
             DocuFreezer.Containers.CandidateParser.InitMock();
             DocuFreezer.Containers.CandidateParser.MapMock();
             DocuFreezer.Instances.WorkerListenerInstance.AssetCode();
         }
 
-        public ThreadWrapper(string init)
+        public LogViewerDialog(string title)
         {
             InitializeComponent();
         }
 
-        public bool? FlushUtils(string info)
+        public bool? DisplayText(string text)
         {
             // The text is stored even when nothing is displayed.
-            LogViewer.LogText = info;
+            LogViewer.LogText = text;
 
             // Returns null without displaying until a window has been initialized, or when the
             // text is empty.
-            if (!m_TemplateWrapper ||
-                info == "")
+            if (!sourceInitialized ||
+                text == "")
             {
                 return null;
             }
@@ -43,31 +43,29 @@ namespace DocuFreezer.Wrappers
             return LogViewer.Display(true);
         }
 
-        public void SetUtils(string item)
+        public void SetText(string text)
         {
-            LogViewer.LogText = item;
+            LogViewer.LogText = text;
         }
 
-        private void StopUtils(object task, RoutedEventArgs caller)
+        private void Ok_btn_Click(object sender, RoutedEventArgs e)
         {
             // Only sets the flag; the window is not closed here.
-            _PredicateWrapper = true;
+            okClicked = true;
         }
 
-        private void CheckUtils(object last, System.EventArgs visitor)
+        private void Window_SourceInitialized(object sender, System.EventArgs e)
         {
             // Registration runs at SourceInitialized, before Loaded fills the text from the shared
             // Server.
             Instances.WorkerListenerInstance.RegisterLogViewer(this);
 
-            m_TemplateWrapper = true;
+            sourceInitialized = true;
         }
 
-        private void QueryUtils(object v, RoutedEventArgs vis)
+        private void Window_Loaded(object sender, RoutedEventArgs e)
         {
-            Server serverWrapper;
-            serverWrapper = WorkerListenerInstance.GetInstance();
-            this.LogViewer.LogText = serverWrapper.m_TemplateWrapper;
+            this.LogViewer.LogText = WorkerListenerInstance.GetInstance().m_TemplateWrapper;
         }
     }
 
