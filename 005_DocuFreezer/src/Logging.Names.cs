@@ -21,7 +21,6 @@ global using Printer = DocuFreezer.Writers.EventIssuer;
 // The dialogs Status calls by their v4 names, each the one window that holds the job.
 global using SetterValueDic = DocuFreezer.Dictionaries.FileNotFoundDialog;
 global using ParamVisitor = DocuFreezer.Visitors.FilePasswordProtectedDialog;
-global using PageMapPage = DocuFreezer.Stubs.InterpreterWrapper;
 global using MethodService = DocuFreezer.Structs.EditIniFileDialog;
 global using MethodContainerList = DocuFreezer.Lists.AboutDialog;
 global using Observer = DocuFreezer.Shared.ActivationWizard_StartPage;

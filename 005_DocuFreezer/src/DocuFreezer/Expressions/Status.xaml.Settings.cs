@@ -949,13 +949,13 @@ namespace DocuFreezer.Expressions
             }
             else if (_Connection)
             {
-                removeConverted = new PageMapPage
+                removeConverted = new Stubs.ConvertedInfoDialog
                 {
                     Owner = this,
-                    watcherService = okFileCount,
-                    _TokenService = (DateTime.Now - tokenTs)
+                    convertedCount = okFileCount,
+                    elapsedTime = (DateTime.Now - tokenTs)
                 }
-                    .CallSingleton() ??
+                    .ShowSummary() ??
                          false;
             }
 

@@ -8,29 +8,29 @@ using Utils;
 
 namespace DocuFreezer.Stubs
 {
-    public partial class InterpreterWrapper : Window
+    public partial class ConvertedInfoDialog : Window
     {
-        private Polices.Server m_IteratorWrapper;
-        public int _AttributeWrapper;
-        public TimeSpan observerWrapper;
-        private bool singletonWrapper;
+        private Polices.Server server;
+        public int converted;
+        public TimeSpan elapsed;
+        private bool shownDetached;
 
-        static InterpreterWrapper()
+        static ConvertedInfoDialog()
         {
             DocuFreezer.Containers.CandidateParser.InitMock();
         }
 
-        public InterpreterWrapper()
+        public ConvertedInfoDialog()
         {
             // Takes the shared Server from WorkerListenerInstance, so the notice reads the same
             // result fields as other windows.
-            m_IteratorWrapper = WorkerListenerInstance.GetInstance();
+            server = WorkerListenerInstance.GetInstance();
             InitializeComponent();
         }
 
-        private void ResetUtils(object setup, RoutedEventArgs connection)
+        private void Window_Loaded(object sender, RoutedEventArgs e)
         {
-            _AttributeWrapper = 1;
+            converted = 1;
             // The shared "123" marker is switched to "234" once, so only the first notice loaded
             // after startup sees it.
             if (Polices.Server.m_TestsWrapper == "123")
@@ -41,64 +41,64 @@ namespace DocuFreezer.Stubs
         }
 
         /// <summary>
-        /// Always returns true and always copies m_TemplateWrapper to the clipboard; if EffectUtils
+        /// Always returns true and always copies m_TemplateWrapper to the clipboard; if ShowNotice
         /// throws, the exception details overwrite it first.
         /// </summary>
-        public bool? DisableUtils()
+        public bool? ShowAndCopyText()
         {
             ResItem item;
             item = new ResItem(null);
-            item.Text = m_IteratorWrapper.m_ScriptWrapper;
+            item.Text = server.m_ScriptWrapper;
             item.Child = RemoveConvertedItems_cbx;
 
             try
             {
-                EffectUtils(item);
+                ShowNotice(item);
             }
-            catch (Exception rapid)
+            catch (Exception ex)
             {
                 // Type, message, stack trace and inner exception are joined with "; " and a line
                 // break for pasting.
-                m_IteratorWrapper.m_TemplateWrapper = rapid.GetType().Name + "; " + Environment.NewLine +
-                                                      rapid.Message + "; " + Environment.NewLine +
-                                                      rapid.StackTrace + "; " + Environment.NewLine +
-                                                      rapid.InnerException;
+                server.m_TemplateWrapper = ex.GetType().Name + "; " + Environment.NewLine +
+                                                      ex.Message + "; " + Environment.NewLine +
+                                                      ex.StackTrace + "; " + Environment.NewLine +
+                                                      ex.InnerException;
             }
 
-            System.Windows.Clipboard.SetText(m_IteratorWrapper.m_TemplateWrapper);
+            System.Windows.Clipboard.SetText(server.m_TemplateWrapper);
             return true;
         }
 
-        private void TestUtils(object task, RoutedEventArgs pred)
+        private void OpenContainingFolder_btn_Click(object sender, RoutedEventArgs e)
         {
             // An empty path or "0" means there is no output folder, so Process.Start is skipped.
-            if (m_IteratorWrapper.m_ScriptWrapper == "" || m_IteratorWrapper.m_ScriptWrapper == "0")
+            if (server.m_ScriptWrapper == "" || server.m_ScriptWrapper == "0")
             {
                 return;
             }
 
-            System.Diagnostics.Process.Start(m_IteratorWrapper.m_ScriptWrapper);
+            System.Diagnostics.Process.Start(server.m_ScriptWrapper);
         }
 
-        private void WriteUtils(object sender, RoutedEventArgs token)
+        private void BringToFront(object sender, RoutedEventArgs e)
         {
-            DropShadowEffect bResult;
+            DropShadowEffect glow;
             // The window is brought forward only when both counters are zero.
-            if (m_IteratorWrapper.m_CounterWrapper_Error != 0 || m_IteratorWrapper.m_RunnerWrapper != 0)
+            if (server.m_CounterWrapper_Error != 0 || server.m_RunnerWrapper != 0)
             {
                 return;
             }
 
             // The first branch shows the window restored with an orange glow and Owner cleared,
-            // and marks it with singletonWrapper.
+            // and marks it with shownDetached.
             if (!WorkerListenerInstance.ContainerCode())
             {
-                bResult = new DropShadowEffect();
-                bResult.Color = Colors.DarkOrange;
-                bResult.ShadowDepth = 0;
-                bResult.BlurRadius = 30;
-                this.Effect = bResult;
-                this.singletonWrapper = true;
+                glow = new DropShadowEffect();
+                glow.Color = Colors.DarkOrange;
+                glow.ShadowDepth = 0;
+                glow.BlurRadius = 30;
+                this.Effect = glow;
+                this.shownDetached = true;
                 this.WindowState = WindowState.Normal;
                 this.Topmost = !WorkerListenerInstance.ContainerCode();
                 CandidateParser.ManageMock();
@@ -110,14 +110,14 @@ namespace DocuFreezer.Stubs
 
             // On the next pass the flag is cleared and the window is shown minimized, still
             // detached from any owner.
-            if (this.singletonWrapper)
+            if (this.shownDetached)
             {
-                bResult = new DropShadowEffect();
-                bResult.Color = Colors.DarkOrange;
-                bResult.ShadowDepth = 0;
-                bResult.BlurRadius = 30;
-                this.Effect = bResult;
-                this.singletonWrapper = false;
+                glow = new DropShadowEffect();
+                glow.Color = Colors.DarkOrange;
+                glow.ShadowDepth = 0;
+                glow.BlurRadius = 30;
+                this.Effect = glow;
+                this.shownDetached = false;
                 this.WindowState = WindowState.Minimized;
                 this.Topmost = !WorkerListenerInstance.ContainerCode();
                 ShadowInstance.GetInstance().ConfigCode(this);
