@@ -28,7 +28,7 @@ namespace DocuFreezer.Expressions
 
             internal void VisitMerchant()
             {
-                new Stubs.GetterIssuer(resolverComparator) {Owner = m_PublisherComparator}.ShowDialog();
+                new Stubs.LoadReportDialog(resolverComparator) {Owner = m_PublisherComparator}.ShowDialog();
             }
             
             /// <summary>

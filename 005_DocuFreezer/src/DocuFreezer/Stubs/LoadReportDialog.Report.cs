@@ -6,12 +6,12 @@ using Utils.Localization;
 namespace DocuFreezer.Stubs
 {
     /// <summary>
-    /// The report after loading files (Status's Pages.VisitorService): how many files were tried
+    /// The report after loading files: how many files were tried
     /// and added, and which were not added and why.
     /// </summary>
-    public partial class GetterIssuer
+    public partial class LoadReportDialog
     {
-        public GetterIssuer(Status.StatusComparator counters) : this()
+        public LoadReportDialog(Status.StatusComparator counters) : this()
         {
             counters.CountMerchant();
             var text = new StringBuilder();
@@ -34,8 +34,8 @@ namespace DocuFreezer.Stubs
                     .Append(string.Join("\n", counters.exceptionComparator.Select(x => x.Item1 + ": " + x.Item2))).Append('\n');
             if (counters._AdapterComparator)
                 text.Append('\n').Append(T._("Please update the OCR engine to convert these files.")).Append('\n');
-            _IndexerIssuer = text.ToString();
-            Text_txt.Text = _IndexerIssuer;
+            reportText = text.ToString();
+            Text_txt.Text = reportText;
         }
     }
 }

@@ -5,10 +5,10 @@ using System.Models;
 
 namespace DocuFreezer.Stubs
 {
-    public partial class GetterIssuer
+    public partial class LoadReportDialog
     {
         object _AnnotationIssuer;
-        private string _IndexerIssuer = "";
+        private string reportText = "";
         private bool _PrinterIssuer = false;
         private bool m_SystemIssuer;
 
@@ -39,26 +39,26 @@ namespace DocuFreezer.Stubs
         }
 
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-        public GetterIssuer()
+        public LoadReportDialog()
         {
-            // InitializeComponent creates Text_txt, so SetupRecord depends on the constructor
+            // InitializeComponent creates Text_txt, so ShowReport depends on the constructor
             // having run before it sets the text.
             this.InitializeComponent();
         }
 
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-        private void FlushRecord(object config, System.Windows.RoutedEventArgs caller)
+        private void OkButton_Click(object sender, System.Windows.RoutedEventArgs e)
         {
         }
 
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-        public System.Nullable<bool> SetupRecord()
+        public System.Nullable<bool> ShowReport()
         {
             // A message that is null, empty or only whitespace is never shown; the window opens
             // only when there is real text to display.
-            if (String.IsNullOrWhiteSpace(_IndexerIssuer) == false)
+            if (String.IsNullOrWhiteSpace(reportText) == false)
             {
-                Text_txt.Text = _IndexerIssuer;
+                Text_txt.Text = reportText;
                 // ShowDialog blocks until the window closes and returns its DialogResult, so the
                 // caller can get true, false or null.
                 return ShowDialog();
@@ -73,18 +73,18 @@ namespace DocuFreezer.Stubs
         }
 
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-        private void NewRecord(object def, RoutedEventArgs col)
+        private void CloseButton_Click(object sender, RoutedEventArgs e)
         {
         }
 
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-        private void SearchRecord(object key, RoutedEventArgs ord)
+        private void MoreInformation_MouseLeftButtonDown(object sender, RoutedEventArgs e)
         {
         }
 
-        static GetterIssuer()
+        static LoadReportDialog()
         {
-            // Runs once per type, before the first GetterIssuer is created.
+            // Runs once per type, before the first LoadReportDialog is created.
             AdapterInfoModel.RunMapper();
         }
     }
