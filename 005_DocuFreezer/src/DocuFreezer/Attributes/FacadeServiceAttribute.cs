@@ -81,7 +81,7 @@ namespace DocuFreezer.Attributes
             singletonService.readerService = GetString( "Interface", "Language", "en", 0);
             _ProccesorService.m_Reponse = GetString( "Interface", "DownloadsFolder", @"%USERPROFILE%\Downloads\%APPNAME%", 0);
             _ProccesorService._Rule = GetBool( "Interface", "CheckForUpdates", true, 0);
-            _ProccesorService.m_Definition = (Shared.Tokenizer.SPFILEMODE) GetInt( "Interface", "OverwriteCombinedFileDialogResult", (int) Shared.Tokenizer.SPFILEMODE.Ask, 0);
+            _ProccesorService.m_Definition = (Shared.OverwriteCombinedFileDialog.SPFILEMODE) GetInt( "Interface", "OverwriteCombinedFileDialogResult", (int) Shared.OverwriteCombinedFileDialog.SPFILEMODE.Ask, 0);
 
             // SKIP FILES MASK
             string maskSkipFiles = "~$*.*\n*.db\ndesktop.ini";
@@ -260,12 +260,12 @@ namespace DocuFreezer.Attributes
 
             // Reads the current value from this object, not from the given INI, unlike the items
             // around it.
-            items.AddListBox(c, "Interface", "OverwriteCombinedFileDialogResult", T._("If combined file already exists"), GetInt("Interface", "OverwriteCombinedFileDialogResult", (int) Shared.Tokenizer.SPFILEMODE.Ask, 0), (int) Shared.Tokenizer.SPFILEMODE.Ask,
+            items.AddListBox(c, "Interface", "OverwriteCombinedFileDialogResult", T._("If combined file already exists"), GetInt("Interface", "OverwriteCombinedFileDialogResult", (int) Shared.OverwriteCombinedFileDialog.SPFILEMODE.Ask, 0), (int) Shared.OverwriteCombinedFileDialog.SPFILEMODE.Ask,
                 new List<Tuple<string, int>>() {
-                    new Tuple<string, int>("Append to existing file", (int) Shared.Tokenizer.SPFILEMODE.Add),
-                    new Tuple<string, int>("Create new file", (int) Shared.Tokenizer.SPFILEMODE.New),
-                    new Tuple<string, int>("Overwrite", (int) Shared.Tokenizer.SPFILEMODE.Overrider),
-                    new Tuple<string, int>("Show appropriate dialog", (int) Shared.Tokenizer.SPFILEMODE.Ask)
+                    new Tuple<string, int>("Append to existing file", (int) Shared.OverwriteCombinedFileDialog.SPFILEMODE.Add),
+                    new Tuple<string, int>("Create new file", (int) Shared.OverwriteCombinedFileDialog.SPFILEMODE.New),
+                    new Tuple<string, int>("Overwrite", (int) Shared.OverwriteCombinedFileDialog.SPFILEMODE.Overrider),
+                    new Tuple<string, int>("Show appropriate dialog", (int) Shared.OverwriteCombinedFileDialog.SPFILEMODE.Ask)
                 });
 
             c = T._("On program start");

@@ -570,14 +570,14 @@ namespace DocuFreezer.Expressions
 
                 if (LongFile.Exists(filePath))
                 {
-                    Tokenizer.SPFILEMODE mode = m_Definition;
-                    if (mode == Tokenizer.SPFILEMODE.Close)
+                    OverwriteCombinedFileDialog.SPFILEMODE mode = m_Definition;
+                    if (mode == OverwriteCombinedFileDialog.SPFILEMODE.Close)
                     {
-                        var fileToCombine = new Tokenizer {Owner = this};
-                        fileToCombine.SetProccesor(filePath);
-                        fileToCombine.CancelProccesor();
+                        var fileToCombine = new OverwriteCombinedFileDialog {Owner = this};
+                        fileToCombine.FileName = filePath;
+                        fileToCombine.Execute();
 
-                        mode = fileToCombine.DefineProccesor();
+                        mode = fileToCombine.Mode;
 
                         if (fileToCombine.RememberChoice_cbx.IsChecked ?? false)
                             m_Definition = mode;
@@ -586,7 +586,7 @@ namespace DocuFreezer.Expressions
 
                     switch (mode)
                     {
-                        case Tokenizer.SPFILEMODE.Create: // RENAME or CREATE
+                        case OverwriteCombinedFileDialog.SPFILEMODE.Create: // RENAME or CREATE
                             string result = LongPath.GetFileName(Func.MakeFilenameUnique(filePath));
                             if ((int)parser == (int)FileType.Pdf)
                             {
@@ -599,11 +599,11 @@ namespace DocuFreezer.Expressions
                             info = true;
                             break;
 
-                        case Tokenizer.SPFILEMODE.Open: // BUILD IN CASE OF APPEND
+                        case OverwriteCombinedFileDialog.SPFILEMODE.Open: // BUILD IN CASE OF APPEND
                             Func.DeleteFile(filePath);
                             break;
 
-                        case Tokenizer.SPFILEMODE.Overwrite:
+                        case OverwriteCombinedFileDialog.SPFILEMODE.Overwrite:
                             break;
 
                         default: // Cancelled

@@ -86,7 +86,7 @@ namespace DocuFreezer.Expressions
         /// Remembered answer when a combined output file already exists. Close means ask every
         /// time.
         /// </summary>
-        internal Tokenizer.SPFILEMODE m_Definition = Tokenizer.SPFILEMODE.Close;
+        internal OverwriteCombinedFileDialog.SPFILEMODE m_Definition = OverwriteCombinedFileDialog.SPFILEMODE.Close;
 
         /// <summary>
         /// Files handed to the post-convert action. _Token names that action and is empty when

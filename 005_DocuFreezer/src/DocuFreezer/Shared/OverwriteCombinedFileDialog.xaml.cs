@@ -10,7 +10,7 @@ namespace DocuFreezer.Shared
 	/// <summary>
     /// Interaction logic for OverwriteCombinedFileDialog.xaml
 	/// </summary>
-    public partial class Tokenizer : Window
+    public partial class OverwriteCombinedFileDialog : Window
     {
         #region Internal types
         /// <summary>
@@ -53,7 +53,7 @@ namespace DocuFreezer.Shared
         }
 		#endregion
 
-        public Tokenizer()
+        public OverwriteCombinedFileDialog()
         {
             (Application.Current as App).SetWindowStyle(this, WindowChrome_Style.WindowKind.Dialog);
 
