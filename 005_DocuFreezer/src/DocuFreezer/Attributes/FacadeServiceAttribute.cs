@@ -262,9 +262,9 @@ namespace DocuFreezer.Attributes
             // around it.
             items.AddListBox(c, "Interface", "OverwriteCombinedFileDialogResult", T._("If combined file already exists"), GetInt("Interface", "OverwriteCombinedFileDialogResult", (int) Shared.OverwriteCombinedFileDialog.SPFILEMODE.Ask, 0), (int) Shared.OverwriteCombinedFileDialog.SPFILEMODE.Ask,
                 new List<Tuple<string, int>>() {
-                    new Tuple<string, int>("Append to existing file", (int) Shared.OverwriteCombinedFileDialog.SPFILEMODE.Add),
-                    new Tuple<string, int>("Create new file", (int) Shared.OverwriteCombinedFileDialog.SPFILEMODE.New),
-                    new Tuple<string, int>("Overwrite", (int) Shared.OverwriteCombinedFileDialog.SPFILEMODE.Overrider),
+                    new Tuple<string, int>("Append to existing file", (int) Shared.OverwriteCombinedFileDialog.SPFILEMODE.SPFM_NAME_AS_IS),
+                    new Tuple<string, int>("Create new file", (int) Shared.OverwriteCombinedFileDialog.SPFILEMODE.SPFM_RENAME),
+                    new Tuple<string, int>("Overwrite", (int) Shared.OverwriteCombinedFileDialog.SPFILEMODE.SPFM_OVERWRITE),
                     new Tuple<string, int>("Show appropriate dialog", (int) Shared.OverwriteCombinedFileDialog.SPFILEMODE.Ask)
                 });
 

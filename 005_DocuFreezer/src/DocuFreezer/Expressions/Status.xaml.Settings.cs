@@ -586,7 +586,7 @@ namespace DocuFreezer.Expressions
 
                     switch (mode)
                     {
-                        case OverwriteCombinedFileDialog.SPFILEMODE.Create: // RENAME or CREATE
+                        case OverwriteCombinedFileDialog.SPFILEMODE.SPFM_RENAME: // RENAME or CREATE
                             string result = LongPath.GetFileName(Func.MakeFilenameUnique(filePath));
                             if ((int)parser == (int)FileType.Pdf)
                             {
@@ -599,11 +599,11 @@ namespace DocuFreezer.Expressions
                             info = true;
                             break;
 
-                        case OverwriteCombinedFileDialog.SPFILEMODE.Open: // BUILD IN CASE OF APPEND
+                        case OverwriteCombinedFileDialog.SPFILEMODE.SPFM_OVERWRITE: // BUILD IN CASE OF APPEND
                             Func.DeleteFile(filePath);
                             break;
 
-                        case OverwriteCombinedFileDialog.SPFILEMODE.Overwrite:
+                        case OverwriteCombinedFileDialog.SPFILEMODE.SPFM_NAME_AS_IS:
                             break;
 
                         default: // Cancelled

@@ -23,16 +23,8 @@ namespace DocuFreezer.Shared
             SPFM_RENAME,
             SPFM_OVERWRITE,
             Close,
-            // The names Status and the settings use: Overwrite and Add keep the file (the new
-            // pages are appended), Create and New take a new name, Open and Overrider delete it
-            // first, Ask asks each time.
-            Overwrite = SPFM_NAME_AS_IS,
-            Create = SPFM_RENAME,
-            Open = SPFM_OVERWRITE,
+            // The setting's value for asking each time.
             Ask = Close,
-            Add = SPFM_NAME_AS_IS,
-            New = SPFM_RENAME,
-            Overrider = SPFM_OVERWRITE,
         }
         #endregion
 
