@@ -1,6 +1,6 @@
 // DocuFreezer's names for classes that stand elsewhere under other names: the Logging library's
 // (008, the same names FCUtils gives them in 002_Utils/src/Utils/Logging.Names.cs), FCUtils'
-// result codes, and the dialogs and interfaces that Status calls by their v4 names.
+// result codes, and the interface of the activation wizard's pages.
 global using IniFile = Logging.IniFile;
 global using XmlLogger = Logging.XmlLogWriter;
 global using IXLogger = Logging.ReportWriter;
@@ -18,10 +18,4 @@ global using static Logging.NumericHelpers;
 global using ERetcode = Utils.RC;
 // The wizard-page interface (ShowAsWizardPage) of the activation pages.
 global using Printer = DocuFreezer.Writers.EventIssuer;
-// The dialogs Status calls by their v4 names, each the one window that holds the job.
-global using SetterValueDic = DocuFreezer.Dictionaries.FileNotFoundDialog;
-global using ParamVisitor = DocuFreezer.Visitors.FilePasswordProtectedDialog;
-global using MethodService = DocuFreezer.Structs.EditIniFileDialog;
-global using MethodContainerList = DocuFreezer.Lists.AboutDialog;
 global using Observer = DocuFreezer.Shared.ActivationWizard_StartPage;
-global using AttributeService = DocuFreezer.Pages.EditIniSetting;

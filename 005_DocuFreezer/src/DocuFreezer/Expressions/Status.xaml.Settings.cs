@@ -630,9 +630,9 @@ namespace DocuFreezer.Expressions
 
                 // "File is in use", Retry, Ignore
                 var msgToCombine = new Messages.MergedFileLockedDialog{Owner = this};
-                msgToCombine.DeleteComparator(filePath);
-                msgToCombine.IncludeComparator();
-                if (!msgToCombine.ReadComparator())
+                msgToCombine.FileName = filePath;
+                msgToCombine.Execute();
+                if (!msgToCombine.Retry)
                 {
                     return false;
                 }
@@ -1121,19 +1121,19 @@ namespace DocuFreezer.Expressions
                 {
                     if (!LongFile.Exists(task.ConcatProccesor()))
                     {
-                        SetterValueDic iov = new SetterValueDic {Owner = this};
-                        iov.RestartComparator(task.ConcatProccesor());
-                        iov.SearchComparator();
+                        FileNotFoundDialog iov = new FileNotFoundDialog {Owner = this};
+                        iov.FileName = task.ConcatProccesor();
+                        iov.Execute();
                         
-                        switch (iov.PrintComparator())
+                        switch (iov.Choice)
                         {
-                            case SetterValueDic.ExpressionComparator.Close:
+                            case FileNotFoundDialog.UserChoice.Close:
                                 ChangeService(PointTrackingMode.Stopped);
                                 task._Decorator = ERetcode.Cancel;
                                 return false;
 
-                            case SetterValueDic.ExpressionComparator.Browse:
-                                task.SortProccesor(iov.CalcComparator());
+                            case FileNotFoundDialog.UserChoice.Replace:
+                                task.SortProccesor(iov.FileName);
                                 return true;
 
                             default:
@@ -1159,16 +1159,16 @@ namespace DocuFreezer.Expressions
             if (!_Repository && (asset._Decorator == ERetcode.NeedsPassword ||
                                  asset._Decorator == ERetcode.IncorrectPassword))
             {
-                var pinp = new ParamVisitor {Owner = this};
+                var pinp = new FilePasswordProtectedDialog {Owner = this};
 
-                pinp.ChangeComparator(asset.ConcatProccesor());
-                pinp.DestroyComparator();
-                switch (pinp.InsertComparator())
+                pinp.FileName = asset.ConcatProccesor();
+                pinp.Execute();
+                switch (pinp.Choice)
                 {
-                    case ParamVisitor.PropertyServiceAttribute.Ok:
+                    case FilePasswordProtectedDialog.UserChoice.TryAgain:
                         break;
 
-                    case ParamVisitor.PropertyServiceAttribute.Close:
+                    case FilePasswordProtectedDialog.UserChoice.Close:
                         ChangeService(PointTrackingMode.Stopped);
                         asset._Decorator = ERetcode.Cancel;
                         return;
@@ -1178,13 +1178,13 @@ namespace DocuFreezer.Expressions
                 }
 
 
-                if (!String.IsNullOrEmpty(pinp.ComputeComparator()))
+                if (!String.IsNullOrEmpty(pinp.Password))
                 {
                     if (_Task.srcPwd == null)
                         _Task.srcPwd = new List<string>();
                     
-                    if (!_Task.srcPwd.Contains(pinp.ComputeComparator()))
-                        _Task.srcPwd.Add(pinp.ComputeComparator());
+                    if (!_Task.srcPwd.Contains(pinp.Password))
+                        _Task.srcPwd.Add(pinp.Password);
 
                     col = true;
                 }

@@ -701,7 +701,7 @@ namespace DocuFreezer.Expressions
         {
             // About is not shown during a run or while loading.
             if (!IsUserActivityEnabled) return;
-            (new MethodContainerList {Owner = this}).ShowDialog();
+            (new AboutDialog {Owner = this}).ShowDialog();
         }
 
         #endregion
@@ -740,11 +740,11 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void InstantiateService(object sender, ExecutedRoutedEventArgs e)
         {
-            var db = new MethodService(product.FilePath) {Owner = this};
+            var db = new EditIniFileDialog(product.FilePath) {Owner = this};
             value.SetWindowStyle(db, WindowChrome_Style.WindowKind.Dialog);
 
             // Windows opened from the editor get child-dialog chrome through CallService.
-            db._StructService.m_IssuerService = new FindReplaceMgr.SetterComparator(CallService);
+            db._FindReplace.m_IssuerService = new FindReplaceMgr.SetterComparator(CallService);
 
             product.Save();
 
@@ -784,9 +784,9 @@ namespace DocuFreezer.Expressions
             //
             // Show the dialog
             //
-            AttributeService dlg = new AttributeService(dcParams, dbParams) {Owner = this};
+            EditIniSetting dlg = new EditIniSetting(dcParams, dbParams) {Owner = this};
 
-            dlg.SetMerchant(value.GetContactSupportLink("setting-editor", "df-ini-file-edit"));
+            dlg.SetSupportLink(value.GetContactSupportLink("setting-editor", "df-ini-file-edit"));
 
             value.SetWindowStyle(dlg, WindowChrome_Style.WindowKind.Dialog);
             dlg.BorderBrush = new SolidColorBrush(Func.ToColor(4291766312u));
@@ -804,7 +804,7 @@ namespace DocuFreezer.Expressions
                 // The converter is restarted before the edited settings are loaded into product.
                 _Task.Restart();
 
-                SearchStatus(dlg.ConnectModel().ToString());
+                SearchStatus(dlg.ToIniFile().ToString());
 
                 product.Save();
 
@@ -815,10 +815,10 @@ namespace DocuFreezer.Expressions
             {
                 // When the editor reports failure, the plain INI editor is opened so the settings
                 // can be repaired from the file.
-                var res = new MethodService(product.FilePath) {Owner = this};
+                var res = new EditIniFileDialog(product.FilePath) {Owner = this};
                 value.SetWindowStyle(res, WindowChrome_Style.WindowKind.Dialog);
 
-                res._StructService.m_IssuerService = new FindReplaceMgr.SetterComparator(LoginService);
+                res._FindReplace.m_IssuerService = new FindReplaceMgr.SetterComparator(LoginService);
 
                 product.Save();
 
