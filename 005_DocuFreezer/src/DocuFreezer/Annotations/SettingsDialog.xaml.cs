@@ -20,7 +20,7 @@ namespace DocuFreezer.Annotations
     /// <summary>
     /// Interaction logic for SettingsDialog.xaml
     /// </summary>
-    public partial class ProcessAdapterAnnotation : INotifyPropertyChanged
+    public partial class SettingsDialog : INotifyPropertyChanged
     {
         private Status valueService;
         private IniFile _InfoService;
@@ -63,7 +63,7 @@ namespace DocuFreezer.Annotations
 
         private readonly Dictionary<string, object> m_UtilsService = new Dictionary<string, object>();
         #region User Interface
-        public ProcessAdapterAnnotation()
+        public SettingsDialog()
         {
             (Application.Current as App).SetWindowStyle(this, WindowChrome_Style.WindowKind.Dialog);
             InitializeComponent();

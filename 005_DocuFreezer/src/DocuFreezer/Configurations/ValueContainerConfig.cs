@@ -92,7 +92,7 @@ namespace DocuFreezer.Configurations
             var list = this.m_ExceptionService.product.RunProccesor(this.m_ExceptionService.product);
             // Keeps only the output-format settings of the currently selected parser.
             _ = list.RemoveAll(IncludeProccesor);
-            foreach (var kvItem in ProcessAdapterAnnotation.ResetSingleton(this.m_ExceptionService.product))
+            foreach (var kvItem in SettingsDialog.ResetSingleton(this.m_ExceptionService.product))
                 if (!kvItem.IsDefault)
                     list.Add(kvItem);
 

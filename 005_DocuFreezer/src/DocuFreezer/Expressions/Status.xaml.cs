@@ -721,7 +721,7 @@ namespace DocuFreezer.Expressions
                 return;
             }
 
-            bool? dres = (new ProcessAdapterAnnotation {Owner = this}).ShowDialog();
+            bool? dres = (new SettingsDialog {Owner = this}).ShowDialog();
             if (dres ?? false)
             {
                 m_Reader.PatchProccesor("\"Settings\" button clicked. dialog OK\n");
