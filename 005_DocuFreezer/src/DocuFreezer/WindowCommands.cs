@@ -74,30 +74,30 @@ namespace DocuFreezer.Expressions
         /// </summary>
         static WindowCommands()
         {
-            EditIniFile_Command = new RoutedCommand("EditIniFile_Command", typeof(Status));
+            EditIniFile_Command = new RoutedCommand("EditIniFile_Command", typeof(MainWindow));
             // Alt+Ctrl is used for each tool command so that it does not clash with common
             // Ctrl-only shortcuts.
             EditIniFile_Command.InputGestures.Add(new KeyGesture(Key.I, ModifierKeys.Alt | ModifierKeys.Control));
 
-            ViewLog_Command = new RoutedCommand("ViewLog_Command", typeof(Status));
+            ViewLog_Command = new RoutedCommand("ViewLog_Command", typeof(MainWindow));
             ViewLog_Command.InputGestures.Add(new KeyGesture(Key.L, ModifierKeys.Alt | ModifierKeys.Control));
 
-            ShowTaskLauncher_Command = new RoutedCommand("ShowTaskLauncher_Command", typeof(Status));
+            ShowTaskLauncher_Command = new RoutedCommand("ShowTaskLauncher_Command", typeof(MainWindow));
             ShowTaskLauncher_Command.InputGestures.Add(new KeyGesture(Key.T, ModifierKeys.Alt | ModifierKeys.Control));
 
             // No key gesture is added, so this command can only be invoked from a bound control.
-            RemoveSelected_Command = new RoutedCommand("RemoveSelected_Command", typeof(Status));
+            RemoveSelected_Command = new RoutedCommand("RemoveSelected_Command", typeof(MainWindow));
 
-            Debug_Command = new RoutedCommand("Debug_Command", typeof(Status));
+            Debug_Command = new RoutedCommand("Debug_Command", typeof(MainWindow));
             Debug_Command.InputGestures.Add(new KeyGesture(Key.D, ModifierKeys.Alt | ModifierKeys.Control));
 
-            PasteFiles_Command = new RoutedCommand("PasteFiles_Command", typeof(Status));
+            PasteFiles_Command = new RoutedCommand("PasteFiles_Command", typeof(MainWindow));
             // Ctrl+V and Shift+Insert are both added so that either standard paste key pastes
             // files.
             PasteFiles_Command.InputGestures.Add(new KeyGesture(Key.V, ModifierKeys.Control));
             PasteFiles_Command.InputGestures.Add(new KeyGesture(Key.Insert, ModifierKeys.Shift));
 
-            EditLowLevelSettings_Command = new RoutedCommand("EditLowLevelSettings_Command", typeof(Status));
+            EditLowLevelSettings_Command = new RoutedCommand("EditLowLevelSettings_Command", typeof(MainWindow));
             EditLowLevelSettings_Command.InputGestures.Add(new KeyGesture(Key.S, ModifierKeys.Alt | ModifierKeys.Control));
         }
     }

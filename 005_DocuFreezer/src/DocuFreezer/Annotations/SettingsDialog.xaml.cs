@@ -22,7 +22,7 @@ namespace DocuFreezer.Annotations
     /// </summary>
     public partial class SettingsDialog : INotifyPropertyChanged
     {
-        private Status valueService;
+        private MainWindow valueService;
         private IniFile _InfoService;
         private IniFile m_CollectionService;
         private FileType m_BridgeService;
@@ -74,7 +74,7 @@ namespace DocuFreezer.Annotations
             // A stored index outside the tab range is clamped, e.g. 7 becomes 3 with four tabs.
             Tab_cnt.SelectedIndex = Settings.Default.SettingsDialogTabIndex.Clamp<int>(0, Tab_cnt.Items.Count - 1);
 
-            valueService = Application.Current.MainWindow as Status;
+            valueService = Application.Current.MainWindow as MainWindow;
 
             #region Initializing comboboxes
 

@@ -23,7 +23,7 @@ namespace DocuFreezer.Annotations
             // other.
             return VisitorExceptionMock.CloneModel("DocuFreezer", 4, 0, Func.GetBuildNumberAsShortTimestamp(),
                                                    _StubService.appType == AppType.Console ? "c" : "f",
-                (_ModelService.MainWindow as Status)?.GlobalCounterOk ?? Properties.Settings.Default.GlobalCounterOk,
+                (_ModelService.MainWindow as MainWindow)?.GlobalCounterOk ?? Properties.Settings.Default.GlobalCounterOk,
                 Serial, null);
         }
 

@@ -19,7 +19,7 @@ namespace DocuFreezer.Attributes
 {
     public class FacadeServiceAttribute : AppSettings
     {
-        private Status _ProccesorService;
+        private MainWindow _ProccesorService;
         private App singletonService;
 
         public FacadeServiceAttribute( bool itemstop)
@@ -55,7 +55,7 @@ namespace DocuFreezer.Attributes
 
         internal void PrintProccesor( bool loaded)
         {
-            _ProccesorService = singletonService.MainWindow as Status;
+            _ProccesorService = singletonService.MainWindow as MainWindow;
 
             // A first-start flag in the INI makes the load count as failed, so defaults such as
             // the skip masks are filled in.
@@ -106,7 +106,7 @@ namespace DocuFreezer.Attributes
         /// Returns a fresh settings object built from the current state, then reloads this object
         /// from a snapshot taken first, so this object ends as it was after saving current values.
         /// </summary>
-        public FacadeServiceAttribute PopProccesor( Status v = null )
+        public FacadeServiceAttribute PopProccesor( MainWindow v = null )
         {
             MoveProccesor();
             string content = this.ToString();

@@ -15,7 +15,7 @@ namespace DocuFreezer.Configurations
 
     public class ValueContainerConfig : AppLogger
     {
-        private Status m_ExceptionService;
+        private MainWindow m_ExceptionService;
 
         public ValueContainerConfig(string init)
             : base(init)
@@ -24,11 +24,11 @@ namespace DocuFreezer.Configurations
 
         /// <summary>
         /// Returns false when the log cannot be opened, with the reason in i; requires the main
-        /// window to be a Status.
+        /// window to be a MainWindow.
         /// </summary>
         public bool ComputeProccesor(out string i)
         {
-            this.m_ExceptionService = Application.Current.MainWindow as Status;
+            this.m_ExceptionService = Application.Current.MainWindow as MainWindow;
             VerMajor = 4;
             VerMinor = 0;
             // Serial is shown in parentheses only when present, e.g. "commercial license (X),

@@ -16,10 +16,10 @@ namespace DocuFreezer.Connections
     public partial class ActivationManually_Dialog : Printer
     {
         /// <summary>
-        /// The main window must be a Status. The serial, authentication and key calls go through
+        /// The main window must be a MainWindow. The serial, authentication and key calls go through
         /// its activation object.
         /// </summary>
-        private readonly Status mainWindow = Application.Current.MainWindow as Status;
+        private readonly MainWindow mainWindow = Application.Current.MainWindow as MainWindow;
 
         private Printer nextPage;
 

@@ -15,7 +15,7 @@ namespace DocuFreezer.Dictionaries
     /// </summary>
     public partial class FileNotFoundDialog : Window
     {
-        private Status mainWindow;
+        private MainWindow mainWindow;
         private string fileName;
         private UserChoice choice;
 
@@ -40,7 +40,7 @@ namespace DocuFreezer.Dictionaries
         #endregion
 
         /// <summary>
-        /// The main window is read as Status; every button handler writes back through it, so a
+        /// The main window is read as MainWindow; every button handler writes back through it, so a
         /// main window of another type makes them throw.
         /// </summary>
         public FileNotFoundDialog()
@@ -48,7 +48,7 @@ namespace DocuFreezer.Dictionaries
             (Application.Current as App).SetWindowStyle(this, WindowChrome_Style.WindowKind.Dialog);
 
             InitializeComponent();          
-            this.mainWindow = Application.Current.MainWindow as DocuFreezer.Expressions.Status;
+            this.mainWindow = Application.Current.MainWindow as DocuFreezer.Expressions.MainWindow;
         }
 
         void Window_Loaded(object sender, RoutedEventArgs e)

@@ -54,7 +54,7 @@ namespace DocuFreezer.Expressions
         {
             // Needs the main window already created, because the type description is looked up
             // through its task.
-            DocuFreezer.Expressions.Status b = Application.Current.MainWindow as DocuFreezer.Expressions.Status;
+            DocuFreezer.Expressions.MainWindow b = Application.Current.MainWindow as DocuFreezer.Expressions.MainWindow;
  
             m_Advisor = param;
             identifier        = counter.Name;
@@ -79,7 +79,7 @@ namespace DocuFreezer.Expressions
         [SuppressMessage("Microsoft.Naming", "CA1725:ParameterNamesShouldMatchBaseDeclaration")]
         public ConsumerFilterExpression( FileType last, Utils.Archive.Entry token)
         {
-            DocuFreezer.Expressions.Status b = Application.Current.MainWindow as DocuFreezer.Expressions.Status;
+            DocuFreezer.Expressions.MainWindow b = Application.Current.MainWindow as DocuFreezer.Expressions.MainWindow;
 
             m_Advisor = last;
             identifier = LongPath.GetFileName( token.path);
@@ -213,7 +213,7 @@ namespace DocuFreezer.Expressions
         {
             get
             {
-                DocuFreezer.Expressions.Status b = Application.Current.MainWindow as DocuFreezer.Expressions.Status;
+                DocuFreezer.Expressions.MainWindow b = Application.Current.MainWindow as DocuFreezer.Expressions.MainWindow;
                 // Waiting has no case and returns null, so waiting rows show no status image.
                 switch ( m_Proc)
                 {

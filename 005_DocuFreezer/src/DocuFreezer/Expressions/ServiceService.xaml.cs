@@ -23,7 +23,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         public void AddProccesor()
         {
-            Status b = Application.Current.MainWindow as Status;
+            MainWindow b = Application.Current.MainWindow as MainWindow;
 
             // shows only output formats
             if (!b._Task.outFormats.Contains(FileType.Jpeg)) Jpeg_cbi.Visibility = Visibility.Collapsed;

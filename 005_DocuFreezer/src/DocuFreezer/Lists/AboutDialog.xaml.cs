@@ -32,9 +32,9 @@ namespace DocuFreezer.Lists
             app.SetWindowStyle(this, WindowKind.Dialog);
             this.InitializeComponent();
 
-            // The main window must be a Status. Otherwise mainWindow is null and the next line
+            // The main window must be a MainWindow. Otherwise mainWindow is null and the next line
             // throws.
-            var mainWindow = Application.Current.MainWindow as Status;
+            var mainWindow = Application.Current.MainWindow as MainWindow;
             // This must run before the two loops below, which read allPossibleApps and appInfo
             // from the same _Task.
             mainWindow._Task.FillConversionsList();

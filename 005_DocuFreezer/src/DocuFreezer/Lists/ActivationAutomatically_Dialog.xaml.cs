@@ -15,9 +15,9 @@ namespace DocuFreezer.Lists
     public partial class ActivationAutomatically_Dialog : Printer
     {
         /// <summary>
-        /// The main window must be a Status. The activation calls below go through it.
+        /// The main window must be a MainWindow. The activation calls below go through it.
         /// </summary>
-        private readonly Status mainWindow = Application.Current.MainWindow as Status;
+        private readonly MainWindow mainWindow = Application.Current.MainWindow as MainWindow;
 
         private Printer nextPage;
 

@@ -9,7 +9,7 @@ namespace DocuFreezer.Messages
 {
 	public partial class MergedFileLockedDialog : Window
 	{
-        private Status mainWindow;
+        private MainWindow mainWindow;
         private string fileName;
         private bool retry;
 
@@ -34,7 +34,7 @@ namespace DocuFreezer.Messages
             (Application.Current as App).SetWindowStyle(this, WindowChrome_Style.WindowKind.Dialog);
 
             InitializeComponent();			
-            this.mainWindow = Application.Current.MainWindow as DocuFreezer.Expressions.Status;
+            this.mainWindow = Application.Current.MainWindow as DocuFreezer.Expressions.MainWindow;
 		}
 
         void Window_Loaded(object sender, RoutedEventArgs e)

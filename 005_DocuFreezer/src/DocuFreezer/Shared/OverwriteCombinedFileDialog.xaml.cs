@@ -28,7 +28,7 @@ namespace DocuFreezer.Shared
         }
         #endregion
 
-        private Status mainWindow;
+        private MainWindow mainWindow;
         private string fileName;
         private SPFILEMODE mode;
 
@@ -50,7 +50,7 @@ namespace DocuFreezer.Shared
             (Application.Current as App).SetWindowStyle(this, WindowChrome_Style.WindowKind.Dialog);
 
 			InitializeComponent();
-			this.mainWindow = Application.Current.MainWindow as DocuFreezer.Expressions.Status;
+			this.mainWindow = Application.Current.MainWindow as DocuFreezer.Expressions.MainWindow;
 		}
 
         void Window_Loaded(object sender, RoutedEventArgs e)

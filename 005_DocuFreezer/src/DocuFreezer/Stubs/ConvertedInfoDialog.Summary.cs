@@ -29,7 +29,7 @@ namespace DocuFreezer.Stubs
         {
             int count = converted;
             TimeSpan time = elapsed;
-            server.m_ScriptWrapper = (Owner as Status)?.OutFolder ?? "";
+            server.m_ScriptWrapper = (Owner as MainWindow)?.OutFolder ?? "";
             Text_txt.Text = string.Format(T._("{0} file(s) successfully converted in {1:hh\\:mm\\:ss}."), count, time);
             server.m_TemplateWrapper = Text_txt.Text;
             ShowDialog();

@@ -11,7 +11,7 @@ namespace DocuFreezer.Stubs
     /// </summary>
     public partial class LoadReportDialog
     {
-        public LoadReportDialog(Status.StatusComparator counters) : this()
+        public LoadReportDialog(MainWindow.StatusComparator counters) : this()
         {
             counters.CountMerchant();
             var text = new StringBuilder();

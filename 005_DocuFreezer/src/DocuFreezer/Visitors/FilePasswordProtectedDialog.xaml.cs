@@ -20,7 +20,7 @@ namespace DocuFreezer.Visitors
             Close,
             TryAgain,
         }
-        private Status mainWindow;
+        private MainWindow mainWindow;
         private string fileName;
         private UserChoice choice;
         private string password;
@@ -55,7 +55,7 @@ namespace DocuFreezer.Visitors
             (Application.Current as App).SetWindowStyle(this, WindowChrome_Style.WindowKind.Dialog);
 
             InitializeComponent();          
-            this.mainWindow = Application.Current.MainWindow as DocuFreezer.Expressions.Status;
+            this.mainWindow = Application.Current.MainWindow as DocuFreezer.Expressions.MainWindow;
         }
 
         void Window_Loaded(object sender, RoutedEventArgs e)

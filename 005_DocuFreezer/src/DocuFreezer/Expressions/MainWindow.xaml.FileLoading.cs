@@ -9,7 +9,7 @@ namespace DocuFreezer.Expressions
     /// <summary>
     /// Interaction logic for MainWindow.xaml
     /// </summary>
-    public partial class Status
+    public partial class MainWindow
     {
         #region File Loading
 
@@ -19,7 +19,7 @@ namespace DocuFreezer.Expressions
         private sealed class ServiceSingletonMessage<T>
         {
             public StatusComparator resolverComparator;
-            public Status m_PublisherComparator;
+            public MainWindow m_PublisherComparator;
             public int m_MapperComparator;
             public DateTime m_DescriptorComparator;
 

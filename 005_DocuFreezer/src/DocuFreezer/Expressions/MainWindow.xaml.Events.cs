@@ -24,7 +24,7 @@ namespace DocuFreezer.Expressions
     /// <summary>
     /// Interaction logic for MainWindow.xaml
     /// </summary>
-    public partial class Status
+    public partial class MainWindow
     {
         /// <summary>
         /// Default order and width of the file list columns
@@ -985,7 +985,7 @@ namespace DocuFreezer.Expressions
                 infoComparator = m_UtilsComparator.ToList();
                 m_CollectionComparator = bridgeComparator.ToList();
                 // Build ABBYY OCR notification
-                var abbyy_info = (Application.Current.MainWindow as Status)._Task.appInfo.GetAppInfo(AppId.Local_XIP);
+                var abbyy_info = (Application.Current.MainWindow as MainWindow)._Task.appInfo.GetAppInfo(AppId.Local_XIP);
                 _AdapterComparator = abbyy_info != null && (abbyy_info.servicePack < 2);
             }
 

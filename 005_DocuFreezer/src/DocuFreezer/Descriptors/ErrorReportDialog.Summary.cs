@@ -3,7 +3,7 @@ using Utils.Localization;
 namespace DocuFreezer.Descriptors
 {
     /// <summary>
-    /// The summary after a run with failed files, as Status shows it: the counts, a field to
+    /// The summary after a run with failed files, as the main window shows it: the counts, a field to
     /// send an error report, and whether the converted items are removed from the list.
     /// </summary>
     public partial class ErrorReportDialog

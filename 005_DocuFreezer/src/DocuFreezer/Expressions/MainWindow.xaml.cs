@@ -34,7 +34,7 @@ namespace DocuFreezer.Expressions
     /// <summary>
     /// Interaction logic for MainWindow.xaml
     /// </summary>
-    public partial class Status : Window, INotifyPropertyChanged
+    public partial class MainWindow : Window, INotifyPropertyChanged
     {
         /// <summary>
         /// Every column with the width it had in XAML, keyed by header Tag. The ColumnsOrder getter
@@ -135,7 +135,7 @@ namespace DocuFreezer.Expressions
 
         private string _Registry = "";
 
-        public Status()
+        public MainWindow()
         {
             value.SetWindowStyle(this, WindowChrome_Style.WindowKind.MainWindow);
 
@@ -1154,7 +1154,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private struct DefinitionExceptionMock
         {
-            public Status _ProductComparator;
+            public MainWindow _ProductComparator;
             public VerticalAlignment m_ParamsComparator;
             public Thickness _InvocationComparator;
             public int m_CodeComparator;

@@ -23,7 +23,7 @@ namespace DocuFreezer.Expressions
     /// <summary>
     /// Interaction logic for MainWindow.xaml
     /// </summary>
-    public partial class Status
+    public partial class MainWindow
     {
         /// <summary>
         /// The cached list is destroyed so Load reads the file again.
