@@ -306,7 +306,7 @@ namespace DocuFreezer.Expressions
         /// Reset columns. The defaults were captured at start-up from XAML, and the mail delivery
         /// time column ends up hidden.
         /// </summary>
-        private void CancelStatus(object sender, RoutedEventArgs e)
+        private void ResetColumns_Click(object sender, RoutedEventArgs e)
         {
             ColumnsOrder = service;    // default values
 
@@ -319,7 +319,7 @@ namespace DocuFreezer.Expressions
             OnPropertyChanged("IsMailDeliveryTimeVisible");
         }
 
-        private void ViewStatus(object sender, ExecutedRoutedEventArgs e)
+        private void Print_Executed(object sender, ExecutedRoutedEventArgs e)
         {
             
         }
@@ -328,7 +328,7 @@ namespace DocuFreezer.Expressions
         /// Enables menu items before the menu opens. "Open containing folder" needs exactly one
         /// selected item.
         /// </summary>
-        private void ReflectStatus(object sender, ContextMenuEventArgs e)
+        private void FileList_ContextMenuOpening(object sender, ContextMenuEventArgs e)
         {
             bool oneItemSelected = FileList.SelectedItems.Count == 1;
 
@@ -366,7 +366,7 @@ namespace DocuFreezer.Expressions
             }
         }
 
-        private void RemoveStatus(object sender, RoutedEventArgs e)
+        private void Open_mnu_Click(object sender, RoutedEventArgs e)
         {
             ConsumerFilterExpression item = FileList.SelectedItem as ConsumerFilterExpression;
             if (item != null)
@@ -375,22 +375,22 @@ namespace DocuFreezer.Expressions
             }
         }
 
-        private void CustomizeStatus(object sender, RoutedEventArgs e)
+        private void Convert_mnu_Click(object sender, RoutedEventArgs e)
         {
             RunStatus(true);
         }
          
-        private void SetStatus(object sender, RoutedEventArgs e)
+        private void RemoveSelectedItems_mnu_Click(object sender, RoutedEventArgs e)
         {
             ExcludeStatus();
         }
 
-        private void VerifyStatus(object sender, RoutedEventArgs e)
+        private void RemoveConvertedItems_mnu_Click(object sender, RoutedEventArgs e)
         {
             CreateStatus();
         }
 
-        private void DefineStatus(object sender, RoutedEventArgs e)
+        private void ClearList_mnu_Click(object sender, RoutedEventArgs e)
         {
             ConcatStatus();
         }
@@ -398,7 +398,7 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// For an archive item the archive file is shown.
         /// </summary>
-        private void CountStatus(object sender, RoutedEventArgs e)
+        private void OpenContainingFolder_mnu_Click(object sender, RoutedEventArgs e)
         {
             ConsumerFilterExpression item = FileList.SelectedItem as ConsumerFilterExpression;
             if (item != null)
@@ -413,7 +413,7 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Any failure while opening a double-clicked item is ignored.
         /// </summary>
-        private void PushStatus(object sender, MouseButtonEventArgs e)
+        private void FileList_MouseDoubleClick(object sender, MouseButtonEventArgs e)
         {
             try
             {
@@ -497,7 +497,7 @@ namespace DocuFreezer.Expressions
         /// switches to Multiple mode so the press does not collapse the selection; the next press
         /// restores Extended.
         /// </summary>
-        private void ResetStatus(object sender, MouseButtonEventArgs e)
+        private void FileList_PreviewMouseLeftButtonDown(object sender, MouseButtonEventArgs e)
         {
             if (FileList.SelectionMode != SelectionMode.Extended)
                 FileList.SelectionMode = SelectionMode.Extended;
@@ -524,7 +524,7 @@ namespace DocuFreezer.Expressions
             }
         }
 
-        private void FindStatus(object sender, MouseEventArgs e)
+        private void FileList_PreviewMouseLeftButtonUp(object sender, MouseEventArgs e)
         {
             m_Proccesor = SyntaxWalkerDepth.Start;
         }
@@ -533,7 +533,7 @@ namespace DocuFreezer.Expressions
         /// A drag starts only while armed and after the pointer moves past the system drag
         /// distance.
         /// </summary>
-        private void FillStatus(object sender, MouseEventArgs e)
+        private void FileList_PreviewMouseMove(object sender, MouseEventArgs e)
         {
             if (m_Proccesor != SyntaxWalkerDepth.Leading)
                 return;
@@ -581,19 +581,19 @@ namespace DocuFreezer.Expressions
             {
                 SortStatus(list);
 
-                FileList.PreviewDragOver += GetStatus;
-                FileList.DragLeave += new DragEventHandler(InterruptStatus);
-                FileList.DragEnter += new DragEventHandler(CheckStatus);
+                FileList.PreviewDragOver += FileList_PreviewDragOver;
+                FileList.DragLeave += new DragEventHandler(FileList_DragLeave);
+                FileList.DragEnter += new DragEventHandler(FileList_DragEnter);
 
-                // RateStatus recognises the custom "dndFormat" as a reorder within the list.
+                // Main_grid_Drop recognises the custom "dndFormat" as a reorder within the list.
                 var data = new DataObject("dndFormat", list);
                 DragDrop.DoDragDrop(FileList, data, DragDropEffects.Move);
 
-                FileList.PreviewDragOver -= GetStatus;
+                FileList.PreviewDragOver -= FileList_PreviewDragOver;
                 // Removal works with new delegates because delegates compare equal by target and
                 // method.
-                FileList.DragLeave -= new DragEventHandler(InterruptStatus);
-                FileList.DragEnter -= new DragEventHandler(CheckStatus);
+                FileList.DragLeave -= new DragEventHandler(FileList_DragLeave);
+                FileList.DragEnter -= new DragEventHandler(FileList_DragEnter);
 
                 for (int i = 0; i < system.Count; i++)
                 {
@@ -611,7 +611,7 @@ namespace DocuFreezer.Expressions
         /// Drop handler. Sources are tried in order: virtual files from a mail client, files from
         /// the shell, then reorder within the list.
         /// </summary>
-        private void RateStatus(object sender, DragEventArgs e)
+        private void Main_grid_Drop(object sender, DragEventArgs e)
         {
             if (e.Data.GetDataPresent("FileGroupDescriptor"))
             {
@@ -760,9 +760,9 @@ namespace DocuFreezer.Expressions
 
         /// <summary>
         /// Highlights the row under the pointer unless it is one of the dragged rows. The old
-        /// background is kept in Tag for InterruptStatus.
+        /// background is kept in Tag for FileList_DragLeave.
         /// </summary>
-        private void CheckStatus(object sender, DragEventArgs e)
+        private void FileList_DragEnter(object sender, DragEventArgs e)
         {
             if (!e.Data.GetDataPresent("dndFormat") || sender == e.Source)
             {
@@ -820,7 +820,7 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Cancels the drag once the pointer has left the list.
         /// </summary>
-        private void VisitStatus(object sender, QueryContinueDragEventArgs e)
+        private void FileList_QueryContinueDrag(object sender, QueryContinueDragEventArgs e)
         {
             if (m_Merchant)
             {
@@ -833,7 +833,7 @@ namespace DocuFreezer.Expressions
         /// Leaving the list's content bounds sets m_Merchant. The row highlight is undone using the
         /// brush saved in Tag.
         /// </summary>
-        private void InterruptStatus(object sender, DragEventArgs e)
+        private void FileList_DragLeave(object sender, DragEventArgs e)
         {
             if (e.OriginalSource == FileList)
             {
@@ -867,7 +867,7 @@ namespace DocuFreezer.Expressions
         /// Adorners follow the pointer. Top is pointer Y minus press Y plus 1.3 rows. Example:
         /// press at 200, pointer at 260, 20 px row gives 60 + 26 = 86.
         /// </summary>
-        private void GetStatus(object sender, DragEventArgs e)
+        private void FileList_PreviewDragOver(object sender, DragEventArgs e)
         {
             foreach (DragAdorner adorner in system)
             {
@@ -888,7 +888,7 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Opens the link of the current entry only when the index is in range.
         /// </summary>
-        private void CalculateStatus(object sender, MouseButtonEventArgs e)
+        private void FeaturedProductPanel_MouseUp(object sender, MouseButtonEventArgs e)
         {
             if (_Object != null && (container < _Object.Count))
             {
@@ -896,7 +896,7 @@ namespace DocuFreezer.Expressions
             }
         }
 
-        private void AwakeStatus(object sender, RoutedEventArgs e)
+        private void FeaturedProductClose_btn_Click(object sender, RoutedEventArgs e)
         {
             FeaturedProductPanel.Visibility = Visibility.Collapsed;
         }

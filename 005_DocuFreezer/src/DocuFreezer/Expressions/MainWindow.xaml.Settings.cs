@@ -240,7 +240,7 @@ namespace DocuFreezer.Expressions
             }
         }
         // cancel loading of files
-        private void CalcStatus(object sender, RoutedEventArgs e)
+        private void LoadingFiles_btn_Click(object sender, RoutedEventArgs e)
         {
             // The loader checks for Stopped between items. RestartStatus sets Idle once the loop
             // ends.
@@ -1463,7 +1463,7 @@ namespace DocuFreezer.Expressions
         /// Header click sorts. Index and the padding header are ignored. The arrow moves to the
         /// clicked header, and order remembers it for ConnectStatus.
         /// </summary>
-        private void SelectStatus(object sender, RoutedEventArgs e)
+        private void FileList_ColumnHeaderClick(object sender, RoutedEventArgs e)
         {
             var columnHeader = e.OriginalSource as GridViewColumnHeader;
             if (columnHeader != null && columnHeader.Role != GridViewColumnHeaderRole.Padding)

@@ -42,7 +42,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private Dictionary<string, Tuple<GridViewColumn, double>> m_Comparator = new Dictionary<string, Tuple<GridViewColumn, double>>();
         /// <summary>
-        /// Drag gesture state. ResetStatus sets Leading on a press over a list item. FindStatus and
+        /// Drag gesture state. FileList_PreviewMouseLeftButtonDown sets Leading on a press over a list item. FileList_PreviewMouseLeftButtonUp and
         /// the end of InstantiateStatus set it back to Start.
         /// </summary>
         private SyntaxWalkerDepth m_Proccesor = SyntaxWalkerDepth.Start;
@@ -151,7 +151,7 @@ namespace DocuFreezer.Expressions
         /// restored, because PostStatus reloads converter settings. Licence, last list and update
         /// check are deferred to ConcatService at ContextIdle.
         /// </summary>
-        private void InvokeStatus(object sender, RoutedEventArgs e)
+        private void Window_Loaded(object sender, RoutedEventArgs e)
         {
             product.NewProccesor(_Task);
 
@@ -267,7 +267,7 @@ namespace DocuFreezer.Expressions
                         handled = true;
                         break;
 
-                    // Commands appended to the system menu in InvokeStatus.
+                    // Commands appended to the system menu in Window_Loaded.
                     case 1024:
                         WindowCommands.EditIniFile_Command.Execute(null, null);
                         handled = true;
@@ -304,11 +304,11 @@ namespace DocuFreezer.Expressions
             // 50 ticks is 5 microseconds. The ApplicationIdle priority is what spaces the
             // callbacks.
             m_Info = new DispatcherTimer(TimeSpan.FromTicks(50), DispatcherPriority.ApplicationIdle,
-                                         MapService, Application.Current.Dispatcher);
+                                         CloseTimer_Tick, Application.Current.Dispatcher);
             m_Info.Start();
         }
 
-        private void MapService(object sender, EventArgs e)
+        private void CloseTimer_Tick(object sender, EventArgs e)
         {
             if (_Task.Busy)
             {
@@ -317,7 +317,7 @@ namespace DocuFreezer.Expressions
             }
 
             m_Info.Stop();
-            // Close re-enters CancelService. The state is now Terminated, not Running, so the
+            // Close re-enters Window_Closing. The state is now Terminated, not Running, so the
             // settings save and cleanup steps run.
             Close();
         }
@@ -327,7 +327,7 @@ namespace DocuFreezer.Expressions
         /// cleanup, settings save, converter cleanup, and closing the log last so every earlier
         /// step can still log.
         /// </summary>
-        private void CancelService(object sender, System.ComponentModel.CancelEventArgs e)
+        private void Window_Closing(object sender, System.ComponentModel.CancelEventArgs e)
         {
             // Asked only while prompting is on and the list has items.
             if (visitor &&
@@ -429,7 +429,7 @@ namespace DocuFreezer.Expressions
             }
             finally
             {
-                // Kill skips the Closing event, so CancelService does not run and settings are not
+                // Kill skips the Closing event, so Window_Closing does not run and settings are not
                 // saved.
                 Process.GetCurrentProcess().Kill();
             }
@@ -542,7 +542,7 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Paste accepts only a file drop list. Any other clipboard content is ignored.
         /// </summary>
-        private void SetService(object sender, ExecutedRoutedEventArgs e)
+        private void Paste_Executed(object sender, ExecutedRoutedEventArgs e)
         {
             if (Clipboard.ContainsFileDropList())
             {
@@ -559,7 +559,7 @@ namespace DocuFreezer.Expressions
             }
         }
 
-        private void VerifyService(object sender, RoutedEventArgs e)
+        private void AddFiles_btn_Click(object sender, RoutedEventArgs e)
         {
             CustomizeService(DefineService, sender, e);
         }
@@ -619,11 +619,11 @@ namespace DocuFreezer.Expressions
         /// Called with a sender from the button, it re-enters itself through CustomizeService with
         /// null. The body therefore runs once, inside the guard.
         /// </summary>
-        private void CountService(object sender, RoutedEventArgs e)
+        private void AddFolder_btn_Click(object sender, RoutedEventArgs e)
         {
             if (sender != null)
             {
-                CustomizeService(CountService, null, e);
+                CustomizeService(AddFolder_btn_Click, null, e);
                 return;
             }
 
@@ -675,7 +675,7 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Start/Stop button. A click while Running becomes a stop request inside SetupStatus.
         /// </summary>
-        private void ResetService(object sender, RoutedEventArgs e)
+        private void StartButton_btn_Click(object sender, RoutedEventArgs e)
         {
             // Empty list, beep and exit
             if (FileList.Items.Count == 0)
@@ -709,15 +709,15 @@ namespace DocuFreezer.Expressions
         #region Settings control panel
 
         /// <summary>
-        /// Same guard pattern as CountService. After OK the featured-product panel is collapsed
+        /// Same guard pattern as AddFolder_btn_Click. After OK the featured-product panel is collapsed
         /// again.
         /// </summary>
-        private void FillService(object sender, RoutedEventArgs e)
+        private void Settings_btn_Click(object sender, RoutedEventArgs e)
         {
             // Shoot context menu event to prevent command hanging
             if (sender != null)
             {
-                CustomizeService(FillService, null, e);
+                CustomizeService(Settings_btn_Click, null, e);
                 return;
             }
 
@@ -738,7 +738,7 @@ namespace DocuFreezer.Expressions
         /// product.FilePath. After OK, settings are reloaded from the file, saved, and every item
         /// goes back to Waiting.
         /// </summary>
-        private void InstantiateService(object sender, ExecutedRoutedEventArgs e)
+        private void EditIniFile_Executed(object sender, ExecutedRoutedEventArgs e)
         {
             var db = new EditIniFileDialog(product.FilePath) {Owner = this};
             value.SetWindowStyle(db, WindowChrome_Style.WindowKind.Dialog);
@@ -766,7 +766,7 @@ namespace DocuFreezer.Expressions
         /// Low-level settings editor. It receives one parameter set built from the current settings
         /// and one from the copy taken before MoveProccesor.
         /// </summary>
-        private void RateService(object sender, ExecutedRoutedEventArgs e)
+        private void EditLowLevelSettings_Executed(object sender, ExecutedRoutedEventArgs e)
         {
             var clone = product.PopProccesor(null);
 
@@ -840,7 +840,7 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Sends SwitchVisibility to the converter. Its settings are refreshed at the next start.
         /// </summary>
-        private void CheckService(object sender, ExecutedRoutedEventArgs e)
+        private void SwitchVisibility_Executed(object sender, ExecutedRoutedEventArgs e)
         {
             IniFile task = new IniFile();
             task.SetBool("Interface", "SwitchVisibility", true);
@@ -848,12 +848,12 @@ namespace DocuFreezer.Expressions
             _Task.refreshExecutorSettings = true;
         }
 
-        private void SortService(object sender, ExecutedRoutedEventArgs e)
+        private void Delete_Executed(object sender, ExecutedRoutedEventArgs e)
         {
             ExcludeStatus();
         }
 
-        private void VisitService(object sender, RoutedEventArgs e)
+        private void ClearList_btn_Click(object sender, RoutedEventArgs e)
         {
             ConcatStatus();
         }
@@ -861,7 +861,7 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Exports the list in the F_n format written by ResolveStatus.
         /// </summary>
-        private void InterruptService(object sender, RoutedEventArgs e)
+        private void SaveList_btn_Click(object sender, RoutedEventArgs e)
         {
             var dlg = new Microsoft.Win32.SaveFileDialog
                 {
@@ -887,7 +887,7 @@ namespace DocuFreezer.Expressions
         /// Imports .flist, .txt or Excel files. ManageStatus first turns Excel files into an INI
         /// list.
         /// </summary>
-        private void GetService(object sender, RoutedEventArgs e)
+        private void LoadList_btn_Click(object sender, RoutedEventArgs e)
         {
             var dlg = new Microsoft.Win32.OpenFileDialog
                 {
@@ -992,13 +992,13 @@ namespace DocuFreezer.Expressions
         /// deletes the file in finally even if the viewer throws. path stays "" when no file was
         /// made.
         /// </summary>
-        private void CloneService(object sender, RoutedEventArgs dir)
+        private void ErrorDetails_Click(object sender, RoutedEventArgs e)
         {
             string path = "";
 
             try
             {
-                var listBoxItem = Func.FindVisualAncestor<ListViewItem>((DependencyObject) dir.OriginalSource);
+                var listBoxItem = Func.FindVisualAncestor<ListViewItem>((DependencyObject) e.OriginalSource);
                 // -1 when the click is not inside a list item container.
                 int index = FileList.ItemContainerGenerator.IndexFromContainer(listBoxItem);
                 if (index != -1)
@@ -1020,7 +1020,7 @@ namespace DocuFreezer.Expressions
             }
         }
 
-        private void CalculateService(object sender, ExecutedRoutedEventArgs e)
+        private void ViewLog_Executed(object sender, ExecutedRoutedEventArgs e)
         {
             new LogViewerDialog("View log") {Owner = this}.ShowLog(((FileLogger) m_Reader).FilePath);
         }
@@ -1064,7 +1064,7 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// The layout is rebuilt only when the code changes, not on every resize.
         /// </summary>
-        private void AssetService(object sender, SizeChangedEventArgs e)
+        private void Window_SizeChanged(object sender, SizeChangedEventArgs e)
         {
             int newCode = AwakeService();
             if (m_Code != newCode)
@@ -1269,7 +1269,7 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Selection changes only affect whether Remove is enabled.
         /// </summary>
-        private void OrderService(object sender, SelectionChangedEventArgs e)
+        private void FileList_SelectionChanged(object sender, SelectionChangedEventArgs e)
         {
             OnPropertyChanged("CanUpdateSelectedItems");
         }
