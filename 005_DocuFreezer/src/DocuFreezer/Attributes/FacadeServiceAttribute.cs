@@ -68,20 +68,20 @@ namespace DocuFreezer.Attributes
             // With no folder stored, output goes to the user's Documents folder.
             _ProccesorService.OutFolder = GetString( "Convert", "OutFolder", System.Environment.GetFolderPath( System.Environment.SpecialFolder.Personal), 0);
             // With no output format stored, PDF is used.
-            _ProccesorService.parser = Func.GetFileType( this, "Convert", "OutFormat", _ProccesorService._Task.fileInfo, 0, FileType.Pdf);
+            _ProccesorService.outFileType = Func.GetFileType( this, "Convert", "OutFormat", _ProccesorService._Task.fileInfo, 0, FileType.Pdf);
             _ProccesorService._Task.LoadOutFormatSettings( this, "OutFormat_");
 
             _ProccesorService.m_Reader.LoadSetting( this, "Log");
 
-            _ProccesorService._Connection = GetBool( "Interface", "ShowConvertedInfoDialog", true, 0);
-            _ProccesorService._Bridge = GetBool( "Interface", "RemoveConvertedItemsFromTheList", true, 0);
-            _ProccesorService._Utils = GetBool( "Interface", "RestoreLastSession", false, 0);
-            _ProccesorService.visitor= GetBool( "Interface", "ShowRestoreLastSessionDialog", true, 0);
+            _ProccesorService.showConvertedInfoDialog = GetBool( "Interface", "ShowConvertedInfoDialog", true, 0);
+            _ProccesorService.removeConvertedItemsFromTheList = GetBool( "Interface", "RemoveConvertedItemsFromTheList", true, 0);
+            _ProccesorService.restoreLastSession = GetBool( "Interface", "RestoreLastSession", false, 0);
+            _ProccesorService.showRestoreLastSessionDialog= GetBool( "Interface", "ShowRestoreLastSessionDialog", true, 0);
             _ProccesorService.prototype.UniqueContent = GetBool( "Interface", "IsUniqueContent", true, 0);
             singletonService.readerService = GetString( "Interface", "Language", "en", 0);
-            _ProccesorService.m_Reponse = GetString( "Interface", "DownloadsFolder", @"%USERPROFILE%\Downloads\%APPNAME%", 0);
-            _ProccesorService._Rule = GetBool( "Interface", "CheckForUpdates", true, 0);
-            _ProccesorService.m_Definition = (Shared.OverwriteCombinedFileDialog.SPFILEMODE) GetInt( "Interface", "OverwriteCombinedFileDialogResult", (int) Shared.OverwriteCombinedFileDialog.SPFILEMODE.Ask, 0);
+            _ProccesorService.downloadsFolder = GetString( "Interface", "DownloadsFolder", @"%USERPROFILE%\Downloads\%APPNAME%", 0);
+            _ProccesorService.checkForUpdates = GetBool( "Interface", "CheckForUpdates", true, 0);
+            _ProccesorService.overwriteCombinedFileDialogResult = (Shared.OverwriteCombinedFileDialog.SPFILEMODE) GetInt( "Interface", "OverwriteCombinedFileDialogResult", (int) Shared.OverwriteCombinedFileDialog.SPFILEMODE.Ask, 0);
 
             // SKIP FILES MASK
             string maskSkipFiles = "~$*.*\n*.db\ndesktop.ini";
@@ -89,10 +89,10 @@ namespace DocuFreezer.Attributes
             // An empty stored mask list fills the defaults only when nothing was loaded; a loaded
             // file with an empty list keeps the list empty.
             if (!listMasks.IsNullOrEmpty())
-                _ProccesorService.policy = listMasks;
+                _ProccesorService.skipFilesMask = listMasks;
             else
             {
-                _ProccesorService.policy.Clear();
+                _ProccesorService.skipFilesMask.Clear();
                 if (!loaded)
                 {
                     maskSkipFiles.Split( '\n').ToList().ForEach( SetupProccesor);
@@ -152,21 +152,21 @@ namespace DocuFreezer.Attributes
             _ProccesorService._Task.SaveConvertSetting( this, "Convert");
 
             SetString( "Convert", "OutFolder", _ProccesorService.OutFolder, 0);
-            Func.SetFileType( this, "Convert", "OutFormat", _ProccesorService._Task.fileInfo, _ProccesorService.parser, 0);
+            Func.SetFileType( this, "Convert", "OutFormat", _ProccesorService._Task.fileInfo, _ProccesorService.outFileType, 0);
             _ProccesorService._Task.SaveOutFormatSettings( this, "OutFormat_");
 
             _ProccesorService.m_Reader.SaveSetting( this, "Log");
 
-            SetBool( "Interface", "ShowConvertedInfoDialog", _ProccesorService._Connection, 0);
-            SetBool( "Interface", "RemoveConvertedItemsFromTheList", _ProccesorService._Bridge, 0);
-            SetBool( "Interface", "RestoreLastSession", _ProccesorService._Utils, 0);
-            SetBool( "Interface", "ShowRestoreLastSessionDialog", _ProccesorService.visitor, 0);
+            SetBool( "Interface", "ShowConvertedInfoDialog", _ProccesorService.showConvertedInfoDialog, 0);
+            SetBool( "Interface", "RemoveConvertedItemsFromTheList", _ProccesorService.removeConvertedItemsFromTheList, 0);
+            SetBool( "Interface", "RestoreLastSession", _ProccesorService.restoreLastSession, 0);
+            SetBool( "Interface", "ShowRestoreLastSessionDialog", _ProccesorService.showRestoreLastSessionDialog, 0);
             SetBool( "Interface", "IsUniqueContent", _ProccesorService.prototype.UniqueContent, 0);
-            SetStringList( "Interface", "SkipFilesMask", _ProccesorService.policy);
+            SetStringList( "Interface", "SkipFilesMask", _ProccesorService.skipFilesMask);
             SetString("Interface", "Language", singletonService.readerService, 0);
-            SetString( "Interface", "DownloadsFolder", _ProccesorService.m_Reponse, 0);
-            SetBool( "Interface", "CheckForUpdates", _ProccesorService._Rule, 0);
-            SetInt( "Interface", "OverwriteCombinedFileDialogResult", (int) _ProccesorService.m_Definition, 0);
+            SetString( "Interface", "DownloadsFolder", _ProccesorService.downloadsFolder, 0);
+            SetBool( "Interface", "CheckForUpdates", _ProccesorService.checkForUpdates, 0);
+            SetInt( "Interface", "OverwriteCombinedFileDialogResult", (int) _ProccesorService.overwriteCombinedFileDialogResult, 0);
 
             _ProccesorService._Task.SaveAdditionalSettings( this);
 
@@ -284,7 +284,7 @@ namespace DocuFreezer.Attributes
 
         private void SetupProccesor( string key)
         {
-            _ProccesorService.policy.Add( key);
+            _ProccesorService.skipFilesMask.Add( key);
         }
 
         /// <summary>

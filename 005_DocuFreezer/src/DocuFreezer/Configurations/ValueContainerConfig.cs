@@ -90,7 +90,7 @@ namespace DocuFreezer.Configurations
             // and is turned back on afterwards.
             T.Enabled = false;
             var list = this.m_ExceptionService.product.RunProccesor(this.m_ExceptionService.product);
-            // Keeps only the output-format settings of the currently selected parser.
+            // Keeps only the output-format settings of the currently selected outFileType.
             _ = list.RemoveAll(IncludeProccesor);
             foreach (var kvItem in SettingsDialog.ResetSingleton(this.m_ExceptionService.product))
                 if (!kvItem.IsDefault)
@@ -101,12 +101,12 @@ namespace DocuFreezer.Configurations
         }
 
         /// <summary>
-        /// Matches output-format items whose SubGroup1 differs from the upper-cased current parser
+        /// Matches output-format items whose SubGroup1 differs from the upper-cased current outFileType
         /// name.
         /// </summary>
         private bool IncludeProccesor(ItemBase reference)
         {
-            return reference.GroupName == "Output formats" && reference.SubGroup1 != this.m_ExceptionService.parser.ToString().ToUpperInvariant();
+            return reference.GroupName == "Output formats" && reference.SubGroup1 != this.m_ExceptionService.outFileType.ToString().ToUpperInvariant();
         }
     }
 }

@@ -60,7 +60,7 @@ namespace DocuFreezer.Dictionaries
         {
             // The checkbox starts from the shared skip-missing flag, so a choice ticked once
             // carries over to later prompts in the batch.
-            SkipMissingFiles_cbx.IsChecked = mainWindow._Ref;
+            SkipMissingFiles_cbx.IsChecked = mainWindow.skipMissingFiles;
             return ShowDialog();
         }
 
@@ -68,7 +68,7 @@ namespace DocuFreezer.Dictionaries
         {
             Choice = UserChoice.Skip;
             // An indeterminate checkbox counts as unticked.
-            mainWindow._Ref = SkipMissingFiles_cbx.IsChecked ?? false;
+            mainWindow.skipMissingFiles = SkipMissingFiles_cbx.IsChecked ?? false;
             DialogResult = true;
             Close();
         }
@@ -76,7 +76,7 @@ namespace DocuFreezer.Dictionaries
         void Close_btn_Click(object sender, RoutedEventArgs e)
         {
             Choice = UserChoice.Close;
-            mainWindow._Ref = SkipMissingFiles_cbx.IsChecked ?? false;
+            mainWindow.skipMissingFiles = SkipMissingFiles_cbx.IsChecked ?? false;
             DialogResult = true;
             Close();
         }
@@ -102,7 +102,7 @@ namespace DocuFreezer.Dictionaries
             // FileName now holds the picked path, which the caller reads as the replacement
             // source.
             FileName = dlg.FileName;
-            mainWindow._Ref = SkipMissingFiles_cbx.IsChecked ?? false;
+            mainWindow.skipMissingFiles = SkipMissingFiles_cbx.IsChecked ?? false;
             DialogResult = true;
             Close();
         }

@@ -65,12 +65,12 @@ namespace DocuFreezer.Expressions
         private int m_Collection;
 
         /// <summary>
-        /// _Utils keeps the list across sessions (last.flist). _Ref turns off the missing-file
-        /// check, and _Repository turns off the password prompt. Both are reset at every run.
+        /// restoreLastSession keeps the list across sessions (last.flist). skipMissingFiles turns off the missing-file
+        /// check, and skipPasswordProtectedFiles turns off the password prompt. Both are reset at every run.
         /// </summary>
-        internal bool _Utils;
-        internal bool _Ref;
-        internal bool _Repository;
+        internal bool restoreLastSession;
+        internal bool skipMissingFiles;
+        internal bool skipPasswordProtectedFiles;
 
         private volatile PointTrackingMode @base;
 
@@ -622,7 +622,7 @@ namespace DocuFreezer.Expressions
                     MemoryStream[] fileContents = (MemoryStream[]) dataObject.GetData("FileContents");
 
                     // The default expands to the user's Downloads\DocuFreezer folder.
-                    string temp_folder_for_temp_file = ForgotStatus(m_Reponse);
+                    string temp_folder_for_temp_file = ForgotStatus(downloadsFolder);
                     if (!Func.CreateFolder(temp_folder_for_temp_file))
                     {
                         return;
@@ -1222,8 +1222,8 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private bool PrepareStatus()
         {
-            bool hasMerge = ((int)parser == (int)FileType.Pdf && _Task.S_Pdf.MultipageType == MultipageType.Append) ||
-                            ((int)parser == (int)FileType.Tiff && _Task.S_Tiff.MultipageType == MultipageType.Append);
+            bool hasMerge = ((int)outFileType == (int)FileType.Pdf && _Task.S_Pdf.MultipageType == MultipageType.Append) ||
+                            ((int)outFileType == (int)FileType.Tiff && _Task.S_Tiff.MultipageType == MultipageType.Append);
 
             return hasMerge;
         }
@@ -1295,14 +1295,14 @@ namespace DocuFreezer.Expressions
         {
             get
             {
-                return Func.FileType2String(parser);
+                return Func.FileType2String(outFileType);
             }
             set
             {
                 FileType newType = Func.String2DocumentType(value);
-                if (parser != newType)
+                if (outFileType != newType)
                 {
-                    parser = newType;
+                    outFileType = newType;
                     OnPropertyChanged("SelectedDocumentType");
 
                     StopStatus();

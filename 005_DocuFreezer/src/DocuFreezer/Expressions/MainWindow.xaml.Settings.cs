@@ -75,7 +75,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private bool TestStatus()
         {
-            if (!_Rule) return false;
+            if (!checkForUpdates) return false;
 
             DateTime checkNewVerDate;
             DateTime now = DateTime.Now;
@@ -401,7 +401,7 @@ namespace DocuFreezer.Expressions
             string fileName = LongPath.GetFileName(setup);
 
 
-            foreach (var mask in policy)
+            foreach (var mask in skipFilesMask)
             {
                 if (Func.IsMatchFilenameWithWildCards(fileName, mask, false)) return ERetcode.FileExtensionIsntInList;
             }
@@ -563,14 +563,14 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private bool NewStatus(ref bool info)
         {
-            if (((int) parser == (int) FileType.Pdf && _Task.S_Pdf.MultipageType == MultipageType.Append) ||
-                ((int) parser == (int) FileType.Tiff && _Task.S_Tiff.MultipageType == MultipageType.Append))
+            if (((int) outFileType == (int) FileType.Pdf && _Task.S_Pdf.MultipageType == MultipageType.Append) ||
+                ((int) outFileType == (int) FileType.Tiff && _Task.S_Tiff.MultipageType == MultipageType.Append))
             {
-                string filePath = OutFolder + @"\" + (((int) parser == (int) FileType.Pdf) ? _Task.S_Pdf.CombineFile : _Task.S_Tiff.CombineFile);
+                string filePath = OutFolder + @"\" + (((int) outFileType == (int) FileType.Pdf) ? _Task.S_Pdf.CombineFile : _Task.S_Tiff.CombineFile);
 
                 if (LongFile.Exists(filePath))
                 {
-                    OverwriteCombinedFileDialog.SPFILEMODE mode = m_Definition;
+                    OverwriteCombinedFileDialog.SPFILEMODE mode = overwriteCombinedFileDialogResult;
                     if (mode == OverwriteCombinedFileDialog.SPFILEMODE.Close)
                     {
                         var fileToCombine = new OverwriteCombinedFileDialog {Owner = this};
@@ -580,7 +580,7 @@ namespace DocuFreezer.Expressions
                         mode = fileToCombine.Mode;
 
                         if (fileToCombine.RememberChoice_cbx.IsChecked ?? false)
-                            m_Definition = mode;
+                            overwriteCombinedFileDialogResult = mode;
                     }
 
 
@@ -588,11 +588,11 @@ namespace DocuFreezer.Expressions
                     {
                         case OverwriteCombinedFileDialog.SPFILEMODE.SPFM_RENAME: // RENAME or CREATE
                             string result = LongPath.GetFileName(Func.MakeFilenameUnique(filePath));
-                            if ((int)parser == (int)FileType.Pdf)
+                            if ((int)outFileType == (int)FileType.Pdf)
                             {
                                 _Task.S_Pdf.CombineFile = result;
                             }
-                            else if ((int)parser == (int)FileType.Tiff)
+                            else if ((int)outFileType == (int)FileType.Tiff)
                             {
                                 _Task.S_Tiff.CombineFile = result;
                             }
@@ -623,7 +623,7 @@ namespace DocuFreezer.Expressions
             var params0 = _Task.S_Pdf;
 
             string filePath = OutFolder + @"\" + params0.CombineFile;
-            while ((int)parser == (int)FileType.Pdf)
+            while ((int)outFileType == (int)FileType.Pdf)
             {
                 if (!(params0.InsertTo == -1 && Func.IsFileLocked(filePath, false)))
                     break;
@@ -784,8 +784,8 @@ namespace DocuFreezer.Expressions
             m_Reader.WriteProccesor(); // Required to init XmlLogger; get details on errors
 
 
-            _Ref = false;
-            _Repository = false;
+            skipMissingFiles = false;
+            skipPasswordProtectedFiles = false;
 
             int okFileCount = 0;
 
@@ -934,7 +934,7 @@ namespace DocuFreezer.Expressions
             //
 
             bool removeConverted = false;
-            // Failures show the error dialog. A clean run shows the summary only when _Connection
+            // Failures show the error dialog. A clean run shows the summary only when showConvertedInfoDialog
             // is set. The answer decides whether converted items are removed.
             if (i > 0)
             {
@@ -947,7 +947,7 @@ namespace DocuFreezer.Expressions
                     .ShowSummary() ??
                          false;
             }
-            else if (_Connection)
+            else if (showConvertedInfoDialog)
             {
                 removeConverted = new Stubs.ConvertedInfoDialog
                 {
@@ -962,7 +962,7 @@ namespace DocuFreezer.Expressions
             // Source files are moved, copied or deleted before converted items leave the list,
             // because that step finds files through the list.
             StartStatus();
-            if (removeConverted && _Bridge)
+            if (removeConverted && removeConvertedItemsFromTheList)
             {
                 CreateStatus(); // Delete converted items
             }
@@ -1059,14 +1059,14 @@ namespace DocuFreezer.Expressions
                         // converting. Archive items never take this path.
                         if (_Task.existingFileActions == ExistingFileMode.Skip &&
                             String.IsNullOrEmpty(task.Archive) &&
-                            _Task.TryBuildOutputFilename(task.ConcatProccesor(), parser, outFolder, out existingFile) &&
+                            _Task.TryBuildOutputFilename(task.ConcatProccesor(), outFileType, outFolder, out existingFile) &&
                             LongFile.Exists(existingFile))
                         {
                             task._Decorator = ERetcode.Ok;
                         }
                         else
                         {
-                            task._Decorator = _Task.PopSingleton(task, outFolder, parser, settings);
+                            task._Decorator = _Task.PopSingleton(task, outFolder, outFileType, settings);
                             if (!_Token.IsNullOrEmpty()) watcher.AddRange(_Task.outFiles); // handed to the post-convert action
                         }
                     }
@@ -1111,11 +1111,11 @@ namespace DocuFreezer.Expressions
 
         /// <summary>
         /// Missing source file: Close stops the run, Browse swaps in the chosen path, anything else
-        /// gives FileNotFound. Archive items are not checked, and _Ref turns the check off.
+        /// gives FileNotFound. Archive items are not checked, and skipMissingFiles turns the check off.
         /// </summary>
         private bool ValidateStatus(ConsumerFilterExpression task)
         {
-            if (!_Ref)
+            if (!skipMissingFiles)
             {
                 if (task.Archive.IsNullOrEmpty())
                 {
@@ -1150,13 +1150,13 @@ namespace DocuFreezer.Expressions
 
         /// <summary>
         /// On an unreadable PDF or DOC, asks for a password. A new password is added to srcPwd once
-        /// and the conversion is retried. Close stops the run, and _Repository turns the prompt
+        /// and the conversion is retried. Close stops the run, and skipPasswordProtectedFiles turns the prompt
         /// off.
         /// </summary>
         private void ChangeStatus(ConsumerFilterExpression asset, out bool col)
         {
             col = false;
-            if (!_Repository && (asset._Decorator == ERetcode.NeedsPassword ||
+            if (!skipPasswordProtectedFiles && (asset._Decorator == ERetcode.NeedsPassword ||
                                  asset._Decorator == ERetcode.IncorrectPassword))
             {
                 var pinp = new FilePasswordProtectedDialog {Owner = this};
@@ -1327,7 +1327,7 @@ namespace DocuFreezer.Expressions
             AddFolders_Folder = Settings.Default.AddFolders_Folder;
             LoadFileList_Folder = Settings.Default.LoadFileList_Folder;
             SaveFileList_Folder = Settings.Default.SaveFileList_Folder;
-            _Rule = Settings.Default.CheckForUpdates;
+            checkForUpdates = Settings.Default.CheckForUpdates;
             CustomFileTypesFilter = Settings.Default.CustomFileTypesFilter;
             service = ColumnsOrder;
             try
@@ -1359,7 +1359,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         public void QueryStatus()
         {
-            if (_Utils)
+            if (restoreLastSession)
             {
                 string text = product.FolderPath + @"\last.flist";
                 if (LongFile.Exists(text))
@@ -1381,7 +1381,7 @@ namespace DocuFreezer.Expressions
             Settings.Default.AddFolders_Folder = AddFolders_Folder;
             Settings.Default.LoadFileList_Folder = LoadFileList_Folder;
             Settings.Default.SaveFileList_Folder = SaveFileList_Folder;
-            Settings.Default.CheckForUpdates = _Rule;
+            Settings.Default.CheckForUpdates = checkForUpdates;
             Settings.Default.CustomFileTypesFilter = CustomFileTypesFilter;
             Settings.Default.ColumnsOrder = ColumnsOrder;
             Settings.Default.WindowWidth = Width;
@@ -1392,7 +1392,7 @@ namespace DocuFreezer.Expressions
             //
             // Save last document file list ( button Load list )
             //
-            if (_Utils)
+            if (restoreLastSession)
             {
                 string reponse = product.FolderPath + @"\last.flist";
                 if (prototype.Count > 0)

@@ -63,30 +63,30 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Gates the success summary after a run with no failed files.
         /// </summary>
-        internal bool _Connection = true;
+        internal bool showConvertedInfoDialog = true;
 
         /// <summary>
         /// Must be true for a "remove converted" answer from the summary dialog to take effect.
         /// </summary>
-        public bool _Bridge = true;
+        public bool removeConvertedItemsFromTheList = true;
 
         /// <summary>
         /// Update-check switch, saved as CheckForUpdates.
         /// </summary>
-        internal bool _Rule = true;
+        internal bool checkForUpdates = true;
 
 
         /// <summary>
         /// Whether closing asks to save the list. It is cleared when the user ticks "remember my
         /// choice".
         /// </summary>
-        internal bool visitor = true;
+        internal bool showRestoreLastSessionDialog = true;
 
         /// <summary>
         /// Remembered answer when a combined output file already exists. Close means ask every
         /// time.
         /// </summary>
-        internal OverwriteCombinedFileDialog.SPFILEMODE m_Definition = OverwriteCombinedFileDialog.SPFILEMODE.Close;
+        internal OverwriteCombinedFileDialog.SPFILEMODE overwriteCombinedFileDialogResult = OverwriteCombinedFileDialog.SPFILEMODE.Close;
 
         /// <summary>
         /// Files handed to the post-convert action. _Token names that action and is empty when
@@ -98,14 +98,14 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Folder for files dropped from mail clients. ForgotStatus expands the macros in it.
         /// </summary>
-        internal string m_Reponse = "%USERPROFILE%\\Downloads\\%APPNAME%";
+        internal string downloadsFolder = "%USERPROFILE%\\Downloads\\%APPNAME%";
 
         /// <summary>
         /// Filename masks that make AddStatus refuse a file whatever else matches.
         /// </summary>
-        public List<string> policy = new List<string>();
+        public List<string> skipFilesMask = new List<string>();
 
-        internal FileType parser = FileType.Pdf;
+        internal FileType outFileType = FileType.Pdf;
         /// <summary>
         /// ';'-separated masks for "Add folder". "*.*" accepts every file.
         /// </summary>
@@ -330,7 +330,7 @@ namespace DocuFreezer.Expressions
         private void Window_Closing(object sender, System.ComponentModel.CancelEventArgs e)
         {
             // Asked only while prompting is on and the list has items.
-            if (visitor &&
+            if (showRestoreLastSessionDialog &&
                 !((IEnumerable<ConsumerFilterExpression>) prototype).IsEmpty())
             {
                 bool reset = false;
@@ -346,18 +346,18 @@ namespace DocuFreezer.Expressions
                         // If user decides not to save list, then deactivate saving of list
                         //
                     case RichMsgBox.Result.No:
-                        _Utils = false;
+                        restoreLastSession = false;
                         // reset is the "remember" checkbox. Ticking it turns the prompt off;
-                        // _Utils keeps the answer.
-                        visitor = !reset; // inverse logic
+                        // restoreLastSession keeps the answer.
+                        showRestoreLastSessionDialog = !reset; // inverse logic
                         break;
 
                         //
                         // If user decides to save list, then activate saving of list
                         //
                     case RichMsgBox.Result.Yes:
-                        _Utils = true;
-                        visitor = !reset;
+                        restoreLastSession = true;
+                        showRestoreLastSessionDialog = !reset;
                         break;
 
                         //
@@ -395,7 +395,7 @@ namespace DocuFreezer.Expressions
             }
 
             // Delete temporary files if list is not saved
-            if (!_Utils && !((IEnumerable<ConsumerFilterExpression>) prototype).IsEmpty()) OrderStatus();
+            if (!restoreLastSession && !((IEnumerable<ConsumerFilterExpression>) prototype).IsEmpty()) OrderStatus();
 
 
             // Save program settings

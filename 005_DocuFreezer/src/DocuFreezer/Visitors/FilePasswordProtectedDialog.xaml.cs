@@ -67,7 +67,7 @@ namespace DocuFreezer.Visitors
         {
             // The checkbox starts from the shared skip-password flag, so a tick persists across
             // prompts in the batch.
-            SkipPasswordProtectedFiles_cbx.IsChecked = mainWindow._Repository;
+            SkipPasswordProtectedFiles_cbx.IsChecked = mainWindow.skipPasswordProtectedFiles;
             return ShowDialog();
         }
 
@@ -75,7 +75,7 @@ namespace DocuFreezer.Visitors
         {
             Choice = UserChoice.Skip;
             // An indeterminate checkbox counts as unticked.
-            mainWindow._Repository = SkipPasswordProtectedFiles_cbx.IsChecked ?? false;
+            mainWindow.skipPasswordProtectedFiles = SkipPasswordProtectedFiles_cbx.IsChecked ?? false;
             DialogResult = true;
             Close();
         }
@@ -83,7 +83,7 @@ namespace DocuFreezer.Visitors
         void Close_btn_Click(object sender, RoutedEventArgs e)
         {
             Choice = UserChoice.Close;
-            mainWindow._Repository = SkipPasswordProtectedFiles_cbx.IsChecked ?? false;
+            mainWindow.skipPasswordProtectedFiles = SkipPasswordProtectedFiles_cbx.IsChecked ?? false;
             DialogResult = true;
             Close();
         }
@@ -92,7 +92,7 @@ namespace DocuFreezer.Visitors
         {
             Choice = UserChoice.TryAgain;
             Password = SrcPwd_edt.Text;
-            mainWindow._Repository = SkipPasswordProtectedFiles_cbx.IsChecked ?? false;
+            mainWindow.skipPasswordProtectedFiles = SkipPasswordProtectedFiles_cbx.IsChecked ?? false;
             DialogResult = true;
             Close();
         }
