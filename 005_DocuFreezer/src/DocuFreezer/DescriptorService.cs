@@ -7,7 +7,7 @@ using Utils;
 namespace DocuFreezer
 {
     /// <summary>
-    /// The main window's link to the engine (MainWindow._Task): FCUtils' Converter with the forms in
+    /// The main window's link to the engine (MainWindow.converter): FCUtils' Converter with the forms in
     /// which DocuFreezer calls it. One list item is converted by PopSingleton through
     /// TaskInvoker.ConvertFile (verb ConvertFile, sent to TaskLauncher.exe).
     /// </summary>

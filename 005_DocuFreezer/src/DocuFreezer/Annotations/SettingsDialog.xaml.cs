@@ -109,11 +109,11 @@ namespace DocuFreezer.Annotations
         {
             try
             {
-                valueService.product.MoveProccesor();
+                valueService.appSettings.MoveProccesor();
                 // m_CollectionService is the working set every tab edits; _InfoService holds the
                 // defaults that Reset to default loads from.
-                m_CollectionService = valueService.product.CloneFiltered();
-                _InfoService = valueService.product.PopProccesor(valueService);
+                m_CollectionService = valueService.appSettings.CloneFiltered();
+                _InfoService = valueService.appSettings.PopProccesor(valueService);
                 CustomizeSingleton();
                 // The tab handler is attached only after the first load, so the remembered tab
                 // index set in the constructor does not save a tab that was never loaded.
@@ -151,10 +151,10 @@ namespace DocuFreezer.Annotations
             // tab still holds values in its controls.
             SetSingleton(Tab_cnt.SelectedIndex);
             valueService.SearchStatus(m_CollectionService.ToString());
-            valueService.product.Save();
+            valueService.appSettings.Save();
             valueService.DisableService();
             valueService.StopStatus();
-            ((Communicator)valueService._Task).refreshExecutorSettings = true;
+            ((Communicator)valueService.converter).refreshExecutorSettings = true;
             DialogResult = true;
             Close();
         }
@@ -420,7 +420,7 @@ namespace DocuFreezer.Annotations
             m_BridgeService = (FileType)(-1);
             SelectedDocumentType =
                 m_CollectionService.GetFileType(
-                    "Convert", "OutFormat", ((TaskInvoker)valueService._Task).fileInfo, 0, FileType.Pdf).FileType2String();
+                    "Convert", "OutFormat", ((TaskInvoker)valueService.converter).fileInfo, 0, FileType.Pdf).FileType2String();
 
             #region Jpeg
             string section = "OutFormat_Jpeg";
@@ -499,7 +499,7 @@ namespace DocuFreezer.Annotations
 
         private void DisableSingleton(IniFile value)
         {
-            value.SetFileType("Convert", "OutFormat", ((TaskInvoker)valueService._Task).fileInfo, m_BridgeService, 0);
+            value.SetFileType("Convert", "OutFormat", ((TaskInvoker)valueService.converter).fileInfo, m_BridgeService, 0);
 
             #region Jpeg
             string section = "OutFormat_Jpeg";
@@ -593,7 +593,7 @@ namespace DocuFreezer.Annotations
 
         private PropertyItemList RemoveSingleton(in IniFile from)
         {
-            return valueService.product.RunProccesor(from);
+            return valueService.appSettings.RunProccesor(from);
         }
 
         private void CustomizeSingleton()

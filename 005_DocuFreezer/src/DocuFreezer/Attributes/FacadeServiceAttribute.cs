@@ -62,22 +62,22 @@ namespace DocuFreezer.Attributes
             if( GetBool( "Interface", "FirstStart", false, 0))
                 loaded = false;
 
-            _ProccesorService._Task.LoadCommunicatorSetting( this, "General", loaded);
-            _ProccesorService._Task.LoadConvertSetting( this, "Convert");
+            _ProccesorService.converter.LoadCommunicatorSetting( this, "General", loaded);
+            _ProccesorService.converter.LoadConvertSetting( this, "Convert");
 
             // With no folder stored, output goes to the user's Documents folder.
             _ProccesorService.OutFolder = GetString( "Convert", "OutFolder", System.Environment.GetFolderPath( System.Environment.SpecialFolder.Personal), 0);
             // With no output format stored, PDF is used.
-            _ProccesorService.outFileType = Func.GetFileType( this, "Convert", "OutFormat", _ProccesorService._Task.fileInfo, 0, FileType.Pdf);
-            _ProccesorService._Task.LoadOutFormatSettings( this, "OutFormat_");
+            _ProccesorService.outFileType = Func.GetFileType( this, "Convert", "OutFormat", _ProccesorService.converter.fileInfo, 0, FileType.Pdf);
+            _ProccesorService.converter.LoadOutFormatSettings( this, "OutFormat_");
 
-            _ProccesorService.m_Reader.LoadSetting( this, "Log");
+            _ProccesorService.log.LoadSetting( this, "Log");
 
             _ProccesorService.showConvertedInfoDialog = GetBool( "Interface", "ShowConvertedInfoDialog", true, 0);
             _ProccesorService.removeConvertedItemsFromTheList = GetBool( "Interface", "RemoveConvertedItemsFromTheList", true, 0);
             _ProccesorService.restoreLastSession = GetBool( "Interface", "RestoreLastSession", false, 0);
             _ProccesorService.showRestoreLastSessionDialog= GetBool( "Interface", "ShowRestoreLastSessionDialog", true, 0);
-            _ProccesorService.prototype.UniqueContent = GetBool( "Interface", "IsUniqueContent", true, 0);
+            _ProccesorService.fileItems.UniqueContent = GetBool( "Interface", "IsUniqueContent", true, 0);
             singletonService.readerService = GetString( "Interface", "Language", "en", 0);
             _ProccesorService.downloadsFolder = GetString( "Interface", "DownloadsFolder", @"%USERPROFILE%\Downloads\%APPNAME%", 0);
             _ProccesorService.checkForUpdates = GetBool( "Interface", "CheckForUpdates", true, 0);
@@ -99,7 +99,7 @@ namespace DocuFreezer.Attributes
                 }
             }
 
-            _ProccesorService._Task.LoadAdditionalSettings( this);
+            _ProccesorService.converter.LoadAdditionalSettings( this);
         }
 
         /// <summary>
@@ -148,27 +148,27 @@ namespace DocuFreezer.Attributes
             // window's state.
             ClearSections();
 
-            _ProccesorService._Task.SaveCommunicatorSetting( this, "General");
-            _ProccesorService._Task.SaveConvertSetting( this, "Convert");
+            _ProccesorService.converter.SaveCommunicatorSetting( this, "General");
+            _ProccesorService.converter.SaveConvertSetting( this, "Convert");
 
             SetString( "Convert", "OutFolder", _ProccesorService.OutFolder, 0);
-            Func.SetFileType( this, "Convert", "OutFormat", _ProccesorService._Task.fileInfo, _ProccesorService.outFileType, 0);
-            _ProccesorService._Task.SaveOutFormatSettings( this, "OutFormat_");
+            Func.SetFileType( this, "Convert", "OutFormat", _ProccesorService.converter.fileInfo, _ProccesorService.outFileType, 0);
+            _ProccesorService.converter.SaveOutFormatSettings( this, "OutFormat_");
 
-            _ProccesorService.m_Reader.SaveSetting( this, "Log");
+            _ProccesorService.log.SaveSetting( this, "Log");
 
             SetBool( "Interface", "ShowConvertedInfoDialog", _ProccesorService.showConvertedInfoDialog, 0);
             SetBool( "Interface", "RemoveConvertedItemsFromTheList", _ProccesorService.removeConvertedItemsFromTheList, 0);
             SetBool( "Interface", "RestoreLastSession", _ProccesorService.restoreLastSession, 0);
             SetBool( "Interface", "ShowRestoreLastSessionDialog", _ProccesorService.showRestoreLastSessionDialog, 0);
-            SetBool( "Interface", "IsUniqueContent", _ProccesorService.prototype.UniqueContent, 0);
+            SetBool( "Interface", "IsUniqueContent", _ProccesorService.fileItems.UniqueContent, 0);
             SetStringList( "Interface", "SkipFilesMask", _ProccesorService.skipFilesMask);
             SetString("Interface", "Language", singletonService.readerService, 0);
             SetString( "Interface", "DownloadsFolder", _ProccesorService.downloadsFolder, 0);
             SetBool( "Interface", "CheckForUpdates", _ProccesorService.checkForUpdates, 0);
             SetInt( "Interface", "OverwriteCombinedFileDialogResult", (int) _ProccesorService.overwriteCombinedFileDialogResult, 0);
 
-            _ProccesorService._Task.SaveAdditionalSettings( this);
+            _ProccesorService.converter.SaveAdditionalSettings( this);
 
             MergeFrom( sectionStorage, true);
             MergeFrom( bd, true);
@@ -210,15 +210,15 @@ namespace DocuFreezer.Attributes
             IniFile from = ini;
             PropertyItemList items = new PropertyItemList();
 
-            _ProccesorService._Task.Set_Communicator_PIL( items, ref from);
-            _ProccesorService._Task.Set_Convert_PIL( items, ref from);
+            _ProccesorService.converter.Set_Communicator_PIL( items, ref from);
+            _ProccesorService.converter.Set_Convert_PIL( items, ref from);
 
             ListTextMultiSelectItem helpersItem = items.Find( x => x.Section == "General" && x.Name == "DisabledHelpers") as ListTextMultiSelectItem;
             if( helpersItem != null)
                 helpersItem.ListDefaultSelectedText[HelperId.Word.ToString()] = HelperId.Word;
 
-            _ProccesorService._Task.Set_ConvertOCR_PIL( items, ref from);
-            _ProccesorService._Task.Set_ConvertPostProcessing_PIL( items, ref from);
+            _ProccesorService.converter.Set_ConvertOCR_PIL( items, ref from);
+            _ProccesorService.converter.Set_ConvertPostProcessing_PIL( items, ref from);
 
             string c = T._("Output formats");
 
@@ -228,14 +228,14 @@ namespace DocuFreezer.Attributes
 
             var lst = new List<string>();
 
-            foreach( FormatSaveSettings fss in _ProccesorService._Task.ofms.Values)
+            foreach( FormatSaveSettings fss in _ProccesorService.converter.ofms.Values)
                 lst.Add( fss.Name.ToUpperInvariant());
 
             // Format names are shown in upper case, so the saved value must match an upper-cased
             // FileType name.
-            items.AddListBox( c, "Convert", "OutFormat", T._("Output format"), Func.GetFileType(from, "Convert", "OutFormat", _ProccesorService._Task.fileInfo, 0, FileType.Pdf).ToString().ToUpperInvariant(), FileType.Pdf.ToString().ToUpperInvariant(), lst);
+            items.AddListBox( c, "Convert", "OutFormat", T._("Output format"), Func.GetFileType(from, "Convert", "OutFormat", _ProccesorService.converter.fileInfo, 0, FileType.Pdf).ToString().ToUpperInvariant(), FileType.Pdf.ToString().ToUpperInvariant(), lst);
 
-            _ProccesorService._Task.Set_OutFormats_PIL( items, ref from);
+            _ProccesorService.converter.Set_OutFormats_PIL( items, ref from);
 
             c = T._( "Files and folders");
  
@@ -247,15 +247,15 @@ namespace DocuFreezer.Attributes
  
             items.AddBool( c, "Interface", "RemoveConvertedItemsFromTheList", T._( "Remove converted items from the list"), from.GetBool( "Interface", "RemoveConvertedItemsFromTheList", true, 0), true);
 
-            _ProccesorService._Task.Set_FormatLoadingSettings_PIL( items, ref from, false);
+            _ProccesorService.converter.Set_FormatLoadingSettings_PIL( items, ref from, false);
 
-            _ProccesorService.m_Reader.Set_PIL( ref items, ref from, T._("Log"), "Log");
+            _ProccesorService.log.Set_PIL( ref items, ref from, T._("Log"), "Log");
  
             c = T._("Interface");
 
             items.AddBool(c, "Interface", "ShowConvertedInfoDialog", T._("Show dialog on job completion"), from.GetBool("Interface", "ShowConvertedInfoDialog", true, 0), true);
  
-            string cFormatV = _ProccesorService.value.poolService.loadedIni.GetString( "Install", "Language", "en", 0);
+            string cFormatV = _ProccesorService.app.poolService.loadedIni.GetString( "Install", "Language", "en", 0);
             items.AddCustomDialogPicker( c, "Interface", "Language", T._("Interface language"), new LanguageSelector( ref from, cFormatV));
 
             // Reads the current value from this object, not from the given INI, unlike the items

@@ -33,7 +33,7 @@ namespace DocuFreezer.Configurations
             VerMinor = 0;
             // Serial is shown in parentheses only when present, e.g. "commercial license (X),
             // built on ...".
-            AppComment = "commercial license" + (this.m_ExceptionService.value.poolService.Serial.IsNullOrEmpty() ? "" : " (" + this.m_ExceptionService.value.poolService.Serial + ")") + ", built on " + Func.GetBuildTimeAsString() + ", Activation=" + this.m_ExceptionService.value.poolService.LoginModel() + ", settings=" + this.m_ExceptionService.value.poolService.RegisterModel();
+            AppComment = "commercial license" + (this.m_ExceptionService.app.poolService.Serial.IsNullOrEmpty() ? "" : " (" + this.m_ExceptionService.app.poolService.Serial + ")") + ", built on " + Func.GetBuildTimeAsString() + ", Activation=" + this.m_ExceptionService.app.poolService.LoginModel() + ", settings=" + this.m_ExceptionService.app.poolService.RegisterModel();
             if (!OpenAppLog(out i))
                 return false;
 
@@ -53,7 +53,7 @@ namespace DocuFreezer.Configurations
                 }
             buf.Append("\nInstalled Application(s):\n");
             foreach (AppId appId in Enum.GetValues(typeof(AppId))) {
-                AppsInfo.AppItemInfo app = ((TaskInvoker)this.m_ExceptionService._Task).appInfo.GetAppInfo(appId);
+                AppsInfo.AppItemInfo app = ((TaskInvoker)this.m_ExceptionService.converter).appInfo.GetAppInfo(appId);
                 // Apps with no info or any other status are left out of the list.
                 if (app != null)
                     if (app.status == AppStatus.CanUsed)
@@ -89,10 +89,10 @@ namespace DocuFreezer.Configurations
             // Localization is off while settings are collected so names are logged untranslated,
             // and is turned back on afterwards.
             T.Enabled = false;
-            var list = this.m_ExceptionService.product.RunProccesor(this.m_ExceptionService.product);
+            var list = this.m_ExceptionService.appSettings.RunProccesor(this.m_ExceptionService.appSettings);
             // Keeps only the output-format settings of the currently selected outFileType.
             _ = list.RemoveAll(IncludeProccesor);
-            foreach (var kvItem in SettingsDialog.ResetSingleton(this.m_ExceptionService.product))
+            foreach (var kvItem in SettingsDialog.ResetSingleton(this.m_ExceptionService.appSettings))
                 if (!kvItem.IsDefault)
                     list.Add(kvItem);
 

@@ -64,7 +64,7 @@ namespace DocuFreezer.Expressions
             m_Method = "";
             test       = counter.Extension;
 
-            FilesInfo.FileFormatDescripion f = b._Task.fileInfo.GetFileDescrByType( param);
+            FilesInfo.FileFormatDescripion f = b.converter.fileInfo.GetFileDescrByType( param);
             // An unknown file type gets an empty type name, not null.
             _Getter        = f == null ? "" : f.name;
 
@@ -98,7 +98,7 @@ namespace DocuFreezer.Expressions
             if( token.mailDeliveryTime != System.DateTime.MinValue)
                 _Exporter = token.mailDeliveryTime;
  
-            FilesInfo.FileFormatDescripion f = b._Task.fileInfo.GetFileDescrByType(last);
+            FilesInfo.FileFormatDescripion f = b.converter.fileInfo.GetFileDescrByType(last);
             _Getter = f == null ? "" : f.name;
 
             _Global = token.size;

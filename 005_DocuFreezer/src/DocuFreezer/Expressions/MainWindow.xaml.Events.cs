@@ -29,40 +29,40 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Default order and width of the file list columns
         /// </summary>
-        private string service;
+        private string defaultColumnsOrder;
 
         /// <summary>
         /// Mouse position at the press. It is the origin for the drag threshold and the adorner
         /// offset.
         /// </summary>
-        private Point singleton;
-        private List<DragAdorner> system;
-        private AdornerLayer model;
-        private bool m_Merchant;
+        private Point dragStartPoint;
+        private List<DragAdorner> dragAdorners;
+        private AdornerLayer adornerLayer;
+        private bool dragLeftList;
 
         /// <summary>
-        /// Featured-product entries. container indexes the one shown.
+        /// Featured-product entries. featuredProductIndex indexes the one shown.
         /// </summary>
-        private List<RepositoryExceptionMock> _Object;
-        private int container;
+        private List<RepositoryExceptionMock> featuredProducts;
+        private int featuredProductIndex;
 
-        private DateTime _Adapter;
+        private DateTime checkNewVerDate;
         /// <summary>
         /// True while the loading panel is shown. It also makes the loader update the file counter
         /// text.
         /// </summary>
-        private bool m_Exception;
+        private bool loadFilesPanelShown;
         /// <summary>
         /// Header that shows a sort arrow. Non-null means the view is sorted.
         /// </summary>
-        private GridViewColumnHeader order;
+        private GridViewColumnHeader sortedColumnHeader;
 
-        private DispatcherTimer m_Info;
+        private DispatcherTimer closeTimer;
 
         /// <summary>
         /// Zero-based index of the item being converted, used in the status bar.
         /// </summary>
-        private int m_Collection;
+        private int convertingIndex;
 
         /// <summary>
         /// restoreLastSession keeps the list across sessions (last.flist). skipMissingFiles turns off the missing-file
@@ -72,9 +72,9 @@ namespace DocuFreezer.Expressions
         internal bool skipMissingFiles;
         internal bool skipPasswordProtectedFiles;
 
-        private volatile PointTrackingMode @base;
+        private volatile PointTrackingMode workState;
 
-        private string _Database, m_Publisher, mapper, _Descriptor, annotation, wrapper;
+        private string outFolderPath, startStopBtnText, addDocumentsFolder, addFoldersFolder, loadFileListFolder, saveFileListFolder;
 
         private int _Pool;
 
@@ -82,7 +82,7 @@ namespace DocuFreezer.Expressions
         /// True when not activated.
         /// </summary>
         internal bool _Params;
-        private volatile bool _Invocation;
+        private volatile bool actionRunning;
 
         public int GlobalCounterOk
         {
@@ -92,38 +92,38 @@ namespace DocuFreezer.Expressions
 
         public string AddDocuments_Folder
         {
-            get { return mapper; }
-            set { mapper = value; }
+            get { return addDocumentsFolder; }
+            set { addDocumentsFolder = value; }
         }
 
         public string AddFolders_Folder
         {
-            get { return _Descriptor; }
-            set { _Descriptor = value; }
+            get { return addFoldersFolder; }
+            set { addFoldersFolder = value; }
         }
 
         public string LoadFileList_Folder
         {
-            get { return annotation; }
-            set { annotation = value; }
+            get { return loadFileListFolder; }
+            set { loadFileListFolder = value; }
         }
 
         public string SaveFileList_Folder
         {
-            get { return wrapper; }
-            set { wrapper = value; }
+            get { return saveFileListFolder; }
+            set { saveFileListFolder = value; }
         }
 
         public string CustomFileTypesFilter
         {
-            get { return m_Resolver; }
-            set { m_Resolver = value; }
+            get { return customFileTypesFilter; }
+            set { customFileTypesFilter = value; }
         }
 
         public string StartStopBtnProperty
         {
-            get { return m_Publisher; }
-            set { m_Publisher = value; }
+            get { return startStopBtnText; }
+            set { startStopBtnText = value; }
         }
 
         /// <summary>
@@ -132,12 +132,12 @@ namespace DocuFreezer.Expressions
         /// </summary>
         public string OutFolder
         {
-            get { return _Database; }
+            get { return outFolderPath; }
             set
             {
-                if (_Database != value)
+                if (outFolderPath != value)
                 {
-                    _Database = Func.RemoveTrailingSlash(value);
+                    outFolderPath = Func.RemoveTrailingSlash(value);
                     OnPropertyChanged("OutFolder");
                 }
             }
@@ -159,11 +159,11 @@ namespace DocuFreezer.Expressions
                 var view = FileList.View as GridView;
 
                 // remember all columns before any of them is hidden
-                if (m_Comparator.IsEmpty())
+                if (allColumns.IsEmpty())
                 {
                     foreach (GridViewColumn column in view.Columns)
                     {
-                        m_Comparator[(string) ((GridViewColumnHeader) column.Header).Tag] =
+                        allColumns[(string) ((GridViewColumnHeader) column.Header).Tag] =
                             new Tuple<GridViewColumn, double>(column, column.Width);
                     }
                 }
@@ -193,10 +193,10 @@ namespace DocuFreezer.Expressions
                 {
                     var list = item.Split(new[] {'='});
                     double width;
-                    if (list.Length == 2 && Double.TryParse(list[1], NumberStyles.Float, CultureInfo.InvariantCulture, out width) && m_Comparator.ContainsKey(list[0]))
+                    if (list.Length == 2 && Double.TryParse(list[1], NumberStyles.Float, CultureInfo.InvariantCulture, out width) && allColumns.ContainsKey(list[0]))
                     {
-                        m_Comparator[list[0]].Item1.Width = width;
-                        view.Columns.Add(m_Comparator[list[0]].Item1);
+                        allColumns[list[0]].Item1.Width = width;
+                        view.Columns.Add(allColumns[list[0]].Item1);
                     }
                 }
             }
@@ -246,7 +246,7 @@ namespace DocuFreezer.Expressions
             CodeObjectStub context = new CodeObjectStub();
             context.m_DefinitionComparator = reference;
 
-            if (!m_Comparator.ContainsKey(context.m_DefinitionComparator)) return;
+            if (!allColumns.ContainsKey(context.m_DefinitionComparator)) return;
             var view = FileList.View as GridView;
             if (CompareStatus(context.m_DefinitionComparator))
             {
@@ -256,8 +256,8 @@ namespace DocuFreezer.Expressions
 
             else
             {
-                m_Comparator[context.m_DefinitionComparator].Item1.Width = m_Comparator[context.m_DefinitionComparator].Item2;
-                view.Columns.Add(m_Comparator[context.m_DefinitionComparator].Item1);
+                allColumns[context.m_DefinitionComparator].Item1.Width = allColumns[context.m_DefinitionComparator].Item2;
+                view.Columns.Add(allColumns[context.m_DefinitionComparator].Item1);
             }
 
             // Example: "Date" raises "IsDateColumnVisible".
@@ -308,7 +308,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void ResetColumns_Click(object sender, RoutedEventArgs e)
         {
-            ColumnsOrder = service;    // default values
+            ColumnsOrder = defaultColumnsOrder;    // default values
 
             OnPropertyChanged("IsDateColumnVisible");
             OnPropertyChanged("IsTypeColumnVisible");
@@ -356,9 +356,9 @@ namespace DocuFreezer.Expressions
                 string tempPath;
                 if (global::Utils.Archive.ExtractFileToTemp(item.Archive,
                                                       item.ConcatProccesor(),
-                                                      _Task.TempFolderPath,
+                                                      converter.TempFolderPath,
                                                       out tempPath,
-                                                      _Task.srcPwd)
+                                                      converter.srcPwd)
                     == ERetcode.Ok)
                 {
                     Process.Start(new ProcessStartInfo(tempPath));
@@ -447,7 +447,7 @@ namespace DocuFreezer.Expressions
 
             FileList.DataContext = null;
             selected.ForEach(FlushService);
-            FileList.DataContext = prototype;
+            FileList.DataContext = fileItems;
 
             FileList.Items.Refresh();
             AssetStatus();
@@ -460,13 +460,13 @@ namespace DocuFreezer.Expressions
         private void CreateStatus()
         {
             var converted = new List<ConsumerFilterExpression>();
-            converted.AddRange(prototype.Where(item => item.m_Proc == ConsumerFilterExpression.Status.Completed));
+            converted.AddRange(fileItems.Where(item => item.m_Proc == ConsumerFilterExpression.Status.Completed));
 
             if (converted.Count > 0)
             {
                 foreach (var item in converted)
                 {
-                    prototype.Remove(item);
+                    fileItems.Remove(item);
                 }
 
                 FileList.Items.Refresh();
@@ -481,7 +481,7 @@ namespace DocuFreezer.Expressions
         private void OrderStatus()
         {
             // Delete temporary files (e.g. dropped from mail client)
-            foreach (ConsumerFilterExpression item in prototype)
+            foreach (ConsumerFilterExpression item in fileItems)
             {
                 if (item.m_Instance)
                     Func.DeleteFile(item.ConcatProccesor());
@@ -505,8 +505,8 @@ namespace DocuFreezer.Expressions
             var listBoxItem = Func.FindVisualAncestor<ListViewItem>((DependencyObject) e.OriginalSource);
             if (listBoxItem != null)
             {
-                m_Proccesor = SyntaxWalkerDepth.Leading;
-                singleton = e.GetPosition(null);
+                dragState = SyntaxWalkerDepth.Leading;
+                dragStartPoint = e.GetPosition(null);
                 if (listBoxItem.IsSelected && FileList.SelectedItems.Count > 1)
                 {
                     // add next selected items to drag object
@@ -526,7 +526,7 @@ namespace DocuFreezer.Expressions
 
         private void FileList_PreviewMouseLeftButtonUp(object sender, MouseEventArgs e)
         {
-            m_Proccesor = SyntaxWalkerDepth.Start;
+            dragState = SyntaxWalkerDepth.Start;
         }
 
         /// <summary>
@@ -535,15 +535,15 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void FileList_PreviewMouseMove(object sender, MouseEventArgs e)
         {
-            if (m_Proccesor != SyntaxWalkerDepth.Leading)
+            if (dragState != SyntaxWalkerDepth.Leading)
                 return;
 
             if (e.LeftButton == MouseButtonState.Pressed)
             {
                 Point point = e.GetPosition(null);
 
-                if (Math.Abs(point.X - singleton.X) > SystemParameters.MinimumHorizontalDragDistance ||
-                    Math.Abs(point.Y - singleton.Y) > SystemParameters.MinimumVerticalDragDistance)
+                if (Math.Abs(point.X - dragStartPoint.X) > SystemParameters.MinimumHorizontalDragDistance ||
+                    Math.Abs(point.Y - dragStartPoint.Y) > SystemParameters.MinimumVerticalDragDistance)
                 {
                     this.InstantiateStatus<ConsumerFilterExpression>(e);
                 }
@@ -595,16 +595,16 @@ namespace DocuFreezer.Expressions
                 FileList.DragLeave -= new DragEventHandler(FileList_DragLeave);
                 FileList.DragEnter -= new DragEventHandler(FileList_DragEnter);
 
-                for (int i = 0; i < system.Count; i++)
+                for (int i = 0; i < dragAdorners.Count; i++)
                 {
-                    model.Remove(system[i]);
-                    system[i] = null;
+                    adornerLayer.Remove(dragAdorners[i]);
+                    dragAdorners[i] = null;
                 }
-                system.Clear();
+                dragAdorners.Clear();
             }
 
             // The sorted branch returns earlier; mouse up resets the state then.
-            m_Proccesor = SyntaxWalkerDepth.Start;
+            dragState = SyntaxWalkerDepth.Start;
         }
 
         /// <summary>
@@ -654,7 +654,7 @@ namespace DocuFreezer.Expressions
                         if (IsMailDeliveryTimeVisible)
                         {
                             FileType mailFileType;
-                            if (_Task.fileInfo.GetFileType(filename, out mailFileType) == ERetcode.Ok && mailFileType == FileType.Msg || mailFileType == FileType.Eml)
+                            if (converter.fileInfo.GetFileType(filename, out mailFileType) == ERetcode.Ok && mailFileType == FileType.Msg || mailFileType == FileType.Eml)
                             {
                                 res.m_Error = PrintStatus(filename);
                             }
@@ -672,7 +672,7 @@ namespace DocuFreezer.Expressions
                     if (added > 0)
                     {
                         PushService();
-                        m_Reader.Info(String.Format("DnD-Outlook:Loaded {0} file(s) to the list", added));
+                        log.Info(String.Format("DnD-Outlook:Loaded {0} file(s) to the list", added));
                     }
                 }
 
@@ -697,7 +697,7 @@ namespace DocuFreezer.Expressions
 
                 if (lst.IsEmpty()) return;
 
-                m_Reader.PatchProccesor("Drag-n-Drop files recieved\n");
+                log.PatchProccesor("Drag-n-Drop files recieved\n");
 
                 int offs = 0;
                 try
@@ -712,7 +712,7 @@ namespace DocuFreezer.Expressions
                 int added = RestartStatus(TransferEncoding.DraggableList, lst, null, offs);
                 if (added > 0)
                 {
-                    FileList.DataContext = prototype;
+                    FileList.DataContext = fileItems;
                     FileList.ScrollIntoView(FileList.Items[FileList.Items.Count - 1]);
                     ChangeService(PointTrackingMode.Idle);
                 }
@@ -736,14 +736,14 @@ namespace DocuFreezer.Expressions
                         int destinationIndex = FileList.Items.IndexOf(dest);
                         // Targets no longer in the list are skipped.
                         if (destinationIndex < 0) continue;
-                        prototype.Remove(search);
-                        prototype.Insert(destinationIndex, search);
+                        fileItems.Remove(search);
+                        fileItems.Insert(destinationIndex, search);
                     }
 
                     else
                     {
-                        prototype.Remove(search);
-                        prototype.Add(search);
+                        fileItems.Remove(search);
+                        fileItems.Add(search);
                     }
                 }
 
@@ -791,14 +791,14 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void SortStatus(List<ConsumerFilterExpression> param)
         {
-            if (model == null)
+            if (adornerLayer == null)
             {
-                model = AdornerLayer.GetAdornerLayer(FileList);
+                adornerLayer = AdornerLayer.GetAdornerLayer(FileList);
             }
 
-            if (system == null)
+            if (dragAdorners == null)
             {
-                system = new List<DragAdorner>();
+                dragAdorners = new List<DragAdorner>();
             }
 
             foreach (ConsumerFilterExpression item in param)
@@ -811,8 +811,8 @@ namespace DocuFreezer.Expressions
                             Opacity = 0.65
                         };
 
-                    model.Add(simpleDragAdorner);
-                    system.Add(simpleDragAdorner);
+                    adornerLayer.Add(simpleDragAdorner);
+                    dragAdorners.Add(simpleDragAdorner);
                 }
             }
         }
@@ -822,7 +822,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void FileList_QueryContinueDrag(object sender, QueryContinueDragEventArgs e)
         {
-            if (m_Merchant)
+            if (dragLeftList)
             {
                 e.Action = DragAction.Cancel;
                 e.Handled = true;
@@ -830,7 +830,7 @@ namespace DocuFreezer.Expressions
         }
 
         /// <summary>
-        /// Leaving the list's content bounds sets m_Merchant. The row highlight is undone using the
+        /// Leaving the list's content bounds sets dragLeftList. The row highlight is undone using the
         /// brush saved in Tag.
         /// </summary>
         private void FileList_DragLeave(object sender, DragEventArgs e)
@@ -842,7 +842,7 @@ namespace DocuFreezer.Expressions
                 var test = VisualTreeHelper.GetContentBounds(FileList);
                 if (!test.Contains(point))
                 {
-                    m_Merchant = true;
+                    dragLeftList = true;
                     e.Handled = true;
                 }
             }
@@ -869,10 +869,10 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void FileList_PreviewDragOver(object sender, DragEventArgs e)
         {
-            foreach (DragAdorner adorner in system)
+            foreach (DragAdorner adorner in dragAdorners)
             {
                 adorner.OffsetLeft = e.GetPosition(FileList).X;
-                adorner.OffsetTop = e.GetPosition(this).Y - singleton.Y + adorner.AdornedElement.RenderSize.Height*1.3;
+                adorner.OffsetTop = e.GetPosition(this).Y - dragStartPoint.Y + adorner.AdornedElement.RenderSize.Height*1.3;
             }
         }
 
@@ -890,9 +890,9 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void FeaturedProductPanel_MouseUp(object sender, MouseButtonEventArgs e)
         {
-            if (_Object != null && (container < _Object.Count))
+            if (featuredProducts != null && (featuredProductIndex < featuredProducts.Count))
             {
-                Process.Start(value.GetFeaturedProductLink(_Object[container].m_DecoratorService));
+                Process.Start(app.GetFeaturedProductLink(featuredProducts[featuredProductIndex].m_DecoratorService));
             }
         }
 
@@ -985,7 +985,7 @@ namespace DocuFreezer.Expressions
                 infoComparator = m_UtilsComparator.ToList();
                 m_CollectionComparator = bridgeComparator.ToList();
                 // Build ABBYY OCR notification
-                var abbyy_info = (Application.Current.MainWindow as MainWindow)._Task.appInfo.GetAppInfo(AppId.Local_XIP);
+                var abbyy_info = (Application.Current.MainWindow as MainWindow).converter.appInfo.GetAppInfo(AppId.Local_XIP);
                 _AdapterComparator = abbyy_info != null && (abbyy_info.servicePack < 2);
             }
 
@@ -1089,7 +1089,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private bool IncludeStatus()
         {
-            return order != null;
+            return sortedColumnHeader != null;
         }
 
         /// <summary>
@@ -1099,10 +1099,10 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void ConnectStatus()
         {
-            if (order == null) return;
+            if (sortedColumnHeader == null) return;
 
             ObservableUniqueCollection<ConsumerFilterExpression> newDnDList = new ObservableUniqueCollection<ConsumerFilterExpression>(new ValComparatorEntry())
-                {UniqueContent = prototype.UniqueContent};
+                {UniqueContent = fileItems.UniqueContent};
 
             foreach (var item in FileList.Items)
             {
@@ -1111,18 +1111,18 @@ namespace DocuFreezer.Expressions
 
             FileList.DataContext = null;
             // The old collection is cleared while unbound; the new one holds the same items.
-            prototype.Clear();
+            fileItems.Clear();
             FileList.Items.SortDescriptions.Clear();
             var lastView = (ListCollectionView) CollectionViewSource.GetDefaultView(FileList.ItemsSource);
             if (lastView != null && lastView.CustomSort != null)
                 lastView.CustomSort = null;
 
-            order.Column.HeaderTemplate = this.Resources["HeaderTemplateDefault"] as DataTemplate;
+            sortedColumnHeader.Column.HeaderTemplate = this.Resources["HeaderTemplateDefault"] as DataTemplate;
 
-            prototype = newDnDList;
-            FileList.DataContext = prototype;
+            fileItems = newDnDList;
+            FileList.DataContext = fileItems;
 
-            order = null;
+            sortedColumnHeader = null;
         }
 
         #endregion
@@ -1162,7 +1162,7 @@ namespace DocuFreezer.Expressions
         {
             get
             {
-                if (ValidateService() != PointTrackingMode.None && prototype.Count <= 0)
+                if (ValidateService() != PointTrackingMode.None && fileItems.Count <= 0)
                 {
                     return Visibility.Visible;
                 }
@@ -1173,7 +1173,7 @@ namespace DocuFreezer.Expressions
 
         public PointTrackingMode ValidateService()
         {
-            return @base;
+            return workState;
         }
 
         /// <summary>
@@ -1182,27 +1182,27 @@ namespace DocuFreezer.Expressions
         /// </summary>
         public void ChangeService(PointTrackingMode info)
         {
-            if (@base == PointTrackingMode.Terminated)
+            if (workState == PointTrackingMode.Terminated)
                 return;
 
             // Reset progress bar when leaving Paused state
-            if (@base == PointTrackingMode.Paused && info != PointTrackingMode.Paused)
-                m_Request.ProgressValue = 0;
+            if (workState == PointTrackingMode.Paused && info != PointTrackingMode.Paused)
+                taskbarItemInfo.ProgressValue = 0;
 
 
-            @base = info;
+            workState = info;
 
             //
             // Close program after background thread finishes
             //
-            if (@base == PointTrackingMode.Terminated)
+            if (workState == PointTrackingMode.Terminated)
             {
                 CompareService();
                 return;
             }
 
             // Yellow progress bar for Paused mode
-            m_Request.ProgressState = @base == PointTrackingMode.Paused
+            taskbarItemInfo.ProgressState = workState == PointTrackingMode.Paused
                                               ? TaskbarItemProgressState.Paused
                                               : TaskbarItemProgressState.Normal;
 
@@ -1222,8 +1222,8 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private bool PrepareStatus()
         {
-            bool hasMerge = ((int)outFileType == (int)FileType.Pdf && _Task.S_Pdf.MultipageType == MultipageType.Append) ||
-                            ((int)outFileType == (int)FileType.Tiff && _Task.S_Tiff.MultipageType == MultipageType.Append);
+            bool hasMerge = ((int)outFileType == (int)FileType.Pdf && converter.S_Pdf.MultipageType == MultipageType.Append) ||
+                            ((int)outFileType == (int)FileType.Tiff && converter.S_Tiff.MultipageType == MultipageType.Append);
 
             return hasMerge;
         }

@@ -52,7 +52,7 @@ namespace DocuFreezer.Expressions
                         GetMerchant(file, null, true, null);
                     }
 
-                    if (m_PublisherComparator._Task.recurseSubfolders)
+                    if (m_PublisherComparator.converter.recurseSubfolders)
                     {
                         foreach (var folder in LongDirectory.GetDirectories(folderPath))
                         {
@@ -66,11 +66,11 @@ namespace DocuFreezer.Expressions
                             //
 
                             bool excluded = false;
-                            if (!m_PublisherComparator._Task.subfolderExcludeMasks.IsNullOrEmpty())
+                            if (!m_PublisherComparator.converter.subfolderExcludeMasks.IsNullOrEmpty())
                             {
                                 foreach (string partialPath in LongPath.GetAllSubPaths(folder))
                                 {
-                                    if (Func.IsMatchTextWithWildCardsList(partialPath, m_PublisherComparator._Task.subfolderExcludeMasks, false))
+                                    if (Func.IsMatchTextWithWildCardsList(partialPath, m_PublisherComparator.converter.subfolderExcludeMasks, false))
                                     {
                                         excluded = true;
                                         break;
@@ -89,7 +89,7 @@ namespace DocuFreezer.Expressions
             }
 
             /// <summary>
-            /// Returns the index of the added item in prototype, or -1. Shortcuts, lists and
+            /// Returns the index of the added item in fileItems, or -1. Shortcuts, lists and
             /// archives expand into their contents, return -1, and undo their own attempt count so
             /// only the contents are counted.
             /// </summary>
@@ -203,8 +203,8 @@ namespace DocuFreezer.Expressions
 
                                 if (tmp2 != -1)
                                 {
-                                    m_PublisherComparator.prototype[tmp2].CollectProccesor(dictFileItem._Indexer);
-                                    m_PublisherComparator.prototype[tmp2].m_Instance = dictFileItem._Message;
+                                    m_PublisherComparator.fileItems[tmp2].CollectProccesor(dictFileItem._Indexer);
+                                    m_PublisherComparator.fileItems[tmp2].m_Instance = dictFileItem._Message;
                                 }
                             }
                         }
@@ -229,9 +229,9 @@ namespace DocuFreezer.Expressions
                         // srcPwd is passed by ref to GetAttachments, so passwords it collects stay
                         // for later files.
                         ERetcode dres = Archive.IsArchiveExt(ext)
-                            ? Archive.GetFiles(file, out list, m_PublisherComparator._Task.TempFolderPath,
-                                m_PublisherComparator._Task.srcPwd)
-                            : m_PublisherComparator._Task.GetAttachments(file, ref list, ref m_PublisherComparator._Task.srcPwd);
+                            ? Archive.GetFiles(file, out list, m_PublisherComparator.converter.TempFolderPath,
+                                m_PublisherComparator.converter.srcPwd)
+                            : m_PublisherComparator.converter.GetAttachments(file, ref list, ref m_PublisherComparator.converter.srcPwd);
  
                         if (dres == ERetcode.Ok)
                         {
@@ -259,7 +259,7 @@ namespace DocuFreezer.Expressions
                 }
 
                 // The loading panel appears after 256 attempts, and only while loading.
-                if (resolverComparator.serviceComparator > 256 && !m_PublisherComparator.m_Exception &&
+                if (resolverComparator.serviceComparator > 256 && !m_PublisherComparator.loadFilesPanelShown &&
                     m_PublisherComparator.ValidateService() ==
                     PointTrackingMode.Loading)
                 {
@@ -267,7 +267,7 @@ namespace DocuFreezer.Expressions
                 }
 
 
-                if (m_PublisherComparator.m_Exception)
+                if (m_PublisherComparator.loadFilesPanelShown)
                 {
                     // The counter text is updated at most every 0.3 s.
                     if ((DateTime.Now - m_DescriptorComparator).TotalSeconds > 0.3)
@@ -378,20 +378,20 @@ namespace DocuFreezer.Expressions
             ERetcode dres = ERetcode.ItemNotFound;
 
             var a =
-                ((XmlLogger) m_Reader).RedirectOutputTo(((XmlLogger) m_Reader)?.NewRec("Try load file-list \"" + def + "\"", "?"));
+                ((XmlLogger) log).RedirectOutputTo(((XmlLogger) log)?.NewRec("Try load file-list \"" + def + "\"", "?"));
 
             try
             {
                 FileType t;
-                if (_Task.fileInfo.GetFileType(def, out t) == ERetcode.Ok)
+                if (converter.fileInfo.GetFileType(def, out t) == ERetcode.Ok)
                 {
                     // Convert to *.flist
                     if (t == FileType.XlsX || t == FileType.Xls)
                     {
-                        string s = Func.GetUniqueFilepath(_Task.TempFolderPath, "import", "ini");
+                        string s = Func.GetUniqueFilepath(converter.TempFolderPath, "import", "ini");
 
                         // Create INI file with document fields
-                        dres = _Task.ConvertExcelToIniFile(def, s, new List<string>());
+                        dres = converter.ConvertExcelToIniFile(def, s, new List<string>());
                         if (dres != ERetcode.Ok)
                         {
                             return dres;
@@ -419,16 +419,16 @@ namespace DocuFreezer.Expressions
 
                 else
                 {
-                    ((IXLogger) m_Reader).Warning("No files found in the file-list. May be invalid file-list format");
+                    ((IXLogger) log).Warning("No files found in the file-list. May be invalid file-list format");
                 }
             }
             catch (Exception e)
             {
-                ((IXLogger) m_Reader).Error(e.ToString());
+                ((IXLogger) log).Error(e.ToString());
             }
             finally
             {
-                ((XmlLogger) m_Reader).RestoreOutput(a.Set(dres));
+                ((XmlLogger) log).RestoreOutput(a.Set(dres));
             }
 
             return dres;
@@ -553,27 +553,27 @@ namespace DocuFreezer.Expressions
         {
             IniFile iniFile = new IniFile();
 
-            iniFile.SetInt("FileList-DF", "Items", prototype.Count, 0);
+            iniFile.SetInt("FileList-DF", "Items", fileItems.Count, 0);
             iniFile.SetDecimal("FileList-DF", "FLVersion", 0.7m, 0);
 
-            for (int i = 0; i < prototype.Count; i++)
+            for (int i = 0; i < fileItems.Count; i++)
             {
                 string text = $"F_{i}";
-                iniFile.SetString(text, "Path", prototype[i].ConcatProccesor(), 0);
+                iniFile.SetString(text, "Path", fileItems[i].ConcatProccesor(), 0);
                 iniFile.SetString(text, "Type", "File", 0);
-                if (prototype[i].PublishProccesor() > 0)
-                    iniFile.SetInt(text, "Root", prototype[i].PublishProccesor(), 0);
+                if (fileItems[i].PublishProccesor() > 0)
+                    iniFile.SetInt(text, "Root", fileItems[i].PublishProccesor(), 0);
 
-                if (!prototype[i].Archive.IsNullOrEmpty())
+                if (!fileItems[i].Archive.IsNullOrEmpty())
                 {
-                    iniFile.SetString(text, "Archive", prototype[i].Archive, 0);
-                    iniFile.SetInt(text, "Archive", prototype[i].LogoutProccesor(), 1);
-                    iniFile.SetLong(text, "Size", prototype[i]._Global, 0);
-                    iniFile.SetLong(text, "LastModifiedTime", prototype[i].Date.ToBinary(), 0, "{0:X16}");
+                    iniFile.SetString(text, "Archive", fileItems[i].Archive, 0);
+                    iniFile.SetInt(text, "Archive", fileItems[i].LogoutProccesor(), 1);
+                    iniFile.SetLong(text, "Size", fileItems[i]._Global, 0);
+                    iniFile.SetLong(text, "LastModifiedTime", fileItems[i].Date.ToBinary(), 0, "{0:X16}");
                 }
-                if (prototype[i]._Exporter != DateTime.MinValue)
+                if (fileItems[i]._Exporter != DateTime.MinValue)
                 {
-                    iniFile.SetLong(text, "MSG.MessageDeliveryTime", prototype[i]._Exporter.ToBinary(), 0);
+                    iniFile.SetLong(text, "MSG.MessageDeliveryTime", fileItems[i]._Exporter.ToBinary(), 0);
                 }
             }
             if (!iniFile.SaveToFile(ident)) return ERetcode.CantCreateFile;

@@ -31,41 +31,41 @@ namespace DocuFreezer.Expressions
         internal void RegisterStatus()
         {
             // Destroy currect to force read new binary list
-            product.DestroyProccesor();
+            appSettings.DestroyProccesor();
 
             // Read new
-            product.Load();
+            appSettings.Load();
 
             // Set session language
-            WPFLocalization.SetLanguage(value.readerService, "Localization");
+            WPFLocalization.SetLanguage(app.readerService, "Localization");
                 
             // Lazy initialization: reseed converter settings in work thread, only when / if Start button is pressed
-            _Task.refreshExecutorSettings = true;
+            converter.refreshExecutorSettings = true;
         }
 
         internal void SearchStatus(string item)
         {
             // Read new binary list
-            product.Load(item);
+            appSettings.Load(item);
 
             // Set session language
-            WPFLocalization.SetLanguage(value.readerService, "Localization");
+            WPFLocalization.SetLanguage(app.readerService, "Localization");
 
             // Lazy initialization: reseed converter settings in work thread, only when / if Start button is pressed
-            _Task.refreshExecutorSettings = true;
+            converter.refreshExecutorSettings = true;
         }
 
         #region Update Check
 
         private DateTime CheckNewVerDate
         {
-            get { return _Adapter; }
-            set { _Adapter = value; }
+            get { return checkNewVerDate; }
+            set { checkNewVerDate = value; }
         }
 
         public string UpdateStatus()
         {
-            return value.poolService.GetUserAgent();
+            return app.poolService.GetUserAgent();
         }
 
         /// <summary>
@@ -114,19 +114,19 @@ namespace DocuFreezer.Expressions
                 
 
                 string newVersion, pageUrl, error;
-                bool? newer = RefExceptionMock.CheckForNewVersion(value.GetVersionInfoLink(""), UpdateStatus(), 4m, out newVersion, out pageUrl, out error);
+                bool? newer = RefExceptionMock.CheckForNewVersion(app.GetVersionInfoLink(""), UpdateStatus(), 4m, out newVersion, out pageUrl, out error);
 
                 if (error != null)
                 {
                     // Failed to connect webfile, but ok
 
-                    var pos = ((XmlLogger) m_Reader).RedirectOutputTo(((XmlLogger)m_Reader).NewRec_Error("Get webfile Error"));
-                    m_Reader.Error(error);
-                    ((XmlLogger)m_Reader).RestoreOutput(pos);
+                    var pos = ((XmlLogger) log).RedirectOutputTo(((XmlLogger)log).NewRec_Error("Get webfile Error"));
+                    log.Error(error);
+                    ((XmlLogger)log).RestoreOutput(pos);
                     return false;
                 }
 
-                m_Reader.Ok("Check for updates: webfile downloaded");
+                log.Ok("Check for updates: webfile downloaded");
 
                 if (newer == null)
                 {
@@ -135,7 +135,7 @@ namespace DocuFreezer.Expressions
 
                 if (newer.Value)
                 {
-                    new ObjectService {Owner = this}.PostProccesor(value.GetNewVersionLink(newVersion, pageUrl), newVersion);
+                    new ObjectService {Owner = this}.PostProccesor(app.GetNewVersionLink(newVersion, pageUrl), newVersion);
                 }
 
                 // Save last ckeck timestamp
@@ -184,7 +184,7 @@ namespace DocuFreezer.Expressions
             {
                 _Params = false;
                 StopService();
-                ((IXLogger) m_Reader).Ok("Activation successfully completed");
+                ((IXLogger) log).Ok("Activation successfully completed");
             }
 
             else // Deny executing
@@ -204,9 +204,9 @@ namespace DocuFreezer.Expressions
 
 
                     // Get store for satus message
-                    var save = ((XmlLogger) m_Reader).RedirectOutputTo(((XmlLogger) m_Reader).NewRec_Warning("Activation failed"));
-                    ((IXLogger) m_Reader).Warning(act);
-                    ((XmlLogger) m_Reader).RestoreOutput(save);
+                    var save = ((XmlLogger) log).RedirectOutputTo(((XmlLogger) log).NewRec_Warning("Activation failed"));
+                    ((IXLogger) log).Warning(act);
+                    ((XmlLogger) log).RestoreOutput(save);
                 }
             }
             DisableService();
@@ -224,7 +224,7 @@ namespace DocuFreezer.Expressions
         {
             get
             {
-                if (ValidateService() == PointTrackingMode.Loading && m_Exception)
+                if (ValidateService() == PointTrackingMode.Loading && loadFilesPanelShown)
                 {
                     return Visibility.Visible;
                 }
@@ -235,7 +235,7 @@ namespace DocuFreezer.Expressions
             }
             set
             {
-                m_Exception = value == Visibility.Visible;
+                loadFilesPanelShown = value == Visibility.Visible;
                 OnPropertyChanged("LoadFilesPanelVisible");
             }
         }
@@ -332,8 +332,8 @@ namespace DocuFreezer.Expressions
                         if (index != -1)
                         {
                             // Restores the entry's root offset and temp flag on the new item.
-                            prototype[index].CollectProccesor(fileInfo._Indexer);
-                            prototype[index].m_Instance = fileInfo._Message;
+                            fileItems[index].CollectProccesor(fileInfo._Indexer);
+                            fileItems[index].m_Instance = fileInfo._Message;
                         }
                     }
                 }
@@ -343,7 +343,7 @@ namespace DocuFreezer.Expressions
             {
             }
 
-            FileList.DataContext = prototype;
+            FileList.DataContext = fileItems;
             LoadFilesPanelVisible = Visibility.Collapsed;
             ChangeService(PointTrackingMode.Idle);
 
@@ -353,24 +353,24 @@ namespace DocuFreezer.Expressions
             {
                 this.Dispatcher.BeginInvoke(new Action(service.VisitMerchant), DispatcherPriority.ContextIdle);
 
-                m_Reader.Info(
+                log.Info(
                     String.Format("{0} file(s) attempt to load. Successfully loaded {1} file(s)",
                                   service.resolverComparator.serviceComparator, service.resolverComparator.comparatorComparator));
 
                 if (service.resolverComparator.m_ContainerComparator > 0)
-                    m_Reader.Warning(
+                    log.Warning(
                         String.Format("{0} file(s) are not found",
                                       service.resolverComparator.m_ContainerComparator));
 
                 int badCount = service.resolverComparator.serviceComparator -
                                (service.resolverComparator.comparatorComparator + service.resolverComparator.m_ContainerComparator);
 
-                if (badCount > 0) m_Reader.Warning(String.Format("{0} file(s) not loaded",badCount));
+                if (badCount > 0) log.Warning(String.Format("{0} file(s) not loaded",badCount));
             }
 
             else
             {
-                m_Reader.Ok(String.Format("{0} file(s) successfully loaded",
+                log.Ok(String.Format("{0} file(s) successfully loaded",
                                                       service.resolverComparator.comparatorComparator));
             }
 
@@ -426,7 +426,7 @@ namespace DocuFreezer.Expressions
             ERetcode dres;
 
             FileType c;
-            if (!_Task.CanConvertFile(setup, out c, out vis, out dres))
+            if (!converter.CanConvertFile(setup, out c, out vis, out dres))
             {
                 return dres;
             }
@@ -472,12 +472,12 @@ namespace DocuFreezer.Expressions
             }
 
 
-            int countBefore = prototype.Count;
-            prototype.Add(cfe);
+            int countBefore = fileItems.Count;
+            fileItems.Add(cfe);
             // An unchanged count after Add means an equal item is already listed. The new item is
             // otherwise last.
-            if (prototype.UniqueContent && prototype.Count == countBefore) return ERetcode.FileAlreadyExists;
-            comp = prototype.Count - 1;
+            if (fileItems.UniqueContent && fileItems.Count == countBefore) return ERetcode.FileAlreadyExists;
+            comp = fileItems.Count - 1;
 
             return ERetcode.Ok;
         }
@@ -494,7 +494,7 @@ namespace DocuFreezer.Expressions
             LoadFilesPanelVisible = Visibility.Visible;
 
             List<string> names = null;
-            if (_Task.GetFileMetadata(config, ref names, "MSG", ref tags, false) == ERetcode.Ok)
+            if (converter.GetFileMetadata(config, ref names, "MSG", ref tags, false) == ERetcode.Ok)
             {
                 try
                 {
@@ -563,10 +563,10 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private bool NewStatus(ref bool info)
         {
-            if (((int) outFileType == (int) FileType.Pdf && _Task.S_Pdf.MultipageType == MultipageType.Append) ||
-                ((int) outFileType == (int) FileType.Tiff && _Task.S_Tiff.MultipageType == MultipageType.Append))
+            if (((int) outFileType == (int) FileType.Pdf && converter.S_Pdf.MultipageType == MultipageType.Append) ||
+                ((int) outFileType == (int) FileType.Tiff && converter.S_Tiff.MultipageType == MultipageType.Append))
             {
-                string filePath = OutFolder + @"\" + (((int) outFileType == (int) FileType.Pdf) ? _Task.S_Pdf.CombineFile : _Task.S_Tiff.CombineFile);
+                string filePath = OutFolder + @"\" + (((int) outFileType == (int) FileType.Pdf) ? converter.S_Pdf.CombineFile : converter.S_Tiff.CombineFile);
 
                 if (LongFile.Exists(filePath))
                 {
@@ -590,11 +590,11 @@ namespace DocuFreezer.Expressions
                             string result = LongPath.GetFileName(Func.MakeFilenameUnique(filePath));
                             if ((int)outFileType == (int)FileType.Pdf)
                             {
-                                _Task.S_Pdf.CombineFile = result;
+                                converter.S_Pdf.CombineFile = result;
                             }
                             else if ((int)outFileType == (int)FileType.Tiff)
                             {
-                                _Task.S_Tiff.CombineFile = result;
+                                converter.S_Tiff.CombineFile = result;
                             }
                             info = true;
                             break;
@@ -620,7 +620,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private bool MoveStatus()
         {
-            var params0 = _Task.S_Pdf;
+            var params0 = converter.S_Pdf;
 
             string filePath = OutFolder + @"\" + params0.CombineFile;
             while ((int)outFileType == (int)FileType.Pdf)
@@ -698,7 +698,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         internal void StopStatus()
         {
-            foreach (ConsumerFilterExpression t in prototype)
+            foreach (ConsumerFilterExpression t in fileItems)
             {
                 t.m_Proc = ConsumerFilterExpression.Status.Waiting;
             }
@@ -716,7 +716,7 @@ namespace DocuFreezer.Expressions
 
         private bool PublishStatus()
         {
-            foreach (ConsumerFilterExpression t in prototype)
+            foreach (ConsumerFilterExpression t in fileItems)
             {
                 if (t.m_Proc == ConsumerFilterExpression.Status.Completed)
                     return true;
@@ -739,7 +739,7 @@ namespace DocuFreezer.Expressions
         private int FlushStatus()
         {
             int num = 0;
-            foreach (var t in prototype)
+            foreach (var t in fileItems)
             {
                 if (t.m_Proc == ConsumerFilterExpression.Status.Completed)
                 {
@@ -755,7 +755,7 @@ namespace DocuFreezer.Expressions
                                      T._("Confirm"), RichMsgBox.ButtonKind.NoYes,
                                      MessageBoxImage.Question) == RichMsgBox.Result.Yes)
             {
-                prototype.Clear();
+                fileItems.Clear();
                 ChangeService(PointTrackingMode.Idle);
             }
         }
@@ -781,7 +781,7 @@ namespace DocuFreezer.Expressions
 
             EnableStatus();
 
-            m_Reader.WriteProccesor(); // Required to init XmlLogger; get details on errors
+            log.WriteProccesor(); // Required to init XmlLogger; get details on errors
 
 
             skipMissingFiles = false;
@@ -812,13 +812,13 @@ namespace DocuFreezer.Expressions
                 }
             }
 
-            m_Collection = 0;
+            convertingIndex = 0;
             ChangeService(PointTrackingMode.Running);
             int i = 0;
             // Progress step per item, e.g. 4 items give 0.25 each. Skipped items still advance the
             // bar.
             var num = 1d / (isdef ? FileList.SelectedItems.Count : FileList.Items.Count);
-            m_Request.ProgressValue = 0;
+            taskbarItemInfo.ProgressValue = 0;
 
             DateTime tokenTs = DateTime.Now;
 
@@ -826,7 +826,7 @@ namespace DocuFreezer.Expressions
 
             foreach (object obj in xx)
             {
-                m_Request.ProgressValue += num;
+                taskbarItemInfo.ProgressValue += num;
 
                 var consumerFilterExpression = obj as ConsumerFilterExpression;
                 if (consumerFilterExpression != null)
@@ -861,42 +861,42 @@ namespace DocuFreezer.Expressions
                     }
                 }
 
-                ++m_Collection;
+                ++convertingIndex;
             }
 
             //
             // Post convert actions
             //
-            if (okFileCount > 0 && !String.IsNullOrEmpty(_Token))
+            if (okFileCount > 0 && !String.IsNullOrEmpty(postConvertAction))
             {
-                m_Reader.Info("Run post convert action: " + _Token);
+                log.Info("Run post convert action: " + postConvertAction);
                 // Each file goes as a CollageFiles query with TIFF output into OutFolder.
                 // BuildMode 0 in the section stops after the first file.
                 int ext = 1;
-                foreach (var file in watcher)
+                foreach (var file in postConvertFiles)
                 {
-                    Prg_txt.Text = $"Doing {_Token}; {ext++} file of {watcher.Count}";
+                    Prg_txt.Text = $"Doing {postConvertAction}; {ext++} file of {postConvertFiles.Count}";
                     Func.DoEvents();
 
-                    IniFile iniFile = ((IniFile) product).CloneFiltered("PostConvert_1_CollageFiles");
+                    IniFile iniFile = ((IniFile) appSettings).CloneFiltered("PostConvert_1_CollageFiles");
 
                     iniFile.RenameSection("PostConvert_1_CollageFiles", "Query");
                     iniFile.SetString("Query", "Verb", "CollageFiles", 0);
-                    Func.SetFileType(iniFile, "Query", "OutFormat", _Task.fileInfo, FileType.Tiff, 0);
+                    Func.SetFileType(iniFile, "Query", "OutFormat", converter.fileInfo, FileType.Tiff, 0);
                     iniFile.SetString("Query", "OutFolder", OutFolder, 0);
                     iniFile.SetString("Query", "F_0", file, 0);
 
-                    var costNum = this._Task.SendCommand(iniFile);
+                    var costNum = this.converter.SendCommand(iniFile);
 
                     if (costNum == ERetcode.Ok)
                     {
-                        m_Reader.Info(_Token + " " + file);
-                        m_Reader.Ok(" Ok ");
+                        log.Info(postConvertAction + " " + file);
+                        log.Ok(" Ok ");
                     }
 
                     else
                     {
-                        m_Reader.Error(_Token + " " + file + " error=" + Func.GetErrorCodeString(costNum));
+                        log.Error(postConvertAction + " " + file + " error=" + Func.GetErrorCodeString(costNum));
                     }
 
                     if (iniFile.GetInt("Query", "BuildMode", 0, 0) == 0)
@@ -910,7 +910,7 @@ namespace DocuFreezer.Expressions
             // one.
             if (info)
             {
-                product.Load();
+                appSettings.Load();
             }
 
             // A stopped run ends Paused so Start can resume it; any other run ends Idle.
@@ -919,7 +919,7 @@ namespace DocuFreezer.Expressions
 
             // ChangeService() resets progress only when leaving Paused state
             if (ValidateService() != PointTrackingMode.Paused)
-                m_Request.ProgressValue = 0;
+                taskbarItemInfo.ProgressValue = 0;
 
             FileList.UnselectAll();
 
@@ -975,10 +975,10 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void EnableStatus()
         {
-            watcher.Clear();
-            _Token = "";
+            postConvertFiles.Clear();
+            postConvertAction = "";
 
-            var sections = ((IniFile) product).GetSectionNames("PostConvert_");
+            var sections = ((IniFile) appSettings).GetSectionNames("PostConvert_");
             if (!sections.IsNullOrEmpty())
             {
                 sections.Sort();
@@ -988,7 +988,7 @@ namespace DocuFreezer.Expressions
                     var command = section.Substring(section.IndexOfNth("_", 2) + 1);
                     if (command == "CollageFiles")
                     {
-                        _Token = command;
+                        postConvertAction = command;
                         break;
                     }
                 }
@@ -1022,7 +1022,7 @@ namespace DocuFreezer.Expressions
                 // Restore source subfolders in the output folder
 
                 if (
-                    _Task.restoreSubfolders &&
+                    converter.restoreSubfolders &&
                     task.PublishProccesor() > 0 &&
                     !PrepareStatus() &&
                     !replaceMasks &&
@@ -1044,7 +1044,7 @@ namespace DocuFreezer.Expressions
                 bool retry;
                 do
                 {
-                    m_Reader.GetPos(ref task.producer, ref task.interpreter);
+                    log.GetPos(ref task.producer, ref task.interpreter);
 
                     if (ValidateStatus(task))
                     {
@@ -1057,22 +1057,22 @@ namespace DocuFreezer.Expressions
                         string existingFile;
                         // In Skip mode an existing output file counts as success without
                         // converting. Archive items never take this path.
-                        if (_Task.existingFileActions == ExistingFileMode.Skip &&
+                        if (converter.existingFileActions == ExistingFileMode.Skip &&
                             String.IsNullOrEmpty(task.Archive) &&
-                            _Task.TryBuildOutputFilename(task.ConcatProccesor(), outFileType, outFolder, out existingFile) &&
+                            converter.TryBuildOutputFilename(task.ConcatProccesor(), outFileType, outFolder, out existingFile) &&
                             LongFile.Exists(existingFile))
                         {
                             task._Decorator = ERetcode.Ok;
                         }
                         else
                         {
-                            task._Decorator = _Task.PopSingleton(task, outFolder, outFileType, settings);
-                            if (!_Token.IsNullOrEmpty()) watcher.AddRange(_Task.outFiles); // handed to the post-convert action
+                            task._Decorator = converter.PopSingleton(task, outFolder, outFileType, settings);
+                            if (!postConvertAction.IsNullOrEmpty()) postConvertFiles.AddRange(converter.outFiles); // handed to the post-convert action
                         }
                     }
 
                     // the conversion progress
-                    m_Reader.GetPos(ref task.m_Param, ref task.interpreter);
+                    log.GetPos(ref task.m_Param, ref task.interpreter);
 
                     // retry with a password if one was entered
                     ChangeStatus(task, out retry);
@@ -1137,7 +1137,7 @@ namespace DocuFreezer.Expressions
                                 return true;
 
                             default:
-                                m_Reader.Error("File \"" + task.ConcatProccesor() + "\" not found");
+                                log.Error("File \"" + task.ConcatProccesor() + "\" not found");
                                 task._Decorator = ERetcode.FileNotFound;
                                 return false;
                         }
@@ -1180,11 +1180,11 @@ namespace DocuFreezer.Expressions
 
                 if (!String.IsNullOrEmpty(pinp.Password))
                 {
-                    if (_Task.srcPwd == null)
-                        _Task.srcPwd = new List<string>();
+                    if (converter.srcPwd == null)
+                        converter.srcPwd = new List<string>();
                     
-                    if (!_Task.srcPwd.Contains(pinp.Password))
-                        _Task.srcPwd.Add(pinp.Password);
+                    if (!converter.srcPwd.Contains(pinp.Password))
+                        converter.srcPwd.Add(pinp.Password);
 
                     col = true;
                 }
@@ -1193,10 +1193,10 @@ namespace DocuFreezer.Expressions
 
         private void StartStatus()
         {
-            InsertStatus("Succeed", ConsumerFilterExpression.Status.Completed, _Task.succeedFilesAction,
-                          _Task.processedFolder);
-            InsertStatus("Failed", ConsumerFilterExpression.Status.Error, _Task.failedFilesAction,
-                          _Task.unableToProcessFolder);
+            InsertStatus("Succeed", ConsumerFilterExpression.Status.Completed, converter.succeedFilesAction,
+                          converter.processedFolder);
+            InsertStatus("Failed", ConsumerFilterExpression.Status.Error, converter.failedFilesAction,
+                          converter.unableToProcessFolder);
         }
 
         private sealed class PoolComparator
@@ -1230,20 +1230,20 @@ namespace DocuFreezer.Expressions
             {
                 if (!Func.FolderExists(param2) && !Func.CreateFolder(param2))
                 {
-                    m_Reader.Error(String.Format("({0}) Can't create output folder: \"{1}\"\n", @field, param2));
+                    log.Error(String.Format("({0}) Can't create output folder: \"{1}\"\n", @field, param2));
                     return ERetcode.CantCreateOutputFolder;
                 }
             }
 
             int okCount = 0, errCount = 0;
-            foreach (var t in prototype.Where(context.CloneMerchant))
+            foreach (var t in fileItems.Where(context.CloneMerchant))
             {
                 switch (@field)
                 {
                     case TaskInvoker.PostProcessFilesAction.Copy:
                         if (!Func.CopyFile(t.ConcatProccesor(), LongPath.Combine(param2, LongPath.GetFileName(t.ConcatProccesor())), Func.CopyFileMode.Rename))
                         {
-                            m_Reader.Error("Error copy \"" + t.ConcatProccesor() + "\" to \"" + param2 + "\"\n");
+                            log.Error("Error copy \"" + t.ConcatProccesor() + "\" to \"" + param2 + "\"\n");
                             errCount++;
                         }
 
@@ -1266,7 +1266,7 @@ namespace DocuFreezer.Expressions
                                               )
                              ))
                         {
-                            m_Reader.Error("Error move \"" + t.ConcatProccesor() + "\" to \"" + param2 + "\"\n");
+                            log.Error("Error move \"" + t.ConcatProccesor() + "\" to \"" + param2 + "\"\n");
                             errCount++;
                         }
 
@@ -1279,7 +1279,7 @@ namespace DocuFreezer.Expressions
                     case TaskInvoker.PostProcessFilesAction.Delete:
                         if (!Func.DeleteFile(t.ConcatProccesor()))
                         {
-                            m_Reader.Error("Error delete \"" + t.ConcatProccesor() + "\"\n");
+                            log.Error("Error delete \"" + t.ConcatProccesor() + "\"\n");
                             errCount++;
                         }
 
@@ -1293,12 +1293,12 @@ namespace DocuFreezer.Expressions
 
             if (okCount > 0 && errCount == 0)
             {
-                m_Reader.Ok(String.Format("{0} ({1}): {2} files processed\n", last, @field, okCount));
+                log.Ok(String.Format("{0} ({1}): {2} files processed\n", last, @field, okCount));
             }
 
             else if (errCount > 0)
             {
-                m_Reader.Error(String.Format("{0} ({1}): {2} files processed, {3} failed\n", new object[]{last, @field, okCount, errCount}));
+                log.Error(String.Format("{0} ({1}): {2} files processed, {3} failed\n", new object[]{last, @field, okCount, errCount}));
             }
             return ERetcode.Ok;
         }
@@ -1329,18 +1329,18 @@ namespace DocuFreezer.Expressions
             SaveFileList_Folder = Settings.Default.SaveFileList_Folder;
             checkForUpdates = Settings.Default.CheckForUpdates;
             CustomFileTypesFilter = Settings.Default.CustomFileTypesFilter;
-            service = ColumnsOrder;
+            defaultColumnsOrder = ColumnsOrder;
             try
             {
                 ColumnsOrder = Settings.Default.ColumnsOrder;
                 if (!ColumnsOrder.Contains("Index=") ||
                     !ColumnsOrder.Contains("Status=") ||
                     !ColumnsOrder.Contains("Name="))
-                    ColumnsOrder = service;
+                    ColumnsOrder = defaultColumnsOrder;
             }
             catch
             {
-                ColumnsOrder = service;
+                ColumnsOrder = defaultColumnsOrder;
             }
 
             WindowExtensions.CenterWindow(this, Settings.Default.WindowWidth, Settings.Default.WindowHeight);
@@ -1361,7 +1361,7 @@ namespace DocuFreezer.Expressions
         {
             if (restoreLastSession)
             {
-                string text = product.FolderPath + @"\last.flist";
+                string text = appSettings.FolderPath + @"\last.flist";
                 if (LongFile.Exists(text))
                 {
                     int num;
@@ -1372,7 +1372,7 @@ namespace DocuFreezer.Expressions
 
         /// <summary>
         /// Saves user settings. last.flist is written, or deleted when the list is empty, before
-        /// product is saved.
+        /// appSettings is saved.
         /// </summary>
         public void ComputeStatus()
         {
@@ -1394,8 +1394,8 @@ namespace DocuFreezer.Expressions
             //
             if (restoreLastSession)
             {
-                string reponse = product.FolderPath + @"\last.flist";
-                if (prototype.Count > 0)
+                string reponse = appSettings.FolderPath + @"\last.flist";
+                if (fileItems.Count > 0)
                 {
                     ResolveStatus(reponse);
                 }
@@ -1407,7 +1407,7 @@ namespace DocuFreezer.Expressions
 
 
             // Must be after saving the document list
-            product.Save();
+            appSettings.Save();
         }
 
         /// <summary>
@@ -1461,7 +1461,7 @@ namespace DocuFreezer.Expressions
 
         /// <summary>
         /// Header click sorts. Index and the padding header are ignored. The arrow moves to the
-        /// clicked header, and order remembers it for ConnectStatus.
+        /// clicked header, and sortedColumnHeader remembers it for ConnectStatus.
         /// </summary>
         private void FileList_ColumnHeaderClick(object sender, RoutedEventArgs e)
         {
@@ -1480,10 +1480,10 @@ namespace DocuFreezer.Expressions
                         columnHeader.Column.HeaderTemplate = FileList.Resources[field == "Status" ? "HeaderTemplateArrowDown_WO_Text" : "HeaderTemplateArrowDown"] as DataTemplate;
                     }
 
-                    if (order != null && order != columnHeader)
-                        order.Column.HeaderTemplate = this.Resources["HeaderTemplateDefault"] as DataTemplate;
+                    if (sortedColumnHeader != null && sortedColumnHeader != columnHeader)
+                        sortedColumnHeader.Column.HeaderTemplate = this.Resources["HeaderTemplateDefault"] as DataTemplate;
 
-                    order = columnHeader;
+                    sortedColumnHeader = columnHeader;
                 }
             }
         }

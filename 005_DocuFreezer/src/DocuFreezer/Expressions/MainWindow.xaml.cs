@@ -40,23 +40,23 @@ namespace DocuFreezer.Expressions
         /// Every column with the width it had in XAML, keyed by header Tag. The ColumnsOrder getter
         /// fills it once, so a column that is hidden later can still be found and re-added.
         /// </summary>
-        private Dictionary<string, Tuple<GridViewColumn, double>> m_Comparator = new Dictionary<string, Tuple<GridViewColumn, double>>();
+        private Dictionary<string, Tuple<GridViewColumn, double>> allColumns = new Dictionary<string, Tuple<GridViewColumn, double>>();
         /// <summary>
         /// Drag gesture state. FileList_PreviewMouseLeftButtonDown sets Leading on a press over a list item. FileList_PreviewMouseLeftButtonUp and
         /// the end of InstantiateStatus set it back to Start.
         /// </summary>
-        private SyntaxWalkerDepth m_Proccesor = SyntaxWalkerDepth.Start;
+        private SyntaxWalkerDepth dragState = SyntaxWalkerDepth.Start;
         internal InstanceExceptionWrapper activation = new InstanceExceptionWrapper("DocuFreezer",
                                                                                     4,
                                                                                     0,
                                                                                     (Application.Current as App).poolService.PopModel());
 
-        internal App value = Application.Current as App;
+        internal App app = Application.Current as App;
         /// <summary>
         /// The list bound to FileList. AddStatus treats an Add that leaves the count unchanged as a
         /// duplicate, so the comparer passed here decides what counts as the same file.
         /// </summary>
-        internal ObservableUniqueCollection<ConsumerFilterExpression> prototype = new ObservableUniqueCollection<ConsumerFilterExpression>(new ValComparatorEntry());
+        internal ObservableUniqueCollection<ConsumerFilterExpression> fileItems = new ObservableUniqueCollection<ConsumerFilterExpression>(new ValComparatorEntry());
         
         #region data
 
@@ -89,11 +89,11 @@ namespace DocuFreezer.Expressions
         internal OverwriteCombinedFileDialog.SPFILEMODE overwriteCombinedFileDialogResult = OverwriteCombinedFileDialog.SPFILEMODE.Close;
 
         /// <summary>
-        /// Files handed to the post-convert action. _Token names that action and is empty when
+        /// Files handed to the post-convert action. postConvertAction names that action and is empty when
         /// there is none.
         /// </summary>
-        internal List<string> watcher = new List<string>();
-        internal string _Token = "";
+        internal List<string> postConvertFiles = new List<string>();
+        internal string postConvertAction = "";
 
         /// <summary>
         /// Folder for files dropped from mail clients. ForgotStatus expands the macros in it.
@@ -109,23 +109,23 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// ';'-separated masks for "Add folder". "*.*" accepts every file.
         /// </summary>
-        private string m_Resolver = "*.*";
+        private string customFileTypesFilter = "*.*";
 
 
-        internal DescriptorService _Task = new DescriptorService
+        internal DescriptorService converter = new DescriptorService
         {
             useABC = false,
             useOCR = true
         };
 
-        internal ValueContainerConfig m_Reader = new ValueContainerConfig("DocuFreezer");
-        internal FacadeServiceAttribute product = new FacadeServiceAttribute((Application.Current as App).poolService.CalcModel());
+        internal ValueContainerConfig log = new ValueContainerConfig("DocuFreezer");
+        internal FacadeServiceAttribute appSettings = new FacadeServiceAttribute((Application.Current as App).poolService.CalcModel());
 
         /// <summary>
         /// Layout code from AwakeService: -1 unknown, 0 normal, 1 compact. It starts at -1, so the
         /// first SizeChanged always applies a layout.
         /// </summary>
-        private int m_Code = -1;
+        private int layoutCode = -1;
 
         #endregion
 
@@ -133,11 +133,11 @@ namespace DocuFreezer.Expressions
         /// Cached filter of the "Add files" dialog
         /// </summary>
 
-        private string _Registry = "";
+        private string addFilesFilter = "";
 
         public MainWindow()
         {
-            value.SetWindowStyle(this, WindowChrome_Style.WindowKind.MainWindow);
+            app.SetWindowStyle(this, WindowChrome_Style.WindowKind.MainWindow);
 
             // The chrome help button and system-menu item 1027 both open the About dialog through
             // FindService.
@@ -153,11 +153,11 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void Window_Loaded(object sender, RoutedEventArgs e)
         {
-            product.NewProccesor(_Task);
+            appSettings.NewProccesor(converter);
 
             // Initialize logger
-            _Task.Setup("DocuFreezer", m_Reader, false);
-            _Task.EditOperSettings = product;
+            converter.Setup("DocuFreezer", log, false);
+            converter.EditOperSettings = appSettings;
 
             StopService();
 
@@ -177,7 +177,7 @@ namespace DocuFreezer.Expressions
             string filepath;
             // Without a log file the path is shown and ViewService ends the process. Nothing after
             // this line runs in that case.
-            if (!m_Reader.ComputeProccesor(out filepath))
+            if (!log.ComputeProccesor(out filepath))
             {
                 RichMsgBox.Show(T._("Can't create log file\n\n") + filepath,
                                 T._("Alert"),
@@ -187,7 +187,7 @@ namespace DocuFreezer.Expressions
             }
 
 
-            value._ProductService = m_Reader;
+            app._ProductService = log;
 
 
             SelectDocumentType_cbx.AddProccesor();
@@ -243,7 +243,7 @@ namespace DocuFreezer.Expressions
 
 
             // Mark application as Ready to work
-            m_Reader.PatchProccesor("Waiting for work");
+            log.PatchProccesor("Waiting for work");
         }
 
         /// <summary>
@@ -303,20 +303,20 @@ namespace DocuFreezer.Expressions
         {
             // 50 ticks is 5 microseconds. The ApplicationIdle priority is what spaces the
             // callbacks.
-            m_Info = new DispatcherTimer(TimeSpan.FromTicks(50), DispatcherPriority.ApplicationIdle,
+            closeTimer = new DispatcherTimer(TimeSpan.FromTicks(50), DispatcherPriority.ApplicationIdle,
                                          CloseTimer_Tick, Application.Current.Dispatcher);
-            m_Info.Start();
+            closeTimer.Start();
         }
 
         private void CloseTimer_Tick(object sender, EventArgs e)
         {
-            if (_Task.Busy)
+            if (converter.Busy)
             {
-                m_Info.Start();
+                closeTimer.Start();
                 return;
             }
 
-            m_Info.Stop();
+            closeTimer.Stop();
             // Close re-enters Window_Closing. The state is now Terminated, not Running, so the
             // settings save and cleanup steps run.
             Close();
@@ -331,7 +331,7 @@ namespace DocuFreezer.Expressions
         {
             // Asked only while prompting is on and the list has items.
             if (showRestoreLastSessionDialog &&
-                !((IEnumerable<ConsumerFilterExpression>) prototype).IsEmpty())
+                !((IEnumerable<ConsumerFilterExpression>) fileItems).IsEmpty())
             {
                 bool reset = false;
 
@@ -395,7 +395,7 @@ namespace DocuFreezer.Expressions
             }
 
             // Delete temporary files if list is not saved
-            if (!restoreLastSession && !((IEnumerable<ConsumerFilterExpression>) prototype).IsEmpty()) OrderStatus();
+            if (!restoreLastSession && !((IEnumerable<ConsumerFilterExpression>) fileItems).IsEmpty()) OrderStatus();
 
 
             // Save program settings
@@ -403,11 +403,11 @@ namespace DocuFreezer.Expressions
 
 
             // Close converter process
-            _Task.Cleanup();
+            converter.Cleanup();
 
 
             // Close log file.
-            m_Reader.SelectProccesor();
+            log.SelectProccesor();
         }
 
         /// <summary>
@@ -418,11 +418,11 @@ namespace DocuFreezer.Expressions
         {
             try
             {
-                ((XmlLogger) m_Reader).RestoreOutput(null, "e");
-                m_Reader.Warning("\nAbnormal exit\n");
-                m_Reader.Fatal(key);
-                _Task.Cleanup();
-                m_Reader.SelectProccesor();
+                ((XmlLogger) log).RestoreOutput(null, "e");
+                log.Warning("\nAbnormal exit\n");
+                log.Fatal(key);
+                converter.Cleanup();
+                log.SelectProccesor();
             }
             catch
             {
@@ -520,18 +520,18 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void CustomizeService(Action<object, RoutedEventArgs> setup, object visitor, RoutedEventArgs dir)
         {
-            if (_Invocation)
+            if (actionRunning)
                 return;
 
             try
             {
-                _Invocation = true;
+                actionRunning = true;
                 if (setup == null) return;
                 setup(visitor, dir);
             }
             finally
             {
-                _Invocation = false;
+                actionRunning = false;
             }
         }
 
@@ -554,7 +554,7 @@ namespace DocuFreezer.Expressions
                 {
                     PushService();
 
-                    m_Reader.Info(String.Format("FilesFromClipboard:Loaded {0} file(s) to the list\n", added));
+                    log.Info(String.Format("FilesFromClipboard:Loaded {0} file(s) to the list\n", added));
                 }
             }
         }
@@ -587,7 +587,7 @@ namespace DocuFreezer.Expressions
                 return;
 
 
-            m_Reader.PatchProccesor("\"Add Files\" button clicked\n");
+            log.PatchProccesor("\"Add Files\" button clicked\n");
 
 
             var list = new List<string>();
@@ -606,12 +606,12 @@ namespace DocuFreezer.Expressions
             int added = RestartStatus(TransferEncoding.FileNames, list);
             if (added > 0)
             {
-                FileList.DataContext = prototype;
+                FileList.DataContext = fileItems;
                 // AddStatus appends, so the last item is the newest one.
                 FileList.ScrollIntoView(FileList.Items[FileList.Items.Count - 1]);
                 ChangeService(PointTrackingMode.Idle);
 
-                m_Reader.Info(String.Format("AddFiles:Loaded {0} file(s) to the list", added));
+                log.Info(String.Format("AddFiles:Loaded {0} file(s) to the list", added));
             }
         }
 
@@ -640,7 +640,7 @@ namespace DocuFreezer.Expressions
                                                     T._("Add folder"),
                                                     T._("All files")))
             {
-                m_Reader.PatchProccesor("\"Add Folder\" button clicked\n");
+                log.PatchProccesor("\"Add Folder\" button clicked\n");
 
                 AddFolders_Folder = list;
                 CustomFileTypesFilter = getrefer;
@@ -656,7 +656,7 @@ namespace DocuFreezer.Expressions
                 {
                     PushService();
 
-                    m_Reader.Info(String.Format("AddFolder:Loaded {0} file(s) to the list", added));
+                    log.Info(String.Format("AddFolder:Loaded {0} file(s) to the list", added));
                 }
             }
         }
@@ -667,7 +667,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void PushService()
         {
-            FileList.DataContext = prototype;
+            FileList.DataContext = fileItems;
             FileList.ScrollIntoView(FileList.Items[FileList.Items.Count - 1]);
             ChangeService(PointTrackingMode.Idle);
         }
@@ -689,7 +689,7 @@ namespace DocuFreezer.Expressions
             }
 
 
-            m_Reader.PatchProccesor("\"Start\" button clicked\n");
+            log.PatchProccesor("\"Start\" button clicked\n");
 
 
             // And, off we go
@@ -724,7 +724,7 @@ namespace DocuFreezer.Expressions
             bool? dres = (new SettingsDialog {Owner = this}).ShowDialog();
             if (dres ?? false)
             {
-                m_Reader.PatchProccesor("\"Settings\" button clicked. dialog OK\n");
+                log.PatchProccesor("\"Settings\" button clicked. dialog OK\n");
                 CloneStatus();
             }
         }
@@ -734,29 +734,29 @@ namespace DocuFreezer.Expressions
         #region TaskBar
 
         /// <summary>
-        /// INI editor. product is saved first so the editor reads the current settings from
-        /// product.FilePath. After OK, settings are reloaded from the file, saved, and every item
+        /// INI editor. appSettings is saved first so the editor reads the current settings from
+        /// appSettings.FilePath. After OK, settings are reloaded from the file, saved, and every item
         /// goes back to Waiting.
         /// </summary>
         private void EditIniFile_Executed(object sender, ExecutedRoutedEventArgs e)
         {
-            var db = new EditIniFileDialog(product.FilePath) {Owner = this};
-            value.SetWindowStyle(db, WindowChrome_Style.WindowKind.Dialog);
+            var db = new EditIniFileDialog(appSettings.FilePath) {Owner = this};
+            app.SetWindowStyle(db, WindowChrome_Style.WindowKind.Dialog);
 
             // Windows opened from the editor get child-dialog chrome through CallService.
             db._FindReplace.m_IssuerService = new FindReplaceMgr.SetterComparator(CallService);
 
-            product.Save();
+            appSettings.Save();
 
 
             bool? dres = db.ShowDialog();
             if (dres ?? false)
             {
-                m_Reader.PatchProccesor("Edit INI file dialog OK\n");
+                log.PatchProccesor("Edit INI file dialog OK\n");
 
                 RegisterStatus();
 
-                product.Save();
+                appSettings.Save();
 
                 StopStatus();
             }
@@ -768,27 +768,27 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void EditLowLevelSettings_Executed(object sender, ExecutedRoutedEventArgs e)
         {
-            var clone = product.PopProccesor(null);
+            var clone = appSettings.PopProccesor(null);
 
-            product.MoveProccesor();
+            appSettings.MoveProccesor();
 
 
             //
             // Load settings
             //
 
-            var dcParams = product.RunProccesor(product);
+            var dcParams = appSettings.RunProccesor(appSettings);
 
-            var dbParams = product.RunProccesor(clone);
+            var dbParams = appSettings.RunProccesor(clone);
 
             //
             // Show the dialog
             //
             EditIniSetting dlg = new EditIniSetting(dcParams, dbParams) {Owner = this};
 
-            dlg.SetSupportLink(value.GetContactSupportLink("setting-editor", "df-ini-file-edit"));
+            dlg.SetSupportLink(app.GetContactSupportLink("setting-editor", "df-ini-file-edit"));
 
-            value.SetWindowStyle(dlg, WindowChrome_Style.WindowKind.Dialog);
+            app.SetWindowStyle(dlg, WindowChrome_Style.WindowKind.Dialog);
             dlg.BorderBrush = new SolidColorBrush(Func.ToColor(4291766312u));
             dlg.Background = new SolidColorBrush(Func.ToColor(4294967295u));
             dlg.Resources["WC_BorderBrushActive"] = new SolidColorBrush(Func.ToColor(4291525121u));
@@ -799,14 +799,14 @@ namespace DocuFreezer.Expressions
             bool? dres = dlg.ShowDialog();
             if (dres ?? false)
             {
-                m_Reader.PatchProccesor("Edit low-level settings dialog OK\n");
+                log.PatchProccesor("Edit low-level settings dialog OK\n");
 
-                // The converter is restarted before the edited settings are loaded into product.
-                _Task.Restart();
+                // The converter is restarted before the edited settings are loaded into appSettings.
+                converter.Restart();
 
                 SearchStatus(dlg.ToIniFile().ToString());
 
-                product.Save();
+                appSettings.Save();
 
                 StopStatus();
             }
@@ -815,22 +815,22 @@ namespace DocuFreezer.Expressions
             {
                 // When the editor reports failure, the plain INI editor is opened so the settings
                 // can be repaired from the file.
-                var res = new EditIniFileDialog(product.FilePath) {Owner = this};
-                value.SetWindowStyle(res, WindowChrome_Style.WindowKind.Dialog);
+                var res = new EditIniFileDialog(appSettings.FilePath) {Owner = this};
+                app.SetWindowStyle(res, WindowChrome_Style.WindowKind.Dialog);
 
                 res._FindReplace.m_IssuerService = new FindReplaceMgr.SetterComparator(LoginService);
 
-                product.Save();
+                appSettings.Save();
 
 
                 dres = res.ShowDialog();
                 if (dres ?? false)
                 {
-                    _Task.Restart();
+                    converter.Restart();
 
                     RegisterStatus();
 
-                    product.Save();
+                    appSettings.Save();
 
                     StopStatus();
                 }
@@ -844,8 +844,8 @@ namespace DocuFreezer.Expressions
         {
             IniFile task = new IniFile();
             task.SetBool("Interface", "SwitchVisibility", true);
-            _Task.SendCommand(task);
-            _Task.refreshExecutorSettings = true;
+            converter.SendCommand(task);
+            converter.refreshExecutorSettings = true;
         }
 
         private void Delete_Executed(object sender, ExecutedRoutedEventArgs e)
@@ -876,7 +876,7 @@ namespace DocuFreezer.Expressions
             if (dlg.ShowDialog() == false)
                 return;
 
-            m_Reader.PatchProccesor("\"Save List\" dialog OK\n");
+            log.PatchProccesor("\"Save List\" dialog OK\n");
 
 
             SaveFileList_Folder = LongPath.GetDirectoryName(dlg.FileName);
@@ -901,7 +901,7 @@ namespace DocuFreezer.Expressions
             if (dlg.ShowDialog() == false)
                 return;
 
-            m_Reader.PatchProccesor("\"Load List\" dialog OK\n");
+            log.PatchProccesor("\"Load List\" dialog OK\n");
             LoadFileList_Folder = LongPath.GetDirectoryName(dlg.FileName);
 
             int loaded;
@@ -916,7 +916,7 @@ namespace DocuFreezer.Expressions
         #region StatusBar
 
         /// <summary>
-        /// An empty list wins over every state. Running shows a 1-based number: m_Collection 0 with
+        /// An empty list wins over every state. Running shows a 1-based number: convertingIndex 0 with
         /// 12 items gives "Converting 1 file of 12".
         /// </summary>
         public string SBInfo_Status
@@ -936,7 +936,7 @@ namespace DocuFreezer.Expressions
 
 
                     case PointTrackingMode.Running:
-                        return String.Format(T._("Converting {0} file of {1}"), m_Collection + 1, FileList.Items.Count);
+                        return String.Format(T._("Converting {0} file of {1}"), convertingIndex + 1, FileList.Items.Count);
 
 
                     case PointTrackingMode.Loading:
@@ -1004,10 +1004,10 @@ namespace DocuFreezer.Expressions
                 if (index != -1)
                 {
                     var task = FileList.Items[index] as ConsumerFilterExpression;
-                    path = Func.GetUniqueFilepath(_Task.TempFolderPath, "log-part", "xml");
+                    path = Func.GetUniqueFilepath(converter.TempFolderPath, "log-part", "xml");
                     // producer and m_Param are the log positions that ListStatus records before
                     // and after converting this item.
-                    if ((ERetcode)m_Reader.GetPart(task.producer, task.m_Param, task.interpreter, path) == ERetcode.Ok)
+                    if ((ERetcode)log.GetPart(task.producer, task.m_Param, task.interpreter, path) == ERetcode.Ok)
                     {
                         new LogViewerDialog("View error details") {Owner = this}.ShowLogPart(path);
                     }
@@ -1022,7 +1022,7 @@ namespace DocuFreezer.Expressions
 
         private void ViewLog_Executed(object sender, ExecutedRoutedEventArgs e)
         {
-            new LogViewerDialog("View log") {Owner = this}.ShowLog(((FileLogger) m_Reader).FilePath);
+            new LogViewerDialog("View log") {Owner = this}.ShowLog(((FileLogger) log).FilePath);
         }
 
         #endregion
@@ -1034,7 +1034,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         public bool VerifyComparator()
         {
-            return m_Code == 1;
+            return layoutCode == 1;
         }
 
         /// <summary>
@@ -1067,9 +1067,9 @@ namespace DocuFreezer.Expressions
         private void Window_SizeChanged(object sender, SizeChangedEventArgs e)
         {
             int newCode = AwakeService();
-            if (m_Code != newCode)
+            if (layoutCode != newCode)
             {
-                m_Code = newCode;
+                layoutCode = newCode;
                 ExcludeService();
             }
         }
@@ -1165,15 +1165,15 @@ namespace DocuFreezer.Expressions
         #region Implements custom methods
 
         /// <summary>
-        /// Builds the "Add files" filter once and caches it in _Registry. The first entry lists
+        /// Builds the "Add files" filter once and caches it in addFilesFilter. The first entry lists
         /// every supported pattern. Then comes one "Name (*.a;*.b)|*.a;*.b" entry per convertible
         /// type plus an archives entry, sorted. It falls back to "All files|*.*".
         /// </summary>
         private string CreateService()
         {
-            if (!String.IsNullOrEmpty(_Registry))
+            if (!String.IsNullOrEmpty(addFilesFilter))
             {
-                return _Registry;
+                return addFilesFilter;
             }
 
 
@@ -1188,7 +1188,7 @@ namespace DocuFreezer.Expressions
                     if (id != FileType.Unknown && !FilesInfo.IsArchive(id))
                     {
                         // Types without a descriptor are left out.
-                        var docByDocType = _Task.fileInfo.GetFileDescrByType(id);
+                        var docByDocType = converter.fileInfo.GetFileDescrByType(id);
                         if (docByDocType == null) continue;
 
                         // skip file types that can't be converted to any output format
@@ -1203,8 +1203,8 @@ namespace DocuFreezer.Expressions
                             // Extra extensions tied to an extension follow right after it.
                             // Example: doc and docx with extra dotx for docx gives
                             // "*.doc;*.docx;*.dotx;".
-                            if (_Task.additionalExts.ContainsKey(docByDocType.exts[i]))
-                                _Task.additionalExts[docByDocType.exts[i]].ForEach(x => list = new {group = list.group + ("*." + x + ";")});
+                            if (converter.additionalExts.ContainsKey(docByDocType.exts[i]))
+                                converter.additionalExts[docByDocType.exts[i]].ForEach(x => list = new {group = list.group + ("*." + x + ";")});
                         }
 
                         list = new { group = list.group.RemoveLast() };
@@ -1232,9 +1232,9 @@ namespace DocuFreezer.Expressions
                 if (text2.EndsWith("|"))
                     text2 = text2.Remove(text2.Length - 1, 1);
 
-                // An empty text leaves _Registry empty, which selects the fallback below.
+                // An empty text leaves addFilesFilter empty, which selects the fallback below.
                 if (!text.IsNullOrEmpty())
-                    _Registry = T._("All Supported File Formats") +" (" + text + ")|" + text + "|" + text2;
+                    addFilesFilter = T._("All Supported File Formats") +" (" + text + ")|" + text + "|" + text2;
             }
             catch (Exception e)
             {
@@ -1242,11 +1242,11 @@ namespace DocuFreezer.Expressions
                 RichMsgBox.Show(e.Message, "", RichMsgBox.ButtonKind.OK, MessageBoxImage.Information);
             }
 
-            if (_Registry.IsNullOrEmpty())
+            if (addFilesFilter.IsNullOrEmpty())
             {
-                _Registry = T._("All files") +"|*.*";
+                addFilesFilter = T._("All files") +"|*.*";
             }
-            return _Registry;
+            return addFilesFilter;
         }
 
         /// <summary>
@@ -1255,9 +1255,9 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private bool LogoutService(FileType inputType)
         {
-            foreach (FileType outType in _Task.outFormats)
+            foreach (FileType outType in converter.outFormats)
             {
-                if (_Task.CanConvertFile(inputType, outType))
+                if (converter.CanConvertFile(inputType, outType))
                     return true;
             }
 
@@ -1278,8 +1278,8 @@ namespace DocuFreezer.Expressions
         {
             // Not activated: the engine adds the demo label, linked to the product page, to each
             // converted document.
-            _Task.DemoVersionText = _Params ? "Created by free version of DocuFreezer" : null;
-            _Task.DemoVersionLink = _Params ? value.ChangeSingleton() : null;
+            converter.DemoVersionText = _Params ? "Created by free version of DocuFreezer" : null;
+            converter.DemoVersionLink = _Params ? app.ChangeSingleton() : null;
         }
 
         /// <summary>
@@ -1293,7 +1293,7 @@ namespace DocuFreezer.Expressions
 
         private void FlushService(ConsumerFilterExpression item)
         {
-            prototype.Remove(item);
+            fileItems.Remove(item);
         }
 
         private void ConcatService()
@@ -1311,12 +1311,12 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void CallService(Window window)
         {
-            value.SetWindowStyle(window, WindowChrome_Style.WindowKind.ChildDialog);
+            app.SetWindowStyle(window, WindowChrome_Style.WindowKind.ChildDialog);
         }
 
         private void LoginService(Window window)
         {
-            value.SetWindowStyle(window, WindowChrome_Style.WindowKind.ChildDialog);
+            app.SetWindowStyle(window, WindowChrome_Style.WindowKind.ChildDialog);
         }
     }
 }

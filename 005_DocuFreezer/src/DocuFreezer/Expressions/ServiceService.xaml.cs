@@ -26,14 +26,14 @@ namespace DocuFreezer.Expressions
             MainWindow b = Application.Current.MainWindow as MainWindow;
 
             // shows only output formats
-            if (!b._Task.outFormats.Contains(FileType.Jpeg)) Jpeg_cbi.Visibility = Visibility.Collapsed;
-            if (!b._Task.outFormats.Contains(FileType.Png)) Png_cbi.Visibility = Visibility.Collapsed;
-            if (!b._Task.outFormats.Contains(FileType.Tiff)) Tiff_cbi.Visibility = Visibility.Collapsed;
-            if (!b._Task.outFormats.Contains(FileType.Pdf)) Pdf_cbi.Visibility = Visibility.Collapsed;
-            if (!b._Task.outFormats.Contains(FileType.DocX)) DocX_cbi.Visibility = Visibility.Collapsed;
-            if (!b._Task.outFormats.Contains(FileType.Text)) Text_cbi.Visibility = Visibility.Collapsed;
-            if (!b._Task.outFormats.Contains(FileType.Xps)) Xps_cbi.Visibility = Visibility.Collapsed;
-            if (!b._Task.outFormats.Contains(FileType.Gif)) Gif_cbi.Visibility = Visibility.Collapsed;
+            if (!b.converter.outFormats.Contains(FileType.Jpeg)) Jpeg_cbi.Visibility = Visibility.Collapsed;
+            if (!b.converter.outFormats.Contains(FileType.Png)) Png_cbi.Visibility = Visibility.Collapsed;
+            if (!b.converter.outFormats.Contains(FileType.Tiff)) Tiff_cbi.Visibility = Visibility.Collapsed;
+            if (!b.converter.outFormats.Contains(FileType.Pdf)) Pdf_cbi.Visibility = Visibility.Collapsed;
+            if (!b.converter.outFormats.Contains(FileType.DocX)) DocX_cbi.Visibility = Visibility.Collapsed;
+            if (!b.converter.outFormats.Contains(FileType.Text)) Text_cbi.Visibility = Visibility.Collapsed;
+            if (!b.converter.outFormats.Contains(FileType.Xps)) Xps_cbi.Visibility = Visibility.Collapsed;
+            if (!b.converter.outFormats.Contains(FileType.Gif)) Gif_cbi.Visibility = Visibility.Collapsed;
         }
     }
 }

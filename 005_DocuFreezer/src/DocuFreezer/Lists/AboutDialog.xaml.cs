@@ -36,8 +36,8 @@ namespace DocuFreezer.Lists
             // throws.
             var mainWindow = Application.Current.MainWindow as MainWindow;
             // This must run before the two loops below, which read allPossibleApps and appInfo
-            // from the same _Task.
-            mainWindow._Task.FillConversionsList();
+            // from the same converter.
+            mainWindow.converter.FillConversionsList();
 
             this.BuiltText_txt.Text = T._("Built on") + " " + Func.GetBuildTimeAsString(null);
 
@@ -88,9 +88,9 @@ namespace DocuFreezer.Lists
 
             // The first pass adds only registered apps, so installed entries always come before
             // the rest. Entries with null info are skipped in both passes.
-            foreach (var appId in mainWindow._Task.allPossibleApps)
+            foreach (var appId in mainWindow.converter.allPossibleApps)
             {
-                var ai = mainWindow._Task.appInfo.GetAppInfo(appId);
+                var ai = mainWindow.converter.appInfo.GetAppInfo(appId);
                 if (ai != null && ai.status == AppStatus.CanUsed)
                 {
                     var item = new AppListItem(ai);
@@ -99,9 +99,9 @@ namespace DocuFreezer.Lists
             }
 
             // The second pass adds every non-registered app, in the same allPossibleApps order.
-            foreach (var appId in mainWindow._Task.allPossibleApps)
+            foreach (var appId in mainWindow.converter.allPossibleApps)
             {
-                var appInfo = mainWindow._Task.appInfo.GetAppInfo(appId);
+                var appInfo = mainWindow.converter.appInfo.GetAppInfo(appId);
                 if (appInfo != null)
                 {
                     if (appInfo.status != AppStatus.CanUsed)
