@@ -150,10 +150,10 @@ namespace DocuFreezer.Annotations
             // Other tabs were written to the working set when the user left them; only the visible
             // tab still holds values in its controls.
             SetSingleton(Tab_cnt.SelectedIndex);
-            valueService.SearchStatus(m_CollectionService.ToString());
+            valueService.LoadSettingsFrom(m_CollectionService.ToString());
             valueService.appSettings.Save();
             valueService.DisableService();
-            valueService.StopStatus();
+            valueService.ResetItemsToWaiting();
             ((Communicator)valueService.converter).refreshExecutorSettings = true;
             DialogResult = true;
             Close();

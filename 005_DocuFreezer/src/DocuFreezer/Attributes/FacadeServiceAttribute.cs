@@ -239,7 +239,7 @@ namespace DocuFreezer.Attributes
 
             c = T._( "Files and folders");
  
-            items.AddFolderPicker(c, "Interface", "DownloadsFolder", T._("Downloads folder"), from.GetString("Interface", "DownloadsFolder", @"%USERPROFILE%\Downloads\%APPNAME%", 0), @"%USERPROFILE%\Downloads\%APPNAME%", _ProccesorService.ForgotStatus);
+            items.AddFolderPicker(c, "Interface", "DownloadsFolder", T._("Downloads folder"), from.GetString("Interface", "DownloadsFolder", @"%USERPROFILE%\Downloads\%APPNAME%", 0), @"%USERPROFILE%\Downloads\%APPNAME%", _ProccesorService.ExpandFolderMacros);
             items.AddTextEditorPicker(c, "Interface", "SkipFilesMask", T._("Exclude files by mask"), from.GetStringList("Interface", "SkipFilesMask", null), "~$*.*\n*.db\ndesktop.ini");
 
             c = T._("List of Files settings");

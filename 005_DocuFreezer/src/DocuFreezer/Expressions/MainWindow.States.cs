@@ -1,7 +1,7 @@
 namespace DocuFreezer
 {
     /// <summary>
-    /// State of the main window (MainWindow.ValidateService/ChangeService). None is the state before
+    /// State of the main window (MainWindow.GetWorkState/SetWorkState). None is the state before
     /// the deferred start-up sets Idle; Terminated is final.
     /// </summary>
     public enum PointTrackingMode
@@ -16,7 +16,7 @@ namespace DocuFreezer
     }
 
     /// <summary>
-    /// Where the files of one load come from (MainWindow.RestartStatus); files the user named directly
+    /// Where the files of one load come from (MainWindow.LoadFiles); files the user named directly
     /// (a drop, the "Add files" dialog or a paste) report mask refusals as non-documents.
     /// </summary>
     public enum TransferEncoding

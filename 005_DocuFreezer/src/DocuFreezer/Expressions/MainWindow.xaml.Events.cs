@@ -152,7 +152,7 @@ namespace DocuFreezer.Expressions
         string ColumnsOrder
         {
             // Returns "Tag=Width" pairs for shown columns in display order, e.g.
-            // "Status=80,Index=50,Name=200". PostStatus reads it before any restore, so the first
+            // "Status=80,Index=50,Name=200". LoadUserSettings reads it before any restore, so the first
             // call snapshots the XAML columns.
             get
             {
@@ -215,7 +215,7 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// True when a column with that Tag is shown. It is false when the view is not a GridView.
         /// </summary>
-        private bool CompareStatus(string config)
+        private bool IsColumnShown(string config)
         {
             RefComparator context = new RefComparator();
             context._RepositoryComparator = config;
@@ -241,14 +241,14 @@ namespace DocuFreezer.Expressions
         /// Toggles a column. A re-added column goes to the end at its default width. Unknown tags
         /// are ignored.
         /// </summary>
-        private void MapStatus(string reference)
+        private void ToggleColumn(string reference)
         {
             CodeObjectStub context = new CodeObjectStub();
             context.m_DefinitionComparator = reference;
 
             if (!allColumns.ContainsKey(context.m_DefinitionComparator)) return;
             var view = FileList.View as GridView;
-            if (CompareStatus(context.m_DefinitionComparator))
+            if (IsColumnShown(context.m_DefinitionComparator))
             {
                 var c = view.Columns.First(context.ResetMerchant);
                 view.Columns.Remove(c);
@@ -268,34 +268,34 @@ namespace DocuFreezer.Expressions
         /// </summary>
         public bool IsDateColumnVisible
         {
-            // The setters act only on a real change, because MapStatus flips the column rather
+            // The setters act only on a real change, because ToggleColumn flips the column rather
             // than setting it.
-            get { return CompareStatus("Date"); }
-            set { if (value != CompareStatus("Date")) MapStatus("Date"); }
+            get { return IsColumnShown("Date"); }
+            set { if (value != IsColumnShown("Date")) ToggleColumn("Date"); }
         }
 
         public bool IsTypeColumnVisible
         {
-            get { return CompareStatus("Type"); }
-            set { if (value != CompareStatus("Type")) MapStatus("Type"); }
+            get { return IsColumnShown("Type"); }
+            set { if (value != IsColumnShown("Type")) ToggleColumn("Type"); }
         }
 
         public bool IsSizeColumnVisible
         {
-            get { return CompareStatus("Size"); }
-            set { if (value != CompareStatus("Size")) MapStatus("Size"); }
+            get { return IsColumnShown("Size"); }
+            set { if (value != IsColumnShown("Size")) ToggleColumn("Size"); }
         }
 
         public bool IsPathColumnVisible
         {
-            get { return CompareStatus("Path"); }
-            set { if (value != CompareStatus("Path")) MapStatus("Path"); }
+            get { return IsColumnShown("Path"); }
+            set { if (value != IsColumnShown("Path")) ToggleColumn("Path"); }
         }
 
         public bool IsMailDeliveryTimeVisible
         {
-            get { return CompareStatus("MailDeliveryTime"); }
-            set { if (value != CompareStatus("MailDeliveryTime")) MapStatus("MailDeliveryTime"); }
+            get { return IsColumnShown("MailDeliveryTime"); }
+            set { if (value != IsColumnShown("MailDeliveryTime")) ToggleColumn("MailDeliveryTime"); }
         }
 
         #endregion
@@ -344,7 +344,7 @@ namespace DocuFreezer.Expressions
         /// Opens the item with its shell association. An archive item is first extracted to the
         /// temp folder using the known passwords; a failed extraction opens nothing.
         /// </summary>
-        private void DisableStatus(ConsumerFilterExpression item)
+        private void OpenItem(ConsumerFilterExpression item)
         {
             if (String.IsNullOrEmpty(item.Archive))
             {
@@ -371,7 +371,7 @@ namespace DocuFreezer.Expressions
             ConsumerFilterExpression item = FileList.SelectedItem as ConsumerFilterExpression;
             if (item != null)
             {
-                DisableStatus(item);
+                OpenItem(item);
             }
         }
 
@@ -382,17 +382,17 @@ namespace DocuFreezer.Expressions
          
         private void RemoveSelectedItems_mnu_Click(object sender, RoutedEventArgs e)
         {
-            ExcludeStatus();
+            RemoveSelectedItems();
         }
 
         private void RemoveConvertedItems_mnu_Click(object sender, RoutedEventArgs e)
         {
-            CreateStatus();
+            RemoveConvertedItems();
         }
 
         private void ClearList_mnu_Click(object sender, RoutedEventArgs e)
         {
-            ConcatStatus();
+            ClearList();
         }
 
         /// <summary>
@@ -423,7 +423,7 @@ namespace DocuFreezer.Expressions
                     var task = FileList.ItemContainerGenerator.ItemFromContainer(listBoxItem) as ConsumerFilterExpression;
                     if (task != null)
                     {
-                        DisableStatus(task);
+                        OpenItem(task);
                     }
                 }
             }
@@ -432,7 +432,7 @@ namespace DocuFreezer.Expressions
             }
         }
 
-        private void AssetStatus()
+        private void RefreshBindings()
         {
             OnPropertyChanged("");
         }
@@ -441,23 +441,23 @@ namespace DocuFreezer.Expressions
         /// The selection is copied first because SelectedItems shrinks as items leave. Unbinding
         /// keeps the view from updating after every removal.
         /// </summary>
-        private void ExcludeStatus()
+        private void RemoveSelectedItems()
         {
             List<ConsumerFilterExpression> selected = FileList.SelectedItems.Cast<ConsumerFilterExpression>().ToList();
 
             FileList.DataContext = null;
-            selected.ForEach(FlushService);
+            selected.ForEach(RemoveItem);
             FileList.DataContext = fileItems;
 
             FileList.Items.Refresh();
-            AssetStatus();
+            RefreshBindings();
         }
 
         /// <summary>
         /// Completed items are collected first because removing while enumerating the collection
         /// would break the enumeration.
         /// </summary>
-        private void CreateStatus()
+        private void RemoveConvertedItems()
         {
             var converted = new List<ConsumerFilterExpression>();
             converted.AddRange(fileItems.Where(item => item.m_Proc == ConsumerFilterExpression.Status.Completed));
@@ -470,7 +470,7 @@ namespace DocuFreezer.Expressions
                 }
 
                 FileList.Items.Refresh();
-                AssetStatus();
+                RefreshBindings();
             }
         }
 
@@ -478,7 +478,7 @@ namespace DocuFreezer.Expressions
         /// Deletes files flagged m_Instance, which are temp copies such as mail drops. It runs on
         /// close when the list is not kept.
         /// </summary>
-        private void OrderStatus()
+        private void DeleteTemporaryFiles()
         {
             // Delete temporary files (e.g. dropped from mail client)
             foreach (ConsumerFilterExpression item in fileItems)
@@ -545,7 +545,7 @@ namespace DocuFreezer.Expressions
                 if (Math.Abs(point.X - dragStartPoint.X) > SystemParameters.MinimumHorizontalDragDistance ||
                     Math.Abs(point.Y - dragStartPoint.Y) > SystemParameters.MinimumVerticalDragDistance)
                 {
-                    this.InstantiateStatus<ConsumerFilterExpression>(e);
+                    this.StartDrag<ConsumerFilterExpression>(e);
                 }
             }
         }
@@ -556,18 +556,18 @@ namespace DocuFreezer.Expressions
         /// Otherwise DoDragDrop blocks until the drop, and handlers and adorners are removed
         /// afterwards.
         /// </summary>
-        private void InstantiateStatus<T>(MouseEventArgs instance)
+        private void StartDrag<T>(MouseEventArgs instance)
         {
             var listBoxItem = Func.FindVisualAncestor<ListViewItem>((DependencyObject) instance.OriginalSource);
             if (listBoxItem == null)
                 return;
             listBoxItem.IsSelected = true;
 
-            List<ConsumerFilterExpression> list = FileList.SelectedItems.Cast<ConsumerFilterExpression>().OrderBy(CollectService<T>).ToList();
+            List<ConsumerFilterExpression> list = FileList.SelectedItems.Cast<ConsumerFilterExpression>().OrderBy(GetDisplayIndex<T>).ToList();
 
-            if (IncludeStatus())
+            if (IsSorted())
             {
-                ConnectStatus();
+                ApplySortOrder();
 
                 FileList.SelectedItems.Clear();
                 foreach (var item in list)
@@ -579,7 +579,7 @@ namespace DocuFreezer.Expressions
 
             else
             {
-                SortStatus(list);
+                AddDragAdorners(list);
 
                 FileList.PreviewDragOver += FileList_PreviewDragOver;
                 FileList.DragLeave += new DragEventHandler(FileList_DragLeave);
@@ -622,7 +622,7 @@ namespace DocuFreezer.Expressions
                     MemoryStream[] fileContents = (MemoryStream[]) dataObject.GetData("FileContents");
 
                     // The default expands to the user's Downloads\DocuFreezer folder.
-                    string temp_folder_for_temp_file = ForgotStatus(downloadsFolder);
+                    string temp_folder_for_temp_file = ExpandFolderMacros(downloadsFolder);
                     if (!Func.CreateFolder(temp_folder_for_temp_file))
                     {
                         return;
@@ -643,7 +643,7 @@ namespace DocuFreezer.Expressions
                             fs.Close();
                         }
 
-                        // _Message marks the copy as temporary, so OrderStatus deletes it on close
+                        // _Message marks the copy as temporary, so DeleteTemporaryFiles deletes it on close
                         // when the list is not kept.
                         var res = new Dictionaries.Authentication
                                       {
@@ -656,7 +656,7 @@ namespace DocuFreezer.Expressions
                             FileType mailFileType;
                             if (converter.fileInfo.GetFileType(filename, out mailFileType) == ERetcode.Ok && mailFileType == FileType.Msg || mailFileType == FileType.Eml)
                             {
-                                res.m_Error = PrintStatus(filename);
+                                res.m_Error = GetMessageDeliveryTime(filename);
                             }
                         }
 
@@ -668,10 +668,10 @@ namespace DocuFreezer.Expressions
                         return;
                     }
 
-                    int added = RestartStatus(TransferEncoding.DraggableList, list);
+                    int added = LoadFiles(TransferEncoding.DraggableList, list);
                     if (added > 0)
                     {
-                        PushService();
+                        ScrollToLastItem();
                         log.Info(String.Format("DnD-Outlook:Loaded {0} file(s) to the list", added));
                     }
                 }
@@ -709,12 +709,12 @@ namespace DocuFreezer.Expressions
                 catch
                 {
                 }
-                int added = RestartStatus(TransferEncoding.DraggableList, lst, null, offs);
+                int added = LoadFiles(TransferEncoding.DraggableList, lst, null, offs);
                 if (added > 0)
                 {
                     FileList.DataContext = fileItems;
                     FileList.ScrollIntoView(FileList.Items[FileList.Items.Count - 1]);
-                    ChangeService(PointTrackingMode.Idle);
+                    SetWorkState(PointTrackingMode.Idle);
                 }
             }
 
@@ -789,7 +789,7 @@ namespace DocuFreezer.Expressions
         /// One translucent adorner per dragged row that has a container. Rows without a container
         /// get none.
         /// </summary>
-        private void SortStatus(List<ConsumerFilterExpression> param)
+        private void AddDragAdorners(List<ConsumerFilterExpression> param)
         {
             if (adornerLayer == null)
             {
@@ -880,7 +880,7 @@ namespace DocuFreezer.Expressions
 
         #region Version check
 
-        private void CloneStatus()
+        private void HideFeaturedProduct()
         {
             FeaturedProductPanel.Visibility = Visibility.Collapsed;
         }
@@ -1052,7 +1052,7 @@ namespace DocuFreezer.Expressions
         /// Name, Size, Status and MailDeliveryTime sort through CustomSort, other columns through a
         /// SortDescription.
         /// </summary>
-        private ListSortDirection WriteStatus(ICollectionView view, string caller)
+        private ListSortDirection SortBy(ICollectionView view, string caller)
         {
             ListSortDirection sortOrder = ListSortDirection.Descending;
             if (view.SortDescriptions.Count > 0)
@@ -1087,7 +1087,7 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// True while a column sort is shown.
         /// </summary>
-        private bool IncludeStatus()
+        private bool IsSorted()
         {
             return sortedColumnHeader != null;
         }
@@ -1097,7 +1097,7 @@ namespace DocuFreezer.Expressions
         /// collection that keeps UniqueContent, sorts are cleared, and the arrow is reset. With no
         /// sort it returns at once.
         /// </summary>
-        private void ConnectStatus()
+        private void ApplySortOrder()
         {
             if (sortedColumnHeader == null) return;
 
@@ -1146,7 +1146,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         /// <param name="first">Folder path with macros</param>
         /// <returns>Expanded folder path</returns>
-        internal string ForgotStatus(string first)
+        internal string ExpandFolderMacros(string first)
         {
             // Environment variables are expanded first. Unknown names such as %APPNAME% are left
             // as they are, so the replace still finds it, ignoring case.
@@ -1158,11 +1158,11 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// The drop hint shows only for an empty list outside the None state.
         /// </summary>
-        public Visibility Visibility_0
+        public Visibility DnDVisible
         {
             get
             {
-                if (ValidateService() != PointTrackingMode.None && fileItems.Count <= 0)
+                if (GetWorkState() != PointTrackingMode.None && fileItems.Count <= 0)
                 {
                     return Visibility.Visible;
                 }
@@ -1171,7 +1171,7 @@ namespace DocuFreezer.Expressions
             }
         }
 
-        public PointTrackingMode ValidateService()
+        public PointTrackingMode GetWorkState()
         {
             return workState;
         }
@@ -1180,7 +1180,7 @@ namespace DocuFreezer.Expressions
         /// Terminated is final and later calls are ignored. Entering it starts the close poll and
         /// skips the notifications. Leaving Paused resets the taskbar progress.
         /// </summary>
-        public void ChangeService(PointTrackingMode info)
+        public void SetWorkState(PointTrackingMode info)
         {
             if (workState == PointTrackingMode.Terminated)
                 return;
@@ -1197,7 +1197,7 @@ namespace DocuFreezer.Expressions
             //
             if (workState == PointTrackingMode.Terminated)
             {
-                CompareService();
+                CloseWhenConverterIdle();
                 return;
             }
 
@@ -1217,10 +1217,10 @@ namespace DocuFreezer.Expressions
         }
 
         /// <summary>
-        /// True when the output is one combined multipage PDF or TIFF. ListStatus then does not
+        /// True when the output is one combined multipage PDF or TIFF. ConvertItem then does not
         /// restore subfolders.
         /// </summary>
-        private bool PrepareStatus()
+        private bool IsCombinedOutput()
         {
             bool hasMerge = ((int)outFileType == (int)FileType.Pdf && converter.S_Pdf.MultipageType == MultipageType.Append) ||
                             ((int)outFileType == (int)FileType.Tiff && converter.S_Tiff.MultipageType == MultipageType.Append);
@@ -1239,8 +1239,8 @@ namespace DocuFreezer.Expressions
         {
             get
             {
-                return ValidateService() == PointTrackingMode.Idle ||
-                       ValidateService() == PointTrackingMode.Paused;
+                return GetWorkState() == PointTrackingMode.Idle ||
+                       GetWorkState() == PointTrackingMode.Paused;
             }
         }
 
@@ -1251,9 +1251,9 @@ namespace DocuFreezer.Expressions
         {
             get
             {
-                return ValidateService() == PointTrackingMode.Idle ||
-                    ValidateService() == PointTrackingMode.Running ||
-                    ValidateService() == PointTrackingMode.Paused;
+                return GetWorkState() == PointTrackingMode.Idle ||
+                    GetWorkState() == PointTrackingMode.Running ||
+                    GetWorkState() == PointTrackingMode.Paused;
 
             }
         }
@@ -1279,11 +1279,11 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Lets pending input run, then reports whether a stop or termination was requested.
         /// </summary>
-        public bool DeleteStatus()
+        public bool IsCancelling()
         {
             Func.DoEvents();
 
-            return (ValidateService() == PointTrackingMode.Stopped || ValidateService() == PointTrackingMode.Terminated);
+            return (GetWorkState() == PointTrackingMode.Stopped || GetWorkState() == PointTrackingMode.Terminated);
         }
 
         #region Implements
@@ -1305,7 +1305,7 @@ namespace DocuFreezer.Expressions
                     outFileType = newType;
                     OnPropertyChanged("SelectedDocumentType");
 
-                    StopStatus();
+                    ResetItemsToWaiting();
                 }
             }
         }

@@ -42,7 +42,7 @@ namespace DocuFreezer.Expressions
                 {
                     foreach (var file in LongDirectory.GetFiles(folderPath))
                     {
-                        if (m_PublisherComparator.ValidateService() == PointTrackingMode.Stopped)
+                        if (m_PublisherComparator.GetWorkState() == PointTrackingMode.Stopped)
                         {
                             return; // loading is cancelled
                         }
@@ -56,7 +56,7 @@ namespace DocuFreezer.Expressions
                     {
                         foreach (var folder in LongDirectory.GetDirectories(folderPath))
                         {
-                            if (m_PublisherComparator.ValidateService() == PointTrackingMode.Stopped)
+                            if (m_PublisherComparator.GetWorkState() == PointTrackingMode.Stopped)
                             {
                                 return; // loading is cancelled
                             }
@@ -95,7 +95,7 @@ namespace DocuFreezer.Expressions
             /// </summary>
             internal int GetMerchant(string @file, Archive.Entry arcEntry, bool fileInFolder, in Dictionaries.Authentication fee)
             {
-                if (m_PublisherComparator.ValidateService() == PointTrackingMode.Stopped)
+                if (m_PublisherComparator.GetWorkState() == PointTrackingMode.Stopped)
                 {
                     return -1;
                 }
@@ -146,7 +146,7 @@ namespace DocuFreezer.Expressions
                         {
                             foreach (var linkedFile in LongDirectory.GetFiles(target))
                             {
-                                if (m_PublisherComparator.ValidateService() == PointTrackingMode.Stopped)
+                                if (m_PublisherComparator.GetWorkState() == PointTrackingMode.Stopped)
                                 {
                                     return -1;
                                 }
@@ -170,11 +170,11 @@ namespace DocuFreezer.Expressions
                     case ".flist":
                         List<Dictionaries.Authentication> stb;
                         // Nested lists also restore each entry's root offset and temp flag.
-                        if (m_PublisherComparator.CallStatus(@file, out stb) > 0 && !stb.IsNullOrEmpty())
+                        if (m_PublisherComparator.ReadFileList(@file, out stb) > 0 && !stb.IsNullOrEmpty())
                         {
                             foreach (Dictionaries.Authentication dictFileItem in stb)
                             {
-                                if (m_PublisherComparator.ValidateService() == PointTrackingMode.Stopped)
+                                if (m_PublisherComparator.GetWorkState() == PointTrackingMode.Stopped)
                                 {
                                     return -1;
                                 }
@@ -237,7 +237,7 @@ namespace DocuFreezer.Expressions
                         {
                             foreach (var dir in list)
                             {
-                                if (m_PublisherComparator.ValidateService() == PointTrackingMode.Stopped)
+                                if (m_PublisherComparator.GetWorkState() == PointTrackingMode.Stopped)
                                 {
                                     return -1;
                                 }
@@ -260,7 +260,7 @@ namespace DocuFreezer.Expressions
 
                 // The loading panel appears after 256 attempts, and only while loading.
                 if (resolverComparator.serviceComparator > 256 && !m_PublisherComparator.loadFilesPanelShown &&
-                    m_PublisherComparator.ValidateService() ==
+                    m_PublisherComparator.GetWorkState() ==
                     PointTrackingMode.Loading)
                 {
                     m_PublisherComparator.LoadFilesPanelVisible = Visibility.Visible;
@@ -283,7 +283,7 @@ namespace DocuFreezer.Expressions
 
                 AppId id;
                 int index;
-                ERetcode res = m_PublisherComparator.AddStatus(file, out id, out index, m_AnnotationComparator, tmp, arcEntry, resolverComparator, fee);
+                ERetcode res = m_PublisherComparator.AddItem(file, out id, out index, m_AnnotationComparator, tmp, arcEntry, resolverComparator, fee);
 
                 // ReSharper disable SwitchStatementMissingSomeCases
                 switch (res)
@@ -366,12 +366,12 @@ namespace DocuFreezer.Expressions
         #region Save & Load list
 
         /// <summary>
-        /// Imports a list. Excel goes to INI through the converter, and LogoutStatus rewrites that
+        /// Imports a list. Excel goes to INI through the converter, and ConvertOldFileList rewrites that
         /// INI in place. A shown sort is baked in before adding. Returns OK only if something was
         /// added, BadFileFormat if entries exist but none were added, TagNotFound if nothing was
         /// read. The log record gets the final code in finally.
         /// </summary>
-        private ERetcode ManageStatus(string def, out int b)
+        private ERetcode LoadFileList(string def, out int b)
         {
             b = 0;
 
@@ -397,7 +397,7 @@ namespace DocuFreezer.Expressions
                             return dres;
                         }
 
-                        dres = LogoutStatus(s);
+                        dres = ConvertOldFileList(s);
                         if (dres != ERetcode.Ok)
                         {
                             return dres;
@@ -409,10 +409,10 @@ namespace DocuFreezer.Expressions
                 }
 
                 List<Dictionaries.Authentication> select;
-                if (CallStatus(def, out select) > 0 && !select.IsNullOrEmpty())
+                if (ReadFileList(def, out select) > 0 && !select.IsNullOrEmpty())
                 {
-                    ConnectStatus();
-                    b = RestartStatus(TransferEncoding.List, select); // update ListBox
+                    ApplySortOrder();
+                    b = LoadFiles(TransferEncoding.List, select); // update ListBox
 
                     dres = b > 0 ? ERetcode.Ok : ERetcode.BadFileList;
                 }
@@ -439,7 +439,7 @@ namespace DocuFreezer.Expressions
         /// gives the count, e.g. 2 means F_0 and F_1. An "I1" section selects the older layout.
         /// Returns the count, or 0 on a load failure or zero items.
         /// </summary>
-        private int CallStatus(string key, out List<Dictionaries.Authentication> selection)
+        private int ReadFileList(string key, out List<Dictionaries.Authentication> selection)
         {
             selection = null;
 
@@ -460,7 +460,7 @@ namespace DocuFreezer.Expressions
             int num = second.GetInt(text, "Items", 0, 0);
             if (num==0) return 0;
             
-            if (second.HasSection("I1")) return LoginStatus(num, second, out selection);
+            if (second.HasSection("I1")) return ReadOldFileList(num, second, out selection);
 
             selection = new List<Dictionaries.Authentication>(num);
             for (var i = 0; i < num; i++)
@@ -507,7 +507,7 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Older layout: sections I1 to In, 1-based, with only Root, Path and LastModifiedTime.
         /// </summary>
-        private int LoginStatus(int keyID, IniFile second, out List<Dictionaries.Authentication> rule)
+        private int ReadOldFileList(int keyID, IniFile second, out List<Dictionaries.Authentication> rule)
         {
             rule = new List<Dictionaries.Authentication>(keyID);
             for (var i = 0; i < keyID; i++)
@@ -549,7 +549,7 @@ namespace DocuFreezer.Expressions
         /// written only for archive items, and delivery time only when it is set. A failed save
         /// returns FileOpenError.
         /// </summary>
-        public ERetcode ResolveStatus(string ident)
+        public ERetcode SaveFileList(string ident)
         {
             IniFile iniFile = new IniFile();
 
@@ -584,7 +584,7 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Converts an old-style file list ("FileList" section with "I&lt;n&gt;" items) to the current format in place
         /// </summary>
-        private ERetcode LogoutStatus(string fileListPath)
+        private ERetcode ConvertOldFileList(string fileListPath)
         {
             IniFile iniFile = new IniFile();
             if (!iniFile.LoadFromFile(fileListPath)) return ERetcode.ItemNotFound;

@@ -28,7 +28,7 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// The cached list is destroyed so Load reads the file again.
         /// </summary>
-        internal void RegisterStatus()
+        internal void ReloadSettings()
         {
             // Destroy currect to force read new binary list
             appSettings.DestroyProccesor();
@@ -43,7 +43,7 @@ namespace DocuFreezer.Expressions
             converter.refreshExecutorSettings = true;
         }
 
-        internal void SearchStatus(string item)
+        internal void LoadSettingsFrom(string item)
         {
             // Read new binary list
             appSettings.Load(item);
@@ -73,7 +73,7 @@ namespace DocuFreezer.Expressions
         /// or 7 or more days ago. Example: 3 days ago gives false, 8 days ago gives true. An
         /// unreadable setting counts as never checked.
         /// </summary>
-        private bool TestStatus()
+        private bool IsUpdateCheckDue()
         {
             if (!checkForUpdates) return false;
 
@@ -106,7 +106,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private bool CheckForUpdates()
         {
-            if (!TestStatus()) return false;
+            if (!IsUpdateCheckDue()) return false;
 
             try
             {
@@ -224,7 +224,7 @@ namespace DocuFreezer.Expressions
         {
             get
             {
-                if (ValidateService() == PointTrackingMode.Loading && loadFilesPanelShown)
+                if (GetWorkState() == PointTrackingMode.Loading && loadFilesPanelShown)
                 {
                     return Visibility.Visible;
                 }
@@ -242,16 +242,16 @@ namespace DocuFreezer.Expressions
         // cancel loading of files
         private void LoadingFiles_btn_Click(object sender, RoutedEventArgs e)
         {
-            // The loader checks for Stopped between items. RestartStatus sets Idle once the loop
+            // The loader checks for Stopped between items. LoadFiles sets Idle once the loop
             // ends.
-            if (ValidateService() == PointTrackingMode.Loading)
+            if (GetWorkState() == PointTrackingMode.Loading)
             {
                 LoadFilesPanelVisible = Visibility.Collapsed;
 
                 //
                 // Cancel current file loading
                 //
-                ChangeService(PointTrackingMode.Stopped);
+                SetWorkState(PointTrackingMode.Stopped);
                 Func.DoEvents();
             }
         }
@@ -266,7 +266,7 @@ namespace DocuFreezer.Expressions
         /// added. Example: 10 tried, 7 added, 1 missing opens the report and logs "1 not found" and
         /// "2 not loaded". Any exception ends the load silently; items added so far stay.
         /// </summary>
-        private int RestartStatus<T>(TransferEncoding source, IEnumerable<T> selection, List<string> res = null, int offset = 0)
+        private int LoadFiles<T>(TransferEncoding source, IEnumerable<T> selection, List<string> res = null, int offset = 0)
         {
             var service = new ServiceSingletonMessage<T>();
             service.m_PublisherComparator = this;
@@ -275,7 +275,7 @@ namespace DocuFreezer.Expressions
             service._WrapperComparator = source;
             service.resolverComparator = new StatusComparator();
             
-            ChangeService(PointTrackingMode.Loading);
+            SetWorkState(PointTrackingMode.Loading);
             FileList.DataContext = null;
             service.m_DescriptorComparator = DateTime.Now;
             
@@ -286,7 +286,7 @@ namespace DocuFreezer.Expressions
                 {
                     foreach (string filePath in ((object) selection as IEnumerable<string>))
                     {
-                        if (ValidateService() == PointTrackingMode.Stopped)
+                        if (GetWorkState() == PointTrackingMode.Stopped)
                         {
                             break;
                         }
@@ -308,7 +308,7 @@ namespace DocuFreezer.Expressions
                     foreach (
                         Dictionaries.Authentication fileInfo in ((object) selection as List<Dictionaries.Authentication>))
                     {
-                        if (ValidateService() == PointTrackingMode.Stopped)
+                        if (GetWorkState() == PointTrackingMode.Stopped)
                         {
                             break;
                         }
@@ -345,7 +345,7 @@ namespace DocuFreezer.Expressions
 
             FileList.DataContext = fileItems;
             LoadFilesPanelVisible = Visibility.Collapsed;
-            ChangeService(PointTrackingMode.Idle);
+            SetWorkState(PointTrackingMode.Idle);
 
 
 
@@ -385,7 +385,7 @@ namespace DocuFreezer.Expressions
         /// Order of checks: exclusion masks, include masks (null accepts all), convertibility,
         /// existence for plain files, then add. comp receives the new index.
         /// </summary>
-        private ERetcode AddStatus(string setup,
+        private ERetcode AddItem(string setup,
                    out AppId vis,
                    out int comp,
                    List<string> asset2,
@@ -456,7 +456,7 @@ namespace DocuFreezer.Expressions
                         }
 
                         // Only when delivery time is not loaded from the file list
-                        else if (cfe._Exporter == DateTime.MinValue) cfe._Exporter = PrintStatus(setup);
+                        else if (cfe._Exporter == DateTime.MinValue) cfe._Exporter = GetMessageDeliveryTime(setup);
                     }
                 }
 
@@ -487,7 +487,7 @@ namespace DocuFreezer.Expressions
         /// returns it as local time. A missing or unparsable value gives MinValue. It also shows
         /// the loading panel.
         /// </summary>
-        public DateTime PrintStatus(string config) // PrintMessageDeliveryTime
+        public DateTime GetMessageDeliveryTime(string config)
         {
             Dictionary<string, string> tags = null;
 
@@ -519,10 +519,10 @@ namespace DocuFreezer.Expressions
         #region Task
 
         /// <summary>
-        /// A path with '*' holds macros expanded per file in ListStatus, so it is not created here.
+        /// A path with '*' holds macros expanded per file in ConvertItem, so it is not created here.
         /// A relative path becomes absolute after creation, e.g. "out" under the current directory.
         /// </summary>
-        private bool PopStatus()
+        private bool PrepareOutFolder()
         {
             if (OutFolder.Contains("*")) return true;
 
@@ -561,7 +561,7 @@ namespace DocuFreezer.Expressions
         /// the remembered choice. Create picks a unique name and sets info so settings are reloaded
         /// after the run. Open deletes the old file. Returns true only when cancelled.
         /// </summary>
-        private bool NewStatus(ref bool info)
+        private bool AskAboutExistingCombinedFile(ref bool info)
         {
             if (((int) outFileType == (int) FileType.Pdf && converter.S_Pdf.MultipageType == MultipageType.Append) ||
                 ((int) outFileType == (int) FileType.Tiff && converter.S_Tiff.MultipageType == MultipageType.Append))
@@ -618,7 +618,7 @@ namespace DocuFreezer.Expressions
         /// PDF append target (InsertTo -1) in use: retry or ignore until it is free. Returns false
         /// on cancel. The loop never runs for TIFF.
         /// </summary>
-        private bool MoveStatus()
+        private bool WaitForUnlockedCombinedPdf()
         {
             var params0 = converter.S_Pdf;
 
@@ -646,7 +646,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private bool DestroyStatus()
         {
-            if (ValidateService() != PointTrackingMode.Idle)
+            if (GetWorkState() != PointTrackingMode.Idle)
                 return true;
 
             if (GlobalCounterOk >= 300)
@@ -689,14 +689,14 @@ namespace DocuFreezer.Expressions
                 if (!DestroyStatus()) return;
             }
 
-            SetupStatus(deletev);
+            RunConversion(deletev);
         }
 
         /// <summary>
         /// Every item goes back to Waiting. A paused run becomes Idle, so the next Start begins
         /// from scratch.
         /// </summary>
-        internal void StopStatus()
+        internal void ResetItemsToWaiting()
         {
             foreach (ConsumerFilterExpression t in fileItems)
             {
@@ -706,15 +706,15 @@ namespace DocuFreezer.Expressions
 
             FileList.Items.Refresh();
 
-            AssetStatus();
+            RefreshBindings();
 
-            if (ValidateService() == PointTrackingMode.Paused)
+            if (GetWorkState() == PointTrackingMode.Paused)
             {
-                ChangeService(PointTrackingMode.Idle);
+                SetWorkState(PointTrackingMode.Idle);
             }
         }
 
-        private bool PublishStatus()
+        private bool HasConvertedItems()
         {
             foreach (ConsumerFilterExpression t in fileItems)
             {
@@ -725,7 +725,7 @@ namespace DocuFreezer.Expressions
             return false;
         }
 
-        private bool CollectStatus()
+        private bool HasConvertedSelectedItems()
         {
             foreach (ConsumerFilterExpression t in FileList.SelectedItems)
             {
@@ -736,7 +736,7 @@ namespace DocuFreezer.Expressions
             return false;
         }
 
-        private int FlushStatus()
+        private int CountConvertedItems()
         {
             int num = 0;
             foreach (var t in fileItems)
@@ -749,14 +749,14 @@ namespace DocuFreezer.Expressions
             return num;
         }
 
-        private void ConcatStatus()
+        private void ClearList()
         {
             if (RichMsgBox.Show(T._("Do you really want to clear the list?"),
                                      T._("Confirm"), RichMsgBox.ButtonKind.NoYes,
                                      MessageBoxImage.Question) == RichMsgBox.Result.Yes)
             {
                 fileItems.Clear();
-                ChangeService(PointTrackingMode.Idle);
+                SetWorkState(PointTrackingMode.Idle);
             }
         }
 
@@ -765,21 +765,21 @@ namespace DocuFreezer.Expressions
         /// folder, combined file and locked PDF are checked before anything runs, and completed
         /// items are skipped.
         /// </summary>
-        private void SetupStatus(bool isdef)
+        private void RunConversion(bool isdef)
         {
-            if (ValidateService() == PointTrackingMode.Running)
+            if (GetWorkState() == PointTrackingMode.Running)
             {
-                ChangeService(PointTrackingMode.Stopped);
+                SetWorkState(PointTrackingMode.Stopped);
                 return;
             }
 
             bool info = false;
-            if (!PopStatus()) return;
-            if (NewStatus(ref info)) return;
-            if (!MoveStatus()) return;
+            if (!PrepareOutFolder()) return;
+            if (AskAboutExistingCombinedFile(ref info)) return;
+            if (!WaitForUnlockedCombinedPdf()) return;
 
 
-            EnableStatus();
+            FindPostConvertAction();
 
             log.WriteProccesor(); // Required to init XmlLogger; get details on errors
 
@@ -791,29 +791,29 @@ namespace DocuFreezer.Expressions
 
             // When already-converted items are present: Idle asks whether to redo them (No keeps
             // them skipped), Paused resumes and counts them as OK, any other state resets them.
-            if (isdef ? CollectStatus() : PublishStatus())
+            if (isdef ? HasConvertedSelectedItems() : HasConvertedItems())
             {
-                if (ValidateService() == PointTrackingMode.Idle)
+                if (GetWorkState() == PointTrackingMode.Idle)
                 {
                     if (
                         RichMsgBox.Show(T._("Do you want to process already processed files again?"),
                                         T._("Confirm"),
                                         RichMsgBox.ButtonKind.NoYes,
                                         MessageBoxImage.Question) == RichMsgBox.Result.Yes)
-                        StopStatus();
+                        ResetItemsToWaiting();
                 }
-                else if (ValidateService() == PointTrackingMode.Paused)
+                else if (GetWorkState() == PointTrackingMode.Paused)
                 {
-                    okFileCount = FlushStatus();
+                    okFileCount = CountConvertedItems();
                 }
                 else
                 {
-                    StopStatus();
+                    ResetItemsToWaiting();
                 }
             }
 
             convertingIndex = 0;
-            ChangeService(PointTrackingMode.Running);
+            SetWorkState(PointTrackingMode.Running);
             int i = 0;
             // Progress step per item, e.g. 4 items give 0.25 each. Skipped items still advance the
             // bar.
@@ -835,11 +835,11 @@ namespace DocuFreezer.Expressions
 
 
                     FileList.ScrollIntoView(consumerFilterExpression);
-                    ChangeService(PointTrackingMode.Running);
+                    SetWorkState(PointTrackingMode.Running);
                     Func.DoEvents();
 
 
-                    if (ListStatus(consumerFilterExpression) == ERetcode.Ok)
+                    if (ConvertItem(consumerFilterExpression) == ERetcode.Ok)
                     {
                         okFileCount++;
                     }
@@ -850,12 +850,12 @@ namespace DocuFreezer.Expressions
 
                     // Termination returns at once, with no post actions or dialogs; the close poll
                     // takes over.
-                    if (ValidateService() == PointTrackingMode.Terminated)
+                    if (GetWorkState() == PointTrackingMode.Terminated)
                     {
                         return;
                     }
 
-                    if (ValidateService() == PointTrackingMode.Stopped)
+                    if (GetWorkState() == PointTrackingMode.Stopped)
                     {
                         break;
                     }
@@ -903,7 +903,7 @@ namespace DocuFreezer.Expressions
                         break;
                 }
 
-                RemoveService(false);
+                ShowProgress(false);
             }
 
             // The unique combined name went into settings; the reload brings back the configured
@@ -914,11 +914,11 @@ namespace DocuFreezer.Expressions
             }
 
             // A stopped run ends Paused so Start can resume it; any other run ends Idle.
-            ChangeService
-                (ValidateService() == PointTrackingMode.Stopped ? PointTrackingMode.Paused : PointTrackingMode.Idle);
+            SetWorkState
+                (GetWorkState() == PointTrackingMode.Stopped ? PointTrackingMode.Paused : PointTrackingMode.Idle);
 
-            // ChangeService() resets progress only when leaving Paused state
-            if (ValidateService() != PointTrackingMode.Paused)
+            // SetWorkState() resets progress only when leaving Paused state
+            if (GetWorkState() != PointTrackingMode.Paused)
                 taskbarItemInfo.ProgressValue = 0;
 
             FileList.UnselectAll();
@@ -926,7 +926,7 @@ namespace DocuFreezer.Expressions
             //
             // Do not show INFO messages if paused
             //
-            if (ValidateService() == PointTrackingMode.Paused) return;
+            if (GetWorkState() == PointTrackingMode.Paused) return;
 
 
             //
@@ -961,10 +961,10 @@ namespace DocuFreezer.Expressions
 
             // Source files are moved, copied or deleted before converted items leave the list,
             // because that step finds files through the list.
-            StartStatus();
+            ApplyPostProcessActions();
             if (removeConverted && removeConvertedItemsFromTheList)
             {
-                CreateStatus(); // Delete converted items
+                RemoveConvertedItems(); // Delete converted items
             }
         }
 
@@ -973,7 +973,7 @@ namespace DocuFreezer.Expressions
         /// "PostConvert_1_CollageFiles" gives the text after the second '_', "CollageFiles".
         /// Sections are sorted, so the lowest wins.
         /// </summary>
-        private void EnableStatus()
+        private void FindPostConvertAction()
         {
             postConvertFiles.Clear();
             postConvertAction = "";
@@ -995,7 +995,7 @@ namespace DocuFreezer.Expressions
             }
         }
 
-        private ERetcode ListStatus(ConsumerFilterExpression task)
+        private ERetcode ConvertItem(ConsumerFilterExpression task)
         {
             // Any early exit leaves an error code on the item.
             task._Decorator = ERetcode.OutOfMemory; // when nothing is done, signal error
@@ -1024,7 +1024,7 @@ namespace DocuFreezer.Expressions
                 if (
                     converter.restoreSubfolders &&
                     task.PublishProccesor() > 0 &&
-                    !PrepareStatus() &&
+                    !IsCombinedOutput() &&
                     !replaceMasks &&
                     task.Path.Length > task.PublishProccesor())
                 {
@@ -1046,7 +1046,7 @@ namespace DocuFreezer.Expressions
                 {
                     log.GetPos(ref task.producer, ref task.interpreter);
 
-                    if (ValidateStatus(task))
+                    if (CheckSourceExists(task))
                     {
                         IniFile settings = new IniFile();
 
@@ -1075,7 +1075,7 @@ namespace DocuFreezer.Expressions
                     log.GetPos(ref task.m_Param, ref task.interpreter);
 
                     // retry with a password if one was entered
-                    ChangeStatus(task, out retry);
+                    AskForPassword(task, out retry);
                 } while (retry);
 
                 // Callback errors
@@ -1113,7 +1113,7 @@ namespace DocuFreezer.Expressions
         /// Missing source file: Close stops the run, Browse swaps in the chosen path, anything else
         /// gives FileNotFound. Archive items are not checked, and skipMissingFiles turns the check off.
         /// </summary>
-        private bool ValidateStatus(ConsumerFilterExpression task)
+        private bool CheckSourceExists(ConsumerFilterExpression task)
         {
             if (!skipMissingFiles)
             {
@@ -1128,7 +1128,7 @@ namespace DocuFreezer.Expressions
                         switch (iov.Choice)
                         {
                             case FileNotFoundDialog.UserChoice.Close:
-                                ChangeService(PointTrackingMode.Stopped);
+                                SetWorkState(PointTrackingMode.Stopped);
                                 task._Decorator = ERetcode.Cancel;
                                 return false;
 
@@ -1153,7 +1153,7 @@ namespace DocuFreezer.Expressions
         /// and the conversion is retried. Close stops the run, and skipPasswordProtectedFiles turns the prompt
         /// off.
         /// </summary>
-        private void ChangeStatus(ConsumerFilterExpression asset, out bool col)
+        private void AskForPassword(ConsumerFilterExpression asset, out bool col)
         {
             col = false;
             if (!skipPasswordProtectedFiles && (asset._Decorator == ERetcode.NeedsPassword ||
@@ -1169,7 +1169,7 @@ namespace DocuFreezer.Expressions
                         break;
 
                     case FilePasswordProtectedDialog.UserChoice.Close:
-                        ChangeService(PointTrackingMode.Stopped);
+                        SetWorkState(PointTrackingMode.Stopped);
                         asset._Decorator = ERetcode.Cancel;
                         return;
 
@@ -1191,11 +1191,11 @@ namespace DocuFreezer.Expressions
             }
         }
 
-        private void StartStatus()
+        private void ApplyPostProcessActions()
         {
-            InsertStatus("Succeed", ConsumerFilterExpression.Status.Completed, converter.succeedFilesAction,
+            ApplyFilesAction("Succeed", ConsumerFilterExpression.Status.Completed, converter.succeedFilesAction,
                           converter.processedFolder);
-            InsertStatus("Failed", ConsumerFilterExpression.Status.Error, converter.failedFilesAction,
+            ApplyFilesAction("Failed", ConsumerFilterExpression.Status.Error, converter.failedFilesAction,
                           converter.unableToProcessFolder);
         }
 
@@ -1215,7 +1215,7 @@ namespace DocuFreezer.Expressions
         /// counts as an error and the copy stays. Always returns OK after the loop; errors are only
         /// logged.
         /// </summary>
-        private ERetcode InsertStatus(string last, ConsumerFilterExpression.Status visitor, TaskInvoker.PostProcessFilesAction @field, string param2)
+        private ERetcode ApplyFilesAction(string last, ConsumerFilterExpression.Status visitor, TaskInvoker.PostProcessFilesAction @field, string param2)
         {
             PoolComparator context = new PoolComparator();
             context._TaskComparator = visitor;
@@ -1308,11 +1308,11 @@ namespace DocuFreezer.Expressions
         #region Settings
 
         /// <summary>
-        /// Restores user settings. If GlobalCounterOk cannot be read, PatchStatus ends the process.
+        /// Restores user settings. If GlobalCounterOk cannot be read, RepairSettingsStorage ends the process.
         /// The XAML column order is captured before the restore; a restored order missing Index,
         /// Status or Name falls back to it.
         /// </summary>
-        public void PostStatus()
+        public void LoadUserSettings()
         {
             try
             {
@@ -1320,7 +1320,7 @@ namespace DocuFreezer.Expressions
             }
             catch (Exception e) // Settings is read-only
             {
-                PatchStatus(e.Message);
+                RepairSettingsStorage(e.Message);
                 return;
             }
             AddDocuments_Folder = Settings.Default.AddDocuments_Folder;
@@ -1347,17 +1347,17 @@ namespace DocuFreezer.Expressions
 
 
             // initialization of converter settings ( config.ini )
-            RegisterStatus();
+            ReloadSettings();
 
 
-            // Restore combo box value, because converter settings could be changed in RegisterStatus()
+            // Restore combo box value, because converter settings could be changed in ReloadSettings()
             SelectDocumentType_cbx.SelectedValue = SelectedDocumentType;
         }
 
         /// <summary>
         /// Reloads last.flist from the settings folder when lists are kept between sessions.
         /// </summary>
-        public void QueryStatus()
+        public void LoadLastSession()
         {
             if (restoreLastSession)
             {
@@ -1365,7 +1365,7 @@ namespace DocuFreezer.Expressions
                 if (LongFile.Exists(text))
                 {
                     int num;
-                    ManageStatus(text, out num);
+                    LoadFileList(text, out num);
                 }
             }
         }
@@ -1374,7 +1374,7 @@ namespace DocuFreezer.Expressions
         /// Saves user settings. last.flist is written, or deleted when the list is empty, before
         /// appSettings is saved.
         /// </summary>
-        public void ComputeStatus()
+        public void SaveUserSettings()
         {
             Settings.Default.GlobalCounterOk = GlobalCounterOk;
             Settings.Default.AddDocuments_Folder = AddDocuments_Folder;
@@ -1397,7 +1397,7 @@ namespace DocuFreezer.Expressions
                 string reponse = appSettings.FolderPath + @"\last.flist";
                 if (fileItems.Count > 0)
                 {
-                    ResolveStatus(reponse);
+                    SaveFileList(reponse);
                 }
                 else
                 {
@@ -1415,7 +1415,7 @@ namespace DocuFreezer.Expressions
         /// data and explains what happened. The message and the process kill run in finally, even
         /// if deletion throws.
         /// </summary>
-        private void PatchStatus(string message)
+        private void RepairSettingsStorage(string message)
         {
             try
             {
@@ -1461,7 +1461,7 @@ namespace DocuFreezer.Expressions
 
         /// <summary>
         /// Header click sorts. Index and the padding header are ignored. The arrow moves to the
-        /// clicked header, and sortedColumnHeader remembers it for ConnectStatus.
+        /// clicked header, and sortedColumnHeader remembers it for ApplySortOrder.
         /// </summary>
         private void FileList_ColumnHeaderClick(object sender, RoutedEventArgs e)
         {
@@ -1471,7 +1471,7 @@ namespace DocuFreezer.Expressions
                 string field = columnHeader.Tag as string;
                 if (!string.IsNullOrEmpty(field) && field!="Index")
                 {
-                    if (WriteStatus(FileList.Items, field) == ListSortDirection.Ascending)
+                    if (SortBy(FileList.Items, field) == ListSortDirection.Ascending)
                     {
                         columnHeader.Column.HeaderTemplate = FileList.Resources[field == "Status" ? "HeaderTemplateArrowUp_WO_Text" : "HeaderTemplateArrowUp"] as DataTemplate;
                     }

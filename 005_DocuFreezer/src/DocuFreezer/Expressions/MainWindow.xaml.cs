@@ -43,7 +43,7 @@ namespace DocuFreezer.Expressions
         private Dictionary<string, Tuple<GridViewColumn, double>> allColumns = new Dictionary<string, Tuple<GridViewColumn, double>>();
         /// <summary>
         /// Drag gesture state. FileList_PreviewMouseLeftButtonDown sets Leading on a press over a list item. FileList_PreviewMouseLeftButtonUp and
-        /// the end of InstantiateStatus set it back to Start.
+        /// the end of StartDrag set it back to Start.
         /// </summary>
         private SyntaxWalkerDepth dragState = SyntaxWalkerDepth.Start;
         internal InstanceExceptionWrapper activation = new InstanceExceptionWrapper("DocuFreezer",
@@ -53,7 +53,7 @@ namespace DocuFreezer.Expressions
 
         internal App app = Application.Current as App;
         /// <summary>
-        /// The list bound to FileList. AddStatus treats an Add that leaves the count unchanged as a
+        /// The list bound to FileList. AddItem treats an Add that leaves the count unchanged as a
         /// duplicate, so the comparer passed here decides what counts as the same file.
         /// </summary>
         internal ObservableUniqueCollection<ConsumerFilterExpression> fileItems = new ObservableUniqueCollection<ConsumerFilterExpression>(new ValComparatorEntry());
@@ -96,12 +96,12 @@ namespace DocuFreezer.Expressions
         internal string postConvertAction = "";
 
         /// <summary>
-        /// Folder for files dropped from mail clients. ForgotStatus expands the macros in it.
+        /// Folder for files dropped from mail clients. ExpandFolderMacros expands the macros in it.
         /// </summary>
         internal string downloadsFolder = "%USERPROFILE%\\Downloads\\%APPNAME%";
 
         /// <summary>
-        /// Filename masks that make AddStatus refuse a file whatever else matches.
+        /// Filename masks that make AddItem refuse a file whatever else matches.
         /// </summary>
         public List<string> skipFilesMask = new List<string>();
 
@@ -122,7 +122,7 @@ namespace DocuFreezer.Expressions
         internal FacadeServiceAttribute appSettings = new FacadeServiceAttribute((Application.Current as App).poolService.CalcModel());
 
         /// <summary>
-        /// Layout code from AwakeService: -1 unknown, 0 normal, 1 compact. It starts at -1, so the
+        /// Layout code from GetLayoutCode: -1 unknown, 0 normal, 1 compact. It starts at -1, so the
         /// first SizeChanged always applies a layout.
         /// </summary>
         private int layoutCode = -1;
@@ -140,16 +140,16 @@ namespace DocuFreezer.Expressions
             app.SetWindowStyle(this, WindowChrome_Style.WindowKind.MainWindow);
 
             // The chrome help button and system-menu item 1027 both open the About dialog through
-            // FindService.
-            WindowChrome_Style.Instance.OnHelpClick += FindService;
+            // ShowAbout.
+            WindowChrome_Style.Instance.OnHelpClick += ShowAbout;
 
             InitializeComponent();
         }
 
         /// <summary>
         /// Loaded handler. The converter link and the logger are set up before settings are
-        /// restored, because PostStatus reloads converter settings. Licence, last list and update
-        /// check are deferred to ConcatService at ContextIdle.
+        /// restored, because LoadUserSettings reloads converter settings. Licence, last list and update
+        /// check are deferred to RunDeferredStartup at ContextIdle.
         /// </summary>
         private void Window_Loaded(object sender, RoutedEventArgs e)
         {
@@ -167,15 +167,15 @@ namespace DocuFreezer.Expressions
             // The HwndSource exists only once the window has a handle, so the hook is added here
             // and not in the constructor.
             HwndSource hWindowSource = HwndSource.FromHwnd(windowHandle);
-            hWindowSource.AddHook(RevertStatus);
+            hWindowSource.AddHook(WndProc);
 
             // Restore program settings
-            PostStatus();
+            LoadUserSettings();
 
 
             // Create log file
             string filepath;
-            // Without a log file the path is shown and ViewService ends the process. Nothing after
+            // Without a log file the path is shown and FatalExit ends the process. Nothing after
             // this line runs in that case.
             if (!log.ComputeProccesor(out filepath))
             {
@@ -183,7 +183,7 @@ namespace DocuFreezer.Expressions
                                 T._("Alert"),
                                 RichMsgBox.ButtonKind.OK,
                                 MessageBoxImage.Error);
-                ViewService("dummy");
+                FatalExit("dummy");
             }
 
 
@@ -192,7 +192,7 @@ namespace DocuFreezer.Expressions
 
             SelectDocumentType_cbx.AddProccesor();
 
-            // Extra system-menu entries. IDs 1024 to 1027 must match the cases in RevertStatus.
+            // Extra system-menu entries. IDs 1024 to 1027 must match the cases in WndProc.
             // 0x0800 adds a separator line.
             nint hSysMenu = NativeMethods.GetSystemMenu(windowHandle, false);
             NativeMethods.AppendMenu(hSysMenu, 0x0800 /* MF_SEPARATOR */, 0, String.Empty);
@@ -206,12 +206,12 @@ namespace DocuFreezer.Expressions
                                      T._("About…"));
 
 
-            CloneStatus();
+            HideFeaturedProduct();
 
 
-            // ContextIdle lets layout and first rendering finish before ReadStatus opens any
+            // ContextIdle lets layout and first rendering finish before DeferredStartup opens any
             // dialog.
-            Dispatcher.BeginInvoke(new Action(ConcatService), DispatcherPriority.ContextIdle);
+            Dispatcher.BeginInvoke(new Action(RunDeferredStartup), DispatcherPriority.ContextIdle);
 
         }
 
@@ -219,13 +219,13 @@ namespace DocuFreezer.Expressions
         /// Deferred start-up. The licence is checked before the last list is restored, and
         /// DisableService runs after InitStatus so the caption shows the result.
         /// </summary>
-        private void ReadStatus()
+        private void DeferredStartup()
         {
             // Status bar text and button enable states are computed from the state, so it is
             // brought to Idle first.
-            if (ValidateService() != PointTrackingMode.Idle) ChangeService(PointTrackingMode.Idle);
+            if (GetWorkState() != PointTrackingMode.Idle) SetWorkState(PointTrackingMode.Idle);
 
-            AssetStatus();
+            RefreshBindings();
 
 
             // Check license
@@ -235,11 +235,11 @@ namespace DocuFreezer.Expressions
 
 
             // Restore last session - if set in INI
-            QueryStatus();
+            LoadLastSession();
 
 
             // Check for updates
-            if (TestStatus()) Application.Current.Dispatcher.BeginInvoke(new Action(ManageService), DispatcherPriority.ContextIdle);
+            if (IsUpdateCheckDue()) Application.Current.Dispatcher.BeginInvoke(new Action(RunUpdateCheck), DispatcherPriority.ContextIdle);
 
 
             // Mark application as Ready to work
@@ -250,7 +250,7 @@ namespace DocuFreezer.Expressions
         /// Window procedure hook. It always returns zero. Setting handled is what keeps a command
         /// from reaching default processing.
         /// </summary>
-        private nint RevertStatus(nint hwnd, int msg, nint wParam, nint lParam, ref bool handled)
+        private nint WndProc(nint hwnd, int msg, nint wParam, nint lParam, ref bool handled)
         {
             if (msg == 0x0112) // WM_SYSCOMMAND
             {
@@ -284,7 +284,7 @@ namespace DocuFreezer.Expressions
                         break;
 
                     case 1027:
-                        FindService(null, null);
+                        ShowAbout(null, null);
                         handled = true;
                         break;
                 }
@@ -299,7 +299,7 @@ namespace DocuFreezer.Expressions
         /// Used when the window is closed during a conversion. A timer waits until the converter is
         /// no longer busy, then closes the window.
         /// </summary>
-        private void CompareService()
+        private void CloseWhenConverterIdle()
         {
             // 50 ticks is 5 microseconds. The ApplicationIdle priority is what spaces the
             // callbacks.
@@ -375,10 +375,10 @@ namespace DocuFreezer.Expressions
             // When converting is in progress, terminaion can kill orphan soffice.exe,
             // so, let it finish.
             //
-            if (ValidateService() == PointTrackingMode.Running)
+            if (GetWorkState() == PointTrackingMode.Running)
             {
                 // A running conversion is never cut short. After a Yes the state becomes
-                // Terminated, this close is cancelled, and CompareService closes the window once
+                // Terminated, this close is cancelled, and CloseWhenConverterIdle closes the window once
                 // the converter is idle.
                 if (RichMsgBox.Show(T._("Converting is in progress.\nAre you sure you want to close?"),
                                     T._("Confirm"),
@@ -388,18 +388,18 @@ namespace DocuFreezer.Expressions
                     e.Cancel = true;
                     return;
                 }
-                // From here on ChangeService ignores every state change.
-                ChangeService(PointTrackingMode.Terminated);
+                // From here on SetWorkState ignores every state change.
+                SetWorkState(PointTrackingMode.Terminated);
                 e.Cancel = true;
                 return;
             }
 
             // Delete temporary files if list is not saved
-            if (!restoreLastSession && !((IEnumerable<ConsumerFilterExpression>) fileItems).IsEmpty()) OrderStatus();
+            if (!restoreLastSession && !((IEnumerable<ConsumerFilterExpression>) fileItems).IsEmpty()) DeleteTemporaryFiles();
 
 
             // Save program settings
-            ComputeStatus();
+            SaveUserSettings();
 
 
             // Close converter process
@@ -414,7 +414,7 @@ namespace DocuFreezer.Expressions
         /// Fatal exit. It logs the key, cleans up, and kills the process in finally even when
         /// logging throws, so it never returns to the caller.
         /// </summary>
-        internal void ViewService(string key)
+        internal void FatalExit(string key)
         {
             try
             {
@@ -497,7 +497,7 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Shows or hides the status-bar progress bar and its text together.
         /// </summary>
-        internal void RemoveService(bool isitem)
+        internal void ShowProgress(bool isitem)
         {
             if (isitem)
             {
@@ -518,7 +518,7 @@ namespace DocuFreezer.Expressions
         /// are ignored. The flag is cleared in finally even if the action throws, and a null action
         /// does nothing.
         /// </summary>
-        private void CustomizeService(Action<object, RoutedEventArgs> setup, object visitor, RoutedEventArgs dir)
+        private void RunGuarded(Action<object, RoutedEventArgs> setup, object visitor, RoutedEventArgs dir)
         {
             if (actionRunning)
                 return;
@@ -548,11 +548,11 @@ namespace DocuFreezer.Expressions
             {
                 StringCollection fileList = Clipboard.GetFileDropList();
 
-                int added = RestartStatus(TransferEncoding.FilesFromClipboard, fileList.Cast<string>().ToList());
+                int added = LoadFiles(TransferEncoding.FilesFromClipboard, fileList.Cast<string>().ToList());
 
                 if (added > 0)
                 {
-                    PushService();
+                    ScrollToLastItem();
 
                     log.Info(String.Format("FilesFromClipboard:Loaded {0} file(s) to the list\n", added));
                 }
@@ -561,20 +561,20 @@ namespace DocuFreezer.Expressions
 
         private void AddFiles_btn_Click(object sender, RoutedEventArgs e)
         {
-            CustomizeService(DefineService, sender, e);
+            RunGuarded(AddFiles, sender, e);
         }
 
         /// <summary>
         /// "Add files" dialog. With CheckFileExists off, typed names that do not exist are passed
         /// on; the loader counts them in its report.
         /// </summary>
-        private void DefineService(object sender, RoutedEventArgs e)
+        private void AddFiles(object sender, RoutedEventArgs e)
         {
             var dlg = new Microsoft.Win32.OpenFileDialog
             {
                 Multiselect = true,
                 Title = T._("Add files", "OpenFileDialog title"),
-                Filter = CreateService(),
+                Filter = GetAddFilesFilter(),
                 CheckFileExists = false
             };
 
@@ -603,27 +603,27 @@ namespace DocuFreezer.Expressions
             if (!list.IsNullOrEmpty())
                 AddDocuments_Folder = LongPath.GetDirectoryName(list[0]);
 
-            int added = RestartStatus(TransferEncoding.FileNames, list);
+            int added = LoadFiles(TransferEncoding.FileNames, list);
             if (added > 0)
             {
                 FileList.DataContext = fileItems;
-                // AddStatus appends, so the last item is the newest one.
+                // AddItem appends, so the last item is the newest one.
                 FileList.ScrollIntoView(FileList.Items[FileList.Items.Count - 1]);
-                ChangeService(PointTrackingMode.Idle);
+                SetWorkState(PointTrackingMode.Idle);
 
                 log.Info(String.Format("AddFiles:Loaded {0} file(s) to the list", added));
             }
         }
 
         /// <summary>
-        /// Called with a sender from the button, it re-enters itself through CustomizeService with
+        /// Called with a sender from the button, it re-enters itself through RunGuarded with
         /// null. The body therefore runs once, inside the guard.
         /// </summary>
         private void AddFolder_btn_Click(object sender, RoutedEventArgs e)
         {
             if (sender != null)
             {
-                CustomizeService(AddFolder_btn_Click, null, e);
+                RunGuarded(AddFolder_btn_Click, null, e);
                 return;
             }
 
@@ -633,7 +633,7 @@ namespace DocuFreezer.Expressions
 
             if (WindowsHelper.BrowseForFolderDialog(this.GetWindowHandle(),
                                                     out list,
-                                                    CreateService(),
+                                                    GetAddFilesFilter(),
                                                     ref getrefer,
                                                     T._("File types to add:"),
                                                     AddFolders_Folder,
@@ -645,16 +645,16 @@ namespace DocuFreezer.Expressions
                 AddFolders_Folder = list;
                 CustomFileTypesFilter = getrefer;
 
-                // Example: "*.doc; *.pdf" becomes ["*.doc", "*.pdf"]. AddStatus refuses names that
+                // Example: "*.doc; *.pdf" becomes ["*.doc", "*.pdf"]. AddItem refuses names that
                 // match none of them.
                 var list0 = CustomFileTypesFilter.Split(';').Select(s => s.Trim()).ToList();
 
                 // The chosen folder's length is stored with each item as its root offset.
-                // ListStatus cuts that many characters from the item path to rebuild subfolders.
-                int added = RestartStatus(TransferEncoding.Folder, new[] {list}, list0, list.Length);
+                // ConvertItem cuts that many characters from the item path to rebuild subfolders.
+                int added = LoadFiles(TransferEncoding.Folder, new[] {list}, list0, list.Length);
                 if (added > 0)
                 {
-                    PushService();
+                    ScrollToLastItem();
 
                     log.Info(String.Format("AddFolder:Loaded {0} file(s) to the list", added));
                 }
@@ -662,18 +662,18 @@ namespace DocuFreezer.Expressions
         }
 
         /// <summary>
-        /// RestartStatus unbinds the list while loading, so it is rebound here before scrolling.
+        /// LoadFiles unbinds the list while loading, so it is rebound here before scrolling.
         /// Callers call this only when added &gt; 0, so Items is not empty.
         /// </summary>
-        private void PushService()
+        private void ScrollToLastItem()
         {
             FileList.DataContext = fileItems;
             FileList.ScrollIntoView(FileList.Items[FileList.Items.Count - 1]);
-            ChangeService(PointTrackingMode.Idle);
+            SetWorkState(PointTrackingMode.Idle);
         }
 
         /// <summary>
-        /// Start/Stop button. A click while Running becomes a stop request inside SetupStatus.
+        /// Start/Stop button. A click while Running becomes a stop request inside RunConversion.
         /// </summary>
         private void StartButton_btn_Click(object sender, RoutedEventArgs e)
         {
@@ -697,7 +697,7 @@ namespace DocuFreezer.Expressions
         }
 
 
-        private void FindService(object sender, RoutedEventArgs e)
+        private void ShowAbout(object sender, RoutedEventArgs e)
         {
             // About is not shown during a run or while loading.
             if (!IsUserActivityEnabled) return;
@@ -717,7 +717,7 @@ namespace DocuFreezer.Expressions
             // Shoot context menu event to prevent command hanging
             if (sender != null)
             {
-                CustomizeService(Settings_btn_Click, null, e);
+                RunGuarded(Settings_btn_Click, null, e);
                 return;
             }
 
@@ -725,7 +725,7 @@ namespace DocuFreezer.Expressions
             if (dres ?? false)
             {
                 log.PatchProccesor("\"Settings\" button clicked. dialog OK\n");
-                CloneStatus();
+                HideFeaturedProduct();
             }
         }
 
@@ -743,8 +743,8 @@ namespace DocuFreezer.Expressions
             var db = new EditIniFileDialog(appSettings.FilePath) {Owner = this};
             app.SetWindowStyle(db, WindowChrome_Style.WindowKind.Dialog);
 
-            // Windows opened from the editor get child-dialog chrome through CallService.
-            db._FindReplace.m_IssuerService = new FindReplaceMgr.SetterComparator(CallService);
+            // Windows opened from the editor get child-dialog chrome through SetChildDialogStyle.
+            db._FindReplace.m_IssuerService = new FindReplaceMgr.SetterComparator(SetChildDialogStyle);
 
             appSettings.Save();
 
@@ -754,11 +754,11 @@ namespace DocuFreezer.Expressions
             {
                 log.PatchProccesor("Edit INI file dialog OK\n");
 
-                RegisterStatus();
+                ReloadSettings();
 
                 appSettings.Save();
 
-                StopStatus();
+                ResetItemsToWaiting();
             }
         }
 
@@ -804,11 +804,11 @@ namespace DocuFreezer.Expressions
                 // The converter is restarted before the edited settings are loaded into appSettings.
                 converter.Restart();
 
-                SearchStatus(dlg.ToIniFile().ToString());
+                LoadSettingsFrom(dlg.ToIniFile().ToString());
 
                 appSettings.Save();
 
-                StopStatus();
+                ResetItemsToWaiting();
             }
 
             else if (dlg.Failed) // Restore settings from INI file
@@ -818,7 +818,7 @@ namespace DocuFreezer.Expressions
                 var res = new EditIniFileDialog(appSettings.FilePath) {Owner = this};
                 app.SetWindowStyle(res, WindowChrome_Style.WindowKind.Dialog);
 
-                res._FindReplace.m_IssuerService = new FindReplaceMgr.SetterComparator(LoginService);
+                res._FindReplace.m_IssuerService = new FindReplaceMgr.SetterComparator(SetRepairEditorChildDialogStyle);
 
                 appSettings.Save();
 
@@ -828,11 +828,11 @@ namespace DocuFreezer.Expressions
                 {
                     converter.Restart();
 
-                    RegisterStatus();
+                    ReloadSettings();
 
                     appSettings.Save();
 
-                    StopStatus();
+                    ResetItemsToWaiting();
                 }
             }
         }
@@ -850,16 +850,16 @@ namespace DocuFreezer.Expressions
 
         private void Delete_Executed(object sender, ExecutedRoutedEventArgs e)
         {
-            ExcludeStatus();
+            RemoveSelectedItems();
         }
 
         private void ClearList_btn_Click(object sender, RoutedEventArgs e)
         {
-            ConcatStatus();
+            ClearList();
         }
 
         /// <summary>
-        /// Exports the list in the F_n format written by ResolveStatus.
+        /// Exports the list in the F_n format written by SaveFileList.
         /// </summary>
         private void SaveList_btn_Click(object sender, RoutedEventArgs e)
         {
@@ -880,11 +880,11 @@ namespace DocuFreezer.Expressions
 
 
             SaveFileList_Folder = LongPath.GetDirectoryName(dlg.FileName);
-            ResolveStatus(dlg.FileName);
+            SaveFileList(dlg.FileName);
         }
          
         /// <summary>
-        /// Imports .flist, .txt or Excel files. ManageStatus first turns Excel files into an INI
+        /// Imports .flist, .txt or Excel files. LoadFileList first turns Excel files into an INI
         /// list.
         /// </summary>
         private void LoadList_btn_Click(object sender, RoutedEventArgs e)
@@ -905,9 +905,9 @@ namespace DocuFreezer.Expressions
             LoadFileList_Folder = LongPath.GetDirectoryName(dlg.FileName);
 
             int loaded;
-            if (ManageStatus(dlg.FileName, out loaded) == ERetcode.Ok)
+            if (LoadFileList(dlg.FileName, out loaded) == ERetcode.Ok)
             {
-                AssetStatus();
+                RefreshBindings();
             }
         }
 
@@ -929,7 +929,7 @@ namespace DocuFreezer.Expressions
                 }
 
                 // ReSharper disable SwitchStatementMissingSomeCases
-                switch (ValidateService())
+                switch (GetWorkState())
                 {
                     case PointTrackingMode.Idle:
                         return T._("Ready to convert");
@@ -967,7 +967,7 @@ namespace DocuFreezer.Expressions
                 string txt;
 
                 // The count is hidden while loading because the list is unbound then.
-                switch (ValidateService())
+                switch (GetWorkState())
                 {
                     case PointTrackingMode.Loading:
                         txt = "";
@@ -1005,7 +1005,7 @@ namespace DocuFreezer.Expressions
                 {
                     var task = FileList.Items[index] as ConsumerFilterExpression;
                     path = Func.GetUniqueFilepath(converter.TempFolderPath, "log-part", "xml");
-                    // producer and m_Param are the log positions that ListStatus records before
+                    // producer and m_Param are the log positions that ConvertItem records before
                     // and after converting this item.
                     if ((ERetcode)log.GetPart(task.producer, task.m_Param, task.interpreter, path) == ERetcode.Ok)
                     {
@@ -1032,7 +1032,7 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// True only in compact layout.
         /// </summary>
-        public bool VerifyComparator()
+        public bool IsCompactLayout()
         {
             return layoutCode == 1;
         }
@@ -1042,7 +1042,7 @@ namespace DocuFreezer.Expressions
         /// maximized, the primary screen size is tested instead. Examples: 900 x 600 gives 0; 800 x
         /// 600 gives 1.
         /// </summary>
-        int AwakeService()
+        int GetLayoutCode()
         {
             if (double.IsNaN(Width))
                 return -1;
@@ -1066,11 +1066,11 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void Window_SizeChanged(object sender, SizeChangedEventArgs e)
         {
-            int newCode = AwakeService();
+            int newCode = GetLayoutCode();
             if (layoutCode != newCode)
             {
                 layoutCode = newCode;
-                ExcludeService();
+                ApplyLayout();
             }
         }
 
@@ -1080,12 +1080,12 @@ namespace DocuFreezer.Expressions
         /// </summary>
         public string AddFilesBtnText
         {
-            get { return VerifyComparator() ? "" : T._("Add files", "ButtonText no longer than 9-10 letters"); }
+            get { return IsCompactLayout() ? "" : T._("Add files", "ButtonText no longer than 9-10 letters"); }
         }
 
         public string AddFolderBtnText
         {
-            get { return VerifyComparator() ? "" : T._("Add folder", "ButtonText no longer than 9-10 letters"); }
+            get { return IsCompactLayout() ? "" : T._("Add folder", "ButtonText no longer than 9-10 letters"); }
         }
 
 
@@ -1093,35 +1093,35 @@ namespace DocuFreezer.Expressions
         /// Applies compact or normal sizes. Buttons are 80 or 112 px square, and the top panel is
         /// 15 + size + 15: 142 normal (the XAML value) or 110 compact.
         /// </summary>
-        private void ExcludeService()
+        private void ApplyLayout()
         {
             DefinitionExceptionMock context;
             context._ProductComparator = this;
-            context._InvocationComparator = VerifyComparator() ? new Thickness(0, 0, 0, 0) : new Thickness(0, 15, 0, 0);
-            context.m_CodeComparator = VerifyComparator() ? 80 : 112;
-            context.m_ParamsComparator = VerifyComparator() ? VerticalAlignment.Center : VerticalAlignment.Top;
+            context._InvocationComparator = IsCompactLayout() ? new Thickness(0, 0, 0, 0) : new Thickness(0, 15, 0, 0);
+            context.m_CodeComparator = IsCompactLayout() ? 80 : 112;
+            context.m_ParamsComparator = IsCompactLayout() ? VerticalAlignment.Center : VerticalAlignment.Top;
 
-            ResolveService(AddFiles_btn, "AddFileIcon", "AddFileIconDisabled", ref context);
+            ApplyButtonLayout(AddFiles_btn, "AddFileIcon", "AddFileIconDisabled", ref context);
             AddFiles_txt.SetCurrentValue(TextBlock.TextProperty,
                                          AddFilesBtnText);
 
-            ResolveService(AddFolder_btn, "AddFolderIcon", "AddFolderIconDisabled", ref context);
+            ApplyButtonLayout(AddFolder_btn, "AddFolderIcon", "AddFolderIconDisabled", ref context);
             AddFolder_txt.SetCurrentValue(TextBlock.TextProperty,
                                           AddFolderBtnText);
 
-            ResolveService(StartButton_btn, null, null, ref context);
+            ApplyButtonLayout(StartButton_btn, null, null, ref context);
 
             // The "Convert to:" label column disappears in compact mode.
-            Settings_pnl.ColumnDefinitions[0].Width = VerifyComparator() ? new GridLength(0) : new GridLength(1, GridUnitType.Auto);
-            Settings_pnl.ColumnDefinitions[0].MinWidth = VerifyComparator() ? 0 : 124;
-            Settings_pnl.RowDefinitions[0].Height = Settings_pnl.RowDefinitions[3].Height = VerifyComparator() ? new GridLength(5) : new GridLength(10);
+            Settings_pnl.ColumnDefinitions[0].Width = IsCompactLayout() ? new GridLength(0) : new GridLength(1, GridUnitType.Auto);
+            Settings_pnl.ColumnDefinitions[0].MinWidth = IsCompactLayout() ? 0 : 124;
+            Settings_pnl.RowDefinitions[0].Height = Settings_pnl.RowDefinitions[3].Height = IsCompactLayout() ? new GridLength(5) : new GridLength(10);
             Settings_pnl.Height = context.m_CodeComparator;
 
             SelectDocumentType_cbx.Padding = new Thickness(5, 0.8, 0, 0);
 
             Top_pnl.Height = 15 + context.m_CodeComparator + 15;
 
-            FileListTitle_pnl.Visibility = VerifyComparator() ? Visibility.Collapsed : Visibility.Visible;
+            FileListTitle_pnl.Visibility = IsCompactLayout() ? Visibility.Collapsed : Visibility.Visible;
 
             // An empty property name refreshes every binding, so button texts and enable states
             // are recomputed.
@@ -1132,9 +1132,9 @@ namespace DocuFreezer.Expressions
         /// Compact mode uses the "_small" icon templates. Null icon names, as for the Start button,
         /// leave the icons unchanged.
         /// </summary>
-        private void ResolveService(IconButton button, string icon, string iconDisabled, ref DefinitionExceptionMock context)
+        private void ApplyButtonLayout(IconButton button, string icon, string iconDisabled, ref DefinitionExceptionMock context)
         {
-            button.IconLocation = VerifyComparator() ? IconButton.Location.Center : IconButton.Location.Top;
+            button.IconLocation = IsCompactLayout() ? IconButton.Location.Center : IconButton.Location.Top;
             button.VerticalIconAlignment = context.m_ParamsComparator;
             button.IconMargin = context._InvocationComparator;
             button.Width = context.m_CodeComparator;
@@ -1142,10 +1142,10 @@ namespace DocuFreezer.Expressions
 
             if (!icon.IsNullOrEmpty() && !iconDisabled.IsNullOrEmpty())
             {
-                button.IconTemplate = (VerifyComparator() ? Resources[icon + "_small"] : Resources[icon]) as DataTemplate;
+                button.IconTemplate = (IsCompactLayout() ? Resources[icon + "_small"] : Resources[icon]) as DataTemplate;
                 // The hot and pressed looks reuse the normal icon.
                 button.IconTemplateHot = button.IconTemplatePressed = button.IconTemplate;
-                button.IconTemplateDisabled = (VerifyComparator() ? Resources[iconDisabled + "_small"] : Resources[iconDisabled]) as DataTemplate;
+                button.IconTemplateDisabled = (IsCompactLayout() ? Resources[iconDisabled + "_small"] : Resources[iconDisabled]) as DataTemplate;
             }
         }
 
@@ -1169,7 +1169,7 @@ namespace DocuFreezer.Expressions
         /// every supported pattern. Then comes one "Name (*.a;*.b)|*.a;*.b" entry per convertible
         /// type plus an archives entry, sorted. It falls back to "All files|*.*".
         /// </summary>
-        private string CreateService()
+        private string GetAddFilesFilter()
         {
             if (!String.IsNullOrEmpty(addFilesFilter))
             {
@@ -1192,7 +1192,7 @@ namespace DocuFreezer.Expressions
                         if (docByDocType == null) continue;
 
                         // skip file types that can't be converted to any output format
-                        if (!LogoutService(id)) continue;
+                        if (!CanConvertToAnyFormat(id)) continue;
 
                         var list = new { group = "" };
 
@@ -1253,7 +1253,7 @@ namespace DocuFreezer.Expressions
         /// True when the input type converts to at least one output format. An empty outFormats
         /// always gives false.
         /// </summary>
-        private bool LogoutService(FileType inputType)
+        private bool CanConvertToAnyFormat(FileType inputType)
         {
             foreach (FileType outType in converter.outFormats)
             {
@@ -1286,22 +1286,22 @@ namespace DocuFreezer.Expressions
         /// The item's position in the displayed, possibly sorted, list. Dragged items are ordered
         /// by it.
         /// </summary>
-        private int CollectService<T>(ConsumerFilterExpression item)
+        private int GetDisplayIndex<T>(ConsumerFilterExpression item)
         {
             return FileList.Items.IndexOf(item);
         }
 
-        private void FlushService(ConsumerFilterExpression item)
+        private void RemoveItem(ConsumerFilterExpression item)
         {
             fileItems.Remove(item);
         }
 
-        private void ConcatService()
+        private void RunDeferredStartup()
         {
-            ReadStatus();
+            DeferredStartup();
         }
 
-        private void ManageService()
+        private void RunUpdateCheck()
         {
             CheckForUpdates();
         }
@@ -1309,12 +1309,12 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Both setter callbacks give windows the child-dialog chrome.
         /// </summary>
-        private void CallService(Window window)
+        private void SetChildDialogStyle(Window window)
         {
             app.SetWindowStyle(window, WindowChrome_Style.WindowKind.ChildDialog);
         }
 
-        private void LoginService(Window window)
+        private void SetRepairEditorChildDialogStyle(Window window)
         {
             app.SetWindowStyle(window, WindowChrome_Style.WindowKind.ChildDialog);
         }
