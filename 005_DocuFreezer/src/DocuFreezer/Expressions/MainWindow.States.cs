@@ -4,7 +4,7 @@ namespace DocuFreezer
     /// State of the main window (MainWindow.GetWorkState/SetWorkState). None is the state before
     /// the deferred start-up sets Idle; Terminated is final.
     /// </summary>
-    public enum PointTrackingMode
+    public enum WorkState
     {
         None = 0,
         Idle,
@@ -19,7 +19,7 @@ namespace DocuFreezer
     /// Where the files of one load come from (MainWindow.LoadFiles); files the user named directly
     /// (a drop, the "Add files" dialog or a paste) report mask refusals as non-documents.
     /// </summary>
-    public enum TransferEncoding
+    public enum LoadSource
     {
         FileNames,
         Folder,
@@ -31,7 +31,7 @@ namespace DocuFreezer
     /// <summary>
     /// Drag gesture state of the file list: Leading after a press on an item, Start otherwise.
     /// </summary>
-    public enum SyntaxWalkerDepth
+    public enum DragState
     {
         Start,
         Leading,

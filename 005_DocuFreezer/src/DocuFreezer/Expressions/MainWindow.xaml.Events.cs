@@ -43,7 +43,7 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Featured-product entries. featuredProductIndex indexes the one shown.
         /// </summary>
-        private List<RepositoryExceptionMock> featuredProducts;
+        private List<FeaturedProduct> featuredProducts;
         private int featuredProductIndex;
 
         private DateTime checkNewVerDate;
@@ -72,7 +72,7 @@ namespace DocuFreezer.Expressions
         internal bool skipMissingFiles;
         internal bool skipPasswordProtectedFiles;
 
-        private volatile PointTrackingMode workState;
+        private volatile WorkState workState;
 
         private string outFolderPath, startStopBtnText, addDocumentsFolder, addFoldersFolder, loadFileListFolder, saveFileListFolder;
 
@@ -202,13 +202,13 @@ namespace DocuFreezer.Expressions
             }
         }
 
-        private sealed class RefComparator
+        private sealed class ShownColumnMatch
         {
-            public string _RepositoryComparator;
+            public string tag;
             
-            internal bool PushMerchant(GridViewColumn x)
+            internal bool Matches(GridViewColumn x)
             {
-                return (string) ((GridViewColumnHeader)x.Header).Tag == _RepositoryComparator;
+                return (string) ((GridViewColumnHeader)x.Header).Tag == tag;
             }
         }
 
@@ -217,23 +217,23 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private bool IsColumnShown(string config)
         {
-            RefComparator context = new RefComparator();
-            context._RepositoryComparator = config;
+            ShownColumnMatch context = new ShownColumnMatch();
+            context.tag = config;
             
             GridView view = FileList.View as GridView;
 
             if (view == null) return false;
 
-            return view.Columns.Any(context.PushMerchant);
+            return view.Columns.Any(context.Matches);
         }
 
-        private sealed class CodeObjectStub
+        private sealed class ToggledColumnMatch
         {
-            public string m_DefinitionComparator;
+            public string tag;
             
-            internal bool ResetMerchant(GridViewColumn x)
+            internal bool Matches(GridViewColumn x)
             {
-                return (string) ((GridViewColumnHeader)x.Header).Tag == m_DefinitionComparator;
+                return (string) ((GridViewColumnHeader)x.Header).Tag == tag;
             }
         }
 
@@ -243,25 +243,25 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void ToggleColumn(string reference)
         {
-            CodeObjectStub context = new CodeObjectStub();
-            context.m_DefinitionComparator = reference;
+            ToggledColumnMatch context = new ToggledColumnMatch();
+            context.tag = reference;
 
-            if (!allColumns.ContainsKey(context.m_DefinitionComparator)) return;
+            if (!allColumns.ContainsKey(context.tag)) return;
             var view = FileList.View as GridView;
-            if (IsColumnShown(context.m_DefinitionComparator))
+            if (IsColumnShown(context.tag))
             {
-                var c = view.Columns.First(context.ResetMerchant);
+                var c = view.Columns.First(context.Matches);
                 view.Columns.Remove(c);
             }
 
             else
             {
-                allColumns[context.m_DefinitionComparator].Item1.Width = allColumns[context.m_DefinitionComparator].Item2;
-                view.Columns.Add(allColumns[context.m_DefinitionComparator].Item1);
+                allColumns[context.tag].Item1.Width = allColumns[context.tag].Item2;
+                view.Columns.Add(allColumns[context.tag].Item1);
             }
 
             // Example: "Date" raises "IsDateColumnVisible".
-            OnPropertyChanged("Is" + context.m_DefinitionComparator + "ColumnVisible");
+            OnPropertyChanged("Is" + context.tag + "ColumnVisible");
         }
         /// <summary>
         /// Binded to submenu item IsChecked propery
@@ -505,7 +505,7 @@ namespace DocuFreezer.Expressions
             var listBoxItem = Func.FindVisualAncestor<ListViewItem>((DependencyObject) e.OriginalSource);
             if (listBoxItem != null)
             {
-                dragState = SyntaxWalkerDepth.Leading;
+                dragState = DragState.Leading;
                 dragStartPoint = e.GetPosition(null);
                 if (listBoxItem.IsSelected && FileList.SelectedItems.Count > 1)
                 {
@@ -526,7 +526,7 @@ namespace DocuFreezer.Expressions
 
         private void FileList_PreviewMouseLeftButtonUp(object sender, MouseEventArgs e)
         {
-            dragState = SyntaxWalkerDepth.Start;
+            dragState = DragState.Start;
         }
 
         /// <summary>
@@ -535,7 +535,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void FileList_PreviewMouseMove(object sender, MouseEventArgs e)
         {
-            if (dragState != SyntaxWalkerDepth.Leading)
+            if (dragState != DragState.Leading)
                 return;
 
             if (e.LeftButton == MouseButtonState.Pressed)
@@ -604,7 +604,7 @@ namespace DocuFreezer.Expressions
             }
 
             // The sorted branch returns earlier; mouse up resets the state then.
-            dragState = SyntaxWalkerDepth.Start;
+            dragState = DragState.Start;
         }
 
         /// <summary>
@@ -668,7 +668,7 @@ namespace DocuFreezer.Expressions
                         return;
                     }
 
-                    int added = LoadFiles(TransferEncoding.DraggableList, list);
+                    int added = LoadFiles(LoadSource.DraggableList, list);
                     if (added > 0)
                     {
                         ScrollToLastItem();
@@ -709,12 +709,12 @@ namespace DocuFreezer.Expressions
                 catch
                 {
                 }
-                int added = LoadFiles(TransferEncoding.DraggableList, lst, null, offs);
+                int added = LoadFiles(LoadSource.DraggableList, lst, null, offs);
                 if (added > 0)
                 {
                     FileList.DataContext = fileItems;
                     FileList.ScrollIntoView(FileList.Items[FileList.Items.Count - 1]);
-                    SetWorkState(PointTrackingMode.Idle);
+                    SetWorkState(WorkState.Idle);
                 }
             }
 
@@ -892,7 +892,7 @@ namespace DocuFreezer.Expressions
         {
             if (featuredProducts != null && (featuredProductIndex < featuredProducts.Count))
             {
-                Process.Start(app.GetFeaturedProductLink(featuredProducts[featuredProductIndex].m_DecoratorService));
+                Process.Start(app.GetFeaturedProductLink(featuredProducts[featuredProductIndex].link));
             }
         }
 
@@ -904,89 +904,89 @@ namespace DocuFreezer.Expressions
         #endregion
 
         /// <summary>
-        /// Entry with a registry check. m_ProcService is true when the value exists under
+        /// Entry with a registry check. isInstalled is true when the value exists under
         /// CurrentUser, else under LocalMachine. Any registry error gives false.
         /// </summary>
-        private class RepositoryExceptionMock
+        private class FeaturedProduct
         {
-            public string _AdvisorService;
+            public string name;
             public string text;
 
-            public string m_DecoratorService;
-            public bool m_ProcService;
+            public string link;
+            public bool isInstalled;
 
-            public RepositoryExceptionMock(string def, string counter, string state)
+            public FeaturedProduct(string def, string counter, string state)
             {
-                InitializerComparator context;
-                context.itemComparator = counter;
-                context.accountComparator = state;
+                RegistryValue context;
+                context.key = counter;
+                context.valueName = state;
 
-                _AdvisorService = def;
+                name = def;
                 try
                 {
-                    m_ProcService = DefineMerchant(Microsoft.Win32.RegistryHive.CurrentUser, ref context);
-                    if (!m_ProcService)
-                        m_ProcService = DefineMerchant(Microsoft.Win32.RegistryHive.LocalMachine, ref context);
+                    isInstalled = RegistryValueExists(Microsoft.Win32.RegistryHive.CurrentUser, ref context);
+                    if (!isInstalled)
+                        isInstalled = RegistryValueExists(Microsoft.Win32.RegistryHive.LocalMachine, ref context);
                 }
 
                 catch
                 {
-                    m_ProcService = false;
+                    isInstalled = false;
                 }
             }
             
-            private static bool DefineMerchant(Microsoft.Win32.RegistryHive param, ref InitializerComparator selection)
+            private static bool RegistryValueExists(Microsoft.Win32.RegistryHive param, ref RegistryValue selection)
             {
-                return Win32.RegGetValue_32_64(param, selection.itemComparator, selection.accountComparator, null) != null;
+                return Win32.RegGetValue_32_64(param, selection.key, selection.valueName, null) != null;
             }
 
-            private struct InitializerComparator
+            private struct RegistryValue
             {
-                public string itemComparator;
+                public string key;
 
-                public string accountComparator;
+                public string valueName;
             }
         }
 
         /// <summary>
-        /// Counters for one load. serviceComparator counts attempts and comparatorComparator counts
+        /// Counters for one load. attempted counts attempts and added counts
         /// added files. The others count errors, duplicates, mask refusals, non-documents,
         /// unsupported or missing apps, unsupported archive items and files not found.
         /// </summary>
-        public class StatusComparator
+        public class LoadCounters
         {
-            public int serviceComparator = 0;
-            public int comparatorComparator = 0;
-            public int proccesorComparator = 0;
-            public int singletonComparator = 0;
-            public int _SystemComparator = 0;
-            public int m_ModelComparator = 0;
-            public int _MerchantComparator = 0;
-            public int objectComparator = 0;
-            public int m_ContainerComparator = 0;
-            public bool _AdapterComparator = false;
-            public List<string> _FilterComparator = new List<string>();
-            public List<Tuple<string, string>> exceptionComparator = new List<Tuple<string, string>>();
-            public List<string> _ValueComparator = new List<string>();
-            public List<string> m_PrototypeComparator = new List<string>();
-            public List<string> infoComparator = new List<string>();
-            public List<Tuple<string, AppId>> m_CollectionComparator = new List<Tuple<string, AppId>>();
-            public HashSet<string> _ConnectionComparator = new HashSet<string>();
-            public HashSet<string> m_UtilsComparator = new HashSet<string>();
-            public HashSet<Tuple<string, AppId>> bridgeComparator = new HashSet<Tuple<string, AppId>>();
+            public int attempted = 0;
+            public int added = 0;
+            public int failed = 0;
+            public int duplicates = 0;
+            public int maskRefused = 0;
+            public int notDocuments = 0;
+            public int unsupported = 0;
+            public int unsupportedArchiveItems = 0;
+            public int notFound = 0;
+            public bool ocrUpdateNeeded = false;
+            public List<string> notFoundFiles = new List<string>();
+            public List<Tuple<string, string>> failedFiles = new List<Tuple<string, string>>();
+            public List<string> notDocumentExts = new List<string>();
+            public List<string> notDocumentFiles = new List<string>();
+            public List<string> unsupportedArchiveExts = new List<string>();
+            public List<Tuple<string, AppId>> unsupportedExts = new List<Tuple<string, AppId>>();
+            public HashSet<string> notDocumentExtSet = new HashSet<string>();
+            public HashSet<string> unsupportedArchiveExtSet = new HashSet<string>();
+            public HashSet<Tuple<string, AppId>> unsupportedExtSet = new HashSet<Tuple<string, AppId>>();
             
             /// <summary>
             /// The sets remove duplicate extensions; their contents are copied into lists for the
             /// report.
             /// </summary>
-            public void CountMerchant()
+            public void PrepareReport()
             {
-                _ValueComparator = _ConnectionComparator.ToList();
-                infoComparator = m_UtilsComparator.ToList();
-                m_CollectionComparator = bridgeComparator.ToList();
+                notDocumentExts = notDocumentExtSet.ToList();
+                unsupportedArchiveExts = unsupportedArchiveExtSet.ToList();
+                unsupportedExts = unsupportedExtSet.ToList();
                 // Build ABBYY OCR notification
                 var abbyy_info = (Application.Current.MainWindow as MainWindow).converter.appInfo.GetAppInfo(AppId.Local_XIP);
-                _AdapterComparator = abbyy_info != null && (abbyy_info.servicePack < 2);
+                ocrUpdateNeeded = abbyy_info != null && (abbyy_info.servicePack < 2);
             }
 
         }
@@ -996,14 +996,14 @@ namespace DocuFreezer.Expressions
         /// "file2" comes before "file10". Other keys, or objects that are not list items, compare
         /// equal.
         /// </summary>
-        private class TagAdapterAnnotation : System.Collections.IComparer
+        private class ItemComparer : System.Collections.IComparer
         {
-            private string _RuleComparator;
-            public ListSortDirection visitorComparator;
-            public TagAdapterAnnotation(string res, ListSortDirection selection)
+            private string column;
+            public ListSortDirection direction;
+            public ItemComparer(string res, ListSortDirection selection)
             {
-                _RuleComparator = res;
-                visitorComparator = selection;
+                column = res;
+                direction = selection;
             }
 
             int System.Collections.IComparer.Compare(object setup, object reg)
@@ -1016,27 +1016,27 @@ namespace DocuFreezer.Expressions
                     ConsumerFilterExpression item2;
                     if ((item2 = reg as ConsumerFilterExpression) != null)
                     {
-                        if (_RuleComparator == "Status")
+                        if (column == "Status")
                         {
                             num = item1.m_Proc - item2.m_Proc;
                         }
-                        else if (_RuleComparator == "Name")
+                        else if (column == "Name")
                         {
                             // LogicalComparer
                             num = NativeMethods.StrCmpLogicalW(item1.Name, item2.Name);
                         }
-                        else if (_RuleComparator == "Size")
+                        else if (column == "Size")
                         {
                             var retval = item1._Global - item2._Global;
                             // Reduced to -1/0/1 so the size difference is not returned as an int
                             // directly.
                             num = (retval < 0) ? -1 : (retval == 0) ? 0 : 1;
                         }
-                        else if (_RuleComparator == "MailDeliveryTime")
+                        else if (column == "MailDeliveryTime")
                         {
                             num = DateTime.Compare(item1._Exporter, item2._Exporter);
                         }
-                        if (visitorComparator == ListSortDirection.Descending)
+                        if (direction == ListSortDirection.Descending)
                         {
                             num = -num;
                         }
@@ -1066,7 +1066,7 @@ namespace DocuFreezer.Expressions
 
             var lastView = (ListCollectionView) CollectionViewSource.GetDefaultView(FileList.ItemsSource);
             if (lastView != null && lastView.CustomSort != null)
-                sortOrder = (lastView.CustomSort as TagAdapterAnnotation).visitorComparator;
+                sortOrder = (lastView.CustomSort as ItemComparer).direction;
 
 
             sortOrder = ((sortOrder == ListSortDirection.Ascending) ? (ListSortDirection.Descending) : (ListSortDirection.Ascending));
@@ -1078,7 +1078,7 @@ namespace DocuFreezer.Expressions
                 view.SortDescriptions.Add(new SortDescription(caller, sortOrder));
 
             else if (lastView != null)
-                lastView.CustomSort = new TagAdapterAnnotation(caller, sortOrder);
+                lastView.CustomSort = new ItemComparer(caller, sortOrder);
 
             return sortOrder;
         }
@@ -1162,7 +1162,7 @@ namespace DocuFreezer.Expressions
         {
             get
             {
-                if (GetWorkState() != PointTrackingMode.None && fileItems.Count <= 0)
+                if (GetWorkState() != WorkState.None && fileItems.Count <= 0)
                 {
                     return Visibility.Visible;
                 }
@@ -1171,7 +1171,7 @@ namespace DocuFreezer.Expressions
             }
         }
 
-        public PointTrackingMode GetWorkState()
+        public WorkState GetWorkState()
         {
             return workState;
         }
@@ -1180,13 +1180,13 @@ namespace DocuFreezer.Expressions
         /// Terminated is final and later calls are ignored. Entering it starts the close poll and
         /// skips the notifications. Leaving Paused resets the taskbar progress.
         /// </summary>
-        public void SetWorkState(PointTrackingMode info)
+        public void SetWorkState(WorkState info)
         {
-            if (workState == PointTrackingMode.Terminated)
+            if (workState == WorkState.Terminated)
                 return;
 
             // Reset progress bar when leaving Paused state
-            if (workState == PointTrackingMode.Paused && info != PointTrackingMode.Paused)
+            if (workState == WorkState.Paused && info != WorkState.Paused)
                 taskbarItemInfo.ProgressValue = 0;
 
 
@@ -1195,14 +1195,14 @@ namespace DocuFreezer.Expressions
             //
             // Close program after background thread finishes
             //
-            if (workState == PointTrackingMode.Terminated)
+            if (workState == WorkState.Terminated)
             {
                 CloseWhenConverterIdle();
                 return;
             }
 
             // Yellow progress bar for Paused mode
-            taskbarItemInfo.ProgressState = workState == PointTrackingMode.Paused
+            taskbarItemInfo.ProgressState = workState == WorkState.Paused
                                               ? TaskbarItemProgressState.Paused
                                               : TaskbarItemProgressState.Normal;
 
@@ -1239,8 +1239,8 @@ namespace DocuFreezer.Expressions
         {
             get
             {
-                return GetWorkState() == PointTrackingMode.Idle ||
-                       GetWorkState() == PointTrackingMode.Paused;
+                return GetWorkState() == WorkState.Idle ||
+                       GetWorkState() == WorkState.Paused;
             }
         }
 
@@ -1251,9 +1251,9 @@ namespace DocuFreezer.Expressions
         {
             get
             {
-                return GetWorkState() == PointTrackingMode.Idle ||
-                    GetWorkState() == PointTrackingMode.Running ||
-                    GetWorkState() == PointTrackingMode.Paused;
+                return GetWorkState() == WorkState.Idle ||
+                    GetWorkState() == WorkState.Running ||
+                    GetWorkState() == WorkState.Paused;
 
             }
         }
@@ -1283,7 +1283,7 @@ namespace DocuFreezer.Expressions
         {
             Func.DoEvents();
 
-            return (GetWorkState() == PointTrackingMode.Stopped || GetWorkState() == PointTrackingMode.Terminated);
+            return (GetWorkState() == WorkState.Stopped || GetWorkState() == WorkState.Terminated);
         }
 
         #region Implements

@@ -16,19 +16,19 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// State of one load run: counters, root offset, include masks and source kind.
         /// </summary>
-        private sealed class ServiceSingletonMessage<T>
+        private sealed class FileLoader<T>
         {
-            public StatusComparator resolverComparator;
-            public MainWindow m_PublisherComparator;
-            public int m_MapperComparator;
-            public DateTime m_DescriptorComparator;
+            public LoadCounters counters;
+            public MainWindow mainWindow;
+            public int rootLength;
+            public DateTime lastProgressTime;
 
-            public List<string> m_AnnotationComparator;
-            public TransferEncoding _WrapperComparator;
+            public List<string> includeMasks;
+            public LoadSource source;
 
-            internal void VisitMerchant()
+            internal void ShowReport()
             {
-                new Stubs.LoadReportDialog(resolverComparator) {Owner = m_PublisherComparator}.ShowDialog();
+                new Stubs.LoadReportDialog(counters) {Owner = mainWindow}.ShowDialog();
             }
             
             /// <summary>
@@ -36,27 +36,27 @@ namespace DocuFreezer.Expressions
             /// an exclude mask is skipped with its whole subtree. Any IO error ends this folder
             /// silently; files already added stay.
             /// </summary>
-            internal void InterruptMerchant(string folderPath)
+            internal void AddFolder(string folderPath)
             {
                 try
                 {
                     foreach (var file in LongDirectory.GetFiles(folderPath))
                     {
-                        if (m_PublisherComparator.GetWorkState() == PointTrackingMode.Stopped)
+                        if (mainWindow.GetWorkState() == WorkState.Stopped)
                         {
                             return; // loading is cancelled
                         }
 
                         // true marks folder-scan files, whose mask refusals are not reported as
                         // non-documents.
-                        GetMerchant(file, null, true, null);
+                        AddFile(file, null, true, null);
                     }
 
-                    if (m_PublisherComparator.converter.recurseSubfolders)
+                    if (mainWindow.converter.recurseSubfolders)
                     {
                         foreach (var folder in LongDirectory.GetDirectories(folderPath))
                         {
-                            if (m_PublisherComparator.GetWorkState() == PointTrackingMode.Stopped)
+                            if (mainWindow.GetWorkState() == WorkState.Stopped)
                             {
                                 return; // loading is cancelled
                             }
@@ -66,11 +66,11 @@ namespace DocuFreezer.Expressions
                             //
 
                             bool excluded = false;
-                            if (!m_PublisherComparator.converter.subfolderExcludeMasks.IsNullOrEmpty())
+                            if (!mainWindow.converter.subfolderExcludeMasks.IsNullOrEmpty())
                             {
                                 foreach (string partialPath in LongPath.GetAllSubPaths(folder))
                                 {
-                                    if (Func.IsMatchTextWithWildCardsList(partialPath, m_PublisherComparator.converter.subfolderExcludeMasks, false))
+                                    if (Func.IsMatchTextWithWildCardsList(partialPath, mainWindow.converter.subfolderExcludeMasks, false))
                                     {
                                         excluded = true;
                                         break;
@@ -78,7 +78,7 @@ namespace DocuFreezer.Expressions
                                 }
                             }
 
-                            if (!excluded) InterruptMerchant(folder);
+                            if (!excluded) AddFolder(folder);
                         }
                     }
                 }
@@ -93,15 +93,15 @@ namespace DocuFreezer.Expressions
             /// archives expand into their contents, return -1, and undo their own attempt count so
             /// only the contents are counted.
             /// </summary>
-            internal int GetMerchant(string @file, Archive.Entry arcEntry, bool fileInFolder, in Dictionaries.Authentication fee)
+            internal int AddFile(string @file, Archive.Entry arcEntry, bool fileInFolder, in Dictionaries.Authentication fee)
             {
-                if (m_PublisherComparator.GetWorkState() == PointTrackingMode.Stopped)
+                if (mainWindow.GetWorkState() == WorkState.Stopped)
                 {
                     return -1;
                 }
 
 
-                resolverComparator.serviceComparator++;
+                counters.attempted++;
 
 
                 // Add only files that have specified extension/identities
@@ -112,13 +112,13 @@ namespace DocuFreezer.Expressions
                 }
                 catch
                 {
-                    resolverComparator.proccesorComparator++;
+                    counters.failed++;
                     return -1;
                 }
 
 
                 // Root offset. Shortcut targets get 0, so subfolders are not restored for them.
-                int tmp = m_MapperComparator;
+                int tmp = rootLength;
 
 
                 switch (ext)
@@ -134,9 +134,9 @@ namespace DocuFreezer.Expressions
                         {
                             // Report lists are capped at about 1024 entries so a huge folder
                             // cannot grow them without bound.
-                            if (resolverComparator.exceptionComparator.Count <= 1024)
-                                resolverComparator.exceptionComparator.Add(new Tuple<string, string>(file, Func.GetErrorCodeString(lnkRes)));
-                            resolverComparator.proccesorComparator++;
+                            if (counters.failedFiles.Count <= 1024)
+                                counters.failedFiles.Add(new Tuple<string, string>(file, Func.GetErrorCodeString(lnkRes)));
+                            counters.failed++;
                             return -1;
                         }
 
@@ -146,15 +146,15 @@ namespace DocuFreezer.Expressions
                         {
                             foreach (var linkedFile in LongDirectory.GetFiles(target))
                             {
-                                if (m_PublisherComparator.GetWorkState() == PointTrackingMode.Stopped)
+                                if (mainWindow.GetWorkState() == WorkState.Stopped)
                                 {
                                     return -1;
                                 }
 
-                                GetMerchant(linkedFile, null, false, null);
+                                AddFile(linkedFile, null, false, null);
                             }
 
-                            resolverComparator.serviceComparator--;
+                            counters.attempted--;
                             return -1;
                         }
 
@@ -170,11 +170,11 @@ namespace DocuFreezer.Expressions
                     case ".flist":
                         List<Dictionaries.Authentication> stb;
                         // Nested lists also restore each entry's root offset and temp flag.
-                        if (m_PublisherComparator.ReadFileList(@file, out stb) > 0 && !stb.IsNullOrEmpty())
+                        if (mainWindow.ReadFileList(@file, out stb) > 0 && !stb.IsNullOrEmpty())
                         {
                             foreach (Dictionaries.Authentication dictFileItem in stb)
                             {
-                                if (m_PublisherComparator.GetWorkState() == PointTrackingMode.Stopped)
+                                if (mainWindow.GetWorkState() == WorkState.Stopped)
                                 {
                                     return -1;
                                 }
@@ -182,11 +182,11 @@ namespace DocuFreezer.Expressions
                                 int tmp2;
                                 if (dictFileItem.helper.IsNullOrEmpty())
                                 {
-                                    tmp2 = GetMerchant(dictFileItem.stub, null, false, dictFileItem);
+                                    tmp2 = AddFile(dictFileItem.stub, null, false, dictFileItem);
                                 }
                                 else
                                 {
-                                    tmp2 = GetMerchant(dictFileItem.stub, 
+                                    tmp2 = AddFile(dictFileItem.stub, 
                                         new Archive.Entry
                                         {
                                             path = dictFileItem.stub,
@@ -203,13 +203,13 @@ namespace DocuFreezer.Expressions
 
                                 if (tmp2 != -1)
                                 {
-                                    m_PublisherComparator.fileItems[tmp2].CollectProccesor(dictFileItem._Indexer);
-                                    m_PublisherComparator.fileItems[tmp2].m_Instance = dictFileItem._Message;
+                                    mainWindow.fileItems[tmp2].CollectProccesor(dictFileItem._Indexer);
+                                    mainWindow.fileItems[tmp2].m_Instance = dictFileItem._Message;
                                 }
                             }
                         }
 
-                        resolverComparator.serviceComparator--;
+                        counters.attempted--;
                         return -1;
                         
                     //
@@ -229,15 +229,15 @@ namespace DocuFreezer.Expressions
                         // srcPwd is passed by ref to GetAttachments, so passwords it collects stay
                         // for later files.
                         ERetcode dres = Archive.IsArchiveExt(ext)
-                            ? Archive.GetFiles(file, out list, m_PublisherComparator.converter.TempFolderPath,
-                                m_PublisherComparator.converter.srcPwd)
-                            : m_PublisherComparator.converter.GetAttachments(file, ref list, ref m_PublisherComparator.converter.srcPwd);
+                            ? Archive.GetFiles(file, out list, mainWindow.converter.TempFolderPath,
+                                mainWindow.converter.srcPwd)
+                            : mainWindow.converter.GetAttachments(file, ref list, ref mainWindow.converter.srcPwd);
  
                         if (dres == ERetcode.Ok)
                         {
                             foreach (var dir in list)
                             {
-                                if (m_PublisherComparator.GetWorkState() == PointTrackingMode.Stopped)
+                                if (mainWindow.GetWorkState() == WorkState.Stopped)
                                 {
                                     return -1;
                                 }
@@ -245,102 +245,102 @@ namespace DocuFreezer.Expressions
                                 // Exclude folders
                                 if (!Archive.IsArchivePath(dir.path))
                                 {
-                                    GetMerchant(dir.path, dir, false, null);
+                                    AddFile(dir.path, dir, false, null);
                                 }
                             }
 
-                            resolverComparator.serviceComparator--;
+                            counters.attempted--;
                             return -1;
                         }
 
                         // An archive that cannot be read counts as one error.
-                        resolverComparator.proccesorComparator++;
+                        counters.failed++;
                         return -1;
                 }
 
                 // The loading panel appears after 256 attempts, and only while loading.
-                if (resolverComparator.serviceComparator > 256 && !m_PublisherComparator.loadFilesPanelShown &&
-                    m_PublisherComparator.GetWorkState() ==
-                    PointTrackingMode.Loading)
+                if (counters.attempted > 256 && !mainWindow.loadFilesPanelShown &&
+                    mainWindow.GetWorkState() ==
+                    WorkState.Loading)
                 {
-                    m_PublisherComparator.LoadFilesPanelVisible = Visibility.Visible;
+                    mainWindow.LoadFilesPanelVisible = Visibility.Visible;
                 }
 
 
-                if (m_PublisherComparator.loadFilesPanelShown)
+                if (mainWindow.loadFilesPanelShown)
                 {
                     // The counter text is updated at most every 0.3 s.
-                    if ((DateTime.Now - m_DescriptorComparator).TotalSeconds > 0.3)
+                    if ((DateTime.Now - lastProgressTime).TotalSeconds > 0.3)
                     {
-                        m_PublisherComparator.LoadingFiles_txt.Text = String.Format(global::Utils.Localization.T._("Loading files... ({0})"),
-                                                          resolverComparator.comparatorComparator);
-                        m_PublisherComparator.LoadingFile_txt.Text = file;
+                        mainWindow.LoadingFiles_txt.Text = String.Format(global::Utils.Localization.T._("Loading files... ({0})"),
+                                                          counters.added);
+                        mainWindow.LoadingFile_txt.Text = file;
                         Func.DoEvents();
 
-                        m_DescriptorComparator = DateTime.Now;
+                        lastProgressTime = DateTime.Now;
                     }
                 }
 
                 AppId id;
                 int index;
-                ERetcode res = m_PublisherComparator.AddItem(file, out id, out index, m_AnnotationComparator, tmp, arcEntry, resolverComparator, fee);
+                ERetcode res = mainWindow.AddItem(file, out id, out index, includeMasks, tmp, arcEntry, counters, fee);
 
                 // ReSharper disable SwitchStatementMissingSomeCases
                 switch (res)
                 {
                     case ERetcode.UnsupportedFileType:
                     case ERetcode.ApplicationIsNotInstalled:
-                        resolverComparator._MerchantComparator++;
-                        if (resolverComparator.bridgeComparator.Count<=1024)
-                        resolverComparator.bridgeComparator.Add(new Tuple<string, AppId>(ext, id));
+                        counters.unsupported++;
+                        if (counters.unsupportedExtSet.Count<=1024)
+                        counters.unsupportedExtSet.Add(new Tuple<string, AppId>(ext, id));
 
                         break;
 
                     case ERetcode.FilesNotFound:
                     case ERetcode.FileNotFound:
-                        resolverComparator.m_ContainerComparator++;
-                        if (resolverComparator._FilterComparator.Count < 1024)
-                            resolverComparator._FilterComparator.Add(file);
+                        counters.notFound++;
+                        if (counters.notFoundFiles.Count < 1024)
+                            counters.notFoundFiles.Add(file);
 
                         break;
 
                     case ERetcode.Ok:
-                        resolverComparator.comparatorComparator++;
+                        counters.added++;
                         break;
 
                     case ERetcode.FileExtensionIsntInList:
                         // A file the user picked or dropped directly and refused by a mask is
                         // reported as not a document. From a folder scan it is dropped silently
                         // and not counted as an attempt.
-                        if (!fileInFolder && (_WrapperComparator == TransferEncoding.DraggableList || _WrapperComparator == TransferEncoding.FileNames || _WrapperComparator == TransferEncoding.FilesFromClipboard))
+                        if (!fileInFolder && (source == LoadSource.DraggableList || source == LoadSource.FileNames || source == LoadSource.FilesFromClipboard))
                         {
                             goto case ERetcode.UnsupportedDocumentType;
                         }
 
-                        resolverComparator._SystemComparator++;
+                        counters.maskRefused++;
                         // Mask refusals and duplicates leave the attempt count, so they alone do
                         // not open the report.
-                        resolverComparator.serviceComparator--;
+                        counters.attempted--;
                         break;
 
                     case ERetcode.FileAlreadyExists:
-                        resolverComparator.singletonComparator++;
-                        resolverComparator.serviceComparator--;
+                        counters.duplicates++;
+                        counters.attempted--;
                         break;
 
                     case ERetcode.UnsupportedDocumentType:
-                        resolverComparator.m_ModelComparator++;
-                        if (resolverComparator._ConnectionComparator.Count < 1024)
-                            resolverComparator._ConnectionComparator.Add(ext);
-                        if (resolverComparator.m_PrototypeComparator.Count <= 1024)
-                            resolverComparator.m_PrototypeComparator.Add(LongPath.GetFileName(file));
+                        counters.notDocuments++;
+                        if (counters.notDocumentExtSet.Count < 1024)
+                            counters.notDocumentExtSet.Add(ext);
+                        if (counters.notDocumentFiles.Count <= 1024)
+                            counters.notDocumentFiles.Add(LongPath.GetFileName(file));
                         break;
 
                     case ERetcode.ArchiveFileFormatNotSupported:
-                        resolverComparator.objectComparator++;
-                        if (resolverComparator.m_UtilsComparator.Count <= 1024) resolverComparator.m_UtilsComparator.Add(ext);
-                        if (resolverComparator.m_PrototypeComparator.Count <= 1024)
-                            resolverComparator.m_PrototypeComparator.Add(LongPath.GetFileName(file));
+                        counters.unsupportedArchiveItems++;
+                        if (counters.unsupportedArchiveExtSet.Count <= 1024) counters.unsupportedArchiveExtSet.Add(ext);
+                        if (counters.notDocumentFiles.Count <= 1024)
+                            counters.notDocumentFiles.Add(LongPath.GetFileName(file));
                         break;
 
                         //
@@ -351,9 +351,9 @@ namespace DocuFreezer.Expressions
                         goto case ERetcode.UnsupportedDocumentType;
 
                     default:
-                        if(resolverComparator.exceptionComparator.Count<=1024)
-                        resolverComparator.exceptionComparator.Add(new Tuple<string, string>(file, Func.GetErrorCodeString(res)));
-                        resolverComparator.proccesorComparator++;
+                        if(counters.failedFiles.Count<=1024)
+                        counters.failedFiles.Add(new Tuple<string, string>(file, Func.GetErrorCodeString(res)));
+                        counters.failed++;
                         break;
                 }
 
@@ -412,7 +412,7 @@ namespace DocuFreezer.Expressions
                 if (ReadFileList(def, out select) > 0 && !select.IsNullOrEmpty())
                 {
                     ApplySortOrder();
-                    b = LoadFiles(TransferEncoding.List, select); // update ListBox
+                    b = LoadFiles(LoadSource.List, select); // update ListBox
 
                     dres = b > 0 ? ERetcode.Ok : ERetcode.BadFileList;
                 }

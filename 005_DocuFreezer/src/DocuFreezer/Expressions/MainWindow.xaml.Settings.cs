@@ -224,7 +224,7 @@ namespace DocuFreezer.Expressions
         {
             get
             {
-                if (GetWorkState() == PointTrackingMode.Loading && loadFilesPanelShown)
+                if (GetWorkState() == WorkState.Loading && loadFilesPanelShown)
                 {
                     return Visibility.Visible;
                 }
@@ -244,14 +244,14 @@ namespace DocuFreezer.Expressions
         {
             // The loader checks for Stopped between items. LoadFiles sets Idle once the loop
             // ends.
-            if (GetWorkState() == PointTrackingMode.Loading)
+            if (GetWorkState() == WorkState.Loading)
             {
                 LoadFilesPanelVisible = Visibility.Collapsed;
 
                 //
                 // Cancel current file loading
                 //
-                SetWorkState(PointTrackingMode.Stopped);
+                SetWorkState(WorkState.Stopped);
                 Func.DoEvents();
             }
         }
@@ -266,18 +266,18 @@ namespace DocuFreezer.Expressions
         /// added. Example: 10 tried, 7 added, 1 missing opens the report and logs "1 not found" and
         /// "2 not loaded". Any exception ends the load silently; items added so far stay.
         /// </summary>
-        private int LoadFiles<T>(TransferEncoding source, IEnumerable<T> selection, List<string> res = null, int offset = 0)
+        private int LoadFiles<T>(LoadSource source, IEnumerable<T> selection, List<string> res = null, int offset = 0)
         {
-            var service = new ServiceSingletonMessage<T>();
-            service.m_PublisherComparator = this;
-            service.m_MapperComparator = offset;
-            service.m_AnnotationComparator = res;
-            service._WrapperComparator = source;
-            service.resolverComparator = new StatusComparator();
+            var service = new FileLoader<T>();
+            service.mainWindow = this;
+            service.rootLength = offset;
+            service.includeMasks = res;
+            service.source = source;
+            service.counters = new LoadCounters();
             
-            SetWorkState(PointTrackingMode.Loading);
+            SetWorkState(WorkState.Loading);
             FileList.DataContext = null;
-            service.m_DescriptorComparator = DateTime.Now;
+            service.lastProgressTime = DateTime.Now;
             
             try
             {
@@ -286,19 +286,19 @@ namespace DocuFreezer.Expressions
                 {
                     foreach (string filePath in ((object) selection as IEnumerable<string>))
                     {
-                        if (GetWorkState() == PointTrackingMode.Stopped)
+                        if (GetWorkState() == WorkState.Stopped)
                         {
                             break;
                         }
 
                         if (Func.FolderExists(filePath))
                         {
-                            service.InterruptMerchant(filePath);
+                            service.AddFolder(filePath);
                         }
 
                         else
                         {
-                            service.GetMerchant(filePath, null, false, null);
+                            service.AddFile(filePath, null, false, null);
                         }
                     }
                 }
@@ -308,7 +308,7 @@ namespace DocuFreezer.Expressions
                     foreach (
                         Dictionaries.Authentication fileInfo in ((object) selection as List<Dictionaries.Authentication>))
                     {
-                        if (GetWorkState() == PointTrackingMode.Stopped)
+                        if (GetWorkState() == WorkState.Stopped)
                         {
                             break;
                         }
@@ -328,7 +328,7 @@ namespace DocuFreezer.Expressions
                                 };
                         }
 
-                        int index = service.GetMerchant(fileInfo.stub, info, false, fileInfo);
+                        int index = service.AddFile(fileInfo.stub, info, false, fileInfo);
                         if (index != -1)
                         {
                             // Restores the entry's root offset and temp flag on the new item.
@@ -345,25 +345,25 @@ namespace DocuFreezer.Expressions
 
             FileList.DataContext = fileItems;
             LoadFilesPanelVisible = Visibility.Collapsed;
-            SetWorkState(PointTrackingMode.Idle);
+            SetWorkState(WorkState.Idle);
 
 
 
-            if (service.resolverComparator.serviceComparator != service.resolverComparator.comparatorComparator)
+            if (service.counters.attempted != service.counters.added)
             {
-                this.Dispatcher.BeginInvoke(new Action(service.VisitMerchant), DispatcherPriority.ContextIdle);
+                this.Dispatcher.BeginInvoke(new Action(service.ShowReport), DispatcherPriority.ContextIdle);
 
                 log.Info(
                     String.Format("{0} file(s) attempt to load. Successfully loaded {1} file(s)",
-                                  service.resolverComparator.serviceComparator, service.resolverComparator.comparatorComparator));
+                                  service.counters.attempted, service.counters.added));
 
-                if (service.resolverComparator.m_ContainerComparator > 0)
+                if (service.counters.notFound > 0)
                     log.Warning(
                         String.Format("{0} file(s) are not found",
-                                      service.resolverComparator.m_ContainerComparator));
+                                      service.counters.notFound));
 
-                int badCount = service.resolverComparator.serviceComparator -
-                               (service.resolverComparator.comparatorComparator + service.resolverComparator.m_ContainerComparator);
+                int badCount = service.counters.attempted -
+                               (service.counters.added + service.counters.notFound);
 
                 if (badCount > 0) log.Warning(String.Format("{0} file(s) not loaded",badCount));
             }
@@ -371,10 +371,10 @@ namespace DocuFreezer.Expressions
             else
             {
                 log.Ok(String.Format("{0} file(s) successfully loaded",
-                                                      service.resolverComparator.comparatorComparator));
+                                                      service.counters.added));
             }
 
-            return service.resolverComparator.comparatorComparator;
+            return service.counters.added;
         }
 
         #endregion
@@ -391,7 +391,7 @@ namespace DocuFreezer.Expressions
                    List<string> asset2,
                    int init3,
                    Archive.Entry setup4,
-                   StatusComparator setup5,
+                   LoadCounters setup5,
                    in Dictionaries.Authentication fee)
         {
             vis = (AppId)(-1);
@@ -646,7 +646,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private bool DestroyStatus()
         {
-            if (GetWorkState() != PointTrackingMode.Idle)
+            if (GetWorkState() != WorkState.Idle)
                 return true;
 
             if (GlobalCounterOk >= 300)
@@ -708,9 +708,9 @@ namespace DocuFreezer.Expressions
 
             RefreshBindings();
 
-            if (GetWorkState() == PointTrackingMode.Paused)
+            if (GetWorkState() == WorkState.Paused)
             {
-                SetWorkState(PointTrackingMode.Idle);
+                SetWorkState(WorkState.Idle);
             }
         }
 
@@ -756,7 +756,7 @@ namespace DocuFreezer.Expressions
                                      MessageBoxImage.Question) == RichMsgBox.Result.Yes)
             {
                 fileItems.Clear();
-                SetWorkState(PointTrackingMode.Idle);
+                SetWorkState(WorkState.Idle);
             }
         }
 
@@ -767,9 +767,9 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void RunConversion(bool isdef)
         {
-            if (GetWorkState() == PointTrackingMode.Running)
+            if (GetWorkState() == WorkState.Running)
             {
-                SetWorkState(PointTrackingMode.Stopped);
+                SetWorkState(WorkState.Stopped);
                 return;
             }
 
@@ -793,7 +793,7 @@ namespace DocuFreezer.Expressions
             // them skipped), Paused resumes and counts them as OK, any other state resets them.
             if (isdef ? HasConvertedSelectedItems() : HasConvertedItems())
             {
-                if (GetWorkState() == PointTrackingMode.Idle)
+                if (GetWorkState() == WorkState.Idle)
                 {
                     if (
                         RichMsgBox.Show(T._("Do you want to process already processed files again?"),
@@ -802,7 +802,7 @@ namespace DocuFreezer.Expressions
                                         MessageBoxImage.Question) == RichMsgBox.Result.Yes)
                         ResetItemsToWaiting();
                 }
-                else if (GetWorkState() == PointTrackingMode.Paused)
+                else if (GetWorkState() == WorkState.Paused)
                 {
                     okFileCount = CountConvertedItems();
                 }
@@ -813,7 +813,7 @@ namespace DocuFreezer.Expressions
             }
 
             convertingIndex = 0;
-            SetWorkState(PointTrackingMode.Running);
+            SetWorkState(WorkState.Running);
             int i = 0;
             // Progress step per item, e.g. 4 items give 0.25 each. Skipped items still advance the
             // bar.
@@ -835,7 +835,7 @@ namespace DocuFreezer.Expressions
 
 
                     FileList.ScrollIntoView(consumerFilterExpression);
-                    SetWorkState(PointTrackingMode.Running);
+                    SetWorkState(WorkState.Running);
                     Func.DoEvents();
 
 
@@ -850,12 +850,12 @@ namespace DocuFreezer.Expressions
 
                     // Termination returns at once, with no post actions or dialogs; the close poll
                     // takes over.
-                    if (GetWorkState() == PointTrackingMode.Terminated)
+                    if (GetWorkState() == WorkState.Terminated)
                     {
                         return;
                     }
 
-                    if (GetWorkState() == PointTrackingMode.Stopped)
+                    if (GetWorkState() == WorkState.Stopped)
                     {
                         break;
                     }
@@ -915,10 +915,10 @@ namespace DocuFreezer.Expressions
 
             // A stopped run ends Paused so Start can resume it; any other run ends Idle.
             SetWorkState
-                (GetWorkState() == PointTrackingMode.Stopped ? PointTrackingMode.Paused : PointTrackingMode.Idle);
+                (GetWorkState() == WorkState.Stopped ? WorkState.Paused : WorkState.Idle);
 
             // SetWorkState() resets progress only when leaving Paused state
-            if (GetWorkState() != PointTrackingMode.Paused)
+            if (GetWorkState() != WorkState.Paused)
                 taskbarItemInfo.ProgressValue = 0;
 
             FileList.UnselectAll();
@@ -926,7 +926,7 @@ namespace DocuFreezer.Expressions
             //
             // Do not show INFO messages if paused
             //
-            if (GetWorkState() == PointTrackingMode.Paused) return;
+            if (GetWorkState() == WorkState.Paused) return;
 
 
             //
@@ -1128,7 +1128,7 @@ namespace DocuFreezer.Expressions
                         switch (iov.Choice)
                         {
                             case FileNotFoundDialog.UserChoice.Close:
-                                SetWorkState(PointTrackingMode.Stopped);
+                                SetWorkState(WorkState.Stopped);
                                 task._Decorator = ERetcode.Cancel;
                                 return false;
 
@@ -1169,7 +1169,7 @@ namespace DocuFreezer.Expressions
                         break;
 
                     case FilePasswordProtectedDialog.UserChoice.Close:
-                        SetWorkState(PointTrackingMode.Stopped);
+                        SetWorkState(WorkState.Stopped);
                         asset._Decorator = ERetcode.Cancel;
                         return;
 
@@ -1199,13 +1199,13 @@ namespace DocuFreezer.Expressions
                           converter.unableToProcessFolder);
         }
 
-        private sealed class PoolComparator
+        private sealed class StatusMatch
         {
-            public ConsumerFilterExpression.Status _TaskComparator;
+            public ConsumerFilterExpression.Status status;
 
-            internal bool CloneMerchant(ConsumerFilterExpression item)
+            internal bool Matches(ConsumerFilterExpression item)
             {
-                return item.m_Proc == _TaskComparator;
+                return item.m_Proc == status;
             }
         }
 
@@ -1217,8 +1217,8 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private ERetcode ApplyFilesAction(string last, ConsumerFilterExpression.Status visitor, TaskInvoker.PostProcessFilesAction @field, string param2)
         {
-            PoolComparator context = new PoolComparator();
-            context._TaskComparator = visitor;
+            StatusMatch context = new StatusMatch();
+            context.status = visitor;
 
             if (@field == TaskInvoker.PostProcessFilesAction.LeaveInPlace)
             {
@@ -1236,7 +1236,7 @@ namespace DocuFreezer.Expressions
             }
 
             int okCount = 0, errCount = 0;
-            foreach (var t in fileItems.Where(context.CloneMerchant))
+            foreach (var t in fileItems.Where(context.Matches))
             {
                 switch (@field)
                 {

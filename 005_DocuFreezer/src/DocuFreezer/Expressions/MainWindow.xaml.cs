@@ -45,7 +45,7 @@ namespace DocuFreezer.Expressions
         /// Drag gesture state. FileList_PreviewMouseLeftButtonDown sets Leading on a press over a list item. FileList_PreviewMouseLeftButtonUp and
         /// the end of StartDrag set it back to Start.
         /// </summary>
-        private SyntaxWalkerDepth dragState = SyntaxWalkerDepth.Start;
+        private DragState dragState = DragState.Start;
         internal InstanceExceptionWrapper activation = new InstanceExceptionWrapper("DocuFreezer",
                                                                                     4,
                                                                                     0,
@@ -223,7 +223,7 @@ namespace DocuFreezer.Expressions
         {
             // Status bar text and button enable states are computed from the state, so it is
             // brought to Idle first.
-            if (GetWorkState() != PointTrackingMode.Idle) SetWorkState(PointTrackingMode.Idle);
+            if (GetWorkState() != WorkState.Idle) SetWorkState(WorkState.Idle);
 
             RefreshBindings();
 
@@ -375,7 +375,7 @@ namespace DocuFreezer.Expressions
             // When converting is in progress, terminaion can kill orphan soffice.exe,
             // so, let it finish.
             //
-            if (GetWorkState() == PointTrackingMode.Running)
+            if (GetWorkState() == WorkState.Running)
             {
                 // A running conversion is never cut short. After a Yes the state becomes
                 // Terminated, this close is cancelled, and CloseWhenConverterIdle closes the window once
@@ -389,7 +389,7 @@ namespace DocuFreezer.Expressions
                     return;
                 }
                 // From here on SetWorkState ignores every state change.
-                SetWorkState(PointTrackingMode.Terminated);
+                SetWorkState(WorkState.Terminated);
                 e.Cancel = true;
                 return;
             }
@@ -548,7 +548,7 @@ namespace DocuFreezer.Expressions
             {
                 StringCollection fileList = Clipboard.GetFileDropList();
 
-                int added = LoadFiles(TransferEncoding.FilesFromClipboard, fileList.Cast<string>().ToList());
+                int added = LoadFiles(LoadSource.FilesFromClipboard, fileList.Cast<string>().ToList());
 
                 if (added > 0)
                 {
@@ -603,13 +603,13 @@ namespace DocuFreezer.Expressions
             if (!list.IsNullOrEmpty())
                 AddDocuments_Folder = LongPath.GetDirectoryName(list[0]);
 
-            int added = LoadFiles(TransferEncoding.FileNames, list);
+            int added = LoadFiles(LoadSource.FileNames, list);
             if (added > 0)
             {
                 FileList.DataContext = fileItems;
                 // AddItem appends, so the last item is the newest one.
                 FileList.ScrollIntoView(FileList.Items[FileList.Items.Count - 1]);
-                SetWorkState(PointTrackingMode.Idle);
+                SetWorkState(WorkState.Idle);
 
                 log.Info(String.Format("AddFiles:Loaded {0} file(s) to the list", added));
             }
@@ -651,7 +651,7 @@ namespace DocuFreezer.Expressions
 
                 // The chosen folder's length is stored with each item as its root offset.
                 // ConvertItem cuts that many characters from the item path to rebuild subfolders.
-                int added = LoadFiles(TransferEncoding.Folder, new[] {list}, list0, list.Length);
+                int added = LoadFiles(LoadSource.Folder, new[] {list}, list0, list.Length);
                 if (added > 0)
                 {
                     ScrollToLastItem();
@@ -669,7 +669,7 @@ namespace DocuFreezer.Expressions
         {
             FileList.DataContext = fileItems;
             FileList.ScrollIntoView(FileList.Items[FileList.Items.Count - 1]);
-            SetWorkState(PointTrackingMode.Idle);
+            SetWorkState(WorkState.Idle);
         }
 
         /// <summary>
@@ -931,23 +931,23 @@ namespace DocuFreezer.Expressions
                 // ReSharper disable SwitchStatementMissingSomeCases
                 switch (GetWorkState())
                 {
-                    case PointTrackingMode.Idle:
+                    case WorkState.Idle:
                         return T._("Ready to convert");
 
 
-                    case PointTrackingMode.Running:
+                    case WorkState.Running:
                         return String.Format(T._("Converting {0} file of {1}"), convertingIndex + 1, FileList.Items.Count);
 
 
-                    case PointTrackingMode.Loading:
+                    case WorkState.Loading:
                         return T._("Loading files...");
 
 
-                    case PointTrackingMode.Stopped:
+                    case WorkState.Stopped:
                         return T._("Cancelling...");
 
 
-                    case PointTrackingMode.Paused:
+                    case WorkState.Paused:
                         return T._("Converting is paused");
                 }
                 // ReSharper restore SwitchStatementMissingSomeCases 
@@ -969,7 +969,7 @@ namespace DocuFreezer.Expressions
                 // The count is hidden while loading because the list is unbound then.
                 switch (GetWorkState())
                 {
-                    case PointTrackingMode.Loading:
+                    case WorkState.Loading:
                         txt = "";
                         break;
 
@@ -1095,11 +1095,11 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void ApplyLayout()
         {
-            DefinitionExceptionMock context;
-            context._ProductComparator = this;
-            context._InvocationComparator = IsCompactLayout() ? new Thickness(0, 0, 0, 0) : new Thickness(0, 15, 0, 0);
-            context.m_CodeComparator = IsCompactLayout() ? 80 : 112;
-            context.m_ParamsComparator = IsCompactLayout() ? VerticalAlignment.Center : VerticalAlignment.Top;
+            ButtonLayout context;
+            context.window = this;
+            context.iconMargin = IsCompactLayout() ? new Thickness(0, 0, 0, 0) : new Thickness(0, 15, 0, 0);
+            context.size = IsCompactLayout() ? 80 : 112;
+            context.iconAlignment = IsCompactLayout() ? VerticalAlignment.Center : VerticalAlignment.Top;
 
             ApplyButtonLayout(AddFiles_btn, "AddFileIcon", "AddFileIconDisabled", ref context);
             AddFiles_txt.SetCurrentValue(TextBlock.TextProperty,
@@ -1115,11 +1115,11 @@ namespace DocuFreezer.Expressions
             Settings_pnl.ColumnDefinitions[0].Width = IsCompactLayout() ? new GridLength(0) : new GridLength(1, GridUnitType.Auto);
             Settings_pnl.ColumnDefinitions[0].MinWidth = IsCompactLayout() ? 0 : 124;
             Settings_pnl.RowDefinitions[0].Height = Settings_pnl.RowDefinitions[3].Height = IsCompactLayout() ? new GridLength(5) : new GridLength(10);
-            Settings_pnl.Height = context.m_CodeComparator;
+            Settings_pnl.Height = context.size;
 
             SelectDocumentType_cbx.Padding = new Thickness(5, 0.8, 0, 0);
 
-            Top_pnl.Height = 15 + context.m_CodeComparator + 15;
+            Top_pnl.Height = 15 + context.size + 15;
 
             FileListTitle_pnl.Visibility = IsCompactLayout() ? Visibility.Collapsed : Visibility.Visible;
 
@@ -1132,13 +1132,13 @@ namespace DocuFreezer.Expressions
         /// Compact mode uses the "_small" icon templates. Null icon names, as for the Start button,
         /// leave the icons unchanged.
         /// </summary>
-        private void ApplyButtonLayout(IconButton button, string icon, string iconDisabled, ref DefinitionExceptionMock context)
+        private void ApplyButtonLayout(IconButton button, string icon, string iconDisabled, ref ButtonLayout context)
         {
             button.IconLocation = IsCompactLayout() ? IconButton.Location.Center : IconButton.Location.Top;
-            button.VerticalIconAlignment = context.m_ParamsComparator;
-            button.IconMargin = context._InvocationComparator;
-            button.Width = context.m_CodeComparator;
-            button.Height = context.m_CodeComparator;
+            button.VerticalIconAlignment = context.iconAlignment;
+            button.IconMargin = context.iconMargin;
+            button.Width = context.size;
+            button.Height = context.size;
 
             if (!icon.IsNullOrEmpty() && !iconDisabled.IsNullOrEmpty())
             {
@@ -1152,12 +1152,12 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Layout values shared by all buttons of one pass.
         /// </summary>
-        private struct DefinitionExceptionMock
+        private struct ButtonLayout
         {
-            public MainWindow _ProductComparator;
-            public VerticalAlignment m_ParamsComparator;
-            public Thickness _InvocationComparator;
-            public int m_CodeComparator;
+            public MainWindow window;
+            public VerticalAlignment iconAlignment;
+            public Thickness iconMargin;
+            public int size;
         }
 
         #endregion
