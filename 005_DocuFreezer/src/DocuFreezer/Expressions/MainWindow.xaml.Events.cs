@@ -215,10 +215,10 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// True when a column with that Tag is shown. It is false when the view is not a GridView.
         /// </summary>
-        private bool IsColumnShown(string config)
+        private bool IsColumnShown(string tag)
         {
             ShownColumnMatch context = new ShownColumnMatch();
-            context.tag = config;
+            context.tag = tag;
             
             GridView view = FileList.View as GridView;
 
@@ -241,10 +241,10 @@ namespace DocuFreezer.Expressions
         /// Toggles a column. A re-added column goes to the end at its default width. Unknown tags
         /// are ignored.
         /// </summary>
-        private void ToggleColumn(string reference)
+        private void ToggleColumn(string tag)
         {
             ToggledColumnMatch context = new ToggledColumnMatch();
-            context.tag = reference;
+            context.tag = tag;
 
             if (!allColumns.ContainsKey(context.tag)) return;
             var view = FileList.View as GridView;
@@ -556,9 +556,9 @@ namespace DocuFreezer.Expressions
         /// Otherwise DoDragDrop blocks until the drop, and handlers and adorners are removed
         /// afterwards.
         /// </summary>
-        private void StartDrag<T>(MouseEventArgs instance)
+        private void StartDrag<T>(MouseEventArgs e)
         {
-            var listBoxItem = Func.FindVisualAncestor<ListViewItem>((DependencyObject) instance.OriginalSource);
+            var listBoxItem = Func.FindVisualAncestor<ListViewItem>((DependencyObject) e.OriginalSource);
             if (listBoxItem == null)
                 return;
             listBoxItem.IsSelected = true;
@@ -645,7 +645,7 @@ namespace DocuFreezer.Expressions
 
                         // _Message marks the copy as temporary, so DeleteTemporaryFiles deletes it on close
                         // when the list is not kept.
-                        var res = new Dictionaries.Authentication
+                        var entry = new Dictionaries.Authentication
                                       {
                                           stub = filename, _Message = true
                                       };
@@ -656,11 +656,11 @@ namespace DocuFreezer.Expressions
                             FileType mailFileType;
                             if (converter.fileInfo.GetFileType(filename, out mailFileType) == ERetcode.Ok && mailFileType == FileType.Msg || mailFileType == FileType.Eml)
                             {
-                                res.m_Error = GetMessageDeliveryTime(filename);
+                                entry.m_Error = GetMessageDeliveryTime(filename);
                             }
                         }
 
-                        list.Add(res);
+                        list.Add(entry);
                     }
 
                     if (list.IsEmpty())
@@ -789,7 +789,7 @@ namespace DocuFreezer.Expressions
         /// One translucent adorner per dragged row that has a container. Rows without a container
         /// get none.
         /// </summary>
-        private void AddDragAdorners(List<ConsumerFilterExpression> param)
+        private void AddDragAdorners(List<ConsumerFilterExpression> items)
         {
             if (adornerLayer == null)
             {
@@ -801,7 +801,7 @@ namespace DocuFreezer.Expressions
                 dragAdorners = new List<DragAdorner>();
             }
 
-            foreach (ConsumerFilterExpression item in param)
+            foreach (ConsumerFilterExpression item in items)
             {
                 var itemContainer = FileList.ItemContainerGenerator.ContainerFromItem(item) as ListViewItem;
                 if (itemContainer != null)
@@ -915,13 +915,13 @@ namespace DocuFreezer.Expressions
             public string link;
             public bool isInstalled;
 
-            public FeaturedProduct(string def, string counter, string state)
+            public FeaturedProduct(string name, string registryKey, string valueName)
             {
                 RegistryValue context;
-                context.key = counter;
-                context.valueName = state;
+                context.key = registryKey;
+                context.valueName = valueName;
 
-                name = def;
+                this.name = name;
                 try
                 {
                     isInstalled = RegistryValueExists(Microsoft.Win32.RegistryHive.CurrentUser, ref context);
@@ -935,9 +935,9 @@ namespace DocuFreezer.Expressions
                 }
             }
             
-            private static bool RegistryValueExists(Microsoft.Win32.RegistryHive param, ref RegistryValue selection)
+            private static bool RegistryValueExists(Microsoft.Win32.RegistryHive hive, ref RegistryValue value)
             {
-                return Win32.RegGetValue_32_64(param, selection.key, selection.valueName, null) != null;
+                return Win32.RegGetValue_32_64(hive, value.key, value.valueName, null) != null;
             }
 
             private struct RegistryValue
@@ -1000,21 +1000,21 @@ namespace DocuFreezer.Expressions
         {
             private string column;
             public ListSortDirection direction;
-            public ItemComparer(string res, ListSortDirection selection)
+            public ItemComparer(string column, ListSortDirection direction)
             {
-                column = res;
-                direction = selection;
+                this.column = column;
+                this.direction = direction;
             }
 
-            int System.Collections.IComparer.Compare(object setup, object reg)
+            int System.Collections.IComparer.Compare(object x, object y)
             {
                 int num = 0;
 
                 ConsumerFilterExpression item1;
-                if ((item1 = setup as ConsumerFilterExpression) != null)
+                if ((item1 = x as ConsumerFilterExpression) != null)
                 {
                     ConsumerFilterExpression item2;
-                    if ((item2 = reg as ConsumerFilterExpression) != null)
+                    if ((item2 = y as ConsumerFilterExpression) != null)
                     {
                         if (column == "Status")
                         {
@@ -1052,13 +1052,13 @@ namespace DocuFreezer.Expressions
         /// Name, Size, Status and MailDeliveryTime sort through CustomSort, other columns through a
         /// SortDescription.
         /// </summary>
-        private ListSortDirection SortBy(ICollectionView view, string caller)
+        private ListSortDirection SortBy(ICollectionView view, string column)
         {
             ListSortDirection sortOrder = ListSortDirection.Descending;
             if (view.SortDescriptions.Count > 0)
             {
                 SortDescription sortDescription = view.SortDescriptions[0];
-                if (sortDescription.PropertyName == caller)
+                if (sortDescription.PropertyName == column)
                     sortOrder = sortDescription.Direction;
                 view.SortDescriptions.Clear();
             }
@@ -1074,11 +1074,11 @@ namespace DocuFreezer.Expressions
             // 
             // Fix WPF 3.0 .NET BUG ( names case-sensetive comparison )
             // 
-            if (caller != "Name" && caller != "Size" && caller != "Status" && caller != "MailDeliveryTime")
-                view.SortDescriptions.Add(new SortDescription(caller, sortOrder));
+            if (column != "Name" && column != "Size" && column != "Status" && column != "MailDeliveryTime")
+                view.SortDescriptions.Add(new SortDescription(column, sortOrder));
 
             else if (lastView != null)
-                lastView.CustomSort = new ItemComparer(caller, sortOrder);
+                lastView.CustomSort = new ItemComparer(column, sortOrder);
 
             return sortOrder;
         }
@@ -1144,13 +1144,13 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Expands environment variables and the %APPNAME% macro in the folder path
         /// </summary>
-        /// <param name="first">Folder path with macros</param>
+        /// <param name="folder">Folder path with macros</param>
         /// <returns>Expanded folder path</returns>
-        internal string ExpandFolderMacros(string first)
+        internal string ExpandFolderMacros(string folder)
         {
             // Environment variables are expanded first. Unknown names such as %APPNAME% are left
             // as they are, so the replace still finds it, ignoring case.
-            return Environment.ExpandEnvironmentVariables(first).Replace("%APPNAME%", "DocuFreezer", StringComparison.InvariantCultureIgnoreCase);
+            return Environment.ExpandEnvironmentVariables(folder).Replace("%APPNAME%", "DocuFreezer", StringComparison.InvariantCultureIgnoreCase);
         }
 
         #region User input events
@@ -1180,17 +1180,17 @@ namespace DocuFreezer.Expressions
         /// Terminated is final and later calls are ignored. Entering it starts the close poll and
         /// skips the notifications. Leaving Paused resets the taskbar progress.
         /// </summary>
-        public void SetWorkState(WorkState info)
+        public void SetWorkState(WorkState newState)
         {
             if (workState == WorkState.Terminated)
                 return;
 
             // Reset progress bar when leaving Paused state
-            if (workState == WorkState.Paused && info != WorkState.Paused)
+            if (workState == WorkState.Paused && newState != WorkState.Paused)
                 taskbarItemInfo.ProgressValue = 0;
 
 
-            workState = info;
+            workState = newState;
 
             //
             // Close program after background thread finishes

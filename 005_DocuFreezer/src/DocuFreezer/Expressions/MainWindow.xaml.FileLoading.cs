@@ -93,7 +93,7 @@ namespace DocuFreezer.Expressions
             /// archives expand into their contents, return -1, and undo their own attempt count so
             /// only the contents are counted.
             /// </summary>
-            internal int AddFile(string @file, Archive.Entry arcEntry, bool fileInFolder, in Dictionaries.Authentication fee)
+            internal int AddFile(string @file, Archive.Entry arcEntry, bool fileInFolder, in Dictionaries.Authentication listEntry)
             {
                 if (mainWindow.GetWorkState() == WorkState.Stopped)
                 {
@@ -118,7 +118,7 @@ namespace DocuFreezer.Expressions
 
 
                 // Root offset. Shortcut targets get 0, so subfolders are not restored for them.
-                int tmp = rootLength;
+                int root = rootLength;
 
 
                 switch (ext)
@@ -159,7 +159,7 @@ namespace DocuFreezer.Expressions
                         }
 
                         file = target;
-                        tmp = 0;
+                        root = 0;
                         break;
 
                     //
@@ -168,25 +168,25 @@ namespace DocuFreezer.Expressions
                     
                     case ".lst":
                     case ".flist":
-                        List<Dictionaries.Authentication> stb;
+                        List<Dictionaries.Authentication> entries;
                         // Nested lists also restore each entry's root offset and temp flag.
-                        if (mainWindow.ReadFileList(@file, out stb) > 0 && !stb.IsNullOrEmpty())
+                        if (mainWindow.ReadFileList(@file, out entries) > 0 && !entries.IsNullOrEmpty())
                         {
-                            foreach (Dictionaries.Authentication dictFileItem in stb)
+                            foreach (Dictionaries.Authentication dictFileItem in entries)
                             {
                                 if (mainWindow.GetWorkState() == WorkState.Stopped)
                                 {
                                     return -1;
                                 }
 
-                                int tmp2;
+                                int entryIndex;
                                 if (dictFileItem.helper.IsNullOrEmpty())
                                 {
-                                    tmp2 = AddFile(dictFileItem.stub, null, false, dictFileItem);
+                                    entryIndex = AddFile(dictFileItem.stub, null, false, dictFileItem);
                                 }
                                 else
                                 {
-                                    tmp2 = AddFile(dictFileItem.stub, 
+                                    entryIndex = AddFile(dictFileItem.stub, 
                                         new Archive.Entry
                                         {
                                             path = dictFileItem.stub,
@@ -201,10 +201,10 @@ namespace DocuFreezer.Expressions
                                         false, dictFileItem);
                                 }
 
-                                if (tmp2 != -1)
+                                if (entryIndex != -1)
                                 {
-                                    mainWindow.fileItems[tmp2].CollectProccesor(dictFileItem._Indexer);
-                                    mainWindow.fileItems[tmp2].m_Instance = dictFileItem._Message;
+                                    mainWindow.fileItems[entryIndex].CollectProccesor(dictFileItem._Indexer);
+                                    mainWindow.fileItems[entryIndex].m_Instance = dictFileItem._Message;
                                 }
                             }
                         }
@@ -283,7 +283,7 @@ namespace DocuFreezer.Expressions
 
                 AppId id;
                 int index;
-                ERetcode res = mainWindow.AddItem(file, out id, out index, includeMasks, tmp, arcEntry, counters, fee);
+                ERetcode res = mainWindow.AddItem(file, out id, out index, includeMasks, root, arcEntry, counters, listEntry);
 
                 // ReSharper disable SwitchStatementMissingSomeCases
                 switch (res)
@@ -371,50 +371,50 @@ namespace DocuFreezer.Expressions
         /// added, BadFileFormat if entries exist but none were added, TagNotFound if nothing was
         /// read. The log record gets the final code in finally.
         /// </summary>
-        private ERetcode LoadFileList(string def, out int b)
+        private ERetcode LoadFileList(string path, out int loaded)
         {
-            b = 0;
+            loaded = 0;
 
             ERetcode dres = ERetcode.ItemNotFound;
 
-            var a =
-                ((XmlLogger) log).RedirectOutputTo(((XmlLogger) log)?.NewRec("Try load file-list \"" + def + "\"", "?"));
+            var logRecord =
+                ((XmlLogger) log).RedirectOutputTo(((XmlLogger) log)?.NewRec("Try load file-list \"" + path + "\"", "?"));
 
             try
             {
-                FileType t;
-                if (converter.fileInfo.GetFileType(def, out t) == ERetcode.Ok)
+                FileType fileType;
+                if (converter.fileInfo.GetFileType(path, out fileType) == ERetcode.Ok)
                 {
                     // Convert to *.flist
-                    if (t == FileType.XlsX || t == FileType.Xls)
+                    if (fileType == FileType.XlsX || fileType == FileType.Xls)
                     {
-                        string s = Func.GetUniqueFilepath(converter.TempFolderPath, "import", "ini");
+                        string iniPath = Func.GetUniqueFilepath(converter.TempFolderPath, "import", "ini");
 
                         // Create INI file with document fields
-                        dres = converter.ConvertExcelToIniFile(def, s, new List<string>());
+                        dres = converter.ConvertExcelToIniFile(path, iniPath, new List<string>());
                         if (dres != ERetcode.Ok)
                         {
                             return dres;
                         }
 
-                        dres = ConvertOldFileList(s);
+                        dres = ConvertOldFileList(iniPath);
                         if (dres != ERetcode.Ok)
                         {
                             return dres;
                         }
 
                         // Load fields from INI file
-                        def = s;
+                        path = iniPath;
                     }
                 }
 
-                List<Dictionaries.Authentication> select;
-                if (ReadFileList(def, out select) > 0 && !select.IsNullOrEmpty())
+                List<Dictionaries.Authentication> entries;
+                if (ReadFileList(path, out entries) > 0 && !entries.IsNullOrEmpty())
                 {
                     ApplySortOrder();
-                    b = LoadFiles(LoadSource.List, select); // update ListBox
+                    loaded = LoadFiles(LoadSource.List, entries); // update ListBox
 
-                    dres = b > 0 ? ERetcode.Ok : ERetcode.BadFileList;
+                    dres = loaded > 0 ? ERetcode.Ok : ERetcode.BadFileList;
                 }
 
                 else
@@ -428,7 +428,7 @@ namespace DocuFreezer.Expressions
             }
             finally
             {
-                ((XmlLogger) log).RestoreOutput(a.Set(dres));
+                ((XmlLogger) log).RestoreOutput(logRecord.Set(dres));
             }
 
             return dres;
@@ -439,12 +439,12 @@ namespace DocuFreezer.Expressions
         /// gives the count, e.g. 2 means F_0 and F_1. An "I1" section selects the older layout.
         /// Returns the count, or 0 on a load failure or zero items.
         /// </summary>
-        private int ReadFileList(string key, out List<Dictionaries.Authentication> selection)
+        private int ReadFileList(string path, out List<Dictionaries.Authentication> entries)
         {
-            selection = null;
+            entries = null;
 
             IniFile second = new IniFile();
-            if (!second.LoadFromFile(key))
+            if (!second.LoadFromFile(path))
             {
                 return 0;
             }
@@ -460,9 +460,9 @@ namespace DocuFreezer.Expressions
             int num = second.GetInt(text, "Items", 0, 0);
             if (num==0) return 0;
             
-            if (second.HasSection("I1")) return ReadOldFileList(num, second, out selection);
+            if (second.HasSection("I1")) return ReadOldFileList(num, second, out entries);
 
-            selection = new List<Dictionaries.Authentication>(num);
+            entries = new List<Dictionaries.Authentication>(num);
             for (var i = 0; i < num; i++)
             {
                 text = $"F_{i}";
@@ -498,26 +498,26 @@ namespace DocuFreezer.Expressions
                 catch
                 {
                 }
-                selection.Add(item);
+                entries.Add(item);
             }
 
-            return selection.Count;
+            return entries.Count;
         }
 
         /// <summary>
         /// Older layout: sections I1 to In, 1-based, with only Root, Path and LastModifiedTime.
         /// </summary>
-        private int ReadOldFileList(int keyID, IniFile second, out List<Dictionaries.Authentication> rule)
+        private int ReadOldFileList(int count, IniFile ini, out List<Dictionaries.Authentication> entries)
         {
-            rule = new List<Dictionaries.Authentication>(keyID);
-            for (var i = 0; i < keyID; i++)
+            entries = new List<Dictionaries.Authentication>(count);
+            for (var i = 0; i < count; i++)
             {
                 string text = $"I{i+1}";
                 
                 var item = new Dictionaries.Authentication
                                {
-                                   _Indexer = second.GetInt(text, "Root", 0, 0),
-                                   stub = second.GetString(text, "Path", "", 0)
+                                   _Indexer = ini.GetInt(text, "Root", 0, 0),
+                                   stub = ini.GetString(text, "Path", "", 0)
                                };
 
                 try
@@ -531,17 +531,17 @@ namespace DocuFreezer.Expressions
 
                 try
                 {
-                    item._Class = DateTime.FromBinary(second.GetLong(text, "LastModifiedTime", DateTime.MinValue.ToBinary(), 0));
+                    item._Class = DateTime.FromBinary(ini.GetLong(text, "LastModifiedTime", DateTime.MinValue.ToBinary(), 0));
                 }
                 catch
                 {
                     item._Class = DateTime.MinValue;
                 }
 
-                rule.Add(item);
+                entries.Add(item);
             }
 
-            return rule.Count;
+            return entries.Count;
         }
 
         /// <summary>
@@ -549,7 +549,7 @@ namespace DocuFreezer.Expressions
         /// written only for archive items, and delivery time only when it is set. A failed save
         /// returns FileOpenError.
         /// </summary>
-        public ERetcode SaveFileList(string ident)
+        public ERetcode SaveFileList(string path)
         {
             IniFile iniFile = new IniFile();
 
@@ -576,7 +576,7 @@ namespace DocuFreezer.Expressions
                     iniFile.SetLong(text, "MSG.MessageDeliveryTime", fileItems[i]._Exporter.ToBinary(), 0);
                 }
             }
-            if (!iniFile.SaveToFile(ident)) return ERetcode.CantCreateFile;
+            if (!iniFile.SaveToFile(path)) return ERetcode.CantCreateFile;
 
             return ERetcode.Ok;
         }

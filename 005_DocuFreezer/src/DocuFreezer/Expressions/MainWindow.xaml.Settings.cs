@@ -43,10 +43,10 @@ namespace DocuFreezer.Expressions
             converter.refreshExecutorSettings = true;
         }
 
-        internal void LoadSettingsFrom(string item)
+        internal void LoadSettingsFrom(string iniText)
         {
             // Read new binary list
-            appSettings.Load(item);
+            appSettings.Load(iniText);
 
             // Set session language
             WPFLocalization.SetLanguage(app.readerService, "Localization");
@@ -266,12 +266,12 @@ namespace DocuFreezer.Expressions
         /// added. Example: 10 tried, 7 added, 1 missing opens the report and logs "1 not found" and
         /// "2 not loaded". Any exception ends the load silently; items added so far stay.
         /// </summary>
-        private int LoadFiles<T>(LoadSource source, IEnumerable<T> selection, List<string> res = null, int offset = 0)
+        private int LoadFiles<T>(LoadSource source, IEnumerable<T> items, List<string> includeMasks = null, int rootLength = 0)
         {
             var service = new FileLoader<T>();
             service.mainWindow = this;
-            service.rootLength = offset;
-            service.includeMasks = res;
+            service.rootLength = rootLength;
+            service.includeMasks = includeMasks;
             service.source = source;
             service.counters = new LoadCounters();
             
@@ -284,7 +284,7 @@ namespace DocuFreezer.Expressions
                 // Any other T is read as a List of Authentication.
                 if (typeof (T) == typeof (String))
                 {
-                    foreach (string filePath in ((object) selection as IEnumerable<string>))
+                    foreach (string filePath in ((object) items as IEnumerable<string>))
                     {
                         if (GetWorkState() == WorkState.Stopped)
                         {
@@ -306,7 +306,7 @@ namespace DocuFreezer.Expressions
                 else
                 {
                     foreach (
-                        Dictionaries.Authentication fileInfo in ((object) selection as List<Dictionaries.Authentication>))
+                        Dictionaries.Authentication fileInfo in ((object) items as List<Dictionaries.Authentication>))
                     {
                         if (GetWorkState() == WorkState.Stopped)
                         {
@@ -383,22 +383,22 @@ namespace DocuFreezer.Expressions
 
         /// <summary>
         /// Order of checks: exclusion masks, include masks (null accepts all), convertibility,
-        /// existence for plain files, then add. comp receives the new index.
+        /// existence for plain files, then add. index receives the new index.
         /// </summary>
-        private ERetcode AddItem(string setup,
-                   out AppId vis,
-                   out int comp,
-                   List<string> asset2,
-                   int init3,
-                   Archive.Entry setup4,
-                   LoadCounters setup5,
-                   in Dictionaries.Authentication fee)
+        private ERetcode AddItem(string file,
+                   out AppId appId,
+                   out int index,
+                   List<string> includeMasks,
+                   int rootLength,
+                   Archive.Entry arcEntry,
+                   LoadCounters counters,
+                   in Dictionaries.Authentication listEntry)
         {
-            vis = (AppId)(-1);
-            comp = -1;
+            appId = (AppId)(-1);
+            index = -1;
 
 
-            string fileName = LongPath.GetFileName(setup);
+            string fileName = LongPath.GetFileName(file);
 
 
             foreach (var mask in skipFilesMask)
@@ -407,10 +407,10 @@ namespace DocuFreezer.Expressions
             }
 
 
-            if (asset2 != null)
+            if (includeMasks != null)
             {
                 bool matched = false;
-                foreach (var mask in asset2)
+                foreach (var mask in includeMasks)
                 {
                     if (Func.IsMatchFilenameWithWildCards(fileName, mask, false))
                     {
@@ -426,7 +426,7 @@ namespace DocuFreezer.Expressions
             ERetcode dres;
 
             FileType c;
-            if (!converter.CanConvertFile(setup, out c, out vis, out dres))
+            if (!converter.CanConvertFile(file, out c, out appId, out dres))
             {
                 return dres;
             }
@@ -434,35 +434,35 @@ namespace DocuFreezer.Expressions
             ConsumerFilterExpression cfe;
             try
             {
-                if (setup4 == null)
+                if (arcEntry == null)
                 {
                     LongFileInfo info;
-                    LongFileInfo.TryGetFileInfo(setup, out info);
+                    LongFileInfo.TryGetFileInfo(file, out info);
                     if (!info.Exists)
                     {
                         return ERetcode.FilesNotFound;
                     }
 
-                    cfe = new ConsumerFilterExpression(c, info, init3);
+                    cfe = new ConsumerFilterExpression(c, info, rootLength);
 
                     if ((cfe.m_Advisor == FileType.Msg || cfe.m_Advisor == FileType.Eml) && IsMailDeliveryTimeVisible)
                     {
-                        // Than we have fee instance with read delivery time
-                        if (fee != null)
+                        // Than we have listEntry instance with read delivery time
+                        if (listEntry != null)
                         {
                             // A delivery time from the list entry wins. Otherwise it is read from
                             // the message, unless it is already set.
-                            if (fee.m_Error != null) cfe._Exporter = (DateTime) fee.m_Error;
+                            if (listEntry.m_Error != null) cfe._Exporter = (DateTime) listEntry.m_Error;
                         }
 
                         // Only when delivery time is not loaded from the file list
-                        else if (cfe._Exporter == DateTime.MinValue) cfe._Exporter = GetMessageDeliveryTime(setup);
+                        else if (cfe._Exporter == DateTime.MinValue) cfe._Exporter = GetMessageDeliveryTime(file);
                     }
                 }
 
                 else
                 {
-                    cfe = new ConsumerFilterExpression(c, setup4);
+                    cfe = new ConsumerFilterExpression(c, arcEntry);
                 }
             }
             catch
@@ -477,7 +477,7 @@ namespace DocuFreezer.Expressions
             // An unchanged count after Add means an equal item is already listed. The new item is
             // otherwise last.
             if (fileItems.UniqueContent && fileItems.Count == countBefore) return ERetcode.FileAlreadyExists;
-            comp = fileItems.Count - 1;
+            index = fileItems.Count - 1;
 
             return ERetcode.Ok;
         }
@@ -487,14 +487,14 @@ namespace DocuFreezer.Expressions
         /// returns it as local time. A missing or unparsable value gives MinValue. It also shows
         /// the loading panel.
         /// </summary>
-        public DateTime GetMessageDeliveryTime(string config)
+        public DateTime GetMessageDeliveryTime(string file)
         {
             Dictionary<string, string> tags = null;
 
             LoadFilesPanelVisible = Visibility.Visible;
 
             List<string> names = null;
-            if (converter.GetFileMetadata(config, ref names, "MSG", ref tags, false) == ERetcode.Ok)
+            if (converter.GetFileMetadata(file, ref names, "MSG", ref tags, false) == ERetcode.Ok)
             {
                 try
                 {
@@ -558,10 +558,10 @@ namespace DocuFreezer.Expressions
 
         /// <summary>
         /// For combined multipage output, asks what to do with an existing combined file, or uses
-        /// the remembered choice. Create picks a unique name and sets info so settings are reloaded
+        /// the remembered choice. Create picks a unique name and sets reloadSettings so settings are reloaded
         /// after the run. Open deletes the old file. Returns true only when cancelled.
         /// </summary>
-        private bool AskAboutExistingCombinedFile(ref bool info)
+        private bool AskAboutExistingCombinedFile(ref bool reloadSettings)
         {
             if (((int) outFileType == (int) FileType.Pdf && converter.S_Pdf.MultipageType == MultipageType.Append) ||
                 ((int) outFileType == (int) FileType.Tiff && converter.S_Tiff.MultipageType == MultipageType.Append))
@@ -596,7 +596,7 @@ namespace DocuFreezer.Expressions
                             {
                                 converter.S_Tiff.CombineFile = result;
                             }
-                            info = true;
+                            reloadSettings = true;
                             break;
 
                         case OverwriteCombinedFileDialog.SPFILEMODE.SPFM_OVERWRITE: // BUILD IN CASE OF APPEND
@@ -765,7 +765,7 @@ namespace DocuFreezer.Expressions
         /// folder, combined file and locked PDF are checked before anything runs, and completed
         /// items are skipped.
         /// </summary>
-        private void RunConversion(bool isdef)
+        private void RunConversion(bool selectedOnly)
         {
             if (GetWorkState() == WorkState.Running)
             {
@@ -791,7 +791,7 @@ namespace DocuFreezer.Expressions
 
             // When already-converted items are present: Idle asks whether to redo them (No keeps
             // them skipped), Paused resumes and counts them as OK, any other state resets them.
-            if (isdef ? HasConvertedSelectedItems() : HasConvertedItems())
+            if (selectedOnly ? HasConvertedSelectedItems() : HasConvertedItems())
             {
                 if (GetWorkState() == WorkState.Idle)
                 {
@@ -814,38 +814,38 @@ namespace DocuFreezer.Expressions
 
             convertingIndex = 0;
             SetWorkState(WorkState.Running);
-            int i = 0;
+            int failedCount = 0;
             // Progress step per item, e.g. 4 items give 0.25 each. Skipped items still advance the
             // bar.
-            var num = 1d / (isdef ? FileList.SelectedItems.Count : FileList.Items.Count);
+            var progressStep = 1d / (selectedOnly ? FileList.SelectedItems.Count : FileList.Items.Count);
             taskbarItemInfo.ProgressValue = 0;
 
             DateTime tokenTs = DateTime.Now;
 
-            System.Collections.IEnumerable xx = isdef ? (System.Collections.IEnumerable) FileList.SelectedItems : FileList.Items;
+            System.Collections.IEnumerable items = selectedOnly ? (System.Collections.IEnumerable) FileList.SelectedItems : FileList.Items;
 
-            foreach (object obj in xx)
+            foreach (object obj in items)
             {
-                taskbarItemInfo.ProgressValue += num;
+                taskbarItemInfo.ProgressValue += progressStep;
 
-                var consumerFilterExpression = obj as ConsumerFilterExpression;
-                if (consumerFilterExpression != null)
+                var item = obj as ConsumerFilterExpression;
+                if (item != null)
                 {
-                    if (consumerFilterExpression.m_Proc == ConsumerFilterExpression.Status.Completed) continue;
+                    if (item.m_Proc == ConsumerFilterExpression.Status.Completed) continue;
 
 
-                    FileList.ScrollIntoView(consumerFilterExpression);
+                    FileList.ScrollIntoView(item);
                     SetWorkState(WorkState.Running);
                     Func.DoEvents();
 
 
-                    if (ConvertItem(consumerFilterExpression) == ERetcode.Ok)
+                    if (ConvertItem(item) == ERetcode.Ok)
                     {
                         okFileCount++;
                     }
                     else
                     {
-                        i++;
+                        failedCount++;
                     }
 
                     // Termination returns at once, with no post actions or dialogs; the close poll
@@ -872,10 +872,10 @@ namespace DocuFreezer.Expressions
                 log.Info("Run post convert action: " + postConvertAction);
                 // Each file goes as a CollageFiles query with TIFF output into OutFolder.
                 // BuildMode 0 in the section stops after the first file.
-                int ext = 1;
+                int fileNo = 1;
                 foreach (var file in postConvertFiles)
                 {
-                    Prg_txt.Text = $"Doing {postConvertAction}; {ext++} file of {postConvertFiles.Count}";
+                    Prg_txt.Text = $"Doing {postConvertAction}; {fileNo++} file of {postConvertFiles.Count}";
                     Func.DoEvents();
 
                     IniFile iniFile = ((IniFile) appSettings).CloneFiltered("PostConvert_1_CollageFiles");
@@ -886,9 +886,9 @@ namespace DocuFreezer.Expressions
                     iniFile.SetString("Query", "OutFolder", OutFolder, 0);
                     iniFile.SetString("Query", "F_0", file, 0);
 
-                    var costNum = this.converter.SendCommand(iniFile);
+                    var rc = this.converter.SendCommand(iniFile);
 
-                    if (costNum == ERetcode.Ok)
+                    if (rc == ERetcode.Ok)
                     {
                         log.Info(postConvertAction + " " + file);
                         log.Ok(" Ok ");
@@ -896,7 +896,7 @@ namespace DocuFreezer.Expressions
 
                     else
                     {
-                        log.Error(postConvertAction + " " + file + " error=" + Func.GetErrorCodeString(costNum));
+                        log.Error(postConvertAction + " " + file + " error=" + Func.GetErrorCodeString(rc));
                     }
 
                     if (iniFile.GetInt("Query", "BuildMode", 0, 0) == 0)
@@ -936,13 +936,13 @@ namespace DocuFreezer.Expressions
             bool removeConverted = false;
             // Failures show the error dialog. A clean run shows the summary only when showConvertedInfoDialog
             // is set. The answer decides whether converted items are removed.
-            if (i > 0)
+            if (failedCount > 0)
             {
                 removeConverted = new Descriptors.ErrorReportDialog
                 {
                     Owner = this,
                     convertedCount = okFileCount,
-                    failedCount = i
+                    failedCount = failedCount
                 }
                     .ShowSummary() ??
                          false;
@@ -995,13 +995,13 @@ namespace DocuFreezer.Expressions
             }
         }
 
-        private ERetcode ConvertItem(ConsumerFilterExpression task)
+        private ERetcode ConvertItem(ConsumerFilterExpression item)
         {
             // Any early exit leaves an error code on the item.
-            task._Decorator = ERetcode.OutOfMemory; // when nothing is done, signal error
+            item._Decorator = ERetcode.OutOfMemory; // when nothing is done, signal error
             try
             {
-                task.m_Proc = ConsumerFilterExpression.Status.Running;
+                item.m_Proc = ConsumerFilterExpression.Status.Running;
                 FileList.Items.Refresh();
                 Func.DoEvents();
 
@@ -1013,7 +1013,7 @@ namespace DocuFreezer.Expressions
                 // then.
                 if (outFolder.Contains("*"))
                 {
-                    MacrosWrapper macroWrapper = new MacrosWrapper {srcFilepath = task.ConcatProccesor()};
+                    MacrosWrapper macroWrapper = new MacrosWrapper {srcFilepath = item.ConcatProccesor()};
                     outFolder = macroWrapper.Expand(outFolder, null);
                     replaceMasks = true;
                 }
@@ -1023,13 +1023,13 @@ namespace DocuFreezer.Expressions
 
                 if (
                     converter.restoreSubfolders &&
-                    task.PublishProccesor() > 0 &&
+                    item.PublishProccesor() > 0 &&
                     !IsCombinedOutput() &&
                     !replaceMasks &&
-                    task.Path.Length > task.PublishProccesor())
+                    item.Path.Length > item.PublishProccesor())
                 {
                     outFolder = Func.AppendTrailingSlash(outFolder);
-                    string subFolder = task.Path.Substring(task.PublishProccesor());
+                    string subFolder = item.Path.Substring(item.PublishProccesor());
                     // Example: root offset 7 on "C:\Docs\A\x" leaves "\A\x"; the leading slash is
                     // dropped before it is appended.
                     outFolder += subFolder[0] == '/' || subFolder[0] == '\\' ? subFolder.Substring(1) : subFolder;
@@ -1044,13 +1044,13 @@ namespace DocuFreezer.Expressions
                 bool retry;
                 do
                 {
-                    log.GetPos(ref task.producer, ref task.interpreter);
+                    log.GetPos(ref item.producer, ref item.interpreter);
 
-                    if (CheckSourceExists(task))
+                    if (CheckSourceExists(item))
                     {
                         IniFile settings = new IniFile();
 
-                        int itemNo = FileList.Items.IndexOf(task);
+                        int itemNo = FileList.Items.IndexOf(item);
                         // ListItemNo is 1-based, for use in macros.
                         settings.SetInt("MacrosInfo", "ListItemNo", itemNo + 1, 0);
 
@@ -1058,42 +1058,42 @@ namespace DocuFreezer.Expressions
                         // In Skip mode an existing output file counts as success without
                         // converting. Archive items never take this path.
                         if (converter.existingFileActions == ExistingFileMode.Skip &&
-                            String.IsNullOrEmpty(task.Archive) &&
-                            converter.TryBuildOutputFilename(task.ConcatProccesor(), outFileType, outFolder, out existingFile) &&
+                            String.IsNullOrEmpty(item.Archive) &&
+                            converter.TryBuildOutputFilename(item.ConcatProccesor(), outFileType, outFolder, out existingFile) &&
                             LongFile.Exists(existingFile))
                         {
-                            task._Decorator = ERetcode.Ok;
+                            item._Decorator = ERetcode.Ok;
                         }
                         else
                         {
-                            task._Decorator = converter.PopSingleton(task, outFolder, outFileType, settings);
+                            item._Decorator = converter.PopSingleton(item, outFolder, outFileType, settings);
                             if (!postConvertAction.IsNullOrEmpty()) postConvertFiles.AddRange(converter.outFiles); // handed to the post-convert action
                         }
                     }
 
                     // the conversion progress
-                    log.GetPos(ref task.m_Param, ref task.interpreter);
+                    log.GetPos(ref item.m_Param, ref item.interpreter);
 
                     // retry with a password if one was entered
-                    AskForPassword(task, out retry);
+                    AskForPassword(item, out retry);
                 } while (retry);
 
                 // Callback errors
-                switch (task._Decorator)
+                switch (item._Decorator)
                 {
                     case ERetcode.Cancel:
                         // A user cancel leaves the item Paused, not Error.
-                        task.m_Proc = ConsumerFilterExpression.Status.Paused;
+                        item.m_Proc = ConsumerFilterExpression.Status.Paused;
                         break;
 
                     case ERetcode.Ok:
-                        task.m_Proc = ConsumerFilterExpression.Status.Completed;
+                        item.m_Proc = ConsumerFilterExpression.Status.Completed;
                         // The total is persisted and decides which dialog DestroyStatus shows.
                         GlobalCounterOk++;
                         break;
 
                     default:
-                        task.m_Proc = ConsumerFilterExpression.Status.Error;
+                        item.m_Proc = ConsumerFilterExpression.Status.Error;
                         break;
                 }
 
@@ -1106,39 +1106,39 @@ namespace DocuFreezer.Expressions
                 return ERetcode.InternalError;
             }
 
-            return task._Decorator;
+            return item._Decorator;
         }
 
         /// <summary>
         /// Missing source file: Close stops the run, Browse swaps in the chosen path, anything else
         /// gives FileNotFound. Archive items are not checked, and skipMissingFiles turns the check off.
         /// </summary>
-        private bool CheckSourceExists(ConsumerFilterExpression task)
+        private bool CheckSourceExists(ConsumerFilterExpression item)
         {
             if (!skipMissingFiles)
             {
-                if (task.Archive.IsNullOrEmpty())
+                if (item.Archive.IsNullOrEmpty())
                 {
-                    if (!LongFile.Exists(task.ConcatProccesor()))
+                    if (!LongFile.Exists(item.ConcatProccesor()))
                     {
-                        FileNotFoundDialog iov = new FileNotFoundDialog {Owner = this};
-                        iov.FileName = task.ConcatProccesor();
-                        iov.Execute();
+                        FileNotFoundDialog dialog = new FileNotFoundDialog {Owner = this};
+                        dialog.FileName = item.ConcatProccesor();
+                        dialog.Execute();
                         
-                        switch (iov.Choice)
+                        switch (dialog.Choice)
                         {
                             case FileNotFoundDialog.UserChoice.Close:
                                 SetWorkState(WorkState.Stopped);
-                                task._Decorator = ERetcode.Cancel;
+                                item._Decorator = ERetcode.Cancel;
                                 return false;
 
                             case FileNotFoundDialog.UserChoice.Replace:
-                                task.SortProccesor(iov.FileName);
+                                item.SortProccesor(dialog.FileName);
                                 return true;
 
                             default:
-                                log.Error("File \"" + task.ConcatProccesor() + "\" not found");
-                                task._Decorator = ERetcode.FileNotFound;
+                                log.Error("File \"" + item.ConcatProccesor() + "\" not found");
+                                item._Decorator = ERetcode.FileNotFound;
                                 return false;
                         }
                     }
@@ -1153,24 +1153,24 @@ namespace DocuFreezer.Expressions
         /// and the conversion is retried. Close stops the run, and skipPasswordProtectedFiles turns the prompt
         /// off.
         /// </summary>
-        private void AskForPassword(ConsumerFilterExpression asset, out bool col)
+        private void AskForPassword(ConsumerFilterExpression item, out bool retry)
         {
-            col = false;
-            if (!skipPasswordProtectedFiles && (asset._Decorator == ERetcode.NeedsPassword ||
-                                 asset._Decorator == ERetcode.IncorrectPassword))
+            retry = false;
+            if (!skipPasswordProtectedFiles && (item._Decorator == ERetcode.NeedsPassword ||
+                                 item._Decorator == ERetcode.IncorrectPassword))
             {
-                var pinp = new FilePasswordProtectedDialog {Owner = this};
+                var dialog = new FilePasswordProtectedDialog {Owner = this};
 
-                pinp.FileName = asset.ConcatProccesor();
-                pinp.Execute();
-                switch (pinp.Choice)
+                dialog.FileName = item.ConcatProccesor();
+                dialog.Execute();
+                switch (dialog.Choice)
                 {
                     case FilePasswordProtectedDialog.UserChoice.TryAgain:
                         break;
 
                     case FilePasswordProtectedDialog.UserChoice.Close:
                         SetWorkState(WorkState.Stopped);
-                        asset._Decorator = ERetcode.Cancel;
+                        item._Decorator = ERetcode.Cancel;
                         return;
 
                     default:
@@ -1178,15 +1178,15 @@ namespace DocuFreezer.Expressions
                 }
 
 
-                if (!String.IsNullOrEmpty(pinp.Password))
+                if (!String.IsNullOrEmpty(dialog.Password))
                 {
                     if (converter.srcPwd == null)
                         converter.srcPwd = new List<string>();
                     
-                    if (!converter.srcPwd.Contains(pinp.Password))
-                        converter.srcPwd.Add(pinp.Password);
+                    if (!converter.srcPwd.Contains(dialog.Password))
+                        converter.srcPwd.Add(dialog.Password);
 
-                    col = true;
+                    retry = true;
                 }
             }
         }
@@ -1215,22 +1215,22 @@ namespace DocuFreezer.Expressions
         /// counts as an error and the copy stays. Always returns OK after the loop; errors are only
         /// logged.
         /// </summary>
-        private ERetcode ApplyFilesAction(string last, ConsumerFilterExpression.Status visitor, TaskInvoker.PostProcessFilesAction @field, string param2)
+        private ERetcode ApplyFilesAction(string title, ConsumerFilterExpression.Status status, TaskInvoker.PostProcessFilesAction action, string folder)
         {
             StatusMatch context = new StatusMatch();
-            context.status = visitor;
+            context.status = status;
 
-            if (@field == TaskInvoker.PostProcessFilesAction.LeaveInPlace)
+            if (action == TaskInvoker.PostProcessFilesAction.LeaveInPlace)
             {
                 return ERetcode.Ok;
             }
 
-            if (@field == TaskInvoker.PostProcessFilesAction.Copy ||
-                @field == TaskInvoker.PostProcessFilesAction.Move)
+            if (action == TaskInvoker.PostProcessFilesAction.Copy ||
+                action == TaskInvoker.PostProcessFilesAction.Move)
             {
-                if (!Func.FolderExists(param2) && !Func.CreateFolder(param2))
+                if (!Func.FolderExists(folder) && !Func.CreateFolder(folder))
                 {
-                    log.Error(String.Format("({0}) Can't create output folder: \"{1}\"\n", @field, param2));
+                    log.Error(String.Format("({0}) Can't create output folder: \"{1}\"\n", action, folder));
                     return ERetcode.CantCreateOutputFolder;
                 }
             }
@@ -1238,12 +1238,12 @@ namespace DocuFreezer.Expressions
             int okCount = 0, errCount = 0;
             foreach (var t in fileItems.Where(context.Matches))
             {
-                switch (@field)
+                switch (action)
                 {
                     case TaskInvoker.PostProcessFilesAction.Copy:
-                        if (!Func.CopyFile(t.ConcatProccesor(), LongPath.Combine(param2, LongPath.GetFileName(t.ConcatProccesor())), Func.CopyFileMode.Rename))
+                        if (!Func.CopyFile(t.ConcatProccesor(), LongPath.Combine(folder, LongPath.GetFileName(t.ConcatProccesor())), Func.CopyFileMode.Rename))
                         {
-                            log.Error("Error copy \"" + t.ConcatProccesor() + "\" to \"" + param2 + "\"\n");
+                            log.Error("Error copy \"" + t.ConcatProccesor() + "\" to \"" + folder + "\"\n");
                             errCount++;
                         }
 
@@ -1257,7 +1257,7 @@ namespace DocuFreezer.Expressions
                         if (
                             !(Func.CopyFile(
                                             t.ConcatProccesor(),
-                                            LongPath.Combine(param2, LongPath.GetFileName(t.ConcatProccesor())),
+                                            LongPath.Combine(folder, LongPath.GetFileName(t.ConcatProccesor())),
                                             Func.CopyFileMode.Rename
                                             )
                               &&
@@ -1266,7 +1266,7 @@ namespace DocuFreezer.Expressions
                                               )
                              ))
                         {
-                            log.Error("Error move \"" + t.ConcatProccesor() + "\" to \"" + param2 + "\"\n");
+                            log.Error("Error move \"" + t.ConcatProccesor() + "\" to \"" + folder + "\"\n");
                             errCount++;
                         }
 
@@ -1293,12 +1293,12 @@ namespace DocuFreezer.Expressions
 
             if (okCount > 0 && errCount == 0)
             {
-                log.Ok(String.Format("{0} ({1}): {2} files processed\n", last, @field, okCount));
+                log.Ok(String.Format("{0} ({1}): {2} files processed\n", title, action, okCount));
             }
 
             else if (errCount > 0)
             {
-                log.Error(String.Format("{0} ({1}): {2} files processed, {3} failed\n", new object[]{last, @field, okCount, errCount}));
+                log.Error(String.Format("{0} ({1}): {2} files processed, {3} failed\n", new object[]{title, action, okCount, errCount}));
             }
             return ERetcode.Ok;
         }
@@ -1394,14 +1394,14 @@ namespace DocuFreezer.Expressions
             //
             if (restoreLastSession)
             {
-                string reponse = appSettings.FolderPath + @"\last.flist";
+                string lastListPath = appSettings.FolderPath + @"\last.flist";
                 if (fileItems.Count > 0)
                 {
-                    SaveFileList(reponse);
+                    SaveFileList(lastListPath);
                 }
                 else
                 {
-                    Func.DeleteFile(reponse);
+                    Func.DeleteFile(lastListPath);
                 }
             }
 
@@ -1419,11 +1419,11 @@ namespace DocuFreezer.Expressions
         {
             try
             {
-                string[] array = LongDirectory.GetDirectories(System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData) + @"\zenbeZo_SIA", "DocuFreezer*.*");
+                string[] folders = LongDirectory.GetDirectories(System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData) + @"\zenbeZo_SIA", "DocuFreezer*.*");
 
 
                 List<string> list = new List<string>();
-                foreach (string text in array)
+                foreach (string text in folders)
                 {
                     if (!Func.DeleteFolder(text)) list.Add(text); // add - do not delete
                 }

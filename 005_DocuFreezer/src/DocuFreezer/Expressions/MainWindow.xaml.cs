@@ -333,10 +333,10 @@ namespace DocuFreezer.Expressions
             if (showRestoreLastSessionDialog &&
                 !((IEnumerable<ConsumerFilterExpression>) fileItems).IsEmpty())
             {
-                bool reset = false;
+                bool rememberChoice = false;
 
                 switch (RichMsgBox.Show(T._("Remember my choice and do not show this dialog again"),
-                                        ref reset,
+                                        ref rememberChoice,
                                         String.Format(T._("Save current list of documents to be loaded again in the next session of {0}?"), "DocuFreezer"),
                                         T._("Confirm"),
                                         RichMsgBox.ButtonKind.NoYesCancel,
@@ -347,9 +347,9 @@ namespace DocuFreezer.Expressions
                         //
                     case RichMsgBox.Result.No:
                         restoreLastSession = false;
-                        // reset is the "remember" checkbox. Ticking it turns the prompt off;
+                        // rememberChoice is the "remember" checkbox. Ticking it turns the prompt off;
                         // restoreLastSession keeps the answer.
-                        showRestoreLastSessionDialog = !reset; // inverse logic
+                        showRestoreLastSessionDialog = !rememberChoice; // inverse logic
                         break;
 
                         //
@@ -357,7 +357,7 @@ namespace DocuFreezer.Expressions
                         //
                     case RichMsgBox.Result.Yes:
                         restoreLastSession = true;
-                        showRestoreLastSessionDialog = !reset;
+                        showRestoreLastSessionDialog = !rememberChoice;
                         break;
 
                         //
@@ -414,13 +414,13 @@ namespace DocuFreezer.Expressions
         /// Fatal exit. It logs the key, cleans up, and kills the process in finally even when
         /// logging throws, so it never returns to the caller.
         /// </summary>
-        internal void FatalExit(string key)
+        internal void FatalExit(string message)
         {
             try
             {
                 ((XmlLogger) log).RestoreOutput(null, "e");
                 log.Warning("\nAbnormal exit\n");
-                log.Fatal(key);
+                log.Fatal(message);
                 converter.Cleanup();
                 log.SelectProccesor();
             }
@@ -497,9 +497,9 @@ namespace DocuFreezer.Expressions
         /// <summary>
         /// Shows or hides the status-bar progress bar and its text together.
         /// </summary>
-        internal void ShowProgress(bool isitem)
+        internal void ShowProgress(bool show)
         {
-            if (isitem)
+            if (show)
             {
                 Prg_prg.Visibility = Prg_txt.Visibility = Visibility.Visible;
             }
@@ -518,7 +518,7 @@ namespace DocuFreezer.Expressions
         /// are ignored. The flag is cleared in finally even if the action throws, and a null action
         /// does nothing.
         /// </summary>
-        private void RunGuarded(Action<object, RoutedEventArgs> setup, object visitor, RoutedEventArgs dir)
+        private void RunGuarded(Action<object, RoutedEventArgs> action, object sender, RoutedEventArgs e)
         {
             if (actionRunning)
                 return;
@@ -526,8 +526,8 @@ namespace DocuFreezer.Expressions
             try
             {
                 actionRunning = true;
-                if (setup == null) return;
-                setup(visitor, dir);
+                if (action == null) return;
+                action(sender, e);
             }
             finally
             {
@@ -627,14 +627,14 @@ namespace DocuFreezer.Expressions
                 return;
             }
 
-            string getrefer = CustomFileTypesFilter;
+            string filter = CustomFileTypesFilter;
 
-            string list;
+            string folder;
 
             if (WindowsHelper.BrowseForFolderDialog(this.GetWindowHandle(),
-                                                    out list,
+                                                    out folder,
                                                     GetAddFilesFilter(),
-                                                    ref getrefer,
+                                                    ref filter,
                                                     T._("File types to add:"),
                                                     AddFolders_Folder,
                                                     T._("Add folder"),
@@ -642,16 +642,16 @@ namespace DocuFreezer.Expressions
             {
                 log.PatchProccesor("\"Add Folder\" button clicked\n");
 
-                AddFolders_Folder = list;
-                CustomFileTypesFilter = getrefer;
+                AddFolders_Folder = folder;
+                CustomFileTypesFilter = filter;
 
                 // Example: "*.doc; *.pdf" becomes ["*.doc", "*.pdf"]. AddItem refuses names that
                 // match none of them.
-                var list0 = CustomFileTypesFilter.Split(';').Select(s => s.Trim()).ToList();
+                var masks = CustomFileTypesFilter.Split(';').Select(s => s.Trim()).ToList();
 
                 // The chosen folder's length is stored with each item as its root offset.
                 // ConvertItem cuts that many characters from the item path to rebuild subfolders.
-                int added = LoadFiles(LoadSource.Folder, new[] {list}, list0, list.Length);
+                int added = LoadFiles(LoadSource.Folder, new[] {folder}, masks, folder.Length);
                 if (added > 0)
                 {
                     ScrollToLastItem();
@@ -768,7 +768,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void EditLowLevelSettings_Executed(object sender, ExecutedRoutedEventArgs e)
         {
-            var clone = appSettings.PopProccesor(null);
+            var defaults = appSettings.PopProccesor(null);
 
             appSettings.MoveProccesor();
 
@@ -777,14 +777,14 @@ namespace DocuFreezer.Expressions
             // Load settings
             //
 
-            var dcParams = appSettings.RunProccesor(appSettings);
+            var currentItems = appSettings.RunProccesor(appSettings);
 
-            var dbParams = appSettings.RunProccesor(clone);
+            var defaultItems = appSettings.RunProccesor(defaults);
 
             //
             // Show the dialog
             //
-            EditIniSetting dlg = new EditIniSetting(dcParams, dbParams) {Owner = this};
+            EditIniSetting dlg = new EditIniSetting(currentItems, defaultItems) {Owner = this};
 
             dlg.SetSupportLink(app.GetContactSupportLink("setting-editor", "df-ini-file-edit"));
 
@@ -1132,13 +1132,13 @@ namespace DocuFreezer.Expressions
         /// Compact mode uses the "_small" icon templates. Null icon names, as for the Start button,
         /// leave the icons unchanged.
         /// </summary>
-        private void ApplyButtonLayout(IconButton button, string icon, string iconDisabled, ref ButtonLayout context)
+        private void ApplyButtonLayout(IconButton button, string icon, string iconDisabled, ref ButtonLayout layout)
         {
             button.IconLocation = IsCompactLayout() ? IconButton.Location.Center : IconButton.Location.Top;
-            button.VerticalIconAlignment = context.iconAlignment;
-            button.IconMargin = context.iconMargin;
-            button.Width = context.size;
-            button.Height = context.size;
+            button.VerticalIconAlignment = layout.iconAlignment;
+            button.IconMargin = layout.iconMargin;
+            button.Width = layout.size;
+            button.Height = layout.size;
 
             if (!icon.IsNullOrEmpty() && !iconDisabled.IsNullOrEmpty())
             {
@@ -1179,8 +1179,8 @@ namespace DocuFreezer.Expressions
 
             try
             {
-                List<string> @group = new List<string>();
-                List<string> list0 = new List<string>();
+                List<string> groups = new List<string>();
+                List<string> patterns = new List<string>();
 
                 foreach (FileType id in (FileType[]) Enum.GetValues(typeof(FileType)))
                 {
@@ -1209,26 +1209,26 @@ namespace DocuFreezer.Expressions
 
                         list = new { group = list.group.RemoveLast() };
 
-                        @group.Add(docByDocType.name + " (" + list.group + ")|" + list.group + "|");
+                        groups.Add(docByDocType.name + " (" + list.group + ")|" + list.group + "|");
 
                         // ';' is appended again so the groups stay separated once they are
                         // concatenated.
-                        list0.Add(list.group + ";");
+                        patterns.Add(list.group + ";");
                     }
                 }
 
                 // Archives are not taken from the type loop, so their patterns are added by hand.
-                list0.Add("*.zip;*.rar;*.7z;*.tar;*.gzip;*.pst;*.ost;*.p7m;");
-                @group.Add(T._("All Supported Archives") +" (*.zip;*.rar;*.7z;*.tar;*.gzip*.pst;*.ost;*.p7m)|*.zip;*.rar;*.7z;*.tar;*.gzip*.pst;*.ost;*.p7m|");
+                patterns.Add("*.zip;*.rar;*.7z;*.tar;*.gzip;*.pst;*.ost;*.p7m;");
+                groups.Add(T._("All Supported Archives") +" (*.zip;*.rar;*.7z;*.tar;*.gzip*.pst;*.ost;*.p7m)|*.zip;*.rar;*.7z;*.tar;*.gzip*.pst;*.ost;*.p7m|");
 
-                list0.Sort();
-                string text = String.Concat(list0.ToArray());
+                patterns.Sort();
+                string text = String.Concat(patterns.ToArray());
                 // The last separator is dropped so the filter does not end in an empty pattern.
                 if (text.EndsWith(";"))
                     text = text.Remove(text.Length - 1, 1);
 
-                @group.Sort();
-                string text2 = String.Concat(@group.ToArray());
+                groups.Sort();
+                string text2 = String.Concat(groups.ToArray());
                 if (text2.EndsWith("|"))
                     text2 = text2.Remove(text2.Length - 1, 1);
 
