@@ -558,8 +558,9 @@ namespace DocuFreezer.Expressions
 
         /// <summary>
         /// For combined multipage output, asks what to do with an existing combined file, or uses
-        /// the remembered choice. Create picks a unique name and sets reloadSettings so settings are reloaded
-        /// after the run. Open deletes the old file. Returns true only when cancelled.
+        /// the remembered choice. SPFM_RENAME picks a unique name and sets reloadSettings so settings
+        /// are reloaded after the run. SPFM_OVERWRITE deletes the old file. Returns true only when
+        /// cancelled.
         /// </summary>
         private bool AskAboutExistingCombinedFile(ref bool reloadSettings)
         {
