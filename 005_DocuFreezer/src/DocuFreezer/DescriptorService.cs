@@ -23,9 +23,9 @@ namespace DocuFreezer
         /// Converts one list item to outFormat into outFolder; settings (e.g. MacrosInfo) are
         /// merged into the job last.
         /// </summary>
-        public RC PopSingleton(ConsumerFilterExpression item, string outFolder, FileType outFormat, IniFile settings)
+        public RC PopSingleton(FileListItem item, string outFolder, FileType outFormat, IniFile settings)
         {
-            return PopSingleton(item.ConcatProccesor(), item.Archive, item.LogoutProccesor(), item._Global, outFolder, outFormat, settings);
+            return PopSingleton(item.GetFullpath(), item.Archive, item.GetDuplicateIndex(), item.fileSize, outFolder, outFormat, settings);
         }
 
         /// <summary>

@@ -7,18 +7,18 @@ namespace DocuFreezer.Database
     /// <summary>
     /// Compares list items by duplicate key without regard to case.
     /// </summary>
-    class ValComparatorEntry : IEqualityComparer<ConsumerFilterExpression>
+    class ValComparatorEntry : IEqualityComparer<FileListItem>
     {
-        public bool Equals(ConsumerFilterExpression first, ConsumerFilterExpression pred)
+        public bool Equals(FileListItem first, FileListItem pred)
         {
-            return first.SearchProccesor().Equals(pred.SearchProccesor(), StringComparison.InvariantCultureIgnoreCase);
+            return first.GetDuplicateKey().Equals(pred.GetDuplicateKey(), StringComparison.InvariantCultureIgnoreCase);
         }
 
-        public int GetHashCode(ConsumerFilterExpression res)
+        public int GetHashCode(FileListItem res)
         {
             // This hash ignores case, as Equals does, so keys that differ only in case
             // hash alike.
-            return StringComparer.InvariantCultureIgnoreCase.GetHashCode(res.SearchProccesor());
+            return StringComparer.InvariantCultureIgnoreCase.GetHashCode(res.GetDuplicateKey());
         }
     }
 }

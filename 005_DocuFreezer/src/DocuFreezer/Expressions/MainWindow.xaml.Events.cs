@@ -344,18 +344,18 @@ namespace DocuFreezer.Expressions
         /// Opens the item with its shell association. An archive item is first extracted to the
         /// temp folder using the known passwords; a failed extraction opens nothing.
         /// </summary>
-        private void OpenItem(ConsumerFilterExpression item)
+        private void OpenItem(FileListItem item)
         {
             if (String.IsNullOrEmpty(item.Archive))
             {
-                Process.Start(new ProcessStartInfo(item.ConcatProccesor()));
+                Process.Start(new ProcessStartInfo(item.GetFullpath()));
             }
 
             else
             {
                 string tempPath;
                 if (global::Utils.Archive.ExtractFileToTemp(item.Archive,
-                                                      item.ConcatProccesor(),
+                                                      item.GetFullpath(),
                                                       converter.TempFolderPath,
                                                       out tempPath,
                                                       converter.srcPwd)
@@ -368,7 +368,7 @@ namespace DocuFreezer.Expressions
 
         private void Open_mnu_Click(object sender, RoutedEventArgs e)
         {
-            ConsumerFilterExpression item = FileList.SelectedItem as ConsumerFilterExpression;
+            FileListItem item = FileList.SelectedItem as FileListItem;
             if (item != null)
             {
                 OpenItem(item);
@@ -400,11 +400,11 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void OpenContainingFolder_mnu_Click(object sender, RoutedEventArgs e)
         {
-            ConsumerFilterExpression item = FileList.SelectedItem as ConsumerFilterExpression;
+            FileListItem item = FileList.SelectedItem as FileListItem;
             if (item != null)
             {
                 if (String.IsNullOrEmpty(item.Archive))
-                    Win32.ExploreFile(this.GetWindowHandle(), item.ConcatProccesor());
+                    Win32.ExploreFile(this.GetWindowHandle(), item.GetFullpath());
                 else
                     Win32.ExploreFile(this.GetWindowHandle(), item.Archive);
             }
@@ -420,7 +420,7 @@ namespace DocuFreezer.Expressions
                 var listBoxItem = Func.FindVisualAncestor<ListViewItem>((DependencyObject) e.OriginalSource);
                 if (listBoxItem != null)
                 {
-                    var task = FileList.ItemContainerGenerator.ItemFromContainer(listBoxItem) as ConsumerFilterExpression;
+                    var task = FileList.ItemContainerGenerator.ItemFromContainer(listBoxItem) as FileListItem;
                     if (task != null)
                     {
                         OpenItem(task);
@@ -443,7 +443,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void RemoveSelectedItems()
         {
-            List<ConsumerFilterExpression> selected = FileList.SelectedItems.Cast<ConsumerFilterExpression>().ToList();
+            List<FileListItem> selected = FileList.SelectedItems.Cast<FileListItem>().ToList();
 
             FileList.DataContext = null;
             selected.ForEach(RemoveItem);
@@ -459,8 +459,8 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void RemoveConvertedItems()
         {
-            var converted = new List<ConsumerFilterExpression>();
-            converted.AddRange(fileItems.Where(item => item.m_Proc == ConsumerFilterExpression.Status.Completed));
+            var converted = new List<FileListItem>();
+            converted.AddRange(fileItems.Where(item => item.status == FileListItem.Status.Completed));
 
             if (converted.Count > 0)
             {
@@ -475,16 +475,16 @@ namespace DocuFreezer.Expressions
         }
 
         /// <summary>
-        /// Deletes files flagged m_Instance, which are temp copies such as mail drops. It runs on
+        /// Deletes files flagged isTemporary, which are temp copies such as mail drops. It runs on
         /// close when the list is not kept.
         /// </summary>
         private void DeleteTemporaryFiles()
         {
             // Delete temporary files (e.g. dropped from mail client)
-            foreach (ConsumerFilterExpression item in fileItems)
+            foreach (FileListItem item in fileItems)
             {
-                if (item.m_Instance)
-                    Func.DeleteFile(item.ConcatProccesor());
+                if (item.isTemporary)
+                    Func.DeleteFile(item.GetFullpath());
             }
         }
 
@@ -545,7 +545,7 @@ namespace DocuFreezer.Expressions
                 if (Math.Abs(point.X - dragStartPoint.X) > SystemParameters.MinimumHorizontalDragDistance ||
                     Math.Abs(point.Y - dragStartPoint.Y) > SystemParameters.MinimumVerticalDragDistance)
                 {
-                    this.StartDrag<ConsumerFilterExpression>(e);
+                    this.StartDrag<FileListItem>(e);
                 }
             }
         }
@@ -563,7 +563,7 @@ namespace DocuFreezer.Expressions
                 return;
             listBoxItem.IsSelected = true;
 
-            List<ConsumerFilterExpression> list = FileList.SelectedItems.Cast<ConsumerFilterExpression>().OrderBy(GetDisplayIndex<T>).ToList();
+            List<FileListItem> list = FileList.SelectedItems.Cast<FileListItem>().OrderBy(GetDisplayIndex<T>).ToList();
 
             if (IsSorted())
             {
@@ -723,7 +723,7 @@ namespace DocuFreezer.Expressions
             {
                 // Each dragged item is removed and reinserted at the target row's current index. A
                 // drop outside any row moves the items to the end.
-                var cfes = e.Data.GetData("dndFormat") as List<ConsumerFilterExpression>;
+                var cfes = e.Data.GetData("dndFormat") as List<FileListItem>;
 
                 var listBoxItem = Func.FindVisualAncestor<ListViewItem>((DependencyObject) e.OriginalSource);
 
@@ -772,10 +772,10 @@ namespace DocuFreezer.Expressions
             var listBoxItem = Func.FindVisualAncestor<ListViewItem>((DependencyObject) e.OriginalSource);
             if (listBoxItem != null)
             {
-                var item = listBoxItem.Content as ConsumerFilterExpression;
+                var item = listBoxItem.Content as FileListItem;
                 if (item != null)
                 {
-                    var cfes = e.Data.GetData("dndFormat") as List<ConsumerFilterExpression>;
+                    var cfes = e.Data.GetData("dndFormat") as List<FileListItem>;
                     if (cfes != null && !cfes.Contains(item))
                     {
                         listBoxItem.Tag = listBoxItem.Background;
@@ -789,7 +789,7 @@ namespace DocuFreezer.Expressions
         /// One translucent adorner per dragged row that has a container. Rows without a container
         /// get none.
         /// </summary>
-        private void AddDragAdorners(List<ConsumerFilterExpression> items)
+        private void AddDragAdorners(List<FileListItem> items)
         {
             if (adornerLayer == null)
             {
@@ -801,7 +801,7 @@ namespace DocuFreezer.Expressions
                 dragAdorners = new List<DragAdorner>();
             }
 
-            foreach (ConsumerFilterExpression item in items)
+            foreach (FileListItem item in items)
             {
                 var itemContainer = FileList.ItemContainerGenerator.ContainerFromItem(item) as ListViewItem;
                 if (itemContainer != null)
@@ -851,10 +851,10 @@ namespace DocuFreezer.Expressions
             var listBoxItem = Func.FindVisualAncestor<ListViewItem>((DependencyObject) e.OriginalSource);
             if (listBoxItem != null)
             {
-                var item = listBoxItem.Content as ConsumerFilterExpression;
+                var item = listBoxItem.Content as FileListItem;
                 if (item != null)
                 {
-                    var cfes = e.Data.GetData("dndFormat") as List<ConsumerFilterExpression>;
+                    var cfes = e.Data.GetData("dndFormat") as List<FileListItem>;
                     if (cfes != null && !cfes.Contains(item))
                     {
                         if (listBoxItem.Tag != null) listBoxItem.Background = listBoxItem.Tag as Brush;
@@ -1010,15 +1010,15 @@ namespace DocuFreezer.Expressions
             {
                 int num = 0;
 
-                ConsumerFilterExpression item1;
-                if ((item1 = x as ConsumerFilterExpression) != null)
+                FileListItem item1;
+                if ((item1 = x as FileListItem) != null)
                 {
-                    ConsumerFilterExpression item2;
-                    if ((item2 = y as ConsumerFilterExpression) != null)
+                    FileListItem item2;
+                    if ((item2 = y as FileListItem) != null)
                     {
                         if (column == "Status")
                         {
-                            num = item1.m_Proc - item2.m_Proc;
+                            num = item1.status - item2.status;
                         }
                         else if (column == "Name")
                         {
@@ -1027,14 +1027,14 @@ namespace DocuFreezer.Expressions
                         }
                         else if (column == "Size")
                         {
-                            var retval = item1._Global - item2._Global;
+                            var retval = item1.fileSize - item2.fileSize;
                             // Reduced to -1/0/1 so the size difference is not returned as an int
                             // directly.
                             num = (retval < 0) ? -1 : (retval == 0) ? 0 : 1;
                         }
                         else if (column == "MailDeliveryTime")
                         {
-                            num = DateTime.Compare(item1._Exporter, item2._Exporter);
+                            num = DateTime.Compare(item1.mailDeliveryTime, item2.mailDeliveryTime);
                         }
                         if (direction == ListSortDirection.Descending)
                         {
@@ -1101,12 +1101,12 @@ namespace DocuFreezer.Expressions
         {
             if (sortedColumnHeader == null) return;
 
-            ObservableUniqueCollection<ConsumerFilterExpression> newDnDList = new ObservableUniqueCollection<ConsumerFilterExpression>(new ValComparatorEntry())
+            ObservableUniqueCollection<FileListItem> newDnDList = new ObservableUniqueCollection<FileListItem>(new ValComparatorEntry())
                 {UniqueContent = fileItems.UniqueContent};
 
             foreach (var item in FileList.Items)
             {
-                newDnDList.Add(item as ConsumerFilterExpression);
+                newDnDList.Add(item as FileListItem);
             }
 
             FileList.DataContext = null;

@@ -203,8 +203,8 @@ namespace DocuFreezer.Expressions
 
                                 if (entryIndex != -1)
                                 {
-                                    mainWindow.fileItems[entryIndex].CollectProccesor(dictFileItem._Indexer);
-                                    mainWindow.fileItems[entryIndex].m_Instance = dictFileItem._Message;
+                                    mainWindow.fileItems[entryIndex].SetRootLength(dictFileItem._Indexer);
+                                    mainWindow.fileItems[entryIndex].isTemporary = dictFileItem._Message;
                                 }
                             }
                         }
@@ -559,21 +559,21 @@ namespace DocuFreezer.Expressions
             for (int i = 0; i < fileItems.Count; i++)
             {
                 string text = $"F_{i}";
-                iniFile.SetString(text, "Path", fileItems[i].ConcatProccesor(), 0);
+                iniFile.SetString(text, "Path", fileItems[i].GetFullpath(), 0);
                 iniFile.SetString(text, "Type", "File", 0);
-                if (fileItems[i].PublishProccesor() > 0)
-                    iniFile.SetInt(text, "Root", fileItems[i].PublishProccesor(), 0);
+                if (fileItems[i].GetRootLength() > 0)
+                    iniFile.SetInt(text, "Root", fileItems[i].GetRootLength(), 0);
 
                 if (!fileItems[i].Archive.IsNullOrEmpty())
                 {
                     iniFile.SetString(text, "Archive", fileItems[i].Archive, 0);
-                    iniFile.SetInt(text, "Archive", fileItems[i].LogoutProccesor(), 1);
-                    iniFile.SetLong(text, "Size", fileItems[i]._Global, 0);
+                    iniFile.SetInt(text, "Archive", fileItems[i].GetDuplicateIndex(), 1);
+                    iniFile.SetLong(text, "Size", fileItems[i].fileSize, 0);
                     iniFile.SetLong(text, "LastModifiedTime", fileItems[i].Date.ToBinary(), 0, "{0:X16}");
                 }
-                if (fileItems[i]._Exporter != DateTime.MinValue)
+                if (fileItems[i].mailDeliveryTime != DateTime.MinValue)
                 {
-                    iniFile.SetLong(text, "MSG.MessageDeliveryTime", fileItems[i]._Exporter.ToBinary(), 0);
+                    iniFile.SetLong(text, "MSG.MessageDeliveryTime", fileItems[i].mailDeliveryTime.ToBinary(), 0);
                 }
             }
             if (!iniFile.SaveToFile(path)) return ERetcode.CantCreateFile;

@@ -332,8 +332,8 @@ namespace DocuFreezer.Expressions
                         if (index != -1)
                         {
                             // Restores the entry's root offset and temp flag on the new item.
-                            fileItems[index].CollectProccesor(fileInfo._Indexer);
-                            fileItems[index].m_Instance = fileInfo._Message;
+                            fileItems[index].SetRootLength(fileInfo._Indexer);
+                            fileItems[index].isTemporary = fileInfo._Message;
                         }
                     }
                 }
@@ -431,7 +431,7 @@ namespace DocuFreezer.Expressions
                 return dres;
             }
             
-            ConsumerFilterExpression cfe;
+            FileListItem cfe;
             try
             {
                 if (arcEntry == null)
@@ -443,26 +443,26 @@ namespace DocuFreezer.Expressions
                         return ERetcode.FilesNotFound;
                     }
 
-                    cfe = new ConsumerFilterExpression(c, info, rootLength);
+                    cfe = new FileListItem(c, info, rootLength);
 
-                    if ((cfe.m_Advisor == FileType.Msg || cfe.m_Advisor == FileType.Eml) && IsMailDeliveryTimeVisible)
+                    if ((cfe.docType == FileType.Msg || cfe.docType == FileType.Eml) && IsMailDeliveryTimeVisible)
                     {
                         // Than we have listEntry instance with read delivery time
                         if (listEntry != null)
                         {
                             // A delivery time from the list entry wins. Otherwise it is read from
                             // the message, unless it is already set.
-                            if (listEntry.m_Error != null) cfe._Exporter = (DateTime) listEntry.m_Error;
+                            if (listEntry.m_Error != null) cfe.mailDeliveryTime = (DateTime) listEntry.m_Error;
                         }
 
                         // Only when delivery time is not loaded from the file list
-                        else if (cfe._Exporter == DateTime.MinValue) cfe._Exporter = GetMessageDeliveryTime(file);
+                        else if (cfe.mailDeliveryTime == DateTime.MinValue) cfe.mailDeliveryTime = GetMessageDeliveryTime(file);
                     }
                 }
 
                 else
                 {
-                    cfe = new ConsumerFilterExpression(c, arcEntry);
+                    cfe = new FileListItem(c, arcEntry);
                 }
             }
             catch
@@ -699,9 +699,9 @@ namespace DocuFreezer.Expressions
         /// </summary>
         internal void ResetItemsToWaiting()
         {
-            foreach (ConsumerFilterExpression t in fileItems)
+            foreach (FileListItem t in fileItems)
             {
-                t.m_Proc = ConsumerFilterExpression.Status.Waiting;
+                t.status = FileListItem.Status.Waiting;
             }
 
 
@@ -717,9 +717,9 @@ namespace DocuFreezer.Expressions
 
         private bool HasConvertedItems()
         {
-            foreach (ConsumerFilterExpression t in fileItems)
+            foreach (FileListItem t in fileItems)
             {
-                if (t.m_Proc == ConsumerFilterExpression.Status.Completed)
+                if (t.status == FileListItem.Status.Completed)
                     return true;
             }
 
@@ -728,9 +728,9 @@ namespace DocuFreezer.Expressions
 
         private bool HasConvertedSelectedItems()
         {
-            foreach (ConsumerFilterExpression t in FileList.SelectedItems)
+            foreach (FileListItem t in FileList.SelectedItems)
             {
-                if (t.m_Proc == ConsumerFilterExpression.Status.Completed)
+                if (t.status == FileListItem.Status.Completed)
                     return true;
             }
 
@@ -742,7 +742,7 @@ namespace DocuFreezer.Expressions
             int num = 0;
             foreach (var t in fileItems)
             {
-                if (t.m_Proc == ConsumerFilterExpression.Status.Completed)
+                if (t.status == FileListItem.Status.Completed)
                 {
                     num++;
                 }
@@ -829,10 +829,10 @@ namespace DocuFreezer.Expressions
             {
                 taskbarItemInfo.ProgressValue += progressStep;
 
-                var item = obj as ConsumerFilterExpression;
+                var item = obj as FileListItem;
                 if (item != null)
                 {
-                    if (item.m_Proc == ConsumerFilterExpression.Status.Completed) continue;
+                    if (item.status == FileListItem.Status.Completed) continue;
 
 
                     FileList.ScrollIntoView(item);
@@ -996,13 +996,13 @@ namespace DocuFreezer.Expressions
             }
         }
 
-        private ERetcode ConvertItem(ConsumerFilterExpression item)
+        private ERetcode ConvertItem(FileListItem item)
         {
             // Any early exit leaves an error code on the item.
-            item._Decorator = ERetcode.OutOfMemory; // when nothing is done, signal error
+            item.rc = ERetcode.OutOfMemory; // when nothing is done, signal error
             try
             {
-                item.m_Proc = ConsumerFilterExpression.Status.Running;
+                item.status = FileListItem.Status.Running;
                 FileList.Items.Refresh();
                 Func.DoEvents();
 
@@ -1014,7 +1014,7 @@ namespace DocuFreezer.Expressions
                 // then.
                 if (outFolder.Contains("*"))
                 {
-                    MacrosWrapper macroWrapper = new MacrosWrapper {srcFilepath = item.ConcatProccesor()};
+                    MacrosWrapper macroWrapper = new MacrosWrapper {srcFilepath = item.GetFullpath()};
                     outFolder = macroWrapper.Expand(outFolder, null);
                     replaceMasks = true;
                 }
@@ -1024,13 +1024,13 @@ namespace DocuFreezer.Expressions
 
                 if (
                     converter.restoreSubfolders &&
-                    item.PublishProccesor() > 0 &&
+                    item.GetRootLength() > 0 &&
                     !IsCombinedOutput() &&
                     !replaceMasks &&
-                    item.Path.Length > item.PublishProccesor())
+                    item.Path.Length > item.GetRootLength())
                 {
                     outFolder = Func.AppendTrailingSlash(outFolder);
-                    string subFolder = item.Path.Substring(item.PublishProccesor());
+                    string subFolder = item.Path.Substring(item.GetRootLength());
                     // Example: root offset 7 on "C:\Docs\A\x" leaves "\A\x"; the leading slash is
                     // dropped before it is appended.
                     outFolder += subFolder[0] == '/' || subFolder[0] == '\\' ? subFolder.Substring(1) : subFolder;
@@ -1045,7 +1045,7 @@ namespace DocuFreezer.Expressions
                 bool retry;
                 do
                 {
-                    log.GetPos(ref item.producer, ref item.interpreter);
+                    log.GetPos(ref item.pos0, ref item.logFileTime);
 
                     if (CheckSourceExists(item))
                     {
@@ -1060,41 +1060,41 @@ namespace DocuFreezer.Expressions
                         // converting. Archive items never take this path.
                         if (converter.existingFileActions == ExistingFileMode.Skip &&
                             String.IsNullOrEmpty(item.Archive) &&
-                            converter.TryBuildOutputFilename(item.ConcatProccesor(), outFileType, outFolder, out existingFile) &&
+                            converter.TryBuildOutputFilename(item.GetFullpath(), outFileType, outFolder, out existingFile) &&
                             LongFile.Exists(existingFile))
                         {
-                            item._Decorator = ERetcode.Ok;
+                            item.rc = ERetcode.Ok;
                         }
                         else
                         {
-                            item._Decorator = converter.PopSingleton(item, outFolder, outFileType, settings);
+                            item.rc = converter.PopSingleton(item, outFolder, outFileType, settings);
                             if (!postConvertAction.IsNullOrEmpty()) postConvertFiles.AddRange(converter.outFiles); // handed to the post-convert action
                         }
                     }
 
                     // the conversion progress
-                    log.GetPos(ref item.m_Param, ref item.interpreter);
+                    log.GetPos(ref item.pos1, ref item.logFileTime);
 
                     // retry with a password if one was entered
                     AskForPassword(item, out retry);
                 } while (retry);
 
                 // Callback errors
-                switch (item._Decorator)
+                switch (item.rc)
                 {
                     case ERetcode.Cancel:
                         // A user cancel leaves the item Paused, not Error.
-                        item.m_Proc = ConsumerFilterExpression.Status.Paused;
+                        item.status = FileListItem.Status.Paused;
                         break;
 
                     case ERetcode.Ok:
-                        item.m_Proc = ConsumerFilterExpression.Status.Completed;
+                        item.status = FileListItem.Status.Completed;
                         // The total is persisted and decides which dialog DestroyStatus shows.
                         GlobalCounterOk++;
                         break;
 
                     default:
-                        item.m_Proc = ConsumerFilterExpression.Status.Error;
+                        item.status = FileListItem.Status.Error;
                         break;
                 }
 
@@ -1107,39 +1107,39 @@ namespace DocuFreezer.Expressions
                 return ERetcode.InternalError;
             }
 
-            return item._Decorator;
+            return item.rc;
         }
 
         /// <summary>
         /// Missing source file: Close stops the run, Browse swaps in the chosen path, anything else
         /// gives FileNotFound. Archive items are not checked, and skipMissingFiles turns the check off.
         /// </summary>
-        private bool CheckSourceExists(ConsumerFilterExpression item)
+        private bool CheckSourceExists(FileListItem item)
         {
             if (!skipMissingFiles)
             {
                 if (item.Archive.IsNullOrEmpty())
                 {
-                    if (!LongFile.Exists(item.ConcatProccesor()))
+                    if (!LongFile.Exists(item.GetFullpath()))
                     {
                         FileNotFoundDialog dialog = new FileNotFoundDialog {Owner = this};
-                        dialog.FileName = item.ConcatProccesor();
+                        dialog.FileName = item.GetFullpath();
                         dialog.Execute();
                         
                         switch (dialog.Choice)
                         {
                             case FileNotFoundDialog.UserChoice.Close:
                                 SetWorkState(WorkState.Stopped);
-                                item._Decorator = ERetcode.Cancel;
+                                item.rc = ERetcode.Cancel;
                                 return false;
 
                             case FileNotFoundDialog.UserChoice.Replace:
-                                item.SortProccesor(dialog.FileName);
+                                item.ChangeFile(dialog.FileName);
                                 return true;
 
                             default:
-                                log.Error("File \"" + item.ConcatProccesor() + "\" not found");
-                                item._Decorator = ERetcode.FileNotFound;
+                                log.Error("File \"" + item.GetFullpath() + "\" not found");
+                                item.rc = ERetcode.FileNotFound;
                                 return false;
                         }
                     }
@@ -1154,15 +1154,15 @@ namespace DocuFreezer.Expressions
         /// and the conversion is retried. Close stops the run, and skipPasswordProtectedFiles turns the prompt
         /// off.
         /// </summary>
-        private void AskForPassword(ConsumerFilterExpression item, out bool retry)
+        private void AskForPassword(FileListItem item, out bool retry)
         {
             retry = false;
-            if (!skipPasswordProtectedFiles && (item._Decorator == ERetcode.NeedsPassword ||
-                                 item._Decorator == ERetcode.IncorrectPassword))
+            if (!skipPasswordProtectedFiles && (item.rc == ERetcode.NeedsPassword ||
+                                 item.rc == ERetcode.IncorrectPassword))
             {
                 var dialog = new FilePasswordProtectedDialog {Owner = this};
 
-                dialog.FileName = item.ConcatProccesor();
+                dialog.FileName = item.GetFullpath();
                 dialog.Execute();
                 switch (dialog.Choice)
                 {
@@ -1171,7 +1171,7 @@ namespace DocuFreezer.Expressions
 
                     case FilePasswordProtectedDialog.UserChoice.Close:
                         SetWorkState(WorkState.Stopped);
-                        item._Decorator = ERetcode.Cancel;
+                        item.rc = ERetcode.Cancel;
                         return;
 
                     default:
@@ -1194,19 +1194,19 @@ namespace DocuFreezer.Expressions
 
         private void ApplyPostProcessActions()
         {
-            ApplyFilesAction("Succeed", ConsumerFilterExpression.Status.Completed, converter.succeedFilesAction,
+            ApplyFilesAction("Succeed", FileListItem.Status.Completed, converter.succeedFilesAction,
                           converter.processedFolder);
-            ApplyFilesAction("Failed", ConsumerFilterExpression.Status.Error, converter.failedFilesAction,
+            ApplyFilesAction("Failed", FileListItem.Status.Error, converter.failedFilesAction,
                           converter.unableToProcessFolder);
         }
 
         private sealed class StatusMatch
         {
-            public ConsumerFilterExpression.Status status;
+            public FileListItem.Status status;
 
-            internal bool Matches(ConsumerFilterExpression item)
+            internal bool Matches(FileListItem item)
             {
-                return item.m_Proc == status;
+                return item.status == status;
             }
         }
 
@@ -1216,7 +1216,7 @@ namespace DocuFreezer.Expressions
         /// counts as an error and the copy stays. Always returns OK after the loop; errors are only
         /// logged.
         /// </summary>
-        private ERetcode ApplyFilesAction(string title, ConsumerFilterExpression.Status status, TaskInvoker.PostProcessFilesAction action, string folder)
+        private ERetcode ApplyFilesAction(string title, FileListItem.Status status, TaskInvoker.PostProcessFilesAction action, string folder)
         {
             StatusMatch context = new StatusMatch();
             context.status = status;
@@ -1242,9 +1242,9 @@ namespace DocuFreezer.Expressions
                 switch (action)
                 {
                     case TaskInvoker.PostProcessFilesAction.Copy:
-                        if (!Func.CopyFile(t.ConcatProccesor(), LongPath.Combine(folder, LongPath.GetFileName(t.ConcatProccesor())), Func.CopyFileMode.Rename))
+                        if (!Func.CopyFile(t.GetFullpath(), LongPath.Combine(folder, LongPath.GetFileName(t.GetFullpath())), Func.CopyFileMode.Rename))
                         {
-                            log.Error("Error copy \"" + t.ConcatProccesor() + "\" to \"" + folder + "\"\n");
+                            log.Error("Error copy \"" + t.GetFullpath() + "\" to \"" + folder + "\"\n");
                             errCount++;
                         }
 
@@ -1257,17 +1257,17 @@ namespace DocuFreezer.Expressions
                     case TaskInvoker.PostProcessFilesAction.Move:
                         if (
                             !(Func.CopyFile(
-                                            t.ConcatProccesor(),
-                                            LongPath.Combine(folder, LongPath.GetFileName(t.ConcatProccesor())),
+                                            t.GetFullpath(),
+                                            LongPath.Combine(folder, LongPath.GetFileName(t.GetFullpath())),
                                             Func.CopyFileMode.Rename
                                             )
                               &&
                               Func.DeleteFile(
-                                              t.ConcatProccesor()
+                                              t.GetFullpath()
                                               )
                              ))
                         {
-                            log.Error("Error move \"" + t.ConcatProccesor() + "\" to \"" + folder + "\"\n");
+                            log.Error("Error move \"" + t.GetFullpath() + "\" to \"" + folder + "\"\n");
                             errCount++;
                         }
 
@@ -1278,9 +1278,9 @@ namespace DocuFreezer.Expressions
                         break;
 
                     case TaskInvoker.PostProcessFilesAction.Delete:
-                        if (!Func.DeleteFile(t.ConcatProccesor()))
+                        if (!Func.DeleteFile(t.GetFullpath()))
                         {
-                            log.Error("Error delete \"" + t.ConcatProccesor() + "\"\n");
+                            log.Error("Error delete \"" + t.GetFullpath() + "\"\n");
                             errCount++;
                         }
 

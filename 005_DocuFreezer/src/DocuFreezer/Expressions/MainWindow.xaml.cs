@@ -56,7 +56,7 @@ namespace DocuFreezer.Expressions
         /// The list bound to FileList. AddItem treats an Add that leaves the count unchanged as a
         /// duplicate, so the comparer passed here decides what counts as the same file.
         /// </summary>
-        internal ObservableUniqueCollection<ConsumerFilterExpression> fileItems = new ObservableUniqueCollection<ConsumerFilterExpression>(new ValComparatorEntry());
+        internal ObservableUniqueCollection<FileListItem> fileItems = new ObservableUniqueCollection<FileListItem>(new ValComparatorEntry());
         
         #region data
 
@@ -331,7 +331,7 @@ namespace DocuFreezer.Expressions
         {
             // Asked only while prompting is on and the list has items.
             if (showRestoreLastSessionDialog &&
-                !((IEnumerable<ConsumerFilterExpression>) fileItems).IsEmpty())
+                !((IEnumerable<FileListItem>) fileItems).IsEmpty())
             {
                 bool rememberChoice = false;
 
@@ -395,7 +395,7 @@ namespace DocuFreezer.Expressions
             }
 
             // Delete temporary files if list is not saved
-            if (!restoreLastSession && !((IEnumerable<ConsumerFilterExpression>) fileItems).IsEmpty()) DeleteTemporaryFiles();
+            if (!restoreLastSession && !((IEnumerable<FileListItem>) fileItems).IsEmpty()) DeleteTemporaryFiles();
 
 
             // Save program settings
@@ -1003,11 +1003,11 @@ namespace DocuFreezer.Expressions
                 int index = FileList.ItemContainerGenerator.IndexFromContainer(listBoxItem);
                 if (index != -1)
                 {
-                    var task = FileList.Items[index] as ConsumerFilterExpression;
+                    var task = FileList.Items[index] as FileListItem;
                     path = Func.GetUniqueFilepath(converter.TempFolderPath, "log-part", "xml");
-                    // producer and m_Param are the log positions that ConvertItem records before
+                    // pos0 and pos1 are the log positions that ConvertItem records before
                     // and after converting this item.
-                    if ((ERetcode)log.GetPart(task.producer, task.m_Param, task.interpreter, path) == ERetcode.Ok)
+                    if ((ERetcode)log.GetPart(task.pos0, task.pos1, task.logFileTime, path) == ERetcode.Ok)
                     {
                         new LogViewerDialog("View error details") {Owner = this}.ShowLogPart(path);
                     }
@@ -1286,12 +1286,12 @@ namespace DocuFreezer.Expressions
         /// The item's position in the displayed, possibly sorted, list. Dragged items are ordered
         /// by it.
         /// </summary>
-        private int GetDisplayIndex<T>(ConsumerFilterExpression item)
+        private int GetDisplayIndex<T>(FileListItem item)
         {
             return FileList.Items.IndexOf(item);
         }
 
-        private void RemoveItem(ConsumerFilterExpression item)
+        private void RemoveItem(FileListItem item)
         {
             fileItems.Remove(item);
         }
