@@ -1101,7 +1101,7 @@ namespace DocuFreezer.Expressions
         {
             if (sortedColumnHeader == null) return;
 
-            ObservableUniqueCollection<FileListItem> newDnDList = new ObservableUniqueCollection<FileListItem>(new ValComparatorEntry())
+            ObservableUniqueCollection<FileListItem> newDnDList = new ObservableUniqueCollection<FileListItem>(new FileListItemComparer())
                 {UniqueContent = fileItems.UniqueContent};
 
             foreach (var item in FileList.Items)

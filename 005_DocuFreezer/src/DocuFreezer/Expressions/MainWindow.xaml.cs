@@ -56,7 +56,7 @@ namespace DocuFreezer.Expressions
         /// The list bound to FileList. AddItem treats an Add that leaves the count unchanged as a
         /// duplicate, so the comparer passed here decides what counts as the same file.
         /// </summary>
-        internal ObservableUniqueCollection<FileListItem> fileItems = new ObservableUniqueCollection<FileListItem>(new ValComparatorEntry());
+        internal ObservableUniqueCollection<FileListItem> fileItems = new ObservableUniqueCollection<FileListItem>(new FileListItemComparer());
         
         #region data
 
