@@ -18,7 +18,7 @@ using Xunit;
 /// The program's engine link with TaskLauncher.exe replaced (a WPF program reached by window
 /// messages, which Mono lacks): keeps every INI sent and answers with Reply and Code.
 /// </summary>
-class TestDescriptorService : DescriptorService
+class TestConverter : DocuFreezerConverter
 {
     public readonly List<IniFile> Sent = new List<IniFile>();
     public Func<IniFile, string> Reply = q => "";
@@ -68,7 +68,7 @@ public class DocuFreezerTests : IDisposable
             "[FailedFilesAction]\r\nAction=1\r\n[Log]\r\nVerbosity=3\r\n", Encoding.Unicode);
         var ini = new IniFile();
         Assert.True(ini.LoadFromFile(PathOf("DocuFreezer.ini")));
-        var task = new TestDescriptorService();
+        var task = new TestConverter();
         var log = new AppLogger("DocuFreezer");
         task.LoadConvertSetting(ini, "Convert");
         task.LoadAdditionalSettings(ini);
@@ -89,14 +89,14 @@ public class DocuFreezerTests : IDisposable
     public void Convert_ListItem_SendsConvertFileJob_KeepsOutputFiles()
     {
         File.WriteAllText(PathOf("report.docx"), "x");
-        var task = new TestDescriptorService
+        var task = new TestConverter
         {
             Reply = q => "[Result]\r\nFiles=2\r\nF_0=\"" + PathOf("out/report-1.pdf") + "\"\r\nF_1=\"" + PathOf("out/report-2.pdf") + "\"\r\n"
         };
         var settings = new IniFile();
         settings.SetInt("MacrosInfo", "ListItemNo", 3, 0);
 
-        Assert.Equal(RC.Ok, task.PopSingleton(PathOf("report.docx"), "", -1, 1, PathOf("out"), FileType.Pdf, settings));
+        Assert.Equal(RC.Ok, task.ConvertItem(PathOf("report.docx"), "", -1, 1, PathOf("out"), FileType.Pdf, settings));
         var job = task.Job;
         Assert.Equal("ConvertFile", job.GetString("Query", "Verb"));
         Assert.Equal(PathOf("report.docx"), job.GetString("Query", "Filepath"));
@@ -107,7 +107,7 @@ public class DocuFreezerTests : IDisposable
 
         // An entry of an archive goes with its archive and duplicate index; a failure keeps no files.
         task.Code = RC.NeedsPassword;
-        Assert.Equal(RC.NeedsPassword, task.PopSingleton("docs/a.pdf", PathOf("in.zip"), 2, 10, PathOf("out"), FileType.Tiff, new IniFile()));
+        Assert.Equal(RC.NeedsPassword, task.ConvertItem("docs/a.pdf", PathOf("in.zip"), 2, 10, PathOf("out"), FileType.Tiff, new IniFile()));
         Assert.Equal((PathOf("in.zip"), 2), (task.Job.GetString("Query", "Archive"), task.Job.GetInt("Query", "Archive", -1, 1)));
         Assert.Empty(task.outFiles);
     }

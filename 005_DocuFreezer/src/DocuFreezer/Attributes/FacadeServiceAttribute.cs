@@ -131,7 +131,7 @@ namespace DocuFreezer.Attributes
         /// May first reset the file if it predates installation, then loads only the General
         /// section into the given task.
         /// </summary>
-        public void NewProccesor(DescriptorService task)
+        public void NewProccesor(DocuFreezerConverter task)
         {
             DestroyProccesor();
             task.LoadCommunicatorSetting( this, "General", LoadFromFile( FilePath));

@@ -1067,7 +1067,7 @@ namespace DocuFreezer.Expressions
                         }
                         else
                         {
-                            item.rc = converter.PopSingleton(item, outFolder, outFileType, settings);
+                            item.rc = converter.ConvertItem(item, outFolder, outFileType, settings);
                             if (!postConvertAction.IsNullOrEmpty()) postConvertFiles.AddRange(converter.outFiles); // handed to the post-convert action
                         }
                     }

@@ -112,7 +112,7 @@ namespace DocuFreezer.Expressions
         private string customFileTypesFilter = "*.*";
 
 
-        internal DescriptorService converter = new DescriptorService
+        internal DocuFreezerConverter converter = new DocuFreezerConverter
         {
             useABC = false,
             useOCR = true

@@ -8,13 +8,13 @@ namespace DocuFreezer
 {
     /// <summary>
     /// The main window's link to the engine (MainWindow.converter): FCUtils' Converter with the forms in
-    /// which DocuFreezer calls it. One list item is converted by PopSingleton through
+    /// which DocuFreezer calls it. One list item is converted by ConvertItem through
     /// TaskInvoker.ConvertFile (verb ConvertFile, sent to TaskLauncher.exe).
     /// </summary>
-    public class DescriptorService : Converter
+    public class DocuFreezerConverter : Converter
     {
         /// <summary>
-        /// Output files of the last PopSingleton, as the engine's result lists them (Result: Files,
+        /// Output files of the last ConvertItem, as the engine's result lists them (Result: Files,
         /// F_0 ... F_n-1); empty when the conversion failed.
         /// </summary>
         public readonly List<string> outFiles = new List<string>();
@@ -23,16 +23,16 @@ namespace DocuFreezer
         /// Converts one list item to outFormat into outFolder; settings (e.g. MacrosInfo) are
         /// merged into the job last.
         /// </summary>
-        public RC PopSingleton(FileListItem item, string outFolder, FileType outFormat, IniFile settings)
+        public RC ConvertItem(FileListItem item, string outFolder, FileType outFormat, IniFile settings)
         {
-            return PopSingleton(item.GetFullpath(), item.Archive, item.GetDuplicateIndex(), item.fileSize, outFolder, outFormat, settings);
+            return ConvertItem(item.GetFullpath(), item.Archive, item.GetDuplicateIndex(), item.fileSize, outFolder, outFormat, settings);
         }
 
         /// <summary>
         /// Converts a file, or an entry of an archive or mail (archive: its container, with the
         /// duplicate index of same-named entries), and keeps the output files the engine reports.
         /// </summary>
-        public RC PopSingleton(string filepath, string archive, int duplicateIndex, long fileSize, string outFolder, FileType outFormat, IniFile settings)
+        public RC ConvertItem(string filepath, string archive, int duplicateIndex, long fileSize, string outFolder, FileType outFormat, IniFile settings)
         {
             outFiles.Clear();
             var fs = archive.IsNullOrEmpty() ? new FileSource(filepath) : new FileSource(filepath, archive, duplicateIndex);
