@@ -697,7 +697,7 @@ namespace DocuFreezer.Expressions
 
                 if (lst.IsEmpty()) return;
 
-                log.PatchProccesor("Drag-n-Drop files recieved\n");
+                log.LogUserAction("Drag-n-Drop files recieved\n");
 
                 int offs = 0;
                 try

@@ -782,7 +782,7 @@ namespace DocuFreezer.Expressions
 
             FindPostConvertAction();
 
-            log.WriteProccesor(); // Required to init XmlLogger; get details on errors
+            log.LogSettings(); // Required to init XmlLogger; get details on errors
 
 
             skipMissingFiles = false;

@@ -118,7 +118,7 @@ namespace DocuFreezer.Expressions
             useOCR = true
         };
 
-        internal ValueContainerConfig log = new ValueContainerConfig("DocuFreezer");
+        internal DocuFreezerLogger log = new DocuFreezerLogger("DocuFreezer");
         internal FacadeServiceAttribute appSettings = new FacadeServiceAttribute((Application.Current as App).poolService.CalcModel());
 
         /// <summary>
@@ -177,7 +177,7 @@ namespace DocuFreezer.Expressions
             string filepath;
             // Without a log file the path is shown and FatalExit ends the process. Nothing after
             // this line runs in that case.
-            if (!log.ComputeProccesor(out filepath))
+            if (!log.OpenLog(out filepath))
             {
                 RichMsgBox.Show(T._("Can't create log file\n\n") + filepath,
                                 T._("Alert"),
@@ -187,7 +187,7 @@ namespace DocuFreezer.Expressions
             }
 
 
-            app._ProductService = log;
+            app.log = log;
 
 
             SelectDocumentType_cbx.AddProccesor();
@@ -243,7 +243,7 @@ namespace DocuFreezer.Expressions
 
 
             // Mark application as Ready to work
-            log.PatchProccesor("Waiting for work");
+            log.LogUserAction("Waiting for work");
         }
 
         /// <summary>
@@ -407,7 +407,7 @@ namespace DocuFreezer.Expressions
 
 
             // Close log file.
-            log.SelectProccesor();
+            log.CloseLog();
         }
 
         /// <summary>
@@ -422,7 +422,7 @@ namespace DocuFreezer.Expressions
                 log.Warning("\nAbnormal exit\n");
                 log.Fatal(message);
                 converter.Cleanup();
-                log.SelectProccesor();
+                log.CloseLog();
             }
             catch
             {
@@ -587,7 +587,7 @@ namespace DocuFreezer.Expressions
                 return;
 
 
-            log.PatchProccesor("\"Add Files\" button clicked\n");
+            log.LogUserAction("\"Add Files\" button clicked\n");
 
 
             var list = new List<string>();
@@ -640,7 +640,7 @@ namespace DocuFreezer.Expressions
                                                     T._("Add folder"),
                                                     T._("All files")))
             {
-                log.PatchProccesor("\"Add Folder\" button clicked\n");
+                log.LogUserAction("\"Add Folder\" button clicked\n");
 
                 AddFolders_Folder = folder;
                 CustomFileTypesFilter = filter;
@@ -689,7 +689,7 @@ namespace DocuFreezer.Expressions
             }
 
 
-            log.PatchProccesor("\"Start\" button clicked\n");
+            log.LogUserAction("\"Start\" button clicked\n");
 
 
             // And, off we go
@@ -724,7 +724,7 @@ namespace DocuFreezer.Expressions
             bool? dres = (new SettingsDialog {Owner = this}).ShowDialog();
             if (dres ?? false)
             {
-                log.PatchProccesor("\"Settings\" button clicked. dialog OK\n");
+                log.LogUserAction("\"Settings\" button clicked. dialog OK\n");
                 HideFeaturedProduct();
             }
         }
@@ -752,7 +752,7 @@ namespace DocuFreezer.Expressions
             bool? dres = db.ShowDialog();
             if (dres ?? false)
             {
-                log.PatchProccesor("Edit INI file dialog OK\n");
+                log.LogUserAction("Edit INI file dialog OK\n");
 
                 ReloadSettings();
 
@@ -799,7 +799,7 @@ namespace DocuFreezer.Expressions
             bool? dres = dlg.ShowDialog();
             if (dres ?? false)
             {
-                log.PatchProccesor("Edit low-level settings dialog OK\n");
+                log.LogUserAction("Edit low-level settings dialog OK\n");
 
                 // The converter is restarted before the edited settings are loaded into appSettings.
                 converter.Restart();
@@ -876,7 +876,7 @@ namespace DocuFreezer.Expressions
             if (dlg.ShowDialog() == false)
                 return;
 
-            log.PatchProccesor("\"Save List\" dialog OK\n");
+            log.LogUserAction("\"Save List\" dialog OK\n");
 
 
             SaveFileList_Folder = LongPath.GetDirectoryName(dlg.FileName);
@@ -901,7 +901,7 @@ namespace DocuFreezer.Expressions
             if (dlg.ShowDialog() == false)
                 return;
 
-            log.PatchProccesor("\"Load List\" dialog OK\n");
+            log.LogUserAction("\"Load List\" dialog OK\n");
             LoadFileList_Folder = LongPath.GetDirectoryName(dlg.FileName);
 
             int loaded;

@@ -10,7 +10,7 @@ namespace DocuFreezer.Mocks {
 
         public DocuFreezer.Annotations.SystemService poolService;
 
-        internal DocuFreezer.Configurations.ValueContainerConfig _ProductService;
+        internal DocuFreezer.Configurations.DocuFreezerLogger log;
 
         private bool _contentLoaded;
         
@@ -61,19 +61,19 @@ namespace DocuFreezer.Mocks {
         [System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions]
         private void UnhandledException_Handler(object sender, UnhandledExceptionEventArgs e) {
             try {
-                if (_ProductService != null)
+                if (log != null)
                 {
-                    _ProductService.RestoreOutput(null, "e");
-                    var log = _ProductService.RedirectOutputTo(_ProductService.NewRec_Fatal("An unhandled exception occurred. DocuFreezer crashed"));
+                    log.RestoreOutput(null, "e");
+                    var logRecord = log.RedirectOutputTo(log.NewRec_Fatal("An unhandled exception occurred. DocuFreezer crashed"));
                     {
                         var ex = e.ExceptionObject as Exception;
                         if (ex != null)
                         {
-                            _ProductService.Error(ex.ToString());
+                            log.Error(ex.ToString());
                         }
                     }
-                    _ProductService.RestoreOutput(log, null);
-                    _ProductService.SelectProccesor();
+                    log.RestoreOutput(logRecord, null);
+                    log.CloseLog();
                 }
             }
             catch

@@ -13,12 +13,12 @@ namespace DocuFreezer.Configurations
     using Utils.Controls;
     using Utils.Localization;
 
-    public class ValueContainerConfig : AppLogger
+    public class DocuFreezerLogger : AppLogger
     {
-        private MainWindow m_ExceptionService;
+        private MainWindow mainWindow;
 
-        public ValueContainerConfig(string init)
-            : base(init)
+        public DocuFreezerLogger(string appName)
+            : base(appName)
         {
         }
 
@@ -26,15 +26,15 @@ namespace DocuFreezer.Configurations
         /// Returns false when the log cannot be opened, with the reason in i; requires the main
         /// window to be a MainWindow.
         /// </summary>
-        public bool ComputeProccesor(out string i)
+        public bool OpenLog(out string logPath)
         {
-            this.m_ExceptionService = Application.Current.MainWindow as MainWindow;
+            this.mainWindow = Application.Current.MainWindow as MainWindow;
             VerMajor = 4;
             VerMinor = 0;
             // Serial is shown in parentheses only when present, e.g. "commercial license (X),
             // built on ...".
-            AppComment = "commercial license" + (this.m_ExceptionService.app.poolService.Serial.IsNullOrEmpty() ? "" : " (" + this.m_ExceptionService.app.poolService.Serial + ")") + ", built on " + Func.GetBuildTimeAsString() + ", Activation=" + this.m_ExceptionService.app.poolService.LoginModel() + ", settings=" + this.m_ExceptionService.app.poolService.RegisterModel();
-            if (!OpenAppLog(out i))
+            AppComment = "commercial license" + (this.mainWindow.app.poolService.Serial.IsNullOrEmpty() ? "" : " (" + this.mainWindow.app.poolService.Serial + ")") + ", built on " + Func.GetBuildTimeAsString() + ", Activation=" + this.mainWindow.app.poolService.LoginModel() + ", settings=" + this.mainWindow.app.poolService.RegisterModel();
+            if (!OpenAppLog(out logPath))
                 return false;
 
             var buf = new StringBuilder();
@@ -53,7 +53,7 @@ namespace DocuFreezer.Configurations
                 }
             buf.Append("\nInstalled Application(s):\n");
             foreach (AppId appId in Enum.GetValues(typeof(AppId))) {
-                AppsInfo.AppItemInfo app = ((TaskInvoker)this.m_ExceptionService.converter).appInfo.GetAppInfo(appId);
+                AppsInfo.AppItemInfo app = ((TaskInvoker)this.mainWindow.converter).appInfo.GetAppInfo(appId);
                 // Apps with no info or any other status are left out of the list.
                 if (app != null)
                     if (app.status == AppStatus.CanUsed)
@@ -66,13 +66,13 @@ namespace DocuFreezer.Configurations
             return true;
         }
 
-        internal void PatchProccesor(string spec)
+        internal void LogUserAction(string text)
         {
             if ((int)VerbosityLevel > 1)
-                Info("DF." + spec);
+                Info("DF." + text);
         }
 
-        public void SelectProccesor()
+        public void CloseLog()
         {
             // Output is restored before the footer is written and the file closed; clearing
             // Filename comes last.
@@ -82,17 +82,17 @@ namespace DocuFreezer.Configurations
             this.Filename = "";
         }
 
-        internal void WriteProccesor()
+        internal void LogSettings()
         {
             if ((int)VerbosityLevel <= 1)
                 return;
             // Localization is off while settings are collected so names are logged untranslated,
             // and is turned back on afterwards.
             T.Enabled = false;
-            var list = this.m_ExceptionService.appSettings.RunProccesor(this.m_ExceptionService.appSettings);
+            var list = this.mainWindow.appSettings.RunProccesor(this.mainWindow.appSettings);
             // Keeps only the output-format settings of the currently selected outFileType.
-            _ = list.RemoveAll(IncludeProccesor);
-            foreach (var kvItem in SettingsDialog.ResetSingleton(this.m_ExceptionService.appSettings))
+            _ = list.RemoveAll(IsOtherOutputFormat);
+            foreach (var kvItem in SettingsDialog.ResetSingleton(this.mainWindow.appSettings))
                 if (!kvItem.IsDefault)
                     list.Add(kvItem);
 
@@ -104,9 +104,9 @@ namespace DocuFreezer.Configurations
         /// Matches output-format items whose SubGroup1 differs from the upper-cased current outFileType
         /// name.
         /// </summary>
-        private bool IncludeProccesor(ItemBase reference)
+        private bool IsOtherOutputFormat(ItemBase item)
         {
-            return reference.GroupName == "Output formats" && reference.SubGroup1 != this.m_ExceptionService.outFileType.ToString().ToUpperInvariant();
+            return item.GroupName == "Output formats" && item.SubGroup1 != this.mainWindow.outFileType.ToString().ToUpperInvariant();
         }
     }
 }
