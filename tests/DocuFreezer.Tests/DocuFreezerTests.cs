@@ -61,7 +61,7 @@ public class DocuFreezerTests : IDisposable
     [Fact]
     public void Settings_DocuFreezerIni_ReachConverterPostActionsAndLog()
     {
-        // The sections that FacadeServiceAttribute hands to the converter and the log.
+        // The sections that DocuFreezerSettings hands to the converter and the log.
         File.WriteAllText(PathOf("DocuFreezer.ini"),
             "[Convert]\r\nRecurseSubfolders=1\r\nSubfolderExcludeMasks=\"*\\Temp\"\r\n" +
             "[PassedFilesAction]\r\nAction=2\r\nFolder=\"" + PathOf("done") + "\"\r\n" +

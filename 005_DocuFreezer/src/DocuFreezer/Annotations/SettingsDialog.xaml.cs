@@ -109,11 +109,11 @@ namespace DocuFreezer.Annotations
         {
             try
             {
-                valueService.appSettings.MoveProccesor();
+                valueService.appSettings.CollectFromMainWindow();
                 // m_CollectionService is the working set every tab edits; _InfoService holds the
                 // defaults that Reset to default loads from.
                 m_CollectionService = valueService.appSettings.CloneFiltered();
-                _InfoService = valueService.appSettings.PopProccesor(valueService);
+                _InfoService = valueService.appSettings.CreateDefaults(valueService);
                 CustomizeSingleton();
                 // The tab handler is attached only after the first load, so the remembered tab
                 // index set in the constructor does not save a tab that was never loaded.
@@ -593,7 +593,7 @@ namespace DocuFreezer.Annotations
 
         private PropertyItemList RemoveSingleton(in IniFile from)
         {
-            return valueService.appSettings.RunProccesor(from);
+            return valueService.appSettings.BuildPropertyItems(from);
         }
 
         private void CustomizeSingleton()

@@ -89,7 +89,7 @@ namespace DocuFreezer.Configurations
             // Localization is off while settings are collected so names are logged untranslated,
             // and is turned back on afterwards.
             T.Enabled = false;
-            var list = this.mainWindow.appSettings.RunProccesor(this.mainWindow.appSettings);
+            var list = this.mainWindow.appSettings.BuildPropertyItems(this.mainWindow.appSettings);
             // Keeps only the output-format settings of the currently selected outFileType.
             _ = list.RemoveAll(IsOtherOutputFormat);
             foreach (var kvItem in SettingsDialog.ResetSingleton(this.mainWindow.appSettings))

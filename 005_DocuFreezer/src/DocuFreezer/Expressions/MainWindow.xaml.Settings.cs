@@ -31,7 +31,7 @@ namespace DocuFreezer.Expressions
         internal void ReloadSettings()
         {
             // Destroy currect to force read new binary list
-            appSettings.DestroyProccesor();
+            appSettings.ResetIfOutdated();
 
             // Read new
             appSettings.Load();

@@ -119,7 +119,7 @@ namespace DocuFreezer.Expressions
         };
 
         internal DocuFreezerLogger log = new DocuFreezerLogger("DocuFreezer");
-        internal FacadeServiceAttribute appSettings = new FacadeServiceAttribute((Application.Current as App).poolService.CalcModel());
+        internal DocuFreezerSettings appSettings = new DocuFreezerSettings((Application.Current as App).poolService.CalcModel());
 
         /// <summary>
         /// Layout code from GetLayoutCode: -1 unknown, 0 normal, 1 compact. It starts at -1, so the
@@ -153,7 +153,7 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private void Window_Loaded(object sender, RoutedEventArgs e)
         {
-            appSettings.NewProccesor(converter);
+            appSettings.LoadGeneralSettings(converter);
 
             // Initialize logger
             converter.Setup("DocuFreezer", log, false);
@@ -764,22 +764,22 @@ namespace DocuFreezer.Expressions
 
         /// <summary>
         /// Low-level settings editor. It receives one parameter set built from the current settings
-        /// and one from the copy taken before MoveProccesor.
+        /// and one from the copy taken before CollectFromMainWindow.
         /// </summary>
         private void EditLowLevelSettings_Executed(object sender, ExecutedRoutedEventArgs e)
         {
-            var defaults = appSettings.PopProccesor(null);
+            var defaults = appSettings.CreateDefaults(null);
 
-            appSettings.MoveProccesor();
+            appSettings.CollectFromMainWindow();
 
 
             //
             // Load settings
             //
 
-            var currentItems = appSettings.RunProccesor(appSettings);
+            var currentItems = appSettings.BuildPropertyItems(appSettings);
 
-            var defaultItems = appSettings.RunProccesor(defaults);
+            var defaultItems = appSettings.BuildPropertyItems(defaults);
 
             //
             // Show the dialog
