@@ -217,20 +217,20 @@ public class DocuFreezerTests : IDisposable
         }) { IsBackground = true }.Start();
         try
         {
-            Assert.True(RefExceptionMock.CheckForNewVersion(url, "DocuFreezer 4.0", 4m, out string version, out string page, out string error));
+            Assert.True(InstallationHelper.CheckForNewVersion(url, "DocuFreezer 4.0", 4m, out string version, out string page, out string error));
             Assert.Equal(("4.1", "http://127.0.0.1/get", (string)null), (version, page, error));
             versionFile = "4.0 http://127.0.0.1/get";
-            Assert.False(RefExceptionMock.CheckForNewVersion(url, null, 4m, out version, out _, out error));
+            Assert.False(InstallationHelper.CheckForNewVersion(url, null, 4m, out version, out _, out error));
             Assert.Equal(("4.0", (string)null), (version, error));
             versionFile = "no version here";
-            Assert.Null(RefExceptionMock.CheckForNewVersion(url, null, 4m, out _, out _, out error));
+            Assert.Null(InstallationHelper.CheckForNewVersion(url, null, 4m, out _, out _, out error));
             Assert.Null(error);
         }
         finally
         {
             listener.Close();
         }
-        Assert.Null(RefExceptionMock.CheckForNewVersion(url, null, 4m, out _, out _, out string failed));
+        Assert.Null(InstallationHelper.CheckForNewVersion(url, null, 4m, out _, out _, out string failed));
         Assert.NotNull(failed);
     }
 

@@ -78,7 +78,7 @@ namespace DocuFreezer.Attributes
             mainWindow.restoreLastSession = GetBool( "Interface", "RestoreLastSession", false, 0);
             mainWindow.showRestoreLastSessionDialog= GetBool( "Interface", "ShowRestoreLastSessionDialog", true, 0);
             mainWindow.fileItems.UniqueContent = GetBool( "Interface", "IsUniqueContent", true, 0);
-            app.readerService = GetString( "Interface", "Language", "en", 0);
+            app.language = GetString( "Interface", "Language", "en", 0);
             mainWindow.downloadsFolder = GetString( "Interface", "DownloadsFolder", @"%USERPROFILE%\Downloads\%APPNAME%", 0);
             mainWindow.checkForUpdates = GetBool( "Interface", "CheckForUpdates", true, 0);
             mainWindow.overwriteCombinedFileDialogResult = (Shared.OverwriteCombinedFileDialog.SPFILEMODE) GetInt( "Interface", "OverwriteCombinedFileDialogResult", (int) Shared.OverwriteCombinedFileDialog.SPFILEMODE.Ask, 0);
@@ -110,12 +110,12 @@ namespace DocuFreezer.Attributes
         {
             CollectFromMainWindow();
             string content = this.ToString();
-            // Where the new object is stored is decided by poolService.
-            DocuFreezerSettings defaults = new DocuFreezerSettings( (Application.Current as App).poolService.CalcModel()){ mainWindow = window };
+            // Where the new object is stored is decided by installation.
+            DocuFreezerSettings defaults = new DocuFreezerSettings( (Application.Current as App).installation.SettingsForAllUsers()){ mainWindow = window };
 
             // save some values in new ini
-            defaults.CopyKeyToSection( app.poolService.loadedIni, "Install", "Interface", "CheckForUpdates");
-            defaults.CopyKeyToSection( app.poolService.loadedIni, "Install", "Interface", "Language");
+            defaults.CopyKeyToSection( app.installation.loadedIni, "Install", "Interface", "CheckForUpdates");
+            defaults.CopyKeyToSection( app.installation.loadedIni, "Install", "Interface", "Language");
 
             // Applies defaults to the target window before CollectFromMainWindow writes them back.
             defaults.ApplyToMainWindow( false);
@@ -163,7 +163,7 @@ namespace DocuFreezer.Attributes
             SetBool( "Interface", "ShowRestoreLastSessionDialog", mainWindow.showRestoreLastSessionDialog, 0);
             SetBool( "Interface", "IsUniqueContent", mainWindow.fileItems.UniqueContent, 0);
             SetStringList( "Interface", "SkipFilesMask", mainWindow.skipFilesMask);
-            SetString("Interface", "Language", app.readerService, 0);
+            SetString("Interface", "Language", app.language, 0);
             SetString( "Interface", "DownloadsFolder", mainWindow.downloadsFolder, 0);
             SetBool( "Interface", "CheckForUpdates", mainWindow.checkForUpdates, 0);
             SetInt( "Interface", "OverwriteCombinedFileDialogResult", (int) mainWindow.overwriteCombinedFileDialogResult, 0);
@@ -194,8 +194,8 @@ namespace DocuFreezer.Attributes
                 CollectFromMainWindow();
 
                 // save some values in new ini
-                CopyKeyToSection( app.poolService.loadedIni, "Install", "Interface", "CheckForUpdates");
-                CopyKeyToSection( app.poolService.loadedIni, "Install", "Interface", "Language");
+                CopyKeyToSection( app.installation.loadedIni, "Install", "Interface", "CheckForUpdates");
+                CopyKeyToSection( app.installation.loadedIni, "Install", "Interface", "Language");
 
                 SaveToFile( FilePath);
             }
@@ -255,7 +255,7 @@ namespace DocuFreezer.Attributes
 
             items.AddBool(category, "Interface", "ShowConvertedInfoDialog", T._("Show dialog on job completion"), from.GetBool("Interface", "ShowConvertedInfoDialog", true, 0), true);
  
-            string installLanguage = mainWindow.app.poolService.loadedIni.GetString( "Install", "Language", "en", 0);
+            string installLanguage = mainWindow.app.installation.loadedIni.GetString( "Install", "Language", "en", 0);
             items.AddCustomDialogPicker( category, "Interface", "Language", T._("Interface language"), new LanguageSelector( ref from, installLanguage));
 
             // Reads the current value from this object, not from the given INI, unlike the items
@@ -298,7 +298,7 @@ namespace DocuFreezer.Attributes
             try
             {
                 // delete ini file if it is older than the program installation
-                DateTime installTime = DateTime.FromBinary(app.poolService.loadedIni.GetLong("Install", "InstallTime", 0, 0));
+                DateTime installTime = DateTime.FromBinary(app.installation.loadedIni.GetLong("Install", "InstallTime", 0, 0));
                 DateTime modTime;
                 if( LongFile.TryGetLastWriteTime( FilePath, out modTime) && modTime < installTime)
                 {

@@ -33,7 +33,7 @@ namespace DocuFreezer.Configurations
             VerMinor = 0;
             // Serial is shown in parentheses only when present, e.g. "commercial license (X),
             // built on ...".
-            AppComment = "commercial license" + (this.mainWindow.app.poolService.Serial.IsNullOrEmpty() ? "" : " (" + this.mainWindow.app.poolService.Serial + ")") + ", built on " + Func.GetBuildTimeAsString() + ", Activation=" + this.mainWindow.app.poolService.LoginModel() + ", settings=" + this.mainWindow.app.poolService.RegisterModel();
+            AppComment = "commercial license" + (this.mainWindow.app.installation.Serial.IsNullOrEmpty() ? "" : " (" + this.mainWindow.app.installation.Serial + ")") + ", built on " + Func.GetBuildTimeAsString() + ", Activation=" + this.mainWindow.app.installation.LoginModel() + ", settings=" + this.mainWindow.app.installation.GetSettingsScope();
             if (!OpenAppLog(out logPath))
                 return false;
 

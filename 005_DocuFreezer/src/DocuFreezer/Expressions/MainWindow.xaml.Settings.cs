@@ -37,7 +37,7 @@ namespace DocuFreezer.Expressions
             appSettings.Load();
 
             // Set session language
-            WPFLocalization.SetLanguage(app.readerService, "Localization");
+            WPFLocalization.SetLanguage(app.language, "Localization");
                 
             // Lazy initialization: reseed converter settings in work thread, only when / if Start button is pressed
             converter.refreshExecutorSettings = true;
@@ -49,7 +49,7 @@ namespace DocuFreezer.Expressions
             appSettings.Load(iniText);
 
             // Set session language
-            WPFLocalization.SetLanguage(app.readerService, "Localization");
+            WPFLocalization.SetLanguage(app.language, "Localization");
 
             // Lazy initialization: reseed converter settings in work thread, only when / if Start button is pressed
             converter.refreshExecutorSettings = true;
@@ -65,7 +65,7 @@ namespace DocuFreezer.Expressions
 
         public string UpdateStatus()
         {
-            return app.poolService.GetUserAgent();
+            return app.installation.GetUserAgent();
         }
 
         /// <summary>
@@ -114,7 +114,7 @@ namespace DocuFreezer.Expressions
                 
 
                 string newVersion, pageUrl, error;
-                bool? newer = RefExceptionMock.CheckForNewVersion(app.GetVersionInfoLink(""), UpdateStatus(), 4m, out newVersion, out pageUrl, out error);
+                bool? newer = InstallationHelper.CheckForNewVersion(app.GetVersionInfoLink(""), UpdateStatus(), 4m, out newVersion, out pageUrl, out error);
 
                 if (error != null)
                 {

@@ -49,7 +49,7 @@ namespace DocuFreezer.Expressions
         internal InstanceExceptionWrapper activation = new InstanceExceptionWrapper("DocuFreezer",
                                                                                     4,
                                                                                     0,
-                                                                                    (Application.Current as App).poolService.PopModel());
+                                                                                    (Application.Current as App).installation.PopModel());
 
         internal App app = Application.Current as App;
         /// <summary>
@@ -119,7 +119,7 @@ namespace DocuFreezer.Expressions
         };
 
         internal DocuFreezerLogger log = new DocuFreezerLogger("DocuFreezer");
-        internal DocuFreezerSettings appSettings = new DocuFreezerSettings((Application.Current as App).poolService.CalcModel());
+        internal DocuFreezerSettings appSettings = new DocuFreezerSettings((Application.Current as App).installation.SettingsForAllUsers());
 
         /// <summary>
         /// Layout code from GetLayoutCode: -1 unknown, 0 normal, 1 compact. It starts at -1, so the

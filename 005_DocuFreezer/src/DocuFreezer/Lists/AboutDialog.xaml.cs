@@ -66,9 +66,9 @@ namespace DocuFreezer.Lists
             else
             {
                 // A null or empty serial shows as an empty line, not as null.
-                this.Serial_txt.Text = app.poolService.Serial.IsNullOrEmpty()
+                this.Serial_txt.Text = app.installation.Serial.IsNullOrEmpty()
                                            ? ""
-                                           : app.poolService.Serial;
+                                           : app.installation.Serial;
             }
 
             // With no successful conversions, row 6 (the GlobalCounterOk_txt row) is set to zero

@@ -8,7 +8,7 @@ namespace DocuFreezer.Mocks {
     
     public class App : System.Windows.Application {
 
-        public DocuFreezer.Annotations.SystemService poolService;
+        public DocuFreezer.Annotations.DocuFreezerInstallation installation;
 
         internal DocuFreezer.Configurations.DocuFreezerLogger log;
 
@@ -81,14 +81,14 @@ namespace DocuFreezer.Mocks {
             }
         }
 
-        public List<string> taskService = new List<string>();
+        public List<string> commandLineArgs = new List<string>();
 
-        internal string readerService = "en";
+        internal string language = "en";
         
         private void Application_Startup(object sender, StartupEventArgs e) {
             AppDomain.CurrentDomain.UnhandledException += UnhandledException_Handler;
 
-            poolService = new DocuFreezer.Annotations.SystemService();
+            installation = new DocuFreezer.Annotations.DocuFreezerInstallation();
             for (int index = 1; index < System.Environment.GetCommandLineArgs().Length; index++)
             {
                 string param = System.Environment.GetCommandLineArgs()[index].ToLowerInvariant();
@@ -96,11 +96,11 @@ namespace DocuFreezer.Mocks {
                     switch(param = ("-" + param.Substring(1)))
                     {
                         case "-install":
-                            poolService.FlushModel(false, true, GetVersionInfoLink("?welcome"));
+                            installation.Install(false, true, GetVersionInfoLink("?welcome"));
                             System.Diagnostics.Process.GetCurrentProcess().Kill();
                             return;
                         case "-uninstall":
-                            poolService.FindFilter(GetVersionInfoLink("?uninstall"), GetUninstallLink());
+                            installation.Uninstall(GetVersionInfoLink("?uninstall"), GetUninstallLink());
                             System.Diagnostics.Process.GetCurrentProcess().Kill();
                             return;
                         case "-savekey":
@@ -115,10 +115,10 @@ namespace DocuFreezer.Mocks {
                             }
                     }
                 }
-                taskService.Add(param);
+                commandLineArgs.Add(param);
             }
 
-            if (poolService.ListProccesor() != ERetcode.Ok)
+            if (installation.CheckInstallIntegrityOrAlert() != ERetcode.Ok)
             {
                 System.Diagnostics.Process.GetCurrentProcess().Kill();
                 return;

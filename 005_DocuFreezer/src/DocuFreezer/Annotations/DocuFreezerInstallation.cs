@@ -9,11 +9,11 @@ using Localization = Utils.Localization;
 
 namespace DocuFreezer.Annotations
 {
-    public class SystemService : RefExceptionMock
+    public class DocuFreezerInstallation : InstallationHelper
     {
-        private App _ModelService = Application.Current as App;
+        private App app = Application.Current as App;
 
-        public SystemService() : base("DocuFreezer", 4, 0, false, "df-install.ini")
+        public DocuFreezerInstallation() : base("DocuFreezer", 4, 0, false, "df-install.ini")
         {
         }
 
@@ -22,14 +22,14 @@ namespace DocuFreezer.Annotations
             // Holds the product name and version 4.0; "c" marks the console build and "f" any
             // other.
             return VisitorExceptionMock.CloneModel("DocuFreezer", 4, 0, Func.GetBuildNumberAsShortTimestamp(),
-                                                   _StubService.appType == AppType.Console ? "c" : "f",
-                (_ModelService.MainWindow as MainWindow)?.GlobalCounterOk ?? Properties.Settings.Default.GlobalCounterOk,
+                                                   product.appType == AppType.Console ? "c" : "f",
+                (app.MainWindow as MainWindow)?.GlobalCounterOk ?? Properties.Settings.Default.GlobalCounterOk,
                 Serial, null);
         }
 
-        public override ERetcode OnInstallImpl(AppLogger logger, bool firstFlag, bool secondFlag, string value, UserResourceShareMode firstShareMode, UserResourceShareMode secondShareMode, bool thirdFlag)
+        public override ERetcode OnInstallImpl(AppLogger logger, bool allUsers, bool checkForUpdates, string language, UserResourceShareMode settingsMode, UserResourceShareMode activationMode, bool silent)
         {
-            ERetcode result = base.OnInstallImpl(logger, firstFlag, secondFlag, value, firstShareMode, secondShareMode, thirdFlag);
+            ERetcode result = base.OnInstallImpl(logger, allUsers, checkForUpdates, language, settingsMode, activationMode, silent);
 
             // Keeps the success counter across the settings reset that installation does.
             int num = Properties.Settings.Default.GlobalCounterOk;
@@ -42,10 +42,10 @@ namespace DocuFreezer.Annotations
             return result;
         }
 
-        public ERetcode ListProccesor()
+        public ERetcode CheckInstallIntegrityOrAlert()
         {
             string message;
-            ERetcode result = ConcatModel(out message);
+            ERetcode result = CheckInstallIntegrity(out message);
 
             // Only a failure shows the alert; the code is returned in both cases.
             if (result != ERetcode.Ok)

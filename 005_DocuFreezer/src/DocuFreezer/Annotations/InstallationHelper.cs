@@ -20,12 +20,12 @@ namespace DocuFreezer
     }
 
     /// <summary>
-    /// The program's installation (the base of SystemService, App.poolService): the
+    /// The program's installation (the base of DocuFreezerInstallation, App.installation): the
     /// install INI (e.g. df-install.ini beside the program) that -install writes and every start
     /// checks, the installation's scope (settings and activation for all users or the current
     /// one), the serial, and the user agent of the program's web requests.
     /// </summary>
-    public class RefExceptionMock
+    public class InstallationHelper
     {
         /// <summary>Product, version and kind of the running program.</summary>
         public sealed class ProductInfo
@@ -35,7 +35,7 @@ namespace DocuFreezer
             public AppType appType;
         }
 
-        protected readonly ProductInfo _StubService;
+        protected readonly ProductInfo product;
 
         /// <summary>The install INI as read at start ("Install": InstallTime, AllUsers, Language, CheckForUpdates).</summary>
         public IniFile loadedIni = new IniFile();
@@ -43,9 +43,9 @@ namespace DocuFreezer
         /// <summary>Path of the install INI.</summary>
         public string InstallIniPath { get; protected set; }
 
-        public RefExceptionMock(string productName, int verMajor, int verMinor, bool console, string installIniName)
+        public InstallationHelper(string productName, int verMajor, int verMinor, bool console, string installIniName)
         {
-            _StubService = new ProductInfo { name = productName, verMajor = verMajor, verMinor = verMinor, appType = console ? AppType.Console : AppType.Gui };
+            product = new ProductInfo { name = productName, verMajor = verMajor, verMinor = verMinor, appType = console ? AppType.Console : AppType.Gui };
             InstallIniPath = LongPath.Combine(LongPath.GetDirectoryName(Assembly.GetEntryAssembly()?.Location ?? Assembly.GetExecutingAssembly().Location), installIniName);
             loadedIni.LoadFromFile(InstallIniPath);
         }
@@ -53,11 +53,11 @@ namespace DocuFreezer
         /// <summary>The installed serial (empty when none).</summary>
         public string Serial
         {
-            get { return new Activation(_StubService.name, _StubService.verMajor, _StubService.verMinor).GetSerial(); }
+            get { return new Activation(product.name, product.verMajor, product.verMinor).GetSerial(); }
         }
 
         /// <summary>The settings are kept for all users (common application data).</summary>
-        public bool CalcModel()
+        public bool SettingsForAllUsers()
         {
             return loadedIni.GetBool("Install", "AllUsers", false, 0);
         }
@@ -71,33 +71,33 @@ namespace DocuFreezer
         /// <summary>The activation state, for the log header.</summary>
         public string LoginModel()
         {
-            return new Activation(_StubService.name, _StubService.verMajor, _StubService.verMinor).Check().ToString();
+            return new Activation(product.name, product.verMajor, product.verMinor).Check().ToString();
         }
 
         /// <summary>Where the settings are kept, for the log header.</summary>
-        public string RegisterModel()
+        public string GetSettingsScope()
         {
-            return CalcModel() ? "all users" : "current user";
+            return SettingsForAllUsers() ? "all users" : "current user";
         }
 
         /// <summary>
         /// Integrity check of the installation: the install INI must have been written by -install.
         /// Any other result than Ok ends the start, with message telling why.
         /// </summary>
-        public RC ConcatModel(out string message)
+        public RC CheckInstallIntegrity(out string message)
         {
             message = "";
             if (loadedIni.HasValue("Install", "InstallTime"))
                 return RC.Ok;
-            message = string.Format("{0} is not installed properly: \"{1}\" is missing or unreadable.\nPlease reinstall {0}.", _StubService.name, InstallIniPath);
+            message = string.Format("{0} is not installed properly: \"{1}\" is missing or unreadable.\nPlease reinstall {0}.", product.name, InstallIniPath);
             return RC.InstallationError;
         }
 
         /// <summary>User agent of the program's web requests (update check, activation).</summary>
         internal virtual string GetUserAgent()
         {
-            return VisitorExceptionMock.CloneModel(_StubService.name, _StubService.verMajor, _StubService.verMinor, Func.GetBuildNumberAsShortTimestamp(),
-                                                   _StubService.appType == AppType.Console ? "c" : "f", 0, Serial, null);
+            return VisitorExceptionMock.CloneModel(product.name, product.verMajor, product.verMinor, Func.GetBuildNumberAsShortTimestamp(),
+                                                   product.appType == AppType.Console ? "c" : "f", 0, Serial, null);
         }
 
         /// <summary>
@@ -127,7 +127,7 @@ namespace DocuFreezer
         /// then opens the welcome page. The scope and update check come in the order of
         /// OnInstallImpl's flags.
         /// </summary>
-        public RC FlushModel(bool allUsers, bool checkForUpdates, string welcomeUrl)
+        public RC Install(bool allUsers, bool checkForUpdates, string welcomeUrl)
         {
             var mode = allUsers ? UserResourceShareMode.AllUsers : UserResourceShareMode.CurrentUser;
             RC rc = OnInstallImpl(null, allUsers, checkForUpdates, System.Globalization.CultureInfo.CurrentUICulture.TwoLetterISOLanguageName, mode, mode, false);
@@ -140,7 +140,7 @@ namespace DocuFreezer
         /// -uninstall: removes the install INI and opens the uninstall page (uninstallUrl; the
         /// version-info address is the fallback).
         /// </summary>
-        public RC FindFilter(string versionInfoUrl, string uninstallUrl)
+        public RC Uninstall(string versionInfoUrl, string uninstallUrl)
         {
             if (LongFile.Exists(InstallIniPath) && !Func.DeleteFile(InstallIniPath))
                 return RC.FileAccessDenied;
