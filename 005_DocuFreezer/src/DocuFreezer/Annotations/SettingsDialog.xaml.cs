@@ -78,13 +78,13 @@ namespace DocuFreezer.Annotations
 
             #region Initializing comboboxes
 
-            DocXSelectedDocumentType_cbx.AddProccesor();
-            JpgSelectedDocumentType_cbx.AddProccesor();
-            PdfSelectedDocumentType_cbx.AddProccesor();
-            PngSelectedDocumentType_cbx.AddProccesor();
-            TifSelectedDocumentType_cbx.AddProccesor();
-            TextSelectedDocumentType_cbx.AddProccesor();
-            XpsSelectedDocumentType_cbx.AddProccesor();
+            DocXSelectedDocumentType_cbx.Setup();
+            JpgSelectedDocumentType_cbx.Setup();
+            PdfSelectedDocumentType_cbx.Setup();
+            PngSelectedDocumentType_cbx.Setup();
+            TifSelectedDocumentType_cbx.Setup();
+            TextSelectedDocumentType_cbx.Setup();
+            XpsSelectedDocumentType_cbx.Setup();
 
             #endregion
 

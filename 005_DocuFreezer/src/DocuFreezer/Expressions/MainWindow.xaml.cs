@@ -190,7 +190,7 @@ namespace DocuFreezer.Expressions
             app.log = log;
 
 
-            SelectDocumentType_cbx.AddProccesor();
+            SelectDocumentType_cbx.Setup();
 
             // Extra system-menu entries. IDs 1024 to 1027 must match the cases in WndProc.
             // 0x0800 adds a separator line.
