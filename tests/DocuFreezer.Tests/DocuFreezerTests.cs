@@ -143,7 +143,7 @@ public class DocuFreezerTests : IDisposable
     public void AddShortcut_ReadsTheFileItPointsTo()
     {
         File.WriteAllBytes(PathOf("report.lnk"), LocalPathShortcut(@"C:\Docs\report.pdf"));
-        Assert.Equal(RC.Ok, BroadcasterService.ListModel(PathOf("report.lnk"), out string target));
+        Assert.Equal(RC.Ok, ShortcutReader.GetTarget(PathOf("report.lnk"), out string target));
         Assert.Equal(@"C:\Docs\report.pdf", target);
 
         // A shortcut with only a relative path is taken from the shortcut's folder.
@@ -154,12 +154,12 @@ public class DocuFreezerTests : IDisposable
         byte[] relLink = header.Concat(BitConverter.GetBytes((ushort)rel.Length)).Concat(Encoding.Unicode.GetBytes(rel)).ToArray();
         Directory.CreateDirectory(PathOf("links"));
         File.WriteAllBytes(PathOf("links/a.lnk"), relLink);
-        Assert.Equal(RC.Ok, BroadcasterService.ListModel(PathOf("links/a.lnk"), out target));
+        Assert.Equal(RC.Ok, ShortcutReader.GetTarget(PathOf("links/a.lnk"), out target));
         Assert.Equal(Path.Combine(dir, "in", "a.doc"), target);
 
         File.WriteAllText(PathOf("fake.lnk"), "not a shortcut");
-        Assert.Equal(RC.BadData, BroadcasterService.ListModel(PathOf("fake.lnk"), out _));
-        Assert.Equal(RC.FileNotFound, BroadcasterService.ListModel(PathOf("missing.lnk"), out _));
+        Assert.Equal(RC.BadData, ShortcutReader.GetTarget(PathOf("fake.lnk"), out _));
+        Assert.Equal(RC.FileNotFound, ShortcutReader.GetTarget(PathOf("missing.lnk"), out _));
     }
 
     static int FreePort()

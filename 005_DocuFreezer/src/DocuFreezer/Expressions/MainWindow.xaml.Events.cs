@@ -617,7 +617,7 @@ namespace DocuFreezer.Expressions
             {
                 try
                 {
-                    IteratorContainerList dataObject = new IteratorContainerList(e.Data);
+                    OutlookDataObject dataObject = new OutlookDataObject(e.Data);
                     string[] filegroupDescriptor = (string[]) dataObject.GetData("FileGroupDescriptorW");
                     MemoryStream[] fileContents = (MemoryStream[]) dataObject.GetData("FileContents");
 

@@ -129,7 +129,7 @@ namespace DocuFreezer.Expressions
 
                     case ".lnk":
                         string target;
-                        ERetcode lnkRes = BroadcasterService.ListModel(file, out target);
+                        ERetcode lnkRes = ShortcutReader.GetTarget(file, out target);
                         if (lnkRes != ERetcode.Ok)
                         {
                             // Report lists are capped at about 1024 entries so a huge folder

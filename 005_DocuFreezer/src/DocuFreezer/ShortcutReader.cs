@@ -10,7 +10,7 @@ namespace DocuFreezer
     /// base path and path suffix of its LinkInfo, or its network share and suffix, else its
     /// relative path (taken from the shortcut's folder).
     /// </summary>
-    internal static class BroadcasterService
+    internal static class ShortcutReader
     {
         private const int HeaderSize = 0x4C;
         private const uint HasLinkTargetIDList = 0x01, HasLinkInfo = 0x02, HasName = 0x04, HasRelativePath = 0x08, IsUnicode = 0x80;
@@ -20,7 +20,7 @@ namespace DocuFreezer
         /// Ok with the target, FileNotFound when the shortcut is missing or unreadable, BadData
         /// when it is no shortcut or holds no file system target.
         /// </summary>
-        public static RC ListModel(string lnkPath, out string target)
+        public static RC GetTarget(string lnkPath, out string target)
         {
             target = null;
             byte[] data;

@@ -12,14 +12,14 @@ namespace DocuFreezer
     /// Outlook), which come as virtual files: "FileGroupDescriptorW" gives their names and
     /// "FileContents" their contents, one stream per file, read through the drop's COM data object.
     /// </summary>
-    internal class IteratorContainerList
+    internal class OutlookDataObject
     {
         private const int FileDescriptorSize = 592;
         private const int FileNameOffset = 72;
 
         private readonly System.Windows.IDataObject data;
 
-        public IteratorContainerList(System.Windows.IDataObject data)
+        public OutlookDataObject(System.Windows.IDataObject data)
         {
             this.data = data;
         }
