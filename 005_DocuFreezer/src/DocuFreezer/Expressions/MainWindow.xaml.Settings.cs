@@ -135,7 +135,7 @@ namespace DocuFreezer.Expressions
 
                 if (newer.Value)
                 {
-                    new ObjectService {Owner = this}.PostProccesor(app.GetNewVersionLink(newVersion, pageUrl), newVersion);
+                    new NewVersionDialog {Owner = this}.ShowNewVersion(app.GetNewVersionLink(newVersion, pageUrl), newVersion);
                 }
 
                 // Save last ckeck timestamp
