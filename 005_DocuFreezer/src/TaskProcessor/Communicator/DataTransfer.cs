@@ -14,7 +14,7 @@ namespace TaskProcessor.Communicator
 {
     /// <summary>
     /// Owns one helper process at a time. It starts exeFile with this object's message window
-    /// handle, learns the helper's window from WM_TL_HELLO, sends each job as WM_COPYDATA and polls
+    /// handle, learns the helper's window from WM_NOTIFY_OWNER_IAMREADY, sends each job as WM_COPYDATA and polls
     /// until a reply, timeout or cancel. Subclasses hook in through the virtual methods at the end.
     /// </summary>
     public class DataTransfer
@@ -25,19 +25,6 @@ namespace TaskProcessor.Communicator
         /// </summary>
         private const int QUANTUM = 10;
 
-        /// <summary>
-        /// Private message ids that the helper must use with the same values; 0x0464 is WM_USER
-        /// (0x0400) plus 0x64.
-        /// </summary>
-        private const int WM_TL_HELLO = 0x0464;
-        private const int WM_TL_EXIT = 0x0465;
-        private const int WM_TL_PING = 0x0466;
-        private const int WM_TL_CLOSE = 0x0467;
-        /// <summary>
-        /// The helper must return exactly this from WM_TL_PING. Any other result, including 0 from
-        /// a dead window, counts as not responding.
-        /// </summary>
-        private const int PING_RESPONSE = 2018;
 
         private string exeFile;
         private string jobResult;
@@ -69,7 +56,7 @@ namespace TaskProcessor.Communicator
         public string ErrorDetails { get; set; } = "";
 
         /// <summary>
-        /// Only WM_TL_HELLO sets executorHWND, and only ForceCloseProcess clears it.
+        /// Only WM_NOTIFY_OWNER_IAMREADY sets executorHWND, and only ForceCloseProcess clears it.
         /// </summary>
         private volatile IntPtr masterHWND = IntPtr.Zero;
         private volatile IntPtr executorHWND = IntPtr.Zero;
@@ -151,13 +138,13 @@ namespace TaskProcessor.Communicator
             // A failed ping is repeated for about 2 seconds; a helper that still does not answer
             // is killed and rc_ConnectFailed returned.
             int time = 0;
-            if ((int) NativeMethods.SendMessage(executorHWND, WM_TL_PING, masterHWND, IntPtr.Zero) !=
-                PING_RESPONSE)
+            if ((int) NativeMethods.SendMessage(executorHWND, Common.WM_HOW_ARE_YOU, masterHWND, IntPtr.Zero) !=
+                Common.HOW_ARE_YOU_REPLY)
             {
                 log?.Warning("TLC.Plugin not responding\n");
 
                 time = 0;
-                while (!ReadyForWork || (int) NativeMethods.SendMessage(executorHWND, WM_TL_PING, masterHWND, IntPtr.Zero) != PING_RESPONSE)
+                while (!ReadyForWork || (int) NativeMethods.SendMessage(executorHWND, Common.WM_HOW_ARE_YOU, masterHWND, IntPtr.Zero) != Common.HOW_ARE_YOU_REPLY)
                 {
                     Thread.Sleep(QUANTUM);
                     OnWaitForTL();
@@ -325,9 +312,9 @@ namespace TaskProcessor.Communicator
             // With this false, WaitCallback skips the crash handling for this requested exit. It
             // is restored to true after the kill.
             unexpectedEnd = false;
-            NativeMethods.SendMessage(executorHWND, WM_TL_CLOSE, masterHWND, IntPtr.Zero);
+            NativeMethods.SendMessage(executorHWND, Common.WM_RELEASE_ALL, masterHWND, IntPtr.Zero);
 
-            // Only a WM_TL_EXIT from the helper clears attached here. Without one, the loop ends
+            // Only a WM_NOTIFY_OWNER_IAMCLOSING from the helper clears attached here. Without one, the loop ends
             // after about 1 s and the helper is killed below.
             for (int time = 0; attached;)
             {
@@ -339,7 +326,7 @@ namespace TaskProcessor.Communicator
                 }
             }
 
-            // This does nothing if WM_TL_EXIT has already closed everything.
+            // This does nothing if WM_NOTIFY_OWNER_IAMCLOSING has already closed everything.
             ForceCloseProcess();
             unexpectedEnd = true;
         }
@@ -403,7 +390,7 @@ namespace TaskProcessor.Communicator
                 { SafeWaitHandle = new SafeWaitHandle(process.Handle, false) };
             hWaitHandle = ThreadPool.RegisterWaitForSingleObject(waitObject, WaitCallback, this, -1, true);
 
-            //waiting for TL.WM_TL_HELLO
+            //waiting for TL.WM_NOTIFY_OWNER_IAMREADY
             for (int time = 0; executorHWND == IntPtr.Zero;)
             {
                 // Polls every 2 ms for at most 10 s. A null process means WaitCallback already
@@ -453,7 +440,7 @@ namespace TaskProcessor.Communicator
         /**************************************************************************************/
         private IntPtr WndProc(IntPtr hwnd, int msg, IntPtr wParam, IntPtr lParam, ref bool handled)
         {
-            if (msg == WM_TL_HELLO)
+            if (msg == Common.WM_NOTIFY_OWNER_IAMREADY)
             {
                 // A hello is accepted only when lParam echoes this instance's window. wParam
                 // carries the helper's window.
@@ -509,7 +496,7 @@ namespace TaskProcessor.Communicator
                     // treats zero as failure.
                     return (IntPtr) 1; //it processed the message
 
-                case WM_TL_EXIT:
+                case Common.WM_NOTIFY_OWNER_IAMCLOSING:
                     // The helper announces its own exit. Clearing attached also ends
                     // WaitProcessClosing's wait.
                     ForceCloseProcess();
