@@ -8,35 +8,35 @@ namespace DocuFreezer.Expressions
     /// </summary>
     public class WindowCommands
     {
-        private static RoutedCommand m_FilterStruct;
-        private static RoutedCommand _ParamStruct;
-        private static RoutedCommand m_FacadeStruct;
-        private static RoutedCommand m_DecoratorStruct;
-        private static RoutedCommand _ReaderStruct;
-        private static RoutedCommand _ProxyStruct;
-        private static RoutedCommand factoryStruct;
+        private static RoutedCommand editIniFileCommand;
+        private static RoutedCommand editLowLevelSettingsCommand;
+        private static RoutedCommand viewLogCommand;
+        private static RoutedCommand showTaskLauncherCommand;
+        private static RoutedCommand removeSelectedCommand;
+        private static RoutedCommand debugCommand;
+        private static RoutedCommand pasteFilesCommand;
 
         public static RoutedCommand EditIniFile_Command
         {
-            get => m_FilterStruct;
-            set { m_FilterStruct = value; }
+            get => editIniFileCommand;
+            set { editIniFileCommand = value; }
         }
 
-        public static RoutedCommand DisableMock()
+        public static RoutedCommand GetEditLowLevelSettingsCommand()
         {
-            return _ParamStruct;
+            return editLowLevelSettingsCommand;
         }
 
-        public static void PrepareMock(RoutedCommand value)
+        public static void SetEditLowLevelSettingsCommand(RoutedCommand value)
         {
-            _ParamStruct = value;
+            editLowLevelSettingsCommand = value;
         }
 
-        /// <summary>The low-level settings editor (accessors DisableMock/PrepareMock).</summary>
+        /// <summary>The low-level settings editor (accessors GetEditLowLevelSettingsCommand/SetEditLowLevelSettingsCommand).</summary>
         public static RoutedCommand EditLowLevelSettings_Command
         {
-            get => DisableMock();
-            set => PrepareMock(value);
+            get => GetEditLowLevelSettingsCommand();
+            set => SetEditLowLevelSettingsCommand(value);
         }
 
         /// <summary>Shows or hides the engine's window: the ShowTaskLauncher command.</summary>
@@ -44,28 +44,28 @@ namespace DocuFreezer.Expressions
 
         public static RoutedCommand ViewLog_Command
         {
-            get => m_FacadeStruct;
-            set { m_FacadeStruct = value; }
+            get => viewLogCommand;
+            set { viewLogCommand = value; }
         }
         public static RoutedCommand ShowTaskLauncher_Command
         {
-            get => m_DecoratorStruct;
-            set { m_DecoratorStruct = value; }
+            get => showTaskLauncherCommand;
+            set { showTaskLauncherCommand = value; }
         }
         public static RoutedCommand RemoveSelected_Command
         {
-            get => _ReaderStruct;
-            set { _ReaderStruct = value; }
+            get => removeSelectedCommand;
+            set { removeSelectedCommand = value; }
         }
         public static RoutedCommand Debug_Command
         {
-            get => _ProxyStruct;
-            set { _ProxyStruct = value; }
+            get => debugCommand;
+            set { debugCommand = value; }
         }
         public static RoutedCommand PasteFiles_Command
         {
-            get => factoryStruct;
-            set { factoryStruct = value; }
+            get => pasteFilesCommand;
+            set { pasteFilesCommand = value; }
         }
 
         /// <summary>
