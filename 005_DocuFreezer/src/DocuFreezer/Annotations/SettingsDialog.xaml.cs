@@ -22,20 +22,20 @@ namespace DocuFreezer.Annotations
     /// </summary>
     public partial class SettingsDialog : INotifyPropertyChanged
     {
-        private MainWindow valueService;
-        private IniFile _InfoService;
-        private IniFile m_CollectionService;
-        private FileType m_BridgeService;
+        private MainWindow mainWindow;
+        private IniFile defaults;
+        private IniFile workingSet;
+        private FileType selectedFormat;
 
         public event PropertyChangedEventHandler PropertyChanged;
 
-        protected virtual void OnPropertyChanged(string ident)
+        protected virtual void OnPropertyChanged(string propertyName)
         {
             PropertyChangedEventHandler propertyChanged = PropertyChanged;
 
             if (propertyChanged != null)
             {
-                propertyChanged(this, new PropertyChangedEventArgs(ident));
+                propertyChanged(this, new PropertyChangedEventArgs(propertyName));
             }
         }
 
@@ -45,23 +45,23 @@ namespace DocuFreezer.Annotations
         /// </summary>
         public string SelectedDocumentType
         {
-            get { return m_BridgeService.FileType2String(); }
+            get { return selectedFormat.FileType2String(); }
             set
             {
                 FileType selectedDocumentType = value.String2DocumentType();
                 // Panels are switched only on a real change of type.
-                if (m_BridgeService != selectedDocumentType)
+                if (selectedFormat != selectedDocumentType)
                 {
-                    m_BridgeService = selectedDocumentType;
+                    selectedFormat = selectedDocumentType;
                     OnPropertyChanged("SelectedDocumentType");
-                    DeleteProccesor();
+                    ShowFormatPanel();
                 }
             }
         }
 
-        private readonly Dictionary<string, object> m_ConnectionService = new Dictionary<string, object>();
+        private readonly Dictionary<string, object> ocrLanguages = new Dictionary<string, object>();
 
-        private readonly Dictionary<string, object> m_UtilsService = new Dictionary<string, object>();
+        private readonly Dictionary<string, object> selectedOcrLanguages = new Dictionary<string, object>();
         #region User Interface
         public SettingsDialog()
         {
@@ -74,7 +74,7 @@ namespace DocuFreezer.Annotations
             // A stored index outside the tab range is clamped, e.g. 7 becomes 3 with four tabs.
             Tab_cnt.SelectedIndex = Settings.Default.SettingsDialogTabIndex.Clamp<int>(0, Tab_cnt.Items.Count - 1);
 
-            valueService = Application.Current.MainWindow as MainWindow;
+            mainWindow = Application.Current.MainWindow as MainWindow;
 
             #region Initializing comboboxes
 
@@ -97,27 +97,27 @@ namespace DocuFreezer.Annotations
                                           };
             foreach (OCRLanguage ocrLanguage in languages)
             {
-                m_ConnectionService.Add(
+                ocrLanguages.Add(
                     Enum.GetName(typeof(OCRLanguage), ocrLanguage), ocrLanguage);
             }
-            PdfOCRLanguage_cbx.ItemsSource = TextOCRLanguage_cbx.ItemsSource = m_ConnectionService;
-            PdfOCRLanguage_cbx.SelectedItems = TextOCRLanguage_cbx.SelectedItems = m_UtilsService;
+            PdfOCRLanguage_cbx.ItemsSource = TextOCRLanguage_cbx.ItemsSource = ocrLanguages;
+            PdfOCRLanguage_cbx.SelectedItems = TextOCRLanguage_cbx.SelectedItems = selectedOcrLanguages;
         
         }
 
-        private void ConnectProccesor(object sender, RoutedEventArgs e)
+        private void Window_Loaded(object sender, RoutedEventArgs e)
         {
             try
             {
-                valueService.appSettings.CollectFromMainWindow();
-                // m_CollectionService is the working set every tab edits; _InfoService holds the
+                mainWindow.appSettings.CollectFromMainWindow();
+                // workingSet is the working set every tab edits; defaults holds the
                 // defaults that Reset to default loads from.
-                m_CollectionService = valueService.appSettings.CloneFiltered();
-                _InfoService = valueService.appSettings.CreateDefaults(valueService);
-                CustomizeSingleton();
+                workingSet = mainWindow.appSettings.CloneFiltered();
+                defaults = mainWindow.appSettings.CreateDefaults(mainWindow);
+                LoadSelectedTab();
                 // The tab handler is attached only after the first load, so the remembered tab
                 // index set in the constructor does not save a tab that was never loaded.
-                Tab_cnt.SelectionChanged += VerifySingleton;
+                Tab_cnt.SelectionChanged += Tab_cnt_SelectionChanged;
             }
             catch (Exception exc)
             {
@@ -128,7 +128,7 @@ namespace DocuFreezer.Annotations
             }
         }
 
-        private void ForgotProccesor(object sender, CancelEventArgs e)
+        private void Window_Closing(object sender, CancelEventArgs e)
         {
             Settings.Default.SettingsDialogWidth = Width;
             Settings.Default.SettingsDialogHeight = Height;
@@ -139,28 +139,28 @@ namespace DocuFreezer.Annotations
             }
         }
 
-        private void PrepareProccesor(object sender, RoutedEventArgs e)
+        private void Ok_btn_Click(object sender, RoutedEventArgs e)
         {
-            if (!valueService.activation.RevertSystem())
+            if (!mainWindow.activation.RevertSystem())
             {
-                valueService._Params = true;
-                valueService.StopService();
+                mainWindow._Params = true;
+                mainWindow.StopService();
             }
 
             // Other tabs were written to the working set when the user left them; only the visible
             // tab still holds values in its controls.
-            SetSingleton(Tab_cnt.SelectedIndex);
-            valueService.LoadSettingsFrom(m_CollectionService.ToString());
-            valueService.appSettings.Save();
-            valueService.DisableService();
-            valueService.ResetItemsToWaiting();
-            ((Communicator)valueService.converter).refreshExecutorSettings = true;
+            SaveTab(Tab_cnt.SelectedIndex);
+            mainWindow.LoadSettingsFrom(workingSet.ToString());
+            mainWindow.appSettings.Save();
+            mainWindow.DisableService();
+            mainWindow.ResetItemsToWaiting();
+            ((Communicator)mainWindow.converter).refreshExecutorSettings = true;
             DialogResult = true;
             Close();
         }
 
         // ReSharper disable PossibleNullReferenceException
-        private void DeleteProccesor()
+        private void ShowFormatPanel()
         {
             #region Hiding all panels
             Grid jpg = Jpg_grd;
@@ -181,7 +181,7 @@ namespace DocuFreezer.Annotations
             #endregion
 
             // Types without a panel of their own show the generic one.
-            switch (m_BridgeService)
+            switch (selectedFormat)
             {
                 case FileType.Pdf:
                     pdf.Visibility = Visibility.Visible;
@@ -210,69 +210,69 @@ namespace DocuFreezer.Annotations
             }
         }
 
-        private void InvokeProccesor(ComboBox reference, MultipageType ord, int dicPtr)
+        private void SelectMultipageItem(ComboBox comboBox, MultipageType multipageType, int insertTo)
         {
-            switch (ord)
+            switch (multipageType)
             {
                 case MultipageType.Split:
-                    reference.SelectedValue = "split";
+                    comboBox.SelectedValue = "split";
                     break;
                 case MultipageType.Append:
                     // A stored InsertTo of -1 shows as append and any other value as prepend,
-                    // which ReadProccesor then writes back as 0. Example: MultipageType Append
+                    // which ReadMultipageItem then writes back as 0. Example: MultipageType Append
                     // with InsertTo 5 opens as prepend and is saved with InsertTo 0.
-                    reference.SelectedValue = dicPtr == -1 ? "append" : "prepend";
+                    comboBox.SelectedValue = insertTo == -1 ? "append" : "prepend";
                     break;
                 default:
-                    reference.SelectedValue = "asis";
+                    comboBox.SelectedValue = "asis";
                     break;
             }
         }
 
         /// <summary>
-        /// Inverse of InvokeProccesor. Append and prepend are both stored as MultipageType.Append
+        /// Inverse of SelectMultipageItem. Append and prepend are both stored as MultipageType.Append
         /// and differ only in InsertTo (-1 for append, 0 for prepend). No selection reads as asis.
         /// </summary>
-        private void ReadProccesor(ComboBox res, out MultipageType caller, out int proc)
+        private void ReadMultipageItem(ComboBox comboBox, out MultipageType multipageType, out int insertTo)
         {
-            proc = -1;
-            switch (res.GetStringBySelectedTag("asis"))
+            insertTo = -1;
+            switch (comboBox.GetStringBySelectedTag("asis"))
             {
                 case "asis":
-                    caller = MultipageType.AsIs;
+                    multipageType = MultipageType.AsIs;
                     break;
                 case "split":
-                    caller = MultipageType.Split;
+                    multipageType = MultipageType.Split;
                     break;
                 case "append":
-                    caller = MultipageType.Append;
+                    multipageType = MultipageType.Append;
                     break;
                 case "prepend":
-                    caller = MultipageType.Append;
-                    proc = 0;
+                    multipageType = MultipageType.Append;
+                    insertTo = 0;
                     break;
                 default:
-                    caller = MultipageType.AsIs;
+                    multipageType = MultipageType.AsIs;
                     break;
             }
         }
 
-        private bool RevertProccesor()
+        private bool OverwritesOrSkipsExistingFiles()
         {
             // A missing key reads as 0, which is neither Overwrite nor Skip only if those enum
             // values are not 0.
-            ExistingFileMode existingState = (ExistingFileMode)m_CollectionService.GetInt("Convert", "ExistingFileActions", 0);
+            ExistingFileMode existingState = (ExistingFileMode)workingSet.GetInt("Convert", "ExistingFileActions", 0);
             return (existingState == ExistingFileMode.Overwrite || existingState == ExistingFileMode.Skip);
         }
 
-        private void CompareSingleton(object sender, SelectionChangedEventArgs e)
+        private void Multipage_cbx_SelectionChanged(object sender, SelectionChangedEventArgs e)
         {
             ComboBox listInfo = (ComboBox)sender;
             if (listInfo != null && listInfo.SelectedValue != null)
             {
                 // Only the append and prepend choices, in either multipage box, are weighed
                 // against the Overwrite/Skip mode.
-                if (RevertProccesor() && (PdfMultipage_cbx.GetStringBySelectedTag("?") == "append" || PdfMultipage_cbx.GetStringBySelectedTag("?") == "prepend" ||
+                if (OverwritesOrSkipsExistingFiles() && (PdfMultipage_cbx.GetStringBySelectedTag("?") == "append" || PdfMultipage_cbx.GetStringBySelectedTag("?") == "prepend" ||
                                           TiffMultipage_cbx.GetStringBySelectedTag("?") == "append" || TiffMultipage_cbx.GetStringBySelectedTag("?") == "prepend"))
                 {
                     if (MessageBox.Result.OK !=
@@ -288,7 +288,7 @@ namespace DocuFreezer.Annotations
                     }
                     // Accepting writes 0, the value a missing key reads as, into the working set
                     // only; nothing reaches the settings file before OK.
-                    m_CollectionService.SetInt("Convert", "ExistingFileActions", 0);
+                    workingSet.SetInt("Convert", "ExistingFileActions", 0);
                 }
                 if (listInfo == PdfMultipage_cbx)
                 {
@@ -312,7 +312,7 @@ namespace DocuFreezer.Annotations
         /// call raised by that assignment changes nothing more. Example: RGB8 with Fax 4 chosen
         /// switches the colour to BW1.
         /// </summary>
-        private void MapSingleton(object sender, SelectionChangedEventArgs e)
+        private void TiffColorspaceOrCompression_SelectionChanged(object sender, SelectionChangedEventArgs e)
         {
             ComboBox listInfo = (ComboBox)sender;
             if (listInfo == null)
@@ -321,7 +321,7 @@ namespace DocuFreezer.Annotations
             }
 
             // With no colour selected RGB8 is assumed, which counts as not black and white.
-            PixelType selectedPixelType = ViewSingleton(TiffColorspace_cbx, PixelType.RGB8);
+            PixelType selectedPixelType = GetSelectedPixelType(TiffColorspace_cbx, PixelType.RGB8);
             int compression = TiffCompression_cbx.GetIntBySelectedTag();
 
             if (listInfo == TiffColorspace_cbx)
@@ -349,43 +349,43 @@ namespace DocuFreezer.Annotations
         /// Fills in a missing name, base part or extension with Combined or "." + counter. Examples
         /// with counter "pdf": an empty name gives Combined.pdf, and report gives report.pdf.
         /// </summary>
-        private bool CancelSingleton(ref string asset, string counter)
+        private bool FixCombineFileName(ref string fileName, string ext)
         {
             bool valid = true;
 
-            if (asset.IsNullOrEmpty())
+            if (fileName.IsNullOrEmpty())
             {
-                asset = "Combined." + counter;
+                fileName = "Combined." + ext;
                 valid = false;
             }
-            string directoryName = LongPath.GetFileNameWithoutExtension(asset);
+            string directoryName = LongPath.GetFileNameWithoutExtension(fileName);
             if (directoryName.IsNullOrEmpty())
             {
                 directoryName = "Combined";
                 valid = false;
             }
 
-            string extension = LongPath.GetExtension(asset);
+            string extension = LongPath.GetExtension(fileName);
             if (extension.IsNullOrEmpty())
             {
-                extension = "." + counter;
+                extension = "." + ext;
                 valid = false;
             }
             if (!valid)
             {
-                asset = directoryName + extension;
+                fileName = directoryName + extension;
             }
             // True means the name was rewritten, not that the input was valid.
             return !valid;
         }
 
-        private PixelType ViewSingleton(ComboBox setup, PixelType token)
+        private PixelType GetSelectedPixelType(ComboBox comboBox, PixelType fallback)
         {
             try
             {
                 // Any failure reading the selection, no selection, or a tag that is not a
                 // PixelType returns the fallback.
-                ComboBoxItem item = (ComboBoxItem)setup.SelectedItem;
+                ComboBoxItem item = (ComboBoxItem)comboBox.SelectedItem;
                 if (item != null && item.Tag is PixelType)
                 {
                     return (PixelType)item.Tag;
@@ -394,10 +394,10 @@ namespace DocuFreezer.Annotations
             catch
             {
             }
-            return token;
+            return fallback;
         }
 
-        private void ReflectSingleton()
+        private void LoadCommonTab()
         {
             Grid jpg = Jpg_grd;
             Grid pdf = Pdf_grd;
@@ -415,53 +415,53 @@ namespace DocuFreezer.Annotations
             pdf.Visibility = Visibility.Hidden;
             jpg.Visibility = Visibility.Hidden;
             // Setting an impossible type first makes the setter see a change even when the stored
-            // format equals the current one, so DeleteProccesor always runs and shows a panel
+            // format equals the current one, so ShowFormatPanel always runs and shows a panel
             // again after all of them were hidden above.
-            m_BridgeService = (FileType)(-1);
+            selectedFormat = (FileType)(-1);
             SelectedDocumentType =
-                m_CollectionService.GetFileType(
-                    "Convert", "OutFormat", ((TaskInvoker)valueService.converter).fileInfo, 0, FileType.Pdf).FileType2String();
+                workingSet.GetFileType(
+                    "Convert", "OutFormat", ((TaskInvoker)mainWindow.converter).fileInfo, 0, FileType.Pdf).FileType2String();
 
             #region Jpeg
             string section = "OutFormat_Jpeg";
-            JpegColorspace_cbx.SelectedValue = (PixelType)m_CollectionService.GetUInt(section, "PixelType", (uint)PixelType.ARGB8);
-            JpegQuality_spn.Value = m_CollectionService.GetInt(section, "Quality", 85);
+            JpegColorspace_cbx.SelectedValue = (PixelType)workingSet.GetUInt(section, "PixelType", (uint)PixelType.ARGB8);
+            JpegQuality_spn.Value = workingSet.GetInt(section, "Quality", 85);
             #endregion
 
             #region PdfA
             section = "OutFormat_Pdf";
-            InvokeProccesor(PdfMultipage_cbx, (MultipageType)m_CollectionService.GetInt(section, "MultipageType", (int)MultipageType.AsIs),
-                      m_CollectionService.GetInt(section, "InsertTo", -1));
-            PdfCombineFile_edt.Text = m_CollectionService.GetString(section, "CombineFile", "Combined.pdf");
-            MakePdfA_cbx.IsChecked = m_CollectionService.GetBool(section, "PdfA", false);
-            PdfOcr_cbx.IsChecked = m_CollectionService.GetBool(section, "Ocr", false);
+            SelectMultipageItem(PdfMultipage_cbx, (MultipageType)workingSet.GetInt(section, "MultipageType", (int)MultipageType.AsIs),
+                      workingSet.GetInt(section, "InsertTo", -1));
+            PdfCombineFile_edt.Text = workingSet.GetString(section, "CombineFile", "Combined.pdf");
+            MakePdfA_cbx.IsChecked = workingSet.GetBool(section, "PdfA", false);
+            PdfOcr_cbx.IsChecked = workingSet.GetBool(section, "Ocr", false);
             #endregion
 
             #region PNG
             section = "OutFormat_Png";
-            PngColorspace_cbx.SelectedValue = (PixelType)m_CollectionService.GetUInt(section, "PixelType", (uint)PixelType.RGB8);
+            PngColorspace_cbx.SelectedValue = (PixelType)workingSet.GetUInt(section, "PixelType", (uint)PixelType.RGB8);
             #endregion
 
             #region Text
             section = "OutFormat_Text";
-            TextOcr_cbx.IsChecked = m_CollectionService.GetBool(section, "Ocr", false);
+            TextOcr_cbx.IsChecked = workingSet.GetBool(section, "Ocr", false);
             #endregion
 
             #region TIFF
             section = "OutFormat_Tiff";
-            TiffColorspace_cbx.SelectedValue = (PixelType)m_CollectionService.GetUInt(section, "PixelType", (uint)PixelType.RGB8);
+            TiffColorspace_cbx.SelectedValue = (PixelType)workingSet.GetUInt(section, "PixelType", (uint)PixelType.RGB8);
             // -1 selects the Auto item.
-            TiffCompression_cbx.SelectedValue = m_CollectionService.GetInt(section, "Compression", -1);
-            InvokeProccesor(TiffMultipage_cbx, (MultipageType)m_CollectionService.GetInt(section, "MultipageType", (int)MultipageType.AsIs),
-                      m_CollectionService.GetInt(section, "InsertTo", -1));
-            TiffCombineFile_edt.Text = m_CollectionService.GetString(section, "CombineFile", "Combined.tif");
+            TiffCompression_cbx.SelectedValue = workingSet.GetInt(section, "Compression", -1);
+            SelectMultipageItem(TiffMultipage_cbx, (MultipageType)workingSet.GetInt(section, "MultipageType", (int)MultipageType.AsIs),
+                      workingSet.GetInt(section, "InsertTo", -1));
+            TiffCombineFile_edt.Text = workingSet.GetString(section, "CombineFile", "Combined.tif");
             #endregion
 
-            List<int> languageIds = m_CollectionService.GetIntList("Convert", "OcrLanguages");
+            List<int> languageIds = workingSet.GetIntList("Convert", "OcrLanguages");
             List<OCRLanguage> list = languageIds == null ? null : languageIds.Cast<OCRLanguage>().ToList();
-            // m_UtilsService is the SelectedItems of both OCR combos, so it is refilled in place
+            // selectedOcrLanguages is the SelectedItems of both OCR combos, so it is refilled in place
             // and both are refreshed; PDF and text share one language choice.
-            m_UtilsService.Clear();
+            selectedOcrLanguages.Clear();
             if (list != null)
             {
                 // SpanishInverted is never shown here; saving adds it back whenever English is
@@ -470,14 +470,14 @@ namespace DocuFreezer.Annotations
                                                  where language != OCRLanguage.SpanishOld
                                                  select language)
                 {
-                    m_UtilsService.Add(
+                    selectedOcrLanguages.Add(
                         Enum.GetName(typeof(OCRLanguage), language), language);
                 }
             }
             // A missing or empty list falls back to Chinese.
-            if (m_UtilsService.IsNullOrEmpty())
+            if (selectedOcrLanguages.IsNullOrEmpty())
             {
-                m_UtilsService.Add(Enum.GetName(typeof(OCRLanguage), OCRLanguage.ChineseSimplified), OCRLanguage.ChineseSimplified);
+                selectedOcrLanguages.Add(Enum.GetName(typeof(OCRLanguage), OCRLanguage.ChineseSimplified), OCRLanguage.ChineseSimplified);
             }
 
             PdfOCRLanguage_cbx.Refresh();
@@ -485,7 +485,7 @@ namespace DocuFreezer.Annotations
 
             #region General
 
-            string pageRange = m_CollectionService.GetString("General", "PageRange", "all");
+            string pageRange = workingSet.GetString("General", "PageRange", "all");
             // Any value other than the literal all is a custom range and is shown in the text box.
             AllPages_rbt.IsChecked = (pageRange == "all");
             PageRange_rbt.IsChecked = AllPages_rbt.IsChecked == false;
@@ -497,15 +497,15 @@ namespace DocuFreezer.Annotations
             OnPropertyChanged("");
         }
 
-        private void DisableSingleton(IniFile value)
+        private void SaveCommonTab(IniFile ini)
         {
-            value.SetFileType("Convert", "OutFormat", ((TaskInvoker)valueService.converter).fileInfo, m_BridgeService, 0);
+            ini.SetFileType("Convert", "OutFormat", ((TaskInvoker)mainWindow.converter).fileInfo, selectedFormat, 0);
 
             #region Jpeg
             string section = "OutFormat_Jpeg";
-            value.SetUInt(section, "PixelType", (uint)ViewSingleton(JpegColorspace_cbx, PixelType.ARGB8));
+            ini.SetUInt(section, "PixelType", (uint)GetSelectedPixelType(JpegColorspace_cbx, PixelType.ARGB8));
             // The cast drops any fraction, e.g. 85.7 is stored as 85.
-            value.SetInt(section, "Quality", (int)JpegQuality_spn.Value);
+            ini.SetInt(section, "Quality", (int)JpegQuality_spn.Value);
             #endregion
 
             #region PdfA
@@ -513,39 +513,39 @@ namespace DocuFreezer.Annotations
             section = "OutFormat_Pdf";
             MultipageType multipageTypePdf;
             int insertToPdf;
-            ReadProccesor(PdfMultipage_cbx, out multipageTypePdf, out insertToPdf);
-            value.SetInt(section, "MultipageType", (int)multipageTypePdf);
-            value.SetInt(section, "InsertTo", insertToPdf);
+            ReadMultipageItem(PdfMultipage_cbx, out multipageTypePdf, out insertToPdf);
+            ini.SetInt(section, "MultipageType", (int)multipageTypePdf);
+            ini.SetInt(section, "InsertTo", insertToPdf);
             string combileFilePdf = PdfCombineFile_edt.Text;
-            CancelSingleton(ref combileFilePdf, "pdf");
-            value.SetString(section, "CombineFile", combileFilePdf);
-            value.SetBool(section, "PdfA", MakePdfA_cbx.IsChecked ?? false);
-            value.SetBool(section, "Ocr", PdfOcr_cbx.IsChecked ?? false);
+            FixCombineFileName(ref combileFilePdf, "pdf");
+            ini.SetString(section, "CombineFile", combileFilePdf);
+            ini.SetBool(section, "PdfA", MakePdfA_cbx.IsChecked ?? false);
+            ini.SetBool(section, "Ocr", PdfOcr_cbx.IsChecked ?? false);
             #endregion
 
             #region PNG
             section = "OutFormat_Png";
-            value.SetUInt(section, "PixelType", (uint)ViewSingleton(PngColorspace_cbx, PixelType.ARGB8));
+            ini.SetUInt(section, "PixelType", (uint)GetSelectedPixelType(PngColorspace_cbx, PixelType.ARGB8));
             #endregion
 
             #region Text
             section = "OutFormat_Text";
-            value.SetBool(section, "Ocr", TextOcr_cbx.IsChecked ?? false);
+            ini.SetBool(section, "Ocr", TextOcr_cbx.IsChecked ?? false);
             #endregion
 
             #region TIFF
 
             section = "OutFormat_Tiff";
-            value.SetUInt(section, "PixelType", (uint)ViewSingleton(TiffColorspace_cbx, PixelType.RGB8));
-            value.SetInt(section, "Compression", TiffCompression_cbx.GetIntBySelectedTag());
+            ini.SetUInt(section, "PixelType", (uint)GetSelectedPixelType(TiffColorspace_cbx, PixelType.RGB8));
+            ini.SetInt(section, "Compression", TiffCompression_cbx.GetIntBySelectedTag());
             MultipageType multipageTypeTiff;
             int insertToTiff;
-            ReadProccesor(TiffMultipage_cbx, out multipageTypeTiff, out insertToTiff);
-            value.SetInt(section, "MultipageType", (int)multipageTypeTiff);
-            value.SetInt(section, "InsertTo", insertToTiff);
+            ReadMultipageItem(TiffMultipage_cbx, out multipageTypeTiff, out insertToTiff);
+            ini.SetInt(section, "MultipageType", (int)multipageTypeTiff);
+            ini.SetInt(section, "InsertTo", insertToTiff);
             string combileFileTiff = TiffCombineFile_edt.Text;
-            CancelSingleton(ref combileFileTiff, "tif");
-            value.SetString(section, "CombineFile", combileFileTiff);
+            FixCombineFileName(ref combileFileTiff, "tif");
+            ini.SetString(section, "CombineFile", combileFileTiff);
 
             #endregion
 
@@ -553,7 +553,7 @@ namespace DocuFreezer.Annotations
 
 
             List<OCRLanguage> languages = new List<OCRLanguage>();
-            foreach (OCRLanguage item in m_UtilsService.Values)
+            foreach (OCRLanguage item in selectedOcrLanguages.Values)
             {
                 languages.Add(item);
             }
@@ -570,8 +570,8 @@ namespace DocuFreezer.Annotations
                 languages.Add(OCRLanguage.ChineseSimplified);
             }
 
-            value.RemoveKey("Convert", "OcrLanguages");
-            value.SetIntList("Convert", "OcrLanguages", languages.Cast<int>().ToList());
+            ini.RemoveKey("Convert", "OcrLanguages");
+            ini.SetIntList("Convert", "OcrLanguages", languages.Cast<int>().ToList());
             #endregion
 
             #region General
@@ -580,58 +580,58 @@ namespace DocuFreezer.Annotations
             // after trimming is saved as all.
             if (AllPages_rbt.IsChecked ?? true)
             {
-                value.SetString("General", "PageRange", "all");
+                ini.SetString("General", "PageRange", "all");
             }
             else
             {
-                value.SetString("General", "PageRange",
+                ini.SetString("General", "PageRange",
                                 PageRange_edt.Text.Trim().IsEmpty() ? "all" : PageRange_edt.Text.Trim());
             }
 
             #endregion
         }
 
-        private PropertyItemList RemoveSingleton(in IniFile from)
+        private PropertyItemList BuildAdvancedItems(in IniFile from)
         {
-            return valueService.appSettings.BuildPropertyItems(from);
+            return mainWindow.appSettings.BuildPropertyItems(from);
         }
 
-        private void CustomizeSingleton()
+        private void LoadSelectedTab()
         {
             switch (Tab_cnt.SelectedIndex)
             {
                 case 0:
-                    ReflectSingleton();
+                    LoadCommonTab();
                     break;
                 case 1:
                     T.Enabled = false;
-                    Advanced_pg.FromList(RemoveSingleton(in m_CollectionService));
+                    Advanced_pg.FromList(BuildAdvancedItems(in workingSet));
                     T.Enabled = true;
                     break;
                 case 2:
-                    FileExtensionAliases_pg.FromList(ResetSingleton(in m_CollectionService));
+                    FileExtensionAliases_pg.FromList(BuildFileExtensionAliasItems(in workingSet));
                     break;
                 case 3:
-                    EditOper_pg.FromList(AssetSingleton(in m_CollectionService));
+                    EditOper_pg.FromList(BuildEditOperItems(in workingSet));
                     break;
             }
         }
 
-        private void SetSingleton(int lastX)
+        private void SaveTab(int tabIndex)
         {
-            switch (lastX)
+            switch (tabIndex)
             {
                 case 0:
-                    DisableSingleton(m_CollectionService);
+                    SaveCommonTab(workingSet);
                     break;
                 case 1:
-                    Advanced_pg.ToIni(m_CollectionService);
+                    Advanced_pg.ToIni(workingSet);
                     break;
                 case 2:
-                    FileExtensionAliases_pg.ToIni(m_CollectionService);
+                    FileExtensionAliases_pg.ToIni(workingSet);
                     break;
                 case 3:
-                    EditOper_pg.ToIni(m_CollectionService);
+                    EditOper_pg.ToIni(workingSet);
                     break;
             }
         }
@@ -640,7 +640,7 @@ namespace DocuFreezer.Annotations
         #region Control Editions
 
         // Tab switch
-        private void VerifySingleton(object sender, SelectionChangedEventArgs e)
+        private void Tab_cnt_SelectionChanged(object sender, SelectionChangedEventArgs e)
         {
             // Into TabItem Controls
             if ((e.Source is TabControl) && e.RemovedItems.Count > 0)
@@ -649,16 +649,16 @@ namespace DocuFreezer.Annotations
                 // too; the Source check above keeps those from saving and reloading a tab. The tab
                 // being left is written to the working set before the newly selected tab is loaded
                 // from it, so every tab sees the others' edits.
-                TabItem clone = e.RemovedItems[0] as TabItem;
-                if (clone != null)
+                TabItem leftTab = e.RemovedItems[0] as TabItem;
+                if (leftTab != null)
                 {
-                    SetSingleton(PushSingleton(clone));
-                    CustomizeSingleton();
+                    SaveTab(GetTabIndex(leftTab));
+                    LoadSelectedTab();
                 }
             }
         }
 
-        private void DefineSingleton(object sender, RoutedEventArgs e)
+        private void ResetToDefault_btn_Click(object sender, RoutedEventArgs e)
         {
             if (MessageBox.Result.Yes ==
                 MessageBox.Show(T._("All settings will be set to default.\nClick \"Yes\" to proceed."), T._("Warning"),
@@ -666,24 +666,24 @@ namespace DocuFreezer.Annotations
             {
                 // The working set is replaced from the defaults; only the current tab reloads now,
                 // and other tabs load from it when next selected.
-                m_CollectionService = _InfoService.CloneFiltered();
-                CustomizeSingleton();
+                workingSet = defaults.CloneFiltered();
+                LoadSelectedTab();
             }
         }
 
         // Help
-        private void CountSingleton(object sender, RoutedEventArgs e)
+        private void Help_btn_Click(object sender, RoutedEventArgs e)
         {
             Process.Start((Application.Current as App).GetHelpLink("help"));
         }
 
         /// <summary>
-        /// The indexes must match the cases in CustomizeSingleton and SetSingleton and the tab
+        /// The indexes must match the cases in LoadSelectedTab and SaveTab and the tab
         /// order in the XAML; an unknown name maps to the Common tab.
         /// </summary>
-        private int PushSingleton(TabItem asset)
+        private int GetTabIndex(TabItem tab)
         {
-            switch (asset.Name)
+            switch (tab.Name)
             {
                 case "Common_tab":
                     return 0;
@@ -698,7 +698,7 @@ namespace DocuFreezer.Annotations
             }
         }
 
-        internal static PropertyItemList ResetSingleton(in IniFile from)
+        internal static PropertyItemList BuildFileExtensionAliasItems(in IniFile from)
         {
             PropertyItemList itemList = new PropertyItemList();
             Dictionary<string, List<string>> extensionAliases = new Dictionary<string, List<string>>();
@@ -754,7 +754,7 @@ namespace DocuFreezer.Annotations
 
         #region itemlist
 
-        private void FindSingleton(object sender, RoutedEventArgs e)
+        private void AddNew_btn_Click(object sender, RoutedEventArgs e)
         {
             Button buttonTag = sender as Button;
             if (buttonTag != null)
@@ -767,26 +767,26 @@ namespace DocuFreezer.Annotations
             }
         }
 
-        private void FillSingleton()
+        private void RemoveEditOperSections()
         {
-            List<string> editOperItemsList = m_CollectionService.GetSectionNames("EditOper_");
+            List<string> editOperItemsList = workingSet.GetSectionNames("EditOper_");
             if (editOperItemsList != null)
             {
-                editOperItemsList.ForEach(CreateSingleton);
+                editOperItemsList.ForEach(RemoveWorkingSetSection);
             }
         }
 
         #region Add
-        private void InstantiateSingleton(ProcId value)
+        private void AddEditOper(ProcId procId)
         {
             // Removing every EditOper_ section and writing the grid back makes the ini match the
             // grid's current rows and edits before renumbering.
-            FillSingleton();
+            RemoveEditOperSections();
 
-            EditOper_pg.ToIni(m_CollectionService);
+            EditOper_pg.ToIni(workingSet);
 
             int num = 1;
-            List<string> editOperItemsList = m_CollectionService.GetSectionNames("EditOper_");
+            List<string> editOperItemsList = workingSet.GetSectionNames("EditOper_");
             if (editOperItemsList != null)
             {
                 editOperItemsList.Sort();
@@ -796,7 +796,7 @@ namespace DocuFreezer.Annotations
                     // the second underscore is kept. Example: EditOper_3_PageRotate that sorts
                     // first becomes EditOper_1_PageRotate.
                     string sectionName = editOperItemsList[i].Substring(editOperItemsList[i].IndexOfNth("_", 2) + 1);
-                    m_CollectionService.RenameSection(editOperItemsList[i],
+                    workingSet.RenameSection(editOperItemsList[i],
                                                 "EditOper_" + (i + 1) + "_" + sectionName);
                 }
                 // The new operation takes the next number so it sorts last; with no sections it
@@ -804,67 +804,67 @@ namespace DocuFreezer.Annotations
                 num = editOperItemsList.Count + 1;
             }
 
-            switch (value)
+            switch (procId)
             {
                 case ProcId.PageAutoRotate:
                     Tp_AutoRotatePages autoRotatePages = new Tp_AutoRotatePages();
-                    autoRotatePages.Set(m_CollectionService,
+                    autoRotatePages.Set(workingSet,
                          "EditOper_" + num + "_" + ProcId.PageAutoRotate, "");
                     break;
                 case ProcId.AddTextWatermark:
                     Tp_TextWatermark textWatermark = new Tp_TextWatermark();
                     textWatermark.forPrinting = false;
-                    textWatermark.Set(m_CollectionService,
+                    textWatermark.Set(workingSet,
                         "EditOper_" + num + "_" + ProcId.AddTextWatermark, "");
                     break;
                 case ProcId.AddImageWatermark:
                     Tp_ImageWatermark imageWatermark = new Tp_ImageWatermark();
-                    imageWatermark.Set(m_CollectionService,
+                    imageWatermark.Set(workingSet,
                         "EditOper_" + num + "_" + ProcId.AddImageWatermark, "");
                     break;
                 case ProcId.PageRotate:
                     Tp_RotatePages rotatePages = new Tp_RotatePages();
-                    rotatePages.Set(m_CollectionService,
+                    rotatePages.Set(workingSet,
                         "EditOper_" + num + "_" + ProcId.PageRotate, "");
                     break;
             }
-            EditOper_pg.FromList(AssetSingleton(in m_CollectionService));
+            EditOper_pg.FromList(BuildEditOperItems(in workingSet));
             EditOper_pg.SelectLastRow();
         }
 
-        private void RateSingleton(object sender, RoutedEventArgs e)
+        private void AddTextWatermark_Click(object sender, RoutedEventArgs e)
         {
-            InstantiateSingleton(ProcId.AddTextWatermark);
+            AddEditOper(ProcId.AddTextWatermark);
         }
 
-        private void CheckSingleton(object sender, RoutedEventArgs e)
+        private void AddImageWatermark_Click(object sender, RoutedEventArgs e)
         {
-            InstantiateSingleton(ProcId.AddImageWatermark);
+            AddEditOper(ProcId.AddImageWatermark);
         }
 
-        private void VisitSingleton(object sender, RoutedEventArgs e)
+        private void AddAutoRotatePages_Click(object sender, RoutedEventArgs e)
         {
-            InstantiateSingleton(ProcId.PageAutoRotate);
+            AddEditOper(ProcId.PageAutoRotate);
         }
 
-        private void InterruptSingleton(object sender, RoutedEventArgs e)
+        private void AddRotatePages_Click(object sender, RoutedEventArgs e)
         {
-            InstantiateSingleton(ProcId.PageRotate);
+            AddEditOper(ProcId.PageRotate);
         } 
         #endregion
 
-        private void GetSingleton(object sender, RoutedEventArgs e)
+        private void DeleteOper_btn_Click(object sender, RoutedEventArgs e)
         {
             ItemBase itemTag;
             if (EditOper_pg.TryDeleteSelectedRow(out itemTag))
             {
                 // The section goes only when the grid actually removed the row; the gap in
                 // numbering stays until the next add or move renumbers.
-                m_CollectionService.RemoveSection(itemTag.Section);
+                workingSet.RemoveSection(itemTag.Section);
             }
         }
 
-        private void CloneSingleton(object sender, RoutedEventArgs e)
+        private void MoveUp_Click(object sender, RoutedEventArgs e)
         {
             ItemBase itemTag;
             List<ItemBase> list;
@@ -878,12 +878,12 @@ namespace DocuFreezer.Annotations
                     list.Insert(index - 1, itemTag);
                     EditOper_pg.FromList(list);
                     EditOper_pg.SelectRow(itemTag);
-                    AwakeSingleton(list);
+                    RenumberEditOpers(list);
                 }
             }
         }
 
-        private void CalculateSingleton(object sender, RoutedEventArgs e)
+        private void MoveDown_Click(object sender, RoutedEventArgs e)
         {
             ItemBase itemTag;
             List<ItemBase> list;
@@ -897,38 +897,38 @@ namespace DocuFreezer.Annotations
                     list.Insert(index + 1, itemTag);
                     EditOper_pg.FromList(list);
                     EditOper_pg.SelectRow(itemTag);
-                    AwakeSingleton(list);
+                    RenumberEditOpers(list);
                 }
             }
         }
 
-        private void AwakeSingleton(List<ItemBase> instance)
+        private void RenumberEditOpers(List<ItemBase> items)
         {
             // Old sections are removed first so renamed entries leave no stale sections behind;
             // sections are then numbered from 1 by list position. Example: moving the third item
             // up renames EditOper_3_PageRotate to EditOper_2_PageRotate.
-            FillSingleton();
-            for (int i = 0; i < instance.Count; i++)
+            RemoveEditOperSections();
+            for (int i = 0; i < items.Count; i++)
             {
-                string name = instance[i].Section.Substring(instance[i].Section.IndexOfNth("_", 2) + 1);
-                instance[i].Section = "EditOper_" + (i + 1) + "_" + name;
+                string name = items[i].Section.Substring(items[i].Section.IndexOfNth("_", 2) + 1);
+                items[i].Section = "EditOper_" + (i + 1) + "_" + name;
             }
-            EditOper_pg.ToIni(m_CollectionService);
+            EditOper_pg.ToIni(workingSet);
         }
 
-        internal static PropertyItemList AssetSingleton(in IniFile from)
+        internal static PropertyItemList BuildEditOperItems(in IniFile from)
         {
-            PropertyItemList value = new PropertyItemList();
+            PropertyItemList items = new PropertyItemList();
 
-            var list2 = from.GetSectionNames("EditOper_");
+            var sections = from.GetSectionNames("EditOper_");
             // No EditOper_ sections gives an empty list.
-            if (list2 == null)
+            if (sections == null)
             {
-                return value;
+                return items;
             }
             // The sorted section names set the row order in the grid.
-            list2.Sort();
-            foreach (string current in list2)
+            sections.Sort();
+            foreach (string current in sections)
             {
                 try
                 {
@@ -940,22 +940,22 @@ namespace DocuFreezer.Annotations
                         case "AddImageWatermark":
                             Tp_ImageWatermark imageWatermark =
                                 Tp_ImageWatermark.FromIni(from, current, "");
-                            value.AddImageWatermarkPicker("", current, "", T._("Image watermark"),
+                            items.AddImageWatermarkPicker("", current, "", T._("Image watermark"),
                                                           imageWatermark);
                             break;
                         case "AddTextWatermark":
                             Tp_TextWatermark textWatermark =
                                 Tp_TextWatermark.FromIni(from, current, "");
-                            value.AddTextWatermarkPicker("", current, "", T._("Text watermark"),
+                            items.AddTextWatermarkPicker("", current, "", T._("Text watermark"),
                                                          textWatermark, null);
                             break;
                         case "PageAutoRotate":
-                            value.AddCustomDialogPicker("", current, "", T._("Auto rotate pages"),
+                            items.AddCustomDialogPicker("", current, "", T._("Auto rotate pages"),
                                                         new AutoRotatePages_CustomDialogData
                                                         (in from, current));
                             break;
                         case "PageRotate":
-                            value.AddCustomDialogPicker("", current, "", T._("Rotate pages"),
+                            items.AddCustomDialogPicker("", current, "", T._("Rotate pages"),
                                                         new RotatePages_CustomDialogData(in from, current));
                             break;
                     }
@@ -964,15 +964,15 @@ namespace DocuFreezer.Annotations
                 {
                 }
             }
-            return value;
+            return items;
         }
         #endregion
 
         #region DIRECT METHODES
 
-        private void CreateSingleton(string item)
+        private void RemoveWorkingSetSection(string section)
         {
-            m_CollectionService.RemoveSection(item);
+            workingSet.RemoveSection(section);
         }
 
         #endregion

@@ -92,7 +92,7 @@ namespace DocuFreezer.Configurations
             var list = this.mainWindow.appSettings.BuildPropertyItems(this.mainWindow.appSettings);
             // Keeps only the output-format settings of the currently selected outFileType.
             _ = list.RemoveAll(IsOtherOutputFormat);
-            foreach (var kvItem in SettingsDialog.ResetSingleton(this.mainWindow.appSettings))
+            foreach (var kvItem in SettingsDialog.BuildFileExtensionAliasItems(this.mainWindow.appSettings))
                 if (!kvItem.IsDefault)
                     list.Add(kvItem);
 
