@@ -6,7 +6,7 @@ namespace DocuFreezer.Configurations
 {
     public partial class CallbackParserConfig : Window
     {
-        private Server m_ErrorWrapper;
+        private NoticeData m_ErrorWrapper;
         private bool m_ConfigWrapper;
 
         /// <summary>
@@ -19,10 +19,10 @@ namespace DocuFreezer.Configurations
         }
 
         /// <summary>
-        /// Keeps the passed consumer as the Server reference; the WebBrowser is only built by
+        /// Keeps the passed consumer as the NoticeData reference; the WebBrowser is only built by
         /// InitializeComponent afterwards.
         /// </summary>
-        public CallbackParserConfig(Server first)
+        public CallbackParserConfig(NoticeData first)
         {
             m_ErrorWrapper = first;
             InitializeComponent();
@@ -47,7 +47,7 @@ namespace DocuFreezer.Configurations
         /// <summary>
         /// Returns null on both paths, whatever IncludeUtils reports.
         /// </summary>
-        private string PatchUtils(Server asset)
+        private string PatchUtils(NoticeData asset)
         {
             m_ConfigWrapper = IncludeUtils();
             if (m_ConfigWrapper == false)

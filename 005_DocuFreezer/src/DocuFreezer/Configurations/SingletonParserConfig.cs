@@ -17,7 +17,7 @@ namespace DocuFreezer.Configurations
         /// before use.
         /// </summary>
         [MethodImpl(MethodImplOptions.NoInlining)]
-        public bool ForgotPublisher(Server key, out string cont, out string dic)
+        public bool ForgotPublisher(NoticeData key, out string cont, out string dic)
         {
             cont = null;
             dic = null;
@@ -49,7 +49,7 @@ namespace DocuFreezer.Configurations
         [MethodImpl(MethodImplOptions.NoInlining)]
         public void GetPublisher() { }
         [MethodImpl(MethodImplOptions.NoInlining)]
-        internal void PopPublisher(Server spec) { }
+        internal void PopPublisher(NoticeData spec) { }
         /// <summary>
         /// Runs the shared start-up hook before any member of this class is first used.
         /// </summary>

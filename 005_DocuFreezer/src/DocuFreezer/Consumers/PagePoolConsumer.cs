@@ -8,7 +8,7 @@ namespace DocuFreezer.Consumers
     public partial class PagePoolConsumer
     {
 
-        Polices.Server m_Policy = null;
+        Polices.NoticeData m_Policy = null;
 
         public string CountParser()
         {

@@ -14,8 +14,8 @@ namespace DocuFreezer.Descriptors
         /// <summary>Files that failed.</summary>
         public int failedCount
         {
-            get { return m_ProductWrapper; }
-            set { m_ProductWrapper = value; }
+            get { return failed; }
+            set { failed = value; }
         }
 
         /// <summary>Shows the summary; true when "Remove converted items" is ticked.</summary>
@@ -23,7 +23,7 @@ namespace DocuFreezer.Descriptors
         {
             Text1_txt.Text = string.Format(T._("{0} file(s) converted, {1} file(s) failed.\nThe errors are shown in the list and in the log."), convertedCount, failedCount);
             Text2_txt.Text = T._("Send an error report to the support (your e-mail address):");
-            callbackWrapper.m_TemplateWrapper = Text1_txt.Text;
+            noticeData.text = Text1_txt.Text;
             ShowDialog();
             return RemoveConvertedItems_cbx.IsChecked;
         }

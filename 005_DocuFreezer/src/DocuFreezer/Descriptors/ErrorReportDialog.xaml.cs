@@ -12,9 +12,9 @@ namespace DocuFreezer.Descriptors
 {
     public partial class ErrorReportDialog : Window
     {
-        private Server callbackWrapper;
+        private NoticeData noticeData;
         public int m_MapperWrapper;
-        public int m_ProductWrapper;
+        public int failed;
         private bool dispatcherWrapper;
 
         static ErrorReportDialog()
@@ -24,7 +24,7 @@ namespace DocuFreezer.Descriptors
 
         public ErrorReportDialog()
         {
-            this.callbackWrapper = Instances.WorkerListenerInstance.GetInstance();
+            this.noticeData = Instances.NoticeWindows.GetData();
             InitializeComponent();
             Utils.Styles.WindowChrome_Style.ToggleWindowKind(this, Utils.Styles.WindowChrome_Style.WindowKind.Normal);
         }
@@ -34,46 +34,46 @@ namespace DocuFreezer.Descriptors
         /// </summary>
         private void Window_Loaded(object sender, RoutedEventArgs e)
         {
-            this.callbackWrapper.output_no_VISWrapper = null;
+            this.noticeData.output_no_VISWrapper = null;
 
             m_MapperWrapper = 1;
-            // m_ContainerWrapper is compared with "True" or "False" from Debugger.IsAttached; on a
+            // debuggerAttached is compared with "True" or "False" from Debugger.IsAttached; on a
             // mismatch its length goes to m_MapperWrapper and the marker check below is skipped.
-            if (this.callbackWrapper.m_ContainerWrapper != System.Diagnostics.Debugger.IsAttached.ToString())
+            if (this.noticeData.debuggerAttached != System.Diagnostics.Debugger.IsAttached.ToString())
             {
-                m_MapperWrapper = this.callbackWrapper.m_ContainerWrapper.Length;
+                m_MapperWrapper = this.noticeData.debuggerAttached.Length;
                 return;
             }
 
-            if (Polices.Server.m_TestsWrapper == "123")
+            if (Polices.NoticeData.firstNoticeMarker == "123")
             {
-                Polices.Server.m_TestsWrapper = "234";
+                Polices.NoticeData.firstNoticeMarker = "234";
                 return;
             }
         }
 
-        public bool? FindUtils()
+        public bool? ShowAndCopyText()
         {
             ResItem item = new ResItem(null);
-            item.Text = this.callbackWrapper.m_TemplateWrapper;
+            item.Text = this.noticeData.text;
             item.Child = RemoveConvertedItems_cbx;
             // The product number is appended in brackets, e.g. "Failed [3]", before the text is
             // shown.
-            item.Text += " [" + m_ProductWrapper + "]";
+            item.Text += " [" + failed + "]";
 
             try
             {
                 ShowNotice(item);
             }
-            catch (Exception rapid)
+            catch (Exception ex)
             {
-                this.callbackWrapper.m_TemplateWrapper = rapid.GetType().Name + "; " + Environment.NewLine +
-                                            rapid.Message + "; " + Environment.NewLine +
-                                            rapid.StackTrace + "; " + Environment.NewLine +
-                                            rapid.InnerException;
+                this.noticeData.text = ex.GetType().Name + "; " + Environment.NewLine +
+                                            ex.Message + "; " + Environment.NewLine +
+                                            ex.StackTrace + "; " + Environment.NewLine +
+                                            ex.InnerException;
             }
 
-            System.Windows.Clipboard.SetText(this.callbackWrapper.m_TemplateWrapper);
+            System.Windows.Clipboard.SetText(this.noticeData.text);
             return true;
         }
 
@@ -89,7 +89,7 @@ namespace DocuFreezer.Descriptors
             this.dispatcherWrapper = false;
             // Builds server, sender and body; an Error on the result stops before any mail is
             // attempted.
-            ErrorReport report = CreateErrorReport(this.callbackWrapper.m_TemplateWrapper, this.EMail_edt.Text);
+            ErrorReport report = CreateErrorReport(this.noticeData.text, this.EMail_edt.Text);
             if (report.Error != null)
             {
                 bResult = new VerifySMTPException(report.Error.ErrTitle, report.Error.ErrMails, DocuFreezer.Properties.Resources.Culture, report.Error.ErrMessage, report.Error.ErrException, true);

@@ -8,7 +8,7 @@ namespace DocuFreezer.Factories
     public partial class PrinterPublisherFactory
     {
         Instances.ContainerListenerInstance m_Field;
-        DocuFreezer.Polices.Server _Specification;
+        DocuFreezer.Polices.NoticeData _Specification;
 
         /// <summary>
         /// The queue entry is kept for the dialog's handlers, and appendresult is stored in

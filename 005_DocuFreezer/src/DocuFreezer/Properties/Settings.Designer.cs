@@ -326,7 +326,7 @@ namespace DocuFreezer.Properties
         {
             global::DocuFreezer.Containers.CandidateParser.InitMock();
             global::DocuFreezer.Containers.CandidateParser.MapMock();
-            global::DocuFreezer.Instances.WorkerListenerInstance.AssetCode();
+            global::DocuFreezer.Instances.NoticeWindows.AssetCode();
             defaultInstance = ((global::DocuFreezer.Properties.Settings)(global::System.Configuration.ApplicationSettingsBase.Synchronized(new global::DocuFreezer.Properties.Settings())));
         }
 

@@ -29,9 +29,9 @@ namespace DocuFreezer.Stubs
         {
             int count = converted;
             TimeSpan time = elapsed;
-            server.m_ScriptWrapper = (Owner as MainWindow)?.OutFolder ?? "";
+            noticeData.outFolder = (Owner as MainWindow)?.OutFolder ?? "";
             Text_txt.Text = string.Format(T._("{0} file(s) successfully converted in {1:hh\\:mm\\:ss}."), count, time);
-            server.m_TemplateWrapper = Text_txt.Text;
+            noticeData.text = Text_txt.Text;
             ShowDialog();
             return RemoveConvertedItems_cbx.IsChecked;
         }

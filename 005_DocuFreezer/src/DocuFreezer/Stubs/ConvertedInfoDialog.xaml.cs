@@ -10,7 +10,7 @@ namespace DocuFreezer.Stubs
 {
     public partial class ConvertedInfoDialog : Window
     {
-        private Polices.Server server;
+        private Polices.NoticeData noticeData;
         public int converted;
         public TimeSpan elapsed;
         private bool shownDetached;
@@ -22,9 +22,9 @@ namespace DocuFreezer.Stubs
 
         public ConvertedInfoDialog()
         {
-            // Takes the shared Server from WorkerListenerInstance, so the notice reads the same
+            // Takes the shared NoticeData from NoticeWindows, so the notice reads the same
             // result fields as other windows.
-            server = WorkerListenerInstance.GetInstance();
+            noticeData = NoticeWindows.GetData();
             InitializeComponent();
         }
 
@@ -33,22 +33,22 @@ namespace DocuFreezer.Stubs
             converted = 1;
             // The shared "123" marker is switched to "234" once, so only the first notice loaded
             // after startup sees it.
-            if (Polices.Server.m_TestsWrapper == "123")
+            if (Polices.NoticeData.firstNoticeMarker == "123")
             {
-                Polices.Server.m_TestsWrapper = "234";
+                Polices.NoticeData.firstNoticeMarker = "234";
                 return;
             }
         }
 
         /// <summary>
-        /// Always returns true and always copies m_TemplateWrapper to the clipboard; if ShowNotice
+        /// Always returns true and always copies text to the clipboard; if ShowNotice
         /// throws, the exception details overwrite it first.
         /// </summary>
         public bool? ShowAndCopyText()
         {
             ResItem item;
             item = new ResItem(null);
-            item.Text = server.m_ScriptWrapper;
+            item.Text = noticeData.outFolder;
             item.Child = RemoveConvertedItems_cbx;
 
             try
@@ -59,39 +59,39 @@ namespace DocuFreezer.Stubs
             {
                 // Type, message, stack trace and inner exception are joined with "; " and a line
                 // break for pasting.
-                server.m_TemplateWrapper = ex.GetType().Name + "; " + Environment.NewLine +
+                noticeData.text = ex.GetType().Name + "; " + Environment.NewLine +
                                                       ex.Message + "; " + Environment.NewLine +
                                                       ex.StackTrace + "; " + Environment.NewLine +
                                                       ex.InnerException;
             }
 
-            System.Windows.Clipboard.SetText(server.m_TemplateWrapper);
+            System.Windows.Clipboard.SetText(noticeData.text);
             return true;
         }
 
         private void OpenContainingFolder_btn_Click(object sender, RoutedEventArgs e)
         {
             // An empty path or "0" means there is no output folder, so Process.Start is skipped.
-            if (server.m_ScriptWrapper == "" || server.m_ScriptWrapper == "0")
+            if (noticeData.outFolder == "" || noticeData.outFolder == "0")
             {
                 return;
             }
 
-            System.Diagnostics.Process.Start(server.m_ScriptWrapper);
+            System.Diagnostics.Process.Start(noticeData.outFolder);
         }
 
         private void BringToFront(object sender, RoutedEventArgs e)
         {
             DropShadowEffect glow;
             // The window is brought forward only when both counters are zero.
-            if (server.m_CounterWrapper_Error != 0 || server.m_RunnerWrapper != 0)
+            if (noticeData.m_CounterWrapper_Error != 0 || noticeData.m_RunnerWrapper != 0)
             {
                 return;
             }
 
             // The first branch shows the window restored with an orange glow and Owner cleared,
             // and marks it with shownDetached.
-            if (!WorkerListenerInstance.ContainerCode())
+            if (!NoticeWindows.IsProgramActive())
             {
                 glow = new DropShadowEffect();
                 glow.Color = Colors.DarkOrange;
@@ -100,9 +100,9 @@ namespace DocuFreezer.Stubs
                 this.Effect = glow;
                 this.shownDetached = true;
                 this.WindowState = WindowState.Normal;
-                this.Topmost = !WorkerListenerInstance.ContainerCode();
+                this.Topmost = !NoticeWindows.IsProgramActive();
                 CandidateParser.ManageMock();
-                ShadowInstance.GetInstance().ConfigCode(this);
+                NoticeWindowStyle.GetInstance().Apply(this);
                 this.Owner = null;
                 this.Show();
                 return;
@@ -119,8 +119,8 @@ namespace DocuFreezer.Stubs
                 this.Effect = glow;
                 this.shownDetached = false;
                 this.WindowState = WindowState.Minimized;
-                this.Topmost = !WorkerListenerInstance.ContainerCode();
-                ShadowInstance.GetInstance().ConfigCode(this);
+                this.Topmost = !NoticeWindows.IsProgramActive();
+                NoticeWindowStyle.GetInstance().Apply(this);
                 this.Owner = null;
                 this.Show();
             }

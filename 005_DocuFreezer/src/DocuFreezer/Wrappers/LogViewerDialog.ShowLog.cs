@@ -38,7 +38,7 @@ namespace DocuFreezer.Wrappers
             {
                 text = e.Message;
             }
-            WorkerListenerInstance.GetInstance().m_TemplateWrapper = text;
+            NoticeWindows.GetData().text = text;
             return ShowDialog();
         }
     }

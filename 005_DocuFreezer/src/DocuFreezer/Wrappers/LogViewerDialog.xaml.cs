@@ -19,7 +19,7 @@ namespace DocuFreezer.Wrappers
         {
             DocuFreezer.Containers.CandidateParser.InitMock();
             DocuFreezer.Containers.CandidateParser.MapMock();
-            DocuFreezer.Instances.WorkerListenerInstance.AssetCode();
+            DocuFreezer.Instances.NoticeWindows.AssetCode();
         }
 
         public LogViewerDialog(string title)
@@ -58,14 +58,14 @@ namespace DocuFreezer.Wrappers
         {
             // Registration runs at SourceInitialized, before Loaded fills the text from the shared
             // Server.
-            Instances.WorkerListenerInstance.RegisterLogViewer(this);
+            Instances.NoticeWindows.RegisterLogViewer(this);
 
             sourceInitialized = true;
         }
 
         private void Window_Loaded(object sender, RoutedEventArgs e)
         {
-            this.LogViewer.LogText = WorkerListenerInstance.GetInstance().m_TemplateWrapper;
+            this.LogViewer.LogText = NoticeWindows.GetData().text;
         }
     }
 

@@ -7,13 +7,13 @@ using Utils.Styles;
 namespace DocuFreezer.Instances
 {
     /// <summary>
-    /// Holds the one Server of the notice windows.
+    /// Holds the one NoticeData of the notice windows.
     /// </summary>
-    internal static class WorkerListenerInstance
+    internal static class NoticeWindows
     {
-        private static readonly Server server = new Server();
+        private static readonly NoticeData server = new NoticeData();
 
-        public static Server GetInstance()
+        public static NoticeData GetData()
         {
             return server;
         }
@@ -24,7 +24,7 @@ namespace DocuFreezer.Instances
         }
 
         /// <summary>True while one of the program's windows is the active one.</summary>
-        public static bool ContainerCode()
+        public static bool IsProgramActive()
         {
             return Application.Current != null && Application.Current.Windows.Cast<Window>().Any(w => w.IsActive);
         }
@@ -38,16 +38,16 @@ namespace DocuFreezer.Instances
     /// <summary>
     /// Gives a notice window that is shown without its owner the program's dialog frame.
     /// </summary>
-    internal sealed class ShadowInstance
+    internal sealed class NoticeWindowStyle
     {
-        private static readonly ShadowInstance instance = new ShadowInstance();
+        private static readonly NoticeWindowStyle instance = new NoticeWindowStyle();
 
-        public static ShadowInstance GetInstance()
+        public static NoticeWindowStyle GetInstance()
         {
             return instance;
         }
 
-        public void ConfigCode(Window window)
+        public void Apply(Window window)
         {
             (Application.Current as App)?.SetWindowStyle(window, WindowChrome_Style.WindowKind.Dialog);
         }

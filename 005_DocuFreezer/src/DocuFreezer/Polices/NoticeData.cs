@@ -5,24 +5,24 @@ namespace DocuFreezer.Polices
     /// <summary>
     /// The text that the program's notice windows show, shared by them
     /// (WorkerListenerInstance.GetInstance()): the log viewer fills its view from
-    /// m_TemplateWrapper when it loads, the summaries keep their text and the output folder here.
+    /// text when it loads, the summaries keep their text and the output folder here.
     /// </summary>
-    public class Server
+    public class NoticeData
     {
         /// <summary>Marker of the first notice shown after the start ("123", then "234").</summary>
-        public static string m_TestsWrapper = "123";
+        public static string firstNoticeMarker = "123";
 
         /// <summary>The text shown (log, error details, summary).</summary>
-        public string m_TemplateWrapper = "";
+        public string text = "";
 
         /// <summary>The output folder the success summary opens.</summary>
-        public string m_ScriptWrapper = "";
+        public string outFolder = "";
 
         public int m_CounterWrapper_Error;
         public int m_RunnerWrapper;
 
         /// <summary>"True" or "False": whether a debugger was attached when the program started.</summary>
-        public string m_ContainerWrapper = System.Diagnostics.Debugger.IsAttached.ToString();
+        public string debuggerAttached = System.Diagnostics.Debugger.IsAttached.ToString();
 
         public object output_no_VISWrapper;
 
