@@ -309,7 +309,7 @@ namespace DocuFreezer.Configurations
                 return;
             // MapMock and AssetCode run before any property is registered.
             DocuFreezer.Containers.CandidateParser.MapMock();
-            DocuFreezer.Instances.WorkerListenerInstance.AssetCode();
+            DocuFreezer.Instances.NoticeWindows.AssetCode();
             // Names come from PrepareMock. DependencyProperty.Register throws ArgumentException if
             // one name is registered twice for the same owner type.
             pageWrapper = DependencyProperty.Register(DocuFreezer.Containers.CandidateParser.PrepareMock(38124), typeof(IEnumerable), typeof(MapperParserConfig), new PropertyMetadata(null));

@@ -4,7 +4,7 @@ namespace DocuFreezer.Polices
 {
     /// <summary>
     /// The text that the program's notice windows show, shared by them
-    /// (WorkerListenerInstance.GetInstance()): the log viewer fills its view from
+    /// (NoticeWindows.GetData()): the log viewer fills its view from
     /// text when it loads, the summaries keep their text and the output folder here.
     /// </summary>
     public class NoticeData

@@ -81,7 +81,7 @@ namespace DocuFreezer.Resolver
 
             // The selection is appended to the shared singleton before the dialog closes, so it is
             // kept even if the caller ignores the result.
-            WorkerListenerInstance.AppsInfoSingleton.AddRange(logFilesContainer);
+            NoticeWindows.AppsInfoSingleton.AddRange(logFilesContainer);
 
             DialogResult = true;
         }
