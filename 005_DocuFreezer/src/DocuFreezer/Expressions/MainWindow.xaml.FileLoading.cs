@@ -378,7 +378,7 @@ namespace DocuFreezer.Expressions
             ERetcode dres = ERetcode.ItemNotFound;
 
             var logRecord =
-                ((XmlLogger) log).RedirectOutputTo(((XmlLogger) log)?.NewRec("Try load file-list \"" + path + "\"", "?"));
+                log.RedirectOutputTo(log?.NewRec("Try load file-list \"" + path + "\"", "?"));
 
             try
             {
@@ -419,16 +419,16 @@ namespace DocuFreezer.Expressions
 
                 else
                 {
-                    ((IXLogger) log).Warning("No files found in the file-list. May be invalid file-list format");
+                    log.Warning("No files found in the file-list. May be invalid file-list format");
                 }
             }
             catch (Exception e)
             {
-                ((IXLogger) log).Error(e.ToString());
+                log.Error(e.ToString());
             }
             finally
             {
-                ((XmlLogger) log).RestoreOutput(logRecord.Set(dres));
+                log.RestoreOutput(logRecord.Set(dres));
             }
 
             return dres;

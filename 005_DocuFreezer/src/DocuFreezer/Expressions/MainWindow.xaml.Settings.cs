@@ -120,9 +120,9 @@ namespace DocuFreezer.Expressions
                 {
                     // Failed to connect webfile, but ok
 
-                    var pos = ((XmlLogger) log).RedirectOutputTo(((XmlLogger)log).NewRec_Error("Get webfile Error"));
+                    var pos = log.RedirectOutputTo(log.NewRec_Error("Get webfile Error"));
                     log.Error(error);
-                    ((XmlLogger)log).RestoreOutput(pos);
+                    log.RestoreOutput(pos);
                     return false;
                 }
 

@@ -418,7 +418,7 @@ namespace DocuFreezer.Expressions
         {
             try
             {
-                ((XmlLogger) log).RestoreOutput(null, "e");
+                log.RestoreOutput(null, "e");
                 log.Warning("\nAbnormal exit\n");
                 log.Fatal(message);
                 converter.Cleanup();
@@ -1022,7 +1022,7 @@ namespace DocuFreezer.Expressions
 
         private void ViewLog_Executed(object sender, ExecutedRoutedEventArgs e)
         {
-            new LogViewerDialog("View log") {Owner = this}.ShowLog(((FileLogger) log).FilePath);
+            new LogViewerDialog("View log") {Owner = this}.ShowLog(log.FilePath);
         }
 
         #endregion
