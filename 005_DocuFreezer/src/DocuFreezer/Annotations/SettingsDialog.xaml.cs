@@ -154,7 +154,7 @@ namespace DocuFreezer.Annotations
             mainWindow.appSettings.Save();
             mainWindow.DisableService();
             mainWindow.ResetItemsToWaiting();
-            ((Communicator)mainWindow.converter).refreshExecutorSettings = true;
+            mainWindow.converter.refreshExecutorSettings = true;
             DialogResult = true;
             Close();
         }
@@ -420,7 +420,7 @@ namespace DocuFreezer.Annotations
             selectedFormat = (FileType)(-1);
             SelectedDocumentType =
                 workingSet.GetFileType(
-                    "Convert", "OutFormat", ((TaskInvoker)mainWindow.converter).fileInfo, 0, FileType.Pdf).FileType2String();
+                    "Convert", "OutFormat", mainWindow.converter.fileInfo, 0, FileType.Pdf).FileType2String();
 
             #region Jpeg
             string section = "OutFormat_Jpeg";
@@ -499,7 +499,7 @@ namespace DocuFreezer.Annotations
 
         private void SaveCommonTab(IniFile ini)
         {
-            ini.SetFileType("Convert", "OutFormat", ((TaskInvoker)mainWindow.converter).fileInfo, selectedFormat, 0);
+            ini.SetFileType("Convert", "OutFormat", mainWindow.converter.fileInfo, selectedFormat, 0);
 
             #region Jpeg
             string section = "OutFormat_Jpeg";

@@ -53,7 +53,7 @@ namespace DocuFreezer.Configurations
                 }
             buf.Append("\nInstalled Application(s):\n");
             foreach (AppId appId in Enum.GetValues(typeof(AppId))) {
-                AppsInfo.AppItemInfo app = ((TaskInvoker)this.mainWindow.converter).appInfo.GetAppInfo(appId);
+                AppsInfo.AppItemInfo app = this.mainWindow.converter.appInfo.GetAppInfo(appId);
                 // Apps with no info or any other status are left out of the list.
                 if (app != null)
                     if (app.status == AppStatus.CanUsed)

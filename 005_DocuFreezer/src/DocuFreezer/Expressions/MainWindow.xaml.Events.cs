@@ -1222,8 +1222,8 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private bool IsCombinedOutput()
         {
-            bool hasMerge = ((int)outFileType == (int)FileType.Pdf && converter.S_Pdf.MultipageType == MultipageType.Append) ||
-                            ((int)outFileType == (int)FileType.Tiff && converter.S_Tiff.MultipageType == MultipageType.Append);
+            bool hasMerge = (outFileType == FileType.Pdf && converter.S_Pdf.MultipageType == MultipageType.Append) ||
+                            (outFileType == FileType.Tiff && converter.S_Tiff.MultipageType == MultipageType.Append);
 
             return hasMerge;
         }

@@ -564,10 +564,10 @@ namespace DocuFreezer.Expressions
         /// </summary>
         private bool AskAboutExistingCombinedFile(ref bool reloadSettings)
         {
-            if (((int) outFileType == (int) FileType.Pdf && converter.S_Pdf.MultipageType == MultipageType.Append) ||
-                ((int) outFileType == (int) FileType.Tiff && converter.S_Tiff.MultipageType == MultipageType.Append))
+            if ((outFileType == FileType.Pdf && converter.S_Pdf.MultipageType == MultipageType.Append) ||
+                (outFileType == FileType.Tiff && converter.S_Tiff.MultipageType == MultipageType.Append))
             {
-                string filePath = OutFolder + @"\" + (((int) outFileType == (int) FileType.Pdf) ? converter.S_Pdf.CombineFile : converter.S_Tiff.CombineFile);
+                string filePath = OutFolder + @"\" + ((outFileType == FileType.Pdf) ? converter.S_Pdf.CombineFile : converter.S_Tiff.CombineFile);
 
                 if (LongFile.Exists(filePath))
                 {
@@ -589,11 +589,11 @@ namespace DocuFreezer.Expressions
                     {
                         case OverwriteCombinedFileDialog.SPFILEMODE.SPFM_RENAME: // RENAME or CREATE
                             string result = LongPath.GetFileName(Func.MakeFilenameUnique(filePath));
-                            if ((int)outFileType == (int)FileType.Pdf)
+                            if (outFileType == FileType.Pdf)
                             {
                                 converter.S_Pdf.CombineFile = result;
                             }
-                            else if ((int)outFileType == (int)FileType.Tiff)
+                            else if (outFileType == FileType.Tiff)
                             {
                                 converter.S_Tiff.CombineFile = result;
                             }
@@ -624,7 +624,7 @@ namespace DocuFreezer.Expressions
             var params0 = converter.S_Pdf;
 
             string filePath = OutFolder + @"\" + params0.CombineFile;
-            while ((int)outFileType == (int)FileType.Pdf)
+            while (outFileType == FileType.Pdf)
             {
                 if (!(params0.InsertTo == -1 && Func.IsFileLocked(filePath, false)))
                     break;
@@ -879,7 +879,7 @@ namespace DocuFreezer.Expressions
                     Prg_txt.Text = $"Doing {postConvertAction}; {fileNo++} file of {postConvertFiles.Count}";
                     Func.DoEvents();
 
-                    IniFile iniFile = ((IniFile) appSettings).CloneFiltered("PostConvert_1_CollageFiles");
+                    IniFile iniFile = appSettings.CloneFiltered("PostConvert_1_CollageFiles");
 
                     iniFile.RenameSection("PostConvert_1_CollageFiles", "Query");
                     iniFile.SetString("Query", "Verb", "CollageFiles", 0);
@@ -979,7 +979,7 @@ namespace DocuFreezer.Expressions
             postConvertFiles.Clear();
             postConvertAction = "";
 
-            var sections = ((IniFile) appSettings).GetSectionNames("PostConvert_");
+            var sections = appSettings.GetSectionNames("PostConvert_");
             if (!sections.IsNullOrEmpty())
             {
                 sections.Sort();
