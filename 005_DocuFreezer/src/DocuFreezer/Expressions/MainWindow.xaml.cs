@@ -744,7 +744,7 @@ namespace DocuFreezer.Expressions
             app.SetWindowStyle(db, WindowChrome_Style.WindowKind.Dialog);
 
             // Windows opened from the editor get child-dialog chrome through SetChildDialogStyle.
-            db._FindReplace.m_IssuerService = new FindReplaceMgr.SetterComparator(SetChildDialogStyle);
+            db._FindReplace.SetupWindow = new FindReplaceMgr.WindowSetup(SetChildDialogStyle);
 
             appSettings.Save();
 
@@ -818,7 +818,7 @@ namespace DocuFreezer.Expressions
                 var res = new EditIniFileDialog(appSettings.FilePath) {Owner = this};
                 app.SetWindowStyle(res, WindowChrome_Style.WindowKind.Dialog);
 
-                res._FindReplace.m_IssuerService = new FindReplaceMgr.SetterComparator(SetRepairEditorChildDialogStyle);
+                res._FindReplace.SetupWindow = new FindReplaceMgr.WindowSetup(SetRepairEditorChildDialogStyle);
 
                 appSettings.Save();
 

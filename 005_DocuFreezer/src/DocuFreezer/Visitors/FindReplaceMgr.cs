@@ -142,11 +142,11 @@ namespace DocuFreezer.Visitors
     public class FindReplaceMgr : EditorSearch
     {
         /// <summary>Called with each window this opens (e.g. to give it the program's frame).</summary>
-        public delegate void SetterComparator(Window window);
+        public delegate void WindowSetup(Window window);
 
         public enum SearchScope { CurrentDocument, AllDocuments }
 
-        public SetterComparator m_IssuerService;
+        public WindowSetup SetupWindow;
         public Action<FindReplace.FindReplaceDialog> BeforeInitializeComponent;
 
         public bool ShowSearchIn = true;
@@ -194,7 +194,7 @@ namespace DocuFreezer.Visitors
             if (dialog == null || !dialog.IsLoaded)
             {
                 dialog = new FindReplace.FindReplaceDialog(this) { Owner = OwnerWindow };
-                m_IssuerService?.Invoke(dialog);
+                SetupWindow?.Invoke(dialog);
                 dialog.Closed += (s, e) => dialog = null;
             }
             if (!double.IsNaN(WindowLeft))
