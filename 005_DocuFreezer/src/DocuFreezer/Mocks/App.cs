@@ -29,24 +29,24 @@ namespace DocuFreezer.Mocks {
             return string.Format("https://www.vendor.example/order?utm_source=docufreezer&utm_medium=app&utm_campaign={0}&utm_content=%7Bversion%3D{1}%7D%7Blang%3D{2}%7D%7BID%3D{3}%7D", task, GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair(), ord);
         }
 
-        public string GetContactSupportLink(string item, string connection) {
-            return string.Format("https://www.vendor.example/support?utm_source=docufreezer&utm_medium=app&utm_campaign={0}&utm_content=%7Bversion%3D{1}%7D%7Blang%3D{2}%7D%7BID%3D{3}%7D", item, GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair(), connection);
+        public string GetContactSupportLink(string campaign, string id) {
+            return string.Format("https://www.vendor.example/support?utm_source=docufreezer&utm_medium=app&utm_campaign={0}&utm_content=%7Bversion%3D{1}%7D%7Blang%3D{2}%7D%7BID%3D{3}%7D", campaign, GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair(), id);
         }
 
         public string GetUninstallLink() {
             return string.Format("https://www.vendor.example/uninstall?utm_source=docufreezer&utm_medium=app&utm_campaign=uninstall&utm_content=%7Bversion%3D{0}%7D%7Blang%3D{1}%7D", GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair());
         }
         
-        public string GetHelpLink(string item) {
-            return string.Format("https://www.vendor.example/features/settings?utm_source=docufreezer&utm_medium=app&utm_campaign={0}&utm_content=%7Bversion%3D{1}%7D%7Blang%3D{2}%7D", item, GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair());
+        public string GetHelpLink(string campaign) {
+            return string.Format("https://www.vendor.example/features/settings?utm_source=docufreezer&utm_medium=app&utm_campaign={0}&utm_content=%7Bversion%3D{1}%7D%7Blang%3D{2}%7D", campaign, GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair());
         }
 
-        public string GetFeaturedProductLink(string instance) {
-            return string.Format(instance, GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair());
+        public string GetFeaturedProductLink(string linkFormat) {
+            return string.Format(linkFormat, GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair());
         }
 
-        public string GetNewVersionLink(string res, string col) {
-            return string.Format(col + "?utm_source=docufreezer&utm_medium=app&utm_campaign=getnewversion&utm_content=%7Bversion%3D{0}%7D%7Blang%3D{1}%7D%7Brequested_version%3D{2}%7D", GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair(), "newversion_" + res);
+        public string GetNewVersionLink(string version, string pageUrl) {
+            return string.Format(pageUrl + "?utm_source=docufreezer&utm_medium=app&utm_campaign=getnewversion&utm_content=%7Bversion%3D{0}%7D%7Blang%3D{1}%7D%7Brequested_version%3D{2}%7D", GetVersionStr(), Utils.Win32.GetCurrentLangCountryPair(), "newversion_" + version);
         }
 
         public string GetVersionInfoLink(string query) {
@@ -128,18 +128,18 @@ namespace DocuFreezer.Mocks {
             FrameworkElement.LanguageProperty.OverrideMetadata(typeof(FrameworkElement), new FrameworkPropertyMetadata(System.Windows.Markup.XmlLanguage.GetLanguage(System.Globalization.CultureInfo.CurrentCulture.IetfLanguageTag)));
         }
 
-        public void SetWindowStyle(Window def, Utils.Styles.WindowChrome_Style.WindowKind attr) {
+        public void SetWindowStyle(Window window, Utils.Styles.WindowChrome_Style.WindowKind kind) {
             Utils.Styles.WindowChrome_Style setting = Utils.Styles.WindowChrome_Style.Instance;
 
-            def.BorderBrush = new System.Windows.Media.SolidColorBrush(Utils.Func.ToColor(0xff193f7b));
-            def.Background = new System.Windows.Media.SolidColorBrush(Utils.Func.ToColor(0xffdff5ff));
+            window.BorderBrush = new System.Windows.Media.SolidColorBrush(Utils.Func.ToColor(0xff193f7b));
+            window.Background = new System.Windows.Media.SolidColorBrush(Utils.Func.ToColor(0xffdff5ff));
 
             setting.BorderBrushActive = new System.Windows.Media.SolidColorBrush(Utils.Func.ToColor(0xff017acb));
             setting.BorderBrushInactive = new System.Windows.Media.SolidColorBrush(Utils.Func.ToColor(0xff003d65));
 
             setting.CaptionBrush = new System.Windows.Media.SolidColorBrush(Utils.Func.ToColor(0xff193f7b));
 
-            if (attr == Utils.Styles.WindowChrome_Style.WindowKind.Main)
+            if (kind == Utils.Styles.WindowChrome_Style.WindowKind.Main)
             {
                 setting.CaptionHeight = 34;
                 setting.BorderThickness = new Thickness(5, 5, 5, 5);
@@ -153,10 +153,10 @@ namespace DocuFreezer.Mocks {
 
             setting.IconSource = Resources["DFLogo"] as System.Windows.Media.ImageSource;
             setting.IconMargin = new Thickness(1, 0, 0, 4);
-            setting.Setup(def, attr, Utils.Styles.WindowChrome_Style.WindowStyle.Default);
+            setting.Setup(window, kind, Utils.Styles.WindowChrome_Style.WindowStyle.Default);
 
-            System.Windows.Media.TextOptions.SetTextRenderingMode(def, System.Windows.Media.TextRenderingMode.ClearType);
-            System.Windows.Media.TextOptions.SetTextFormattingMode(def, System.Windows.Media.TextFormattingMode.Display);
+            System.Windows.Media.TextOptions.SetTextRenderingMode(window, System.Windows.Media.TextRenderingMode.ClearType);
+            System.Windows.Media.TextOptions.SetTextFormattingMode(window, System.Windows.Media.TextFormattingMode.Display);
         }
         
         [System.Diagnostics.DebuggerNonUserCodeAttribute()]
