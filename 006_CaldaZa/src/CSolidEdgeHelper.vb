@@ -56,16 +56,11 @@ Class CSolidEdgeHelper
                 m_COMSrv.Quit()
             Catch ex As Exception
             End Try
-            Try
-                CCOMHelper.ReleaseCOMServer(m_COMSrv)
-            Catch ex As Exception
-            End Try
-        ElseIf Not IsNothing(m_COMSrv) Then
-            Try
-                CCOMHelper.ReleaseCOMServer(m_COMSrv)
-            Catch ex As Exception
-            End Try
         End If
+        Try
+            CCOMHelper.ReleaseCOMServer(m_COMSrv)
+        Catch ex As Exception
+        End Try
     End Sub
 
     ''' <summary>

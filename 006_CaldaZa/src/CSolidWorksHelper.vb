@@ -17,16 +17,11 @@ Partial Friend Class CSolidWorksHelper
                 m_COMSrv.ExitApp()
             Catch ex As Exception
             End Try
-            Try
-                CCOMHelper.ReleaseCOMServer(m_COMSrv)
-            Catch ex As Exception
-            End Try
-        ElseIf Not IsNothing(m_COMSrv) Then
-            Try
-                CCOMHelper.ReleaseCOMServer(m_COMSrv)
-            Catch ex As Exception
-            End Try
         End If
+        Try
+            CCOMHelper.ReleaseCOMServer(m_COMSrv)
+        Catch ex As Exception
+        End Try
     End Sub
 #End Region
     Public Sub New(ByVal sLogFilePath As String, pa As CPrintersAbilities)
