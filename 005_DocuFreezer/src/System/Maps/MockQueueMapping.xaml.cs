@@ -34,14 +34,12 @@ namespace System.Maps
         private void IncludeQueue(object sender, System.Windows.RoutedEventArgs e)
 		{
 
-			// The start count comes from the interval, not the 5 set in the constructor: with the
-			// 1-second interval it starts at 1.
-			this._CallbackIssuer = (int)this.m_SpecificationIssuer.TotalSeconds;
+			// The count starts from the 5 set in the constructor.
 			this.OpenContainingFolder_btn.Content = "Close in " + this._CallbackIssuer + " seconds";
 			this._CloseTimer = new Exporters.Val(System.Windows.Threading.DispatcherPriority.Normal, this.m_SpecificationIssuer, () =>
 			{
-				// Closes only once the count drops below zero, so 0 is still shown. Starting at 1,
-				// the texts are 1, then 0, then the window closes on the next call.
+				// Closes only once the count drops below zero, so 0 is still shown. Starting at 5,
+				// the texts are 5 down to 0, then the window closes on the next call.
 				if (--this._CallbackIssuer < 0)
 				{
 					// Set before Close, so it is already true while the window closes.
