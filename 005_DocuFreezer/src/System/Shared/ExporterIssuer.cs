@@ -99,9 +99,9 @@ namespace System.Shared {
         /// Event handler. Called when the Close button is clicked.
         /// </summary>
         private void OnSkipClick(object sender, RoutedEventArgs e) {
-            // Skip checks the box and returns true. The mode itself changes only through
-            // ConnectRecord or Try Again.
+            // Skip checks the box, sets the mode to Skip and returns true.
             SkipPasswordProtectedFiles_cbx.IsChecked = true;
+            SetSkipPasswordProtectedFiles(ExporterIssuer.OrderPropertyComp.Skip);
             DialogResult = true;
             Close();
         }
