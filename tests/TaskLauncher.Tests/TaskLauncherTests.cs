@@ -532,6 +532,17 @@ public partial class TaskLauncherTests : IDisposable
     }
 
     [Fact]
+    public void GetResolvedPrintSettingsForFile_ForcedHelperLeavesTheFormatsChain()
+    {
+        var chain = Run(Job("GetPrintFormats")).GetEnumList<HelperId>("Result", "F_Pdf");
+        var job = Job("GetResolvedPrintSettingsForFile", Pdf("f.pdf", 1)).With("Query", "PrinterName", Printer);
+        job.SetInt("Query", "SetHelper_Pdf", (int)chain.Last());
+        job.SetBool("Query", "SetHelper_Pdf", false, 1);
+        Assert.Equal((int)chain.Last(), Run(job).GetInt("Result", "HelperId", -1));
+        Assert.Equal(chain, Run(Job("GetPrintFormats")).GetEnumList<HelperId>("Result", "F_Pdf"));
+    }
+
+    [Fact]
     public void PrintFile()
     {
         var result = Run(Job("PrintFile", Pdf("pr.pdf", 2)).With("Query", "PrinterName", Printer));

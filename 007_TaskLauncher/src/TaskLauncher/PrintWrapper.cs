@@ -1147,9 +1147,9 @@ namespace TaskLauncher
             else
             {
                 log.Info("Auto select helpers is disabled");
-                // With auto-selection off, the list is used as it is, not copied, so later
-                // reordering changes the shared table entry.
-                result = FormatsAndHelpers[fileType];
+                // With auto-selection off, the list is taken as it is, in a copy, so later
+                // reordering leaves the shared table entry alone.
+                result = new List<HelperId>(FormatsAndHelpers[fileType]);
             }
             // The user's forced engine, when it is in the chain, is moved to the front after
             // filtering.
