@@ -702,7 +702,7 @@ public partial class TaskLauncherTests : IDisposable
         fts.Set(job, "Query");
         job.SetString("Query", "F_0", Text("up1.txt"));
         job.SetString("Query", "F_1", Text("up2.txt"));
-        Run(job);
+        Assert.Equal(new[] { PathOf("up1.txt"), PathOf("up2.txt") }, Files(Run(job)));
 
         job = Job("GetFtpItemsList");
         fts.Set(job, "Query");

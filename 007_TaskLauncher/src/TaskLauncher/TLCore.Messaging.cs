@@ -551,7 +551,7 @@ namespace TaskLauncher
 						
 					ini.SetInt(TLResult, RESULT_Retcode, (int)rc);
 					ini.SetInt(TLResult, RESULT_Files, saOutFilesList.Count);
-					ini.SetIndexedStrings(saOutFilesList.Select(x => x.sMaskToFindLocalItems).ToList(), TLQuery, RESULT_F_);
+					ini.SetIndexedStrings(saOutFilesList.Select(x => x.sMaskToFindLocalItems).ToList(), TLResult, RESULT_F_);
 				
 					result = ini.ToString();
 				}
