@@ -132,226 +132,222 @@ namespace Logging
     ArchiveCorruptOrEmpty = 1098008133u, // Archive file error
     [ErrorDetails("Archive file is corrupt or empty", ResultKind.Error)]
     ArchiveFileCorrupt = 1095123781u, // Archive file is corrupt or empty
-    /// <summary>
-    /// The attached message is what the log shows, not the member name, so look up a code by its
-    /// ErrorDetails text when matching log output to members.
-    /// </summary>
     [ErrorDetails("Maximum file size exceeded", ResultKind.Error)]
-    MaxFileSizeTruncated = 1296454469u, // Maximum file size exceeded
+    MaxFileSizeExceeded = 1296454469u, // Maximum file size exceeded
     [ErrorDetails("Maximum file size exceeded & truncated", ResultKind.Error)]
-    InvalidFileSize = 1297303124u, // Maximum file size exceeded & truncated
+    MaxFileSizeTruncated = 1297303124u, // Maximum file size exceeded & truncated
     [ErrorDetails("Invalid file size", ResultKind.Error)]
-    BadFilename = 1229345658u, // Invalid file size
+    InvalidFileSize = 1229345658u, // Invalid file size
     [ErrorDetails("Bad filename", ResultKind.Error)]
-    FileIoError = 1111903841u, // Bad filename
+    BadFilename = 1111903841u, // Bad filename
     [ErrorDetails("File IO error", ResultKind.Error)]
-    FileHasZeroLength = 1179209541u, // File IO error
+    FileIoError = 1179209541u, // File IO error
     [ErrorDetails("File has zero length", ResultKind.Error)]
-    FileNotFound = 1179146828u, // File has zero length
+    FileHasZeroLength = 1179146828u, // File has zero length
     [ErrorDetails("File not found", ResultKind.Error)]
-    FilesNotFoundRcFlagsError = 1179534916u, // File not found
+    FileNotFound = 1179534916u, // File not found
     [ErrorDetails("Files not found, RCFlags.Error", ResultKind.Error)]
-    FileAccessDenied = 1179864646u, // Files not found, RCFlags.Error
+    FilesNotFoundRcFlagsError = 1179864646u, // Files not found, RCFlags.Error
     [ErrorDetails("File access denied", ResultKind.Error)]
-    FileIsLocked = 1178690372u, // File access denied
+    FileAccessDenied = 1178690372u, // File access denied
     [ErrorDetails("File is locked", ResultKind.Error)]
-    CantCreateFile = 1179208811u, // File is locked
+    FileIsLocked = 1179208811u, // File is locked
     [ErrorDetails("Can't create file", ResultKind.Error)]
-    CantCreateLogFile = 1128482409u, // Can't create file
+    CantCreateFile = 1128482409u, // Can't create file
     [ErrorDetails("Can't create log file", ResultKind.Error)]
-    CantCreateOutputFolder = 1128483910u, // Can't create log file
+    CantCreateLogFile = 1128483910u, // Can't create log file
     [ErrorDetails("Can't create output folder", ResultKind.Error)]
-    CantCreateFolder = 1128484678u, // Can't create output folder
+    CantCreateOutputFolder = 1128484678u, // Can't create output folder
     [ErrorDetails("Can't create folder", ResultKind.Error)]
-    ImapFolderError = 1128482415u, // Can't create folder
+    CantCreateFolder = 1128482415u, // Can't create folder
     [ErrorDetails("for IMAP folders etc...", ResultKind.Error)]
-    FileLoadingFailed = 1230197830u, // for IMAP folders etc...
+    ImapFolderError = 1230197830u, // for IMAP folders etc...
     [ErrorDetails("File loading failed", ResultKind.Error)]
-    FileSavingFailed = 1179403873u, // File loading failed
+    FileLoadingFailed = 1179403873u, // File loading failed
     [ErrorDetails("File saving failed", ResultKind.Error)]
-    FileConvertingFailed = 1179862625u, // File saving failed
+    FileSavingFailed = 1179862625u, // File saving failed
     [ErrorDetails("File converting failed", ResultKind.Error)]
-    FileTypeDisabled = 1178814049u, // File converting failed
+    FileConvertingFailed = 1178814049u, // File converting failed
     [ErrorDetails("File type disabled", ResultKind.Error)]
-    CopyFileFailed = 1179927657u, // File type disabled
+    FileTypeDisabled = 1179927657u, // File type disabled
     [ErrorDetails("Copy file failed", ResultKind.Error)]
-    InternetError = 1128679012u, // Copy file failed
+    CopyFileFailed = 1128679012u, // Copy file failed
     [ErrorDetails("Internet error", ResultKind.Error)]
-    HttpError = 1231971653u, // Internet error
+    InternetError = 1231971653u, // Internet error
     [ErrorDetails("Http error", ResultKind.Error)]
-    FtpError = 1215590469u, // Http error
+    HttpError = 1215590469u, // Http error
     [ErrorDetails("Ftp error", ResultKind.Error)]
-    ConnectFailed = 1182036037u, // Ftp error
+    FtpError = 1182036037u, // Ftp error
     [ErrorDetails("Connect failed", ResultKind.Error)]
-    GetEmailFailed = 1131300460u, // Connect failed
+    ConnectFailed = 1131300460u, // Connect failed
     [ErrorDetails("Get Email failed", ResultKind.Error)]
-    SendEmailFailed = 1179469127u, // Get Email failed
+    GetEmailFailed = 1179469127u, // Get Email failed
     [ErrorDetails("Send Email failed", ResultKind.Error)]
-    EmailActionFailed = 1179469139u, // Send Email failed
+    SendEmailFailed = 1179469139u, // Send Email failed
     [ErrorDetails("Email action failed", ResultKind.Error)]
-    ShellExecError = 1162690886u, // Email action failed
+    EmailActionFailed = 1162690886u, // Email action failed
     [ErrorDetails("Shell exec error", ResultKind.Error)]
-    ExeLaunchError = 1397048690u, // Shell exec error
+    ShellExecError = 1397048690u, // Shell exec error
     [ErrorDetails("Exe launch error", ResultKind.Error)]
-    PrintError = 1165511749u, // Exe launch error
+    ExeLaunchError = 1165511749u, // Exe launch error
     [ErrorDetails("Print error", ResultKind.Error)]
-    PrinterError = 1349676613u, // Print error
+    PrintError = 1349676613u, // Print error
     [ErrorDetails("Printer error", ResultKind.Error)]
-    InvalidPrinterName = 1349666162u, // Printer error
+    PrinterError = 1349666162u, // Printer error
     [ErrorDetails("Invalid printer name", ResultKind.Error)]
-    OpenPrinterError = 1229999713u, // Invalid printer name
+    InvalidPrinterName = 1229999713u, // Invalid printer name
     [ErrorDetails("Open printer error", ResultKind.Error)]
-    OpenPrinterFailed = 1330660722u, // Open printer error
+    OpenPrinterError = 1330660722u, // Open printer error
     [ErrorDetails("No printers found", ResultKind.Error)]
-    SomeDocumentsPrintError = 1313895270u, // No printers found
+    OpenPrinterFailed = 1313895270u, // No printers found
     [ErrorDetails("Some documents print error", ResultKind.Error)]
-    AllDocumentsPrintError = 1399091269u, // Some documents print error
+    SomeDocumentsPrintError = 1399091269u, // Some documents print error
     [ErrorDetails("All documents print error", ResultKind.Error)]
-    SetSelectedPrinterError = 1097101381u, // All documents print error
+    AllDocumentsPrintError = 1097101381u, // All documents print error
     [ErrorDetails("Set selected printer error", ResultKind.Error)]
-    ComException = 1397968965u, // Set selected printer error
+    SetSelectedPrinterError = 1397968965u, // Set selected printer error
     [ErrorDetails("COM exception", ResultKind.Error)]
-    ComServerLost = 1131375941u, // COM exception
+    ComException = 1131375941u, // COM exception
     [ErrorDetails("COM Server lost", ResultKind.Error)]
-    ComServerCreationFailed = 1131375955u, // COM Server lost
+    ComServerLost = 1131375955u, // COM Server lost
     [ErrorDetails("COM Server creation failed", ResultKind.Error)]
-    ComServerConfigurationFailed = 1131375939u, // COM Server creation failed
+    ComServerCreationFailed = 1131375939u, // COM Server creation failed
     [ErrorDetails("COM Server configuration failed", ResultKind.Error)]
-    CreateDispatchError = 1131375943u, // COM Server configuration failed
+    ComServerConfigurationFailed = 1131375943u, // COM Server configuration failed
     [ErrorDetails("Create dispatch error", ResultKind.Error)]
-    DdeError = 1148416069u, // Create dispatch error
+    CreateDispatchError = 1148416069u, // Create dispatch error
     [ErrorDetails("DDE error", ResultKind.Error)]
-    QueueIsEmpty = 1147430213u, // DDE error
+    DdeError = 1147430213u, // DDE error
     [ErrorDetails("Queue is empty", ResultKind.Error)]
-    ConditionIsFalse = 1363768133u, // Queue is empty
+    QueueIsEmpty = 1363768133u, // Queue is empty
     [ErrorDetails("Condition is false", ResultKind.Error)]
-    ConditionIsTrue = 1128875621u, // Condition is false
+    ConditionIsFalse = 1128875621u, // Condition is false
     [ErrorDetails("Condition is true", ResultKind.Error)]
-    LaunchScriptError = 1128879205u, // Condition is true
+    ConditionIsTrue = 1128879205u, // Condition is true
     [ErrorDetails("Launch script error", ResultKind.Error)]
-    ExecuteScriptError = 1280537157u, // Launch script error
+    LaunchScriptError = 1280537157u, // Launch script error
     [ErrorDetails("Execute script error", ResultKind.Error)]
-    SyntaxError = 1163096645u, // Execute script error
+    ExecuteScriptError = 1163096645u, // Execute script error
     [ErrorDetails("Syntax error", ResultKind.Error)]
-    ThumbnailMissing = 1397060210u, // Syntax error
+    SyntaxError = 1397060210u, // Syntax error
     [ErrorDetails("Thumbnail missing", ResultKind.Error)]
-    ThumbnailNotSupported = 1414359411u, // Thumbnail missing
+    ThumbnailMissing = 1414359411u, // Thumbnail missing
     [ErrorDetails("Thumbnail not supported", ResultKind.Error)]
-    BadImageFile = 1414360691u, // Thumbnail not supported
+    ThumbnailNotSupported = 1414360691u, // Thumbnail not supported
     [ErrorDetails("Bad image file", ResultKind.Error)]
-    BadImageThumbnail = 1113678921u, // Bad image file
+    BadImageFile = 1113678921u, // Bad image file
     [ErrorDetails("Bad image thumbnail", ResultKind.Error)]
-    ImageDataMissing = 1113678932u, // Bad image thumbnail
+    BadImageThumbnail = 1113678932u, // Bad image thumbnail
     [ErrorDetails("Image data missing", ResultKind.Error)]
-    RasterizationError = 1229213033u, // Image data missing
+    ImageDataMissing = 1229213033u, // Image data missing
     [ErrorDetails("Rasterization error", ResultKind.Error)]
-    GetPageInfoFailed = 1382106482u, // Rasterization error
+    RasterizationError = 1382106482u, // Rasterization error
     [ErrorDetails("Get page info failed", ResultKind.Error)]
-    BorderNotFound = 1196443974u, // Get page info failed
+    GetPageInfoFailed = 1196443974u, // Get page info failed
     [ErrorDetails("Border not found", ResultKind.Error)]
-    SolidBorderColor = 1114787430u, // Border not found
+    BorderNotFound = 1114787430u, // Border not found
     [ErrorDetails("Solid border color", ResultKind.Error)]
-    SizeOrPositionMismatch = 1396863555u, // Solid border color
+    SolidBorderColor = 1396863555u, // Solid border color
     [ErrorDetails("Size or position mismatch", ResultKind.Error)]
-    InvalidWatermark = 1397706829u, // Size or position mismatch
+    SizeOrPositionMismatch = 1397706829u, // Size or position mismatch
     [ErrorDetails("Invalid watermark", ResultKind.Error)]
-    IncompatibleAppVersion = 1230467691u, // Invalid watermark
+    InvalidWatermark = 1230467691u, // Invalid watermark
     [ErrorDetails("Incompatible app version", ResultKind.Error)]
-    UnsupportedAppVersion = 1229025366u, // Incompatible app version
+    IncompatibleAppVersion = 1229025366u, // Incompatible app version
     [ErrorDetails("Unsupported app version", ResultKind.Error)]
-    UnsupportedOsVersion = 1430351958u, // Unsupported app version
+    UnsupportedAppVersion = 1430351958u, // Unsupported app version
     [ErrorDetails("Unsupported OS version", ResultKind.Error)]
-    UnsupportedFormatForApp = 1431262038u, // Unsupported OS version
+    UnsupportedOsVersion = 1431262038u, // Unsupported OS version
     [ErrorDetails("Unsupported format for app", ResultKind.Error)]
-    ApplicationNotInstalled = 1229342273u, // Unsupported format for app
+    UnsupportedFormatForApp = 1229342273u, // Unsupported format for app
     [ErrorDetails("Application is not installed", ResultKind.Error)]
-    BadFileList = 1097879113u, // Application is not installed
+    ApplicationNotInstalled = 1097879113u, // Application is not installed
     [ErrorDetails("Bad file list", ResultKind.Error)]
-    FileExtensionNotInList = 1113671276u, // Bad file list
+    BadFileList = 1113671276u, // Bad file list
     [ErrorDetails("File extension isn't in list", ResultKind.Error)]
-    FileListIsEmpty = 1178945865u, // File extension isn't in list
+    FileExtensionNotInList = 1178945865u, // File extension isn't in list
     [ErrorDetails("File list is empty", ResultKind.Error)]
-    ExtractEmbeddedFileListError = 1179404613u, // File list is empty
+    FileListIsEmpty = 1179404613u, // File list is empty
     [ErrorDetails("Extract embedded file list error", ResultKind.Error)]
-    BadDocumentFile = 1162234949u, // Extract embedded file list error
+    ExtractEmbeddedFileListError = 1162234949u, // Extract embedded file list error
     [ErrorDetails("Bad document file", ResultKind.Error)]
-    UnsupportedDocumentType = 1113670726u, // Bad document file
+    BadDocumentFile = 1113670726u, // Bad document file
     [ErrorDetails("Unsupported document type", ResultKind.Error)]
-    BadOrMissingSettingsFile = 1433289812u, // Unsupported document type
+    UnsupportedDocumentType = 1433289812u, // Unsupported document type
     [ErrorDetails("Bad or missing settings file", ResultKind.Error)]
-    InvalidConversion = 1112493395u, // Bad or missing settings file
+    BadOrMissingSettingsFile = 1112493395u, // Bad or missing settings file
     [ErrorDetails("Invalid conversion", ResultKind.Error)]
-    ImpossibleOperation = 1229155958u, // Invalid conversion
+    InvalidConversion = 1229155958u, // Invalid conversion
     [ErrorDetails("Impossible operation", ResultKind.Error)]
-    ObjectIsOff = 1229803599u, // Impossible operation
+    ImpossibleOperation = 1229803599u, // Impossible operation
     [ErrorDetails("Object is off", ResultKind.Error)]
-    DocumentConversionError = 1330204518u, // Object is off
+    ObjectIsOff = 1330204518u, // Object is off
     [ErrorDetails("Document conversion error", ResultKind.Error)]
-    DeleteDocumentError = 1147366981u, // Document conversion error
+    DocumentConversionError = 1147366981u, // Document conversion error
     [ErrorDetails("Delete document error", ResultKind.Error)]
-    StampFileLoadingFailed = 1145324914u, // Delete document error
+    DeleteDocumentError = 1145324914u, // Delete document error
     [ErrorDetails("Stamp file loading failed", ResultKind.Error)]
-    InstallationError = 1397115974u, // Stamp file loading failed
+    StampFileLoadingFailed = 1397115974u, // Stamp file loading failed
     [ErrorDetails("Installation error", ResultKind.Error)]
-    NoPagesInRange = 1232303173u, // Installation error
+    InstallationError = 1232303173u, // Installation error
     [ErrorDetails("No pages in range", ResultKind.Error)]
-    InvalidPageRange = 1313884498u, // No pages in range
+    NoPagesInRange = 1313884498u, // No pages in range
     [ErrorDetails("Invalid page range", ResultKind.Error)]
-    UnknownOrDisabledHelper = 1230000711u, // Invalid page range
+    InvalidPageRange = 1230000711u, // Invalid page range
     [ErrorDetails("Unknown or disabled helper", ResultKind.Error)]
-    UnknownPlugin = 1431258184u, // Unknown or disabled helper
+    UnknownOrDisabledHelper = 1431258184u, // Unknown or disabled helper
     [ErrorDetails("Unknown plugin", ResultKind.Error)]
-    PluginLaunchError = 1433292903u, // Unknown plugin
+    UnknownPlugin = 1433292903u, // Unknown plugin
     [ErrorDetails("Plugin launch error", ResultKind.Error)]
-    PluginTerminatedUnexpectedly = 1347175794u, // Plugin launch error
+    PluginLaunchError = 1347175794u, // Plugin launch error
     [ErrorDetails("Plugin terminated unexpectedly", ResultKind.Error)]
-    PluginMayBeDamaged = 1347704185u, // Plugin terminated unexpectedly
+    PluginTerminatedUnexpectedly = 1347704185u, // Plugin terminated unexpectedly
     [ErrorDetails("Plugin may be damaged", ResultKind.Error)]
-    PluginInternalError = 1347240516u, // Plugin may be damaged
+    PluginMayBeDamaged = 1347240516u, // Plugin may be damaged
     [ErrorDetails("Plugin internal error", ResultKind.Error)]
-    PluginParametersError = 1348946245u, // Plugin internal error
+    PluginInternalError = 1348946245u, // Plugin internal error
     [ErrorDetails("Plugin parameters error", ResultKind.Error)]
-    PluginTimeout = 1348948037u, // Plugin parameters error
+    PluginParametersError = 1348948037u, // Plugin parameters error
     [ErrorDetails("Plugin timeout", ResultKind.Error)]
-    PluginRestartRequest = 1348949097u, // Plugin timeout
+    PluginTimeout = 1348949097u, // Plugin timeout
     [ErrorDetails("Plugin restart request", ResultKind.Error)]
-    FolderWatcherError = 1347572337u, // Plugin restart request
+    PluginRestartRequest = 1347572337u, // Plugin restart request
     [ErrorDetails("Folder watcher error", ResultKind.Error)]
-    QueueExtractError = 1181505349u, // Folder watcher error
+    FolderWatcherError = 1181505349u, // Folder watcher error
     [ErrorDetails("Queue extract error", ResultKind.Error)]
-    AllActionsFailed = 1363494258u, // Queue extract error
+    QueueExtractError = 1363494258u, // Queue extract error
     [ErrorDetails("All actions failed", ResultKind.Error)]
-    SomeActionsFailed = 1094796908u, // All actions failed
+    AllActionsFailed = 1094796908u, // All actions failed
     [ErrorDetails("Some actions failed", ResultKind.Error)]
-    RulesChainBreakByCondition = 1396786796u, // Some actions failed
+    SomeActionsFailed = 1396786796u, // Some actions failed
     [ErrorDetails("Rules chain break by condition", ResultKind.Error)]
-    MoveFromInputFolderError = 1380139586u, // Rules chain break by condition
+    RulesChainBreakByCondition = 1380139586u, // Rules chain break by condition
     [ErrorDetails("Move from input folder error", ResultKind.Error)]
-    PluginSettingsFileReadError = 1296451910u, // Move from input folder error
+    MoveFromInputFolderError = 1296451910u, // Move from input folder error
     [ErrorDetails("Plugin settings file read error", ResultKind.Error)]
-    PluginSettingsFileWriteError = 1885819730u, // Plugin settings file read error
+    PluginSettingsFileReadError = 1885819730u, // Plugin settings file read error
     [ErrorDetails("Plugin settings file write error", ResultKind.Error)]
-    RuleLoadError = 1885819735u, // Plugin settings file write error
+    PluginSettingsFileWriteError = 1885819735u, // Plugin settings file write error
     [ErrorDetails("Rule load error", ResultKind.Error)]
-    RulesListIsEmpty = 1380730226u, // Rule load error
+    RuleLoadError = 1380730226u, // Rule load error
     [ErrorDetails("Rules list is empty", ResultKind.Error)]
-    TaskProcInitFailed = 1380731205u, // Rules list is empty
+    RulesListIsEmpty = 1380731205u, // Rules list is empty
     [ErrorDetails("TaskProc init failed", ResultKind.Error)]
-    RuleDisabled = 1414547782u, // TaskProc init failed
+    TaskProcInitFailed = 1414547782u, // TaskProc init failed
     /// <summary>
     /// From here the attached severities change from Error to Suspended, and the last one is
     /// Critical, so these entries are not plain failures.
     /// </summary>
     [ErrorDetails("Rule disabled", ResultKind.Suspended)]
-    RuleIdle = 1380215127u, // Rule disabled
+    RuleDisabled = 1380215127u, // Rule disabled
     [ErrorDetails("Rule idle", ResultKind.Suspended)]
-    RulePaused = 1380541548u, // Rule idle
+    RuleIdle = 1380541548u, // Rule idle
     [ErrorDetails("Rule paused", ResultKind.Suspended)]
-    ProductDllLoadFailed = 1381201008u, // Rule paused
+    RulePaused = 1381201008u, // Rule paused
     /// <summary>
     /// Critical is the highest severity attached anywhere in this enum.
     /// </summary>
     [ErrorDetails("Failed to load product .DLL", ResultKind.Critical)]
-    ProductLibraryLoadFailed = 1179406404u, // Failed to load product .DLL
+    ProductDllLoadFailed = 1179406404u, // Failed to load product .DLL
   }
 }

@@ -378,17 +378,17 @@ namespace Logging
         {
             if (!FileHelpers.FileExists(path))
             {
-                return ErrorCode.FilesNotFoundRcFlagsError;
+                return ErrorCode.FileNotFound;
             }
             try
             {
                 byte[] header = new byte[256];
                 using (FileStream stream = File.Open(path, FileMode.Open, FileAccess.Read))
                 {
-                    // An empty file is reported as FileNotFound rather than as an unknown format.
+                    // An empty file is reported as FileHasZeroLength, not as an unknown format.
                     if (stream.Read(header, 0, header.Length) == 0)
                     {
-                        return ErrorCode.FileNotFound;
+                        return ErrorCode.FileHasZeroLength;
                     }
                     foreach (FormatEntry entry in entries)
                     {
@@ -414,7 +414,7 @@ namespace Logging
                 return ErrorCode.FileFormatNotSupported;
             }
             catch { }
-            return ErrorCode.FileIsLocked;
+            return ErrorCode.FileAccessDenied;
         }
         public ErrorCode DetectByHeader(byte[] header, out CommandId format)
         {

@@ -191,7 +191,7 @@ namespace Logging {
 
     // Store part of the log into a new file
     public override ErrorCode GetPart(long begin, long end, long dataId, string pathFileName) {
-      global::Logging.ErrorCode res = global::Logging.ErrorCode.FileHasZeroLength;
+      global::Logging.ErrorCode res = global::Logging.ErrorCode.FileIoError;
       RunLocked(new Action(() => {
       StreamWriter tw = null;
       long sp = -1;
@@ -224,7 +224,7 @@ namespace Logging {
         tw.Write("</Log>");
         res = global::Logging.ErrorCode.Ok;
       } catch {
-        res = global::Logging.ErrorCode.FileHasZeroLength;
+        res = global::Logging.ErrorCode.FileIoError;
       } finally {
         if( tw != null ) tw.Close();
         // Restores the write position, so later records are still appended where they were before

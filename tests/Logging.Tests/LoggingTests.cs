@@ -194,6 +194,10 @@ public class LoggingTests : IDisposable
         Assert.True(FileTypeDetector.IsImageFormat(format));
         File.WriteAllText(PathOf("plain.doc"), "plain text");
         Assert.Equal(ErrorCode.FileFormatNotSupported, detector.DetectPath(PathOf("plain.doc"), out format, true));
+        Assert.Equal(ErrorCode.FileNotFound, detector.DetectPath(PathOf("none.pdf"), out format, true));
+        Assert.Equal("File not found", ErrorCode.FileNotFound.GetMessage());
+        File.WriteAllBytes(PathOf("empty.pdf"), new byte[0]);
+        Assert.Equal(ErrorCode.FileHasZeroLength, detector.DetectPath(PathOf("empty.pdf"), out format, true));
         Assert.Equal("pdf", detector.GetExtension(CommandId.Document_Pdf));
     }
 
