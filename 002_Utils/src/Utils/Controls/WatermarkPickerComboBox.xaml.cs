@@ -120,7 +120,7 @@ namespace Utils.Controls
 		public static readonly DependencyProperty
 			SizeUnitProperty = DependencyProperty.Register(
 				nameof( SizeUnit), typeof( Measurement.LengthUnit), typeof( WatermarkPickerComboBox),
-				new UIPropertyMetadata( Measurement.LengthUnit.Point100));
+				new UIPropertyMetadata( Measurement.LengthUnit.Point72));
 
 		public bool Bold
 		{
