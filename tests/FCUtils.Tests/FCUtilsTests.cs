@@ -37,7 +37,7 @@ class TestPrinter : Printer
 {
     public readonly List<IniFile> Sent = new List<IniFile>();
     public Func<IniFile, string> Reply = q => "";
-    public TestPrinter() { log = FakeTaskLauncher.MemoryLog(); }
+    public TestPrinter(bool withLog = true) { if (withLog) log = FakeTaskLauncher.MemoryLog(); }
     public override RC Execute(string query, out string result) => FakeTaskLauncher.Answer(Sent, Reply, query, out result);
 }
 
@@ -195,6 +195,9 @@ public class FCUtilsTests : IDisposable
         Assert.Equal("/in/b.pdf", tl.Sent.Job().GetString("F_1", "Path"));
         Assert.Equal(2, printed.Single().printedPages);
         Assert.Equal(RC.FileNotFound, failed.Single().rc);
+        var noLog = new TestPrinter(withLog: false) { Reply = tl.Reply };
+        Assert.Equal(RC.Ok, noLog.PrintFileList(flist, printed, failed));
+        Assert.Equal(RC.Ok, noLog.PrintFile(new FileSource(PathOf("a.docx"))));
     }
 
     [Fact]

@@ -160,7 +160,7 @@ namespace TaskProcessor.Communicator
 
                 if(rc == RC.Ok)
                 {
-                    log.Ok("Print Ok");
+                    log?.Ok("Print Ok");
 
                     // Printed-file results are copied only when the caller passed pfp;
                     // printedFiles is created on the first result, so it stays null when nothing
@@ -194,7 +194,7 @@ namespace TaskProcessor.Communicator
                         FSExtensions.TryDeleteFile(logTP_Filepath);
                     }
 
-                    log.Error("Error: \"" + rc.GetDescription() + "\"");
+                    log?.Error("Error: \"" + rc.GetDescription() + "\"");
                 }
 
                 // Удаляем уже не нужный файл лога
@@ -284,8 +284,7 @@ namespace TaskProcessor.Communicator
                     if((failedFiles?.Count ?? 0) > 0)
                     {
                         log?.Warning(string.Format("{0} file(s) printed sucessfully, {1} failed", printedFiles?.Count ?? 0, failedFiles.Count));
-                        // rec is used without a null check here, unlike the other uses of it.
-                        rec.Code = "w";
+                        if(rec != null) rec.Code = "w";
                     }
                     else
                         log?.Ok("Ok");
@@ -371,7 +370,7 @@ namespace TaskProcessor.Communicator
                     if((failedFiles?.Count ?? 0) > 0)
                     {
                         log?.Warning(string.Format("{0} file(s) printed sucessfully, {1} failed", printedFiles?.Count ?? 0, failedFiles.Count));
-                        rec.Code = "w";
+                        if(rec != null) rec.Code = "w";
                     }
                     else
                         log?.Ok("Ok");
