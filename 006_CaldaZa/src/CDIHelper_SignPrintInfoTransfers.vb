@@ -225,17 +225,31 @@ Partial Public Class CDIHelper
     ' from it, including the early Returns below.
     Using New CSrcFileKeeper(dataExchange.sFile, m_gs?.m_sLogFilePath, GetHelperFolder(), m_gs.m_bUseCopyOfTheSourceFile)
 
+      ' The counting helpers take a GetInfo_DataExchange over the whole document; its counts are
+      ' copied back after each step.
+      Dim gi As New GetInfo_DataExchange With {.sFile = dataExchange.sFile, .sPageRange = "all"}
+
       ' nMode is a set of bit flags, and And with one EGetInfoMode value is nonzero only when that
       ' flag is set. A Return from inside the Using disposes the keeper but skips the
       ' ClearHelperFolder call below.
-      If ((dataExchange.nMode And EGetInfoMode.GetPages) <> 0) AndAlso (nRet <> Utils.RC.Ok) Then
-        dataExchange.sFile = sOrigFile
-        Return nRet
+      If (dataExchange.nMode And EGetInfoMode.GetPages) <> 0 Then
+        nRet = ForecastTotalPagesQuantity(gi, ls)
+        dataExchange.nPages = gi.nPages
+        If nRet <> Utils.RC.Ok Then
+          dataExchange.sFile = sOrigFile
+          Return nRet
+        End If
       End If
 
-      If ((dataExchange.nMode And EGetInfoMode.GetColorPages) <> 0) AndAlso (nRet <> Utils.RC.Ok) Then
-        dataExchange.sFile = sOrigFile
-        Return nRet
+      If (dataExchange.nMode And EGetInfoMode.GetColorPages) <> 0 Then
+        nRet = ForecastColorPagesQuantity(gi, ls)
+        dataExchange.nPages = gi.nPages
+        dataExchange.nColorPages = gi.nColorPages
+        dataExchange.nGrayPages = gi.nGrayPages
+        If nRet <> Utils.RC.Ok Then
+          dataExchange.sFile = sOrigFile
+          Return nRet
+        End If
       End If
     End Using
 

@@ -143,6 +143,13 @@ Public Class CoreJobsTests
         Assert.Equal(1, dx.nColorPages)
         Assert.Equal(2, dx.nGrayPages)
 
+        Dim toPrint As New ITaskProc.GetToBePrintedInfo_DataExchange With {
+            .sFile = sPdf, .nMode = ITaskProc.EGetInfoMode.GetPages Or ITaskProc.EGetInfoMode.GetColorPages}
+        Assert.Equal(Utils.RC.Ok, m_tp.GetDocToBePrintedInfo(toPrint))
+        Assert.Equal(3, toPrint.nPages)
+        Assert.Equal(1, toPrint.nColorPages)
+        Assert.Equal(2, toPrint.nGrayPages)
+
         dx = New ITaskProc.GetInfo_DataExchange With {.sFile = sPdf, .sPageRange = "all", .nMode = ITaskProc.EGetInfoMode.GetPageSizes}
         Assert.Equal(Utils.RC.Ok, m_tp.GetDocInfo(dx))
         Assert.Equal(3, dx.pageSizesList.Count)
