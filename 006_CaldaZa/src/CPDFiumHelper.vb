@@ -984,10 +984,14 @@ Public Class CPDFiumHelper
 
                             nRes = SavePDFFile(newPdfDoc, sOutFile, CType(dataExchange.SaveSettings.nPDFFileVersion, ITaskProc.EPDFFileVersion), oDstPwd, m_sLogFilePath)
                             Call newPdfDoc.Dispose()
-
+                        End If
+                        ' The moved original is dropped only once the merged file is saved; else it is put back.
+                        If Utils.RC.Ok = nRes Then
                             Call CFileTools.RemoveFile(sSecondTempFilepath)
 
                             dataExchange.saOutFilesList.Add(New ITaskProc.CFileData(sOutFile, CFileTools.GetFileLength(sOutFile), Date.MinValue, dataExchange.mw.Clone(), 0, Date.MinValue))
+                        Else
+                            Call CFileTools.MoveFile(sSecondTempFilepath, sOutFile)
                         End If
                     Else
                         Using newPdfDoc As PdfDocument = PdfDocument.CreateNew(Nothing)

@@ -236,6 +236,14 @@ Public Class PdfImageJobsTests
         Using doc As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(sOut, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
             Assert.Equal(4, doc.PageCount)
         End Using
+
+        ' An existing file that can't be merged stays as it was.
+        Dim sBad As String = Path.Combine(m_sDir, "out", "bad.pdf")
+        File.WriteAllText(sBad, "not a pdf")
+        Dim dxBad = NewConvert(sPdf, ITaskProc.EHelperID.PatagamesPdfium, New ITaskProc.CPDFSaveSettings With {.nMultipageMode = ITaskProc.EMultipageMode.Append})
+        dxBad.mw.outFileNameTemplate = "bad.{*DstFileExt}"
+        Assert.NotEqual(Utils.RC.Ok, m_tp.ConvertFile(dxBad))
+        Assert.Equal("not a pdf", File.ReadAllText(sBad))
     End Sub
 
 #End Region
