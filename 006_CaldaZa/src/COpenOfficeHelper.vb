@@ -141,7 +141,8 @@ Friend Class COpenOfficeHelper
 		Dim ToFileURL As New System.Uri(sOutFile)
 		Try 
             Dim aExportArgs(1) As Object
-            aExportArgs(0) = MakePropertyValue("Overwrite", True, m_ServiceManager)
+            aExportArgs(0) = MakePropertyValue("FilterName", "Rich Text Format", m_ServiceManager)
+            aExportArgs(1) = MakePropertyValue("Overwrite", True, m_ServiceManager)
             ooDoc.storeToURL(ToFileURL.AbsoluteUri, aExportArgs)
 			Return RC.Ok
 		Catch ex As Exception
