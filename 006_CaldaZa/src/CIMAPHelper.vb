@@ -394,9 +394,10 @@ Class CIMAPHelper
         Finally
             If imapClient IsNot Nothing Then
                 ' Deletions made above, including the delete half of a move, take effect only when
-                ' Purge expunges them. Purge runs whenever a client was created, even after an
-                ' error, so deletes done before a failure are still applied.
-                imapClient.Purge()
+                ' Purge expunges them. Purge runs whenever a folder is still selected, even after an
+                ' error, so deletes done before a failure are still applied; a folder that could not
+                ' be selected, or a client already disconnected, has nothing to purge.
+                If imapClient.CurrentFolder IsNot Nothing Then imapClient.Purge()
                 imapClient.Disconnect()
                 imapClient.Dispose()
             End If

@@ -254,9 +254,10 @@ Namespace Rebex.Net
             SelectedFolder.CopyTo(MailKit.UniqueId.Parse(uniqueId), GetFolder(targetFolderPath))
         End Sub
 
-        ''' <summary>Removes the messages marked deleted from the selected folder (none selected: nothing).</summary>
+        ''' <summary>Removes the messages marked deleted from the selected folder; as the server refuses
+        ''' EXPUNGE outside a selected folder, with none selected (or after Disconnect) it throws.</summary>
         Public Sub Purge()
-            If m_folder IsNot Nothing AndAlso m_folder.IsOpen Then m_folder.Expunge()
+            SelectedFolder.Expunge()
         End Sub
 
         Public Sub Disconnect()

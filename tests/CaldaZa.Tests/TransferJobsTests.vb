@@ -180,6 +180,9 @@ Public Class TransferJobsTests
         Assert.Equal(1, archived.Count)
         Assert.EndsWith("one", archived(0).sSubject)
         Assert.True(archived(0).bIsSeen)
+
+        ' A start folder that the server lacks fails the actions without an exception.
+        Assert.Equal(RC.GetEMailFailed, ImapActions(New Dictionary(Of String, ITaskProc.EMessageAction) From {{sOne, ITaskProc.EMessageAction.eMarkAsRead}}, "missing-" & m_tag))
     End Sub
 
     <Fact>
@@ -400,9 +403,9 @@ Public Class TransferJobsTests
         Return dx.messagesList
     End Function
 
-    Private Function ImapActions(acts As Dictionary(Of String, ITaskProc.EMessageAction)) As RC
+    Private Function ImapActions(acts As Dictionary(Of String, ITaskProc.EMessageAction), Optional sFolder As String = "INBOX") As RC
         Dim dx As New ITaskProc.IMAP_MessagesActions_DataExchange With {.sImapSrv = Host, .nServerPort = ImapPort, .sUserName = User, .sPassword = Pass,
-            .sImapStartFolder = "INBOX"}
+            .sImapStartFolder = sFolder}
         For Each a In acts
             dx.msgsActions.Add(New ITaskProc.CMessageAction With {.sUniqueID = a.Key,
                 .acts = New Dictionary(Of ITaskProc.EMessageAction, String) From {{a.Value, If(a.Value = ITaskProc.EMessageAction.eMoveToServersFolder, "Archive", "")}}})
