@@ -343,6 +343,7 @@ Friend Class CPOP3Helper
 
                 For Each uniq As String In dataExchange.saMessageUniqueIDs
                     If Not StartPageCallback(m_Callback, m_cbData, 1) Then
+                        pop3Client.Disconnect()
                         Return RC.Cancel
                     End If
                     Try
@@ -354,7 +355,7 @@ Friend Class CPOP3Helper
                             Continue For
                         End If
                         ' POP3 servers only mark messages here; the deletions take effect when the
-                        ' session is closed by the Disconnect after the loop.
+                        ' session is closed by the Disconnect after the loop or on a cancel.
                         pop3Client.Delete(CInt(nSequence))
                         ' result is overwritten for each ID, so the returned code reflects the
                         ' last ID handled: a failed delete followed by a successful one returns

@@ -220,6 +220,34 @@ Public Class TransferJobsTests
         Assert.Empty(Pop3List())
     End Sub
 
+    Private Shared Function CancelAtTheSecondMessage(ByRef cb As ITaskProc.CDataCallback) As Boolean
+        Return cb.ps <> ITaskProc.CDataCallback.EProcStage.InProcess OrElse cb.grains(cb.nActualGrain).nActual < 2
+    End Function
+
+    <Fact>
+    Public Sub Pop3_DeleteCancelledAtTheSecondMessage_DeletesTheFirst()
+        RequireServer(Pop3Port, "POP3")
+        RequireServer(ImapPort, "IMAP")
+        Dim files = MakeFiles("popcancel", 1)
+        ImapAppend("INBOX", MakeMime(m_tag & " one", files))
+        ImapAppend("INBOX", MakeMime(m_tag & " two", files))
+        Dim lst = Pop3List()
+        Assert.Equal(2, lst.Count)
+
+        Dim tp As New CTaskProc()
+        tp.Init(New ITaskProc.CGlobalSettings With {.m_sTempFolderPath = m_dir, .m_sLogFilePath = Path.Combine(m_dir, "cancel.log"), .Callback = AddressOf CancelAtTheSecondMessage})
+        Try
+            Dim del As New ITaskProc.POP3_MessagesDelete_DataExchange With {.sHostName = Host, .nServerPort = Pop3Port, .sUserName = User, .sPassword = Pass}
+            For Each m In lst
+                del.saMessageUniqueIDs.Add(m.sUniqueID)
+            Next
+            Assert.Equal(RC.Cancel, tp.DeletePOP3Messages(del))
+        Finally
+            tp.Release()
+        End Try
+        Assert.Equal({lst(1).sUniqueID}, Pop3List().Select(Function(m) m.sUniqueID).ToArray())
+    End Sub
+
 #End Region
 
 #Region "SMTP and HTTP"
