@@ -170,8 +170,8 @@ Friend Class CSFTPHelper
 
         m_cbData = New CDataCallback()
         Using callbackHolder As New CDocumentCallbackHolder(m_Callback, m_cbData)
+            Dim client As Sftp = Nothing
             Try
-                Dim client As Sftp = Nothing
                 Dim ec As RC = Connect(dataExchange, client)
                 If ec <> RC.OK Then
                     Return ec
@@ -185,11 +185,16 @@ Friend Class CSFTPHelper
                 End If
                 ' close connection
                 client.Disconnect()
-                client.Dispose()
 
             Catch ex As Exception
                 CLogging.ErrorMsgToLog(m_sLogFilePath, ex.Message)
                 Return RC.ConnectFailed
+            Finally
+                ' Runs on every exit path, including a failed listing and a failed connect that
+                ' still produced a client.
+                If Not client Is Nothing Then
+                    client.Dispose()
+                End If
             End Try
         End Using
         Return RC.OK
@@ -215,8 +220,8 @@ Friend Class CSFTPHelper
             ' begin file processing
             If Not CHelperCallbackBase.StartGrainCallback(m_Callback, m_cbData, dataExchange.itemsList.Count) Then Return RC.Cancel
 
+            Dim client As Sftp = Nothing
             Try
-                Dim client As Sftp = Nothing
                 Dim ec As RC = Connect(dataExchange, client)
                 If ec <> RC.OK Then
                     Return ec
@@ -248,10 +253,15 @@ Friend Class CSFTPHelper
 
                 ' close connection
                 client.Disconnect()
-                client.Dispose()
             Catch ex As Exception
                 CLogging.ErrorMsgToLog(m_sLogFilePath, ex.Message)
                 Return RC.ConnectFailed
+            Finally
+                ' Runs on every exit path, including a stopped task pool, a failed download and a
+                ' failed connect that still produced a client.
+                If Not client Is Nothing Then
+                    client.Dispose()
+                End If
             End Try
         End Using
         ' Files are copied out only after every item succeeded; any early return leaves the

@@ -126,6 +126,16 @@ Public Class TransferJobsTests
         AssertExtracted(down.saOutFilesList, files)
     End Sub
 
+    <Fact>
+    Public Sub Sftp_ListOfAMissingFolder_ClosesTheSession()
+        RequireServer(SftpPort, "SFTP")
+        Dim before = OpenConnections(SftpPort)
+        Dim lst As New ITaskProc.SFTP_ItemsList_DataExchange With {.sHostName = Host, .nServerPort = SftpPort, .sUserName = User, .sPassword = Pass,
+            .fts = New Tp_FtpSettings With {.type = Tp_FtpSettings.ServerType.SFTP}, .sActualDir = "missing-" & m_tag}
+        Assert.Equal(RC.FtpError, m_tp.GetSFTPItemsList(lst))
+        Assert.Empty(OpenConnections(SftpPort).Except(before))
+    End Sub
+
 #End Region
 
 #Region "IMAP and POP3"
@@ -357,6 +367,12 @@ Public Class TransferJobsTests
         End Try
         Assert.Fail(name & " server is not listening on " & Host & ":" & port & "; start the test servers with `bash .ci/servers.sh`")
     End Sub
+
+    ''' <summary>The client ends (address:port, hex) of the connections that a server on 127.0.0.1 holds open.</summary>
+    Private Shared Function OpenConnections(port As Integer) As HashSet(Of String)
+        Return New HashSet(Of String)(File.ReadAllLines("/proc/net/tcp").Skip(1).Select(Function(l) l.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)).
+            Where(Function(f) f(1) = "0100007F:" & port.ToString("X4") AndAlso f(3) = "01").Select(Function(f) f(2)))
+    End Function
 
     Private Function NewFolder(sName As String) As String
         Dim s As String = Path.Combine(m_dir, sName)
