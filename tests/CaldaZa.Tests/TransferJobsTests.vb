@@ -133,6 +133,11 @@ Public Class TransferJobsTests
         Dim lst As New ITaskProc.SFTP_ItemsList_DataExchange With {.sHostName = Host, .nServerPort = SftpPort, .sUserName = User, .sPassword = Pass,
             .fts = New Tp_FtpSettings With {.type = Tp_FtpSettings.ServerType.SFTP}, .sActualDir = "missing-" & m_tag}
         Assert.Equal(RC.FtpError, m_tp.GetSFTPItemsList(lst))
+        ' A session that another test run holds closes within moments; the leaked one stays.
+        Dim deadline = Date.Now.AddSeconds(5)
+        While OpenConnections(SftpPort).Except(before).Any() AndAlso Date.Now < deadline
+            Threading.Thread.Sleep(100)
+        End While
         Assert.Empty(OpenConnections(SftpPort).Except(before))
     End Sub
 
