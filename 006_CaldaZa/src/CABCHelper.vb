@@ -53,6 +53,7 @@ Friend Class CABCHelper : Inherits CPrintingBase
         m_sHelperFolder = sHelperFolder
         m_PrintersAbilities = pa
         m_nPDFPrintMode = gs.m_nPDFPrintMode
+        m_Callback = gs.Callback
     End Sub
 #End Region
 

@@ -441,6 +441,29 @@ Public Class PdfImageJobsTests
         Assert.InRange(widths(1), widths(0) * 2 - 4, widths(0) * 2 + 4)
     End Sub
 
+    Private Shared Function DeclinePages(ByRef cb As ITaskProc.CDataCallback) As Boolean
+        Return cb.ps <> ITaskProc.CDataCallback.EProcStage.InProcess
+    End Function
+
+    <Fact>
+    Public Sub PrintFile_AsCollageThroughABCpdf_StoppedByTheCallback()
+        ' Two pages side by side on one sheet; the callback stops the job at the first page.
+        Dim tp As New CTaskProc()
+        tp.Init(New ITaskProc.CGlobalSettings With {
+            .m_sLogFilePath = Path.Combine(m_sDir, "declined.log").Replace("/"c, "\"c),
+            .m_sTempFolderPath = m_sDir, .m_bUseABC = True, .Callback = AddressOf DeclinePages})
+        Try
+            Dim ps As ITaskProc.CPrintSettings = PrintSettings()
+            ps.PagesCollage.nHorPagesOnTheSheet = 2
+            Dim dx As New ITaskProc.Print_DataExchange With {.sFile = MakePdf("collage.pdf"), .helperID = ITaskProc.EHelperID.ABCPDF, .PrintSettings = ps}
+            dx.mw.srcFilepath = dx.sFile
+            Assert.Equal(Utils.RC.Cancel, tp.PrintFile(dx))
+            Assert.Equal(0, dx.nPrintedPages)
+        Finally
+            tp.Release()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub PrintFileList_OneJobWithThePagesOfEveryFile()
         Dim before = PrintedPdfs()
