@@ -2225,7 +2225,10 @@ Friend Class CABCHelper : Inherits CPrintingBase
         m_PrintSettings = dataExchange.PrintSettings
 
         ' We scale page according collage settings
-        ABCDocumentToCollage(abcDoc, dataExchange)
+        eRet = ABCDocumentToCollage(abcDoc, dataExchange)
+        If Utils.RC.Ok <> eRet Then
+            Return eRet
+        End If
 
         ' 1. Print cycle start to zero
         m_PRN_nActualPagesListPos = 0
