@@ -435,15 +435,17 @@ Public Class CPrintersAbilities
             Case ITaskProc.EScaleMode.AsIs, ITaskProc.EScaleMode.ZoomLevel
                 ' AsIs and ZoomLevel may run past the printable area.
                 If (verPos + srcPageHeight > prnHeight) Or (horPos + srcPageWidth > prnWidth) Then
-                    ' The new size is the space left below and to the right of the current
-                    ' position. When the position is already beyond the edge, the full printable
-                    ' size is used instead.
+                    ' The new size is the space left below and to the right of the offsets, where
+                    ' the page is aligned again. When an offset is already beyond the edge, the
+                    ' full printable size is used instead.
+                    horPos = horOffset
+                    verPos = verOffset
                     Dim newSrcPageHeight As Decimal = srcPageHeight - (verPos + srcPageHeight - prnHeight)
                     newSrcPageHeight = If(newSrcPageHeight > 0, newSrcPageHeight, prnHeight)
                     Dim newSrcPageWidth As Decimal = srcPageWidth - (horPos + srcPageWidth - prnWidth)
                     newSrcPageWidth = If(newSrcPageWidth > 0, newSrcPageWidth, prnWidth)
                     ' reduce area of source page if it is NOT complianced by printable area
-                    GetSrcPageSize(nScaleMode, srcPageWidth, srcPageHeight, newSrcPageHeight, newSrcPageWidth, _
+                    GetSrcPageSize(ITaskProc.EScaleMode.Shrink, srcPageWidth, srcPageHeight, newSrcPageHeight, newSrcPageWidth, _
                                    ITaskProc.EAutoRotation.None, False, nZoomPercent)
                     GetLeftTopPos(nHorAlign, nVerAlign, horPos, verPos, newSrcPageHeight, newSrcPageWidth, _
                                   srcPageWidth, srcPageHeight, ITaskProc.EAutoRotation.None, False, _

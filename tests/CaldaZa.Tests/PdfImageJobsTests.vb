@@ -441,6 +441,47 @@ Public Class PdfImageJobsTests
         Assert.InRange(widths(1), widths(0) * 2 - 4, widths(0) * 2 + 4)
     End Sub
 
+    ''' <summary>
+    ''' Where the box of page 1 printed with these settings lies on the sheet, in pixels at 36 dpi
+    ''' (red or grey, as the printer's colour mode is left).
+    ''' </summary>
+    Private Function PrintedBox(ps As ITaskProc.CPrintSettings) As Rectangle
+        Dim sPdf As String = MakePdf("box.pdf")
+        Dim before = PrintedPdfs()
+        ps.sPageRange = "1"
+        Dim dx As New ITaskProc.Print_DataExchange With {.sFile = sPdf, .helperID = ITaskProc.EHelperID.PatagamesPdfium, .PrintSettings = ps}
+        dx.mw.srcFilepath = sPdf
+        Assert.Equal(Utils.RC.Ok, m_tp.PrintFile(dx))
+        Dim sPrinted As String = WaitForPrintedPdf(before, 1)
+        Assert.NotNull(sPrinted)
+        Dim sPng As String = Convert(NewConvert(sPrinted, ITaskProc.EHelperID.PatagamesPdfium, New ITaskProc.CPNGSaveSettings With {.nResolution = 36}), 1)(0)
+        Using bmp As Bitmap = LoadBitmap(sPng)
+            Dim ink = (From x In Enumerable.Range(0, bmp.Width) From y In Enumerable.Range(0, bmp.Height)
+                       Where bmp.GetPixel(x, y).GetBrightness() < 0.9 Select New Point(x, y)).ToList()
+            Return Rectangle.FromLTRB(ink.Min(Function(p) p.X), ink.Min(Function(p) p.Y), ink.Max(Function(p) p.X) + 1, ink.Max(Function(p) p.Y) + 1)
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub PrintFile_PageRunningPastTheSheetIsShrunkOntoIt()
+        ' At 200 % and centred the A4 page runs past the sheet on every side: it is shrunk onto the
+        ' sheet, so the 300-point box comes out as at 100 %, 150 pixels wide and 50 from the left.
+        Dim ps As ITaskProc.CPrintSettings = PrintSettings()
+        ps.nScaleMode = ITaskProc.EScaleMode.ZoomLevel
+        ps.nZoomPercent = 200
+        Dim box As Rectangle = PrintedBox(ps)
+        Assert.InRange(box.Width, 140, 160)
+        Assert.InRange(box.Left, 40, 60)
+        ' As it is, one inch from the left edge, it runs past the right edge: it is shrunk into the
+        ' space right of the offset, so the box comes out narrower than its 150 pixels.
+        ps = PrintSettings()
+        ps.nScaleMode = ITaskProc.EScaleMode.AsIs
+        ps.nHorOffset = 100
+        ps.nHorAlign = ITaskProc.EHAlign.Left
+        ps.nVerAlign = ITaskProc.EVAlign.Top
+        Assert.InRange(PrintedBox(ps).Width, 120, 142)
+    End Sub
+
     Private Shared Function DeclinePages(ByRef cb As ITaskProc.CDataCallback) As Boolean
         Return cb.ps <> ITaskProc.CDataCallback.EProcStage.InProcess
     End Function
