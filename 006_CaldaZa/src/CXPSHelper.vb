@@ -389,13 +389,13 @@ Class CXPSHelper
                     End If
             End Select
 
-            ' -2 means automatic tray selection. Values of 0 or more are cast straight to
-            ' InputBin without a capability check, and other negative values leave the tray
-            ' unchanged.
+            ' -2 means automatic tray selection. Values that name an InputBin (AutoSelect to
+            ' Manual) are cast straight to it without a capability check; the ticket refuses any
+            ' other value, so other values leave the tray unchanged.
             Select Case (dataExchange.PrintSettings.nSourceTrayID)
                 Case -2
                     pt.InputBin = InputBin.AutoSelect
-                Case Is >= 0
+                Case InputBin.AutoSelect To InputBin.Manual
                     pt.InputBin = CType(dataExchange.PrintSettings.nSourceTrayID, InputBin)
             End Select
 
