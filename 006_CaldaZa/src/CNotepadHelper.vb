@@ -47,12 +47,13 @@ Public Class CNotepadHelper
 		Dim sApp As String = "notepad.exe"
 		Dim sArgs As String = "/PT """ & dataExchange.sFile & """ """ & dataExchange.PrintSettings.sPrinterName & """"
 
-		' Starts one notepad process per copy. A non-zero exit code is only logged, so the call
-		' still returns rc_Ok.
+		' Starts one notepad process per copy and waits for its exit code. A non-zero exit code
+		' is logged and fails the call.
 		For i As Integer = 1 To dataExchange.PrintSettings.nCopies
-			Dim ec As Integer = CCommon.CallExecutable(sApp, sArgs, False, m_nTimeoutInMilliseconds)
+			Dim ec As Integer = CCommon.CallExecutable(sApp, sArgs, True, m_nTimeoutInMilliseconds)
 			If ec <> 0 Then
 				CLogging.SpannedMsgToLog(m_sLogFilePath, "CallExecutable() exit code value is: " & ec.ToString)
+				Return Utils.RC.PrintError
 			End If
 		Next
 

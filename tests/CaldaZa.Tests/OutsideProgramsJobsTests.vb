@@ -163,6 +163,11 @@ Public Class OutsideProgramsJobsTests
     Public Sub TextFile_PrintedThroughNotepad()
         Dim pages = PrintedPages(NewPrint(MakeFile("note.txt", "Notepad " & m_sMark & vbCrLf & "second line"), ITaskProc.EHelperID.Notepad), m_sMark)
         Assert.Contains("second line", Assert.Single(pages))
+        ' A printer that is not there fails the job, and no copy is counted.
+        Dim dx As ITaskProc.Print_DataExchange = NewPrint(MakeFile("lost.txt", "Lost"), ITaskProc.EHelperID.Notepad)
+        dx.PrintSettings.sPrinterName = "NoSuchPrinter"
+        Assert.Equal(Utils.RC.PrintError, m_tp.PrintFile(dx))
+        Assert.Equal(0, dx.nPrintedPages)
     End Sub
 
     <Fact>
