@@ -324,6 +324,16 @@ Public Class PdfImageJobsTests
             Next
             Assert.True(nInk > 50, nInk.ToString())
         End Using
+
+        ' A lime square 3 pixels wide drawn 3 pixels from the top left covers pixels 3 to 5.
+        dx = NewConvert(sPng, ITaskProc.EHelperID.GPHelper, New ITaskProc.CPNGSaveSettings())
+        dx.EditOperationsList.Add(New ITaskProc.CPagePainter With {
+            .units = ITaskProc.EUnitMeasure.pixels, .x = 3, .y = 3, .width = 3, .height = 3, .brushColor = &HFF00FF00UI})
+        Using bmp As Bitmap = LoadBitmap(Convert(dx, 1)(0))
+            Assert.Equal(Color.Lime.ToArgb(), bmp.GetPixel(3, 3).ToArgb())
+            Assert.Equal(Color.Lime.ToArgb(), bmp.GetPixel(5, 5).ToArgb())
+            Assert.Equal(Color.Red.ToArgb(), bmp.GetPixel(6, 6).ToArgb())
+        End Using
     End Sub
 
 #End Region
