@@ -1841,7 +1841,11 @@ Public Class CPDFiumHelper
                 '//Crate a new PDF document, collage template method
                 m_PRNpagesList = sublist
                 Dim newPdfiumDoc As PdfDocument = Nothing
-                Call DocumentToCollage(pdfiumDoc, dataExchange.PrintSettings, dataExchange.mw, m_sLogFilePath, CBool(m_LoadingSettings.GetValue("SkipRepeatedPages")), newPdfiumDoc)
+                nRes = DocumentToCollage(pdfiumDoc, dataExchange.PrintSettings, dataExchange.mw, m_sLogFilePath, CBool(m_LoadingSettings.GetValue("SkipRepeatedPages")), newPdfiumDoc)
+                If Utils.RC.Ok <> nRes Then
+                    Call CloseDoc(newPdfiumDoc, m_sLogFilePath)
+                    Return nRes
+                End If
 
                 '//Init print
                 m_PRN_nActualPagesListPos = 0

@@ -182,7 +182,11 @@ Friend Class CPDFiumHelperList
                     Dim collageDoc As PdfDocument = Nothing
                     ' When a collage is configured, the collage document replaces the source,
                     ' which is closed here. Pages are then read from the collage.
-                    m_ph.DocumentToCollage(m_PRN_pdfiumDoc, m_ph.m_PrintSettings, mw, m_sLogFilePath, CBool(m_LoadingSettings.GetValue("SkipRepeatedPages")), collageDoc)
+                    retcode = m_ph.DocumentToCollage(m_PRN_pdfiumDoc, m_ph.m_PrintSettings, mw, m_sLogFilePath, CBool(m_LoadingSettings.GetValue("SkipRepeatedPages")), collageDoc)
+                    If retcode <> Utils.RC.Ok Then
+                        CPDFiumHelper.CloseDoc(collageDoc, m_sLogFilePath)
+                        Exit For
+                    End If
                     If Not IsNothing(collageDoc) Then
                         CPDFiumHelper.CloseDoc(m_PRN_pdfiumDoc, m_sLogFilePath)
                         m_PRN_pdfiumDoc = collageDoc

@@ -497,8 +497,9 @@ Public Class PdfImageJobsTests
     End Function
 
     <Fact>
-    Public Sub PrintFile_AsCollageThroughABCpdf_StoppedByTheCallback()
-        ' Two pages side by side on one sheet; the callback stops the job at the first page.
+    Public Sub PrintFile_AsCollage_StoppedByTheCallback()
+        ' Two pages side by side on one sheet; the callback stops the job at the first page, through
+        ' ABCpdf and PDFium alike.
         Dim tp As New CTaskProc()
         tp.Init(New ITaskProc.CGlobalSettings With {
             .m_sLogFilePath = Path.Combine(m_sDir, "declined.log").Replace("/"c, "\"c),
@@ -506,10 +507,12 @@ Public Class PdfImageJobsTests
         Try
             Dim ps As ITaskProc.CPrintSettings = PrintSettings()
             ps.PagesCollage.nHorPagesOnTheSheet = 2
-            Dim dx As New ITaskProc.Print_DataExchange With {.sFile = MakePdf("collage.pdf"), .helperID = ITaskProc.EHelperID.ABCPDF, .PrintSettings = ps}
-            dx.mw.srcFilepath = dx.sFile
-            Assert.Equal(Utils.RC.Cancel, tp.PrintFile(dx))
-            Assert.Equal(0, dx.nPrintedPages)
+            For Each helper In {ITaskProc.EHelperID.ABCPDF, ITaskProc.EHelperID.PatagamesPdfium}
+                Dim dx As New ITaskProc.Print_DataExchange With {.sFile = MakePdf("collage.pdf"), .helperID = helper, .PrintSettings = ps}
+                dx.mw.srcFilepath = dx.sFile
+                Assert.Equal(Utils.RC.Cancel, tp.PrintFile(dx))
+                Assert.Equal(0, dx.nPrintedPages)
+            Next
         Finally
             tp.Release()
         End Try
