@@ -30,11 +30,11 @@ Public Class CWordpadHelper
         Dim sCmdLineArgs As String = "/pt """ & dataExchange.sFile & """ """ & dataExchange.PrintSettings.sPrinterName & """"
         ' WordPad runs once per copy, so an nCopies of zero or less prints nothing.
         For i As Integer = 1 To dataExchange.PrintSettings.nCopies
-            Dim nRes As Integer = CCommon.CallExecutable(sAppPath, sCmdLineArgs, False, m_nTimeoutInMilliseconds)
-            ' A nonzero exit code is only logged. It stops neither the loop nor the success
-            ' result.
+            Dim nRes As Integer = CCommon.CallExecutable(sAppPath, sCmdLineArgs, True, m_nTimeoutInMilliseconds)
+            ' Each copy waits for WordPad's exit code; a nonzero one is logged and fails the call.
             If (nRes <> 0) Then
                 CLogging.SpannedMsgToLog(m_sLogFilePath, "CallExecutable() exit code value is: " & nRes.ToString())
+                Return RC.PrintError
             End If
         Next
 

@@ -177,6 +177,10 @@ Public Class OutsideProgramsJobsTests
         Dim pages = PrintedPages(NewPrint(sDocx, ITaskProc.EHelperID.Wordpad), m_sMark)
         Assert.Equal(2, pages.Count)
         Assert.Contains("Second page", pages(1))
+        ' A printer that is not there fails the job.
+        Dim dx As ITaskProc.Print_DataExchange = NewPrint(sDocx, ITaskProc.EHelperID.Wordpad)
+        dx.PrintSettings.sPrinterName = "NoSuchPrinter"
+        Assert.Equal(Utils.RC.PrintError, m_tp.PrintFile(dx))
     End Sub
 
     <Fact>
