@@ -428,25 +428,14 @@ Public Class PdfImageJobsTests
     Public Sub PrintFile_EachJobAtItsOwnZoomLevel()
         ' The same page printed at 50 % and then at 100 %: the box, drawn from the top left, comes
         ' out twice as wide in the second job.
-        Dim sPdf As String = MakePdf("zoom.pdf")
         Dim widths As New List(Of Integer)
         For Each nZoom In {50, 100}
-            Dim before = PrintedPdfs()
             Dim ps As ITaskProc.CPrintSettings = PrintSettings()
-            ps.sPageRange = "1"
             ps.nScaleMode = ITaskProc.EScaleMode.ZoomLevel
             ps.nZoomPercent = nZoom
             ps.nHorAlign = ITaskProc.EHAlign.Left
             ps.nVerAlign = ITaskProc.EVAlign.Top
-            Dim dx As New ITaskProc.Print_DataExchange With {.sFile = sPdf, .helperID = ITaskProc.EHelperID.PatagamesPdfium, .PrintSettings = ps}
-            dx.mw.srcFilepath = sPdf
-            Assert.Equal(Utils.RC.Ok, m_tp.PrintFile(dx))
-            Dim sPrinted As String = WaitForPrintedPdf(before, 1)
-            Assert.NotNull(sPrinted)
-            Dim sPng As String = Convert(NewConvert(sPrinted, ITaskProc.EHelperID.PatagamesPdfium, New ITaskProc.CPNGSaveSettings With {.nResolution = 36}), 1)(0)
-            Using bmp As Bitmap = LoadBitmap(sPng)
-                widths.Add(Enumerable.Range(0, bmp.Width).Count(Function(x) bmp.GetPixel(x, 75).GetBrightness() < 0.5))
-            End Using
+            widths.Add(PrintedBox(ps).Width)
         Next
         Assert.InRange(widths(1), widths(0) * 2 - 4, widths(0) * 2 + 4)
     End Sub
