@@ -1353,7 +1353,9 @@ Public Class CPDFiumHelper
                                 nRC = DoPageRotate(pdfiumPage, CType(action, ITaskProc.CPageRotate), cbData)
                             End Using
                         Case GetType(ITaskProc.CInsertEmptyPages)
-                            Return DoEmptyPagesInsert(pdfiumDoc, CType(action, ITaskProc.CInsertEmptyPages), cbData)
+                            ' The insertion covers the whole document, so it runs once and the next operation follows.
+                            nRC = DoEmptyPagesInsert(pdfiumDoc, CType(action, ITaskProc.CInsertEmptyPages), cbData)
+                            If Utils.RC.Ok = nRC Then Exit Do
                         Case GetType(ITaskProc.CPagePainter)
                             Using pdfiumPage As PdfPage = pdfiumDoc.Pages(nActualPageIdx)
                                 nRC = DoPagePainter(pdfiumPage, CType(action, ITaskProc.CPagePainter), cbData)

@@ -194,6 +194,21 @@ Public Class PdfImageJobsTests
     End Sub
 
     <Fact>
+    Public Sub PdfToPdf_EmptyPageInsertedOnceThenTheNextOperations()
+        Dim dx = NewConvert(MakePdf("doc.pdf"), ITaskProc.EHelperID.PatagamesPdfium, New ITaskProc.CPDFSaveSettings())
+        Dim blank As New ITaskProc.CPageSizeToInsert With {.userDefined = New SizeF(200, 300)}
+        dx.EditOperationsList.Add(New ITaskProc.CInsertEmptyPages With {.sPageRange = "all",
+            .pagesToInsert = New Dictionary(Of Integer, List(Of ITaskProc.CPageSizeToInsert)) From {{0, New List(Of ITaskProc.CPageSizeToInsert) From {blank}}}})
+        dx.EditOperationsList.Add(New ITaskProc.CPageRotate With {.sPageRange = "all", .angle = 90})
+        Dim sOut As String = Convert(dx, 1)(0)
+        Using doc As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(sOut, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
+            Assert.Equal(3, doc.PageCount)
+            Assert.Equal(200, doc.Pages(0).Width.Point, 0)
+            Assert.All(doc.Pages.Cast(Of PdfSharp.Pdf.PdfPage)(), Sub(p) Assert.Equal(90, p.Rotate Mod 360))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PdfToTiffJpegPng_GrayscaleMultipageAndOneFilePerPage()
         Dim sPdf As String = MakePdf("doc.pdf")
 
