@@ -320,6 +320,10 @@ Friend Class CSFTPHelper
                 End If
             End Try
         End Using
+        ' As in the download, the uploaded files are handed on only once every item succeeded.
+        For Each fd As CFileData In m_saOutFilesList
+            dataExchange.saOutFilesList.Add(New CFileData(fd))
+        Next
 
         Return RC.OK
     End Function

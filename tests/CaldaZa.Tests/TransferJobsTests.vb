@@ -114,6 +114,7 @@ Public Class TransferJobsTests
         Dim up As New ITaskProc.SFTP_UploadItems_DataExchange With {.sHostName = Host, .nServerPort = SftpPort, .sUserName = User, .sPassword = Pass,
             .fts = fts, .itemsList = UploadItems(files, sRemote)}
         Assert.Equal(RC.Ok, m_tp.UploadSFTPItems(up))
+        Assert.Equal(files.Count, up.saOutFilesList.Count)
 
         Dim lst As New ITaskProc.SFTP_ItemsList_DataExchange With {.sHostName = Host, .nServerPort = SftpPort, .sUserName = User, .sPassword = Pass,
             .fts = fts, .sActualDir = sRemote}
