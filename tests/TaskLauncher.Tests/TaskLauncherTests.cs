@@ -547,6 +547,17 @@ public partial class TaskLauncherTests : IDisposable
     {
         var result = Run(Job("PrintFile", Pdf("pr.pdf", 2)).With("Query", "PrinterName", Printer));
         Assert.Equal(1, result.GetInt("Result", "PrintedFiles", 0));
+
+        // Printing only the attachments still answers with the printed files.
+        var pdf = PathOf("pra.pdf");
+        using (var doc = new PdfSharp.Pdf.PdfDocument())
+        {
+            doc.AddPage();
+            doc.AddEmbeddedFile("inner.pdf", new MemoryStream(File.ReadAllBytes(Pdf("inner.pdf", 2))));
+            doc.Save(pdf);
+        }
+        var job = Job("PrintFile", pdf).With("Query", "PrinterName", Printer).With("Query", "PrintAttachments", (int)PrintAttachments.AttachmentsOnly);
+        Assert.Equal(1, Run(job).GetInt("Result", "PrintedFiles", 0));
     }
 
     IniFile ListJob(string verb)

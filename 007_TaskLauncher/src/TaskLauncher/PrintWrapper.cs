@@ -133,7 +133,9 @@ namespace TaskLauncher
                     log.Warning("With the \"Print only attachments\" setting set, no attachments are found and there is nothing to print");
                     return RC.FileListIsEmpty;
                 }
-                return rc;
+                // The main file and covers are skipped; the reply still lists the printed
+                // attachments.
+                goto Reply;
             }
 
             if ((printCoverPage || printEndCoverPage) && cpm == CoverPageMode.AddCoverPagesPerCopy)
@@ -220,6 +222,7 @@ namespace TaskLauncher
 
             // The request object is reused as the reply. The query is wiped and replaced by the
             // return code and one F_n section per printed file.
+            Reply:
             ini.ClearSections();
             ini.SetInt("Result", "Retcode", (int)rc);
             ini.SetInt("Result", "PrintedFiles", stat.Count);
