@@ -913,9 +913,10 @@ namespace TaskLauncher
                     return rc2;
                 }
 
-                // Each converted file tries the engines in order until one succeeds. The value
-                // returned is only that of the last file, so an earlier failure can be hidden.
+                // Each converted file tries the engines in order until one succeeds. A file that
+                // fails on every engine stops the run, and its result is returned.
                 foreach (string outFile in outFiles)
+                {
                     foreach (var hid in hlpList)
                     {
                         pde.helperID = (CaldaZa.ITaskProc.EHelperID)hid;
@@ -931,6 +932,8 @@ namespace TaskLauncher
                         if (hid == hlpList.Last()) break;
                         log.Warning("TL.Error: " + rc2.GetDescription() + "\nTry another helper\n");
                     }
+                    if (rc2 != RC.Ok) break;
+                }
 
                 // sFile is put back because pde is reused by the outer engine loop.
                 pde.sFile = filepath;
