@@ -426,6 +426,14 @@ public partial class TaskLauncherTests : IDisposable
         var job = Job("ConvertToCmyk", Pdf("k.pdf", 2)).With("Query", "DstFilepath", PathOf("k.tif")).With("Query", "RasterizationResolution", 50).With("Query", "UseGhostScript", 1);
         Run(job);
         Assert.True(File.Exists(PathOf("k.tif")));
+
+        // Past the timeout Ghostscript is stopped, so it writes no file afterwards.
+        var timeout = tlc.globalSettings.nTimeoutInMilliseconds;
+        tlc.globalSettings.nTimeoutInMilliseconds = 1;
+        try { Assert.Equal(RC.PluginTimeout, Call(job.With("Query", "DstFilepath", PathOf("late.tif")), out _, out _)); }
+        finally { tlc.globalSettings.nTimeoutInMilliseconds = timeout; }
+        Thread.Sleep(3000);
+        Assert.False(File.Exists(PathOf("late.tif")));
     }
 
     [Fact]

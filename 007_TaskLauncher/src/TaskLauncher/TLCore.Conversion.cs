@@ -384,9 +384,11 @@ namespace TaskLauncher
 				p.BeginErrorReadLine();
 				p.WaitForExit(timeoutInMilliseconds);
 				// WaitForExit(timeout) returns without killing the process. HasExited tells a
-				// timeout apart from a normal exit.
+				// timeout apart from a normal exit, and a process still running is killed
+				// before its temp folder is deleted.
 				if(!p.HasExited)
 				{
+					p.Kill();
 					return RC.PluginTimeout;
 				}
 				RC rc = p.ExitCode == 0 ? RC.Ok : RC.Error;
