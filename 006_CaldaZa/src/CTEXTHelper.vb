@@ -87,7 +87,7 @@ Public Class CTEXTHelper
                 ElseIf arrBuff(nPos) >= &HC2 And arrBuff(nPos) <= &HDF And arrBuff(nPos + 1) >= &H80 And arrBuff(nPos + 1) < &HC0 Then
                     nPos += 2
                     bUTF8 = True
-                ElseIf nPos + 2 < lLen AndAlso (arrBuff(nPos) >= &HE0 And arrBuff(nPos) <= &HF0 And arrBuff(nPos + 1) >= &H80 And arrBuff(nPos + 1) < &HC0 And arrBuff(nPos + 2) >= &H80 And arrBuff(nPos + 2) < &HC0) Then
+                ElseIf nPos + 2 < lLen AndAlso (arrBuff(nPos) >= &HE0 And arrBuff(nPos) <= &HEF And arrBuff(nPos + 1) >= &H80 And arrBuff(nPos + 1) < &HC0 And arrBuff(nPos + 2) >= &H80 And arrBuff(nPos + 2) < &HC0) Then
                     nPos += 3
                     bUTF8 = True
                 ElseIf nPos + 3 < lLen AndAlso (arrBuff(nPos) >= &HF0 And arrBuff(nPos) <= &HF4 And arrBuff(nPos + 1) >= &H80 And arrBuff(nPos + 1) < &HC0 And arrBuff(nPos + 2) >= &H80 And arrBuff(nPos + 2) < &HC0 And arrBuff(nPos + 3) >= &H80 And arrBuff(nPos + 3) < &HC0) Then

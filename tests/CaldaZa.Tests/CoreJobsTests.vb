@@ -266,6 +266,11 @@ Public Class CoreJobsTests
         Assert.Contains("Hello CaldaZa", pages(0))
         Assert.Contains("Second line", pages(0))
         Assert.Contains("Next page", pages(1))
+
+        ' Without a BOM, UTF-8 is told by its sequences, a four-byte one (an emoji) included,
+        ' before the given code page is taken.
+        Dim sEmoji As String = MakeText("emoji.txt", "Smile " & Char.ConvertFromUtf32(&H1F600) & " please")
+        Assert.Equal(Encoding.UTF8.WebName, CTEXTHelper.GetPlainTextFileEncoding(sEmoji, 1252).WebName)
     End Sub
 
     <Fact>
