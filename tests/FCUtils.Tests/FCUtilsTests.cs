@@ -95,6 +95,10 @@ public class FCUtilsTests : IDisposable
         Assert.Equal("INVOICE 2024", mw.Expand("{*SrcFileName(upper)}"));
         Assert.Equal("{NoSuchMacro}", mw.Expand("{NoSuchMacro}"));
 
+        // Each expansion of the subject starts from the stored subject.
+        mw.msgSubject = "Order 42";
+        Assert.Equal("rder 42|rder 42", mw.Expand("{*MsgSubject(\"^.(.*)\")}|{*MsgSubject(\"^.(.*)\")}"));
+
         var wm = new TextWatermarkMacrosResolver { SrcFilepath = "/docs/plan.dwg", SrcFilePage = 2, SrcFilePages = 5 };
         Assert.Equal("plan: 2/5", wm.ExpandMacros("{sfname}: {sfpage}/{sfpages}"));
     }

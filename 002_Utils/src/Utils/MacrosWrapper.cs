@@ -641,14 +641,14 @@ namespace Utils
 
 						if (macro == lw_Macro_MsgSubject)       // MacrosWrapper.msgSubject
 						{
-							// This assigns to the msgSubject field itself, so the sanitising and
-							// the regex both persist; a second expansion works on the value
-							// already changed here.
-							if (msgSubject != null & forFilePath)
-								msgSubject = msgSubject.ReplaceInvalidFileNameChars('_');
+							// The sanitising and the regex work on a copy, so every expansion
+							// starts from the stored subject.
+							var subject = msgSubject;
+							if (subject != null & forFilePath)
+								subject = subject.ReplaceInvalidFileNameChars('_');
 							if (Is_Expr(parameters))
-								RegexpWrapper.TryApplyRegexp_FlagG(ref msgSubject, parameters[0], rexpDelimiterString);
-							return msgSubject ?? "";
+								RegexpWrapper.TryApplyRegexp_FlagG(ref subject, parameters[0], rexpDelimiterString);
+							return subject ?? "";
 						}
 
 						// Environment
