@@ -313,7 +313,8 @@ Friend Class COpenOfficeHelper
             Return RC.FileConvertingFailed
         End Try
 
-        If retCode = RC.Ok Then
+        ' The text export has listed its own files already.
+        If retCode = RC.Ok AndAlso dataExchange.SaveSettings.GetType() IsNot GetType(CTEXTSaveSettings) Then
             dataExchange.saOutFilesList.Add(New CFileData(sDstFilePath, CFileTools.GetFileLength(sDstFilePath), DateTime.MinValue, dataExchange.mw.Clone(), Nothing, DateTime.MinValue))
         End If
 

@@ -188,6 +188,17 @@ Public Class OfficeCadJobsTests
     End Sub
 
     <Fact>
+    Public Sub WriterDocument_ToText_OneFilePerPage()
+        Dim dx As ITaskProc.Convert_DataExchange = NewConvert(MakeDocx("letter.docx"), ITaskProc.EHelperID.OpenOffice)
+        dx.SaveSettings = New ITaskProc.CTEXTSaveSettings With {.sOutFolder = Path.Combine(m_sDir, "txt"), .nMultipageMode = ITaskProc.EMultipageMode.Split}
+        dx.mw.outFileNameTemplate = "{*SrcFilename}{*SrcFileMPageNo}.{*DstFileExt}"
+        Assert.Equal(Utils.RC.Ok, m_tp.ConvertFile(dx))
+        ' The list holds the two page files alone.
+        Assert.Equal(2, dx.saOutFilesList.Count)
+        Assert.Contains("Second page", File.ReadAllText(dx.saOutFilesList(1).m_sFileName))
+    End Sub
+
+    <Fact>
     Public Sub ExcelWorkbook_ToPdf_EverySheetInOneFile()
         Dim pages As List(Of String) = ConvertToPdf(NewConvert(MakeXlsx("stock.xlsx"), ITaskProc.EHelperID.Excel))
         Dim sAll As String = String.Join(vbLf, pages)
