@@ -126,7 +126,7 @@ Friend Class COpenOfficeHelper
 		Select Case sExt
 			Case ".ods", ".ots", ".xls", ".xlsx"
 				sPDFExporter = "calc_pdf_Export"
-			Case ".odg", ".png", ".tif", ".tiff", ".jpg", ".wmf", ".emf", ".pcx", ".tga", ".bmp", ".gif", ".svg"
+			Case ".odg", ".png", ".tif", ".tiff", ".jpg", ".jpeg", ".wmf", ".emf", ".pcx", ".tga", ".bmp", ".gif", ".svg"
 				sPDFExporter = "draw_pdf_Export"
 			Case ".odp", ".ppt", ".pptx", ".pps"
 				sPDFExporter = "impress_pdf_Export"
