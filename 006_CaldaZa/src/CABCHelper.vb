@@ -2169,6 +2169,8 @@ Friend Class CABCHelper : Inherits CPrintingBase
                     newDoc.FrameRect(True)
                 End If
 
+                ' Each page counts once per copy, as on the GDI path.
+                m_PRN_nProcessedPagesCounter += m_PrintSettings.nCopies
                 ' Next Page
             Next
 
