@@ -426,7 +426,7 @@ Class CXPSHelper
                 pt.PagesPerSheet = nPagesPerSheet
             End If
 
-            Dim job As PrintSystemJobInfo = pq.AddJob(CFileTools.GetFileNameExt(dataExchange.sFile), dataExchange.sFile, False)
+            Dim job As PrintSystemJobInfo = pq.AddJob(CFileTools.GetFileNameExt(dataExchange.sFile), dataExchange.sFile, False, pt)
             If (IsNothing(job)) Then
                 Return Utils.RC.PrintError
             End If
