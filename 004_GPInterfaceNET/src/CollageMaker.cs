@@ -182,8 +182,9 @@ namespace GPInterfaceNET
         private Utils.RC AddCell(string filepath, ref int index)
         {
             // Starts a new page first if the previous file filled the grid.
-            AddPage(ref index, false);
-            Utils.RC rc = Utils.RC.InternalError;
+            Utils.RC rc = AddPage(ref index, false);
+            if (rc != Utils.RC.Ok) return rc;
+            rc = Utils.RC.InternalError;
             GCHandle? scan0handle = null;
             try
             {
@@ -247,7 +248,8 @@ namespace GPInterfaceNET
                     // Checked after every placed page, so a file with more pages than cells spills
                     // onto the next collage page.
                     index++;
-                    AddPage(ref index, false);
+                    rc = AddPage(ref index, false);
+                    if (rc != Utils.RC.Ok) return rc;
                 }
                 return Utils.RC.Ok;
             }
