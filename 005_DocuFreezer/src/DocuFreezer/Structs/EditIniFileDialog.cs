@@ -79,11 +79,12 @@ namespace DocuFreezer.Structs
             Text_edt.Document.ContentStart,
             Text_edt.Document.ContentEnd
         );
-        // Write errors are swallowed, so Saved still becomes true even when nothing reached disk.
+        // A write error keeps the dialog open and Saved false, as nothing reached disk.
         File.WriteAllText(m_FilePath, tr.Text, System.Text.Encoding.UTF8);
       }
       catch
       {
+        return;
       }
       // DialogResult can only be set on a window shown with ShowDialog, so it is skipped when this
       // is the main window.
