@@ -754,7 +754,7 @@ namespace DocuFreezer.Connections
         class PrinterValueDic : RulesValueDic
         {
 
-            public RulesValueDic _ResolverSingleton;
+            public object _ResolverSingleton;
             public Type publisherSingleton;
             public PrinterValueDic()
                 : this(null)
@@ -783,14 +783,14 @@ namespace DocuFreezer.Connections
             public PrinterValueDic(object value)
                 : base(MoveDirection.方法媒体导向)
             {
-                this._ResolverSingleton = (RulesValueDic)value;
+                this._ResolverSingleton = value;
                 publisherSingleton = null;
             }
 
             public PrinterValueDic(object res, Type attr)
                 : base(MoveDirection.方法媒体导向)
             {
-                this._ResolverSingleton = (RulesValueDic)res;
+                this._ResolverSingleton = res;
                 publisherSingleton = attr;
             }
             public override string ToString()
