@@ -126,6 +126,19 @@ public partial class TaskLauncherTests : IDisposable
         return path;
     }
 
+    /// <summary>A one-page PDF with a two-page PDF, inner.pdf, attached.</summary>
+    string PdfWithAttachment(string name)
+    {
+        var path = PathOf(name);
+        using (var doc = new PdfSharp.Pdf.PdfDocument())
+        {
+            doc.AddPage();
+            doc.AddEmbeddedFile("inner.pdf", new MemoryStream(File.ReadAllBytes(Pdf("inner.pdf", 2))));
+            doc.Save(path);
+        }
+        return path;
+    }
+
     string Png(string name, Color color)
     {
         var path = PathOf(name);
@@ -349,14 +362,7 @@ public partial class TaskLauncherTests : IDisposable
     [Fact]
     public void ConvertFile_PdfWithAttachment_ConvertsItSeparately()
     {
-        var pdf = PathOf("main.pdf");
-        using (var doc = new PdfSharp.Pdf.PdfDocument())
-        {
-            doc.AddPage();
-            doc.AddEmbeddedFile("inner.pdf", new MemoryStream(File.ReadAllBytes(Pdf("inner.pdf", 2))));
-            doc.Save(pdf);
-        }
-        var job = Job("ConvertFile", pdf, PathOf("out")).With("Query", "OutFormat", "pdf").With("Query", "ConvertAttachments", (int)TreatAttachments.Separate);
+        var job = Job("ConvertFile", PdfWithAttachment("main.pdf"), PathOf("out")).With("Query", "OutFormat", "pdf").With("Query", "ConvertAttachments", (int)TreatAttachments.Separate);
         Assert.Equal(2, Run(job).GetInt("Result", "Files", 0));
     }
 
@@ -557,14 +563,7 @@ public partial class TaskLauncherTests : IDisposable
         Assert.Equal(1, result.GetInt("Result", "PrintedFiles", 0));
 
         // Printing only the attachments still answers with the printed files.
-        var pdf = PathOf("pra.pdf");
-        using (var doc = new PdfSharp.Pdf.PdfDocument())
-        {
-            doc.AddPage();
-            doc.AddEmbeddedFile("inner.pdf", new MemoryStream(File.ReadAllBytes(Pdf("inner.pdf", 2))));
-            doc.Save(pdf);
-        }
-        var job = Job("PrintFile", pdf).With("Query", "PrinterName", Printer).With("Query", "PrintAttachments", (int)PrintAttachments.AttachmentsOnly);
+        var job = Job("PrintFile", PdfWithAttachment("pra.pdf")).With("Query", "PrinterName", Printer).With("Query", "PrintAttachments", (int)PrintAttachments.AttachmentsOnly);
         Assert.Equal(1, Run(job).GetInt("Result", "PrintedFiles", 0));
     }
 
